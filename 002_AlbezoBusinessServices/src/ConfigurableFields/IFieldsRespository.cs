@@ -1,0 +1,16 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using Albezo.BusinessServices.ConfigurableFields.DataController;
+
+namespace Albezo.BusinessServices.ConfigurableFields
+{
+    /// <summary>
+    /// GetValues returns one FieldValueCollection per Guid key, built from the given initializers.
+    /// </summary>
+    public interface IFieldsRespository
+    {
+        DataTable GetFieldStructure(Albezo.CommonServices.UDFEntity entity, Guid billingOfficeId);
+        Dictionary<Guid, FieldValueCollection> GetValues(IReadOnlyCollection<UDFDataAccessInitializer> initializers);
+    }
+}

@@ -1,0 +1,92 @@
+using System;
+using Microsoft.CSharp;
+using System.Data;
+using System.Data.SqlClient;
+using Csla;
+using Csla.Data;
+using Csla.Validation;
+using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
+using  Albezo.CommonServices.BO;
+using Albezo.CommonServices.BO.Data;
+using Albezo.CommonServices.BO.Rules;
+using Albezo.CommonServices.Shared.CommandObjects;
+using Albezo.CommonServices.BO.CPValidationRules;
+
+namespace Albezo.BusinessServices.Engagement
+{
+    /// <summary>
+    /// Read-only row for one work code in a group, with a flag showing whether the engagement uses
+    /// it.
+    /// </summary>
+    [Serializable()]
+    public class WorkCodeLevIIInfo : CPReadOnlyBase<WorkCodeLevIIInfo>
+    {
+        #region Business Methods
+        #region Properties
+
+        public static readonly PropertyInfo<System.Guid> WorkCodeIdProperty = RegisterProperty<System.Guid>(p => p.WorkCodeId);
+        public System.Guid WorkCodeId
+        {
+            get { return GetProperty<System.Guid>(WorkCodeIdProperty); }
+        }
+
+        public static readonly PropertyInfo<System.String> NameProperty = RegisterProperty<System.String>(p => p.Name);
+        public System.String Name
+        {
+            get { return GetProperty<System.String>(NameProperty); }
+        }
+
+        public static readonly PropertyInfo<System.String> DescriptionProperty = RegisterProperty<System.String>(p => p.Description);
+        public System.String Description
+        {
+            get { return GetProperty<System.String>(DescriptionProperty); }
+        }
+
+        /// <summary>
+        /// Integer flag taken straight from the Selected column of the procedure result; no range
+        /// is enforced here.
+        /// </summary>
+        public static readonly PropertyInfo<System.Int32> SelectedProperty = RegisterProperty<System.Int32>(p => p.Selected);
+        public int Selected
+        {
+            get { return GetProperty<System.Int32>(SelectedProperty); }
+        // Set NOT AVAILABLE.
+       }
+        #endregion
+
+        #region Additional Properties
+        #endregion
+        #endregion
+
+        #region Factory Methods
+        #region Data Access
+
+        /// <summary>
+        /// Called once per row by the list; the reader must already be positioned on the row to
+        /// load.
+        /// </summary>
+        internal static WorkCodeLevIIInfo GetItem(CPSafeDataReader reader)
+        {
+            return DataPortal.FetchChild<WorkCodeLevIIInfo>(reader);
+        }
+
+        protected void Child_Fetch(CPSafeDataReader reader)
+        {
+            Fetch(reader);
+        }
+
+        /// <summary>
+        /// Each column must be in the result set under these names; a missing column makes the
+        /// reader throw.
+        /// </summary>
+        private void Fetch(CPSafeDataReader reader)
+        {
+            LoadProperty<System.Guid>(WorkCodeIdProperty, reader.GetGuid("WorkCodeId"));
+            LoadProperty<System.String>(NameProperty, reader.GetString("Name"));
+            LoadProperty<System.String>(DescriptionProperty, reader.GetString("Description"));
+            LoadProperty<System.Int32>(SelectedProperty, reader.GetInt32("Selected"));
+        }
+        #endregion
+        #endregion
+    }
+}

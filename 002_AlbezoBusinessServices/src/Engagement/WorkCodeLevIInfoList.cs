@@ -1,0 +1,62 @@
+using System;
+using Microsoft.CSharp;
+using System.Data.SqlClient;
+using System.Linq;
+using Csla;
+using Csla.Data;
+using Csla.Validation;
+using Microsoft.Practices.EnterpriseLibrary.Data;
+using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
+using  Albezo.CommonServices.BO;
+using Albezo.CommonServices.BO.Data;
+using Albezo.CommonServices.BO.Rules;
+using Albezo.CommonServices.Shared.CommandObjects;
+using Albezo.CommonServices.BO.CPValidationRules;
+
+namespace Albezo.BusinessServices.Engagement
+{
+    /// <summary>
+    /// Read-only list of all work code categories, ordered by name.
+    /// </summary>
+    [Serializable()]
+    public class WorkCodeLevIInfoList : CPReadOnlyListBase<WorkCodeLevIInfoList, WorkCodeLevIInfo>
+    {
+        #region Factory Methods
+
+        internal static WorkCodeLevIInfoList NewList()
+        {
+            return new WorkCodeLevIInfoList();
+        }
+        #region Data Access
+        protected void Child_Fetch()
+        {
+            Database db = CPUtilities.CreateDatabase();
+            System.Text.StringBuilder sb = new System.Text.StringBuilder();
+            // The aliases must match the column names read by the item's fetch.
+            sb.Append("select w.workCodeCategoryid, w.Name as workCodeCategory, w.Description  ");
+            // Deleted categories are left out; NOLOCK reads without waiting on locks, so rows
+            // being changed at that moment may be read.
+            sb.Append("from WorkCodeCategories w  WITH (NOLOCK) where w.deleted= 0 order by name ");
+            using (System.Data.Common.DbCommand cmd = CPUtilities.GetSqlStringCommand(db, sb.ToString()))
+            {
+            using (CPSafeDataReader reader = new CPSafeDataReader(db.ExecuteReader(cmd)))
+            {
+ 
+            // Events stay off and the list stays writable only while rows are added; an exception
+            // during the loop leaves them in that state.
+            RaiseListChangedEvents = false;
+            IsReadOnly = false;
+ 
+            while (reader.Read())
+            {
+                this.Add(WorkCodeLevIInfo.GetItem(reader));
+            }
+            IsReadOnly = true;
+            this.RaiseListChangedEvents = true;
+            }
+        }
+        }
+        #endregion
+        #endregion
+    }
+}

@@ -1,0 +1,14 @@
+namespace Albezo.BusinessServices.Repositories.Expenses
+{
+    using System;
+    
+    using Albezo.BusinessServices.WebEntities.Expenses;
+
+    /// <summary>
+    /// Reads the expense tree for a resource.
+    /// </summary>
+    public interface IExpenseTreeRepository
+    {
+        ExpenseTreeEntity Get(Guid resourceId);
+    }
+}

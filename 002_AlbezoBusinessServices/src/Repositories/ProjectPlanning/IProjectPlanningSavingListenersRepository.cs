@@ -1,0 +1,14 @@
+namespace Albezo.BusinessServices.Repositories.ProjectPlanning
+{
+    using System;
+
+    using Albezo.CommonServices.Messaging;
+
+    /// <summary>
+    /// Resolves the publisher id and name recorded against a project.
+    /// </summary>
+    public interface IProjectPlanningSavingListenersRepository : IPublisherRepository
+    {
+        (Guid PublisherId, string PublisherName) Get(Guid ProjectId);
+    }
+}

@@ -1,0 +1,10 @@
+namespace Albezo.BusinessServices.Task
+{
+    /// <summary>
+    /// Returns an object to its initial state.
+    /// </summary>
+    public interface IReset
+    {
+        void Reset();
+    }
+}

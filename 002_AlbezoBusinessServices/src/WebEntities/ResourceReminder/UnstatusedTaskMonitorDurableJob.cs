@@ -1,0 +1,48 @@
+namespace Albezo.BusinessServices.WebEntities.ResourceReminder
+{
+    using System;
+    using System.Configuration;
+    using System.Diagnostics;
+
+    using Albezo.CommonServices.BackgroundJobs;
+    using Albezo.CommonServices.Extensions;
+    using Albezo.CommonServices.Utility;
+
+    /// <summary>
+    /// Registers the unstatused task check as a recurring background job on a configurable minute
+    /// interval.
+    /// </summary>
+    public class UnstatusedTaskMonitorDurableJob : IDurableJob
+    {
+        private const string DefaultCronExpression = "*/{0} * * * *";
+        private const int DefaultTimer = 30;
+        private const string JobId = "Unstatused task Monitor";
+
+        private readonly IJobManager _jobManager;
+
+        public UnstatusedTaskMonitorDurableJob(IJobManager jobManager)
+        {
+            _jobManager = jobManager ?? throw new ArgumentNullException(nameof(jobManager));
+        }
+
+        public void CreateDurableJob()
+        {
+            try
+            {
+                var cronExpression = GetCronExpression();
+                _jobManager.Schedule<IResourceReminderEntityService<UnstatusedTaskEntity>>(JobId, unstatusedTaskEntity => unstatusedTaskEntity.PopulateNotificationsAsync(), cronExpression);
+            }
+            catch (Exception ex)
+            {
+                // Failure to schedule is logged, not rethrown, so other jobs still register.
+                ex.RaiseErrorToEventLog(CPEventSource.Manager, EventLogEntryType.Error);
+            }
+        }
+
+        private static string GetCronExpression()
+        {
+            var scheduleIn = int.TryParse(ConfigurationManager.AppSettings["ResourceReminder.UnstatusedTaskMonitorDurableJob.Schedule.Minutes"], out var timer) && timer > 0 && timer < 61 ? timer : DefaultTimer;
+            return string.Format(DefaultCronExpression, scheduleIn);
+        }
+    }
+}

@@ -1,0 +1,9 @@
+namespace Albezo.BusinessServices.WebEntities
+{
+    /// <summary>
+    /// Base classs for filtering web entities
+    /// </summary>
+    public class WebEntityFilterBase
+    {
+    }
+}

@@ -1,0 +1,16 @@
+using System.Threading.Tasks;
+using Albezo.BusinessServices.Repositories.WorkforcePlanning;
+using Albezo.WebApi.Models.WorkforcePlanning;
+
+namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
+{
+    /// <summary>
+    /// Finds and processes the members affected by criteria or demand changes.
+    /// </summary>
+    public interface IImpactedMembersEntity
+    {
+        Task ProcessCriteriaImpactsAsync();
+        Task<CriteriaImpacts> GetDemandChangesAsync();
+        Task<CriteriaImpacts> GetCriteriaImpactsAsync();
+    }
+}

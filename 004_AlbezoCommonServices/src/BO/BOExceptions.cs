@@ -1,0 +1,75 @@
+using System;
+
+namespace Albezo.CommonServices.BO
+{
+    /// <summary>
+    /// Thrown when calculated configurable fields fail to update; the message is fixed and any
+    /// cause travels as the inner exception.
+    /// </summary>
+    [Serializable()]
+    public class UDFCalculationException : Exception
+    {
+        private static string _message = "An exception occurred updating calculated configurable fields.";
+
+        public UDFCalculationException() :
+            base(_message) { }
+        public UDFCalculationException(Exception inner) : 
+            base(_message, inner) { }        
+    }
+
+    /// <summary>
+    /// Thrown when saving configurable fields fails; the message is fixed so callers can tell this
+    /// failure apart by type alone.
+    /// </summary>
+    [Serializable()]
+    public class UDFSaveException : Exception
+    {
+        private static string _message = "An exception occurred while trying to save configurable fields.";
+
+        public UDFSaveException() :
+            base(_message)
+        { }
+
+        public UDFSaveException(Exception inner) :
+            base(_message, inner)
+        { }
+
+    }
+
+    /// <summary>
+    /// Signals that the current user lacks the view right on an entity; only the exception type
+    /// distinguishes it from the edit case.
+    /// </summary>
+    [Serializable()]
+    public class NOViewEntityRightException : Exception
+    {
+        private static string _message = "There is no view etity right.";
+
+        public NOViewEntityRightException() :
+            base(_message)
+        { }
+
+        public NOViewEntityRightException(Exception inner) :
+            base(_message, inner)
+        { }
+
+    }
+
+    /// <summary>
+    /// Signals that the current user lacks the edit right on an entity.
+    /// </summary>
+    [Serializable()]
+    public class NOEditEntityRightException : Exception
+    {
+        private static string _message = "There is no edit etity right.";
+
+        public NOEditEntityRightException() :
+            base(_message)
+        { }
+
+        public NOEditEntityRightException(Exception inner) :
+            base(_message, inner)
+        { }
+
+    }
+}

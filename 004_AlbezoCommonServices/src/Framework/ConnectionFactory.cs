@@ -1,0 +1,30 @@
+using System.Transactions;
+using Albezo.CommonServices.BO;
+using Albezo.CommonServices.Extensions;
+
+namespace Albezo.CommonServices.Framework
+{
+    public class ConnectionFactory
+    {
+        public static TransactionScope CreateTransactionScope(TransactionScopeOption transactionScopeOption = TransactionScopeOption.Required,
+            TransactionScopeAsyncFlowOption transactionScopeAsyncFlowOption = TransactionScopeAsyncFlowOption.Suppress)
+        {
+            // Every scope reads uncommitted data and uses the maximum timeout. Required joins any
+            // ambient scope. Async flow is suppressed unless requested.
+            return new TransactionScope(transactionScopeOption, new TransactionOptions
+            {
+                IsolationLevel = IsolationLevel.ReadUncommitted,
+                Timeout = TransactionManager.MaximumTimeout
+            }, transactionScopeAsyncFlowOption);
+        }
+
+        public static System.Data.IDbConnection GetConnection()
+        {
+            // Returned already open and wrapped so commands get the configured timeout. The caller
+            // owns it and must dispose it.
+            var connection = new CpConnection(CPUtilities.CreateDatabase().CreateConnection());
+            connection.Open();
+            return connection;
+        }
+    }
+}

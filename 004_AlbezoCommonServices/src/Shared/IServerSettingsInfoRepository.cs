@@ -1,0 +1,7 @@
+namespace Albezo.CommonServices.Shared
+{
+    public interface IServerSettingsInfoRepository
+    {
+        ServerSettingsInfoDTO Get();
+    }
+}

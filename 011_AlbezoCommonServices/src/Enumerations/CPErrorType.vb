@@ -1,0 +1,58 @@
+Namespace Enumerations
+	''' <summary>
+	''' Encapsulates Albezo errors (range from 1 to -1999)
+	''' </summary>
+	Public Enum CPErrorType As Integer
+		''' <summary>
+		''' Standard status to represent the error-free execution of operations
+		''' </summary>
+		NoError = 0
+
+		''' <summary>
+		''' General error not covered in any error category below
+		''' </summary>
+		UnDefined = -1
+
+		''' <summary>
+		''' This number is used for the errors pertaining to system
+		''' </summary>
+		SystemError = -2
+
+		''' <summary>
+		''' This number is used for the errors encountered due to invalid session
+		''' </summary>
+		InvalidSession = -6
+
+		''' <summary>
+		''' This number is used for the errors related to wrong/invalid/null parameter
+		''' </summary>
+		ParameterError = -7
+
+		''' <summary>
+		''' Used for exceptions due to connectivity problems.
+		''' </summary>
+		ConnectionError = -8
+
+		''' <summary>
+		''' This number is used for the errors pertaining to no record found
+		''' </summary>
+		RecordNotFound = -10
+
+		''' <summary>
+		''' More than 1 record returned.
+		''' </summary>
+		MoreThanOneRecord = -11
+
+		''' <summary>
+		''' The ID supplied is invalid.
+		''' </summary>
+		InvalidId = -13
+
+		''' <summary>
+		''' Caused by invalid/incomplete data in an added/modified record, which should be rejected by CS's metadata rules.
+		''' </summary>
+		ValidationError = -14
+
+
+	End Enum
+End Namespace

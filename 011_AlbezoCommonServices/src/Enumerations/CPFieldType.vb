@@ -1,0 +1,39 @@
+Namespace Enumerations
+	''' <summary>
+	''' Represents the field data types
+	''' </summary>
+	''' <remarks>
+	''' </remarks>
+	Public Enum CPFieldType As Byte
+
+		''' <summary>
+		''' Unknown field data type
+		''' </summary>
+		UnKnown
+
+		''' <summary>
+		''' Represents the Code field type
+		''' </summary>
+		Code
+
+		''' <summary>
+		''' Represents the text-based fields like Number, Shorttext and text
+		''' </summary>
+		Text
+
+		''' <summary>
+		''' Represents the Numeric field type
+		''' </summary>
+		Numeric
+
+		''' <summary>
+		''' Represents the Datetime field type
+		''' </summary>
+		DateTime
+
+		''' <summary>
+		''' LongText takes the implicit value 5; UnKnown is 0, the value an unset field holds.
+		''' </summary>
+		LongText
+	End Enum
+End Namespace

@@ -1,0 +1,74 @@
+using FluentMigrator;
+using System;
+
+namespace Albezo.DatabaseServices.DBMigrations
+{
+    /// <summary>
+    /// Inline SQL step that removes the RESPCOI section from the Resource Profile layout.
+    /// </summary>
+    [Tags("CPScript")]
+    [Migration(20210728145136703)]
+    public class m20210728145136703CPScript_TP318696 : Migration
+    {
+        public override void Down()
+        {
+            // Deleted layout data is not restored on rollback.
+            throw new NotSupportedException();
+        }
+
+        public override void Up()
+        {
+            // Same steps as the Opportunity section removal, run for the Resource entity. Targets
+            // are captured before any delete, and links are removed before their groups. The UI
+            // section row goes last. If RESPCOI is absent, nothing matches and the step changes
+            // nothing.
+            Execute.Sql(@"
+declare @udfSectionRef varchar(7) = 'RESPCOI'
+declare @udfTargetSectionRef varchar(7) = 'RESPCON'
+declare @entity varchar(30) = 'Resource'
+declare @uncategorizedSectionId uniqueidentifier = '00000000-0000-0000-0000-000000000000'
+
+declare @udfTargetSectionId uniqueidentifier
+select @udfTargetSectionId = UDFUISectionId from UDFUISection with (nolock) where InternalSectRef = @udfTargetSectionRef
+
+declare @udfSectionId uniqueidentifier
+select @udfSectionId = UDFUISectionId from UDFUISection with (nolock) where InternalSectRef = @udfSectionRef
+
+declare @profileFormatId uniqueidentifier
+select @profileFormatId=UDFUIFormatId from UDFUIFormat uiformat with (nolock) 
+where uiformat.Entity=@entity and uiformat.UIFormatName='Profile'
+
+-- affected groups
+declare @affectedGroups table (SectionId uniqueidentifier)
+insert @affectedGroups select groups.SectionId from UDFSection groups with (nolock) 
+where groups.UDFUISectionId=@udfSectionId
+
+-- affected group links
+declare @affectedGroupLinks table (SectionLinkId uniqueidentifier)
+insert @affectedGroupLinks select links.SectionLinkId from UDFSectionLinks links with (nolock) 
+where exists(select top 1 1 from @affectedGroups g where links.SectionId = g.SectionId)
+
+-- affected layout fields to be moved under un-categorized section
+declare @targetLayout table (Field varchar(30), SectionItemOrder int)
+insert @targetLayout select layout.Field, layout.SectionItemOrder from UDFLayout layout with (nolock) 
+where layout.Entity=@entity and layout.UDFUIFormatId=@profileFormatId and exists(select top 1 1 from @affectedGroups g where g.SectionId=layout.SectionId)
+
+-- delete udflinks
+delete UDFSectionLinks from UDFSectionLinks links with (nolock) where exists(select top 1 1 from @affectedGroupLinks al 
+where links.SectionLinkId=al.SectionLinkId)
+
+-- delete udf groups
+delete UDFSection from UDFSection section with (nolock) where exists(select top 1 1 from @affectedGroups groups 
+where section.SectionId=groups.SectionId)
+
+-- delete udf layout
+delete UDFLayout from UDFLayout layout with (nolock) inner join @targetLayout tl on layout.Field=tl.Field
+where layout.Entity=@entity and layout.UDFUIFormatId=@profileFormatId
+
+-- delete udf ui section
+delete UDFUISection 
+where InternalSectRef=@udfSectionRef
+");
+        }
+    }
+}

@@ -1,0 +1,21 @@
+using FluentMigrator;
+
+namespace Albezo.DatabaseServices.DBMigrations
+{
+    /// <summary>
+    /// Up refreshes the opportunity summary script, and Down is empty and reverses nothing.
+    /// </summary>
+    [Tags("CPCode")]
+    [Migration(20210910173124340)] // Sep 10, 2021
+    public class m20210910173124340CPCode_TP319774: Migration
+    {
+        public override void Down()
+        {
+        }
+
+        public override void Up()
+        {
+            Execute.EmbeddedScript("GetOpportunitySummary.sql");
+        }
+    }
+}

@@ -1,0 +1,28 @@
+using Albezo.DatabaseServices.Db;
+using FluentMigrator;
+using System;
+
+namespace Albezo.DatabaseServices.DBMigrations
+{
+    /// <summary>
+    /// CPCode
+    /// </summary>
+    [Tags("CPCode")]
+    [Migration(20220630145015497)]
+    public class m20220630145015497CPCode_CPC_2022_00224 : Migration
+    {
+        /// <summary>
+        /// This step cannot be rolled back; Down always throws.
+        /// </summary>
+        public override void Down()
+        {
+            throw new NotSupportedException();
+        }
+
+        public override void Up()
+        {
+            // Reloads the stored procedure from the embedded script.
+            Execute.EmbeddedScript("CopyProject.sql");
+        }
+    }
+}

@@ -1,0 +1,12 @@
+namespace Albezo.WebApi.Models.Shell
+{
+    /// <summary>
+    /// Left is 0 and so is the default.
+    /// </summary>
+    public enum DataTableColumnAlignmentEnum
+    {
+        Left,
+        Center,
+        Right
+    }
+}

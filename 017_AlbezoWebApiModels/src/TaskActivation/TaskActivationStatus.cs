@@ -1,0 +1,16 @@
+namespace Albezo.WebApi.Models.TaskActivation
+{
+    /// <summary>
+    /// NotSet is 0, the default before any activation.
+    /// </summary>
+    public enum TaskActivationStatus : short
+    {
+        NotSet,
+        Pending,
+        Processing,
+        Complete,
+        Cancel,
+        Exception,
+        ValidationErrorReset
+    }
+}
