@@ -1,0 +1,43 @@
+using System;
+using System.Data;
+using System.IO;
+using System.Reflection;
+using System.Windows.Forms;
+using Xunit;
+
+namespace CPVersionChecker.Tests
+{
+    public class CheckFormTests
+    {
+        [Fact]
+        public void ReadFillsTheGridFromTheCheckList()
+        {
+            var dir = Path.GetDirectoryName(typeof(CheckForm).Assembly.Location);
+            var old = Environment.CurrentDirectory;
+            Environment.CurrentDirectory = dir;
+            try
+            {
+                using (var form = new CheckForm())
+                {
+                    typeof(CheckForm).GetMethod("btnRead_Click", BindingFlags.Instance | BindingFlags.NonPublic)
+                        .Invoke(form, new object[] { form, EventArgs.Empty });
+                    var grid = (DataGrid)typeof(CheckForm).GetField("dataGrid1", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form);
+                    var table = Assert.IsType<DataTable>(grid.DataSource);
+                    Assert.Equal(5, table.Rows.Count);
+                    Assert.Equal("CPUtility.Main", table.Rows[0]["ProgId"]);
+                    Assert.Equal("API", table.Rows[0]["Type"]);
+                }
+            }
+            finally { Environment.CurrentDirectory = old; }
+        }
+
+        [Fact]
+        public void ReadKeyNeedsANameAndAProgId()
+        {
+            Assert.Equal(-7, new CPReference("Default").ReadKey());
+            var api = new CPReference("x", "CPUtility.Main") { Type = "API", TypeLibId = "{00000000-0000-0000-0000-000000000000}" };
+            Assert.Equal(0, api.ReadKey());
+            Assert.Equal(string.Empty, api.Path);
+        }
+    }
+}
