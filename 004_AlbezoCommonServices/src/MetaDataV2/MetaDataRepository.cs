@@ -147,7 +147,7 @@ namespace Albezo.CommonServices.MetaDataV2
 
             // A cached list is returned as it is, so callers share the same instance across
             // requests and must not modify it.
-            var cache = MemCache<List<MetaDataEntityDTO>>.CacheGet(key, CacheRegion.MetaData, false, CacheSerializer.Json);
+            var cache = MemCache<List<MetaDataEntityDTO>>.CacheGet(key, CacheRegion.Metadata, false, CacheSerializer.Json);
 
             if (cache != null)
             {
@@ -164,7 +164,7 @@ namespace Albezo.CommonServices.MetaDataV2
 
                 // The result is cached even when empty, so a filter matching no rows is not
                 // queried again while the entry remains cached.
-                cache.CachePut(key, CacheRegion.MetaData);
+                cache.CachePut(key, CacheRegion.Metadata);
             }
 
             return cache;

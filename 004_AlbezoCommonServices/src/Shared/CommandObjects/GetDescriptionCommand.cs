@@ -453,7 +453,7 @@ namespace Albezo.CommonServices.Shared.CommandObjects
                     cacheKey = String.Format("Caption.Single.{0}.{1}.{2}.{3}", _lang, ((HybridDictionary)ApplicationContext.GlobalContext)["CompanyProfile"].ToString(), _code, _item);
                     // A null result means a cache miss, and only then is cmd built. On a hit, cmd
                     // stays null and the shared block marks Found from the cached value.
-                    _description = MemCacheExtension.CacheGet<string>(this._description, cacheKey, CacheRegion.ALBEZOSHARED, false, CacheSerializer.DEFAULT);
+                    _description = MemCacheExtension.CacheGet<string>(this._description, cacheKey, CacheRegion.ALBEZOSHARED, false, CacheSerializer.Default);
 
                     if (_description == null)
                     {
@@ -693,7 +693,7 @@ namespace Albezo.CommonServices.Shared.CommandObjects
                     // different text in each case.
                     cacheKey = String.Format("Section.{0}.{1}.{2}", _lang, ((HybridDictionary)ApplicationContext.GlobalContext)["CompanyProfile"].ToString(), _code);
 
-                    this._description = MemCacheExtension.CacheGet<string>(this._description, cacheKey, CacheRegion.ALBEZOSETTINGS, false, CacheSerializer.DEFAULT);
+                    this._description = MemCacheExtension.CacheGet<string>(this._description, cacheKey, CacheRegion.ALBEZOSETTINGS, false, CacheSerializer.Default);
 
 
                     if (_description == null)
@@ -727,7 +727,7 @@ namespace Albezo.CommonServices.Shared.CommandObjects
                     bCheckCache = true;
                     cacheKey = String.Format("SectionItem.{0}.{1}.{2}", _lang, ((HybridDictionary)ApplicationContext.GlobalContext)["CompanyProfile"].ToString(), _code);
 
-                    this._description = MemCacheExtension.CacheGet<string>(this._description, cacheKey, CacheRegion.ALBEZOSETTINGS, false, CacheSerializer.DEFAULT);
+                    this._description = MemCacheExtension.CacheGet<string>(this._description, cacheKey, CacheRegion.ALBEZOSETTINGS, false, CacheSerializer.Default);
 
 
                     if (_description == null)
@@ -805,7 +805,7 @@ namespace Albezo.CommonServices.Shared.CommandObjects
                         {
                             // Only values that came from the database are written here, with no
                             // expiry passed.
-                            MemCacheExtension.CachePut<string>(this._description, cacheKey, CacheRegion.ALBEZOSHARED, default(TimeSpan?), false, false, CacheSerializer.DEFAULT);
+                            MemCacheExtension.CachePut<string>(this._description, cacheKey, CacheRegion.ALBEZOSHARED, default(TimeSpan?), false, false, CacheSerializer.Default);
 
                         }
 

@@ -18,7 +18,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         /// XML serialization in the static region; a different serializer or region here would not
         /// find entries stored with the current one.
         /// </summary>
-        private const CacheSerializer CacheSerializer = Albezo.CommonServices.CPCache.CacheSerializer.XML;
+        private const CacheSerializer CacheSerializer = Albezo.CommonServices.CPCache.CacheSerializer.Xml;
         private const CacheRegion CacheRegion = Albezo.CommonServices.CPCache.CacheRegion.Static;
 
         /// <summary>
