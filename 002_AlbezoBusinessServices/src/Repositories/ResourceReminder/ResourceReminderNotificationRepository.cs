@@ -48,7 +48,7 @@ namespace Albezo.BusinessServices.Repositories.ResourceReminder
 
             // Removal and puts share a single transaction, so readers never see the region half
             // rebuilt.
-            _memCacheTransaction.CacheRemoveRegion(regionName);
+            _memCacheTransaction.AddCacheRemoveRegionToTransaction(regionName);
             if (newNotificationsToPost.Any())
             {
                 var kvpToAdd = newNotificationsToPost.Select(r => new KeyValuePair<string, PullNotificationDTO>(r.ResourceId.ToString("D"), new PullNotificationDTO
