@@ -336,7 +336,7 @@ Public Class CPFeatures
                 ' This removes only the saving resource's entry in region 6, keyed by its
                 ' upper-case GUID. It runs only when at least one RoleFeature row was inserted, so
                 ' a role saved with no features clears nothing.
-                MemCache.CacheRemove(New Guid(sResourceId).ToString.ToUpper, 6, True)
+                MemCache.CacheRemove(New Guid(sResourceId).ToString.ToUpper, CType(6, CacheRegion), True)
             End If
 
             Return True
@@ -603,7 +603,7 @@ Public Class CPFeatures
                 ' A changed role affects every resource that holds it, so the whole region 6 is
                 ' cleared, not one resource's entry. This happens only when links were added or
                 ' removed.
-                MemCache.CacheClearRegion(6, True)
+                MemCache.CacheClearRegion(CType(6, CacheRegion), True)
             End If
 
         Catch ex As Exception
@@ -719,9 +719,9 @@ Public Class CPFeatures
 
             'Clear Permission Cache
             If intRowCount > 0 Then
-                MemCache.CacheRemove(New Guid(sResourceId).ToString().ToUpper, 6, True)
-                MemCache.CacheClearRegion(3, True) 'View cache
-                MemCache.CacheClearRegion(5, True) 'menu cache
+                MemCache.CacheRemove(New Guid(sResourceId).ToString().ToUpper, CType(6, CacheRegion), True)
+                MemCache.CacheClearRegion(CType(3, CacheRegion), True) 'View cache
+                MemCache.CacheClearRegion(CType(5, CacheRegion), True) 'menu cache
             End If
 
         Catch ex As Exception

@@ -163,7 +163,7 @@ Public Class Session
     Public Function IsEnhancedSessionManagement() As Boolean
         Dim blnHighSecurity As Boolean?
         Try
-            blnHighSecurity = blnHighSecurity.CacheGet(Of Boolean?)(CPCache.CacheKeys.EnhancedSessionManagement, CPCache.CacheRegion.ServerSettings, False, CPCache.CacheSerializer.Default)
+            blnHighSecurity = blnHighSecurity.CacheGet(CPCache.CacheKeys.EnhancedSessionManagement, CPCache.CacheRegion.ServerSettings, False, CPCache.CacheSerializer.Default)
             If Not blnHighSecurity.HasValue Then
                 blnHighSecurity = False
 
@@ -174,7 +174,7 @@ Public Class Session
                         End If
                     End Using
                 End Using
-                blnHighSecurity.CachePut(Of Boolean?)(CPCache.CacheKeys.EnhancedSessionManagement, CPCache.CacheRegion.ServerSettings, Nothing, False, False, CPCache.CacheSerializer.Default)
+                blnHighSecurity.CachePut(CPCache.CacheKeys.EnhancedSessionManagement, CPCache.CacheRegion.ServerSettings, Nothing, False, False, CPCache.CacheSerializer.Default)
 
             End If
         Catch ex As Exception
@@ -1356,7 +1356,7 @@ As Task(Of Boolean)
     End Function
 
     Public Async Function IsEnhancedSessionManagementAsync() As Task(Of Boolean)
-        Dim isEnabled As Boolean? = isEnabled.CacheGet(Of Boolean?)(CPCache.CacheKeys.EnhancedSessionManagement, CPCache.CacheRegion.ServerSettings, False, CPCache.CacheSerializer.Default)
+        Dim isEnabled As Boolean? = isEnabled.CacheGet(CPCache.CacheKeys.EnhancedSessionManagement, CPCache.CacheRegion.ServerSettings, False, CPCache.CacheSerializer.Default)
 
         If Not isEnabled.HasValue Then
             Using dbConnection As IDbConnection = DataAccess.DBAccess.GetConnection()
@@ -1364,7 +1364,7 @@ As Task(Of Boolean)
                 isEnabled = Await dbConnection.ExecuteScalarAsync(Of Boolean)(sql)
             End Using
 
-            isEnabled.CachePut(Of Boolean?)(CPCache.CacheKeys.EnhancedSessionManagement, CPCache.CacheRegion.ServerSettings, Nothing, False, False, CPCache.CacheSerializer.Default)
+            isEnabled.CachePut(CPCache.CacheKeys.EnhancedSessionManagement, CPCache.CacheRegion.ServerSettings, Nothing, False, False, CPCache.CacheSerializer.Default)
         End If
 
         Return isEnabled.Value

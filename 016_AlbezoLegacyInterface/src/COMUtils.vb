@@ -1222,7 +1222,7 @@ BadErrHandle:
         ' string.
         On Error GoTo BadErrHandle
 
-        Dim sCrypt As ICPSecurity = New Crypto.Crypto
+        Dim sCrypt As Albezo.CommonServices.ICPSecurity = New Albezo.CommonServices.Crypto
         sCrypt.GenerateKey("{CONNECTION-STRING-KEY-PLACEHOLDER}")
 
         ' ADO Connection object

@@ -6,7 +6,7 @@ Friend Class Security
 	Private mSignature As String
 	Private mEncryptionKey As String
 	Private mDecryptionKey As String
-	Private mCryptoAPI As Crypto.ICPSecurity
+	Private mCryptoAPI As Albezo.CommonServices.ICPSecurity
 
 	Public Function Encrypt(ByVal sString As String) As String
 		On Error GoTo ErrorLabel
@@ -73,7 +73,7 @@ ErrorLabel:
 	
 	Private Sub Class_Initialize_Renamed()
 
-		mCryptoAPI = New Crypto.Crypto()
+		mCryptoAPI = New Albezo.CommonServices.Crypto()
 
 	End Sub
 	Public Sub New()

@@ -1,11 +1,10 @@
-Namespace Crypto
     ''' <summary>
-    ''' Being Friend, only types in this assembly can implement or call this interface, and
+    ''' Public so that the parts using Crypto can hold it through this interface, and
     ''' ComVisible(False) keeps it out of the COM type library. Decrypt is documented as reversing
     ''' Encrypt.
     ''' </summary>
     <System.Runtime.InteropServices.ComVisible(False)> _
-    Friend Interface ICPSecurity
+    Public Interface ICPSecurity
 
 #Region "Common Security Functions"
 
@@ -49,4 +48,3 @@ Namespace Crypto
 #End Region
 
     End Interface
-End Namespace

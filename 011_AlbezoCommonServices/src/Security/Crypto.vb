@@ -8,7 +8,6 @@ Imports System.Collections.Concurrent
 
 
 
-Namespace Crypto
 ''' <summary>
 ''' Class to encapsulate all encryption functions through Windows CryptoAPI. To enable
 ''' FIPS encryption, implement Rijndael 256-bit encryption, the .Net Crypto wrapper for 
@@ -16,7 +15,7 @@ Namespace Crypto
 ''' </summary>
 ''' <remarks>DO NOT FORGET TO CALL Dispose() AFTER USE</remarks>
     <ComVisible(False)> _
-    Friend Class Crypto
+    Public Class Crypto
         Implements IDisposable
         Implements ICPSecurity
 
@@ -51,8 +50,10 @@ Namespace Crypto
         ''' <exception cref="System.ArgumentException">Thrown if null argument is passed in</exception>
         ''' <remarks>Decryption uses the Cipher-Block chaining mode</remarks>
         Public Function Decrypt(ByVal sData As String) As String Implements ICPSecurity.Decrypt
-            Return _decryptedStrings.GetOrAdd(sData, _
-                                        Function(key As String) As String
+            'The cache is keyed by the current key as well, so a value never decrypts under another key.
+            Return _decryptedStrings.GetOrAdd(Convert.ToBase64String(CryptoProv.Key) & "|" & sData, _
+                                        Function(cacheKey As String) As String
+                                            Dim key As String = sData
                                             Dim sPlainText As String = String.Empty
                                             Try
                                                 'Using Statements are just try { .. } finally { Dispose(); } wrappers.
@@ -250,4 +251,3 @@ Namespace Crypto
 #End Region
 
     End Class
-End Namespace
