@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using FluentMigrator;
-using Albezo.DatabaseServices.DBMigrations.Extensions;
 
 namespace Albezo.DatabaseServices.DBMigrations
 {

@@ -3,7 +3,6 @@ using FluentMigrator;
 namespace Albezo.DatabaseServices.DBMigrations
 {
     [Tags("CPScript")]
-    [Migration(20211213213526317, TransactionBehavior.Default)]
     public partial class m20211213213526317CPScript_Fix_Pagecontent_Upgraded : Migration
     {
         

@@ -1,5 +1,4 @@
 using FluentMigrator;
-using Albezo.BusinessServices.DatabaseUtilitiesBusinessService;
 
 namespace Albezo.DatabaseServices.DBMigrations
 {

@@ -1,6 +1,5 @@
 using System;
 using FluentMigrator;
-using Albezo.DatabaseServices.DBMigrations.Extensions;
 
 namespace Albezo.DatabaseServices.DBMigrations
 {

@@ -1,6 +1,5 @@
 using FluentMigrator;
 using System;
-using Albezo.DatabaseServices.DBMigrations.Extensions;
 
 namespace Albezo.DatabaseServices.DBMigrations
 {

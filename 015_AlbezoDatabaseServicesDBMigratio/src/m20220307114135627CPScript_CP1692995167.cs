@@ -1,5 +1,4 @@
 using FluentMigrator;
-using Albezo.DatabaseServices.DBMigrations.Extensions;
 
 namespace Albezo.DatabaseServices.DBMigrations
 {

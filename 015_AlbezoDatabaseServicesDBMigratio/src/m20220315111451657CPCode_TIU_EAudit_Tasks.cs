@@ -1,4 +1,3 @@
-using Albezo.DatabaseServices.DBMigrations.Extensions;
 using FluentMigrator;
 
 namespace Albezo.DatabaseServices.DBMigrations

@@ -1,10 +1,6 @@
 using System;
 using System.Web;
 using Albezo.BusinessServices;
-using Albezo.Common;
-using Albezo.DatabaseServices.Util;
-using Albezo.Extensions;
-using Albezo.Util;
 using FluentMigrator;
 
 namespace Albezo.DatabaseServices.DBMigrations

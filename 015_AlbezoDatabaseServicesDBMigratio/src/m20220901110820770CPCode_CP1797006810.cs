@@ -1,4 +1,3 @@
-using Albezo.DatabaseServices.Db;
 using FluentMigrator;
 using System;
 

@@ -1,6 +1,6 @@
 using System;
 using FluentMigrator;
-using static Albezo.DatabaseServices.DBMigrations.PageContent.MigrationHelper;
+using static Albezo.DatabaseServices.DBMigrations.MigrationHelper;
 namespace Albezo.DatabaseServices.DBMigrations.PageContent
 {
     /// <summary>

@@ -1,7 +1,6 @@
 using System;
 using System.Data.SqlClient;
 using FluentMigrator;
-using Albezo.DatabaseServices.DBMigration.Migrations.Framework;
 
 
 namespace Albezo.DatabaseServices.DBMigration.Migrations
