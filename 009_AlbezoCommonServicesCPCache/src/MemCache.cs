@@ -103,21 +103,21 @@ namespace Albezo.CommonServices.CPCache
             }
         }
 
-        public static bool CacheRemove(string key, CacheRegion region, bool publish = true)
+        public static bool CacheRemove(string key, CacheRegion region, bool forceGlobalFlush = true)
         {
-            return RemoveCacheItem(key, region.ToString(), publish);
+            return RemoveCacheItem(key, region.ToString(), forceGlobalFlush);
         }
 
-        public static bool CacheRemove(string key, string region, bool publish = true)
+        public static bool CacheRemove(string key, string region, bool forceGlobalFlush = true)
         {
-            return RemoveCacheItem(key, region, publish);
+            return RemoveCacheItem(key, region, forceGlobalFlush);
         }
 
-        public static void CacheRemove(IEnumerable<string> keys, CacheRegion region, bool publish = true)
+        public static void CacheRemove(IEnumerable<string> keys, CacheRegion region, bool forceGlobalFlush = true)
         {
             foreach (string key in keys)
             {
-                RemoveCacheItem(key, region.ToString(), publish);
+                RemoveCacheItem(key, region.ToString(), forceGlobalFlush);
             }
         }
 
