@@ -32,6 +32,8 @@ namespace Albezo.CommonServices.CPCache
 
             // Commands queued on this batch are only sent when Execute is called.
             this._batch = db.CreateBatch();
+            // A new batch reads back only its own commands.
+            this._tasks.Clear();
         }
 
         /// <summary>Gets the batch.</summary>
