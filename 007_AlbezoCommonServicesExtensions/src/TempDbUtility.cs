@@ -150,7 +150,7 @@ namespace Albezo.CommonServices.Extensions
             {
                 using (var dataReader = dba.ExecuteReader(
                          "SELECT ObjectName, ObjectType, Definition FROM CPTempDBTemplates WITH (NOLOCK)",
-                         commandBehavior: CommandBehavior.CloseConnection))
+                         CmdBehavior: CommandBehavior.CloseConnection))
                 {
                     // Keys are lowercased so lookups can ignore case. If two template names differ
                     // only by case, Add throws and type initialization fails.
@@ -298,7 +298,7 @@ namespace Albezo.CommonServices.Extensions
                 using (var reader = dba.ExecuteReader(
                         "SELECT ObjectName FROM CPTempDBArtifacts WITH (NOLOCK) WHERE [Schema] = @SchemaName",
                         parameters,
-                        commandBehavior: CommandBehavior.CloseConnection))
+                        CmdBehavior: CommandBehavior.CloseConnection))
                 {
                     // Objects already recorded for this schema are flagged as existing. They are
                     // truncated rather than recreated.
@@ -459,7 +459,7 @@ namespace Albezo.CommonServices.Extensions
             using (var dataReader = dba.ExecuteReader(
                     "SELECT CPRowId FROM CPTempDBSchemas WITH (NOLOCK) WHERE [Schema] = @SchemaName",
                     parameters,
-                    commandBehavior: CommandBehavior.CloseConnection))
+                    CmdBehavior: CommandBehavior.CloseConnection))
             {
                 return dataReader.Read();
             }

@@ -2535,6 +2535,8 @@ Public Class Utility
         CPExportPublishing = 8
         CPControls = 9
         WorkflowEscalation = 10
+        AllComponents = 11
+        Server = 12
     End Enum
 
     Public Enum CPReturnType As Integer
