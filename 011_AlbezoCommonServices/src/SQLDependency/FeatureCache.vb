@@ -60,7 +60,7 @@ Namespace SQLDependency
 
 				' A cache hit answers directly; on a miss GetData looks again and queries the
 				' database only if the entry is still absent.
-				Dim hshFeatures As Dictionary(Of String, String) = MemCache(Of Dictionary(Of String, String)).CacheGet(sUserId, CacheRegion.Features, False, CacheSerializer.Json)
+				Dim hshFeatures As Dictionary(Of String, String) = MemCache(Of Dictionary(Of String, String)).CacheGet(sUserId, CacheRegion.ResourceFeature, False, CacheSerializer.Json)
 				If (Not hshFeatures Is Nothing) Then
 					' A feature that is missing is False, not an error; a present one also needs
 					' the browser letter in its value.
@@ -106,7 +106,7 @@ Namespace SQLDependency
 		Public Shared Function CheckAdminFeature(ByVal sResourceId As String) As Boolean
 			Dim sUserId As String = sResourceId.ToUpper.Replace("{", String.Empty).Replace("}", String.Empty)
 			Try
-				Dim userFeatures As Dictionary(Of String, String) = MemCache(Of Dictionary(Of String, String)).CacheGet(sUserId, CacheRegion.Features, False, CacheSerializer.Json)
+				Dim userFeatures As Dictionary(Of String, String) = MemCache(Of Dictionary(Of String, String)).CacheGet(sUserId, CacheRegion.ResourceFeature, False, CacheSerializer.Json)
 				If (userFeatures Is Nothing) Then
 					userFeatures = GetData(sUserId)
 				End If
@@ -213,7 +213,7 @@ Namespace SQLDependency
 			Try
 				Dim sUserId As String = sResourceID.ToUpper.Replace("{", String.Empty).Replace("}", String.Empty)
 				'get dictionary
-				Dim features As Dictionary(Of String, String) = MemCache(Of Dictionary(Of String, String)).CacheGet(sUserId, CacheRegion.Features, False, CacheSerializer.Json)
+				Dim features As Dictionary(Of String, String) = MemCache(Of Dictionary(Of String, String)).CacheGet(sUserId, CacheRegion.ResourceFeature, False, CacheSerializer.Json)
 				If (features Is Nothing) Then
 					features = GetData(sUserId)
 				End If
@@ -239,7 +239,7 @@ Namespace SQLDependency
 
 			Try
 				Dim sUserId As String = sResourceId.ToUpper.Replace("{", String.Empty).Replace("}", String.Empty)
-				Dim features As Dictionary(Of String, String) = MemCache(Of Dictionary(Of String, String)).CacheGet(sUserId, CacheRegion.Features, False, CacheSerializer.Json)
+				Dim features As Dictionary(Of String, String) = MemCache(Of Dictionary(Of String, String)).CacheGet(sUserId, CacheRegion.ResourceFeature, False, CacheSerializer.Json)
 				If (features Is Nothing) Then
 					features = GetData(sUserId)
 				End If
@@ -267,7 +267,7 @@ Namespace SQLDependency
 		Protected Shared Function IsDataInCache(ByVal ResourceId As String) As Dictionary(Of String, String)
 			' Returns Nothing on a miss; ResourceId must already be upper-cased with braces
 			' removed, or the entry is not found.
-			Return MemCache(Of Dictionary(Of String, String)).CacheGet(ResourceId, CacheRegion.Features, False, CacheSerializer.Json)
+			Return MemCache(Of Dictionary(Of String, String)).CacheGet(ResourceId, CacheRegion.ResourceFeature, False, CacheSerializer.Json)
 		End Function
 
 		''' <summary>
@@ -401,7 +401,7 @@ Namespace SQLDependency
 				End Using
 
 				'put dictionary into cache
-				hshFeatures.CachePut(ResourceId, CacheRegion.Features, Nothing, False, False, CacheSerializer.Json)
+				hshFeatures.CachePut(ResourceId, CacheRegion.ResourceFeature, Nothing, False, False, CacheSerializer.Json)
 
 			Catch ex As Exception
 				Throw ex
