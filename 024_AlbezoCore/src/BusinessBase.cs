@@ -51,14 +51,14 @@ namespace Albezo.Core
                 ServerSettings.ConnectionString = System.Configuration.ConfigurationManager.AppSettings["SQLSettings"];
                 ServerSettings.Provider = CommonServices.Enumerations.CPDBProviderType.SQL;
                 // Comparison is upper-cased, so "pso" or "Pso" also selects PSO; any other value,
-                // including a missing one, gives PPM.
+                // including a missing one, gives ITD.
                 if (Strings.UCase(System.Configuration.ConfigurationManager.AppSettings["CompanyProfile"]) == "PSO")
                 {
                     ServerSettings.CompanyProfile = CommonServices.Enumerations.CPProfileType.PSO;
                 }
                 else
                 {
-                    ServerSettings.CompanyProfile = CommonServices.Enumerations.CPProfileType.PPM;
+                    ServerSettings.CompanyProfile = CommonServices.Enumerations.CPProfileType.ITD;
                 }
                 // Conversions.ToShort fails on a missing or non-numeric value, or above 32767; the
                 // error is recorded in CPEx and the later assignments in this block do not run.

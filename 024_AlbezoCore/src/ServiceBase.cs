@@ -7,6 +7,8 @@ using System.Web.Services;
 using Microsoft.VisualBasic;
 
 using Albezo.CommonServices;
+using DataAccess = Albezo.CommonServices.DataAccess;
+using Enumerations = Albezo.CommonServices.Enumerations;
 
 namespace Albezo.Core
 {
@@ -61,9 +63,9 @@ namespace Albezo.Core
                 tmpSno = session;
 
                 // Logs the literal placeholder text, not the argument values.
-                myEx.SetLog(Enumerations.CPLogLevelType.Debug, "session", "[session]");
-                myEx.SetLog(Enumerations.CPLogLevelType.Debug, "actionResourceId", "[actionResourceId]");
-                myEx.SetLog(Enumerations.CPLogLevelType.Debug, "ui", "[ui]");
+                myEx.SetLog(Enumerations.CPLogLevelType.InputParameters, "session", "[session]");
+                myEx.SetLog(Enumerations.CPLogLevelType.InputParameters, "actionResourceId", "[actionResourceId]");
+                myEx.SetLog(Enumerations.CPLogLevelType.InputParameters, "ui", "[ui]");
                 if (string.Compare(ui, "P", true) != 0)
                 {
                     if (string.Compare(ui, "G", true) == 0)
@@ -84,7 +86,7 @@ namespace Albezo.Core
             {
                 blnValidSession = false;
                 myEx.CopyError(ex);
-                myEx.SetError((int)Enumerations.CPError.NOTAUTHORIZED, "", true);
+                myEx.SetError((int)Enumerations.CPErrorType.InvalidSession, "", true);
             }
             return blnValidSession;
         }
@@ -197,7 +199,7 @@ namespace Albezo.Core
             catch (Exception ex)
             {
                 myEx.CopyError(ex);
-                myEx.SetError((int)Enumerations.CPError.NOTAUTHORIZED, "", true);
+                myEx.SetError((int)Enumerations.CPErrorType.InvalidSession, "", true);
             }
             finally
             {
@@ -234,7 +236,7 @@ namespace Albezo.Core
             catch (Exception ex)
             {
                 myEx.CopyError(ex);
-                myEx.SetError((int)Enumerations.CPError.NOTAUTHORIZED, "", true);
+                myEx.SetError((int)Enumerations.CPErrorType.InvalidSession, "", true);
             }
             finally
             {

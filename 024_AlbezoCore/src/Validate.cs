@@ -65,7 +65,7 @@ namespace Albezo.Core
                     oCMD = oDataProvider.PrepareSP(oCMD);
                     oCMD.ExecuteScalar();
                     // A null or DBNull output leaves the result false rather than throwing.
-                    if (oParm != null && !Information.IsDBNull(oParm))
+                    if (oParm != null && !Information.IsDBNull(oParm.Value))
                         blnValid = Convert.ToBoolean(oParm.Value);
                     return blnValid;
                 }
