@@ -1,4 +1,3 @@
-using Albezo.CommonServices.Enumerations;
 using System;
 using System.ComponentModel.DataAnnotations;
 

@@ -17,6 +17,12 @@ namespace Albezo.WebApi.Models.ResourceScheduling
 
         private DateTime? _startDate;
 
+        /// <summary>
+        /// Name of the validator rule set run after the criteria executes (the entity passes it
+        /// by nameof).
+        /// </summary>
+        public const string ExceedsDemandItemsLimit = nameof(ExceedsDemandItemsLimit);
+
         public decimal? AvailabilityLowerLimit { get; set; }
 
         public string AvailabilityType { get; set; }

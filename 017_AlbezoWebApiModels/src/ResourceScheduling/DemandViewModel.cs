@@ -15,6 +15,13 @@ namespace Albezo.WebApi.Models.ResourceScheduling
             this.Columns = new List<DemandViewColumnModel>(items);
         public DemandViewModel() => this.Columns = new List<DemandViewColumnModel>();
 
+        /// <summary>
+        /// Names of the validator rule sets for hidden columns (the entity passes them by nameof).
+        /// </summary>
+        public const string HiddenColumnsAtGroupLevel = nameof(HiddenColumnsAtGroupLevel);
+
+        public const string NoVisibleColumnAtLowestLevel = nameof(NoVisibleColumnAtLowestLevel);
+
         public ICollection<DemandViewColumnModel> Columns { get; set; }
 
         public IdentityModel<Guid> CreatedBy { get; set; }

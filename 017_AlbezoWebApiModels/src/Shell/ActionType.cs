@@ -7,6 +7,22 @@ namespace Albezo.WebApi.Models.Shell
     {
         ProfileNavigation,
         GenericNavigation,
-        Invokable
+        Invokable,
+        // Added after the first three, so their numbers stay; used by the profile configurations.
+        Action,
+        Button,
+        DeleteAttachment,
+        Dialog,
+        Function,
+        Launch,
+        LegacyPage,
+        LegacyTreeviews,
+        Link,
+        MenuItem,
+        Navigate,
+        Navigation,
+        Open,
+        Preview,
+        RelatedEntity
     }
 }

@@ -7,6 +7,19 @@ namespace Albezo.WebApi.Models.Shell
     {
         Both,
         Collapsed,
-        Expanded
+        Expanded,
+        // Layouts named by the profile configurations, after the first three.
+        Equal,
+        FilterCardsOnly,
+        FirstColumnOnly,
+        LeftColumn,
+        Primary,
+        RightColumn,
+        SecondColumnOnly,
+        Secondary,
+        ShowAlways,
+        ShowSpan,
+        WidthRestricted,
+        WidthUnrestricted
     }
 }

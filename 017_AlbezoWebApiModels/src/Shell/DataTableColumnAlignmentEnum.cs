@@ -7,6 +7,13 @@ namespace Albezo.WebApi.Models.Shell
     {
         Left,
         Center,
-        Right
+        Right,
+        // Alignments named by the profile configurations, after the first three.
+        End,
+        Normal,
+        Start,
+        center,
+        left,
+        right
     }
 }

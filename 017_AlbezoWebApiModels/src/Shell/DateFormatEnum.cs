@@ -8,6 +8,15 @@ namespace Albezo.WebApi.Models.Shell
         ShortDate,
         ShortDateTime,
         ShortDateWeekday,
-        Time
+        Time,
+        // Formats named by the profile configurations, after the first four.
+        DateTime,
+        DateTimeShort,
+        DateTimeWithOffset,
+        LongDate,
+        Short,
+        ShortAndTime,
+        Short_Date,
+        Short_Time
     }
 }

@@ -14,6 +14,27 @@ namespace Albezo.WebApi.Models.Shell
         Note,
         Number,
         Text,
-        DataList
+        DataList,
+        // Field types named by the profile configurations, after DataList.
+        Blob,
+        BusinessEntityCollection,
+        Card,
+        Chip,
+        Chips,
+        Currency,
+        DateTime,
+        EntityLink,
+        Hours,
+        Link,
+        List,
+        Money,
+        Name,
+        Numeric,
+        Percent,
+        Relationship,
+        String,
+        SwitchCheckBox,
+        Table,
+        TextArea
     }
 }

@@ -11,6 +11,10 @@ namespace Albezo.WebApi.Models.TaskActivation
         Complete,
         Cancel,
         Exception,
-        ValidationErrorReset
+        ValidationErrorReset,
+        // States of the save that follows activation, after the first seven.
+        Saving,
+        Error,
+        SavingError
     }
 }

@@ -19,7 +19,7 @@ namespace Albezo.WebApi
         /// converted on its own, so "Order.ItemId" becomes "order.itemId". Empty segments from ".."
         /// or from a leading or trailing dot stay empty.
         /// </summary>
-        public static string ToCamelCase(string value)
+        public static string ToCamelCase(this string value)
         {
             if (string.IsNullOrEmpty(value))
             {

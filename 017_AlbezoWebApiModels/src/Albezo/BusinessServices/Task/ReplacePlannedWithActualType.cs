@@ -1,0 +1,9 @@
+namespace Albezo.BusinessServices.Task
+{
+    /// <summary>
+    /// Project planning worksheet option. No caller names a value.
+    /// </summary>
+    public enum ReplacePlannedWithActualType
+    {
+    }
+}

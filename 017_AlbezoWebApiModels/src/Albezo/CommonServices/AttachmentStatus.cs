@@ -1,0 +1,9 @@
+namespace Albezo.CommonServices
+{
+    /// <summary>
+    /// Attachment state of an expense (ExpenseModel.Attachmentstatus). No caller names a value.
+    /// </summary>
+    public enum AttachmentStatus
+    {
+    }
+}
