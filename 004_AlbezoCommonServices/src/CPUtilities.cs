@@ -14,6 +14,7 @@ namespace Albezo.CommonServices
     using Csla;
     using Csla.Serialization.Mobile;
     using global::Ionic.Crc;
+    using Microsoft.Practices.EnterpriseLibrary.Data;
     using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
     using Microsoft.Practices.EnterpriseLibrary.ExceptionHandling;
 
@@ -205,28 +206,28 @@ namespace Albezo.CommonServices
             return (DayOfWeek)iPreviousDay;
         }
 
-        public static DbCommand GetSqlStringCommand(SqlDatabase db, string query)
+        public static DbCommand GetSqlStringCommand(Database db, string query)
         {
             DbCommand command = db.GetSqlStringCommand(query);
             command.CommandTimeout = CommandTimeOut;
             return command;
         }
 
-        public static DbCommand GetSqlStringCommand(SqlDatabase db, string query, int commandTimeOut)
+        public static DbCommand GetSqlStringCommand(Database db, string query, int commandTimeOut)
         {
             DbCommand command = db.GetSqlStringCommand(query);
             command.CommandTimeout = commandTimeOut;
             return command;
         }
 
-        public static DbCommand GetStoredProcCommand(SqlDatabase db, string storedProcedureName)
+        public static DbCommand GetStoredProcCommand(Database db, string storedProcedureName)
         {
             DbCommand command = db.GetStoredProcCommand(storedProcedureName);
             command.CommandTimeout = CommandTimeOut;
             return command;
         }
 
-        public static DbCommand GetStoredProcCommand(SqlDatabase db, string storedProcedureName, int commandTimeOut)
+        public static DbCommand GetStoredProcCommand(Database db, string storedProcedureName, int commandTimeOut)
         {
             DbCommand command = db.GetStoredProcCommand(storedProcedureName);
             command.CommandTimeout = commandTimeOut;

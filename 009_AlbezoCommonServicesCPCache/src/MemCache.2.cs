@@ -78,7 +78,7 @@ namespace Albezo.CommonServices.CPCache
         /// <param name="decompress">	(Optional) true to decompress.</param>
         /// <param name="cacheSerializer">(Optional) the cache serializer.</param>
         /// <returns>A T.</returns>
-        public static T CacheGet(string key, CacheRegion region, bool decompress = false, CacheSerializer cacheSerializer = CacheSerializer.NetDataContractSerializer)
+        public static T CacheGet(string key, CacheRegion region = CacheRegion.Default, bool decompress = false, CacheSerializer cacheSerializer = CacheSerializer.NetDataContractSerializer)
         {
             // Uses the enum name as the region key, matching the string overload.
             return MemCache.Get<T>(key, region.ToString(), decompress, cacheSerializer);

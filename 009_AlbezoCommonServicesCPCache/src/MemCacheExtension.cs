@@ -38,7 +38,7 @@ namespace Albezo.CommonServices.CPCache
 		/// <param name="region">  The region.</param>
 		/// <param name="timeout"> (Optional) The timeout.</param>
 		/// <param name="compress">(Optional) true to compress.</param>
-		public static void CachePut<T>(this T value, string key, CacheRegion region, TimeSpan? timeout = null, bool compress = false, bool synchronous = false, CacheSerializer cacheSerializer = CacheSerializer.NetDataContractSerializer)
+		public static void CachePut<T>(this T value, string key, CacheRegion region = CacheRegion.Default, TimeSpan? timeout = null, bool compress = false, bool synchronous = false, CacheSerializer cacheSerializer = CacheSerializer.NetDataContractSerializer)
 		{
 			MemCache<T>.CachePut(key, value, region, timeout, compress, synchronous, cacheSerializer);
 		}

@@ -2537,6 +2537,13 @@ Public Class Utility
         WorkflowEscalation = 10
         AllComponents = 11
         Server = 12
+        None = 13
+        SYSTEM = 14
+        COMMON_SERVICES = 15
+        RalteTra = 16
+        WFRules = 17
+        BusinessServices = 18
+        Application = 19
     End Enum
 
     Public Enum CPReturnType As Integer

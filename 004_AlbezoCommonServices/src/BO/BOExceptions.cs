@@ -72,4 +72,38 @@ namespace Albezo.CommonServices.BO
         { }
 
     }
+
+    /// <summary>
+    /// Signals that a fetch found no record for the criteria it was given.
+    /// </summary>
+    [Serializable()]
+    public class RecordNotFoundException : Exception
+    {
+        private static string _message = "The record was not found.";
+
+        public RecordNotFoundException() :
+            base(_message)
+        { }
+
+        public RecordNotFoundException(Exception inner) :
+            base(_message, inner)
+        { }
+    }
+
+    /// <summary>
+    /// Signals a company profile flag other than ITD or PSO.
+    /// </summary>
+    [Serializable()]
+    public class InvalidITDFlagException : Exception
+    {
+        private static string _message = "The ITD flag must be ITD or PSO.";
+
+        public InvalidITDFlagException() :
+            base(_message)
+        { }
+
+        public InvalidITDFlagException(Exception inner) :
+            base(_message, inner)
+        { }
+    }
 }

@@ -4,7 +4,6 @@ using System.Linq;
 using Csla;
 using Csla.Rules;
 using Csla.Core;
-using Albezo.CommonServices.BO.Properties;
 using Albezo.CommonServices.DataTypes;
 using Albezo.CommonServices.Shared;
 

@@ -202,6 +202,41 @@ namespace Albezo.CommonServices.BO
         }
 
         /// <summary>
+        /// Returns the broken rules of this object together with those of its child objects and of
+        /// the items of its child collections, all the way down the graph.
+        /// </summary>
+        public Csla.Rules.BrokenRulesCollection GetAllBrokenRules()
+        {
+            var allBrokenRules = new Csla.Rules.BrokenRulesCollection();
+            foreach (var rule in this.BrokenRulesCollection)
+            {
+                allBrokenRules.Add(rule);
+            }
+
+            foreach (object child in this.FieldManager.GetChildren())
+            {
+                var items = child is IGetAllBrokenRules ? new[] { child } : child as System.Collections.IEnumerable;
+                if (items == null)
+                {
+                    continue;
+                }
+
+                foreach (object item in items)
+                {
+                    if (item is IGetAllBrokenRules itemRules)
+                    {
+                        foreach (var rule in itemRules.GetAllBrokenRules())
+                        {
+                            allBrokenRules.Add(rule);
+                        }
+                    }
+                }
+            }
+
+            return allBrokenRules;
+        }
+
+        /// <summary>
         /// Setups the suppress rule check.
         /// </summary>
         /// <param name="bSuppressRuleCheck">if set to <c>true</c> [b suppress rule check].</param>

@@ -24,7 +24,6 @@ using cognosdotnet_10_2;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.CPCache;
 using Albezo.CommonServices.DataAccess;
-using Albezo.CommonServices.Logging.Handlers;
 
 using Ionic.Zip;
 using Ionic.Zlib;

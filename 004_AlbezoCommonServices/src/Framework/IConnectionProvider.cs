@@ -2,7 +2,6 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Transactions;
 
-using DataAccessFoundation;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 
 namespace Albezo.CommonServices.Framework

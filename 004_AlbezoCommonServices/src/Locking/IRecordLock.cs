@@ -1,11 +1,8 @@
 using System.Data.SqlClient;
 
-using Albezo.CommonServices.Properties;
 
 using CommonServices = Albezo.CommonServices;
-using MetaData = Albezo.CommonServices.MetaData;
 using Shared = Albezo.CommonServices.Shared;
-using DataCasmt = DataAccessFoundation.DataCasmt;
 
 namespace Albezo.CommonServices.Locking
 {

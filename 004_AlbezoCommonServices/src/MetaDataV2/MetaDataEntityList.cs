@@ -1,14 +1,13 @@
 using Csla;
 using Csla.Data;
 using Csla.Rules;
-using Csla.Security;
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.Linq;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.Shared;
-using Albezo.CommonServices.MetaDataV2.Rules;
+using static Albezo.CommonServices.MetaDataV2.Rules;
 
 namespace Albezo.CommonServices.MetaDataV2
 {

@@ -3,7 +3,6 @@ using Csla;
 using System;
 using System.Linq;
 using Albezo.CommonServices.Shared.NameValueLists;
-using Albezo.CommonServices.Shared.Profiles.ProfileSectionSecurityService;
 
 namespace Albezo.CommonServices.ProfileConfiguration
 {

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Albezo.WebApi.Models.Shell;
-using Albezo.WebApi.Models.Shell.Enums;
 
 namespace Albezo.CommonServices.ProfileConfiguration
 {

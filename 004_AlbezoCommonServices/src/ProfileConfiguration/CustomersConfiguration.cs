@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using Albezo.WebApi.Models.Shell;
-using Map = Albezo.CommonServices.Definition.Entity.Map.Entity;
 
 namespace Albezo.CommonServices.ProfileConfiguration
 {
@@ -244,8 +243,8 @@ namespace Albezo.CommonServices.ProfileConfiguration
                                         // strings, and anything matching on them has to change
                                         // too.
                                         ActionType = ActionType.Button,
-                                        Args = new Dictionary<string, string> { ["viewtype"] = $"{Map.Workspace.Types.All}".ToLower() },
-                                        Id = $"{Map.Workspace.Types.All}".ToLower(),
+                                        Args = new Dictionary<string, string> { ["viewtype"] = $"{ListViewType.All}".ToLower() },
+                                        Id = $"{ListViewType.All}".ToLower(),
                                         LabelConfig = new FormatModel
                                         {
                                             Pcid = 48021,
@@ -262,18 +261,18 @@ namespace Albezo.CommonServices.ProfileConfiguration
                                                 }
                                             }
                                         },
-                                        Resolver = $"{Map.Workspace.Types.All}Customers"
+                                        Resolver = $"{ListViewType.All}Customers"
                                     },
                                     new ActionConfigModel
                                     {
                                         ActionType = ActionType.Button,
-                                        Args = new Dictionary<string, string> { ["viewtype"] = $"{Map.Workspace.Types.Favorite}".ToLower() },
-                                        Id = $"{Map.Workspace.Types.Favorite}".ToLower(),
+                                        Args = new Dictionary<string, string> { ["viewtype"] = $"{ListViewType.Favorite}".ToLower() },
+                                        Id = $"{ListViewType.Favorite}".ToLower(),
                                         LabelConfig = new ContentModel
                                         {
                                             Pcid = 48022
                                         },
-                                        Resolver = $"{Map.Workspace.Types.Favorite}Customers"
+                                        Resolver = $"{ListViewType.Favorite}Customers"
                                     },
                                     new ActionConfigModel
                                     {
@@ -281,14 +280,14 @@ namespace Albezo.CommonServices.ProfileConfiguration
                                         Args = new Dictionary<string, string>
                                         {
                                             ["defaultview"] = "1",
-                                            ["viewtype"] = $"{Map.Workspace.Types.Recent}".ToLower()
+                                            ["viewtype"] = $"{ListViewType.Recent}".ToLower()
                                         },
-                                        Id = $"{Map.Workspace.Types.Recent}".ToLower(),
+                                        Id = $"{ListViewType.Recent}".ToLower(),
                                         LabelConfig = new ContentModel
                                         {
                                             Pcid = 48023
                                         },
-                                        Resolver = $"{Map.Workspace.Types.Recent}Customers"
+                                        Resolver = $"{ListViewType.Recent}Customers"
                                     }
                                 },
 

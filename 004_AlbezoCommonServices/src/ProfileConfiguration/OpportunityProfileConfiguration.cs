@@ -1,6 +1,5 @@
 using Albezo.BusinessServices.PlanningUnits;
 using Albezo.CommonServices.Framework;
-using Albezo.CommonServices.Shared.CardConfigDataTable;
 using Albezo.WebApi.Models.Shell;
 using System;
 using System.Collections.Generic;

@@ -194,32 +194,32 @@ namespace Albezo.CommonServices.ProfileConfiguration
                                     // member changes the id and argument the client receives. For
                                     // example, ViewType.MyEntities becomes "myentities".
                                     ActionType = ActionType.Action,
-                                    Args = new Dictionary<string, string> { ["viewtype"] = FilterCustomMenu.ViewType.All.ToString().ToLower() },
-                                    Id = FilterCustomMenu.ViewType.All.ToString().ToLower(),
+                                    Args = new Dictionary<string, string> { ["viewtype"] = ListViewType.All.ToString().ToLower() },
+                                    Id = ListViewType.All.ToString().ToLower(),
                                     LabelConfig = new ContentModel { Pcid = 48056 },
                                     Resolver = "AllProjects"
                                 },
                                 new ActionConfigModel
                                 {
                                     ActionType = ActionType.Action,
-                                    Args = new Dictionary<string, string> { ["viewtype"] = FilterCustomMenu.ViewType.MyEntities.ToString().ToLower() },
-                                    Id = FilterCustomMenu.ViewType.MyEntities.ToString().ToLower(),
+                                    Args = new Dictionary<string, string> { ["viewtype"] = ListViewType.MyEntities.ToString().ToLower() },
+                                    Id = ListViewType.MyEntities.ToString().ToLower(),
                                     LabelConfig = new ContentModel { Pcid = 48057 },
                                     Resolver = "MyProjects"
                                 },
                                 new ActionConfigModel
                                 {
                                     ActionType = ActionType.Action,
-                                    Args = new Dictionary<string, string> { ["viewtype"] = FilterCustomMenu.ViewType.Favorite.ToString().ToLower() },
-                                    Id = FilterCustomMenu.ViewType.Favorite.ToString().ToLower(),
+                                    Args = new Dictionary<string, string> { ["viewtype"] = ListViewType.Favorite.ToString().ToLower() },
+                                    Id = ListViewType.Favorite.ToString().ToLower(),
                                     LabelConfig = new ContentModel { Pcid = 48022 },
                                     Resolver = "FavoriteProjects"
                                 },
                                 new ActionConfigModel
                                 {
                                     ActionType = ActionType.Action,
-                                    Args = new Dictionary<string, string> { ["defaultview"] = "1", ["viewtype"] = FilterCustomMenu.ViewType.Recent.ToString().ToLower() },
-                                    Id = FilterCustomMenu.ViewType.Recent.ToString().ToLower(),
+                                    Args = new Dictionary<string, string> { ["defaultview"] = "1", ["viewtype"] = ListViewType.Recent.ToString().ToLower() },
+                                    Id = ListViewType.Recent.ToString().ToLower(),
                                     LabelConfig = new ContentModel { Pcid = 48023 },
                                     Resolver = "RecentProjects"
                                 }
@@ -271,7 +271,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
                             Alignment = DataTableColumnAlignmentEnum.Left,
                             DataType = DataTableColumnDataTypeEnum.Code,
                             FilterField = "projectStatuses",
-                            FilterResolver = nameof(CodeFilterController.ProjectStatus),
+                            FilterResolver = "ProjectStatus",
                             LabelConfig = new ContentModel { Pcid = 48058 },
                             Value = "status",
                             Width = "12.5%"

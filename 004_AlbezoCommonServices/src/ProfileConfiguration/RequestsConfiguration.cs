@@ -1,17 +1,8 @@
 using System;
 using System.Collections.Generic;
-using Albezo.CommonServices.Shared.Application;
-using Albezo.CommonServices.Services.Definitions;
 using Albezo.WebApi.Models.Shell;
-using Albezo.CommonServices.Localization;
-using Albezo.CommonServices.Application.ResourceStrings;
 using Albezo.CommonServices.Shared.NameValueLists;
-using static Albezo.CommonServices.Application.ResourceStrings.HelpDesk_HelpDesk;
-using static Albezo.CommonServices.Application.ResourceStrings.Shared_Buttons;
-using static Albezo.CommonServices.Application.ResourceStrings.Shared_Definitions;
-using static Albezo.CommonServices.Application.ResourceStrings.Shared_Tokens;
-using static Albezo.CommonServices.Application.ResourceStrings.Profile_Navigation;
-using static Albezo.CommonServices.Application.ResourceStrings.Profile_Navigation_Drawer_ContextMenu_ListView_Requests;
+using Albezo.CommonServices.Services.Definitions;
 using static Albezo.WebApi.Models.Shell.Container;
 
 namespace Albezo.CommonServices.ProfileConfiguration {

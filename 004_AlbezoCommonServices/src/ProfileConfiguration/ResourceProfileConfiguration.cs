@@ -421,7 +421,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
 
             // The right column, top to bottom. Entries come from shared helper methods, and any of
             // them may be null.
-            var rightColumnCards = new[]
+            var rightColumnCards = new CardConfigModel[]
             {
                 _qualificationsCard,
                 GetProjectHistoryCard(),

@@ -3,25 +3,12 @@ using System.Collections.Generic;
 using System.Linq;
 using Albezo.CommonServices.ProfileConfiguration.Metadata;
 using Albezo.WebApi.Models.Shell;
-using static Albezo.CommonServices.CrossCutting.EnumHelpers<Albezo.WebApi.Models.Shell.CardColumnVisibilityEnum>;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.Request.RequestedResource;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.RecordHistory;
 using static Albezo.CommonServices.ProfileConfiguration.Metadata.ResourceRequest;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.Resource.ResourceManager;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.RsqpCon;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.Staffing.Assignment;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.Shared;
 using static Albezo.WebApi.Models.Shell.Container;
 using static Albezo.WebApi.Models.Shell.DataTableColumnAlignmentEnum;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.CustomerManager;
 using static Albezo.WebApi.Models.Shell.DataTableColumnDataTypeEnum;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.ResourceManager;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.Workgroup;
 using static Albezo.WebApi.Models.Shell.DateFormatEnum;
 using static Albezo.WebApi.Models.Shell.FieldTypeEnum;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.SkillCategory;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.CompetencyType;
-using static Albezo.CommonServices.ProfileConfiguration.Metadata.CompetencyMeasure;
 using static Albezo.WebApi.Models.Shell.ReloadConditionTypeEnum;
 
 namespace Albezo.CommonServices.ProfileConfiguration

@@ -1,6 +1,5 @@
 using System.Linq;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.SystemParams;
 using Csla;
 using System.Xml.Linq;
 

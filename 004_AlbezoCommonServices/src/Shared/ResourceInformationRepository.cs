@@ -6,6 +6,7 @@ using System.Linq;
 using Albezo.CommonServices.CPCache;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
+using Albezo.WebApi.Models.ResourceScheduling;
 
 using Dapper;
 

@@ -47,7 +47,7 @@ SELECT TOP 1 ss.*, APIURL as ApiUrl,
                 // below then runs on that null.
                 serverSettings = connection.Query<ServerSettingsInfoDTO>(RetrievalQuery).SingleOrDefault();
 
-                serverSettings.CachePut(CacheKeys.ServerSettingsInfo, CacheRegion.EternalWithEvictionHigh, CacheSerializer: CacheSerializer.Xml);
+                serverSettings.CachePut(CacheKeys.ServerSettingsInfo, CacheRegion.EternalWithEvictionHigh, cacheSerializer: CacheSerializer.Xml);
             }
             return serverSettings;
         }

@@ -1,5 +1,4 @@
 using Albezo.CommonServices.Cognos;
-using Albezo.CommonServices.Cognos.Data;
 using Albezo.CommonServices.Framework;
 using Albezo.CommonServices.Shared.NameValueLists;
 using Albezo.WebApi.Models.Shell;

@@ -13,10 +13,9 @@ namespace Albezo.CommonServices.BO.DataTypes
     public class IdentityField<T> : ICloneable, ISmartField, IMobileObject, IEquatable<IdentityField<T>>
     {
         /// <summary>
-        /// Default no-args constructor is hidden from general use,
-        /// and from deserialization
+        /// Default no-args constructor: an empty identity (default Id, no names).
         /// </summary>
-        private IdentityField()
+        public IdentityField()
         { }
 
         /// <summary>

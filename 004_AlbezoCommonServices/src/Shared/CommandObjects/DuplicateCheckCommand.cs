@@ -9,7 +9,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.Scheme;
 namespace Albezo.CommonServices.Shared.CommandObjects
 {
 	/// <summary>

@@ -10,7 +10,6 @@ using Csla.Core;
 using Csla.Data;
 using Csla.Serialization;
 using Csla.Serialization.Mobile;
-using Csla.Server;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.SqlClient;
 using Microsoft.Practices.EnterpriseLibrary.Data;

@@ -5,11 +5,9 @@ using System.Security.Principal;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Csla;
-using Csla.Server;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.Logging;
-using Albezo.CommonServices.Logging.LogFilters;
 using System.Data.Common;
 
 namespace Albezo.CommonServices.Shared.CommandObjects

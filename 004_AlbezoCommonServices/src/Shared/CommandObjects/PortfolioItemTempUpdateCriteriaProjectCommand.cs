@@ -5,8 +5,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System;
 using System.Data;
-using Albezo.CommonServices.BO.Security;
-using Albezo.CommonServices.Resources;
 
 using System.Data.Common;
 

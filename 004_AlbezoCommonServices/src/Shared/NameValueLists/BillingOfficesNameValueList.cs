@@ -152,7 +152,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             {
                 database.AddInParameter(selectCommand, "@CustomerId", DbType.Guid, criteria.Value);
 
-                using (Data.CPSafeDataReader dr = new Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
+                using (BO.Data.CPSafeDataReader dr = new BO.Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
                 {
                     while (dr.Read())
                     {
@@ -198,7 +198,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 database.AddInParameter(selectCommand, "@ResourceId", DbType.Guid, criteria.ResourceId);
                 database.AddInParameter(selectCommand, "@search", DbType.String, criteria.SearchString);
 
-                using (Data.CPSafeDataReader dr = new Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
+                using (BO.Data.CPSafeDataReader dr = new BO.Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
                 {
                     while (dr.Read())
                     {
@@ -236,7 +236,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             {
                 database.AddInParameter(selectCommand, "@search", DbType.String, criteria.SearchString);
 
-                using (Data.CPSafeDataReader dr = new Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
+                using (BO.Data.CPSafeDataReader dr = new BO.Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
                 {
                     while (dr.Read())
                     {
@@ -276,7 +276,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 				database.AddInParameter(selectCommand, "@ResourceId", DbType.Guid, criteria.ResourceId);
                 database.AddInParameter(selectCommand, "@search", DbType.String, criteria.SearchString);
 
-				using (Data.CPSafeDataReader dr = new Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
+				using (BO.Data.CPSafeDataReader dr = new BO.Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
 				{
 					while (dr.Read())
 					{
@@ -314,7 +314,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             {
                 database.AddInParameter(selectCommand, "@engId", DbType.Guid, criteria.EngagementId);
 
-                using (Data.CPSafeDataReader dr = new Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
+                using (BO.Data.CPSafeDataReader dr = new BO.Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
                 {
                     while (dr.Read())
                     {
@@ -384,7 +384,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 				// office.
 				database.AddInParameter(selectCommand, "@Description", DbType.String, criteria.SearchString + "%");   //input%
 
-				using (Data.CPSafeDataReader dr = new Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
+				using (BO.Data.CPSafeDataReader dr = new BO.Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
 				{
 					while (dr.Read())
 					{
@@ -447,7 +447,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 					database.AddInParameter(selectCommand, "@SalesRepId", DbType.Guid, criteria.SalesRepId);
 				}
 
-				using (Data.CPSafeDataReader dr = new Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
+				using (BO.Data.CPSafeDataReader dr = new BO.Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
 				{
 					while (dr.Read())
 					{
@@ -495,7 +495,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 					database.AddInParameter(selectCommand, "@BillingOfficeId", DbType.Guid, criteria.BillingOfficeId);
 				}
 
-				using (Data.CPSafeDataReader dr = new Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
+				using (BO.Data.CPSafeDataReader dr = new BO.Data.CPSafeDataReader(database.ExecuteReader(selectCommand)))
 				{
 					while (dr.Read())
 					{

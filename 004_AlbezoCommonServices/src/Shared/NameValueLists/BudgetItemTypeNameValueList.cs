@@ -5,7 +5,6 @@ using Albezo.CommonServices.BO;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using System.Linq.Expressions;
 using System.Collections.Generic;
-using Csla.DataPortalClient;
 using System.Data;
 using System.Data.Common;
 using Albezo.CommonServices.BO.Data;

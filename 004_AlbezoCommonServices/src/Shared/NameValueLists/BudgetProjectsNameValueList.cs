@@ -1,7 +1,6 @@
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Csla;
-using SI = Albezo.CommonServices.Shared.ServerInfoKeys;
 using System.Data.Common;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 

@@ -7,7 +7,6 @@ using System.Transactions;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 
 using Csla;
-using Albezo.CommonServices.Shared.Extensions;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.CPCache;

@@ -2,7 +2,6 @@ using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Csla;
-using SI = Albezo.CommonServices.Shared.ServerInfoKeys;
 using System.Data.Common;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 

@@ -10,6 +10,7 @@ using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
+using Albezo.CommonServices.CPCache;
 
 namespace Albezo.CommonServices.Shared.NameValueLists
 {

@@ -4,7 +4,6 @@ using System.ComponentModel;
 
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.Shared.BusinessObjects;
 
 using Csla;
 using System.Data.Common;

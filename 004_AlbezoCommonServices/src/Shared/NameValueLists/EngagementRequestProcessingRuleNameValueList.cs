@@ -5,7 +5,6 @@ using System.Text;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Logging.EntLib;
 using Csla;
 using Csla.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data;

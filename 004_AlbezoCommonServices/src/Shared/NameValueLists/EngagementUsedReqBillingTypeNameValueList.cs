@@ -20,7 +20,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         [Serializable()]
         protected internal class CriteriaGetEngagementUsedReqBillingTypeList : CPCriteriaBase<CriteriaGetEngagementUsedReqBillingTypeList>
         {
-            public static readonly PropertyInfo<Guid> EngagementIdProperty = RegisterProperty<Guid>(new Expression<Func<CriteriaGetEngagementUsedReqBillingTypeList, object>>(c => c.EngagementId));
+            public static readonly PropertyInfo<Guid> EngagementIdProperty = RegisterProperty<Guid>((Expression<Func<CriteriaGetEngagementUsedReqBillingTypeList, object>>)(c => c.EngagementId));
             internal Guid EngagementId
             {
                 get
@@ -33,7 +33,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 }
             }
 
-            public static readonly PropertyInfo<bool> SplitBillingProperty = RegisterProperty<bool>(new Expression<Func<CriteriaGetEngagementUsedReqBillingTypeList, object>>(c => c.SplitBilling));
+            public static readonly PropertyInfo<bool> SplitBillingProperty = RegisterProperty<bool>((Expression<Func<CriteriaGetEngagementUsedReqBillingTypeList, object>>)(c => c.SplitBilling));
             public bool SplitBilling
             {
                 get
@@ -156,7 +156,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 		{
 			#region Public Properties
 
-			public static readonly PropertyInfo<string> InvoicedRequestTypeProperty = RegisterProperty<string>(new Expression<Func<Result, object>>(c => c.InvoicedRequestType));
+			public static readonly PropertyInfo<string> InvoicedRequestTypeProperty = RegisterProperty<string>((Expression<Func<Result, object>>)(c => c.InvoicedRequestType));
             public string InvoicedRequestType
 			{
 				get
@@ -169,7 +169,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 				}
 			}
 
-            public static readonly PropertyInfo<byte> RequestBillingTypeProperty = RegisterProperty<byte>(new Expression<Func<Result, object>>(c => c.RequestBillingType));
+            public static readonly PropertyInfo<byte> RequestBillingTypeProperty = RegisterProperty<byte>((Expression<Func<Result, object>>)(c => c.RequestBillingType));
             public byte RequestBillingType
             {
                 get
@@ -182,7 +182,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 }
             }
 
-            public static readonly PropertyInfo<string> RequestBillingTypeDescProperty = RegisterProperty<string>(new Expression<Func<Result, object>>(c => c.RequestBillingTypeDesc));
+            public static readonly PropertyInfo<string> RequestBillingTypeDescProperty = RegisterProperty<string>((Expression<Func<Result, object>>)(c => c.RequestBillingTypeDesc));
             public string RequestBillingTypeDesc
             {
                 get
@@ -195,7 +195,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 }
             }
 
-            public static readonly PropertyInfo<string> EngagementRequestTypeProperty = RegisterProperty<string>(new Expression<Func<Result, object>>(c => c.EngagementRequestType));
+            public static readonly PropertyInfo<string> EngagementRequestTypeProperty = RegisterProperty<string>((Expression<Func<Result, object>>)(c => c.EngagementRequestType));
             public string EngagementRequestType
             {
                 get

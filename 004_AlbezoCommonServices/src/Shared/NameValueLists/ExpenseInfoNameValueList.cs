@@ -5,7 +5,6 @@ using System.Linq;
 using System.Text;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Utilities;
 using Csla;
 
 namespace Albezo.CommonServices.Shared.NameValueLists

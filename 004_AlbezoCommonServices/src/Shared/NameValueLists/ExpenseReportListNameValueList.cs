@@ -3,7 +3,6 @@ namespace Albezo.CommonServices.Shared.NameValueLists
     using System;
     using System.ComponentModel;
     using Albezo.CommonServices.BO;
-    using Albezo.CommonServices.Utilities;
     using Csla;
 
     [Serializable()]

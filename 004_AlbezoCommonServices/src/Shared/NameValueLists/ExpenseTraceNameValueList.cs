@@ -8,12 +8,9 @@ using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Csla;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Interfaces;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Security;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.FieldProtection;
 using Albezo.CommonServices.Logging;
 using Albezo.CommonServices.Shared;
 

@@ -278,7 +278,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             /// The Resource Id.
             /// </summary>
             public static readonly PropertyInfo<Guid> ResourceIdProperty =
-                RegisterProperty<Guid>(new Expression<Func<CriteriaGetResourceFeatures, object>>(c => c.ResourceId));
+                RegisterProperty<Guid>((Expression<Func<CriteriaGetResourceFeatures, object>>)(c => c.ResourceId));
 
             /// <summary>
             /// The Resource Id.
@@ -314,7 +314,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             /// The Resource Id.
             /// </summary>
             public static readonly PropertyInfo<Guid> ResourceIdProperty =
-                RegisterProperty<Guid>(new Expression<Func<CriteriaGetResourceRoleFeatures, object>>(c => c.ResourceId));
+                RegisterProperty<Guid>((Expression<Func<CriteriaGetResourceRoleFeatures, object>>)(c => c.ResourceId));
 
             /// <summary>
             /// The Resource Id.
@@ -350,7 +350,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             /// The Role Ids.
             /// </summary>
             public static readonly PropertyInfo<string> RoleIdsProperty =
-                RegisterProperty<string>(new Expression<Func<CriteriaGetRolesFeatures, object>>(c => c.RoleIds));
+                RegisterProperty<string>((Expression<Func<CriteriaGetRolesFeatures, object>>)(c => c.RoleIds));
 
             /// <summary>
             /// The Role Ids.

@@ -90,7 +90,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         [Serializable()]
         protected internal class CriteriaGetFiscalPeriod : CPCriteriaBase<CriteriaGetFiscalPeriod>
         {
-            public static readonly PropertyInfo<Guid> BillingOfficeIdProperty = RegisterProperty<Guid>(new Expression<Func<CriteriaGetFiscalPeriod, object>>(c => c.BillingOfficeId));
+            public static readonly PropertyInfo<Guid> BillingOfficeIdProperty = RegisterProperty<Guid>((Expression<Func<CriteriaGetFiscalPeriod, object>>)(c => c.BillingOfficeId));
             internal Guid BillingOfficeId
             {
                 get
@@ -103,7 +103,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 }
             }
 
-            public static readonly PropertyInfo<Guid> FiscalYearIdProperty = RegisterProperty<Guid>(new Expression<Func<CriteriaGetFiscalPeriod, object>>(c => c.FiscalYearId));
+            public static readonly PropertyInfo<Guid> FiscalYearIdProperty = RegisterProperty<Guid>((Expression<Func<CriteriaGetFiscalPeriod, object>>)(c => c.FiscalYearId));
             internal Guid FiscalYearId
             {
                 get

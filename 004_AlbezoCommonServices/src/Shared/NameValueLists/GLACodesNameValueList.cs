@@ -7,12 +7,9 @@ using System.Text;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.ExtendedProperties;
-using Albezo.CommonServices.BO.DataTypes.Expenses;
 using System.Data.SqlClient;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.Shared.BO.Helpers.PeoplePicker;
 
 namespace Albezo.CommonServices.Shared.NameValueLists
 {

@@ -56,7 +56,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             #region Properties
 
-            public static readonly PropertyInfo<Guid> InvoiceFormatIdProperty = RegisterProperty<Guid>(new Expression<Func<Result, object>>(c => c.InvoiceFormatId));
+            public static readonly PropertyInfo<Guid> InvoiceFormatIdProperty = RegisterProperty<Guid>((Expression<Func<Result, object>>)(c => c.InvoiceFormatId));
             public Guid InvoiceFormatId
             {
                 get
@@ -70,7 +70,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 }
             }
 
-            public static readonly PropertyInfo<string> DescriptionProperty = RegisterProperty<string>(new Expression<Func<Result, object>>(c => c.Description));
+            public static readonly PropertyInfo<string> DescriptionProperty = RegisterProperty<string>((Expression<Func<Result, object>>)(c => c.Description));
             public string Description
             {
                 get
@@ -84,7 +84,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 }
             }
 
-            public static readonly PropertyInfo<short> FormatTypeProperty = RegisterProperty<short>(new Expression<Func<Result, object>>(c => c.FormatType));
+            public static readonly PropertyInfo<short> FormatTypeProperty = RegisterProperty<short>((Expression<Func<Result, object>>)(c => c.FormatType));
             public short FormatType
             {
                 get
@@ -98,7 +98,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 }
             }
 
-            public static readonly PropertyInfo<string> ASPIdProperty = RegisterProperty<string>(new Expression<Func<Result, object>>(c => c.ASPId));
+            public static readonly PropertyInfo<string> ASPIdProperty = RegisterProperty<string>((Expression<Func<Result, object>>)(c => c.ASPId));
             public string ASPId
             {
                 get

@@ -7,7 +7,6 @@ using System.Data;
 using System.Data.SqlClient;
 using Albezo.CommonServices.BO.Data;
 using System.Data.Common;
-using Albezo.CommonServices.Shared.BusinessObjects;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 

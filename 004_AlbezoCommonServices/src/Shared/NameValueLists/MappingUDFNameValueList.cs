@@ -101,32 +101,32 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             /// <summary>
             /// The entity.
             /// </summary>
-            public static readonly PropertyInfo<string> EntityProperty = RegisterProperty<string>(new Expression<Func<CriteriaGetList, object>>(c => c.Entity));
+            public static readonly PropertyInfo<string> EntityProperty = RegisterProperty<string>((Expression<Func<CriteriaGetList, object>>)(c => c.Entity));
 
             /// <summary>
             /// The fields.
             /// </summary>
-            public static readonly PropertyInfo<string> FieldsProperty = RegisterProperty<string>(new Expression<Func<CriteriaGetList, object>>(c => c.Fields));
+            public static readonly PropertyInfo<string> FieldsProperty = RegisterProperty<string>((Expression<Func<CriteriaGetList, object>>)(c => c.Fields));
 
             /// <summary>
             /// The language.
             /// </summary>
-            public static readonly PropertyInfo<string> LanguageProperty = RegisterProperty<string>(new Expression<Func<CriteriaGetList, object>>(c => c.Language));
+            public static readonly PropertyInfo<string> LanguageProperty = RegisterProperty<string>((Expression<Func<CriteriaGetList, object>>)(c => c.Language));
 
             /// <summary>
             /// Is IT Managment.
             /// </summary>
-            public static readonly PropertyInfo<bool> BITDFlagProperty = RegisterProperty<Boolean>(new Expression<Func<CriteriaGetList, object>>(c => c.BITDFlag));
+            public static readonly PropertyInfo<bool> BITDFlagProperty = RegisterProperty<Boolean>((Expression<Func<CriteriaGetList, object>>)(c => c.BITDFlag));
 
             /// <summary>
             /// The Resource Id.
             /// </summary>
-            public static readonly PropertyInfo<Guid> ResourceIdProperty = RegisterProperty<Guid>(new Expression<Func<CriteriaGetList, object>>(c => c.ResourceId));
+            public static readonly PropertyInfo<Guid> ResourceIdProperty = RegisterProperty<Guid>((Expression<Func<CriteriaGetList, object>>)(c => c.ResourceId));
 
             /// <summary>
             /// The entity type.
             /// </summary>
-            public static readonly PropertyInfo<string> EntityTypeProperty = RegisterProperty<string>(new Expression<Func<CriteriaGetList, object>>(c => c.EntityType));
+            public static readonly PropertyInfo<string> EntityTypeProperty = RegisterProperty<string>((Expression<Func<CriteriaGetList, object>>)(c => c.EntityType));
 
 
             #endregion

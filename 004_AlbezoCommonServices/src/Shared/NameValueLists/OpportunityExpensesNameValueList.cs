@@ -5,11 +5,9 @@ using System.Text;
 using Csla;
 using Csla.Data;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Security;
 using Albezo.CommonServices.BO.Data;
 using System.Data.Common;
 using System.Data;
-using Csla.Security;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 namespace Albezo.CommonServices.Shared.NameValueLists

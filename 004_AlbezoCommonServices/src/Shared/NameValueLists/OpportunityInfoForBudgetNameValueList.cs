@@ -9,7 +9,6 @@ using System.Data.OleDb;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Csla;
-using Csla.DataPortalClient;
 using Albezo.CommonServices.Shared.NameValueLists;
 
 namespace Albezo.CommonServices.Shared.NameValueLists

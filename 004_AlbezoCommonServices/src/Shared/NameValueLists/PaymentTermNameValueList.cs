@@ -35,7 +35,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             
             // The pattern and count are applied to the cached list. The defaults of null and 0 are
             // passed to Filter unchanged.
-            return Filter(list, pattern, count);
+            return Filter<PaymentTermNameValueList>(list, pattern, count);
 		}
         
         /// <summary>Called by the server-side DataPortal to retrieve a list of rows from the database.</summary>

@@ -79,7 +79,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             this.RaiseListChangedEvents = false;
             this.IsReadOnly = false;
 
-            var db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var db = CPUtilities.CreateDatabase();
             var strSQL = new System.Text.StringBuilder(512);
             strSQL.AppendLine("SELECT w.WorkgroupId, ");
             strSQL.AppendLine("       w.Name AS WorkgroupName  ");
@@ -106,7 +106,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 strSQL.AppendLine("WHERE  a.PortfolioId = @PortfolioId");
             }
 
-            using (var command = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, strSQL.ToString()))
+            using (var command = CPUtilities.GetSqlStringCommand(db, strSQL.ToString()))
             {
                 db.AddInParameter(command, "@ResourceId", System.Data.DbType.Guid, criteria.ResourceId);
                 if (!criteria.PortfolioId.Equals(Guid.Empty))

@@ -200,8 +200,8 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             // It must also stay lifted until the last row is added.
             this.IsReadOnly = false;
 
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
-            using (DbCommand command = BO.CPUtilities.GetStoredProcCommand(db, "PreferredResourceByResId"))
+            SqlDatabase db = CPUtilities.CreateDatabase();
+            using (DbCommand command = CPUtilities.GetStoredProcCommand(db, "PreferredResourceByResId"))
             {
                 db.AddInParameter(command, "@ResourceId", DbType.Guid, criteria.ResourceId);
                 db.AddInParameter(command, "@EnterpriseLicense", DbType.Boolean, criteria.EnterpriseLicense);
@@ -250,8 +250,8 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 			// As in the first overload, the list must be writable before any Add.
 			this.IsReadOnly = false;
 
-			SqlDatabase db = BO.CPUtilities.CreateDatabase();
-			using (DbCommand command = BO.CPUtilities.GetStoredProcCommand(db, "PreferredResourceByResId"))
+			SqlDatabase db = CPUtilities.CreateDatabase();
+			using (DbCommand command = CPUtilities.GetStoredProcCommand(db, "PreferredResourceByResId"))
 			{
 				db.AddInParameter(command, "@ResourceId", DbType.Guid, criteria.ResourceId);
 				db.AddInParameter(command, "@EnterpriseLicense", DbType.Boolean, criteria.EnterpriseLicense);

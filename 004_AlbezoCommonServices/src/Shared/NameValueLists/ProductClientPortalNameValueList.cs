@@ -6,7 +6,6 @@ using System.Linq;
 using System.Text;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.Caching;
 using Csla;
 using Csla.Serialization.Mobile;
 using Microsoft.Practices.EnterpriseLibrary.Data;

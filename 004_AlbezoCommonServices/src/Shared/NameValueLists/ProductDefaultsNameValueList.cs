@@ -50,7 +50,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             this.RaiseListChangedEvents = false;
             this.IsReadOnly = false;
 
-            var db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var db = CPUtilities.CreateDatabase();
             var strSQL = new System.Text.StringBuilder();
             // Price is fixed at 0.0 and Code at an empty string so rows have the same shape as the
             // per-code fetch and can fill the same Result; null cost becomes 0 and null currency
@@ -59,7 +59,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             strSQL.Append(" FROM Product  WITH (NOLOCK) ");
             strSQL.Append(" WHERE ProductId=@ProductId ");
 
-            using (var command = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, strSQL.ToString()))
+            using (var command = CPUtilities.GetSqlStringCommand(db, strSQL.ToString()))
             {
                 db.AddInParameter(command, "@ProductId", System.Data.DbType.Guid, criteria.Value);
 
@@ -89,7 +89,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             this.RaiseListChangedEvents = false;
             this.IsReadOnly = false;
 
-            var db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var db = CPUtilities.CreateDatabase();
             var strSQL = new System.Text.StringBuilder();
             // A missing price falls back to 0; cost and currency defaults come from the product
             // itself, as in the single-product fetch.
@@ -101,7 +101,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             // with the same product id as key.
             strSQL.Append(" WHERE P.ProductId=@ProductId AND  PC.deleted=0x0 AND PC.Code=@Code");
 
-            using (var command = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, strSQL.ToString()))
+            using (var command = CPUtilities.GetSqlStringCommand(db, strSQL.ToString()))
             {
                 db.AddInParameter(command, "@ProductId", System.Data.DbType.Guid, criteria.productId);
                 // The code is passed as a parameter; a null code matches no row because equality

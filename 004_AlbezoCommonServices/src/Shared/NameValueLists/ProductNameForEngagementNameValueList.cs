@@ -32,7 +32,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             this.RaiseListChangedEvents = false;
             this.IsReadOnly = false;
 
-            var db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var db = CPUtilities.CreateDatabase();
             var strSQL = new System.Text.StringBuilder(512);
             strSQL.Append(" SELECT ProductCategoryId,ProductId,ProductName,ProductDescription,ProductStatus, ");
             strSQL.Append("        ProductNumber,ProductOpenDate,ProductCloseDate,ProductManager,ProductUnitCost, ");
@@ -56,7 +56,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             // The list keeps this name order because entries are added in reader order.
             strSQL.Append(" ORDER BY ProductName ");
 
-            using (var command = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, strSQL.ToString()))
+            using (var command = CPUtilities.GetSqlStringCommand(db, strSQL.ToString()))
             {
                 using (var reader = new Albezo.CommonServices.BO.Data.CPSafeDataReader(db.ExecuteReader(command)))
                 {

@@ -8,7 +8,6 @@ using System.Text;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.Shared.Enumerations;
 using Csla;
 using Csla.Serialization;
 using Csla.Data;

@@ -4,7 +4,6 @@ using System.Data;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Security;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Shared.CommandObjects;
 

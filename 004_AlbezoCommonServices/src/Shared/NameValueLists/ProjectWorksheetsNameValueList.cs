@@ -1,6 +1,5 @@
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Utilities;
 using Csla;
 using System;
 using System.Linq;

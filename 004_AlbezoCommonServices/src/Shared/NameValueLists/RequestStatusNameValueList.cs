@@ -4,15 +4,10 @@ using System.Data;
 using System.Linq;
 using System.Text;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Collections;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Enums;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
-using Albezo.CommonServices.Shared.Utilities;
-using Albezo.CommonServices.Shared.ValueTypes;
 using System.Data.Common;
-using Albezo.CommonServices.Shared.ValueTypes.Enums;
 
 namespace Albezo.CommonServices.Shared.NameValueLists
 {

@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using Csla;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
 using Albezo.CommonServices.BO.Data;
 using System.Text;
 using Albezo.WebApi.Models;

@@ -3,7 +3,6 @@ using System.Data;
 using System.Data.Common;
 using System.Text;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
 using Albezo.CommonServices.BO.Data;
 using Csla;
 

@@ -4,7 +4,6 @@ using System.Text;
 using Albezo.CommonServices.BO;
 using Csla;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.BO.Utilities;
 using Albezo.CommonServices.BO.Data;
 
 namespace Albezo.CommonServices.Shared.NameValueLists

@@ -1,6 +1,5 @@
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Utilities;
 using Csla;
 using Dapper;
 using System;
@@ -9,7 +8,6 @@ using System.Linq;
 using System.Reflection;
 using System.Transactions;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.Shared.Events;
 using System.Collections;
 
 namespace Albezo.CommonServices.Shared.NameValueLists
@@ -33,7 +31,7 @@ ORDER BY rl.Description;
         /// <summary>
         /// Gets the resources locations.
         /// </summary>
-        public IEnumerable<WebApi.Models.IdentityModel<Guid>> Get()
+        public IEnumerable<Albezo.WebApi.Models.IdentityModel<Guid>> Get()
         {
             // Suppressing the ambient transaction keeps this read out of any transaction the
             // caller has open.
@@ -43,7 +41,7 @@ ORDER BY rl.Description;
                 {
                     // ToList materialises the rows before the connection is disposed, so callers
                     // never enumerate over a closed connection.
-                    return conn.Query<WebApi.Models.IdentityModel<Guid>>(LocationsQuery).ToList();
+                    return conn.Query<Albezo.WebApi.Models.IdentityModel<Guid>>(LocationsQuery).ToList();
                 }
             }
         }

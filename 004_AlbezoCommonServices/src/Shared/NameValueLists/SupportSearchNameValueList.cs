@@ -4,7 +4,6 @@ using System.Linq;
 
 using Csla;
 using Csla.Core;
-using Csla.Validation;
 
 using Dapper;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
@@ -12,7 +11,6 @@ using System.Data.SqlClient;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Utilities;
 using Albezo.CommonServices.Enumerations;
 #endregion
 

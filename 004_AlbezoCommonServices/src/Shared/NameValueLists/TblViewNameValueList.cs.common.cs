@@ -4,7 +4,6 @@ using System.Data.Common;
 using System.Text;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data;
-using Albezo.CommonServices.DatabaseAccess;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 

@@ -3,7 +3,6 @@ using System.Data;
 using System.Data.Common;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data;
-using Albezo.CommonServices.DatabaseAccess;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 

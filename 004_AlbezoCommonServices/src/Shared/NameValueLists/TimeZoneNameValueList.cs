@@ -12,15 +12,10 @@ using Csla.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 using Albezo.CommonServices;
-using CoreBR = Albezo.CommonServices.BR;
+using Albezo.CommonServices.CPCache;
 using CoreBO = Albezo.CommonServices.BO;
-using SecurityBR = Albezo.CommonServices.Security.BR;
-using SecurityBO = Albezo.CommonServices.Security.BO;
 using Enums = Albezo.CommonServices.Enumerations;
-using PWMBR = Albezo.CommonServices.PWM.BR;
-using PWMBO = Albezo.CommonServices.PWM.BO;
 
-using ExceptionHandling = Albezo.CommonServices.BO.BusinessRulesBase;
 
 namespace Albezo.CommonServices.Shared.NameValueLists
 {
@@ -86,13 +81,13 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             // instance.
             RaiseListChangedEvents = false;
             IsReadOnly = false;
-            SqlDatabase db = CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder strText = new StringBuilder();
 
             strText.Append("SELECT      * ");
             strText.Append("FROM        Timezone WITH (NOLOCK) ");
             strText.Append("WHERE       Code = @Code ");
-            using (DbCommand obj = CommonServices.BO.CPUtilities.GetSqlStringCommand(db, strText.ToString()))
+            using (DbCommand obj = CPUtilities.GetSqlStringCommand(db, strText.ToString()))
             {
                 db.AddInParameter(obj, "@Code", System.Data.DbType.String, criteria.Value);
                 using (CommonServices.BO.Data.CPSafeDataReader dr = new CommonServices.BO.Data.CPSafeDataReader(db.ExecuteReader(obj)))
@@ -129,13 +124,13 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             RaiseListChangedEvents = false;
             IsReadOnly = false;
-            SqlDatabase db = CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder strText = new StringBuilder();
 
             strText.Append(" SELECT\t* ");
             strText.Append(" FROM\tTimezone WITH (NOLOCK) ");
             strText.Append(" ORDER by ExchDescription ");
-            using (DbCommand obj = CommonServices.BO.CPUtilities.GetSqlStringCommand(db, strText.ToString()))
+            using (DbCommand obj = CPUtilities.GetSqlStringCommand(db, strText.ToString()))
             {
                 using (CommonServices.BO.Data.CPSafeDataReader dr = new CommonServices.BO.Data.CPSafeDataReader(db.ExecuteReader(obj)))
                 {
@@ -170,7 +165,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             RaiseListChangedEvents = false;
             IsReadOnly = false;
-            SqlDatabase db = CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder strText = new StringBuilder(500);
 
             // The date part of GETDATE() anchors the range, so the range boundaries are whole days
@@ -197,7 +192,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 strText.Append(" ORDER by tz.ExchDescription, tt.StartTime ");
             }
 
-            using (DbCommand obj = CommonServices.BO.CPUtilities.GetSqlStringCommand(db, strText.ToString()))
+            using (DbCommand obj = CPUtilities.GetSqlStringCommand(db, strText.ToString()))
             {
                 using (CommonServices.BO.Data.CPSafeDataReader dr = new CommonServices.BO.Data.CPSafeDataReader(db.ExecuteReader(obj)))
                 {

@@ -11,15 +11,9 @@ using Csla.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 using Albezo.CommonServices;
-using CoreBR = Albezo.CommonServices.BR;
 using CoreBO = Albezo.CommonServices.BO;
-using SecurityBR = Albezo.CommonServices.Security.BR;
-using SecurityBO = Albezo.CommonServices.Security.BO;
 using Enums = Albezo.CommonServices.Enumerations;
-using PWMBR = Albezo.CommonServices.PWM.BR;
-using PWMBO = Albezo.CommonServices.PWM.BO;
 
-using ExceptionHandling = Albezo.CommonServices.BO.BusinessRulesBase;
 
 namespace Albezo.CommonServices.Shared.NameValueLists
 {
@@ -78,9 +72,9 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             RaiseListChangedEvents = false;
             IsReadOnly = false;
-            SqlDatabase db = CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
 
-            using (DbCommand obj = CommonServices.BO.CPUtilities.GetStoredProcCommand(db, "UIGetAdditionalEntities"))
+            using (DbCommand obj = CPUtilities.GetStoredProcCommand(db, "UIGetAdditionalEntities"))
             {
                 db.AddInParameter(obj, "@Entity", DbType.String, criteria.Entity);
                 db.AddInParameter(obj, "@RequestType", DbType.String, criteria.RequestType);

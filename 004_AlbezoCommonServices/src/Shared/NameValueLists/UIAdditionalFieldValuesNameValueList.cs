@@ -11,15 +11,9 @@ using Csla.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 using Albezo.CommonServices;
-using CoreBR = Albezo.CommonServices.BR;
 using CoreBO = Albezo.CommonServices.BO;
-using SecurityBR = Albezo.CommonServices.Security.BR;
-using SecurityBO = Albezo.CommonServices.Security.BO;
 using Enums = Albezo.CommonServices.Enumerations;
-using PWMBR = Albezo.CommonServices.PWM.BR;
-using PWMBO = Albezo.CommonServices.PWM.BO;
 
-using ExceptionHandling = Albezo.CommonServices.BO.BusinessRulesBase;
 
 namespace Albezo.CommonServices.Shared.NameValueLists
 {
@@ -98,7 +92,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             RaiseListChangedEvents = false;
             IsReadOnly = false;
-            SqlDatabase db = CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             // The command is not wrapped in using here, unlike the sibling lists, so it is not
             // disposed when the fetch ends.
             DbCommand obj;
@@ -107,11 +101,11 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             // same parameter set.
             if (criteria.LoadForSubTable)
             {
-                obj = CommonServices.BO.CPUtilities.GetStoredProcCommand(db, "UIGetAdditionalFieldsValuesSubTbl");
+                obj = CPUtilities.GetStoredProcCommand(db, "UIGetAdditionalFieldsValuesSubTbl");
             }
             else
             {
-                obj = CommonServices.BO.CPUtilities.GetStoredProcCommand(db, "UIGetAdditionalFieldsValues");
+                obj = CPUtilities.GetStoredProcCommand(db, "UIGetAdditionalFieldsValues");
             }
             db.AddInParameter(obj, "@Entity", DbType.String, criteria.Entity);
             db.AddInParameter(obj, "@AdditionalEntity", DbType.String, criteria.AdditionalEntity);

@@ -10,10 +10,7 @@ using Csla.Core;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Interface;
-using Albezo.CommonServices.BO.Collection;
 using Albezo.CommonServices.CPCache;
-using Albezo.CommonServices.Shared.BO.Utility;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 

@@ -10,7 +10,7 @@ using Csla;
 using Csla.Data;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.Shared.Enumerations;
+using Albezo.CommonServices.CPCache;
 
 namespace Albezo.CommonServices.Shared.NameValueLists
 {
