@@ -29,8 +29,8 @@ Public Class ApiSkill
 
     Private myCPConnection As ApiConnection
 
-    Private _CreatedBy As Base.BusinessBase.Signature
-    Private _UpdatedBy As Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private Const _mVersion As String = "15.00"
 
@@ -91,14 +91,14 @@ Public Class ApiSkill
             ' An unset signature falls back to the connection's user, so the audit columns
             ' always receive a person Id.
             If Not IsValidId(_CreatedBy.ActionPerson.Id) Then
-                _CreatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             ' ActionDate is not sent to the database. The stored CreatedOn and UpdatedOn come
             ' from the server's GetDate().
             _CreatedBy.ActionDate = Today
 
             If Not IsValidId(_UpdatedBy.ActionPerson.Id) Then
-                _UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _UpdatedBy.ActionDate = Today
 
@@ -163,7 +163,7 @@ Public Class ApiSkill
             ' Only UpdatedBy is refreshed. CreatedBy and CreatedOn keep the values from the
             ' insert.
             If Not IsValidId(_UpdatedBy.ActionPerson.Id) Then
-                _UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _UpdatedBy.ActionDate = Today
 

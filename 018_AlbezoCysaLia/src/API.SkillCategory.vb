@@ -28,8 +28,8 @@ Public Class ApiSkillCategory
 
     Private myCPConnection As ApiConnection
 
-    Private _CreatedBy As Base.BusinessBase.Signature
-    Private _UpdatedBy As Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private Const _mVersion As String = "15.00"
 
@@ -81,14 +81,14 @@ Public Class ApiSkillCategory
             ' An unset signature falls back to the connection's user, so the audit columns
             ' always receive a person Id.
             If Not IsValidId(_CreatedBy.ActionPerson.Id) Then
-                _CreatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             ' This date is not written. The stored timestamps come from the server's
             ' GetDate().
             _CreatedBy.ActionDate = Today
 
             If Not IsValidId(_UpdatedBy.ActionPerson.Id) Then
-                _UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _UpdatedBy.ActionDate = Today
 
@@ -147,7 +147,7 @@ Public Class ApiSkillCategory
 
             ' Only the UpdatedBy audit fields change. The creation fields are kept.
             If Not IsValidId(_UpdatedBy.ActionPerson.Id) Then
-                _UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _UpdatedBy.ActionDate = Today
 

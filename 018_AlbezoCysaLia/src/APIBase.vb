@@ -166,7 +166,7 @@ Public MustInherit Class APIBase
                     Else
                         resultString = "Resource"
                     End If
-                Case CPEntity.Incidents
+                Case CPEntity.SupportDesk
                     If iStrType = APIBase.EntityStringType.TableName Then
                         resultString = "HelpDesk"
                     Else

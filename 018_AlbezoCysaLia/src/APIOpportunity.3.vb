@@ -54,7 +54,7 @@ Partial Public Class ApiOpportunity
                 If Not oNode Is Nothing Then
                     ' The signature is taken from the first createdbyid anywhere in the
                     ' document. It is validated only later, just before the lookup call.
-                    _CreatedBy = New Albezo.Base.BusinessBase.Signature(oNode.InnerText)
+                    _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(oNode.InnerText)
                 End If
 
                 ' Paths starting with "//" are evaluated from the document root even though
@@ -567,10 +567,10 @@ Partial Public Class ApiOpportunity
                 ' connection's user. This happens only when a lookup is actually made.
                 If Not _CreatedBy Is Nothing Then
                     If Not COMUtility.IsValidId(_CreatedBy.ActionPerson.Id, False) Then
-                        _CreatedBy = New Albezo.Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                        _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
                     End If
                 Else
-                    _CreatedBy = New Albezo.Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                    _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
                 End If
 
                 ' The lookup object is pointed at the current connection on every call before

@@ -129,7 +129,7 @@ Partial Public Class ApiResource
             If mCPCon.Connected Then
                 oLookup.CPConnection = mCPCon
                 _Action = CPObjectAction.Search
-                s = oLookup.GetUDF(CPEntity.CPResource, retOption, sResourceId, sWorkgroupId, sActionResourceId)
+                s = oLookup.GetUDF(CPEntity.Resource, retOption, sResourceId, sWorkgroupId, sActionResourceId)
             Else
                 cpex.SetError(-25, "No database connection", True)
             End If

@@ -19,7 +19,7 @@ Public Class ApiConnection
 
     Dim _LoginUser As ApiUser
     Dim _ReservedWord As String
-    Public ServerSettings As Albezo.Base.UIBase.CPServerSettings
+    Public ServerSettings As Albezo.CommonServices.DataTypes.CPServerSettings
     Dim _cpException As ApiException
     ReadOnly Property Connected As Boolean Implements IAPIConnection.Connected
         Get
@@ -363,7 +363,7 @@ Public Class ApiConnection
                 If (dbReader.Read) Then
                     Me.ServerSettings.DBVersion = dbReader.GetString(0)
                     Me._LoginUser.Language = dbReader.GetString(1)
-                    Me.ServerSettings.CompanyProfile = IIf(dbReader.GetBoolean(2), CPProfileType.ITD, CPProfileType.BUI)
+                    Me.ServerSettings.CompanyProfile = IIf(dbReader.GetBoolean(2), CPProfileType.ITD, CPProfileType.PSO)
                     ret = 0
                     oException.SetLogs(CPLogLevelType.Information, "Connection is valid.", "")
                     'generate ADO connection string
@@ -599,11 +599,11 @@ Public Class ApiConnection
 
                 Me.ServerSettings.ConnectionString = ConfigurationManager.AppSettings.Item("SQLSettings")
             End If
-            Me.ServerSettings.Provider = CPDBProviderType.SQLOLEDB
+            Me.ServerSettings.Provider = CPDBProviderType.SQL
             If ConfigurationManager.AppSettings.Item("CompanyProfile") <> "" Then
-                Me.ServerSettings.CompanyProfile = IIf(ConfigurationManager.AppSettings.Item("CompanyProfile") = "ITD", CPProfileType.ITD, CPProfileType.BUI)
+                Me.ServerSettings.CompanyProfile = IIf(ConfigurationManager.AppSettings.Item("CompanyProfile") = "ITD", CPProfileType.ITD, CPProfileType.PSO)
             Else
-                Me.ServerSettings.CompanyProfile = CPProfileType.BUI
+                Me.ServerSettings.CompanyProfile = CPProfileType.PSO
             End If
         Catch ex As Exception
             Me._cpException.CopyError(ex, False)

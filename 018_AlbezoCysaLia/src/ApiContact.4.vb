@@ -255,7 +255,7 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
             End If
 
             oLookup.CPConnection = mCPCon
-            sContactId = oLookup.GetIdByUDFText(Base.BusinessBase.CPEntity.Contact, sUDFField, sUDFValue)
+            sContactId = oLookup.GetIdByUDFText(Albezo.CommonServices.Enumerations.CPEntity.Contact, sUDFField, sUDFValue)
 
             ' On a lookup error the result is emptied so callers never receive a partial id.
             If oLookup.CPException.HasError Then

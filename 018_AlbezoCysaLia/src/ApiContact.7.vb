@@ -157,7 +157,7 @@ Partial Public Class ApiContact
       Try
          ' Any action other than add or update returns the empty CPLogs created above.
          If Me._Action = Base.BusinessBase.CPObjectAction.cpAdd Then
-            ev = oMetadata.Validate(Albezo.Base.BusinessBase.CPEntity.Contact, _
+            ev = oMetadata.Validate(Albezo.CommonServices.Enumerations.CPEntity.Contact, _
                                              mCPVars, BypassMetadataCheck, _Action, "", Nothing)
          ElseIf Me._Action = Base.BusinessBase.CPObjectAction.cpUpdate Then
             oContact = New ApiContact
@@ -167,7 +167,7 @@ Partial Public Class ApiContact
             oContact = oTmpContact.GetContact(Me.ContactId)
             lErr = oTmpContact.CPException.Number
             If oTmpContact.CPException.HasError = False Then
-               ev = oMetadata.Validate(Albezo.Base.BusinessBase.CPEntity.Contact, _
+               ev = oMetadata.Validate(Albezo.CommonServices.Enumerations.CPEntity.Contact, _
                                              mCPVars, BypassMetadataCheck, _Action, ContactId, oContact.mCPVars)
             Else
                oApiEx.SetLogs(CPLogLevelType.cpError, "Retrieve existing object failed.")

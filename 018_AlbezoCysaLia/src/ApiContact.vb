@@ -40,7 +40,7 @@ Partial Public Class ApiContact
 
 
     ' Entity type for this object
-    Private Const _Entity As Albezo.Base.BusinessBase.CPEntity = CPEntity.cpentCustContact
+    Private Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = CPEntity.Contact
 
     'Version
     'This Field has a purpose of matching the client and server version of the component.
@@ -67,8 +67,8 @@ Partial Public Class ApiContact
     '  the SUT has any valid attachments in dCustomField.  This is the standard behaviour - there should not
     '  be any unused attachments hanging around.
     '
-    Private _CreatedBy As Albezo.Base.BusinessBase.Signature
-    Private _UpdatedBy As Albezo.Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private _Action As Albezo.Base.BusinessBase.CPObjectAction
     ''' <summary>

@@ -127,7 +127,7 @@ Partial Public Class ApiCustomer
             ' A create is validated against the new values only. An update is validated
             ' against the stored customer, so it must be loaded first.
             If mAction = CPObjectAction.Create Then
-                clg = ometa.Validate(CPEntity.cpCustomer, mCPVars, Me.BypassMetadataCheck, mAction, "", Nothing, "")
+                clg = ometa.Validate(CPEntity.Customer, mCPVars, Me.BypassMetadataCheck, mAction, "", Nothing, "")
             ElseIf mAction = CPObjectAction.Update Then
 
                 ccus = New ApiCustomer
@@ -136,7 +136,7 @@ Partial Public Class ApiCustomer
                 ' If loading the stored customer fails, clg stays empty and the error reaches
                 ' the caller through mCPEx, not through the returned logs.
                 If i = 0 Then
-                    clg = ometa.Validate(CPEntity.cpCustomer, mCPVars, Me.BypassMetadataCheck, mAction, CustomerId, ccus.mCPVars, "")
+                    clg = ometa.Validate(CPEntity.Customer, mCPVars, Me.BypassMetadataCheck, mAction, CustomerId, ccus.mCPVars, "")
                 Else
                     ex.SetLogs(CPLogLevelType.Errors, "Retrieve existing object failed.", "")
                     ex.CopyError(ccus.CPException, False)
@@ -178,7 +178,7 @@ Partial Public Class ApiCustomer
         Try
             oapiudf = New ApiUDF
             With oapiudf
-                .Entity = CPEntity.cpCustomer
+                .Entity = CPEntity.Customer
                 .EntityId = CustomerId
                 .CPConnection = Me.mCPCon
                 .sxmlUDF = Me._sxmlUDF
@@ -250,7 +250,7 @@ Partial Public Class ApiCustomer
             ex.SetLogs(CPLogLevelType.Debug, sUDF, "UDF string for Save:")
             Dim oapiudf As ApiUDF = New ApiUDF
             With oapiudf
-                .Entity = CPEntity.cpCustomer
+                .Entity = CPEntity.Customer
                 .EntityId = CustomerId
                 .CPConnection = mCPCon
                 .sxmlUDFFields = sUDF

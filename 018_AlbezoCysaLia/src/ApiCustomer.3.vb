@@ -136,7 +136,7 @@ Partial Public Class ApiCustomer
         lEx.SetSource(New StackFrame)
 
         Try
-            lEx.SetLogs(CPLogLevel.VERBOSE, "Load list of billing office collection.", "[GetListOfBillingOfficeNodes]")
+            lEx.SetLogs(CPLogLevelType.VERBOSE, "Load list of billing office collection.", "[GetListOfBillingOfficeNodes]")
 
             Dim i As Integer
 
@@ -180,7 +180,7 @@ Partial Public Class ApiCustomer
 
         Dim oEx As ApiException = mCPEx.Clone
         oEx.SetSource(New StackFrame)
-        oEx.SetLogs(CPLogLevel.DEBUG, sId, "[sId]:")
+        oEx.SetLogs(CPLogLevelType.DEBUG, sId, "[sId]:")
 
         ' The action is set to Insert before any validation, so everything Add does runs in insert
         ' mode.
@@ -374,11 +374,11 @@ Partial Public Class ApiCustomer
                 If lret = 0 Then
                     Dim ssid As Guid = customer.CustomerId
                     Dim ssid_str As String = ssid.ToString()
-                    oEx.SetLogs(CPLogLevel.INFO, Me.CustomerId, "Add Customer for Customer [" & Me.Name & "] successfully, new CustomerId:")
+                    oEx.SetLogs(CPLogLevelType.INFO, Me.CustomerId, "Add Customer for Customer [" & Me.Name & "] successfully, new CustomerId:")
                 Else
                     lResult = lret
                     oEx.SetError(lResult, "Save UDF failed.", False, "")
-                    oEx.SetLogs(CPLogLevel.WARN, "Customer for Customer [" & Me.Name & "] has been inserted, but save UDF failed.", "")
+                    oEx.SetLogs(CPLogLevelType.WARN, "Customer for Customer [" & Me.Name & "] has been inserted, but save UDF failed.", "")
                 End If
             End If
 

@@ -360,7 +360,7 @@ Partial Public Class ApiCustomer
                                 Next
                                 If Len(sFieldValue) > 0 Then
                                     nodes(i).ChildNodes(1).InnerText = sFieldValue
-                                    sFieldCValue = oLookup.LookupFilterFieldsValue(Base.BusinessBase.CPEntity.CUSTOMER, sFieldName, sFieldValue)
+                                    sFieldCValue = oLookup.LookupFilterFieldsValue(Albezo.CommonServices.Enumerations.CPEntity.CUSTOMER, sFieldName, sFieldValue)
                                     If Len(sFieldCValue) > 0 Then nodes(i).ChildNodes(2).InnerText = sFieldCValue
                                 End If
                             End If

@@ -182,7 +182,7 @@ Partial Public Class ApiCustomer
                 cpEx.SetError(-7, "", True, "")
             End If
             oLookup.CPConnection = mCPCon
-            sReturnId = oLookup.GetIdByUDFText(Base.BusinessBase.CPEntity.Customer, sUDFField, sUDFValue)
+            sReturnId = oLookup.GetIdByUDFText(Albezo.CommonServices.Enumerations.CPEntity.Customer, sUDFField, sUDFValue)
             ' A lookup error yields an empty id and is copied into this call's exception.
             If oLookup.CPException.HasError Then
                 sReturnId = ""

@@ -19,7 +19,7 @@ Partial Public Class ApiCustomer
     ''' <summary>
     ''' Returned unchanged by the Entity property of ICustomerBase.
     ''' </summary>
-    Private Const _Entity As Base.BusinessBase.CPEntity = Base.BusinessBase.CPEntity.Customer
+    Private Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.Customer
     Private Const _mVersion As String = "15.00"
     ''' <summary>
     ''' A Boolean constant initialised from 1 holds True.

@@ -38,7 +38,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
 	Friend Const ClassId As String = "789D2E65-8CD5-4466-A4A6-16BA2720151C"
 
 	'Root object properties/variables
-	Const _Entity As CPEntity = CPEntity.EngagementBillingRate
+	Const _Entity As CPEntity = CPEntity.EngBillingRate
 	Const _mVersion As String = "15.00"
 	''' <summary>
 	''' Copied onto every new BillingRateEntity in PopulateBillingRateAndHistory.
@@ -668,7 +668,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
                     lRetVal = objEngBR.GetById(RateId)
                     If lRetVal = 0 Then
                         criteria = " AND Field in('ExpMax','DefBillRole','IncludeOT','OTPer','CostCenter','AutoUpdateRate','AutoUpdateCost')"
-                        mvLogs = objMD.Validate(CPEntity.EngagementBillingRate, mCPVars, BypassMetadataCheck, CPObjectAction.Edit, RateId, objEngBR.mCPVars, criteria)
+                        mvLogs = objMD.Validate(CPEntity.EngBillingRate, mCPVars, BypassMetadataCheck, CPObjectAction.Edit, RateId, objEngBR.mCPVars, criteria)
                     Else
                         exCatch.SetLogs(CPLogLevelType.Error, "Retrieve existing object failed.", "")
                         exCatch.CopyError(objEngBR.CPException, False)
@@ -693,7 +693,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
                         objEngBR.EnableAutoUpdateRate = COMUtility.DBNull2Nothing(dsValue.Tables(0).Rows(0)("EnableAutoUpdateRate"))
                         objEngBR.ExpenseMinimum = COMUtility.DBNull2Nothing(dsValue.Tables(0).Rows(0)("ExpenseMinimum"))
                         criteria = " AND Field in('ExpMax','DefBillRole','IncludeOT','OTPer','CostCenter','AutoUpdateRate','AutoUpdateCost')"
-                        mvLogs = objMD.Validate(CPEntity.EngagementBillingRate, mCPVars, BypassMetadataCheck, CPObjectAction.Edit, Engagement.Id, objEngBR.mCPVars, criteria)
+                        mvLogs = objMD.Validate(CPEntity.EngBillingRate, mCPVars, BypassMetadataCheck, CPObjectAction.Edit, Engagement.Id, objEngBR.mCPVars, criteria)
                     Else
                         exCatch.SetLogs(CPLogLevelType.Error, "Retrieve existing object failed.", "")
                         exCatch.CopyError(objEngBR.CPException, False)
@@ -702,7 +702,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
             Else
                 If _mAction = CPObjectAction.Add Then
                     criteria = " AND Field LIKE 'BR%'"
-                    mvLogs = objMD.Validate(CPEntity.EngagementBillingRate, mCPVars, BypassMetadataCheck, _mAction, String.Empty, Nothing, criteria)
+                    mvLogs = objMD.Validate(CPEntity.EngBillingRate, mCPVars, BypassMetadataCheck, _mAction, String.Empty, Nothing, criteria)
                 End If
             End If
 

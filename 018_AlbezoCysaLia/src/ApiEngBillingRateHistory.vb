@@ -8,11 +8,11 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
     ' COM GUID for this class
     Friend Const ClassId As String = "4737AC93-9B2A-4ff9-9486-4AFC28AEADA6"
     'Entity Name
-    Const _Entity As Base.BusinessBase.CPEntity = Base.BusinessBase.CPEntity.EngagementBillingRatesHistory
+    Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.EngHistoryRate
     Const _mVersion As String = "15.00"
     Const _ExternalClient As Boolean = True
-    Private _CreatedBy As Base.BusinessBase.Signature
-    Private _UpdatedBy As Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private _BypassMetadataCheck As Albezo.CommonServices.BO.CPMetadataCheck
     Friend _mAction As Base.BusinessBase.CPObjectAction
@@ -37,11 +37,11 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
     Friend _BillingOfficeId As String
     Friend _BillingRoleId As String
 #Region "Properties"
-    Public Property CreatedBy() As Base.BusinessBase.Signature Implements Base.BusinessBase.IEngBillingRateHistoryBase.CreatedBy
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IEngBillingRateHistoryBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(value As Base.BusinessBase.Signature)
+        Set(value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = value
         End Set
     End Property
@@ -53,7 +53,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             _Deleted = value
         End Set
     End Property
-    Public ReadOnly Property Entity() As Base.BusinessBase.CPEntity Implements Base.BusinessBase.IEngBillingRateHistoryBase.Entity
+    Public ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity Implements Base.BusinessBase.IEngBillingRateHistoryBase.Entity
         Get
             Return _Entity
         End Get
@@ -63,11 +63,11 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             Return _mVersion
         End Get
     End Property
-    Public Property UpdatedBy() As Base.BusinessBase.Signature Implements Base.BusinessBase.IEngBillingRateHistoryBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IEngBillingRateHistoryBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(value As Base.BusinessBase.Signature)
+        Set(value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = value
         End Set
     End Property
@@ -83,11 +83,11 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
     ''' The setter discards its value. Engagement is written only through mCPVars.SetProperty,
     ''' as in GetById.
     ''' </summary>
-    Public Property Engagement As Base.BusinessBase.Identity Implements Base.BusinessBase.IEngBillingRateHistoryBase.Engagement
+    Public Property Engagement As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngBillingRateHistoryBase.Engagement
         Get
-            Return CType(mCPVars.GetProperty("Engagement"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Engagement"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
         End Set
     End Property
     ''' <summary>
@@ -228,11 +228,11 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
     ''' The setter discards its value. initial, Add, GetById and Update store the resource
     ''' through mCPVars.SetProperty.
     ''' </summary>
-    Public Property Resource As Base.BusinessBase.Identity Implements Base.BusinessBase.IEngBillingRateHistoryBase.Resource
+    Public Property Resource As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngBillingRateHistoryBase.Resource
         Get
-            Return CType(mCPVars.GetProperty("Resource"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Resource"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
         End Set
     End Property
 #End Region
@@ -246,7 +246,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
 
         ' An empty Identity means Resource.Id can be read before any load; setDefaultRate
         ' trims it.
-        mCPVars.SetProperty("Resource", New Base.BusinessBase.Identity)
+        mCPVars.SetProperty("Resource", New Albezo.CommonServices.DataTypes.Identity)
     End Sub
 
     ''' <summary>
@@ -479,12 +479,12 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
     ''' log. Callers treat a non-empty log as failure. Errors reach mCPEx only when raised, but
     ''' logs are always written.
     ''' </summary>
-    Private Function validateMetadata() As Base.UIBase.CPLogs
+    Private Function validateMetadata() As Albezo.CommonServices.DataTypes.CPLogs
         Dim myError As ApiException = mCPEx.Clone()
 
         myError.SetSource(New StackFrame)
 
-        Dim mValidateLogs As New Base.UIBase.CPLogs
+        Dim mValidateLogs As New Albezo.CommonServices.DataTypes.CPLogs
         Dim lRet As Int32
         Dim sWhereClause As String
         Dim oMd As New ApiMetadata
@@ -495,11 +495,11 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             If _mAction = Base.BusinessBase.CPObjectAction.Add Then
                 ' These field codes must match the codes given in setMetadataFields.
                 sWhereClause = " AND Field IN ('BRBillCurr','BRNegRate','BRComments','BRCostCurr','BRCostRate','BRDiscount','BROTCostRate','BREffDate','BRRequestOnly')"
-                mValidateLogs = oMd.Validate(Base.BusinessBase.CPEntity.EngagementBillingRatesHistory, mCPVars, BypassMetadataCheck, _mAction, String.Empty, Nothing, sWhereClause)
+                mValidateLogs = oMd.Validate(Albezo.CommonServices.Enumerations.CPEntity.EngHistoryRate, mCPVars, BypassMetadataCheck, _mAction, String.Empty, Nothing, sWhereClause)
             ElseIf _mAction = Base.BusinessBase.CPObjectAction.Modify Then
                 If lRet = 0 Then
                     sWhereClause = " AND Field in('BRComments','BRRequestOnly')"
-                    mValidateLogs = oMd.Validate(Base.BusinessBase.CPEntity.EngagementBillingRatesHistory, mCPVars, BypassMetadataCheck, _mAction, BillingRatesEffectiveDatesId, _objOriginal.mCPVars, sWhereClause)
+                    mValidateLogs = oMd.Validate(Albezo.CommonServices.Enumerations.CPEntity.EngHistoryRate, mCPVars, BypassMetadataCheck, _mAction, BillingRatesEffectiveDatesId, _objOriginal.mCPVars, sWhereClause)
                 Else
                     myError.SetLogs(Base.UIBase.CPLogLevelType.Warning, "Retrieve existing object failed.", "")
                     myError.CopyError(_objOriginal.CPException, False)
@@ -1204,7 +1204,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             ' the Add field list, and one failing field stops the Add before the engagement is
             ' locked.
             If BypassMetadataCheck <> Base.UIBase.CPMetadataCheck.BypassAllCheck Then
-                Dim mValidateLogs As Base.UIBase.CPLogs = validateMetadata()
+                Dim mValidateLogs As Albezo.CommonServices.DataTypes.CPLogs = validateMetadata()
                 If mValidateLogs.Count > 0 Then
                     Dim i As Int16
 
@@ -1220,7 +1220,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             ' A creator set by the caller is kept when its id is valid; otherwise the
             ' connection's user id is recorded.
             If _CreatedBy Is Nothing OrElse Not COMUtility.IsValidId(_CreatedBy.ActionPerson.Id) Then
-                _CreatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
 
             oApiEngagement = New ApiEngagement
@@ -1476,7 +1476,7 @@ Exit_Function:
                 _CustomerId = oNVList.Item(0).Value.CustomerId.ToString
                 ' Written through SetProperty because the Engagement setter discards its
                 ' value.
-                mCPVars.SetProperty("Engagement", New Base.BusinessBase.Identity(oNVList.Item(0).Value.EngagementId.ToString, oNVList.Item(0).Value.EngagementName, oNVList.Item(0).Value.EngagementAltName))
+                mCPVars.SetProperty("Engagement", New Albezo.CommonServices.DataTypes.Identity(oNVList.Item(0).Value.EngagementId.ToString, oNVList.Item(0).Value.EngagementName, oNVList.Item(0).Value.EngagementAltName))
 
                 BillingRateId = oNVList.Item(0).Value.BillingRateId.ToString
                 BillingRatesEffectiveDatesId = oNVList.Item(0).Value.BillingRateHistoryId.ToString
@@ -1493,7 +1493,7 @@ Exit_Function:
                 EffectiveDate = COMUtility.DBNull2Nothing(oNVList.Item(0).Value.RateStartDate.Date)
                 mCPVars.SetProperty("CommentHistory", DbType.Object, oNVList.Item(0).Value.CommentHistory.ToString)
                 If COMUtility.DBNull2Nothing(oNVList.Item(0).Value.ResourceId) IsNot Nothing Then
-                    mCPVars.SetProperty("Resource", New Base.BusinessBase.Identity(COMUtility.DBNull2Nothing(oNVList.Item(0).Value.ResourceId.ToString), oNVList.Item(0).Value.ResourceName.ToString, oNVList.Item(0).Value.ResourceAltName.ToString))
+                    mCPVars.SetProperty("Resource", New Albezo.CommonServices.DataTypes.Identity(COMUtility.DBNull2Nothing(oNVList.Item(0).Value.ResourceId.ToString), oNVList.Item(0).Value.ResourceName.ToString, oNVList.Item(0).Value.ResourceAltName.ToString))
                 End If
                 Active = oNVList.Item(0).Value.Active
                 RequestOnly = oNVList.Item(0).Value.RequestOnly
@@ -1501,8 +1501,8 @@ Exit_Function:
                     BillingRoleId = oNVList.Item(0).Value.BillingRoleId.ToString
                 End If
 
-                CreatedBy = New Base.BusinessBase.Signature(COMUtility.ValidatedId(oNVList.Item(0).Value.CreatedBy.ToString, True), oNVList.Item(0).Value.CreatedByName, oNVList.Item(0).Value.CreatedByAltname, COMUtility.DBNull2Nothing(oNVList.Item(0).Value.CreatedOn.Date))
-                UpdatedBy = New Base.BusinessBase.Signature(COMUtility.ValidatedId(oNVList.Item(0).Value.UpdatedBy.ToString, True), oNVList.Item(0).Value.UpdatedByName, oNVList.Item(0).Value.UpdatedByAltName, COMUtility.DBNull2Nothing(oNVList.Item(0).Value.CreatedOn.Date))
+                CreatedBy = New Albezo.CommonServices.DataTypes.Signature(COMUtility.ValidatedId(oNVList.Item(0).Value.CreatedBy.ToString, True), oNVList.Item(0).Value.CreatedByName, oNVList.Item(0).Value.CreatedByAltname, COMUtility.DBNull2Nothing(oNVList.Item(0).Value.CreatedOn.Date))
+                UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(COMUtility.ValidatedId(oNVList.Item(0).Value.UpdatedBy.ToString, True), oNVList.Item(0).Value.UpdatedByName, oNVList.Item(0).Value.UpdatedByAltName, COMUtility.DBNull2Nothing(oNVList.Item(0).Value.CreatedOn.Date))
                 ' A loaded object always starts with metadata checks on.
                 BypassMetadataCheck = Base.UIBase.CPMetadataCheck.None
 
@@ -1608,7 +1608,7 @@ Exit_Function:
             End If
 
             If BypassMetadataCheck <> Base.UIBase.CPMetadataCheck.BypassAllCheck Then
-                Dim mValidateLogs As Base.UIBase.CPLogs = validateMetadata()
+                Dim mValidateLogs As Albezo.CommonServices.DataTypes.CPLogs = validateMetadata()
                 If mValidateLogs.Count > 0 Then
                     Dim i As Int16
 
@@ -1624,7 +1624,7 @@ Exit_Function:
             ' An updater set by the caller is kept when its id is valid; otherwise the
             ' connection's user id is recorded.
             If _UpdatedBy Is Nothing OrElse Not COMUtility.IsValidId(_UpdatedBy.ActionPerson.Id) Then
-                _UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
 
             oApiEngagement = New ApiEngagement
@@ -1769,10 +1769,10 @@ Exit_Function:
     <Runtime.Serialization.OnDeserialized()>
     Private Sub OnDeserialized(ByVal context As Runtime.Serialization.StreamingContext)
         If _CreatedBy Is Nothing Then
-            _CreatedBy = New Base.BusinessBase.Signature
+            _CreatedBy = New Albezo.CommonServices.DataTypes.Signature
         End If
         If _UpdatedBy Is Nothing Then
-            _UpdatedBy = New Base.BusinessBase.Signature
+            _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         End If
         If BillingCurrency Is Nothing Then
             BillingCurrency = String.Empty

@@ -20,15 +20,15 @@ Public Class ApiEngFixedFee
     Friend Const ClassId As String = "4BC3D76B-0A9F-460a-8B83-508D24FDE7A7"
 
 #Region " IEngFixedFeeBase article "
-    Private Const _Entity As Albezo.Base.BusinessBase.CPEntity = CPEntity.FixedFees
+    Private Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = CPEntity.EngFixedFee
     Private Const _mVersion As String = "15.00"
     Private Const _ExternalClient As Boolean = True
-    Private _CreatedBy As Albezo.Base.BusinessBase.Signature
-    Public Property CreatedBy() As Albezo.Base.BusinessBase.Signature Implements IEngFixedFeeBase.CreatedBy
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements IEngFixedFeeBase.CreatedBy
         Get
             Return Me._CreatedBy
         End Get
-        Set(value As Albezo.Base.BusinessBase.Signature)
+        Set(value As Albezo.CommonServices.DataTypes.Signature)
             Me._CreatedBy = value
         End Set
     End Property
@@ -43,7 +43,7 @@ Public Class ApiEngFixedFee
         End Set
     End Property
 
-    Public ReadOnly Property Entity() As Albezo.Base.BusinessBase.CPEntity Implements IEngFixedFeeBase.Entity
+    Public ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity Implements IEngFixedFeeBase.Entity
         Get
             Return _Entity
         End Get
@@ -55,12 +55,12 @@ Public Class ApiEngFixedFee
         End Get
     End Property
 
-    Private _UpdatedBy As Albezo.Base.BusinessBase.Signature
-    Public Property UpdatedBy() As Albezo.Base.BusinessBase.Signature Implements IEngFixedFeeBase.UpdatedBy
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements IEngFixedFeeBase.UpdatedBy
         Get
             Return Me._UpdatedBy
         End Get
-        Set(value As Albezo.Base.BusinessBase.Signature)
+        Set(value As Albezo.CommonServices.DataTypes.Signature)
             Me._UpdatedBy = value
         End Set
     End Property
@@ -84,20 +84,20 @@ Public Class ApiEngFixedFee
     ''' match the first argument of the SetMetadata call for that property in setMetadataFields, or
     ''' the value and its metadata will not line up.
     ''' </summary>
-    Public Property Customer() As Albezo.Base.BusinessBase.Identity Implements IEngFixedFee.Customer
+    Public Property Customer() As Albezo.CommonServices.DataTypes.Identity Implements IEngFixedFee.Customer
         Get
-            Return (CType(mCPVars.GetProperty("Customer"), Albezo.Base.BusinessBase.Identity))
+            Return (CType(mCPVars.GetProperty("Customer"), Albezo.CommonServices.DataTypes.Identity))
         End Get
-        Set(value As Albezo.Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Customer", value)
         End Set
     End Property
 
-    Public Property Engagement() As Albezo.Base.BusinessBase.Identity Implements IEngFixedFee.Engagement
+    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity Implements IEngFixedFee.Engagement
         Get
-            Return (CType(mCPVars.GetProperty("Engagement"), Albezo.Base.BusinessBase.Identity))
+            Return (CType(mCPVars.GetProperty("Engagement"), Albezo.CommonServices.DataTypes.Identity))
         End Get
-        Set(value As Albezo.Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Engagement", value)
         End Set
     End Property
@@ -174,38 +174,38 @@ Public Class ApiEngFixedFee
         End Set
     End Property
 
-    Public Property WorkCode() As Albezo.Base.BusinessBase.Identity Implements IEngFixedFee.WorkCode
+    Public Property WorkCode() As Albezo.CommonServices.DataTypes.Identity Implements IEngFixedFee.WorkCode
         Get
-            Return (CType(mCPVars.GetProperty("WorkCode"), Albezo.Base.BusinessBase.Identity))
+            Return (CType(mCPVars.GetProperty("WorkCode"), Albezo.CommonServices.DataTypes.Identity))
         End Get
-        Set(value As Albezo.Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkCode", value)
         End Set
     End Property
 
-    Public Property WorkCodeCategory() As Albezo.Base.BusinessBase.Identity Implements IEngFixedFee.WorkCodeCategory
+    Public Property WorkCodeCategory() As Albezo.CommonServices.DataTypes.Identity Implements IEngFixedFee.WorkCodeCategory
         Get
-            Return (CType(mCPVars.GetProperty("WorkCodeCategory"), Albezo.Base.BusinessBase.Identity))
+            Return (CType(mCPVars.GetProperty("WorkCodeCategory"), Albezo.CommonServices.DataTypes.Identity))
         End Get
-        Set(value As Albezo.Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkCodeCategory", value)
         End Set
     End Property
 
-    Public Property WorkLocation() As Albezo.Base.BusinessBase.Identity Implements IEngFixedFee.WorkLocation
+    Public Property WorkLocation() As Albezo.CommonServices.DataTypes.Identity Implements IEngFixedFee.WorkLocation
         Get
-            Return (CType(mCPVars.GetProperty("WorkLocation"), Albezo.Base.BusinessBase.Identity))
+            Return (CType(mCPVars.GetProperty("WorkLocation"), Albezo.CommonServices.DataTypes.Identity))
         End Get
-        Set(value As Albezo.Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkLocation", value)
         End Set
     End Property
 
-    Public Property WorkLocationGroup() As Albezo.Base.BusinessBase.Identity Implements IEngFixedFee.WorkLocationGroup
+    Public Property WorkLocationGroup() As Albezo.CommonServices.DataTypes.Identity Implements IEngFixedFee.WorkLocationGroup
         Get
-            Return (CType(mCPVars.GetProperty("WorkLocationGroup"), Albezo.Base.BusinessBase.Identity))
+            Return (CType(mCPVars.GetProperty("WorkLocationGroup"), Albezo.CommonServices.DataTypes.Identity))
         End Get
-        Set(value As Albezo.Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkLocationGroup", value)
         End Set
     End Property
@@ -318,11 +318,11 @@ Public Class ApiEngFixedFee
         End Set
     End Property
 
-    Public Property InvoiceGLAId() As Albezo.Base.BusinessBase.Identity Implements IEngFixedFee.InvoiceGLAId
+    Public Property InvoiceGLAId() As Albezo.CommonServices.DataTypes.Identity Implements IEngFixedFee.InvoiceGLAId
         Get
-            Return (CType(mCPVars.GetProperty("InvoiceGLAId"), Albezo.Base.BusinessBase.Identity))
+            Return (CType(mCPVars.GetProperty("InvoiceGLAId"), Albezo.CommonServices.DataTypes.Identity))
         End Get
-        Set(value As Albezo.Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("InvoiceGLAId", value)
         End Set
     End Property
@@ -478,13 +478,13 @@ Public Class ApiEngFixedFee
             ' by FixedFeeId, and its values are passed along so the new values can be checked
             ' against them.
             If (mAction = CPObjectAction.Add) Then
-                returnLogs = oMD.Validate(CPEntity.FixedFees, mCPVars, Me.BypassMetadataCheck, mAction)
+                returnLogs = oMD.Validate(CPEntity.EngFixedFee, mCPVars, Me.BypassMetadataCheck, mAction)
             ElseIf (mAction = CPObjectAction.Update) Then
                 mCPEngFixedFee = New ApiEngFixedFee
                 mCPEngFixedFee.CPConnection = mCPCon
                 iRet = mCPEngFixedFee.GetById(Me.FixedFeeId)
                 If iRet = 0 Then
-                    returnLogs = oMD.Validate(CPEntity.FixedFees, mCPVars, Me.BypassMetadataCheck, mAction, Me.FixedFeeId, mCPEngFixedFee.mCPVars)
+                    returnLogs = oMD.Validate(CPEntity.EngFixedFee, mCPVars, Me.BypassMetadataCheck, mAction, Me.FixedFeeId, mCPEngFixedFee.mCPVars)
                 Else
                     oEx.SetLogs(CPLogLevelType.Error, "Retrieve existing object failed.")
                     oEx.CopyError(mCPEngFixedFee.CPException)

@@ -317,7 +317,7 @@ Public Class ApiEngFixedFeeItem
            Dim oApiException As ApiException = mCPEx.Clone
            oApiException.setSource(New StackFrame)
            Dim shIndex As Short
-           Dim oCPLogs As Base.UIBase.CPLogs
+           Dim oCPLogs As Albezo.CommonServices.DataTypes.CPLogs
            Dim x As Integer
            Dim y As Integer
            Dim k As Integer
@@ -632,10 +632,10 @@ Public Class ApiEngFixedFeeItem
        ''' against the stored values. Returns the failing fields, and an empty CPLogs means every
        ''' field passed.
        ''' </summary>
-       Friend Function validateMetadata(ByVal oApiFixedFeeItem As ApiEngFixedFeeItem, Optional ByVal oExistingApiFixedFeeItem As ApiEngFixedFeeItem = Nothing) As Base.UIBase.CPLogs
+       Friend Function validateMetadata(ByVal oApiFixedFeeItem As ApiEngFixedFeeItem, Optional ByVal oExistingApiFixedFeeItem As ApiEngFixedFeeItem = Nothing) As Albezo.CommonServices.DataTypes.CPLogs
            Dim oApiException As ApiException = mCPEx.Clone
            oApiException.setSource(New StackFrame)
-           Dim oMetadataErrors As Base.UIBase.CPLogs = New Base.UIBase.CPLogs
+           Dim oMetadataErrors As Albezo.CommonServices.DataTypes.CPLogs = New Albezo.CommonServices.DataTypes.CPLogs
            Dim oApiMetadata As ApiMetadata = New ApiMetadata
            oApiMetadata.CPConnection = mCPCon
 
@@ -1468,7 +1468,7 @@ Public Class ApiEngFixedFeeItem
 
                If oFixedFeeList Is Nothing = False And oFixedFeeList.Count > 0 Then
                    'Engagement
-                   Engagement = New Albezo.Base.BusinessBase.Identity(oFixedFeeList(0).Value.EngagementId.ToString, oFixedFeeList(0).Value.EngagementName, oFixedFeeList(0).Value.EngagementAltName)
+                   Engagement = New Albezo.CommonServices.DataTypes.Identity(oFixedFeeList(0).Value.EngagementId.ToString, oFixedFeeList(0).Value.EngagementName, oFixedFeeList(0).Value.EngagementAltName)
                    FixedFeeId = ValidatedId(oFixedFeeList(0).Value.FixedFeeId.ToString, True, False)
 
                    'ParentFixedFeeId
@@ -1952,11 +1952,11 @@ Public Class ApiEngFixedFeeItem
        <System.Runtime.Serialization.OnDeserialized()> _
        Private Sub OnDeserialized(ByVal context As System.Runtime.Serialization.StreamingContext)
            If Me._CreatedBy Is Nothing Then
-               Me._CreatedBy = New Base.BusinessBase.Signature()
+               Me._CreatedBy = New Albezo.CommonServices.DataTypes.Signature()
            End If
 
            If Me._UpdatedBy Is Nothing Then
-               Me._UpdatedBy = New Base.BusinessBase.Signature()
+               Me._UpdatedBy = New Albezo.CommonServices.DataTypes.Signature()
            End If
 
            If Me.Deliverable Is Nothing Then

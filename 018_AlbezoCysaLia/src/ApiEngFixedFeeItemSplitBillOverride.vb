@@ -19,7 +19,7 @@ Public Class ApiEngFixedFeeItemSplitBillOverride
     ''' </summary>
     Friend Const ClassId As String = "851F6965-7A00-49a4-83F6-B068B1CD1A0E"
 
-    Private Const _Entity As CPEntity = CPEntity.cpEngagementSplitBilling
+    Private Const _Entity As CPEntity = CPEntity.EngSplitBillingRule
     Private Const _mVersion As String = "15.00"
     Private Const _ExternalClient As Boolean = True
 #End Region

@@ -34,7 +34,7 @@ Public Class ApiEngFixedFeeSplitBillOverride
 
 #Region "Base Properties"
 
-    Private Const _Entity As Albezo.Base.BusinessBase.CPEntity = pbb.CPEntity.EngSplitBillingRule
+    Private Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.EngSplitBillingRule
     Private Const _mVersion As String = "15.00"
 
 
@@ -44,13 +44,13 @@ Public Class ApiEngFixedFeeSplitBillOverride
 
 #Region "Public Properties"
 
-    Public Property CreatedBy As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngFixedFeeSplitBillOverrideBase.CreatedBy
+    Public Property CreatedBy As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngFixedFeeSplitBillOverrideBase.CreatedBy
 
-    Public Property UpdatedBy As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngFixedFeeSplitBillOverrideBase.UpdatedBy
+    Public Property UpdatedBy As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngFixedFeeSplitBillOverrideBase.UpdatedBy
 
     Public Property Deleted As Boolean Implements Albezo.Base.BusinessBase.IEngFixedFeeSplitBillOverrideBase.Deleted
 
-    Public ReadOnly Property Entity As pbb.CPEntity Implements Albezo.Base.BusinessBase.IEngFixedFeeSplitBillOverrideBase.Entity
+    Public ReadOnly Property Entity As Albezo.CommonServices.Enumerations.CPEntity Implements Albezo.Base.BusinessBase.IEngFixedFeeSplitBillOverrideBase.Entity
         Get
             Return _Entity
         End Get
@@ -74,41 +74,41 @@ Public Property SplitEngagementId() As String
 
 
     <Description("Engagement Fixed Fee Link", "Engagement Fixed Fee Link")> _
-    Public Property EngagementFixedFee() As Albezo.Base.BusinessBase.Identity
+    Public Property EngagementFixedFee() As Albezo.CommonServices.DataTypes.Identity
         Get
             Return mCPVars.GetProperty("EngagementFixedFee")
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("EngagementFixedFee", value)
         End Set
     End Property
 
     <Description("Engagement Customer link", "Engagement Customer link")> _
-    Public Property Customer() As Albezo.Base.BusinessBase.Identity
+    Public Property Customer() As Albezo.CommonServices.DataTypes.Identity
         Get
             Return mCPVars.GetProperty("Customer")
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Customer", value)
         End Set
     End Property
 
     <Description("Engagement Main Contact Link", "Engagement Main Contact")> _
-    Public Property MainContact() As Albezo.Base.BusinessBase.Identity
+    Public Property MainContact() As Albezo.CommonServices.DataTypes.Identity
         Get
             Return mCPVars.GetProperty("MainContact")
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("MainContact", value)
         End Set
     End Property
 
     <Description("Main Culture Link", "Main Culture")> _
-    Public Property MainEngagement() As Albezo.Base.BusinessBase.Identity
+    Public Property MainEngagement() As Albezo.CommonServices.DataTypes.Identity
         Get
             Return mCPVars.GetProperty("MainEngagement")
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("MainEngagement", value)
         End Set
     End Property
@@ -169,10 +169,10 @@ Public Property SplitEngagementId() As String
 
         ' Fresh Identity objects keep these getters from returning Nothing after construction or
         ' re-initialisation.
-        Customer = New pbb.Identity()
-        MainContact = New pbb.Identity()
-        MainEngagement = New pbb.Identity()
-        EngagementFixedFee = New pbb.Identity()
+        Customer = New Albezo.CommonServices.DataTypes.Identity()
+        MainContact = New Albezo.CommonServices.DataTypes.Identity()
+        MainEngagement = New Albezo.CommonServices.DataTypes.Identity()
+        EngagementFixedFee = New Albezo.CommonServices.DataTypes.Identity()
     End Sub
     ''' <summary>
     ''' Each mapping ties a property to its lowercase XML element name, which is how xmlNodeToEntity
@@ -372,10 +372,10 @@ Public Property SplitEngagementId() As String
         ' Members missing from the serialized data are filled with empty values, so later code can
         ' rely on non-null signatures and id.
         If CreatedBy Is Nothing Then
-            CreatedBy = New pbb.Signature()
+            CreatedBy = New Albezo.CommonServices.DataTypes.Signature()
         End If
         If UpdatedBy Is Nothing Then
-            UpdatedBy = New pbb.Signature()
+            UpdatedBy = New Albezo.CommonServices.DataTypes.Signature()
         End If
         If SplitEngagementId Is Nothing Then
             SplitEngagementId = String.Empty

@@ -17,12 +17,12 @@ Public Class ApiEngProduct
 
        'Version
        Const _mVersion As String = "15.00"
-       Const _Entity As Base.BusinessBase.CPEntity = Base.BusinessBase.CPEntity.EngProduct
+       Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.EngProduct
        ''' <summary>
        ''' Copied into every ProductEntity by PopulateProduct.
        ''' </summary>
        Const _ExternalClient As Boolean = True   'Client Type (false = internal client, true = external client)
-       Public ReadOnly Property Entity As Base.BusinessBase.CPEntity Implements Base.BusinessBase.IEngProductBase.Entity
+       Public ReadOnly Property Entity As Albezo.CommonServices.Enumerations.CPEntity Implements Base.BusinessBase.IEngProductBase.Entity
            Get
                Return _Entity
            End Get
@@ -35,7 +35,7 @@ Public Class ApiEngProduct
        End Property
 
        'CSLA Property Data
-       Private _CreatedBy, _UpdatedBy As Base.BusinessBase.Signature
+       Private _CreatedBy, _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
        ''' <summary>
        ''' Deleted, CreatedBy and UpdatedBy are plain fields, not mCPVars entries, so they have no
        ''' metadata mappings and are not passed to metadata validation.
@@ -640,7 +640,7 @@ Public Class ApiEngProduct
 
                'Validate Metadata
                If BypassMetadataCheck <> Base.UIBase.CPMetadataCheck.BYPASS Then
-                   Dim tmpLog As Base.UIBase.CPLogs = validateMetadata()
+                   Dim tmpLog As Albezo.CommonServices.DataTypes.CPLogs = validateMetadata()
                    If tmpLog.Count > 0 Then
                        For iCounter As Int16 = 0 To tmpLog.Count - 1 'Add Metadata Validation logs.
                            Q.AddLog(tmpLog.Item(iCounter))
@@ -668,11 +668,11 @@ Public Class ApiEngProduct
        ''' Returns the field-level failures from ApiMetadata. The caller treats any entry as a
        ''' validation failure.
        ''' </summary>
-       Private Function validateMetadata() As Base.UIBase.CPLogs
+       Private Function validateMetadata() As Albezo.CommonServices.DataTypes.CPLogs
            Dim iErr As Integer
            Dim Q As ApiException = mCPEx.Clone
            Q.SetSource(New StackFrame)
-           Dim CPLogs As New Base.UIBase.CPLogs
+           Dim CPLogs As New Albezo.CommonServices.DataTypes.CPLogs
            Dim Entity As ApiEngProduct
            Dim api As New ApiMetadata
 
@@ -682,13 +682,13 @@ Public Class ApiEngProduct
                ' passes its values alongside the new ones. For any other action neither branch
                ' runs and an empty log list is returned.
                If mAction = Base.BusinessBase.CPObjectAction.Add Then
-                   CPLogs = api.Validate(Base.BusinessBase.CPEntity.EngProduct, mCPVars, BypassMetadataCheck, mAction)
+                   CPLogs = api.Validate(Albezo.CommonServices.Enumerations.CPEntity.EngProduct, mCPVars, BypassMetadataCheck, mAction)
                ElseIf mAction = Base.BusinessBase.CPObjectAction.Update Then
                    Entity = New ApiEngProduct
                    Entity.CPConnection = mCPCon
                    iErr = Entity.GetById(EngProductId)
                    If iErr = 0 Then
-                       CPLogs = api.Validate(Base.BusinessBase.CPEntity.EngProduct, mCPVars, BypassMetadataCheck, mAction, EngProductId, Entity.mCPVars)
+                       CPLogs = api.Validate(Albezo.CommonServices.Enumerations.CPEntity.EngProduct, mCPVars, BypassMetadataCheck, mAction, EngProductId, Entity.mCPVars)
                    Else
                        Q.SetLogs(Base.UIBase.CPLogLevelType.CP_LOG_ERROR, "Retrieve existing object failed.")
                        Q.CopyError(Entity.CPException)

@@ -20,7 +20,7 @@ Public Class ApiEngProductSplitBillOverride
     ''' Identifies this object type to the shared base and to callers through the Entity
     ''' property.
     ''' </summary>
-    Private Const _Entity As Base.BusinessBase.CPEntity = Base.BusinessBase.CPEntity.EngProductSplitBillOverride
+    Private Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.EngProductSplitBillOverride
     Private Const _mVersion As String = "15.00"
     Private Const _ExternalClient As Boolean = True
 
@@ -35,12 +35,12 @@ Public Class ApiEngProductSplitBillOverride
 
 #Region "Properties"
 #Region "Meta fields"
-    Private _CreatedBy As Base.BusinessBase.Signature
-    Public Property CreatedBy As Base.BusinessBase.Signature Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.CreatedBy
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Public Property CreatedBy As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(ByVal value As Base.BusinessBase.Signature)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = value
         End Set
     End Property
@@ -55,7 +55,7 @@ Public Class ApiEngProductSplitBillOverride
         End Set
     End Property
 
-    ReadOnly Property Entity As Base.BusinessBase.CPEntity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.Entity
+    ReadOnly Property Entity As Albezo.CommonServices.Enumerations.CPEntity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.Entity
         Get
             Return _Entity
         End Get
@@ -66,12 +66,12 @@ Public Class ApiEngProductSplitBillOverride
         End Get
     End Property
 
-    Private _UpdatedBy As Base.BusinessBase.Signature
-    Public Property UpdatedBy As Base.BusinessBase.Signature Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.UpdatedBy
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
+    Public Property UpdatedBy As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal value As Base.BusinessBase.Signature)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = value
         End Set
     End Property
@@ -86,38 +86,38 @@ Public Class ApiEngProductSplitBillOverride
         End Set
     End Property
 
-    Public Property EngagementProduct As Base.BusinessBase.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.EngagementProduct
+    Public Property EngagementProduct As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.EngagementProduct
         Get
-            Return CType(mCPVars.GetProperty("EngagementProduct"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("EngagementProduct"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("EngagementProduct", value, "", "")
         End Set
     End Property
 
-    Public Property Customer As Base.BusinessBase.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.Customer
+    Public Property Customer As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.Customer
         Get
-            Return CType(mCPVars.GetProperty("Customer"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Customer"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Customer", value, "", "")
         End Set
     End Property
 
-    Public Property MainContact As Base.BusinessBase.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.MainContact
+    Public Property MainContact As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.MainContact
         Get
-            Return CType(mCPVars.GetProperty("MainContact"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("MainContact"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("MainContact", value, "", "")
         End Set
     End Property
 
-    Public Property MainEngagement As Base.BusinessBase.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.MainEngagement
+    Public Property MainEngagement As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.MainEngagement
         Get
-            Return CType(mCPVars.GetProperty("MainEngagement"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("MainEngagement"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("MainEngagement", value, "", "")
         End Set
     End Property
@@ -169,10 +169,10 @@ Public Class ApiEngProductSplitBillOverride
         MyBase.initial()
         mCPEx.SetSource(New StackFrame())
         setMetadataFields()
-        Customer = New Base.BusinessBase.Identity
-        MainContact = New Base.BusinessBase.Identity
-        MainEngagement = New Base.BusinessBase.Identity
-        EngagementProduct = New Base.BusinessBase.Identity
+        Customer = New Albezo.CommonServices.DataTypes.Identity
+        MainContact = New Albezo.CommonServices.DataTypes.Identity
+        MainEngagement = New Albezo.CommonServices.DataTypes.Identity
+        EngagementProduct = New Albezo.CommonServices.DataTypes.Identity
     End Sub
 
     ''' <summary>
@@ -395,8 +395,8 @@ Public Class ApiEngProductSplitBillOverride
     Private Sub OnDeserialized(context As System.Runtime.Serialization.StreamingContext)
         ' Deserialization does not run the constructor, so initial() is skipped. These
         ' defaults keep the getters from returning Nothing.
-        If CreatedBy Is Nothing Then CreatedBy = New Base.BusinessBase.Signature
-        If UpdatedBy Is Nothing Then UpdatedBy = New Base.BusinessBase.Signature
+        If CreatedBy Is Nothing Then CreatedBy = New Albezo.CommonServices.DataTypes.Signature
+        If UpdatedBy Is Nothing Then UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         If SplitEngagementId Is Nothing Then SplitEngagementId = String.Empty
     End Sub
 #End Region

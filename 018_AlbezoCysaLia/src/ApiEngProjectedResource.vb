@@ -27,7 +27,7 @@ Public Class ApiEngProjectedResource
     Friend Const ClassId As String = "20964ED9-B2F4-4879-92F8-2C4B23F33937"
 #Region "Property"
 
-    Const _Entity As CPEntity = CPEntity.EngagementProjectedResource
+    Const _Entity As CPEntity = CPEntity.EngProjectedResource
     Const _mVersion As String = "15.00"
     Const _ExternalClient As Boolean = True
     Private _CreatedBy As Signature
@@ -49,11 +49,11 @@ Public Class ApiEngProjectedResource
     ' this is copy from BusinessServices.api
     Friend _Action As CPObjectAction
 
-    Public Property CreatedBy() As Albezo.Base.BusinessBase.Signature Implements IEngProjectedResourceBase.CreatedBy
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements IEngProjectedResourceBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = Value
         End Set
     End Property
@@ -75,11 +75,11 @@ Public Class ApiEngProjectedResource
             Return _mVersion
         End Get
     End Property
-    Public Property UpdatedBy() As Albezo.Base.BusinessBase.Signature Implements IEngProjectedResourceBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements IEngProjectedResourceBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = Value
         End Set
     End Property
@@ -88,13 +88,13 @@ Public Class ApiEngProjectedResource
     ' typed meta data
     ' NOTE: typed metadata property names are case sensitive!
 
-    Public Property Engagement() As Albezo.Base.BusinessBase.Identity Implements IEngProjectedResourceBase.Engagement
+    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity Implements IEngProjectedResourceBase.Engagement
         Get
             ' The key string must match the first argument given for this property in
             ' setMetadataFields.
             Return mCPVars.GetProperty("Engagement")
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Engagement", Value)
         End Set
     End Property
@@ -111,20 +111,20 @@ Public Class ApiEngProjectedResource
         End Set
     End Property
 
-    Public Property BillingOffice() As Albezo.Base.BusinessBase.Identity Implements IEngProjectedResourceBase.BillingOffice
+    Public Property BillingOffice() As Albezo.CommonServices.DataTypes.Identity Implements IEngProjectedResourceBase.BillingOffice
         Get
             Return mCPVars.GetProperty("BillingOffice")
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("BillingOffice", Value)
         End Set
     End Property
 
-    Public Property BillingRole() As Albezo.Base.BusinessBase.Identity Implements IEngProjectedResourceBase.BillingRole
+    Public Property BillingRole() As Albezo.CommonServices.DataTypes.Identity Implements IEngProjectedResourceBase.BillingRole
         Get
             Return mCPVars.GetProperty("BillingRole")
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("BillingRole", Value)
         End Set
     End Property
@@ -138,11 +138,11 @@ Public Class ApiEngProjectedResource
         End Set
     End Property
 
-    Public Property CPFunction() As Albezo.Base.BusinessBase.Identity Implements IEngProjectedResourceBase.CPFunction
+    Public Property CPFunction() As Albezo.CommonServices.DataTypes.Identity Implements IEngProjectedResourceBase.CPFunction
         Get
             Return mCPVars.GetProperty("CPFunction")
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("CPFunction", Value)
         End Set
     End Property
@@ -169,11 +169,11 @@ Public Class ApiEngProjectedResource
         End Set
     End Property
 
-    Public Property Resource() As Albezo.Base.BusinessBase.Identity Implements IEngProjectedResourceBase.Resource
+    Public Property Resource() As Albezo.CommonServices.DataTypes.Identity Implements IEngProjectedResourceBase.Resource
         Get
             Return mCPVars.GetProperty("Resource")
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Resource", Value)
         End Set
     End Property
@@ -187,11 +187,11 @@ Public Class ApiEngProjectedResource
         End Set
     End Property
 
-    Public Property Task() As Albezo.Base.BusinessBase.Identity Implements IEngProjectedResourceBase.Task
+    Public Property Task() As Albezo.CommonServices.DataTypes.Identity Implements IEngProjectedResourceBase.Task
         Get
             Return mCPVars.GetProperty("Task")
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Task", Value)
         End Set
     End Property
@@ -214,11 +214,11 @@ Public Class ApiEngProjectedResource
         End Set
     End Property
 
-    Public Property RequestedResource() As Albezo.Base.BusinessBase.Identity Implements IEngProjectedResourceBase.RequestedResource
+    Public Property RequestedResource() As Albezo.CommonServices.DataTypes.Identity Implements IEngProjectedResourceBase.RequestedResource
         Get
             Return mCPVars.GetProperty("RequestedResource")
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("RequestedResource", Value)
         End Set
     End Property
@@ -433,9 +433,9 @@ Public Class ApiEngProjectedResource
         Try
 
             If Me.mAction = CPObjectAction.Add Then
-                validateMetadata = objMeta.Validate(CPEntity.EngagementProjectedResource, Me.mCPVars, Me.BypassMetadataCheck, Me.mAction)
+                validateMetadata = objMeta.Validate(CPEntity.EngProjectedResource, Me.mCPVars, Me.BypassMetadataCheck, Me.mAction)
             ElseIf Me.mAction = CPObjectAction.Update Then
-                validateMetadata = objMeta.Validate(CPEntity.EngagementProjectedResource, Me.mCPVars, Me.BypassMetadataCheck, Me.mAction, Me.ProjectedResourceId, objOriginal.mCPVars)
+                validateMetadata = objMeta.Validate(CPEntity.EngProjectedResource, Me.mCPVars, Me.BypassMetadataCheck, Me.mAction, Me.ProjectedResourceId, objOriginal.mCPVars)
             End If
             ' If Validate throws, the empty list created above is returned, so validateMe sees
             ' zero failed items. The exception reaches the caller only through Me.mCPEx in

@@ -48,7 +48,7 @@ Public Class ApiEngRequestProcessingRule
 
     Public ReadOnly Property Entity() As CPEntity Implements IEngRequestProcessingRuleBase.Entity
         Get
-            Return Albezo.Base.BusinessBase.CPEntity.ENGREQUESTBILLINGRULE
+            Return Albezo.CommonServices.Enumerations.CPEntity.ENGREQUESTBILLINGRULE
         End Get
     End Property
 
@@ -204,10 +204,10 @@ Public Class ApiEngRequestProcessingRule
         mCPEx.SetSource(New System.Diagnostics.StackFrame)
 
         Call setMetadataFields()
-        Me.Customer = New Albezo.Base.BusinessBase.Identity
-        Me.Engagement = New Albezo.Base.BusinessBase.Identity
-        Me.BillingRole = New Albezo.Base.BusinessBase.Identity
-        Me.FixedFee = New Albezo.Base.BusinessBase.Identity
+        Me.Customer = New Albezo.CommonServices.DataTypes.Identity
+        Me.Engagement = New Albezo.CommonServices.DataTypes.Identity
+        Me.BillingRole = New Albezo.CommonServices.DataTypes.Identity
+        Me.FixedFee = New Albezo.CommonServices.DataTypes.Identity
         _SaveByXml = False
     End Sub
 
@@ -470,7 +470,7 @@ Public Class ApiEngRequestProcessingRule
     ''' Returns the list of invalid fields. An empty list means either no failures or a validation
     ''' that did not run.
     ''' </summary>
-    Private Function validateMetadata() As Albezo.Base.UIBase.CPLogs
+    Private Function validateMetadata() As Albezo.CommonServices.DataTypes.CPLogs
         Dim ApiEx As ApiException = mCPEx.Clone()
         ApiEx.SetSource(New System.Diagnostics.StackFrame)
         Dim reErrors As New CPLogs

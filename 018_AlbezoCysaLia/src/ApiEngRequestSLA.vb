@@ -22,9 +22,9 @@ Public Class ApiEngRequestSLA
 #Region "  Class constants & variables  "
 
     ''' <summary>
-    ''' validateMetadata passes CPEntity.EngagementRequestSLA directly, so keep the two in step.
+    ''' validateMetadata passes CPEntity.EngSupport directly, so keep the two in step.
     ''' </summary>
-    Private Const _Entity As CPEntity = CPEntity.EngagementRequestSLA
+    Private Const _Entity As CPEntity = CPEntity.EngSupport
     Private Const _mVersion As String = "15.00"     'a service pack will always change at least the last 2 digits
     Private Const _ExternalClient As Boolean = True 'in SSO environment we need to know who is calling us
 
@@ -49,11 +49,11 @@ Public Class ApiEngRequestSLA
     ''' Shadows hides the base member, so a call through a base-class reference reaches the base
     ''' version instead of this field.
     ''' </summary>
-    Public Shadows Property CreatedBy() As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngRequestSLABase.CreatedBy
+    Public Shadows Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngRequestSLABase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Signature)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = value
         End Set
     End Property
@@ -67,7 +67,7 @@ Public Class ApiEngRequestSLA
         End Set
     End Property
 
-    Public Shadows ReadOnly Property Entity() As Albezo.Base.BusinessBase.CPEntity Implements Albezo.Base.BusinessBase.IEngRequestSLABase.Entity
+    Public Shadows ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity Implements Albezo.Base.BusinessBase.IEngRequestSLABase.Entity
         Get
             Entity = _Entity
         End Get
@@ -79,11 +79,11 @@ Public Class ApiEngRequestSLA
         End Get
     End Property
 
-    Public Shadows Property UpdatedBy() As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngRequestSLABase.UpdatedBy
+    Public Shadows Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngRequestSLABase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Signature)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = value
         End Set
     End Property
@@ -92,20 +92,20 @@ Public Class ApiEngRequestSLA
     ''' Values live in mCPVars under the property name. The same key is used in setMetadataFields
     ''' and in the ValueAssigned checks in validateMe, so a rename must change all three places.
     ''' </summary>
-    Public Property Customer() As Base.BusinessBase.Identity Implements IEngRequestSLABase.Customer
+    Public Property Customer() As Albezo.CommonServices.DataTypes.Identity Implements IEngRequestSLABase.Customer
         Get
-            Return CType(mCPVars.GetProperty("Customer"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Customer"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Customer", Value)
         End Set
     End Property
 
-    Public Property Engagement() As Base.BusinessBase.Identity Implements IEngRequestSLABase.Engagement
+    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity Implements IEngRequestSLABase.Engagement
         Get
-            Return CType(mCPVars.GetProperty("Engagement"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Engagement"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Engagement", Value)
         End Set
     End Property
@@ -200,20 +200,20 @@ Public Class ApiEngRequestSLA
         End Set
     End Property
 
-    Public Property Priority() As Base.BusinessBase.Identity Implements IEngRequestSLABase.Priority
+    Public Property Priority() As Albezo.CommonServices.DataTypes.Identity Implements IEngRequestSLABase.Priority
         Get
-            Return CType(mCPVars.GetProperty("Priority"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Priority"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Priority", Value)
         End Set
     End Property
 
-    Public Property Product() As Base.BusinessBase.Identity Implements IEngRequestSLABase.Product
+    Public Property Product() As Albezo.CommonServices.DataTypes.Identity Implements IEngRequestSLABase.Product
         Get
-            Return CType(mCPVars.GetProperty("Product"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Product"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Product", Value)
         End Set
     End Property
@@ -610,9 +610,9 @@ Public Class ApiEngRequestSLA
             ' Add validates the values alone. Edit also passes the id and the original values. Any
             ' other action leaves the list empty.
             If Me.mAction = CPObjectAction.Add Then
-                lstLogs = m.Validate(CPEntity.EngagementRequestSLA, mCPVars, Me.BypassMetadataCheck, Me.mAction)
+                lstLogs = m.Validate(CPEntity.EngSupport, mCPVars, Me.BypassMetadataCheck, Me.mAction)
             ElseIf Me.mAction = CPObjectAction.Edit Then
-                lstLogs = m.Validate(CPEntity.EngagementRequestSLA, mCPVars, Me.BypassMetadataCheck, Me.mAction, Me.EngagementSLAId, _objOriginal.mCPVars)
+                lstLogs = m.Validate(CPEntity.EngSupport, mCPVars, Me.BypassMetadataCheck, Me.mAction, Me.EngagementSLAId, _objOriginal.mCPVars)
             End If
 
             If iError = 0 AndAlso IsNothing(lstLogs) = False Then
@@ -1233,8 +1233,8 @@ Public Class ApiEngRequestSLA
             dto = Albezo.CommonServices.Shared.NameValueLists.EngagementRequestSLANameValueList.GetRequestSLA(New System.Guid(sId))
             If IsNothing(dto) = False And dto.Count > 0 Then
                 Me.EngagementSLAId = dto(0).Value.EngagementRequestSLAId.ToString
-                Me.Customer = New Base.BusinessBase.Identity(dto(0).Value.CustomerId.ToString, dto(0).Value.CustomerName, dto(0).Value.CustomerAltName)
-                Me.Engagement = New Base.BusinessBase.Identity(dto(0).Value.EngagementId.ToString, dto(0).Value.EngagementName, dto(0).Value.EngagementAltName)
+                Me.Customer = New Albezo.CommonServices.DataTypes.Identity(dto(0).Value.CustomerId.ToString, dto(0).Value.CustomerName, dto(0).Value.CustomerAltName)
+                Me.Engagement = New Albezo.CommonServices.DataTypes.Identity(dto(0).Value.EngagementId.ToString, dto(0).Value.EngagementName, dto(0).Value.EngagementAltName)
                 ' Invoiced is not part of the list row, so it is fetched by a separate lookup
                 ' whose errors also reach Me.mCPEx.
                 Me.Invoiced = hasSLAInvoiced(Me.EngagementSLAId)
@@ -1259,7 +1259,7 @@ Public Class ApiEngRequestSLA
                 Me.Onsite = dto(0).Value.Onsite
                 'priority id and name
                 If IsNothing(DBNull2Nothing(dto(0).Value.Priority)) = False Then
-                    Me.Priority = New Base.BusinessBase.Identity(dto(0).Value.Priority.ToString, dto(0).Value.PriorityName)
+                    Me.Priority = New Albezo.CommonServices.DataTypes.Identity(dto(0).Value.Priority.ToString, dto(0).Value.PriorityName)
                 End If
                 ' product id and name
                 If IsNothing(DBNull2Nothing(dto(0).Value.ProductId)) = False Then
@@ -1280,11 +1280,11 @@ Public Class ApiEngRequestSLA
                 Dim sValue As String
                 If IsNothing(DBNull2Nothing(dto(0).Value.CreatedBy)) = False Then
                     sValue = dto(0).Value.CreatedBy.ToString
-                    Me.CreatedBy = New Base.BusinessBase.Signature(ValidatedId(sValue, True, False), dto(0).Value.CreatedByName, dto(0).Value.CreatedByAltName, DBNull2Nothing(dto(0).Value.CreatedOn.Date))
+                    Me.CreatedBy = New Albezo.CommonServices.DataTypes.Signature(ValidatedId(sValue, True, False), dto(0).Value.CreatedByName, dto(0).Value.CreatedByAltName, DBNull2Nothing(dto(0).Value.CreatedOn.Date))
                 End If
                 If IsNothing(DBNull2Nothing(dto(0).Value.UpdatedBy)) = False Then
                     sValue = dto(0).Value.UpdatedBy.ToString
-                    Me.UpdatedBy = New Base.BusinessBase.Signature(ValidatedId(sValue, True, False), dto(0).Value.UpdatedByName, dto(0).Value.UpdatedByAltName, DBNull2Nothing(dto(0).Value.UpdatedOn.Date))
+                    Me.UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(ValidatedId(sValue, True, False), dto(0).Value.UpdatedByName, dto(0).Value.UpdatedByAltName, DBNull2Nothing(dto(0).Value.UpdatedOn.Date))
                 End If
 
                 ' A loaded object always starts with full metadata validation.

@@ -38,15 +38,15 @@ Partial Public Class ApiEngRevRec
         End Set
     End Property
 
-    Public Property CreatedBy() As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngRevRecBase.CreatedBy
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngRevRecBase.CreatedBy
 
     Public Property Deleted() As Boolean Implements Albezo.Base.BusinessBase.IEngRevRecBase.Deleted
 
-    Public ReadOnly Property Entity() As Albezo.Base.BusinessBase.CPEntity Implements Albezo.Base.BusinessBase.IEngRevRecBase.Entity
+    Public ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity Implements Albezo.Base.BusinessBase.IEngRevRecBase.Entity
 
     Public ReadOnly Property mVersion() As String Implements Albezo.Base.BusinessBase.IEngRevRecBase.mVersion
 
-    Public Property UpdatedBy() As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngRevRecBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngRevRecBase.UpdatedBy
 
     Public Property BypassMetadataCheck() As Albezo.Base.UIBase.CPMetadataCheck Implements Albezo.Base.BusinessBase.IEngRevRecBase.BypassMetadataCheck, IApiEngRevRec.BypassMetadataCheck
 
@@ -171,8 +171,8 @@ Partial Public Class ApiEngRevRec
         mCPEx.SetSource(st)
         st = Nothing
 
-        _CreatedBy = New Albezo.Base.BusinessBase.Signature()
-        _UpdatedBy = New Albezo.Base.BusinessBase.Signature()
+        _CreatedBy = New Albezo.CommonServices.DataTypes.Signature()
+        _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature()
 
         _mAction = Albezo.Base.BusinessBase.CPObjectAction.Add
         _BypassMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.NotSet
@@ -479,7 +479,7 @@ Partial Public Class ApiEngRevRec
     End Function
 
     Public Sub New()
-        _Entity = Albezo.Base.BusinessBase.CPEntity.Engagement
+        _Entity = Albezo.CommonServices.Enumerations.CPEntity.Engagement
         _Deleted = False
         initial()
     End Sub
@@ -539,10 +539,10 @@ Partial Public Class ApiEngRevRec
                     ' Signatures are filled only when the stored id is not DBNull. Otherwise the
                     ' empty Signature from initial remains.
                     If Not COMUtility.DBNull2Nothing(.CreatedBy.Id) Is Nothing Then
-                        CreatedBy = New Albezo.Base.BusinessBase.Signature(.CreatedBy.Id.ToString, .CreatedBy.Name, .CreatedBy.AlternateName, COMUtility.DBNull2Nothing(.CreatedOn.Date))
+                        CreatedBy = New Albezo.CommonServices.DataTypes.Signature(.CreatedBy.Id.ToString, .CreatedBy.Name, .CreatedBy.AlternateName, COMUtility.DBNull2Nothing(.CreatedOn.Date))
                     End If
                     If Not COMUtility.DBNull2Nothing(.UpdatedBy.Id) Is Nothing Then
-                        UpdatedBy = New Albezo.Base.BusinessBase.Signature(.UpdatedBy.Id.ToString, .UpdatedBy.Name, .UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(.UpdatedOn.Date))
+                        UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(.UpdatedBy.Id.ToString, .UpdatedBy.Name, .UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(.UpdatedOn.Date))
                     End If
                     RRChg = .RRChg
                     RRExpChg = .RRExpChg
@@ -638,7 +638,7 @@ Partial Public Class ApiEngRevRec
             ' Without a valid updater id, the connection's user is recorded. The action date is
             ' always today.
             If Not COMUtility.IsValidId(_UpdatedBy.ActionPerson.Id, False) Then
-                _UpdatedBy = New Albezo.Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _UpdatedBy.ActionDate = Today
 
@@ -805,8 +805,8 @@ Partial Public Class ApiEngRevRec
     <System.Runtime.Serialization.OnDeserialized()> _
     Private Sub OnDeserialized(ByVal context As System.Runtime.Serialization.StreamingContext)
         ' Ensuring new members are not set to null when coming from serialization
-        If _CreatedBy Is Nothing Then _CreatedBy = New Albezo.Base.BusinessBase.Signature()
-        If _UpdatedBy Is Nothing Then _UpdatedBy = New Albezo.Base.BusinessBase.Signature()
+        If _CreatedBy Is Nothing Then _CreatedBy = New Albezo.CommonServices.DataTypes.Signature()
+        If _UpdatedBy Is Nothing Then _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature()
         ' Deserialization does not run the constructor, so initial never ran. These lines restore
         ' non-null values. The GL ids go through their setters and end up as the empty Guid.
         If EngagementId Is Nothing Then EngagementId = String.Empty

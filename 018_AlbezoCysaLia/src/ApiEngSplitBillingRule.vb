@@ -28,15 +28,15 @@ Public Class ApiEngSplitBillingRule
     ''' Same value as the Guid attribute on the class; the two are kept identical.
     ''' </summary>
     Friend Const ClassId As [String] = "851F6965-7A00-49a4-83F6-B068B1CD1A0E"
-    Const _Entity As Base.BusinessBase.CPEntity = Base.BusinessBase.CPEntity.EngSplitBillingRule
+    Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.EngSplitBillingRule
     Const _mVersion As [String] = "15.00"
     Private Const _ExternalClient As Boolean = True
 
-    Public Property CreatedBy() As Base.BusinessBase.Signature Implements Base.BusinessBase.IEngSplitBillingRuleBase.CreatedBy
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IEngSplitBillingRuleBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(ByVal value As Base.BusinessBase.Signature)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = value
         End Set
     End Property
@@ -51,7 +51,7 @@ Public Class ApiEngSplitBillingRule
     End Property
 
     'NOTE, Currently Datasource doesn't support delete, by not using deletable properties below to simplify setting up interface and interop. Add later if necessary.
-    Public ReadOnly Property Entity() As Base.BusinessBase.CPEntity Implements Base.BusinessBase.IEngSplitBillingRuleBase.Entity
+    Public ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity Implements Base.BusinessBase.IEngSplitBillingRuleBase.Entity
         Get
             Return _Entity
         End Get
@@ -63,17 +63,17 @@ Public Class ApiEngSplitBillingRule
         End Get
     End Property
 
-    Public Property UpdatedBy() As Base.BusinessBase.Signature Implements Base.BusinessBase.IEngSplitBillingRuleBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IEngSplitBillingRuleBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal value As Base.BusinessBase.Signature)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = value
         End Set
     End Property
 
-    Private _CreatedBy As Base.BusinessBase.Signature
-    Private _UpdatedBy As Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private _mAction As Base.BusinessBase.CPObjectAction
     Private _MainEngagementId As String
@@ -120,33 +120,33 @@ Public Class ApiEngSplitBillingRule
         End Set
     End Property
 
-    Public Property Customer() As Base.BusinessBase.Identity _
+    Public Property Customer() As Albezo.CommonServices.DataTypes.Identity _
         Implements Base.BusinessBase.IEngSplitBillingRuleBase.Customer
         Get
             Return mCPVars.GetProperty("Customer")
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Customer", value, String.Empty, String.Empty)
         End Set
 
     End Property
 
-    Public Property MainContact() As Base.BusinessBase.Identity _
+    Public Property MainContact() As Albezo.CommonServices.DataTypes.Identity _
         Implements Base.BusinessBase.IEngSplitBillingRuleBase.MainContact
         Get
             Return mCPVars.GetProperty("MainContact")
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("MainContact", value, String.Empty, String.Empty)
         End Set
     End Property
 
-    Public Property MainEngagement() As Base.BusinessBase.Identity _
+    Public Property MainEngagement() As Albezo.CommonServices.DataTypes.Identity _
         Implements Base.BusinessBase.IEngSplitBillingRuleBase.MainEngagement
         Get
             Return mCPVars.GetProperty("MainEngagement")
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("MainEngagement", value, String.Empty, String.Empty)
         End Set
     End Property
@@ -169,9 +169,9 @@ Public Class ApiEngSplitBillingRule
         MyBase.initial()
         mCPEx.SetSource(New StackFrame())
         setMetadataFields()
-        Customer = New Base.BusinessBase.Identity
-        MainContact = New Base.BusinessBase.Identity
-        MainEngagement = New Base.BusinessBase.Identity()
+        Customer = New Albezo.CommonServices.DataTypes.Identity
+        MainContact = New Albezo.CommonServices.DataTypes.Identity
+        MainEngagement = New Albezo.CommonServices.DataTypes.Identity()
     End Sub
     Private Sub setMetadataFields()
         With mCPVars
@@ -1033,7 +1033,7 @@ Public Class ApiEngSplitBillingRule
                     MainContact.Id = COMUtility.ValidatedId(parmsList(0).Value.MainContactId.ToString, False, False)
                 End If
                 MainContact.Name = COMUtility.DBNull2Nothing(parmsList(0).Value.MainContactName.ToString)
-                MainEngagement = New Base.BusinessBase.Identity(parmsList(0).Value.MainEngagementId.ToString, parmsList(0).Value.MainEngagementName, parmsList(0).Value.MainEngagementAltName)
+                MainEngagement = New Albezo.CommonServices.DataTypes.Identity(parmsList(0).Value.MainEngagementId.ToString, parmsList(0).Value.MainEngagementName, parmsList(0).Value.MainEngagementAltName)
 
                 If COMUtility.DBNull2Nothing(parmsList(0).Value.Percentage) IsNot Nothing Then
                     Percentage = CType(parmsList(0).Value.Percentage, Decimal)
@@ -1044,11 +1044,11 @@ Public Class ApiEngSplitBillingRule
 
 
                 If COMUtility.DBNull2Nothing(parmsList(0).Value.CreatedBy) IsNot Nothing Then
-                    CreatedBy = New Base.BusinessBase.Signature(COMUtility.ValidatedId(parmsList(0).Value.CreatedBy.ToString, True, False), parmsList(0).Value.CreatedByName, parmsList(0).Value.CreatedByAltName, COMUtility.DBNull2Nothing(parmsList(0).Value.CreatedOn.Date))
+                    CreatedBy = New Albezo.CommonServices.DataTypes.Signature(COMUtility.ValidatedId(parmsList(0).Value.CreatedBy.ToString, True, False), parmsList(0).Value.CreatedByName, parmsList(0).Value.CreatedByAltName, COMUtility.DBNull2Nothing(parmsList(0).Value.CreatedOn.Date))
                 End If
 
                 If COMUtility.DBNull2Nothing(parmsList(0).Value.UpdatedBy) IsNot Nothing Then
-                    UpdatedBy = New Base.BusinessBase.Signature(COMUtility.ValidatedId(parmsList(0).Value.UpdatedBy.ToString, True, False), parmsList(0).Value.UpdatedByName, parmsList(0).Value.UpdatedByAltName, COMUtility.DBNull2Nothing(parmsList(0).Value.UpdatedOn.Date))
+                    UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(COMUtility.ValidatedId(parmsList(0).Value.UpdatedBy.ToString, True, False), parmsList(0).Value.UpdatedByName, parmsList(0).Value.UpdatedByAltName, COMUtility.DBNull2Nothing(parmsList(0).Value.UpdatedOn.Date))
                 End If
 
                 GetById = 0
@@ -1258,8 +1258,8 @@ Public Class ApiEngSplitBillingRule
     <System.Runtime.Serialization.OnDeserialized()> _
     Private Sub OnDeserialized(ByVal context As StreamingContext)
         With Me
-            If .CreatedBy Is Nothing Then .CreatedBy = New Base.BusinessBase.Signature()
-            If .UpdatedBy Is Nothing Then .UpdatedBy = New Base.BusinessBase.Signature()
+            If .CreatedBy Is Nothing Then .CreatedBy = New Albezo.CommonServices.DataTypes.Signature()
+            If .UpdatedBy Is Nothing Then .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature()
             If .SplitEngagementId Is Nothing Then .SplitEngagementId = String.Empty
         End With
     End Sub

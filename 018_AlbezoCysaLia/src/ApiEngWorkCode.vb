@@ -12,7 +12,7 @@ Imports Albezo.BusinessServices
     Implements Albezo.Base.BusinessBase.IEngWorkCodeBase
     Implements IApiEngWorkCode
     Friend Const ClassId As String = "203E3A14-FBE2-4e95-893D-1FCEE1C11994"
-    Private Const _Entity As CPEntity = Base.BusinessBase.CPEntity.ENG_WORK_CODES
+    Private Const _Entity As CPEntity = Albezo.CommonServices.Enumerations.CPEntity.EngWorkCode
     Private Const _mVersion As String = "15.00"
     Private Const _ExternalClient As Boolean = True
     Private _CreatedBy As Signature
@@ -51,11 +51,11 @@ Imports Albezo.BusinessServices
         Friend exist As Boolean
     End Structure
 
-    Public Property CreatedBy() As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngWorkCodeBase.CreatedBy
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngWorkCodeBase.CreatedBy
         Get
             CreatedBy = _CreatedBy
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = Value
         End Set
     End Property
@@ -67,9 +67,9 @@ Imports Albezo.BusinessServices
             _Deleted = Value
         End Set
     End Property
-    Public ReadOnly Property Entity() As Albezo.Base.BusinessBase.CPEntity Implements Albezo.Base.BusinessBase.IEngWorkCodeBase.Entity
+    Public ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity Implements Albezo.Base.BusinessBase.IEngWorkCodeBase.Entity
         Get
-            Return Base.BusinessBase.CPEntity.ENG_WORK_CODES
+            Return Albezo.CommonServices.Enumerations.CPEntity.EngWorkCode
         End Get
     End Property
     Public ReadOnly Property mVersion() As String Implements Albezo.Base.BusinessBase.IEngWorkCodeBase.mVersion
@@ -77,11 +77,11 @@ Imports Albezo.BusinessServices
             Return _mVersion
         End Get
     End Property
-    Public Property UpdatedBy() As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngWorkCodeBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngWorkCodeBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = Value
         End Set
     End Property
@@ -150,9 +150,9 @@ Imports Albezo.BusinessServices
 
         ' These Identity objects are created here so later code can set .Id without a Nothing
         ' check.
-        Engagement = New Base.BusinessBase.Identity
-        DefaultWorkCodeCategory = New Base.BusinessBase.Identity
-        DefaultWorkCode = New Base.BusinessBase.Identity
+        Engagement = New Albezo.CommonServices.DataTypes.Identity
+        DefaultWorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity
+        DefaultWorkCode = New Albezo.CommonServices.DataTypes.Identity
     End Sub
 
     ''' <summary>
@@ -586,7 +586,7 @@ Imports Albezo.BusinessServices
         Try
             ' The stored values from _objOriginal are passed so that the rules can compare old and
             ' new values. The action is always Update.
-            op = mMetadata.Validate(CPEntity.ENG_WORK_CODES, mCPVars, _BypassMetadataCheck, CPObjectAction.Update, Engagement.Id, _objOriginal.mCPVars, "")
+            op = mMetadata.Validate(CPEntity.EngWorkCode, mCPVars, _BypassMetadataCheck, CPObjectAction.Update, Engagement.Id, _objOriginal.mCPVars, "")
             If i = 0 Then 'obsolete
                 If op.Count = 0 Then
                     mException.SetLogs(CPLogLevelType.Info, "Validate Metadata successfully.", "")
@@ -903,21 +903,21 @@ Imports Albezo.BusinessServices
                 End If
             End Try
 
-            Engagement = New Base.BusinessBase.Identity(EngagementNew.EngagementId.ToString, EngagementNew.Name, EngagementNew.AlternateName)
+            Engagement = New Albezo.CommonServices.DataTypes.Identity(EngagementNew.EngagementId.ToString, EngagementNew.Name, EngagementNew.AlternateName)
             AllWorkCodes = COMUtility.DBNull2Nothing(EngagementNew.AllWorkCodes)
             If Not COMUtility.DBNull2Nothing(EngagementNew.EngagementTaxation.DefaultCodeCategory) Is Nothing Then
-                DefaultWorkCodeCategory = New Base.BusinessBase.Identity(EngagementNew.EngagementTaxation.DefaultCodeCategory.ToString, EngagementNew.EngagementTaxation.DefaultCodeCategory.Name)
+                DefaultWorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity(EngagementNew.EngagementTaxation.DefaultCodeCategory.ToString, EngagementNew.EngagementTaxation.DefaultCodeCategory.Name)
             End If
             If Not COMUtility.DBNull2Nothing(EngagementNew.EngagementTaxation.DefaultCode) Is Nothing Then
-                DefaultWorkCode = New Base.BusinessBase.Identity(EngagementNew.EngagementTaxation.DefaultCode.ToString, EngagementNew.EngagementTaxation.DefaultCode.Name)
+                DefaultWorkCode = New Albezo.CommonServices.DataTypes.Identity(EngagementNew.EngagementTaxation.DefaultCode.ToString, EngagementNew.EngagementTaxation.DefaultCode.Name)
             End If
 
             AllowRTCodeOverride = COMUtility.DBNull2Nothing(EngagementNew.EngagementTaxation.AllCodeOver)
             If Not COMUtility.DBNull2Nothing(EngagementNew.CreatedBy) Is Nothing Then
-                CreatedBy = New Base.BusinessBase.Signature(EngagementNew.CreatedBy.ToString, EngagementNew.CreatedBy.Name, EngagementNew.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(EngagementNew.CreatedOn.Date))
+                CreatedBy = New Albezo.CommonServices.DataTypes.Signature(EngagementNew.CreatedBy.ToString, EngagementNew.CreatedBy.Name, EngagementNew.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(EngagementNew.CreatedOn.Date))
             End If
             If Not COMUtility.DBNull2Nothing(EngagementNew.UpdatedBy) Is Nothing Then
-                UpdatedBy = New Base.BusinessBase.Signature(EngagementNew.UpdatedBy.ToString, EngagementNew.UpdatedBy.Name, EngagementNew.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(EngagementNew.UpdatedOn.Date))
+                UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(EngagementNew.UpdatedBy.ToString, EngagementNew.UpdatedBy.Name, EngagementNew.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(EngagementNew.UpdatedOn.Date))
             End If
 
             'End Business Logic Region
@@ -1172,8 +1172,8 @@ Imports Albezo.BusinessServices
     Private Sub OnDeserialized(ByVal context As StreamingContext)
         ' After deserialization, CreatedBy, UpdatedBy and sxmlWorkCodes are never Nothing, so
         ' later code can use them without checks.
-        If Me.CreatedBy Is Nothing Then Me.CreatedBy = New Albezo.Base.BusinessBase.Signature
-        If Me.UpdatedBy Is Nothing Then Me.UpdatedBy = New Albezo.Base.BusinessBase.Signature
+        If Me.CreatedBy Is Nothing Then Me.CreatedBy = New Albezo.CommonServices.DataTypes.Signature
+        If Me.UpdatedBy Is Nothing Then Me.UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         If Me.sxmlWorkCodes Is Nothing Then Me.sxmlWorkCodes = String.Empty
     End Sub
 #End Region

@@ -31,16 +31,16 @@ Public Class ApiEngWorkLocation
     ''' Must equal the Guid attribute on the class.
     ''' </summary>
     Friend Const ClassId As String = "7218C047-2583-42e9-89A7-71593A780C87"
-    Private Const _Entity As CPEntity = CPEntity.cpENGWORKLOCATION
+    Private Const _Entity As CPEntity = CPEntity.EngWorkLocation
     Private Const _mVersion As String = "15.00"
     Private Const _ExternalClient As Boolean = True
 
-    Public Property CreatedBy As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngWorkLocationBase.CreatedBy
+    Public Property CreatedBy As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngWorkLocationBase.CreatedBy
     Public Property Deleted As Boolean Implements Albezo.Base.BusinessBase.IEngWorkLocationBase.Deleted
     Private _mAction As CPObjectAction
     Private _InternalCallFromSave As Boolean = False
 
-    Public Property UpdatedBy As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IEngWorkLocationBase.UpdatedBy
+    Public Property UpdatedBy As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IEngWorkLocationBase.UpdatedBy
     Public Property BypassMetadataCheck() As Albezo.Base.UIBase.CPMetadataCheck Implements Albezo.Base.BusinessBase.IEngWorkLocationBase.BypassMetadataCheck
     Private _Action As CPObjectAction
 
@@ -64,11 +64,11 @@ Public Class ApiEngWorkLocation
         End Get
     End Property
 
-    Public Property Engagement() As Base.BusinessBase.Identity
+    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("Engagement"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Engagement"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Engagement", value, "", "")
         End Set
     End Property
@@ -91,20 +91,20 @@ Public Class ApiEngWorkLocation
         End Set
     End Property
 
-    Public Property DefaultWorkLocationGroup() As Base.BusinessBase.Identity
+    Public Property DefaultWorkLocationGroup() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("DefaultWorkLocationGroup"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("DefaultWorkLocationGroup"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("DefaultWorkLocationGroup", value, "", "")
         End Set
     End Property
 
-    Public Property DefaultWorkLocation() As Base.BusinessBase.Identity
+    Public Property DefaultWorkLocation() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("DefaultWorkLocation"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("DefaultWorkLocation"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("DefaultWorkLocation", value, "", "")
         End Set
     End Property
@@ -141,9 +141,9 @@ Public Class ApiEngWorkLocation
         MyBase.initial()
         mCPEx.SetSource(New Diagnostics.StackFrame)
         setMetadataFields()
-        Engagement = New Base.BusinessBase.Identity
-        DefaultWorkLocationGroup = New Base.BusinessBase.Identity
-        DefaultWorkLocation = New Base.BusinessBase.Identity
+        Engagement = New Albezo.CommonServices.DataTypes.Identity
+        DefaultWorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity
+        DefaultWorkLocation = New Albezo.CommonServices.DataTypes.Identity
     End Sub
 
     ''' <summary>
@@ -563,7 +563,7 @@ Public Class ApiEngWorkLocation
         Try
             ' Validation runs as a list action against the stored values in _objOriginal, so
             ' PopulateWorkLocation must have loaded it first.
-            logs = objMetadata.Validate(CPEntity.cpENGWORKLOCATION, mCPVars, BypassMetadataCheck, CPObjectAction.cpList, Engagement.Id, _objOriginal.mCPVars)
+            logs = objMetadata.Validate(CPEntity.EngWorkLocation, mCPVars, BypassMetadataCheck, CPObjectAction.cpList, Engagement.Id, _objOriginal.mCPVars)
 
             If (ioEx.NoError) Then
                 If logs.Count() = 0 Then
@@ -1029,14 +1029,14 @@ Public Class ApiEngWorkLocation
             End If
 
             ' Engagement is replaced with the stored id, name and alternate name.
-            Engagement = New Base.BusinessBase.Identity(oEngagement.EngagementId.ToString, oEngagement.Name, oEngagement.AlternateName)
+            Engagement = New Albezo.CommonServices.DataTypes.Identity(oEngagement.EngagementId.ToString, oEngagement.Name, oEngagement.AlternateName)
             AllLocations = DBNull2Nothing(oEngagement.AllLocations)
-            If DBNull2Nothing(oEngagement.EngagementTaxation.DefaultLocationGroup) IsNot Nothing Then DefaultWorkLocationGroup = New Base.BusinessBase.Identity(oEngagement.EngagementTaxation.DefaultLocationGroup.ToString, oEngagement.EngagementTaxation.DefaultLocationGroup.Name)
-            If DBNull2Nothing(oEngagement.EngagementTaxation.DefaultLocation) IsNot Nothing Then DefaultWorkLocation = New Base.BusinessBase.Identity(oEngagement.EngagementTaxation.DefaultLocation.ToString, oEngagement.EngagementTaxation.DefaultLocation.Name)
+            If DBNull2Nothing(oEngagement.EngagementTaxation.DefaultLocationGroup) IsNot Nothing Then DefaultWorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(oEngagement.EngagementTaxation.DefaultLocationGroup.ToString, oEngagement.EngagementTaxation.DefaultLocationGroup.Name)
+            If DBNull2Nothing(oEngagement.EngagementTaxation.DefaultLocation) IsNot Nothing Then DefaultWorkLocation = New Albezo.CommonServices.DataTypes.Identity(oEngagement.EngagementTaxation.DefaultLocation.ToString, oEngagement.EngagementTaxation.DefaultLocation.Name)
             AllowRTLocOverride = DBNull2Nothing(oEngagement.EngagementTaxation.AllLocOver)
 
-            If DBNull2Nothing(oEngagement.CreatedBy) IsNot Nothing Then CreatedBy = New Base.BusinessBase.Signature(oEngagement.CreatedBy.ToString, oEngagement.CreatedBy.Name, oEngagement.CreatedBy.AlternateName, DBNull2Nothing(oEngagement.CreatedOn.Date))
-            If DBNull2Nothing(oEngagement.UpdatedBy) IsNot Nothing Then UpdatedBy = New Base.BusinessBase.Signature(oEngagement.UpdatedBy.ToString, oEngagement.UpdatedBy.Name, oEngagement.UpdatedBy.AlternateName, DBNull2Nothing(oEngagement.UpdatedOn.Date))
+            If DBNull2Nothing(oEngagement.CreatedBy) IsNot Nothing Then CreatedBy = New Albezo.CommonServices.DataTypes.Signature(oEngagement.CreatedBy.ToString, oEngagement.CreatedBy.Name, oEngagement.CreatedBy.AlternateName, DBNull2Nothing(oEngagement.CreatedOn.Date))
+            If DBNull2Nothing(oEngagement.UpdatedBy) IsNot Nothing Then UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(oEngagement.UpdatedBy.ToString, oEngagement.UpdatedBy.Name, oEngagement.UpdatedBy.AlternateName, DBNull2Nothing(oEngagement.UpdatedOn.Date))
 
             dsWorkLocation = New DataSet
             dsWorkLocation = EngagementEntity.GetEngagementTaxations(Engagement.Id, "l")
@@ -1174,8 +1174,8 @@ Public Class ApiEngWorkLocation
     ''' not return Nothing.
     ''' </summary>
     <System.Runtime.Serialization.OnDeserialized()> Private Sub OnDeserialized(ByVal context As System.Runtime.Serialization.StreamingContext)
-        If (Me.CreatedBy Is Nothing) Then Me.CreatedBy = New Base.BusinessBase.Signature
-        If (Me.UpdatedBy Is Nothing) Then Me.UpdatedBy = New Base.BusinessBase.Signature
+        If (Me.CreatedBy Is Nothing) Then Me.CreatedBy = New Albezo.CommonServices.DataTypes.Signature
+        If (Me.UpdatedBy Is Nothing) Then Me.UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         If (Me.sxmlWorkLocations Is Nothing) Then Me.sxmlWorkLocations = String.Empty
     End Sub
 #End Region

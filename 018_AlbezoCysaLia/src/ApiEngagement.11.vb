@@ -28,7 +28,7 @@ Partial Public Class ApiEngagement
         Dim ex As ApiException = mCPEx.Clone
         ex.SetSource(New StackFrame())
         Try
-            ex.SetLogs(CPLogLevel.FXINFO, "Load product collection.", "[GetProductNodes]")
+            ex.SetLogs(CPLogLevelType.FXINFO, "Load product collection.", "[GetProductNodes]")
             ' Element returns Nothing when engagement or engagementproducts is missing. That only
             ' fails at parentNode.Add, so an empty product list raises no error, while a non-empty
             ' one ends in the -843 error.
@@ -397,7 +397,7 @@ Partial Public Class ApiEngagement
             Dim cpNameString As String = String.Empty
             Dim cpAlternateKeyString As String = String.Empty
 
-            ex.SetLogs(CPLogLevel.FXINFO, "Load projected resource collection.", "[GetProjectedResourceNodes]")
+            ex.SetLogs(CPLogLevelType.FXINFO, "Load projected resource collection.", "[GetProjectedResourceNodes]")
 
 
             ' A missing engagement or engagementprojectedresources element gives Nothing here. The
@@ -675,7 +675,7 @@ Partial Public Class ApiEngagement
             Dim cpNameString As String = String.Empty
             Dim cpAlternateKeyString As String = String.Empty
 
-            ex.SetLogs(CPLogLevel.FXINFO, "Load request processing rule collection.", "[GetRequestProcessingRuleNodes]")
+            ex.SetLogs(CPLogLevelType.FXINFO, "Load request processing rule collection.", "[GetRequestProcessingRuleNodes]")
 
             ' A missing engagement or engagementrequestprocessingrules element gives Nothing here.
             ' That only fails when the first Add runs, which needs at least one rule.

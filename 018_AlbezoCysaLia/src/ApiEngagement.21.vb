@@ -355,7 +355,7 @@ Partial Public Class ApiEngagement
 
         Dim fixedfeeValidation As Boolean = True
 
-        Dim cpMetadata As Base.UIBase.CPLogs = Nothing
+        Dim cpMetadata As Albezo.CommonServices.DataTypes.CPLogs = Nothing
         Dim iErrCode As Integer = 0
         Dim objOriginalFFitem As ApiEngFixedFeeItem = Nothing
         Dim orgFixedFeeID As String = String.Empty

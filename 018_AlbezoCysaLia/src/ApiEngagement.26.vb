@@ -80,57 +80,57 @@ Partial Public Class ApiEngagement
             ' absent, the property keeps what it held before, so an object reused across loads can
             ' still show an earlier engagement's value.
             If COMUtility.DBNull2Nothing(_oEngagement.CustomerId) IsNot Nothing Then
-                Me.Customer = New Base.BusinessBase.Identity(_oEngagement.CustomerId.ToString, _oEngagement.CustomerId.Name, _oEngagement.CustomerId.AlternateName)
+                Me.Customer = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.CustomerId.ToString, _oEngagement.CustomerId.Name, _oEngagement.CustomerId.AlternateName)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.BillingOfficeId) IsNot Nothing Then
-                Me.BillingOffice = New CBase.Identity(_oEngagement.BillingOfficeId.ToString, _oEngagement.BillingOfficeId.Name)
+                Me.BillingOffice = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.BillingOfficeId.ToString, _oEngagement.BillingOfficeId.Name)
             End If
             Me.EngagementStatus = CStr(COMUtility.DBNull2Empty(Me._oEngagement.EngagementStatus.Id.ToString))
             If COMUtility.DBNull2Nothing(Me._oEngagement.LineOfBusiness) IsNot Nothing Then
-                Me.LineOfBusiness = New Base.BusinessBase.Identity(_oEngagement.LineOfBusiness.ToString, _oEngagement.LineOfBusiness.Name)
+                Me.LineOfBusiness = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.LineOfBusiness.ToString, _oEngagement.LineOfBusiness.Name)
             End If
 
             If COMUtility.DBNull2Nothing(Me._oEngagement.BillingManagerId) IsNot Nothing Then
-                Me.EngagementManager = New Base.BusinessBase.Identity(_oEngagement.BillingManagerId.ToString, _oEngagement.BillingManagerId.Name)
+                Me.EngagementManager = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.BillingManagerId.ToString, _oEngagement.BillingManagerId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.AdditionalContactId) IsNot Nothing Then
-                Me.AdditionalContact = New Base.BusinessBase.Identity(_oEngagement.AdditionalContactId.ToString, _oEngagement.AdditionalContactId.Name)
+                Me.AdditionalContact = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.AdditionalContactId.ToString, _oEngagement.AdditionalContactId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.MainContact) IsNot Nothing Then
                 Me.MainContact = New Identity(Me._oEngagement.MainContact.ToString, Me._oEngagement.MainContact.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.InternalContactId) IsNot Nothing Then
-                Me.InternalContact = New Base.BusinessBase.Identity(Me._oEngagement.InternalContactId.ToString, Me._oEngagement.InternalContactId.Name)
+                Me.InternalContact = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.InternalContactId.ToString, Me._oEngagement.InternalContactId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.AssociatedEngagement) IsNot Nothing Then
-                Me.AssociatedEngagement = New Base.BusinessBase.Identity(Me._oEngagement.AssociatedEngagement.ToString, Me._oEngagement.AssociatedEngagement.Name)
+                Me.AssociatedEngagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.AssociatedEngagement.ToString, Me._oEngagement.AssociatedEngagement.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.AssociatedWorkgroup) IsNot Nothing Then
-                Me.AssociatedWorkGroup = New Base.BusinessBase.Identity(Me._oEngagement.AssociatedWorkgroup.ToString, Me._oEngagement.AssociatedWorkgroup.Name, Me._oEngagement.AssociatedWorkgroup.AlternateName)
+                Me.AssociatedWorkGroup = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.AssociatedWorkgroup.ToString, Me._oEngagement.AssociatedWorkgroup.Name, Me._oEngagement.AssociatedWorkgroup.AlternateName)
             End If
             ' Taking .Date drops the time of day; the other date fields in this method follow the
             ' same rule.
             Me.AuditEnabledDate = COMUtility.DBNull2Nothing(Me._oEngagement.AuditEnabledDate.Date)
             Me.FederalAudit = COMUtility.DBNull2Nothing(Me._oEngagement.FedAudit)
             If COMUtility.DBNull2Nothing(Me._oEngagement.OpportunityId) IsNot Nothing Then
-                Me.Opportunity = New CBase.Identity(Me._oEngagement.OpportunityId.ToString, _oEngagement.OpportunityId.Name)
+                Me.Opportunity = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.OpportunityId.ToString, _oEngagement.OpportunityId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.RequestId) IsNot Nothing Then
-                Me.Request = New CBase.Identity(Me._oEngagement.RequestId.ToString, _oEngagement.RequestId.Name)
+                Me.Request = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.RequestId.ToString, _oEngagement.RequestId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.HelpDeskId) IsNot Nothing Then
-                Me.SupportDesk = New CBase.Identity(Me._oEngagement.HelpDeskId.ToString, Me._oEngagement.HelpDeskId.Name)
+                Me.SupportDesk = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.HelpDeskId.ToString, Me._oEngagement.HelpDeskId.Name)
             End If
             Me.SupportDeskOverride = COMUtility.DBNull2Nothing(Me._oEngagement.AllowHDOverride)
             Me.UseTwoLevelApproval = COMUtility.DBNull2Nothing(_oEngagement.UseTwoLevelApproval)
             If COMUtility.DBNull2Nothing(Me._oEngagement.SecondLevelApprover) IsNot Nothing Then
-                Me.SecondLevelApprover = New CBase.Identity(_oEngagement.SecondLevelApprover.ToString, _oEngagement.SecondLevelApprover.Name)
+                Me.SecondLevelApprover = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.SecondLevelApprover.ToString, _oEngagement.SecondLevelApprover.Name)
             End If
             Me.UseTwoLevelOnContractOverage = COMUtility.DBNull2Nothing(_oEngagement.UseTwoLevelOnContractOverage)
             Me.UseTwoLevelOnWOffs = COMUtility.DBNull2Nothing(Me._oEngagement.UseTwoLevelOnWOffs)
 
             If COMUtility.DBNull2Nothing(Me._oEngagement.WorkPerformedFor) IsNot Nothing Then
-                Me.WorkPerformedFor = New Base.BusinessBase.Identity(Me._oEngagement.WorkPerformedFor.ToString, Me._oEngagement.WorkPerformedFor.Name)
+                Me.WorkPerformedFor = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.WorkPerformedFor.ToString, Me._oEngagement.WorkPerformedFor.Name)
             End If
             Me.Template = COMUtility.DBNull2Nothing(Me._oEngagement.Template)
 
@@ -216,20 +216,20 @@ Partial Public Class ApiEngagement
             Me.WarnAdditionalItemsAmount = COMUtility.DBNull2Nothing(Me._oEngagement.WarnAdditionalItemsAmount)
 
             If COMUtility.DBNull2Nothing(Me._oEngagement.TimeGLAId) IsNot Nothing Then
-                Me.TimeGLAId = New CBase.Identity(Me._oEngagement.TimeGLAId.Id.ToString, _oEngagement.TimeGLAId.Name)
+                Me.TimeGLAId = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.TimeGLAId.Id.ToString, _oEngagement.TimeGLAId.Name)
             End If
 
             If COMUtility.DBNull2Nothing(Me._oEngagement.RequestTimeGLAId) IsNot Nothing Then
-                Me.RequestTimeGLAId = New CBase.Identity(Me._oEngagement.RequestTimeGLAId.Id.ToString, _oEngagement.RequestTimeGLAId.Name)
+                Me.RequestTimeGLAId = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.RequestTimeGLAId.Id.ToString, _oEngagement.RequestTimeGLAId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.ExpenseGLAId) IsNot Nothing Then
-                Me.ExpenseGLAId = New CBase.Identity(Me._oEngagement.ExpenseGLAId.Id.ToString, _oEngagement.ExpenseGLAId.Name)
+                Me.ExpenseGLAId = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.ExpenseGLAId.Id.ToString, _oEngagement.ExpenseGLAId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.RequestProductGLAId) IsNot Nothing Then
-                Me.RequestProductGLAId = New CBase.Identity(Me._oEngagement.RequestProductGLAId.Id.ToString, _oEngagement.RequestProductGLAId.Name)
+                Me.RequestProductGLAId = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.RequestProductGLAId.Id.ToString, _oEngagement.RequestProductGLAId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.AdditionalItemsGLAId) IsNot Nothing Then
-                Me.AdditionalItemsGLAId = New CBase.Identity(Me._oEngagement.AdditionalItemsGLAId.Id.ToString, _oEngagement.AdditionalItemsGLAId.Name)
+                Me.AdditionalItemsGLAId = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.AdditionalItemsGLAId.Id.ToString, _oEngagement.AdditionalItemsGLAId.Name)
             End If
 
             Me.InvoiceEmailTo = CStr(COMUtility.DBNull2Empty(Me._oEngagement.InvoiceEmailTo))
@@ -245,7 +245,7 @@ Partial Public Class ApiEngagement
             BillingType = CStr(COMUtility.DBNull2Empty(_oEngagement.BillingType.Id.ToString))
             Me.UseBODailyConversion = COMUtility.DBNull2Nothing(Me._oEngagement.UseBODailyConversion)
             If COMUtility.DBNull2Nothing(Me._oEngagement.DefaultBillingRole) IsNot Nothing Then
-                Me.DefaultBillingRole = New CBase.Identity(Me._oEngagement.DefaultBillingRole.ToString, Me._oEngagement.DefaultBillingRole.Name)
+                Me.DefaultBillingRole = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.DefaultBillingRole.ToString, Me._oEngagement.DefaultBillingRole.Name)
             End If
 
             Me.EnableBatchInvoice = COMUtility.DBNull2Nothing(Me._oEngagement.EnableBatchInvoice)
@@ -264,7 +264,7 @@ Partial Public Class ApiEngagement
             Me.InvoiceComments = CStr(COMUtility.DBNull2Empty(_oEngagement.InvoiceComments))
 
             If COMUtility.DBNull2Nothing(Me._oEngagement.Invoiceformatid) IsNot Nothing Then
-                Me.InvoiceFormat = New Base.BusinessBase.Identity(_oEngagement.Invoiceformatid.ToString, _oEngagement.Invoiceformatid.Name)
+                Me.InvoiceFormat = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.Invoiceformatid.ToString, _oEngagement.Invoiceformatid.Name)
             End If
 
             Me.InvoiceMaximum = COMUtility.DBNull2Nothing(Me._oEngagement.InvoiceMaximum)
@@ -283,52 +283,52 @@ Partial Public Class ApiEngagement
             Me.PaymentTerms = CStr(COMUtility.DBNull2Empty(Me._oEngagement.PaymentTerms.Id.ToString))
             Me.PreventTaxChanges = COMUtility.DBNull2Nothing(Me._oEngagement.PreventTaxChanges)
             If COMUtility.DBNull2Nothing(Me._oEngagement.RemitToAddress) IsNot Nothing Then
-                Me.RemitToAddress = New Base.BusinessBase.Identity(Me._oEngagement.RemitToAddress.ToString, Me._oEngagement.RemitToAddress.Name)
+                Me.RemitToAddress = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.RemitToAddress.ToString, Me._oEngagement.RemitToAddress.Name)
             End If
             Me.SplitBilling = COMUtility.DBNull2Nothing(Me._oEngagement.SplitBilling)
             Me.SplitChangeDate = COMUtility.DBNull2Nothing(Me._oEngagement.SplitChangeDate.Date)
             Me.TaxOnRecordDate = COMUtility.DBNull2Nothing(Me._oEngagement.TaxOnRecordDate)
             If COMUtility.DBNull2Nothing(Me._oEngagement.AltExpenseApprover) IsNot Nothing Then
-                Me.AltExpenseApprover = New Base.BusinessBase.Identity(_oEngagement.AltExpenseApprover.ToString, _oEngagement.AltExpenseApprover.Name)
+                Me.AltExpenseApprover = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.AltExpenseApprover.ToString, _oEngagement.AltExpenseApprover.Name)
             End If
             Me.AltExpenseApprovalDelegated = COMUtility.DBNull2Nothing(Me._oEngagement.AltExpenseApprovalDelegated)
             If COMUtility.DBNull2Nothing(Me._oEngagement.AltTimeApproverID) IsNot Nothing Then
-                Me.AltTimeApprover = New Base.BusinessBase.Identity(Me._oEngagement.AltTimeApproverID.ToString, Me._oEngagement.AltTimeApproverID.Name)
+                Me.AltTimeApprover = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.AltTimeApproverID.ToString, Me._oEngagement.AltTimeApproverID.Name)
             End If
             Me.AltTimeApproverDelegated = COMUtility.DBNull2Nothing(Me._oEngagement.AltTimeApproverDelegated)
             If COMUtility.DBNull2Nothing(Me._oEngagement.DelegateAltExpenseApproverId) IsNot Nothing Then
-                Me.DelegateAltExpenseApprover = New Base.BusinessBase.Identity(Me._oEngagement.DelegateAltExpenseApproverId.ToString, Me._oEngagement.DelegateAltExpenseApproverId.Name)
+                Me.DelegateAltExpenseApprover = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.DelegateAltExpenseApproverId.ToString, Me._oEngagement.DelegateAltExpenseApproverId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.DelegateAltTimeApproverId) IsNot Nothing Then
-                Me.DelegateAltTimeApprover = New Base.BusinessBase.Identity(Me._oEngagement.DelegateAltTimeApproverId.ToString, Me._oEngagement.DelegateAltTimeApproverId.Name)
+                Me.DelegateAltTimeApprover = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.DelegateAltTimeApproverId.ToString, Me._oEngagement.DelegateAltTimeApproverId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.DelegateExpenseApproverId) IsNot Nothing Then
-                Me.DelegateExpenseApprover = New Base.BusinessBase.Identity(Me._oEngagement.DelegateExpenseApproverId.ToString, Me._oEngagement.DelegateExpenseApproverId.Name)
+                Me.DelegateExpenseApprover = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.DelegateExpenseApproverId.ToString, Me._oEngagement.DelegateExpenseApproverId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.DelegateTimeApproverId) IsNot Nothing Then
-                Me.DelegateTimeApprover = New Base.BusinessBase.Identity(Me._oEngagement.DelegateTimeApproverId.ToString, Me._oEngagement.DelegateTimeApproverId.Name)
+                Me.DelegateTimeApprover = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.DelegateTimeApproverId.ToString, Me._oEngagement.DelegateTimeApproverId.Name)
             End If
             Me.EnableProjectTimeApproval = COMUtility.DBNull2Nothing(Me._oEngagement.EnableProjectTimeApproval)
             If COMUtility.DBNull2Nothing(Me._oEngagement.ExpenseApproverId) IsNot Nothing Then
-                Me.ExpenseApprover = New Base.BusinessBase.Identity(Me._oEngagement.ExpenseApproverId.ToString, Me._oEngagement.ExpenseApproverId.Name)
+                Me.ExpenseApprover = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.ExpenseApproverId.ToString, Me._oEngagement.ExpenseApproverId.Name)
             End If
             Me.ExpenseApprovalDelegated = COMUtility.DBNull2Nothing(Me._oEngagement.ExpenseApprovalDelegated)
             Me.ExpenseGLA = CType(COMUtility.DBNull2Empty(Me._oEngagement.ExpenseGLA), String)
             If COMUtility.DBNull2Nothing(Me._oEngagement.TimeApproverID) IsNot Nothing Then
-                TimeApprover = New Base.BusinessBase.Identity(_oEngagement.TimeApproverID.ToString, _oEngagement.TimeApproverID.Name)
+                TimeApprover = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.TimeApproverID.ToString, _oEngagement.TimeApproverID.Name)
             End If
             Me.TimeApprovalDelegated = COMUtility.DBNull2Nothing(Me._oEngagement.TimeApprovalDelegated)
             Me.AllowEditToAll = COMUtility.DBNull2Nothing(Me._oEngagement.AllowEditToAll)
             Me.AvailableToAll = COMUtility.DBNull2Nothing(Me._oEngagement.AvailableToAll)
             If COMUtility.DBNull2Nothing(Me._oEngagement.CreatedBy) IsNot Nothing Then
-                Me.CreatedBy = New Base.BusinessBase.Signature(Me._oEngagement.CreatedBy.ToString,
+                Me.CreatedBy = New Albezo.CommonServices.DataTypes.Signature(Me._oEngagement.CreatedBy.ToString,
                                                                 Me._oEngagement.CreatedBy.Name,
                                                                 Me._oEngagement.CreatedBy.AlternateName,
                                                                 COMUtility.DBNull2Nothing(_oEngagement.CreatedOn.Date))
             End If
 
             If COMUtility.DBNull2Nothing(Me._oEngagement.UpdatedBy) IsNot Nothing Then
-                Me.UpdatedBy = New Base.BusinessBase.Signature(Me._oEngagement.UpdatedBy.ToString,
+                Me.UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(Me._oEngagement.UpdatedBy.ToString,
                                                                 Me._oEngagement.UpdatedBy.Name,
                                                                 Me._oEngagement.UpdatedBy.AlternateName,
                                                                 COMUtility.DBNull2Nothing(_oEngagement.UpdatedOn.Date))
@@ -347,7 +347,7 @@ Partial Public Class ApiEngagement
                 ReDim _arrResAllowedEdit(iArrResSize - 1)
                 For Each oEng In _oEngagement.EngagementAllowEditTo
                     ' Each resource becomes an Identity of id, name and alternate name.
-                    _arrResAllowedEdit(i) = New CBase.Identity(COMUtility.DBNull2Empty(oEng.Resource.DBValue.ToString), COMUtility.DBNull2Empty(oEng.Resource.Name.ToString), COMUtility.DBNull2Empty(oEng.Resource.AlternateName.ToString))
+                    _arrResAllowedEdit(i) = New Albezo.CommonServices.DataTypes.Identity(COMUtility.DBNull2Empty(oEng.Resource.DBValue.ToString), COMUtility.DBNull2Empty(oEng.Resource.Name.ToString), COMUtility.DBNull2Empty(oEng.Resource.AlternateName.ToString))
                     i = i + 1
                 Next
             End If
@@ -362,13 +362,13 @@ Partial Public Class ApiEngagement
                 ' the earlier array in place.
                 ReDim _arrResAllowdView(iArrResSize - 1)
                 For Each oEng In _oEngagement.EngagementAvailableTo
-                    _arrResAllowdView(i) = New CBase.Identity(COMUtility.DBNull2Empty(oEng.Resource.DBValue.ToString), COMUtility.DBNull2Empty(oEng.Resource.Name.ToString), COMUtility.DBNull2Empty(oEng.Resource.AlternateName.ToString))
+                    _arrResAllowdView(i) = New Albezo.CommonServices.DataTypes.Identity(COMUtility.DBNull2Empty(oEng.Resource.DBValue.ToString), COMUtility.DBNull2Empty(oEng.Resource.Name.ToString), COMUtility.DBNull2Empty(oEng.Resource.AlternateName.ToString))
                     i = i + 1
                 Next
             End If
 
             If COMUtility.DBNull2Nothing(Me._oEngagement.CostCenterId) IsNot Nothing Then
-                Me.CostCenter = New CBase.Identity(Me._oEngagement.CostCenterId.ToString, Me._oEngagement.CostCenterId.Name)
+                Me.CostCenter = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.CostCenterId.ToString, Me._oEngagement.CostCenterId.Name)
             End If
 
             ' AllWorkCodes and AllLocations are kept as Booleans in the property bag. They are
@@ -377,30 +377,30 @@ Partial Public Class ApiEngagement
             Me.mCPVars.SetProperty("AllLocations", DbType.Boolean, COMUtility.DBNull2Nothing(Me._oEngagement.AllLocations))
 
             If COMUtility.DBNull2Nothing(Me._oEngagement.BillToWorkLocationGroupId) IsNot Nothing Then
-                Me.BillToWorkLocationGroup = New CBase.Identity(Me._oEngagement.BillToWorkLocationGroupId.ToString, Me._oEngagement.BillToWorkLocationGroupId.Name)
+                Me.BillToWorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.BillToWorkLocationGroupId.ToString, Me._oEngagement.BillToWorkLocationGroupId.Name)
             End If
             If COMUtility.DBNull2Nothing(Me._oEngagement.BillToWorkLocationId) IsNot Nothing Then
-                Me.BillToWorkLocation = New CBase.Identity(Me._oEngagement.BillToWorkLocationId.ToString, Me._oEngagement.BillToWorkLocationId.Name)
+                Me.BillToWorkLocation = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.BillToWorkLocationId.ToString, Me._oEngagement.BillToWorkLocationId.Name)
             End If
 
             ' The work location, work code and revenue recognition sub-objects are all filled from
             ' the same engagement entity and carry its created and updated signatures.
             With Me.EngWorkLocation
-                .Engagement = New CBase.Identity(Me._oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
+                .Engagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
                 .AllLocations = COMUtility.DBNull2Nothing(Me._oEngagement.AllLocations)
                 If COMUtility.DBNull2Nothing(Me._oEngagement.EngagementTaxation.DefaultLocationGroup) IsNot Nothing Then
-                    .DefaultWorkLocationGroup = New CBase.Identity(_oEngagement.EngagementTaxation.DefaultLocationGroup.ToString, _oEngagement.EngagementTaxation.DefaultLocationGroup.Name)
+                    .DefaultWorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.EngagementTaxation.DefaultLocationGroup.ToString, _oEngagement.EngagementTaxation.DefaultLocationGroup.Name)
                 End If
                 If COMUtility.DBNull2Nothing(Me._oEngagement.EngagementTaxation.DefaultLocation) IsNot Nothing Then
-                    .DefaultWorkLocation = New CBase.Identity(_oEngagement.EngagementTaxation.DefaultLocation.ToString, _oEngagement.EngagementTaxation.DefaultLocation.Name)
+                    .DefaultWorkLocation = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.EngagementTaxation.DefaultLocation.ToString, _oEngagement.EngagementTaxation.DefaultLocation.Name)
                 End If
                 .AllowRTLocOverride = COMUtility.DBNull2Nothing(_oEngagement.EngagementTaxation.AllLocOver)
 
                 If COMUtility.DBNull2Nothing(Me._oEngagement.CreatedBy) IsNot Nothing Then
-                    .CreatedBy = New CBase.Signature(Me._oEngagement.CreatedBy.ToString, _oEngagement.CreatedBy.Name, _oEngagement.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.CreatedOn.Date))
+                    .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(Me._oEngagement.CreatedBy.ToString, _oEngagement.CreatedBy.Name, _oEngagement.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.CreatedOn.Date))
                 End If
                 If COMUtility.DBNull2Nothing(_oEngagement.UpdatedBy) IsNot Nothing Then
-                    .UpdatedBy = New CBase.Signature(Me._oEngagement.UpdatedBy.ToString, _oEngagement.UpdatedBy.Name, _oEngagement.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.UpdatedOn.Date))
+                    .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(Me._oEngagement.UpdatedBy.ToString, _oEngagement.UpdatedBy.Name, _oEngagement.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.UpdatedOn.Date))
                 End If
                 Dim ds As New DataSet
                 ' Rows fetched with the "l" selector feed the work location XML; the same call
@@ -411,20 +411,20 @@ Partial Public Class ApiEngagement
             End With
 
             With Me.EngWorkCode
-                .Engagement = New CBase.Identity(Me._oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
+                .Engagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
                 .AllWorkCodes = COMUtility.DBNull2Nothing(Me._oEngagement.AllWorkCodes)
                 If COMUtility.DBNull2Nothing(Me._oEngagement.EngagementTaxation.DefaultCodeCategory) IsNot Nothing Then
-                    .DefaultWorkCodeCategory = New CBase.Identity(_oEngagement.EngagementTaxation.DefaultCodeCategory.ToString, _oEngagement.EngagementTaxation.DefaultCodeCategory.Name)
+                    .DefaultWorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.EngagementTaxation.DefaultCodeCategory.ToString, _oEngagement.EngagementTaxation.DefaultCodeCategory.Name)
                 End If
                 If COMUtility.DBNull2Nothing(Me._oEngagement.EngagementTaxation.DefaultCode) IsNot Nothing Then
-                    .DefaultWorkCode = New CBase.Identity(_oEngagement.EngagementTaxation.DefaultCode.ToString, _oEngagement.EngagementTaxation.DefaultCode.Name)
+                    .DefaultWorkCode = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.EngagementTaxation.DefaultCode.ToString, _oEngagement.EngagementTaxation.DefaultCode.Name)
                 End If
                 .AllowRTCodeOverride = COMUtility.DBNull2Nothing(Me._oEngagement.EngagementTaxation.AllCodeOver)
                 If COMUtility.DBNull2Nothing(Me._oEngagement.CreatedBy) IsNot Nothing Then
-                    .CreatedBy = New CBase.Signature(Me._oEngagement.CreatedBy.ToString, _oEngagement.CreatedBy.Name, _oEngagement.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.CreatedOn.Date))
+                    .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(Me._oEngagement.CreatedBy.ToString, _oEngagement.CreatedBy.Name, _oEngagement.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.CreatedOn.Date))
                 End If
                 If COMUtility.DBNull2Nothing(_oEngagement.UpdatedBy) IsNot Nothing Then
-                    .UpdatedBy = New CBase.Signature(Me._oEngagement.UpdatedBy.ToString, _oEngagement.UpdatedBy.Name, _oEngagement.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.UpdatedOn.Date))
+                    .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(Me._oEngagement.UpdatedBy.ToString, _oEngagement.UpdatedBy.Name, _oEngagement.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.UpdatedOn.Date))
                 End If
                 Dim ds As New DataSet
                 ds = BusinessServices.Engagement.EngagementEntity.GetEngagementTaxations(Me.EngagementId, "c")
@@ -452,10 +452,10 @@ Partial Public Class ApiEngagement
                     .TotRev = CType(COMUtility.DBNull2Nothing(Me._oEngagement.TotRev), Decimal)
                 End If
                 If COMUtility.DBNull2Nothing(Me._oEngagement.CreatedBy) IsNot Nothing Then
-                    .CreatedBy = New CBase.Signature(Me._oEngagement.CreatedBy.ToString, _oEngagement.CreatedBy.Name, _oEngagement.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.CreatedOn.Date))
+                    .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(Me._oEngagement.CreatedBy.ToString, _oEngagement.CreatedBy.Name, _oEngagement.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.CreatedOn.Date))
                 End If
                 If COMUtility.DBNull2Nothing(_oEngagement.UpdatedBy) IsNot Nothing Then
-                    .UpdatedBy = New CBase.Signature(Me._oEngagement.UpdatedBy.ToString, _oEngagement.UpdatedBy.Name, _oEngagement.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.UpdatedOn.Date))
+                    .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(Me._oEngagement.UpdatedBy.ToString, _oEngagement.UpdatedBy.Name, _oEngagement.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(Me._oEngagement.UpdatedOn.Date))
                 End If
                 .RRChg = COMUtility.DBNull2Nothing(Me._oEngagement.RRChg)
                 .RRExpChg = COMUtility.DBNull2Nothing(Me._oEngagement.RRExpChg)
@@ -478,8 +478,8 @@ Partial Public Class ApiEngagement
                         .EngagementSLAId = ValidatedId(sla.EngagementSLA.ToString)
                         ' Each SLA carries the engagement's own customer and engagement
                         ' identities, rebuilt for every child.
-                        .Customer = New Base.BusinessBase.Identity(_oEngagement.CustomerId.ToString, _oEngagement.CustomerId.Name, _oEngagement.CustomerId.AlternateName)
-                        .Engagement = New Base.BusinessBase.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
+                        .Customer = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.CustomerId.ToString, _oEngagement.CustomerId.Name, _oEngagement.CustomerId.AlternateName)
+                        .Engagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
 
 
                         .CPConnection = Me.mCPCon
@@ -508,10 +508,10 @@ Partial Public Class ApiEngagement
                         .License = COMUtility.DBNull2Nothing(sla.License)
                         .Onsite = COMUtility.DBNull2Nothing(sla.Onsite)
                         If COMUtility.DBNull2Nothing(sla.Priority) IsNot Nothing Then
-                            .Priority = New Base.BusinessBase.Identity(sla.Priority.ToString, sla.Priority.Name)
+                            .Priority = New Albezo.CommonServices.DataTypes.Identity(sla.Priority.ToString, sla.Priority.Name)
                         End If
                         If COMUtility.DBNull2Nothing(sla.ProductId) IsNot Nothing Then
-                            .Product = New Base.BusinessBase.Identity(sla.ProductId.ToString, sla.ProductId.Name)
+                            .Product = New Albezo.CommonServices.DataTypes.Identity(sla.ProductId.ToString, sla.ProductId.Name)
                         End If
                         .RequestType = sla.RequestType.Id.ToString
                         .RequestTypeName = sla.RequestType.Name.ToString
@@ -528,10 +528,10 @@ Partial Public Class ApiEngagement
                         .TimeZone = sla.TimeZone.Id.ToString
                         .TimeZoneName = sla.TimeZone.Name
                         If COMUtility.DBNull2Nothing(sla.CreatedBy) IsNot Nothing Then
-                            .CreatedBy = New Base.BusinessBase.Signature(sla.CreatedBy.ToString, sla.CreatedBy.Name, sla.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(sla.CreatedOn.Date))
+                            .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(sla.CreatedBy.ToString, sla.CreatedBy.Name, sla.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(sla.CreatedOn.Date))
                         End If
                         If COMUtility.DBNull2Nothing(sla.UpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New Base.BusinessBase.Signature(sla.UpdatedBy.ToString, sla.UpdatedBy.Name, sla.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(sla.UpdatedOn.Date))
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(sla.UpdatedBy.ToString, sla.UpdatedBy.Name, sla.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(sla.UpdatedOn.Date))
                         End If
 
                     End With
@@ -550,10 +550,10 @@ Partial Public Class ApiEngagement
                     With ReqProRule
                         .EngRequestBillingRuleId = ValidatedId(SLn.EngRequestBillingRuleId.ToString)
                         If COMUtility.DBNull2Nothing(Me._oEngagement.EngagementId) IsNot Nothing Then
-                            .Engagement = New Base.BusinessBase.Identity(_oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
+                            .Engagement = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
                         End If
                         If COMUtility.DBNull2Nothing(Me._oEngagement.CustomerId) IsNot Nothing Then
-                            .Customer = New Base.BusinessBase.Identity(Me._oEngagement.CustomerId.ToString, Me._oEngagement.CustomerId.Name, Me._oEngagement.CustomerId.AlternateName)
+                            .Customer = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.CustomerId.ToString, Me._oEngagement.CustomerId.Name, Me._oEngagement.CustomerId.AlternateName)
                         End If
                         ' CShort of Nothing gives 0 when the billing type id is missing.
                         .RequestBillingType = CShort(COMUtility.DBNull2Nothing(SLn.RequestBillingType.Id))
@@ -561,10 +561,10 @@ Partial Public Class ApiEngagement
                         .RequestType = CStr(COMUtility.DBNull2Nothing(SLn.RequestType.Id.ToString))
                         .RequestTypeDescription = COMUtility.DBNull2Nothing(SLn.RequestType.Name)
                         If COMUtility.DBNull2Nothing(SLn.BillingRoleId) IsNot Nothing Then
-                            .BillingRole = New Base.BusinessBase.Identity(SLn.BillingRoleId.ToString, SLn.BillingRoleId.Name)
+                            .BillingRole = New Albezo.CommonServices.DataTypes.Identity(SLn.BillingRoleId.ToString, SLn.BillingRoleId.Name)
                         End If
                         If COMUtility.DBNull2Nothing(SLn.FixedFeeId) IsNot Nothing Then
-                            .FixedFee = New Base.BusinessBase.Identity(SLn.FixedFeeId.ToString, SLn.FixedFeeId.Name)
+                            .FixedFee = New Albezo.CommonServices.DataTypes.Identity(SLn.FixedFeeId.ToString, SLn.FixedFeeId.Name)
                         End If
                         .AvailToEnterprise = COMUtility.DBNull2Nothing(SLn.AvailToEnterprise)
                         .AvailtoGuest = COMUtility.DBNull2Nothing(SLn.AvailToGuest)
@@ -573,13 +573,13 @@ Partial Public Class ApiEngagement
                         .TrackSLA = COMUtility.DBNull2Nothing(SLn.TrackSLA)
 
                         If COMUtility.DBNull2Nothing(SLn.CreatedBy) IsNot Nothing Then
-                            .CreatedBy = New Base.BusinessBase.Signature(SLn.CreatedBy.Id.ToString, SLn.CreatedBy.Name, SLn.CreatedBy.AlternateName, SLn.CreatedOn.Date)
+                            .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(SLn.CreatedBy.Id.ToString, SLn.CreatedBy.Name, SLn.CreatedBy.AlternateName, SLn.CreatedOn.Date)
                         End If
                         .CreatedBy.ActionDate = COMUtility.DBNull2Nothing(SLn.CreatedOn.Date)
 
 
                         If COMUtility.DBNull2Nothing(SLn.UpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New Base.BusinessBase.Signature(SLn.UpdatedBy.Id.ToString, SLn.UpdatedBy.Name, SLn.UpdatedBy.AlternateName, SLn.UpdatedOn.Date)
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(SLn.UpdatedBy.Id.ToString, SLn.UpdatedBy.Name, SLn.UpdatedBy.AlternateName, SLn.UpdatedOn.Date)
                         End If
                         .UpdatedBy.ActionDate = COMUtility.DBNull2Nothing(SLn.UpdatedOn.Date)
 
@@ -598,25 +598,25 @@ Partial Public Class ApiEngagement
                     Dim EngProRe As New ApiEngProjectedResource
                     With EngProRe
                         .ProjectedResourceId = ValidatedId(PRe.ProjectedResourceID.ToString)
-                        .Engagement = New Base.BusinessBase.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
-                        .BillingOffice = New Base.BusinessBase.Identity(PRe.BillingOfficeId.ToString, PRe.BillingOfficeId.Name)
+                        .Engagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
+                        .BillingOffice = New Albezo.CommonServices.DataTypes.Identity(PRe.BillingOfficeId.ToString, PRe.BillingOfficeId.Name)
                         If COMUtility.DBNull2Nothing(PRe.BillingRoleId) IsNot Nothing Then
-                            .BillingRole = New Base.BusinessBase.Identity(PRe.BillingRoleId.ToString, PRe.BillingRoleId.Name)
+                            .BillingRole = New Albezo.CommonServices.DataTypes.Identity(PRe.BillingRoleId.ToString, PRe.BillingRoleId.Name)
                         End If
                         If COMUtility.DBNull2Nothing(PRe.FunctionId) IsNot Nothing Then
-                            .CPFunction = New Base.BusinessBase.Identity(PRe.FunctionId.ToString, PRe.FunctionId.Name)
+                            .CPFunction = New Albezo.CommonServices.DataTypes.Identity(PRe.FunctionId.ToString, PRe.FunctionId.Name)
                         End If
                         If COMUtility.DBNull2Nothing(PRe.ResourceId) IsNot Nothing Then
-                            .Resource = New Base.BusinessBase.Identity(PRe.ResourceId.ToString, PRe.ResourceId.Name, PRe.ResourceId.AlternateName)
+                            .Resource = New Albezo.CommonServices.DataTypes.Identity(PRe.ResourceId.ToString, PRe.ResourceId.Name, PRe.ResourceId.AlternateName)
                         End If
 
                         If COMUtility.DBNull2Nothing(PRe.RequestedResourceId) IsNot Nothing Then
-                            .RequestedResource = New Base.BusinessBase.Identity(PRe.RequestedResourceId.ToString, PRe.RequestedResourceId.Name, PRe.RequestedResourceId.AlternateName)
+                            .RequestedResource = New Albezo.CommonServices.DataTypes.Identity(PRe.RequestedResourceId.ToString, PRe.RequestedResourceId.Name, PRe.RequestedResourceId.AlternateName)
                         End If
 
                         .TaskCreated = COMUtility.DBNull2Nothing(PRe.TaskCreated)
 
-                        .Task = New Base.BusinessBase.Identity(PRe.TaskID.ToString, PRe.TaskName)
+                        .Task = New Albezo.CommonServices.DataTypes.Identity(PRe.TaskID.ToString, PRe.TaskName)
                         If COMUtility.DBNull2Nothing(PRe.EstimatedHours) IsNot Nothing Then
                             .EstimatedHours = CType(PRe.EstimatedHours, Decimal)
                         End If
@@ -639,11 +639,11 @@ Partial Public Class ApiEngagement
                             .InitiatorId = ValidatedId(PRe.InitiatorId.ToString)
                         End If
                         If COMUtility.DBNull2Nothing(PRe.CreatedBy) IsNot Nothing Then
-                            .CreatedBy = New Base.BusinessBase.Signature(PRe.CreatedBy.ToString, PRe.CreatedBy.Name, PRe.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(PRe.CreatedOn.Date))
+                            .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(PRe.CreatedBy.ToString, PRe.CreatedBy.Name, PRe.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(PRe.CreatedOn.Date))
                         End If
 
                         If COMUtility.DBNull2Nothing(PRe.UpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New Base.BusinessBase.Signature(PRe.UpdatedBy.ToString, PRe.UpdatedBy.Name, PRe.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(PRe.UpdatedOn.Date))
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(PRe.UpdatedBy.ToString, PRe.UpdatedBy.Name, PRe.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(PRe.UpdatedOn.Date))
                         End If
                     End With
                     If EngProRe IsNot Nothing Then
@@ -658,19 +658,19 @@ Partial Public Class ApiEngagement
                     Dim EngSpbRule As New ApiEngSplitBillingRule
                     With EngSpbRule
                         .SplitEngagementId = ValidatedId(SplRule.SplitEngagementId.ToString)
-                        .Customer = New Base.BusinessBase.Identity(SplRule.CustomerId.ToString, SplRule.CustomerId.Name, SplRule.CustomerId.AlternateName)
-                        .MainContact = New Base.BusinessBase.Identity(SplRule.MainContactId.ToString, SplRule.MainContactId.Name)
-                        .MainEngagement = New Base.BusinessBase.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
+                        .Customer = New Albezo.CommonServices.DataTypes.Identity(SplRule.CustomerId.ToString, SplRule.CustomerId.Name, SplRule.CustomerId.AlternateName)
+                        .MainContact = New Albezo.CommonServices.DataTypes.Identity(SplRule.MainContactId.ToString, SplRule.MainContactId.Name)
+                        .MainEngagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
                         .Percentage = CType(SplRule.Percentage, Decimal)
 
                         ' Split billing rule signatures come from the engagement's created and
                         ' updated values, not from the rule itself.
                         If COMUtility.DBNull2Nothing(_oEngagement.CreatedBy) IsNot Nothing Then
-                            .CreatedBy = New Base.BusinessBase.Signature(_oEngagement.CreatedBy.ToString, _oEngagement.CreatedBy.Name, _oEngagement.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(_oEngagement.CreatedOn.Date))
+                            .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(_oEngagement.CreatedBy.ToString, _oEngagement.CreatedBy.Name, _oEngagement.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(_oEngagement.CreatedOn.Date))
                         End If
 
                         If COMUtility.DBNull2Nothing(_oEngagement.UpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New Base.BusinessBase.Signature(_oEngagement.UpdatedBy.ToString, _oEngagement.UpdatedBy.Name, _oEngagement.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(_oEngagement.UpdatedOn.Date))
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(_oEngagement.UpdatedBy.ToString, _oEngagement.UpdatedBy.Name, _oEngagement.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(_oEngagement.UpdatedOn.Date))
                         End If
 
                         ' Every loaded rule starts as not deleted.
@@ -702,9 +702,9 @@ Partial Public Class ApiEngagement
 
                         ' The customer is stored through the property bag rather than a typed
                         ' property.
-                        .mCPVars.SetProperty("Customer", New CBase.Identity(engBrt.CustomerId.ToString, engBrt.CustomerName, engBrt.CustomerAltName))
+                        .mCPVars.SetProperty("Customer", New Albezo.CommonServices.DataTypes.Identity(engBrt.CustomerId.ToString, engBrt.CustomerName, engBrt.CustomerAltName))
                         If COMUtility.DBNull2Nothing(engBrt.EngagementId) IsNot Nothing Then
-                            .Engagement = New CBase.Identity(engBrt.EngagementId.ToString, engBrt.EngagementName, engBrt.EngagementAltName)
+                            .Engagement = New Albezo.CommonServices.DataTypes.Identity(engBrt.EngagementId.ToString, engBrt.EngagementName, engBrt.EngagementAltName)
                         End If
                         .RateId = ValidatedId(CStr(engBrt.BillingRateId.ToString))
                         ' The rate id, billing role and resource are kept in locals because the
@@ -713,19 +713,19 @@ Partial Public Class ApiEngagement
                         ' history rows get an empty resource and role.
                         sRateId = .RateId
                         If COMUtility.DBNull2Nothing(engBrt.BillingOfficeId) IsNot Nothing Then
-                            .BillingOffice = New CBase.Identity(engBrt.BillingOfficeId.ToString, engBrt.BillingOfficeId.Name)
+                            .BillingOffice = New Albezo.CommonServices.DataTypes.Identity(engBrt.BillingOfficeId.ToString, engBrt.BillingOfficeId.Name)
                         End If
                         ' BillingOfficeRateId is set only when the rate has a billing office.
                         If COMUtility.DBNull2Nothing(engBrt.BillingOfficeId) IsNot Nothing Then
                             .mCPVars.SetProperty("BillingOfficeRateId", DbType.String, ValidatedId(CStr(engBrt.BillingOfficeRateId.ToString)))
                         End If
                         If COMUtility.DBNull2Nothing(engBrt.BillingRoleId) IsNot Nothing Then
-                            .BillingRole = New CBase.Identity(engBrt.BillingRoleId.ToString, engBrt.BillingRoleId.Name)
+                            .BillingRole = New Albezo.CommonServices.DataTypes.Identity(engBrt.BillingRoleId.ToString, engBrt.BillingRoleId.Name)
                             sBillingRoleId = .BillingRole.Id.ToString
                         End If
                         .BillingCurrency = COMUtility.DBNull2Nothing(engBrt.BillingCurrency)
                         If COMUtility.DBNull2Nothing(engBrt.ResourceId) IsNot Nothing Then
-                            .Resource = New CBase.Identity(engBrt.ResourceId.ToString, engBrt.ResourceId.Name, engBrt.ResourceId.AlternateName)
+                            .Resource = New Albezo.CommonServices.DataTypes.Identity(engBrt.ResourceId.ToString, engBrt.ResourceId.Name, engBrt.ResourceId.AlternateName)
                             sResourceId = .Resource.Id.ToString
                             sResourceName = .Resource.Name
                             sResourceAltName = .Resource.AlternateName
@@ -748,24 +748,24 @@ Partial Public Class ApiEngagement
                             .mCPVars.SetProperty("StandardRate", DbType.Decimal, COMUtility.DBNull2Nothing(engBrt.StandardRate))
                         End If
                         If COMUtility.DBNull2Nothing(engBrt.CreatedBy) IsNot Nothing Then
-                            .CreatedBy = New CBase.Signature(engBrt.CreatedBy.Id.ToString, engBrt.CreatedBy.Name, engBrt.CreatedBy.AlternateName, CType(engBrt.CreatedOn, Date))
+                            .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(engBrt.CreatedBy.Id.ToString, engBrt.CreatedBy.Name, engBrt.CreatedBy.AlternateName, CType(engBrt.CreatedOn, Date))
                         End If
                         ' This replaces the action date given to the constructor, which kept the
                         ' time of day, with the date part only.
                         .CreatedBy.ActionDate = COMUtility.DBNull2Nothing(engBrt.CreatedOn.Date)
                         If COMUtility.DBNull2Nothing(engBrt.UpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New CBase.Signature(engBrt.UpdatedBy.Id.ToString, engBrt.UpdatedBy.Name, engBrt.UpdatedBy.AlternateName, engBrt.UpdatedOn.Date)
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(engBrt.UpdatedBy.Id.ToString, engBrt.UpdatedBy.Name, engBrt.UpdatedBy.AlternateName, engBrt.UpdatedOn.Date)
                         End If
                         ' Engagement-level settings are copied onto every rate, both into public
                         ' properties and into the underscore fields, so each rate carries its own
                         ' copy of the engagement context.
                         ._FederalAudit = COMUtility.DBNull2Nothing(Me._oEngagement.FedAudit)
                         If COMUtility.DBNull2Nothing(_oEngagement.CostCenterId) IsNot Nothing Then
-                            .CostCenter = New Base.BusinessBase.Identity(_oEngagement.CostCenterId.ToString, _oEngagement.CostCenterId.Name)
+                            .CostCenter = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.CostCenterId.ToString, _oEngagement.CostCenterId.Name)
                             ._EngCostCenterId = _oEngagement.CostCenterId.Id.ToString
                         End If
                         If COMUtility.DBNull2Nothing(_oEngagement.DefaultBillingRole) IsNot Nothing Then
-                            .DefaultBillingRole = New CBase.Identity(_oEngagement.DefaultBillingRole.ToString, _oEngagement.DefaultBillingRole.Name)
+                            .DefaultBillingRole = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.DefaultBillingRole.ToString, _oEngagement.DefaultBillingRole.Name)
                         End If
                         .EnableAutoUpdateCost = COMUtility.DBNull2Nothing(_oEngagement.EnableAutoUpdateCost)
                         .EnableAutoUpdateRate = COMUtility.DBNull2Nothing(_oEngagement.EnableAutoUpdateRate)
@@ -809,7 +809,7 @@ Partial Public Class ApiEngagement
                                 ' the history entity. Customer, EngagementId, Name and
                                 ' AlternateName must be filled before this loop runs.
                                 ._CustomerId = ValidatedId(Customer.Id.ToString)
-                                .mCPVars.SetProperty("Engagement", New CBase.Identity(EngagementId, Name, AlternateName))
+                                .mCPVars.SetProperty("Engagement", New Albezo.CommonServices.DataTypes.Identity(EngagementId, Name, AlternateName))
                                 ' The parent rate id is written onto the history entity before it
                                 ' is read back. Every history row therefore reports the rate it
                                 ' was found under.
@@ -836,16 +836,16 @@ Partial Public Class ApiEngagement
 
                                 .EffectiveDate = COMUtility.DBNull2Nothing(engBrtH.EffectiveDate.Date)
                                 .mCPVars.SetProperty("CommentHistory", DbType.Object, COMUtility.DBNull2Nothing(engBrtH.HistoryComments))
-                                .mCPVars.SetProperty("Resource", New CBase.Identity(COMUtility.DBNull2Nothing(sResourceId), sResourceName, sResourceAltName))
+                                .mCPVars.SetProperty("Resource", New Albezo.CommonServices.DataTypes.Identity(COMUtility.DBNull2Nothing(sResourceId), sResourceName, sResourceAltName))
                                 .Active = COMUtility.DBNull2Nothing(engBrtH.Active)
                                 .RequestOnly = COMUtility.DBNull2Nothing(engBrtH.RequestOnly)
                                 .mCPVars.SetProperty("BillingRoleId", DbType.String, ValidatedId(sBillingRoleId))
                                 If COMUtility.DBNull2Nothing(engBrtH.CreatedBy) IsNot Nothing Then
-                                    .CreatedBy = New CBase.Signature(engBrtH.CreatedBy.Id.ToString, engBrtH.CreatedBy.Name, engBrtH.CreatedBy.AlternateName, engBrtH.CreatedOn.Date)
+                                    .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(engBrtH.CreatedBy.Id.ToString, engBrtH.CreatedBy.Name, engBrtH.CreatedBy.AlternateName, engBrtH.CreatedOn.Date)
                                 End If
                                 .CreatedBy.ActionDate = COMUtility.DBNull2Nothing(engBrtH.CreatedOn.Date)
                                 If COMUtility.DBNull2Nothing(engBrtH.UpdatedBy) IsNot Nothing Then
-                                    .UpdatedBy = New CBase.Signature(engBrtH.UpdatedBy.Id.ToString, engBrtH.UpdatedBy.Name, engBrtH.UpdatedBy.AlternateName, engBrtH.UpdatedOn.Date)
+                                    .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(engBrtH.UpdatedBy.Id.ToString, engBrtH.UpdatedBy.Name, engBrtH.UpdatedBy.AlternateName, engBrtH.UpdatedOn.Date)
                                 End If
                                 .UpdatedBy.ActionDate = COMUtility.DBNull2Nothing(engBrtH.UpdatedOn.Date)
 
@@ -874,14 +874,14 @@ Partial Public Class ApiEngagement
                         ' The product id is kept in a local so its split bill overrides can be
                         ' looked up after this With block.
                         strEngProductId = .EngProductId
-                        .Engagement = New Base.BusinessBase.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
+                        .Engagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
                         .Description = COMUtility.DBNull2Nothing(engPrd.Comments)
                         .FixedCost = COMUtility.DBNull2Nothing(engPrd.FixedCost)
                         .FixedCostOverride = COMUtility.DBNull2Nothing(engPrd.EngagementFixed)
                         .Billed = COMUtility.DBNull2Nothing(engPrd.Billed)
 
                         If COMUtility.DBNull2Nothing(engPrd.ProductId) IsNot Nothing Then
-                            .Product = New Base.BusinessBase.Identity(engPrd.ProductId.ToString, engPrd.ProductId.Name)
+                            .Product = New Albezo.CommonServices.DataTypes.Identity(engPrd.ProductId.ToString, engPrd.ProductId.Name)
                         End If
 
                         .ProductDate = engPrd.ProductDate.Date
@@ -903,21 +903,21 @@ Partial Public Class ApiEngagement
                         ' This replaces the Product set above with one that also carries the
                         ' alternate name.
                         If COMUtility.DBNull2Nothing(engPrd.ProductId) IsNot Nothing Then
-                            .Product = New Base.BusinessBase.Identity(engPrd.ProductId.ToString, engPrd.ProductId.Name, engPrd.ProductId.AlternateName)
+                            .Product = New Albezo.CommonServices.DataTypes.Identity(engPrd.ProductId.ToString, engPrd.ProductId.Name, engPrd.ProductId.AlternateName)
                         End If
 
                         If COMUtility.DBNull2Nothing(engPrd.ProjectId) IsNot Nothing Then
-                            .Project = New Base.BusinessBase.Identity(engPrd.ProjectId.ToString, engPrd.ProjectId.Name, engPrd.ProjectId.AlternateName)
+                            .Project = New Albezo.CommonServices.DataTypes.Identity(engPrd.ProjectId.ToString, engPrd.ProjectId.Name, engPrd.ProjectId.AlternateName)
                         End If
 
                         If COMUtility.DBNull2Nothing(engPrd.ResourceId) IsNot Nothing Then
-                            .Resource = New Base.BusinessBase.Identity(engPrd.ResourceId.ToString, engPrd.ResourceId.Name, engPrd.ResourceId.AlternateName)
+                            .Resource = New Albezo.CommonServices.DataTypes.Identity(engPrd.ResourceId.ToString, engPrd.ResourceId.Name, engPrd.ResourceId.AlternateName)
                         End If
                         If COMUtility.DBNull2Nothing(engPrd.ShipToWorkLocationGroupId) IsNot Nothing Then
-                            .WorkLocationGroup = New Base.BusinessBase.Identity(engPrd.ShipToWorkLocationGroupId.ToString, engPrd.ShipToWorkLocationGroupId.Name)
+                            .WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(engPrd.ShipToWorkLocationGroupId.ToString, engPrd.ShipToWorkLocationGroupId.Name)
                         End If
                         If COMUtility.DBNull2Nothing(engPrd.ShipToWorkLocationId) IsNot Nothing Then
-                            .WorkLocation = New Base.BusinessBase.Identity(engPrd.ShipToWorkLocationId.ToString, engPrd.ShipToWorkLocationId.Name)
+                            .WorkLocation = New Albezo.CommonServices.DataTypes.Identity(engPrd.ShipToWorkLocationId.ToString, engPrd.ShipToWorkLocationId.Name)
                         End If
 
                         If COMUtility.DBNull2Nothing(engPrd.CrGL) IsNot Nothing Then
@@ -961,21 +961,21 @@ Partial Public Class ApiEngagement
                         .RRUpdate = COMUtility.DBNull2Nothing(engPrd.RRUpdate)
 
                         If COMUtility.DBNull2Nothing(engPrd.CreatedBy) IsNot Nothing Then
-                            .CreatedBy = New Base.BusinessBase.Signature(engPrd.CreatedBy.ToString, engPrd.CreatedBy.Name, engPrd.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engPrd.CreatedOn.Date))
+                            .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(engPrd.CreatedBy.ToString, engPrd.CreatedBy.Name, engPrd.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engPrd.CreatedOn.Date))
                         End If
 
                         If COMUtility.DBNull2Nothing(engPrd.UpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New Base.BusinessBase.Signature(engPrd.UpdatedBy.ToString, engPrd.UpdatedBy.Name, engPrd.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engPrd.UpdatedOn.Date))
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(engPrd.UpdatedBy.ToString, engPrd.UpdatedBy.Name, engPrd.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engPrd.UpdatedOn.Date))
                         End If
 
                         .AllowTaskLink = COMUtility.DBNull2Nothing(engPrd.AllowTaskLink)
                         .IsLinkedToTask = COMUtility.DBNull2Nothing(engPrd.IsLinkedToTask)
 
                         If COMUtility.DBNull2Nothing(engPrd.BillableStatus) IsNot Nothing Then
-                            .BillableStatus = New Base.BusinessBase.Identity(CStr(engPrd.BillableStatus.Id.ToString), CStr(engPrd.BillableStatus.Name))
+                            .BillableStatus = New Albezo.CommonServices.DataTypes.Identity(CStr(engPrd.BillableStatus.Id.ToString), CStr(engPrd.BillableStatus.Name))
                         End If
                         If COMUtility.DBNull2Nothing(engPrd.InvoiceGLAId) IsNot Nothing Then
-                            .InvoiceGLAId = New Base.BusinessBase.Identity(CStr(engPrd.InvoiceGLAId.Id.ToString), CStr(engPrd.InvoiceGLAId.Name))
+                            .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(CStr(engPrd.InvoiceGLAId.Id.ToString), CStr(engPrd.InvoiceGLAId.Name))
                         End If
                         .DoNotInvoice = COMUtility.DBNull2Nothing(engPrd.DoNotInvoice)
 
@@ -993,21 +993,21 @@ Partial Public Class ApiEngagement
                             Dim EngProductSplitBillOverride As ApiEngProductSplitBillOverride
                             EngProductSplitBillOverride = New ApiEngProductSplitBillOverride
                             With EngProductSplitBillOverride
-                                .MainEngagement = New Base.BusinessBase.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
+                                .MainEngagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
                                 .SplitEngagementId = ValidatedId(engPrdSBO.SplitEngagementId.ToString)
-                                .Customer = New Base.BusinessBase.Identity(engPrdSBO.CustomerId.Id.ToString, engPrdSBO.CustomerId.Name, engPrdSBO.CustomerId.AlternateName)
-                                .MainContact = New Base.BusinessBase.Identity(engPrdSBO.MainContactId.Id.ToString, engPrdSBO.MainContactId.Name)
-                                .EngagementProduct = New Base.BusinessBase.Identity(engPrdSBO.EngagementProductID.ToString, engPrdSBO.EngagementProductName)
+                                .Customer = New Albezo.CommonServices.DataTypes.Identity(engPrdSBO.CustomerId.Id.ToString, engPrdSBO.CustomerId.Name, engPrdSBO.CustomerId.AlternateName)
+                                .MainContact = New Albezo.CommonServices.DataTypes.Identity(engPrdSBO.MainContactId.Id.ToString, engPrdSBO.MainContactId.Name)
+                                .EngagementProduct = New Albezo.CommonServices.DataTypes.Identity(engPrdSBO.EngagementProductID.ToString, engPrdSBO.EngagementProductName)
                                 .Percentage = engPrdSBO.Percentage
                                 .SplitByAmount = engPrdSBO.SplitByAmount
                                 .Amount = engPrdSBO.Amount
 
                                 If COMUtility.DBNull2Nothing(engPrdSBO.CreatedBy) IsNot Nothing Then
-                                    .CreatedBy = New Base.BusinessBase.Signature(engPrdSBO.CreatedBy.ToString, engPrdSBO.CreatedBy.Name, engPrdSBO.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engPrdSBO.CreatedOn.Date))
+                                    .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(engPrdSBO.CreatedBy.ToString, engPrdSBO.CreatedBy.Name, engPrdSBO.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engPrdSBO.CreatedOn.Date))
                                 End If
 
                                 If COMUtility.DBNull2Nothing(engPrdSBO.UpdatedBy) IsNot Nothing Then
-                                    .UpdatedBy = New Base.BusinessBase.Signature(engPrdSBO.UpdatedBy.ToString, engPrdSBO.UpdatedBy.Name, engPrdSBO.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engPrdSBO.UpdatedOn.Date))
+                                    .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(engPrdSBO.UpdatedBy.ToString, engPrdSBO.UpdatedBy.Name, engPrdSBO.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engPrdSBO.UpdatedOn.Date))
                                 End If
 
                                 .Deleted = False
@@ -1037,8 +1037,8 @@ Partial Public Class ApiEngagement
                         ' The fixed fee id is kept for the split bill override and schedule
                         ' lookups below, which run after this With block.
                         strEngFixedFeeId = .FixedFeeId
-                        .Customer = New Base.BusinessBase.Identity(_oEngagement.CustomerId.ToString, _oEngagement.CustomerId.Name, _oEngagement.CustomerId.AlternateName)
-                        .Engagement = New Base.BusinessBase.Identity(_oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
+                        .Customer = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.CustomerId.ToString, _oEngagement.CustomerId.Name, _oEngagement.CustomerId.AlternateName)
+                        .Engagement = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
                         .Billed = COMUtility.DBNull2Nothing(efe.Billed)
                         ' A missing billing amount converts to 0.
                         .BillingAmount = CType(COMUtility.DBNull2Nothing(efe.BillingAmount), Decimal)
@@ -1049,19 +1049,19 @@ Partial Public Class ApiEngagement
                         .UserDefinedFixedFeeId = COMUtility.DBNull2Nothing(efe.UserDefinedFixedFeeID)
 
                         If COMUtility.DBNull2Nothing(efe.WorkLocationGroupId) IsNot Nothing Then
-                            .WorkLocationGroup = New CBase.Identity(efe.WorkLocationGroupId.ToString, efe.WorkLocationGroupId.Name)
+                            .WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(efe.WorkLocationGroupId.ToString, efe.WorkLocationGroupId.Name)
                         End If
 
                         If COMUtility.DBNull2Nothing(efe.WorkLocationId) IsNot Nothing Then
-                            .WorkLocation = New CBase.Identity(efe.WorkLocationId.ToString(), efe.WorkLocationId.Name)
+                            .WorkLocation = New Albezo.CommonServices.DataTypes.Identity(efe.WorkLocationId.ToString(), efe.WorkLocationId.Name)
                         End If
 
                         If COMUtility.DBNull2Nothing(efe.WorkCodeCategoryID) IsNot Nothing Then
-                            .WorkCodeCategory = New CBase.Identity(efe.WorkCodeCategoryID.ToString, efe.WorkCodeCategoryID.Name)
+                            .WorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity(efe.WorkCodeCategoryID.ToString, efe.WorkCodeCategoryID.Name)
                         End If
 
                         If COMUtility.DBNull2Nothing(efe.WorkCodeID) IsNot Nothing Then
-                            .WorkCode = New CBase.Identity(efe.WorkCodeID.ToString, efe.WorkCodeID.Name)
+                            .WorkCode = New Albezo.CommonServices.DataTypes.Identity(efe.WorkCodeID.ToString, efe.WorkCodeID.Name)
                         End If
                         If COMUtility.DBNull2Nothing(efe.CrGL) IsNot Nothing Then
                             .CRGL = ValidatedId(efe.CrGL.Id.ToString, True)
@@ -1101,16 +1101,16 @@ Partial Public Class ApiEngagement
                         .RRUpdate = COMUtility.DBNull2Nothing(efe.RRUpdate)
 
                         If COMUtility.DBNull2Nothing(efe.CreatedBy) IsNot Nothing Then
-                            .CreatedBy = New Base.BusinessBase.Signature(efe.CreatedBy.ToString, efe.CreatedBy.Name, efe.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(efe.CreatedOn.Date))
+                            .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(efe.CreatedBy.ToString, efe.CreatedBy.Name, efe.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(efe.CreatedOn.Date))
                         End If
 
                         If COMUtility.DBNull2Nothing(efe.UpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New Base.BusinessBase.Signature(efe.UpdatedBy.ToString, efe.UpdatedBy.Name, efe.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(efe.UpdatedOn.Date))
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(efe.UpdatedBy.ToString, efe.UpdatedBy.Name, efe.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(efe.UpdatedOn.Date))
                         End If
 
                         .InvoiceWhenTaskCompleted = COMUtility.DBNull2Nothing(efe.InvoiceWhenTaskCompleted)
                         If COMUtility.DBNull2Nothing(efe.InvoiceGLAId) IsNot Nothing Then
-                            .InvoiceGLAId = New Base.BusinessBase.Identity(CStr(efe.InvoiceGLAId.Id.ToString), CStr(efe.InvoiceGLAId.Name))
+                            .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(CStr(efe.InvoiceGLAId.Id.ToString), CStr(efe.InvoiceGLAId.Name))
                         End If
                         .DoNotInvoice = COMUtility.DBNull2Nothing(efe.DoNotInvoice)
 
@@ -1129,21 +1129,21 @@ Partial Public Class ApiEngagement
                             Dim EngFixedFeeSplitBillOverride As ApiEngFixedFeeSplitBillOverride
                             EngFixedFeeSplitBillOverride = New ApiEngFixedFeeSplitBillOverride
                             With EngFixedFeeSplitBillOverride
-                                .MainEngagement = New Base.BusinessBase.Identity(_oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
+                                .MainEngagement = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
                                 .SplitEngagementId = ValidatedId(engFFSBO.SplitEngagementId.ToString)
-                                .Customer = New Base.BusinessBase.Identity(engFFSBO.CustomerId.Id.ToString, engFFSBO.CustomerId.Name, engFFSBO.CustomerId.AlternateName)
-                                .MainContact = New Base.BusinessBase.Identity(engFFSBO.MainContactId.Id.ToString, engFFSBO.MainContactId.Name)
-                                .EngagementFixedFee = New Base.BusinessBase.Identity(engFFSBO.EngagementFixedFeeId.ToString, engFFSBO.EngagementFixedFeeName)
+                                .Customer = New Albezo.CommonServices.DataTypes.Identity(engFFSBO.CustomerId.Id.ToString, engFFSBO.CustomerId.Name, engFFSBO.CustomerId.AlternateName)
+                                .MainContact = New Albezo.CommonServices.DataTypes.Identity(engFFSBO.MainContactId.Id.ToString, engFFSBO.MainContactId.Name)
+                                .EngagementFixedFee = New Albezo.CommonServices.DataTypes.Identity(engFFSBO.EngagementFixedFeeId.ToString, engFFSBO.EngagementFixedFeeName)
                                 .Percentage = engFFSBO.Percentage
                                 .SplitByAmount = engFFSBO.SplitByAmount
                                 .Amount = engFFSBO.Amount
 
                                 If COMUtility.DBNull2Nothing(engFFSBO.CreatedBy) IsNot Nothing Then
-                                    .CreatedBy = New Base.BusinessBase.Signature(engFFSBO.CreatedBy.ToString, engFFSBO.CreatedBy.Name, engFFSBO.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFSBO.CreatedOn.Date))
+                                    .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(engFFSBO.CreatedBy.ToString, engFFSBO.CreatedBy.Name, engFFSBO.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFSBO.CreatedOn.Date))
                                 End If
 
                                 If COMUtility.DBNull2Nothing(engFFSBO.UpdatedBy) IsNot Nothing Then
-                                    .UpdatedBy = New Base.BusinessBase.Signature(engFFSBO.UpdatedBy.ToString, engFFSBO.UpdatedBy.Name, engFFSBO.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFSBO.UpdatedOn.Date))
+                                    .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(engFFSBO.UpdatedBy.ToString, engFFSBO.UpdatedBy.Name, engFFSBO.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFSBO.UpdatedOn.Date))
                                 End If
                                 .UpdatedBy.ActionDate = COMUtility.DBNull2Nothing(engFFSBO.UpdatedOn.Date)
 
@@ -1169,7 +1169,7 @@ Partial Public Class ApiEngagement
                             Dim engFFILlist As FixedFeeScheduleEntityList = Nothing
 
                             With EngFixedFeeItem
-                                .Engagement = New CBase.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
+                                .Engagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
                                 .FixedFeeId = ValidatedId(CStr(engFFI.FixedFeeID.ToString))
                                 strEngFixedFeeItemId = .FixedFeeId
                                 .ParentFixedFeeId = ValidatedId(CStr(engFFI.ParentFixedFeeId.Id.ToString))
@@ -1188,28 +1188,28 @@ Partial Public Class ApiEngagement
                                 End If
                                 .UserDefinedFixedFeeId = COMUtility.DBNull2Nothing(engFFI.UserDefinedFixedFeeID)
                                 If COMUtility.DBNull2Nothing(engFFI.WorkLocationGroupId) IsNot Nothing Then
-                                    .WorkLocationGroup = New Base.BusinessBase.Identity(engFFI.WorkLocationGroupId.ToString, engFFI.WorkLocationGroupId.Name)
+                                    .WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(engFFI.WorkLocationGroupId.ToString, engFFI.WorkLocationGroupId.Name)
                                 End If
                                 If COMUtility.DBNull2Nothing(engFFI.WorkLocationId) IsNot Nothing Then
-                                    .WorkLocation = New Base.BusinessBase.Identity(engFFI.WorkLocationId.ToString, engFFI.WorkLocationId.Name)
+                                    .WorkLocation = New Albezo.CommonServices.DataTypes.Identity(engFFI.WorkLocationId.ToString, engFFI.WorkLocationId.Name)
                                 End If
                                 If COMUtility.DBNull2Nothing(engFFI.WorkCodeCategoryID) IsNot Nothing Then
-                                    .WorkCodeCategory = New Base.BusinessBase.Identity(engFFI.WorkCodeCategoryID.ToString, engFFI.WorkCodeCategoryID.Name)
+                                    .WorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity(engFFI.WorkCodeCategoryID.ToString, engFFI.WorkCodeCategoryID.Name)
                                 End If
                                 If COMUtility.DBNull2Nothing(engFFI.WorkCodeID) IsNot Nothing Then
-                                    .WorkCode = New Base.BusinessBase.Identity(engFFI.WorkCodeID.ToString, engFFI.WorkCodeID.Name)
+                                    .WorkCode = New Albezo.CommonServices.DataTypes.Identity(engFFI.WorkCodeID.ToString, engFFI.WorkCodeID.Name)
                                 End If
                                 .Deleted = False
                                 If COMUtility.DBNull2Nothing(engFFI.CreatedBy) IsNot Nothing Then
-                                    .CreatedBy = New Base.BusinessBase.Signature(engFFI.CreatedBy.ToString, engFFI.CreatedBy.Name, engFFI.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFI.CreatedOn.Date))
+                                    .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(engFFI.CreatedBy.ToString, engFFI.CreatedBy.Name, engFFI.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFI.CreatedOn.Date))
                                 End If
                                 If COMUtility.DBNull2Nothing(engFFI.UpdatedBy) IsNot Nothing Then
-                                    .UpdatedBy = New Base.BusinessBase.Signature(engFFI.UpdatedBy.ToString, engFFI.UpdatedBy.Name, engFFI.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFI.UpdatedOn.Date))
+                                    .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(engFFI.UpdatedBy.ToString, engFFI.UpdatedBy.Name, engFFI.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFI.UpdatedOn.Date))
                                 End If
 
                                 .InvoiceWhenTaskCompleted = COMUtility.DBNull2Nothing(engFFI.InvoiceWhenTaskCompleted)
                                 If COMUtility.DBNull2Nothing(engFFI.InvoiceGLAId) IsNot Nothing Then
-                                    .InvoiceGLAId = New Base.BusinessBase.Identity(CStr(engFFI.InvoiceGLAId.Id.ToString), CStr(engFFI.InvoiceGLAId.Name))
+                                    .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(CStr(engFFI.InvoiceGLAId.Id.ToString), CStr(engFFI.InvoiceGLAId.Name))
                                 End If
                                 .DoNotInvoice = COMUtility.DBNull2Nothing(engFFI.DoNotInvoice)
 
@@ -1242,23 +1242,23 @@ Partial Public Class ApiEngagement
                                     For Each engFFISBO As FixedFeeSplitBillOverrideEntity In engFFIBOverrideList
                                         Dim EngFFFItemSplitBillOverride As New ApiEngFixedFeeItemSplitBillOverride
                                         With EngFFFItemSplitBillOverride
-                                            .MainEngagement = New Base.BusinessBase.Identity(_oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
+                                            .MainEngagement = New Albezo.CommonServices.DataTypes.Identity(_oEngagement.EngagementId.ToString, _oEngagement.Name, _oEngagement.AlternateName)
                                             .SplitEngagementId = ValidatedId(engFFISBO.SplitEngagementId.ToString)
-                                            .Customer = New Base.BusinessBase.Identity(engFFISBO.CustomerId.Id.ToString, engFFISBO.CustomerId.Name, engFFISBO.CustomerId.AlternateName)
-                                            .MainContact = New Base.BusinessBase.Identity(engFFISBO.MainContactId.Id.ToString, engFFISBO.MainContactId.Name)
-                                            .EngagementFixedFee = New Base.BusinessBase.Identity(engFFISBO.EngagementFixedFeeId.ToString, engFFISBO.EngagementFixedFeeName)
+                                            .Customer = New Albezo.CommonServices.DataTypes.Identity(engFFISBO.CustomerId.Id.ToString, engFFISBO.CustomerId.Name, engFFISBO.CustomerId.AlternateName)
+                                            .MainContact = New Albezo.CommonServices.DataTypes.Identity(engFFISBO.MainContactId.Id.ToString, engFFISBO.MainContactId.Name)
+                                            .EngagementFixedFee = New Albezo.CommonServices.DataTypes.Identity(engFFISBO.EngagementFixedFeeId.ToString, engFFISBO.EngagementFixedFeeName)
                                             .Percentage = engFFISBO.Percentage
                                             .SplitByAmount = engFFISBO.SplitByAmount
                                             .Amount = engFFISBO.Amount
 
-                                            .ParentFixedFee = New Base.BusinessBase.Identity(engFFISBO.ParentFixedFeeId.Id.ToString, engFFISBO.ParentFixedFeeId.Name)
+                                            .ParentFixedFee = New Albezo.CommonServices.DataTypes.Identity(engFFISBO.ParentFixedFeeId.Id.ToString, engFFISBO.ParentFixedFeeId.Name)
 
                                             If COMUtility.DBNull2Nothing(engFFISBO.CreatedBy) IsNot Nothing Then
-                                                .CreatedBy = New Base.BusinessBase.Signature(engFFISBO.CreatedBy.ToString, engFFISBO.CreatedBy.Name, engFFISBO.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFISBO.CreatedOn.Date))
+                                                .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(engFFISBO.CreatedBy.ToString, engFFISBO.CreatedBy.Name, engFFISBO.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFISBO.CreatedOn.Date))
                                             End If
 
                                             If COMUtility.DBNull2Nothing(engFFISBO.UpdatedBy) IsNot Nothing Then
-                                                .UpdatedBy = New Base.BusinessBase.Signature(engFFISBO.UpdatedBy.ToString, engFFISBO.UpdatedBy.Name, engFFISBO.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFISBO.UpdatedOn.Date))
+                                                .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(engFFISBO.UpdatedBy.ToString, engFFISBO.UpdatedBy.Name, engFFISBO.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(engFFISBO.UpdatedOn.Date))
                                             End If
                                             .Deleted = False
                                         End With

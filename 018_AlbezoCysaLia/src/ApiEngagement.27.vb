@@ -54,7 +54,7 @@ Partial Public Class ApiEngagement
             If Not COMUtility.IsValidId(_UpdatedBy.ActionPerson.Id, False) Then
                 ' With no valid updater supplied, the connection's user is recorded as the one who
                 ' made the change.
-                _UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _UpdatedBy.ActionDate = Today
 
@@ -144,7 +144,7 @@ Partial Public Class ApiEngagement
             ' are not overwritten by a concurrent edit.
             eng = EngagementEntity.GetEngagement(New Guid(EngagementId), True)
             If COMUtility.DBNull2Nothing(eng.CustomerId) IsNot Nothing Then
-                Customer = New Base.BusinessBase.Identity(eng.CustomerId.ToString, eng.CustomerId.Name)
+                Customer = New Albezo.CommonServices.DataTypes.Identity(eng.CustomerId.ToString, eng.CustomerId.Name)
             End If
 
             '' check if it is needed to proceed setting SplitBillSelection section in editract for enterprise

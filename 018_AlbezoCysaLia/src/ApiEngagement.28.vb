@@ -473,7 +473,7 @@ Partial Public Class ApiEngagement
             mCPEx.SetLogs(CPLogLevelType.All, retOption, "retOption:")
             Dim oUDF As ApiUDF = New ApiUDF()
             ' The UDF set is addressed by entity type, engagement id and billing office id.
-            oUDF.Entity = CPEntity.ENG
+            oUDF.Entity = CPEntity.Engagement
             oUDF.EntityId = EngagementId
             oUDF.AdditionalId = BillingOffice.Id
             oUDF.CPConnection = mCPCon
@@ -545,7 +545,7 @@ Partial Public Class ApiEngagement
 
             '-- At present, run as GetCodeOptions.
             oUser = New ApiUDF()
-            oUser.Entity = CPEntity.ENG
+            oUser.Entity = CPEntity.Engagement
             oUser.EntityId = EngagementId
             oUser.AdditionalId = BillingOffice.Id
             oUser.CPConnection = mCPCon
@@ -652,7 +652,7 @@ Partial Public Class ApiEngagement
                                         oXmlNodeList(iRowCount).ChildNodes(1).InnerText = sDataValue
 
                                         '-- Get the value of the field from the lookup table.
-                                        sNewValue = oLkup.LookupFilterFieldsValue(CPEntity.ENG, sMetadataColumn, sDataValue)
+                                        sNewValue = oLkup.LookupFilterFieldsValue(CPEntity.Engagement, sMetadataColumn, sDataValue)
 
                                         ' The lookup result replaces the third child only when it
                                         ' is non-empty, so an unmatched value keeps the existing

@@ -2,10 +2,10 @@ Imports Albezo.Base.UIBase
 Imports System.Data.SqlClient
 Imports Albezo.Base.BusinessBase
 Imports Albezo.CysaLia.COMUtility
-Imports CPlog2 = Albezo.Base.UIBase.CPLogs
+Imports CPlog2 = Albezo.CommonServices.DataTypes.CPLogs
 Imports CPField = Albezo.Base.UIBase.Field
 Imports CPRule = Albezo.Base.UIBase.Rule
-Imports Entity = Albezo.Base.BusinessBase.CPEntity
+Imports Entity = Albezo.CommonServices.Enumerations.CPEntity
 Imports Albezo.CommonServices.Shared
 Imports Albezo.CommonServices.Shared.NameValueLists
 Imports Albezo.BusinessServices.Engagement

@@ -229,7 +229,7 @@ Partial Public Class ApiEngagement
             End If
 
             If BypassMetadataCheck <> Albezo.Base.UIBase.CPMetadataCheck.DontBypassCheck Then
-                Dim oLogs As Albezo.Base.UIBase.CPLogs = validateMetadata()
+                Dim oLogs As Albezo.CommonServices.DataTypes.CPLogs = validateMetadata()
                 If oLogs.Count > 0 Then
                     For i = 0 To oLogs.Count - 1
                         oEx.AddLog(oLogs(i))

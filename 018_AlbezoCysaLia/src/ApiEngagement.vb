@@ -20,7 +20,7 @@ Partial Public Class ApiEngagement
     ''' Change both together or neither.
     ''' </summary>
     Friend Const ClassId As String = "722101C1-7822-4782-9D19-7D804EE22C2D"
-    Private Const _Entity As Albezo.Base.BusinessBase.CPEntity = Base.BusinessBase.CPEntity.CP_ENTITY_Engagement
+    Private Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.Engagement
     Private Const _mVersion As String = "15.00"
     '----- Constants 
     Private Const NullId_Value As String = "00000000-0000-0000-0000-000000000000"
@@ -154,7 +154,7 @@ Partial Public Class ApiEngagement
             _Deleted = Value
         End Set
     End Property
-    Public ReadOnly Property Entity As Base.BusinessBase.CPEntity
+    Public ReadOnly Property Entity As Albezo.CommonServices.Enumerations.CPEntity
         Get
             Return _Entity
         End Get

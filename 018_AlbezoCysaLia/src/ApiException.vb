@@ -210,7 +210,7 @@ Public Class ApiException
         ' A second call does nothing.
         If disposed Then Exit Sub
         If disposing Then
-            _Warnings.Dispose()
+            _Warnings.Clear()
         End If
 
         Me._Message = String.Empty
@@ -460,7 +460,7 @@ Public Class ApiException
         If LogCaption = String.Empty And level <= UBound(_LogCap) Then LogCaption = _LogCap(CInt(level)) 'for prefix space char
         If msg Is Nothing Then msg = String.Empty
         _ApiLog.Level = CByte(level)
-        _ApiLog.Msg = msg
+        _ApiLog.Message = msg
         _ApiLog.Caption = LogCaption
         AddLog(_ApiLog)
         _ApiLog = New CPLog
@@ -476,7 +476,7 @@ Public Class ApiException
     Public Sub SetWarnings(ByVal msg As String)
         If msg.Length > 0 Then
             _ApiLog.Level = CByte(CPLogLevelType.Warnning_Logs)
-            _ApiLog.Msg = msg
+            _ApiLog.Message = msg
             AddLog(_ApiLog)
             _Warnings.Add(_ApiLog)
             _ApiLog = New CPLog
@@ -641,7 +641,7 @@ Public Class ApiException
         End Sub
         Public Sub SetLogs(ByVal level As CPLogLevelType, ByVal msg As String, Optional ByVal LogCaption As String = "")
             _ApiLog.Level = CByte(level)
-            _ApiLog.Msg = msg
+            _ApiLog.Message = msg
             _ApiLog.Caption = LogCaption
             AddLog(_ApiLog)
             _ApiLog = New CPLog
@@ -684,9 +684,9 @@ Public Class ApiException
                                             ' _MAXLEVEL (8) are skipped.
                                             If .Level <= _Level And .Level <= _MAXLEVEL Then
                                                 If Len(.Caption) > 0 Then
-                                                    LogMsg = .Caption & " " & .Msg
+                                                    LogMsg = .Caption & " " & .Message
                                                 Else
-                                                    LogMsg = .Msg
+                                                    LogMsg = .Message
                                                 End If
                                                 If .Level = 0 Then 'we added levels to warnings. In old way everything got written to warning.. we now have Warehouse and Staging jobs rushing to replace stuff in the database and warnings start piling up.
                                                     w.WriteLine(.LogTime.ToLongTimeString & " " & "Warning: " & LogMsg)

@@ -121,7 +121,7 @@ Public Class ApiExchangeRate
         End Set
     End Property
 
-    Private ExchRateUpdatedBy As Albezo.Base.BusinessBase.Signature
+    Private ExchRateUpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private oUtility As LegacyInterface.Utility.Main
 
     Public Sub New()

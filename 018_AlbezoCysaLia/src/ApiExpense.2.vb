@@ -187,10 +187,10 @@ Partial Public Class ApiExpense
     ''' Returns the field-level log entries. Failures are also copied from the metadata
     ''' checker's exception into mCPEx.
     ''' </summary>
-    Private Function ValidateMetadata(ByVal objOriginal As ApiExpense) As Base.UIBase.CPLogs
+    Private Function ValidateMetadata(ByVal objOriginal As ApiExpense) As Albezo.CommonServices.DataTypes.CPLogs
         Dim oCPEx As ApiException = mCPEx.Clone
         oCPEx.SetSource(New StackFrame())
-        Dim oLogs As New Base.UIBase.CPLogs
+        Dim oLogs As New Albezo.CommonServices.DataTypes.CPLogs
         Dim oApiMeta As New ApiMetadata
 
         oApiMeta.CPConnection = Me.mCPCon

@@ -50,49 +50,49 @@ Partial Public Class ApiExpense
                 ' ExpenseId is taken from the loaded record, so it holds the GUID's own string
                 ' form rather than the caller's text.
                 ExpenseId = _oExpense.ExpenseId.ToString()
-                mCPVars.SetProperty("Customer", New Base.BusinessBase.Identity(_oExpense.CustomerId.ToString(), _oExpense.CustomerId.Name), "", "")
-                mCPVars.SetProperty("Engagement", New Base.BusinessBase.Identity(_oExpense.EngagementId.ToString(), _oExpense.EngagementId.Name), "", "")
+                mCPVars.SetProperty("Customer", New Albezo.CommonServices.DataTypes.Identity(_oExpense.CustomerId.ToString(), _oExpense.CustomerId.Name), "", "")
+                mCPVars.SetProperty("Engagement", New Albezo.CommonServices.DataTypes.Identity(_oExpense.EngagementId.ToString(), _oExpense.EngagementId.Name), "", "")
 
-                Project = New Base.BusinessBase.Identity(_oExpense.ProjectId.ToString(), _oExpense.ProjectId.Name)
-                Resource = New Base.BusinessBase.Identity(_oExpense.ResourceId.ToString(), _oExpense.ResourceId.Name)
-                AssociatedTask = New Base.BusinessBase.Identity(_oExpense.AssociatedTaskId.ToString(), _oExpense.AssociatedTaskId.Name)
+                Project = New Albezo.CommonServices.DataTypes.Identity(_oExpense.ProjectId.ToString(), _oExpense.ProjectId.Name)
+                Resource = New Albezo.CommonServices.DataTypes.Identity(_oExpense.ResourceId.ToString(), _oExpense.ResourceId.Name)
+                AssociatedTask = New Albezo.CommonServices.DataTypes.Identity(_oExpense.AssociatedTaskId.ToString(), _oExpense.AssociatedTaskId.Name)
 
                 Billable = _oExpense.Billable
-                Category = New Base.BusinessBase.Identity(_oExpense.CategoryId.ToString(), _oExpense.CategoryId.Name)
-                Currency = New Base.BusinessBase.Identity(_oExpense.CurrencyCode.Id.ToString, _oExpense.CurrencyCode.Name)
+                Category = New Albezo.CommonServices.DataTypes.Identity(_oExpense.CategoryId.ToString(), _oExpense.CategoryId.Name)
+                Currency = New Albezo.CommonServices.DataTypes.Identity(_oExpense.CurrencyCode.Id.ToString, _oExpense.CurrencyCode.Name)
                 Description = _oExpense.Description
                 mCPVars.SetProperty("Editable", DbType.Boolean, _oExpense.Editable.ToString(), "", "", False)
 
                 ExchangeRate = _oExpense.ExchangeRate
                 ExpenseDate = _oExpense.ExpenseDate
-                ExpenseType = New Base.BusinessBase.Identity(_oExpense.ExpenseType.Id.ToString(), _oExpense.ExpenseType.Name)
+                ExpenseType = New Albezo.CommonServices.DataTypes.Identity(_oExpense.ExpenseType.Id.ToString(), _oExpense.ExpenseType.Name)
                 ' Any "|" in the fixed fee name becomes ";" before it is stored.
-                FixedFee = New Base.BusinessBase.Identity(_oExpense.FixedFeeId.ToString(), _oExpense.FixedFeeId.Name.Replace("|", ";"))
+                FixedFee = New Albezo.CommonServices.DataTypes.Identity(_oExpense.FixedFeeId.ToString(), _oExpense.FixedFeeId.Name.Replace("|", ";"))
                 Quantity = _oExpense.Quantity
 
                 ' RecoverableTax is set only when the record has a tax ID, and its name comes from
                 ' TaxDescription. With no tax ID, the property keeps whatever value it had before.
                 If COMUtility.DBNull2Nothing(_oExpense.RecoverableTaxId) IsNot Nothing Then
-                    mCPVars.SetProperty("RecoverableTax", New Base.BusinessBase.Identity(_oExpense.RecoverableTaxId.ToString(), _oExpense.TaxDescription), "", "")
+                    mCPVars.SetProperty("RecoverableTax", New Albezo.CommonServices.DataTypes.Identity(_oExpense.RecoverableTaxId.ToString(), _oExpense.TaxDescription), "", "")
                 End If
                 ' Flags are stored as the Boolean's ToString text, "True" or "False", typed as
                 ' DbType.Boolean.
                 mCPVars.SetProperty("SubmittedForApproval", DbType.Boolean, _oExpense.SubmittedForApproval.ToString(), "", "", False)
                 TaxAmount = _oExpense.TaxAmount
                 UnitPrice = _oExpense.UnitPrice
-                WorkCodeCategory = New Base.BusinessBase.Identity(_oExpense.WorkCodeCategoryID.ToString(), _oExpense.WorkCodeCategoryID.Name)
-                WorkCode = New Base.BusinessBase.Identity(_oExpense.WorkCodeId.ToString(), _oExpense.WorkCodeId.Name)
-                WorkLocationGroup = New Base.BusinessBase.Identity(_oExpense.WorkLocationGroupId.ToString(), _oExpense.WorkLocationGroupId.Name)
-                WorkLocation = New Base.BusinessBase.Identity(_oExpense.WorkLocationId.ToString(), _oExpense.WorkLocationId.Name)
+                WorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity(_oExpense.WorkCodeCategoryID.ToString(), _oExpense.WorkCodeCategoryID.Name)
+                WorkCode = New Albezo.CommonServices.DataTypes.Identity(_oExpense.WorkCodeId.ToString(), _oExpense.WorkCodeId.Name)
+                WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(_oExpense.WorkLocationGroupId.ToString(), _oExpense.WorkLocationGroupId.Name)
+                WorkLocation = New Albezo.CommonServices.DataTypes.Identity(_oExpense.WorkLocationId.ToString(), _oExpense.WorkLocationId.Name)
                 mCPVars.SetProperty("FedAudit", DbType.Boolean, _oExpense.FedAudit.ToString(), "", "", False)
 
                 ' CreatedBy and UpdatedBy are assigned only when the record carries the user ID;
                 ' otherwise they keep their earlier values.
                 If COMUtility.DBNull2Nothing(_oExpense.CreatedBy.Id) IsNot Nothing Then
-                    CreatedBy = New Base.BusinessBase.Signature(_oExpense.CreatedBy.Id.ToString())
+                    CreatedBy = New Albezo.CommonServices.DataTypes.Signature(_oExpense.CreatedBy.Id.ToString())
                 End If
                 If COMUtility.DBNull2Nothing(_oExpense.UpdatedBy.Id) IsNot Nothing Then
-                    UpdatedBy = New Base.BusinessBase.Signature(_oExpense.UpdatedBy.Id.ToString())
+                    UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(_oExpense.UpdatedBy.Id.ToString())
                 End If
                 mCPVars.SetProperty("ReimbursableExpense", DbType.Boolean, _oExpense.ReimbursableExpense.ToString(), "", "", False)
 

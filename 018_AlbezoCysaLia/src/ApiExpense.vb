@@ -28,8 +28,8 @@ Partial Public Class ApiExpense
     Private Const EXPCURRENCY As String = "ExpenseCurrency"
     Private Const EXPQUANTITY As String = "Quantity"
     Private Const EXPUNITPRICE As String = "UnitPrice"
-    Private _CreatedBy As Base.BusinessBase.Signature
-    Private _UpdatedBy As Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private _Action As Base.BusinessBase.CPObjectAction
     Private _oMetaData As ApiMetadata
@@ -41,11 +41,11 @@ Partial Public Class ApiExpense
 #End Region
 
 #Region " Shared Properties "
-    Public Property CreatedBy As Base.BusinessBase.Signature Implements Base.BusinessBase.IBusinessBase.CreatedBy
+    Public Property CreatedBy As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IBusinessBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(ByVal Value As Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = Value
         End Set
     End Property
@@ -71,11 +71,11 @@ Partial Public Class ApiExpense
         End Get
     End Property
 
-    Public Property UpdatedBy As Base.BusinessBase.Signature Implements Base.BusinessBase.IBusinessBase.UpdatedBy
+    Public Property UpdatedBy As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IBusinessBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal Value As Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = Value
         End Set
     End Property
@@ -422,7 +422,7 @@ Partial Public Class ApiExpense
         Dim ApiEx As ApiException = mCPEx.Clone()
         ApiEx.SetSource(New StackFrame)
         Dim iErrors As Integer = 0
-        Dim oCPLogs As Base.UIBase.CPLogs
+        Dim oCPLogs As Albezo.CommonServices.DataTypes.CPLogs
         Dim oApiLookup As New ApiLookup
         Dim bIsProjectValid As Boolean
         ' Bounds are symmetric for quantity and price, e.g. quantity must lie within ±9999999.99.

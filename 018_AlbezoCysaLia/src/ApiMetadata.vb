@@ -113,7 +113,7 @@ Friend Class ApiMetadata
                     ' Only these three entities have workflow-controlled fields. In validateField,
                     ' ProposedPhase (cpToken) and Status (request header and opportunity) skip the
                     ' not-editable, locked and length checks while workflow is enabled.
-                    If iEntity = CPEntity.cpToken Or iEntity = CPEntity.cpRequestHeader Or iEntity = CPEntity.cpOpportunity Then
+                    If iEntity = CPEntity.cpToken Or iEntity = CPEntity.cpRequestHeader Or iEntity = CPEntity.Opportunity Then
 
                         'check if workflow is enabled for entity
                         Dim x As Albezo.Workflow.COMAPI.WorkflowAPI
@@ -122,7 +122,7 @@ Friend Class ApiMetadata
                             ' Only a return value of 1 counts as enabled. cpToken is checked under
                             ' the "Project" workflow.
                             mWorkflowEnabled = IIf(x.IsWorkflowEnabled("Project", mCPCon.AlbezoUserId) = 1, True, False)
-                        ElseIf iEntity = CPEntity.cpOpportunity Then
+                        ElseIf iEntity = CPEntity.Opportunity Then
                             mWorkflowEnabled = IIf(x.IsWorkflowEnabled("Opportunity", mCPCon.AlbezoUserId) = 1, True, False)
                         Else
                             mWorkflowEnabled = IIf(x.IsWorkflowEnabled("Request", mCPCon.AlbezoUserId) = 1, True, False)
@@ -170,7 +170,7 @@ Friend Class ApiMetadata
                                     End If
 
                                     ' Check for duplicate field values. Avoid comparison failure on fields where Name is concatenated.
-                                    If (oMeta.FieldFormat = CPFieldType.cpfText Or oMeta.FieldFormat = CPFieldType.cpfCode) _
+                                    If (oMeta.FieldFormat = CPFieldType.Text Or oMeta.FieldFormat = CPFieldType.Code) _
                                         And oMeta.DuplicateCheck = CPDuplicateType.cpsonError _
                                         AndAlso Not oCPVarible.cpValue.ToString() = "" Then
 
@@ -691,7 +691,7 @@ Friend Class ApiMetadata
                     If (mWorkflowEnabled _
                         And ((mEntity = CPEntity.cpToken And oField.cpMetadataColumn = "ProposedPhase") _
                         Or (mEntity = CPEntity.cpRequestHeader And oField.cpMetadataColumn = "Status") _
-                        Or (mEntity = CPEntity.cpOpportunity And oField.cpMetadataColumn = "Status"))) _
+                        Or (mEntity = CPEntity.Opportunity And oField.cpMetadataColumn = "Status"))) _
                             Then
                         'The workflow fields need to be set for albezo to run the WF and create a new transition
                         Exit Function
@@ -749,7 +749,7 @@ Friend Class ApiMetadata
                             ' Do not check anything on a custom field, the control handles everything.
 
                             'Text or Code Field Value
-                        Case CPFieldType.cpfText, CPFieldType.cpfCode
+                        Case CPFieldType.Text, CPFieldType.Code
                             ' Check the Len of the string, making sure it is shorter than either the
                             ' Metadata specified length, or the maximum allowed length from the database.
                             If Len(strCurrent) > 0 Then
@@ -776,7 +776,7 @@ Friend Class ApiMetadata
                             End If
 
                             'Number Field Value
-                        Case CPFieldType.cpfNumber
+                        Case CPFieldType.Numeric
                             ' If we are dealing with a number, make sure it is of length at least
                             ' equal to the minimum specified (i.e. we would have .000001 for a minimum
                             ' 6 decimal, and a minimum value  2 of 1.00 as well.

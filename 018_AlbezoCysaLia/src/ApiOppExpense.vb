@@ -27,11 +27,11 @@ Public Class ApiOppExpense
     ''' Must stay equal to the Guid attribute on the class, since both name the same COM class.
     ''' </summary>
     Friend Const ClassId As String = "4BC3D76B-0A9F-460a-8B83-508D24FDE7A7"
-    Private Const _Entity As Base.BusinessBase.CPEntity = Base.BusinessBase.CPEntity.EnumCPEntityOpportunityExpense
+    Private Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.OppExpense
     Private Const _mVersion As String = "15.00"
     Private Const _NULLGUID As String = "{00000000-0000-0000-0000-000000000000}"
-    Private _CreatedBy As Base.BusinessBase.Signature
-    Private _UpdatedBy As Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
 #End Region
 
@@ -79,8 +79,8 @@ Public Class ApiOppExpense
         _Lookup = New ApiLookup()
         setMetadataFields()
         'Set defaults
-        Me.Category = New Base.BusinessBase.Identity()
-        Me.ExpenseType = New Base.BusinessBase.Identity()
+        Me.Category = New Albezo.CommonServices.DataTypes.Identity()
+        Me.ExpenseType = New Albezo.CommonServices.DataTypes.Identity()
         Me.Quantity = 0
         Me.UnitCost = 0
         ' These must come after the Quantity and UnitCost assignments above, whose setters clear
@@ -252,26 +252,26 @@ Public Class ApiOppExpense
     ''' Returns the failed-field logs. For actions other than Add and Update, and after an
     ''' exception, the list is empty.
     ''' </summary>
-    Private Function ValidateMetadata(ByVal BypassMetadataCheck As CPMetadataCheck, Optional ByVal orgOppExpense As ApiOppExpense = Nothing) As Base.UIBase.CPLogs
+    Private Function ValidateMetadata(ByVal BypassMetadataCheck As CPMetadataCheck, Optional ByVal orgOppExpense As ApiOppExpense = Nothing) As Albezo.CommonServices.DataTypes.CPLogs
 
         Dim oTmpEx As ApiException
         oTmpEx = mCPEx.Clone
         Dim stk As New System.Diagnostics.StackFrame
-        Dim oLogsTmp As New Albezo.Base.UIBase.CPLogs
+        Dim oLogsTmp As New Albezo.CommonServices.DataTypes.CPLogs
         Try
             oTmpEx.SetSource(stk)
             stk = Nothing
             oTmpEx.SetLogs(CPLogLevelType.LogDebug, "validateMetadata")
             _oMetaData.CPConnection = mCPCon
             If Me.Action = CPObjectAction.CPObjectActionAdd Then
-                oLogsTmp = _oMetaData.Validate(CPEntity.EnumCPEntityOpportunityExpense, Me.mCPVars, BypassMetadataCheck, Me.Action)
+                oLogsTmp = _oMetaData.Validate(CPEntity.OppExpense, Me.mCPVars, BypassMetadataCheck, Me.Action)
 
             End If
             'Update
             If Me.Action = CPObjectAction.CPObjectActionUpdate Then
                 ' Dereferences orgOppExpense, so an Update without the original object throws. The
                 ' error is copied to mCPEx and an empty list comes back.
-                oLogsTmp = _oMetaData.Validate(CPEntity.EnumCPEntityOpportunityExpense, Me.mCPVars, BypassMetadataCheck, Me.Action, Me.OpportunityExpenseId, orgOppExpense.mCPVars)
+                oLogsTmp = _oMetaData.Validate(CPEntity.OppExpense, Me.mCPVars, BypassMetadataCheck, Me.Action, Me.OpportunityExpenseId, orgOppExpense.mCPVars)
             End If
             If oLogsTmp IsNot Nothing Then
                 Dim iCount As Integer = oLogsTmp.Count
@@ -746,10 +746,10 @@ Public Class ApiOppExpense
     <Runtime.Serialization.OnDeserialized()> _
     Private Sub OnDeserialized(ByVal context As System.Runtime.Serialization.StreamingContext)
         If _CreatedBy Is Nothing Then
-            _CreatedBy = New Base.BusinessBase.Signature
+            _CreatedBy = New Albezo.CommonServices.DataTypes.Signature
         End If
         If _UpdatedBy Is Nothing Then
-            _UpdatedBy = New Base.BusinessBase.Signature
+            _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         End If
         If Comments Is Nothing Then
             Comments = String.Empty
@@ -763,11 +763,11 @@ Public Class ApiOppExpense
 
 
 #Region "Implemented procedures"
-    Public Property CreatedBy() As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IBusinessPropertyBase.CreatedBy
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IBusinessPropertyBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = Value
         End Set
     End Property
@@ -779,7 +779,7 @@ Public Class ApiOppExpense
             _Deleted = Value
         End Set
     End Property
-    ReadOnly Property Entity() As Base.BusinessBase.CPEntity Implements Base.BusinessBase.IBusinessPropertyBase.Entity
+    ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity Implements Base.BusinessBase.IBusinessPropertyBase.Entity
         Get
             Entity = _Entity
         End Get
@@ -789,11 +789,11 @@ Public Class ApiOppExpense
             mVersion = _mVersion
         End Get
     End Property
-    Public Property UpdatedBy() As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.IBusinessPropertyBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.IBusinessPropertyBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal Value As Albezo.Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = Value
         End Set
     End Property
@@ -816,11 +816,11 @@ Public Class ApiOppExpense
         End Set
     End Property
 
-    Public Property Category As Base.BusinessBase.Identity Implements Base.BusinessBase.IOppExpenseBase.Category
+    Public Property Category As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IOppExpenseBase.Category
         Get
             Return mCPVars.GetProperty("Category")
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Category", value)
         End Set
     End Property
@@ -852,11 +852,11 @@ Public Class ApiOppExpense
         End Set
     End Property
 
-    Public Property ExpenseType As Base.BusinessBase.Identity Implements Base.BusinessBase.IOppExpenseBase.ExpenseType
+    Public Property ExpenseType As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IOppExpenseBase.ExpenseType
         Get
             Return mCPVars.GetProperty("ExpenseType")
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("ExpenseType", value)
         End Set
     End Property

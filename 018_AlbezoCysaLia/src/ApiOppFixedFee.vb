@@ -31,8 +31,8 @@ Public Class ApiOppFixedFee
 #End Region
 
 #Region "Local Variables"
-    Private _CreatedBy As CPBase.Signature                  'These signatures are objects of CPSavable
-    Private _UpdatedBy As CPBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature                  'These signatures are objects of CPSavable
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private _oMetaData As ApiMetadata
     Private _Action As CPObjectAction
@@ -47,11 +47,11 @@ Public Class ApiOppFixedFee
     ''' <summary>
     ''' The date and time that this signature was created
     ''' </summary>
-    Public Property CreatedBy() As CPBase.Signature Implements IOppFixedFeeBase.CreatedBy
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements IOppFixedFeeBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(ByVal Value As CPBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = Value
         End Set
     End Property
@@ -87,11 +87,11 @@ Public Class ApiOppFixedFee
     ''' <summary>
     ''' The user guid/signature that last updated this object
     ''' </summary>
-    Public Property UpdatedBy() As CPBase.Signature Implements IOppFixedFeeBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements IOppFixedFeeBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal Value As CPBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = Value
         End Set
     End Property
@@ -608,10 +608,10 @@ Public Class ApiOppFixedFee
         ' Deserialization can leave these fields null. They are filled in so that code reading
         ' them gets empty values instead of Nothing.
         If _CreatedBy Is Nothing Then
-            _CreatedBy = New CPBase.Signature
+            _CreatedBy = New Albezo.CommonServices.DataTypes.Signature
         End If
         If _UpdatedBy Is Nothing Then
-            _UpdatedBy = New CPBase.Signature
+            _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         End If
 
         If Comments Is Nothing Then

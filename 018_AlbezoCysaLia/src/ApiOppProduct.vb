@@ -216,7 +216,7 @@ Public Class ApiOppProduct
         CalculationBase = ProductCalculationBaseEnum.AdjustedPrice
         _Lookup = New ApiLookup
         _oMetaData = New ApiMetadata
-        Product = New Base.BusinessBase.Identity
+        Product = New Albezo.CommonServices.DataTypes.Identity
         DetailDate = Today
         Qty = 1
         Comments = [String].Empty

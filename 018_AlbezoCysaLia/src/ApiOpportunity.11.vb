@@ -79,7 +79,7 @@ Partial Public Class ApiOpportunity
             End If
             ' Set the Action on the object
             If _CreatedBy Is Nothing OrElse Not COMUtility.IsValidId(_CreatedBy.ActionPerson.Id, False) Then
-                _CreatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
 
             ' Add UDF based on action
@@ -144,7 +144,7 @@ Partial Public Class ApiOpportunity
                     _oOpportunityCSLA.ActualClose = ""
                 End If
                 If Not COMUtility.IsValidId(_CreatedBy.ActionPerson.Id, False) Then
-                    _CreatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                    _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
                 End If
                 ' Today carries no time part, so the signature date is the date only.
                 _CreatedBy.ActionDate = Today

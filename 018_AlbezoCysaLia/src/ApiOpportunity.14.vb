@@ -41,7 +41,7 @@ Partial Public Class ApiOpportunity
 			'release the local variables. 
 			sf = Nothing
 			_oLookup.CPConnection = mCPCon
-			sXML = _oLookup.GetUDF(CPEntity.CPEntity_Opportunity, UDFOption, sOpportunityId, "", actionResourceId)
+			sXML = _oLookup.GetUDF(CPEntity.Opportunity, UDFOption, sOpportunityId, "", actionResourceId)
 
 		Catch ex As Exception
 			apiEx.CopyError(ex)
@@ -112,7 +112,7 @@ Partial Public Class ApiOpportunity
 
 			Dim oUDF As ApiUDF
 			oUDF = New ApiUDF
-			oUDF.Entity = CPEntity.CPEntity_Opportunity
+			oUDF.Entity = CPEntity.Opportunity
 			oUDF.EntityId = OpportunityId
 			oUDF.AdditionalId = OpportunityId
 			oUDF.CPConnection = mCPCon
@@ -204,7 +204,7 @@ Partial Public Class ApiOpportunity
 
 								If Len(lookupGUID) > 0 Then
 									oNodeList(i).ChildNodes(1).InnerText = lookupGUID
-									filterFieldValue = lCustomer.LookupFilterFieldsValue(CPEntity.CPEntity_Opportunity, sColumnName, lookupGUID)
+									filterFieldValue = lCustomer.LookupFilterFieldsValue(CPEntity.Opportunity, sColumnName, lookupGUID)
 
 									' A blank lookup result leaves the third child as it was
 									' rather than clearing it.

@@ -68,8 +68,8 @@ Public Class ApiProduct
     ''' </summary>
     Dim msxmlUDF As String
 
-    Private _CreatedBy As Albezo.Base.BusinessBase.Signature
-    Private _UpdatedBy As Albezo.Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private Const _mVersion As String = "15.00"
     Private Const _ExternalClient As Boolean = True
@@ -2427,8 +2427,8 @@ Public Class ApiProduct
         MyBase.initial()
         Me.mCPEx = New ApiException
 
-        _CreatedBy = New Albezo.Base.BusinessBase.Signature
-        _UpdatedBy = New Albezo.Base.BusinessBase.Signature
+        _CreatedBy = New Albezo.CommonServices.DataTypes.Signature
+        _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
 
     End Sub
 
@@ -2440,8 +2440,8 @@ Public Class ApiProduct
     <System.Runtime.Serialization.OnDeserialized()> _
     Private Sub OnDeserialized(ByVal context As System.Runtime.Serialization.StreamingContext)
 
-        If _CreatedBy Is Nothing Then _CreatedBy = New Albezo.Base.BusinessBase.Signature
-        If _UpdatedBy Is Nothing Then _UpdatedBy = New Albezo.Base.BusinessBase.Signature
+        If _CreatedBy Is Nothing Then _CreatedBy = New Albezo.CommonServices.DataTypes.Signature
+        If _UpdatedBy Is Nothing Then _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         If CR_RevRec_GL Is Nothing Then CR_RevRec_GL = String.Empty
         If DR_RevRec_GL Is Nothing Then DR_RevRec_GL = String.Empty
         If ProductCategoryId Is Nothing Then ProductCategoryId = String.Empty

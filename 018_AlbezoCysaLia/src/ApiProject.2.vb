@@ -15,13 +15,13 @@ Partial Public Class ApiProject
     ''' <summary>
     ''' Object of the associated Work Location
     ''' </summary>
-    Property WorkLocation() As Base.BusinessBase.Identity Implements Base.BusinessBase.IProjectWorkCodeLocation.WorkLocation
+    Property WorkLocation() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IProjectWorkCodeLocation.WorkLocation
         Get
             ' DirectCast throws if the stored value is not an Identity. An unset entry comes back
             ' as Nothing.
-            Return DirectCast(mCPVars.GetProperty("WorkLocation"), Global.Albezo.Base.BusinessBase.Identity)
+            Return DirectCast(mCPVars.GetProperty("WorkLocation"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             ' This uses the SetProperty overload without a DbType, unlike the flag and id
             ' properties below.
             mCPVars.SetProperty("WorkLocation", value)
@@ -31,11 +31,11 @@ Partial Public Class ApiProject
     ''' <summary>
     ''' Object of the associated Work Location Group
     ''' </summary>
-    Property WorkLocationGroup() As Base.BusinessBase.Identity Implements Base.BusinessBase.IProjectWorkCodeLocation.WorkLocationGroup
+    Property WorkLocationGroup() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IProjectWorkCodeLocation.WorkLocationGroup
         Get
-            Return DirectCast(mCPVars.GetProperty("WorkLocationGroup"), Global.Albezo.Base.BusinessBase.Identity)
+            Return DirectCast(mCPVars.GetProperty("WorkLocationGroup"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkLocationGroup", value)
         End Set
     End Property

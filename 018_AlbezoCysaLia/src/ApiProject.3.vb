@@ -36,7 +36,7 @@ Partial Public Class ApiProject
                 ' An approver whose id converts to Nothing is skipped, so the property keeps the
                 ' empty Identity from initial().
                 If COMUtility.Guid2String(mProject.AltSecondLevelApprovalId.Id.Value) IsNot Nothing Then
-                    Me.AltSecondLevelApprover = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.AltSecondLevelApprovalId.Id.Value), mProject.AltSecondLevelApprovalId.Name, mProject.AltSecondLevelApprovalId.AlternateName)
+                    Me.AltSecondLevelApprover = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.AltSecondLevelApprovalId.Id.Value), mProject.AltSecondLevelApprovalId.Name, mProject.AltSecondLevelApprovalId.AlternateName)
                 End If
                 Me.AvailToGuest = mProject.AvailToGuest
                 Me.BaselineFinish = mProject.BaselineFinish
@@ -44,26 +44,26 @@ Partial Public Class ApiProject
                 Me.BaselineStart = mProject.BaselineStart
                 Me.Billable = mProject.Billable
                 If COMUtility.Guid2String(mProject.BillingContactId.Id.Value) IsNot Nothing Then
-                    Me.BillingContact = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.BillingContactId.Id.Value), mProject.BillingContactId.Name)
+                    Me.BillingContact = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.BillingContactId.Id.Value), mProject.BillingContactId.Name)
                 End If
                 Me.CoMgrAddNewTask = mProject.CoMgrAddNewTask
                 Me.CoMgrAssignSumTask = mProject.CoMgrAssignSumTask
                 Me.CoMgrDeleteTask = mProject.CoMgrDeleteTask
                 If COMUtility.Guid2String(mProject.CPProjectType.Id.Value) IsNot Nothing Then
-                    Me.CPProjectType = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.CPProjectType.Id.Value), mProject.CPProjectType.Name)
+                    Me.CPProjectType = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.CPProjectType.Id.Value), mProject.CPProjectType.Name)
                 End If
                 ' The signature is built only when the creator id is not a database null;
                 ' CreatedOn is passed through the same null conversion.
                 If Not COMUtility.DBNull2Nothing(mProject.CreatedBy.Id) Is Nothing Then
-                    Me.CreatedBy = New Base.BusinessBase.Signature(mProject.CreatedBy.Id.ToString, mProject.CreatedBy.Name, mProject.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(mProject.CreatedOn.Date))
+                    Me.CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mProject.CreatedBy.Id.ToString, mProject.CreatedBy.Name, mProject.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(mProject.CreatedOn.Date))
                 End If
                 Me.Currency = mProject.Currency
                 If COMUtility.Guid2String(mProject.CustomerId.Id) IsNot Nothing Then
-                    Me.Customer = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.CustomerId.Id), mProject.CustomerId.Name, mProject.CustomerId.AlternateName)
+                    Me.Customer = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.CustomerId.Id), mProject.CustomerId.Name, mProject.CustomerId.AlternateName)
                 End If
                 Me.Description = mProject.Description
                 If COMUtility.Guid2String(mProject.EngagementId.Id) IsNot Nothing Then
-                    Me.Engagement = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.EngagementId.Id), mProject.EngagementId.Name, mProject.EngagementId.AlternateName)
+                    Me.Engagement = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.EngagementId.Id), mProject.EngagementId.Name, mProject.EngagementId.AlternateName)
                 End If
                 Me.ExpenseBudget = mProject.ExpenseBudget.Value
                 Me.FirstStatus = mProject.FirstStatus
@@ -77,13 +77,13 @@ Partial Public Class ApiProject
                 Me.PPWorkspaceId = mProject.PPWorkspaceId
                 Me.PPWorkspaceLink = mProject.PPWorkspaceLink
                 If COMUtility.Guid2String(mProject.ProjectContactId.Id.Value) IsNot Nothing Then
-                    Me.ProjectContact = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.ProjectContactId.Id.Value), mProject.ProjectContactId.Name)
+                    Me.ProjectContact = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.ProjectContactId.Id.Value), mProject.ProjectContactId.Name)
                 End If
                 Me.ProjectId = mProject.ProjectId.ToString
                 ' This can be Nothing when the entity has no billing office.
                 Me.ProjectBillingOfficeId = COMUtility.Guid2String(mProject.FPBillingOfficeId)
                 If COMUtility.Guid2String(mProject.ManagerId.Id) IsNot Nothing Then
-                    Me.ProjectManager = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.ManagerId.Id), mProject.ManagerId.Name, mProject.ManagerId.AlternateName)
+                    Me.ProjectManager = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.ManagerId.Id), mProject.ManagerId.Name, mProject.ManagerId.AlternateName)
                 End If
                 Me.ProjectPriority = Convert.ToDouble(mProject.ProjectPriority)
                 Me.ProjectStatus = mProject.ProjectStatus.Id
@@ -92,7 +92,7 @@ Partial Public Class ApiProject
                 Me.ProposedPhase = mProject.ProposedPhase.ToString
                 Me.SecondLevelApproval = mProject.SecondLevelApproval
                 If COMUtility.Guid2String(mProject.SecondLevelApprovalId.Id.Value) IsNot Nothing Then
-                    Me.SecondLevelApprover = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.SecondLevelApprovalId.Id.Value), mProject.SecondLevelApprovalId.Name, mProject.SecondLevelApprovalId.AlternateName)
+                    Me.SecondLevelApprover = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.SecondLevelApprovalId.Id.Value), mProject.SecondLevelApprovalId.Name, mProject.SecondLevelApprovalId.AlternateName)
                 End If
                 Me.StatusFrequency = mProject.StatusFrequency
                 Me.SubProjectOrder = mProject.SubProjectOrder.Value
@@ -100,23 +100,23 @@ Partial Public Class ApiProject
                 Me.SumMgrDeleteTask = mProject.SumMgrDeleteTask
                 Me.SumMgrEditTask = mProject.SumMgrEditTask
                 If Not COMUtility.DBNull2Nothing(mProject.UpdatedBy.Id) Is Nothing Then
-                    Me.UpdatedBy = New Base.BusinessBase.Signature(mProject.UpdatedBy.Id.ToString, mProject.UpdatedBy.Name, mProject.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(mProject.UpdatedOn.Date))
+                    Me.UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mProject.UpdatedBy.Id.ToString, mProject.UpdatedBy.Name, mProject.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(mProject.UpdatedOn.Date))
                 End If
                 Me.UserDefinedProjectId = mProject.UserDefinedProjectId
                 If COMUtility.Guid2String(mProject.ProjectTaxation.DefaultCode.Id) IsNot Nothing Then
-                    Me.WorkCode = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.ProjectTaxation.DefaultCode.Id), mProject.ProjectTaxation.DefaultCode.Name)
+                    Me.WorkCode = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.ProjectTaxation.DefaultCode.Id), mProject.ProjectTaxation.DefaultCode.Name)
                 End If
                 If COMUtility.Guid2String(mProject.ProjectTaxation.DefaultCodeCategory.Id) IsNot Nothing Then
-                    Me.WorkCodeCategory = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.ProjectTaxation.DefaultCodeCategory.Id), mProject.ProjectTaxation.DefaultCodeCategory.Name)
+                    Me.WorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.ProjectTaxation.DefaultCodeCategory.Id), mProject.ProjectTaxation.DefaultCodeCategory.Name)
                 End If
                 If COMUtility.Guid2String(mProject.ProjectTaxation.DefaultLocation.Id) IsNot Nothing Then
-                    Me.WorkLocation = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.ProjectTaxation.DefaultLocation.Id), mProject.ProjectTaxation.DefaultLocation.Name)
+                    Me.WorkLocation = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.ProjectTaxation.DefaultLocation.Id), mProject.ProjectTaxation.DefaultLocation.Name)
                 End If
                 If COMUtility.Guid2String(mProject.ProjectTaxation.DefaultLocationGroup.Id) IsNot Nothing Then
-                    Me.WorkLocationGroup = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.ProjectTaxation.DefaultLocationGroup.Id), mProject.ProjectTaxation.DefaultLocationGroup.Name)
+                    Me.WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.ProjectTaxation.DefaultLocationGroup.Id), mProject.ProjectTaxation.DefaultLocationGroup.Name)
                 End If
                 If COMUtility.Guid2String(mProject.WorkPerformedFor.Id) IsNot Nothing Then
-                    Me.WorkPerformedFor = New Base.BusinessBase.Identity(COMUtility.Guid2String(mProject.WorkPerformedFor.Id), mProject.WorkPerformedFor.Name, mProject.WorkPerformedFor.AlternateName)
+                    Me.WorkPerformedFor = New Albezo.CommonServices.DataTypes.Identity(COMUtility.Guid2String(mProject.WorkPerformedFor.Id), mProject.WorkPerformedFor.Name, mProject.WorkPerformedFor.AlternateName)
                 End If
                 Me.AllowCreateSubProject = mProject.AllowCreateSubProject
                 Me.DisplaySubProject = mProject.DisplaySubProject
@@ -133,19 +133,19 @@ Partial Public Class ApiProject
                             .SplitEngagementId = COMUtility.ValidatedId(splitBill.SplitEngagementId.ToString, False, False)
                             ' Each override names the project it belongs to using this project's
                             ' own name and alternate name.
-                            .Project = New Base.BusinessBase.Identity(splitBill.ProjectId.ToString, mProject.Name, mProject.AlternateName)
-                            .Customer = New Base.BusinessBase.Identity(splitBill.CustomerId.ToString, splitBill.CustomerId.Name, splitBill.CustomerId.AlternateName)
-                            .MainContact = New Base.BusinessBase.Identity(splitBill.MainContactId.ToString, splitBill.MainContactId.Name)
-                            .MainEngagement = New Base.BusinessBase.Identity(splitBill.MainEngagementId.ToString, splitBill.MainEngagementName, splitBill.MainEngagementAlternateName)
+                            .Project = New Albezo.CommonServices.DataTypes.Identity(splitBill.ProjectId.ToString, mProject.Name, mProject.AlternateName)
+                            .Customer = New Albezo.CommonServices.DataTypes.Identity(splitBill.CustomerId.ToString, splitBill.CustomerId.Name, splitBill.CustomerId.AlternateName)
+                            .MainContact = New Albezo.CommonServices.DataTypes.Identity(splitBill.MainContactId.ToString, splitBill.MainContactId.Name)
+                            .MainEngagement = New Albezo.CommonServices.DataTypes.Identity(splitBill.MainEngagementId.ToString, splitBill.MainEngagementName, splitBill.MainEngagementAlternateName)
                             .Percentage = splitBill.Percentage
                             ' Overrides loaded from storage always start as not deleted.
                             .Deleted = False
 
                             If COMUtility.DBNull2Nothing(splitBill.CreatedBy.Id) IsNot Nothing Then
-                                .CreatedBy = New Base.BusinessBase.Signature(splitBill.CreatedBy.Id.ToString, splitBill.CreatedBy.Name, splitBill.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(splitBill.CreatedOn.Date))
+                                .CreatedBy = New Albezo.CommonServices.DataTypes.Signature(splitBill.CreatedBy.Id.ToString, splitBill.CreatedBy.Name, splitBill.CreatedBy.AlternateName, COMUtility.DBNull2Nothing(splitBill.CreatedOn.Date))
                             End If
                             If COMUtility.DBNull2Nothing(splitBill.UpdatedBy.Id) IsNot Nothing Then
-                                .UpdatedBy = New Base.BusinessBase.Signature(splitBill.UpdatedBy.Id.ToString, splitBill.UpdatedBy.Name, splitBill.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(splitBill.UpdatedOn.Date))
+                                .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(splitBill.UpdatedBy.Id.ToString, splitBill.UpdatedBy.Name, splitBill.UpdatedBy.AlternateName, COMUtility.DBNull2Nothing(splitBill.UpdatedOn.Date))
                             End If
                         End With
                         If Not splitOverride Is Nothing Then
@@ -390,8 +390,8 @@ Partial Public Class ApiProject
         mCPEx = New ApiException
         _sxmlUDF = String.Empty
         Me.ProjectId = String.Empty
-        _CreatedBy = New Base.BusinessBase.Signature
-        _UpdatedBy = New Base.BusinessBase.Signature
+        _CreatedBy = New Albezo.CommonServices.DataTypes.Signature
+        _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
 
         setMetadataFields()
 
@@ -409,19 +409,19 @@ Partial Public Class ApiProject
 
         _lookup = New ApiLookup
 
-        Me.AltSecondLevelApprover = New Base.BusinessBase.Identity
-        Me.BillingContact = New Base.BusinessBase.Identity
-        Me.Customer = New Base.BusinessBase.Identity
-        Me.Engagement = New Base.BusinessBase.Identity
-        Me.ProjectContact = New Base.BusinessBase.Identity
-        Me.ProjectManager = New Base.BusinessBase.Identity
-        Me.SecondLevelApprover = New Base.BusinessBase.Identity
-        Me.WorkCode = New Base.BusinessBase.Identity
-        Me.WorkCodeCategory = New Base.BusinessBase.Identity
-        Me.WorkLocation = New Base.BusinessBase.Identity
-        Me.WorkLocationGroup = New Base.BusinessBase.Identity
-        Me.WorkPerformedFor = New Base.BusinessBase.Identity
-        Me.CPProjectType = New Base.BusinessBase.Identity
+        Me.AltSecondLevelApprover = New Albezo.CommonServices.DataTypes.Identity
+        Me.BillingContact = New Albezo.CommonServices.DataTypes.Identity
+        Me.Customer = New Albezo.CommonServices.DataTypes.Identity
+        Me.Engagement = New Albezo.CommonServices.DataTypes.Identity
+        Me.ProjectContact = New Albezo.CommonServices.DataTypes.Identity
+        Me.ProjectManager = New Albezo.CommonServices.DataTypes.Identity
+        Me.SecondLevelApprover = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkCode = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkLocation = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkPerformedFor = New Albezo.CommonServices.DataTypes.Identity
+        Me.CPProjectType = New Albezo.CommonServices.DataTypes.Identity
         Me.ProposedPhase = String.Empty
         Me.AlternateName = String.Empty
 

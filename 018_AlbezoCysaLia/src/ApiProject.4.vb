@@ -388,14 +388,14 @@ Partial Public Class ApiProject
             ' Create validates without stored values. Update first loads the stored project so the
             ' new values can be compared with it. Any other action returns an empty list.
             If mAction = Base.BusinessBase.CPObjectAction.ObjectCreate Then
-                validateMetadata = mApiMetadata.Validate(Albezo.Base.BusinessBase.CPEntity.enProject, mCPVars, BypassMetadataCheck, mAction, String.Empty, Nothing, String.Empty)
+                validateMetadata = mApiMetadata.Validate(Albezo.CommonServices.Enumerations.CPEntity.Project, mCPVars, BypassMetadataCheck, mAction, String.Empty, Nothing, String.Empty)
             ElseIf mAction = Base.BusinessBase.CPObjectAction.ObjectUpdate Then
 
                 mProject = New ApiProject()
                 mProject.CPConnection = mCPCon
                 retval = mProject.GetById(ProjectId)
                 If retval = 0 Then
-                    validateMetadata = mApiMetadata.Validate(Albezo.Base.BusinessBase.CPEntity.enProject, mCPVars, BypassMetadataCheck, mAction, ProjectId, mProject.mCPVars, String.Empty)
+                    validateMetadata = mApiMetadata.Validate(Albezo.CommonServices.Enumerations.CPEntity.Project, mCPVars, BypassMetadataCheck, mAction, ProjectId, mProject.mCPVars, String.Empty)
                 Else
                     mLogException.SetLogs(CPLogLevelType.CPLogLevelError, "Retrieve existing object failed.", "")
                 End If
@@ -451,7 +451,7 @@ Partial Public Class ApiProject
         Try
 
             Dim o As New ApiUDF
-            o.Entity = Base.BusinessBase.CPEntity.enProject
+            o.Entity = Albezo.CommonServices.Enumerations.CPEntity.Project
             o.EntityId = ProjectId
             o.CPConnection = mCPCon
             ' The UDF XML comes from _sxmlUDF. interSaveUDF falls back to this same field when no
@@ -542,7 +542,7 @@ Partial Public Class ApiProject
             oCpEx.SetLogs(CPLogLevelType.CPLogLevelVerbose, sUDF, "UDF string for Save:")
 
             Dim o As New ApiUDF
-            o.Entity = Base.BusinessBase.CPEntity.enProject
+            o.Entity = Albezo.CommonServices.Enumerations.CPEntity.Project
             o.EntityId = ProjectId
             o.CPConnection = mCPCon
             o.sxmlUDFFields = sUDF

@@ -197,7 +197,7 @@ Partial Public Class ApiProject
             ' With no valid creator, the connection's user is recorded. Today carries the date
             ' only, with no time part.
             If Not COMUtility.IsValidId(_CreatedBy.ActionPerson.Id, False) Then
-                _CreatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _CreatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _CreatedBy.ActionDate = Today
 
@@ -313,7 +313,7 @@ Partial Public Class ApiProject
             End If
 
             If Not COMUtility.IsValidId(_UpdatedBy.ActionPerson.Id, False) Then
-                _UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _UpdatedBy.ActionDate = Today
 
@@ -566,7 +566,7 @@ Partial Public Class ApiProject
             End If
 
             If Not COMUtility.IsValidId(_UpdatedBy.ActionPerson.Id, False) Then
-                _UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId)
+                _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId)
             End If
             _UpdatedBy.ActionDate = Today
 

@@ -58,10 +58,10 @@ Partial Public Class ApiProject
     ''' CreatedBy, UpdatedBy, Deleted and sxmlUDF live in plain fields, not in mCPVars, so they
     ''' never go through SetProperty and carry no DbType.
     ''' </summary>
-    Private _CreatedBy As Base.BusinessBase.Signature
+    Private _CreatedBy As Albezo.CommonServices.DataTypes.Signature
 
 
-    Private _UpdatedBy As Base.BusinessBase.Signature
+    Private _UpdatedBy As Albezo.CommonServices.DataTypes.Signature
     Private _Deleted As Boolean
     Private _sxmlUDF As String
     ' Standard workflow change action is being processed
@@ -84,11 +84,11 @@ Partial Public Class ApiProject
 #Region "Declarations - Enums, Structures, Local Vars, Custom Events"
 
 
-    Public Property CreatedBy() As Base.BusinessBase.Signature Implements Base.BusinessBase.IProjectBase.CreatedBy
+    Public Property CreatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IProjectBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(ByVal Value As Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = Value
         End Set
     End Property
@@ -119,11 +119,11 @@ Partial Public Class ApiProject
         End Get
     End Property
 
-    Public Property UpdatedBy() As Base.BusinessBase.Signature Implements Base.BusinessBase.IProjectBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IProjectBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(ByVal Value As Base.BusinessBase.Signature)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = Value
         End Set
     End Property
@@ -161,11 +161,11 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property AltSecondLevelApprover() As Base.BusinessBase.Identity
+    Public Property AltSecondLevelApprover() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("AltSecondLevelApprover"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("AltSecondLevelApprover"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             ' Identity values use the SetProperty overload without a DbType, unlike the scalar
             ' properties.
             mCPVars.SetProperty("AltSecondLevelApprover", Value)
@@ -228,11 +228,11 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property BillingContact() As Base.BusinessBase.Identity
+    Public Property BillingContact() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("BillingContact"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("BillingContact"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("BillingContact", Value)
         End Set
     End Property
@@ -265,11 +265,11 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property CPProjectType() As Base.BusinessBase.Identity
+    Public Property CPProjectType() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("CPProjectType"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("CPProjectType"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("CPProjectType", Value)
         End Set
     End Property
@@ -283,11 +283,11 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property Customer() As Base.BusinessBase.Identity
+    Public Property Customer() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("Customer"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Customer"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Customer", Value)
         End Set
     End Property
@@ -301,11 +301,11 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property Engagement() As Base.BusinessBase.Identity
+    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("Engagement"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("Engagement"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Engagement", Value)
         End Set
     End Property
@@ -397,11 +397,11 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property ProjectContact() As Base.BusinessBase.Identity
+    Public Property ProjectContact() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("ProjectContact"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("ProjectContact"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("ProjectContact", Value)
         End Set
     End Property
@@ -421,11 +421,11 @@ Partial Public Class ApiProject
     ''' ProjectManager, ProjectPriority, SubProjectOrder and MSP_ProjectId are not in either XML
     ''' template.
     ''' </summary>
-    Public Property ProjectManager() As Base.BusinessBase.Identity Implements Base.BusinessBase.IProjectBase.ProjectManager
+    Public Property ProjectManager() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IProjectBase.ProjectManager
         Get
-            Return CType(mCPVars.GetProperty("ProjectManager"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("ProjectManager"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("ProjectManager", Value)
         End Set
     End Property
@@ -484,11 +484,11 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property SecondLevelApprover() As Base.BusinessBase.Identity
+    Public Property SecondLevelApprover() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("SecondLevelApprover"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("SecondLevelApprover"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("SecondLevelApprover", Value)
         End Set
     End Property
@@ -565,11 +565,11 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property WorkPerformedFor() As Base.BusinessBase.Identity
+    Public Property WorkPerformedFor() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("WorkPerformedFor"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("WorkPerformedFor"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkPerformedFor", Value)
         End Set
     End Property
@@ -616,20 +616,20 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property WorkCode() As Base.BusinessBase.Identity Implements Base.BusinessBase.IProjectWorkCodeLocation.WorkCode
+    Public Property WorkCode() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IProjectWorkCodeLocation.WorkCode
         Get
-            Return CType(mCPVars.GetProperty("WorkCode"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("WorkCode"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkCode", Value)
         End Set
     End Property
 
-    Public Property WorkCodeCategory() As Base.BusinessBase.Identity
+    Public Property WorkCodeCategory() As Albezo.CommonServices.DataTypes.Identity
         Get
-            Return CType(mCPVars.GetProperty("WorkCodeCategory"), Base.BusinessBase.Identity)
+            Return CType(mCPVars.GetProperty("WorkCodeCategory"), Albezo.CommonServices.DataTypes.Identity)
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkCodeCategory", Value)
         End Set
     End Property

@@ -86,14 +86,14 @@ Partial Public Class ApiRequest
             oMyEx.SetLogs(CPLogLevelType.Summary, "validateMetadata", "")
             _oMetaData.CPConnection = mCPCon
             If _Action = CPObjectAction.Add Then
-                oLogs = _oMetaData.Validate(CPEntity.ENTITY_REQUEST, mCPVars, BypassMetadataCheck, _Action, "", Nothing, "")
+                oLogs = _oMetaData.Validate(CPEntity.Request, mCPVars, BypassMetadataCheck, _Action, "", Nothing, "")
             End If
             If _Action = CPObjectAction.Update Then
                 ' Get the original request
                 oReq = New ApiRequest
                 oReq.CPConnection = mCPCon
                 If oReq.GetById(RequestId) = ERR_SUCCESS Then
-                    oLogs = _oMetaData.Validate(CPEntity.ENTITY_REQUEST, mCPVars, BypassMetadataCheck, _Action, RequestId, oReq.mCPVars, "")
+                    oLogs = _oMetaData.Validate(CPEntity.Request, mCPVars, BypassMetadataCheck, _Action, RequestId, oReq.mCPVars, "")
                 End If
             End If
         Catch ex As Exception
@@ -337,7 +337,7 @@ Partial Public Class ApiRequest
                 _oLookup.CPConnection = mCPCon
                 ' On Add the request does not exist yet, so an empty id is passed. Other
                 ' actions pass the current RequestId.
-                lErr = _oLookup.ValidateUDF(CPEntity.ENTITY_REQUEST, sxmlUDF, IIf(_Action = CPObjectAction.Add, String.Empty, RequestId), RequestType.Id, BypassMetadataCheck)
+                lErr = _oLookup.ValidateUDF(CPEntity.Request, sxmlUDF, IIf(_Action = CPObjectAction.Add, String.Empty, RequestId), RequestType.Id, BypassMetadataCheck)
                 If lErr <> ERR_SUCCESS Then
                     oMyEx.SetError(lErr, "UDF validation error", True, "")
                 End If

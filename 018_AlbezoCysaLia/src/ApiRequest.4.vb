@@ -59,7 +59,7 @@ Partial Public Class ApiRequest
 				Dim sUserId As String = String.Empty
 				sUserId = mCPCon.AlbezoUserId
 				If (COMUtility.IsValidId(sUserId)) = False Then
-					UpdatedBy = New Albezo.Base.BusinessBase.Signature(mCPCon.LoginId, Today)
+					UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.LoginId, Today)
 				End If
 
 				'Set Updated on property.
@@ -220,21 +220,21 @@ out:
 			ResourceOrQueue = IIf(COMUtility.IsValidId(oRequest.ResourceId.Id.ToString()), True, False)
 
 			If ResourceOrQueue Then
-				Assignment = New Albezo.Base.BusinessBase.Identity(oRequest.ResourceId.Id.ToString(), oRequest.ResourceId.Name, oRequest.ResourceId.AlternateName)
+				Assignment = New Albezo.CommonServices.DataTypes.Identity(oRequest.ResourceId.Id.ToString(), oRequest.ResourceId.Name, oRequest.ResourceId.AlternateName)
 			Else
-				Assignment = New Albezo.Base.BusinessBase.Identity(oRequest.QueueId.Id.ToString(), oRequest.QueueId.Name)
+				Assignment = New Albezo.CommonServices.DataTypes.Identity(oRequest.QueueId.Id.ToString(), oRequest.QueueId.Name)
 			End If
 
 			If COMUtility.DBNull2Nothing(oRequest.RequestCategory) IsNot Nothing Then
-				Category = New Albezo.Base.BusinessBase.Identity(oRequest.RequestCategory.Id.ToString(), oRequest.RequestCategory.Name)
+				Category = New Albezo.CommonServices.DataTypes.Identity(oRequest.RequestCategory.Id.ToString(), oRequest.RequestCategory.Name)
 			End If
 
 			Cause = oRequest.Cause
 
-			CreatedBy = New Albezo.Base.BusinessBase.Signature(oRequest.CreatedBy.Id.ToString(), oRequest.CreatedBy.Name, oRequest.CreatedBy.AlternateName, oRequest.CreatedOn.Date)
+			CreatedBy = New Albezo.CommonServices.DataTypes.Signature(oRequest.CreatedBy.Id.ToString(), oRequest.CreatedBy.Name, oRequest.CreatedBy.AlternateName, oRequest.CreatedOn.Date)
 
 			If COMUtility.DBNull2Nothing(oRequest.CustomerId) IsNot Nothing Then
-				Customer = New Albezo.Base.BusinessBase.Identity(oRequest.CustomerId.Id.ToString(), oRequest.CustomerId.Name, oRequest.CustomerId.AlternateName)
+				Customer = New Albezo.CommonServices.DataTypes.Identity(oRequest.CustomerId.Id.ToString(), oRequest.CustomerId.Name, oRequest.CustomerId.AlternateName)
 			End If
 
 			DateRequired = oRequest.DateRequired
@@ -244,37 +244,37 @@ out:
 			Details = oRequest.Details
 
 			If COMUtility.DBNull2Nothing(oRequest.EngagementId) IsNot Nothing Then
-				Engagement = New Albezo.Base.BusinessBase.Identity(oRequest.EngagementId.Id.ToString(), oRequest.EngagementId.Name, oRequest.EngagementId.AlternateName)
+				Engagement = New Albezo.CommonServices.DataTypes.Identity(oRequest.EngagementId.Id.ToString(), oRequest.EngagementId.Name, oRequest.EngagementId.AlternateName)
 			End If
 			' Null money and hour fields load as 0, so Update writes 0 back rather than null.
 			EstimatedHours = IIf(COMUtility.DBNull2Nothing(oRequest.EstimatedHours) Is Nothing, 0, oRequest.EstimatedHours)
 			ExpenseCost = IIf(COMUtility.DBNull2Nothing(oRequest.ExpenseCost) Is Nothing, 0, oRequest.ExpenseCost)
 			If COMUtility.DBNull2Nothing(oRequest.HelpDeskId) IsNot Nothing Then
-				HelpDesk = New Albezo.Base.BusinessBase.Identity(oRequest.HelpDeskId.Id.ToString(), oRequest.HelpDeskId.Name)
+				HelpDesk = New Albezo.CommonServices.DataTypes.Identity(oRequest.HelpDeskId.Id.ToString(), oRequest.HelpDeskId.Name)
 			End If
 
 			History = getHistory(oRequest.History)
 
 			If COMUtility.DBNull2Nothing(oRequest.Initiator) IsNot Nothing Then
-				Initiator = New Albezo.Base.BusinessBase.Identity(oRequest.Initiator.Id.ToString(), oRequest.Initiator.Name, oRequest.Initiator.AlternateName)
+				Initiator = New Albezo.CommonServices.DataTypes.Identity(oRequest.Initiator.Id.ToString(), oRequest.Initiator.Name, oRequest.Initiator.AlternateName)
 			End If
 
 			If COMUtility.DBNull2Nothing(oRequest.ParentRequestId) IsNot Nothing Then
-				ParentRequest = New Albezo.Base.BusinessBase.Identity(oRequest.ParentRequestId.Id.ToString(), oRequest.ParentRequestId.Name)
+				ParentRequest = New Albezo.CommonServices.DataTypes.Identity(oRequest.ParentRequestId.Id.ToString(), oRequest.ParentRequestId.Name)
 			End If
 
 			If COMUtility.DBNull2Nothing(oRequest.RequestPriority) IsNot Nothing Then
-				Priority = New Albezo.Base.BusinessBase.Identity(oRequest.RequestPriority.Id.ToString(), oRequest.RequestPriority.Name)
+				Priority = New Albezo.CommonServices.DataTypes.Identity(oRequest.RequestPriority.Id.ToString(), oRequest.RequestPriority.Name)
 			End If
 
 			If COMUtility.DBNull2Nothing(oRequest.Product) IsNot Nothing Then
-				Product = New Albezo.Base.BusinessBase.Identity(oRequest.Product.Id.ToString(), oRequest.Product.Name)
+				Product = New Albezo.CommonServices.DataTypes.Identity(oRequest.Product.Id.ToString(), oRequest.Product.Name)
 			End If
 
 			ProductCost = IIf(COMUtility.DBNull2Nothing(oRequest.ProductCost) Is Nothing, 0, oRequest.ProductCost)
 
 			If COMUtility.DBNull2Nothing(oRequest.ProjectId) IsNot Nothing Then
-				Project = New Albezo.Base.BusinessBase.Identity(oRequest.ProjectId.Id.ToString(), oRequest.ProjectId.Name, oRequest.ProjectId.AlternateName)
+				Project = New Albezo.CommonServices.DataTypes.Identity(oRequest.ProjectId.Id.ToString(), oRequest.ProjectId.Name, oRequest.ProjectId.AlternateName)
 			End If
 
 			PublicComment = oRequest.IsClientPortalPublicCommentsExists
@@ -289,11 +289,11 @@ out:
 			RequestNumber = oRequest.RequestNum
 
 			If COMUtility.DBNull2Nothing(oRequest.RequestType) IsNot Nothing Then
-				RequestType = New Albezo.Base.BusinessBase.Identity(oRequest.RequestType.Id.ToString(), oRequest.RequestType.Name)
+				RequestType = New Albezo.CommonServices.DataTypes.Identity(oRequest.RequestType.Id.ToString(), oRequest.RequestType.Name)
 			End If
 
 			If COMUtility.DBNull2Nothing(oRequest.Responsible) IsNot Nothing Then
-				Responsible = New Albezo.Base.BusinessBase.Identity(oRequest.Responsible.Id.ToString(), oRequest.Responsible.Name, oRequest.Responsible.AlternateName)
+				Responsible = New Albezo.CommonServices.DataTypes.Identity(oRequest.Responsible.Id.ToString(), oRequest.Responsible.Name, oRequest.Responsible.AlternateName)
 			End If
 
 			ServicesCost = IIf(COMUtility.DBNull2Nothing(oRequest.ServicesCost) Is Nothing, 0, oRequest.ServicesCost)
@@ -302,7 +302,7 @@ out:
 			Status = oRequest.RequestStatus.Id.ToString()
 
 			If COMUtility.DBNull2Nothing(oRequest.RequestSubCategory) IsNot Nothing Then
-				SubCategory = New Albezo.Base.BusinessBase.Identity(oRequest.RequestSubCategory.Id.ToString(), oRequest.RequestSubCategory.Name)
+				SubCategory = New Albezo.CommonServices.DataTypes.Identity(oRequest.RequestSubCategory.Id.ToString(), oRequest.RequestSubCategory.Name)
 			End If
 
 			Suspend = oRequest.Suspend
@@ -310,7 +310,7 @@ out:
 			CreatedTimeZone = oRequest.CreatedTimezone
 
 			If COMUtility.DBNull2Nothing(oRequest.UpdatedBy) IsNot Nothing Then
-				UpdatedBy = New Albezo.Base.BusinessBase.Signature(oRequest.UpdatedBy.Id.ToString(), oRequest.UpdatedBy.Name, oRequest.UpdatedBy.AlternateName, oRequest.UpdatedOn.Date)
+				UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(oRequest.UpdatedBy.Id.ToString(), oRequest.UpdatedBy.Name, oRequest.UpdatedBy.AlternateName, oRequest.UpdatedOn.Date)
 			End If
 
 			' ActionDate is set only when a real person is recorded, not an empty or all-zero

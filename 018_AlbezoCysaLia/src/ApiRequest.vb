@@ -31,7 +31,7 @@ Partial Public Class ApiRequest
 	''' public members changes the interface they see.
 	''' </summary>
 	Friend Const ClassId As String = "412362C7-C074-4b5a-B608-C3CB8583B3FD"
-	Private Const _Entity As Base.BusinessBase.CPEntity = CPEntity.Request
+	Private Const _Entity As Albezo.CommonServices.Enumerations.CPEntity = CPEntity.Request
 	Private Const _mVersion As String = "15.00"
 
 #End Region
@@ -94,7 +94,7 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property CreatedBy As Base.BusinessBase.Signature Implements Base.BusinessBase.IRequestBase.CreatedBy
+	Public Property CreatedBy As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IRequestBase.CreatedBy
 		Get
 			' The signature counts as absent when the id is missing or equals _NULLGUID. In
 			' that case a blank Signature is returned rather than Nothing.
@@ -102,13 +102,13 @@ Partial Public Class ApiRequest
 				' IIf evaluates both branches, so every GetProperty call runs even when the
 				' value is missing. A missing name reads as empty and a missing date as
 				' Date.MinValue.
-				Return New Base.BusinessBase.Signature(mCPVars.GetProperty("CreatedById"), IIf(mCPVars.GetProperty("CreatedByName") Is Nothing, String.Empty, mCPVars.GetProperty("CreatedByName")), _
+				Return New Albezo.CommonServices.DataTypes.Signature(mCPVars.GetProperty("CreatedById"), IIf(mCPVars.GetProperty("CreatedByName") Is Nothing, String.Empty, mCPVars.GetProperty("CreatedByName")), _
 													   IIf(mCPVars.GetProperty("CreatedByAlternateName") Is Nothing, String.Empty, mCPVars.GetProperty("CreatedByAlternateName")), IIf(mCPVars.GetProperty("CreatedOn") Is Nothing, Date.MinValue, mCPVars.GetProperty("CreatedOn")))
 			Else
-				Return New Base.BusinessBase.Signature
+				Return New Albezo.CommonServices.DataTypes.Signature
 			End If
 		End Get
-		Set(value As Base.BusinessBase.Signature)
+		Set(value As Albezo.CommonServices.DataTypes.Signature)
 
 			' Assigning Nothing is ignored and leaves the stored creator unchanged. It does
 			' not clear the creator.
@@ -133,7 +133,7 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public ReadOnly Property Entity As Base.BusinessBase.CPEntity Implements Base.BusinessBase.IRequestBase.Entity
+	Public ReadOnly Property Entity As Albezo.CommonServices.Enumerations.CPEntity Implements Base.BusinessBase.IRequestBase.Entity
 		Get
 			Return _Entity
 		End Get
@@ -145,18 +145,18 @@ Partial Public Class ApiRequest
 		End Get
 	End Property
 
-	Public Property UpdatedBy As Base.BusinessBase.Signature Implements Base.BusinessBase.IRequestBase.UpdatedBy
+	Public Property UpdatedBy As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IRequestBase.UpdatedBy
 		Get
 			' Uses the same absence rule as CreatedBy: a missing id or _NULLGUID gives a blank
 			' Signature.
 			If mCPVars.HasValue("UpdatedById") AndAlso mCPVars.GetProperty("UpdatedById") <> _NULLGUID Then
-				Return New Base.BusinessBase.Signature(mCPVars.GetProperty("UpdatedById"), IIf(mCPVars.GetProperty("UpdatedByName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByName")), _
+				Return New Albezo.CommonServices.DataTypes.Signature(mCPVars.GetProperty("UpdatedById"), IIf(mCPVars.GetProperty("UpdatedByName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByName")), _
 													   IIf(mCPVars.GetProperty("UpdatedByAlternateName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByAlternateName")), IIf(mCPVars.GetProperty("UpdatedOn") Is Nothing, Date.MinValue, mCPVars.GetProperty("UpdatedOn")))
 			Else
-				Return New Base.BusinessBase.Signature
+				Return New Albezo.CommonServices.DataTypes.Signature
 			End If
 		End Get
-		Set(value As Base.BusinessBase.Signature)
+		Set(value As Albezo.CommonServices.DataTypes.Signature)
 			' Assigning Nothing leaves the stored updater unchanged.
 			If value IsNot Nothing Then
 				mCPVars.SetProperty("UpdatedById", DbType.Guid, value.ActionPerson.Id, , "updatedby")
@@ -173,20 +173,20 @@ Partial Public Class ApiRequest
 	''' Identity values are stored and returned through the untyped overload, with no default. A
 	''' missing entry comes back as whatever the store returns for it.
 	''' </summary>
-	Public Property Assignment As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Assignment
+	Public Property Assignment As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Assignment
 		Get
 			Return mCPVars.GetProperty("Assignment")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Assignment", value)
 		End Set
 	End Property
 
-	Public Property Category As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Category
+	Public Property Category As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Category
 		Get
 			Return mCPVars.GetProperty("Category")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Category", value)
 		End Set
 	End Property
@@ -200,11 +200,11 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property Customer As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Customer
+	Public Property Customer As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Customer
 		Get
 			Return mCPVars.GetProperty("Customer")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Customer", value)
 		End Set
 	End Property
@@ -241,11 +241,11 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property Engagement As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Engagement
+	Public Property Engagement As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Engagement
 		Get
 			Return mCPVars.GetProperty("Engagement")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Engagement", value)
 		End Set
 	End Property
@@ -270,11 +270,11 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property HelpDesk As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.HelpDesk
+	Public Property HelpDesk As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.HelpDesk
 		Get
 			Return mCPVars.GetProperty("HelpDesk")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("HelpDesk", value)
 		End Set
 	End Property
@@ -297,38 +297,38 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property Initiator As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Initiator
+	Public Property Initiator As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Initiator
 		Get
 			Return mCPVars.GetProperty("Initiator")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Initiator", value)
 		End Set
 	End Property
 
-	Public Property ParentRequest As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.ParentRequest
+	Public Property ParentRequest As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.ParentRequest
 		Get
 			Return mCPVars.GetProperty("ParentRequest")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("ParentRequest", value)
 		End Set
 	End Property
 
-	Public Property Priority As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Priority
+	Public Property Priority As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Priority
 		Get
 			Return mCPVars.GetProperty("Priority")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Priority", value)
 		End Set
 	End Property
 
-	Public Property Product As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Product
+	Public Property Product As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Product
 		Get
 			Return mCPVars.GetProperty("Product")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Product", value)
 		End Set
 	End Property
@@ -342,11 +342,11 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property Project As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Project
+	Public Property Project As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Project
 		Get
 			Return mCPVars.GetProperty("Project")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Project", value)
 		End Set
 	End Property
@@ -401,11 +401,11 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property RequestType As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.RequestType
+	Public Property RequestType As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.RequestType
 		Get
 			Return mCPVars.GetProperty("RequestType")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("RequestType", value)
 		End Set
 	End Property
@@ -422,11 +422,11 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property Responsible As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.Responsible
+	Public Property Responsible As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.Responsible
 		Get
 			Return mCPVars.GetProperty("Responsible")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Responsible", value)
 		End Set
 	End Property
@@ -458,11 +458,11 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property SubCategory As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestBase.SubCategory
+	Public Property SubCategory As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestBase.SubCategory
 		Get
 			Return mCPVars.GetProperty("SubCategory")
 		End Get
-		Set(value As Base.BusinessBase.Identity)
+		Set(value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("SubCategory", value)
 		End Set
 	End Property

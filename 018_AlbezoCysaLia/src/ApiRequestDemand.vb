@@ -71,8 +71,8 @@ Public Class ApiRequestDemand
         MyBase.initial()
         ' Created before any setter stores into it.
         mCPVars = New CPVariable
-        _CreatedBy = New Base.BusinessBase.Signature
-        _UpdatedBy = New Base.BusinessBase.Signature
+        _CreatedBy = New Albezo.CommonServices.DataTypes.Signature
+        _UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         ' Empty until assigned.
         _RequestId = String.Empty
         _RequestNum = String.Empty
@@ -807,19 +807,19 @@ Public Class ApiRequestDemand
     Private _xmlRDLocked As String
 
 #Region "IRequestDemandBase Implementation"
-    Private Property CreatedBy As Base.BusinessBase.Signature Implements [Base].BusinessBase.IBusinessPropertyBase.CreatedBy
+    Private Property CreatedBy As Albezo.CommonServices.DataTypes.Signature Implements [Base].BusinessBase.IBusinessPropertyBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
-        Set(value As Base.BusinessBase.Signature)
+        Set(value As Albezo.CommonServices.DataTypes.Signature)
             _CreatedBy = value
         End Set
     End Property
-    Private Property UpdatedBy As Base.BusinessBase.Signature Implements [Base].BusinessBase.IBusinessPropertyBase.UpdatedBy
+    Private Property UpdatedBy As Albezo.CommonServices.DataTypes.Signature Implements [Base].BusinessBase.IBusinessPropertyBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
-        Set(value As Base.BusinessBase.Signature)
+        Set(value As Albezo.CommonServices.DataTypes.Signature)
             _UpdatedBy = value
         End Set
     End Property
@@ -866,29 +866,29 @@ Public Class ApiRequestDemand
         End Set
     End Property
 
-    Private Property Resource As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestDemandBase.Resource
+    Private Property Resource As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestDemandBase.Resource
         Get
             Return mCPVars.GetProperty("Resource")
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Resource", value)
         End Set
     End Property
 
-    Private Property Workgroup As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestDemandBase.Workgroup
+    Private Property Workgroup As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestDemandBase.Workgroup
         Get
             Return mCPVars.GetProperty("Workgroup")
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Workgroup", value)
         End Set
     End Property
 
-    Private Property RDFunction As Base.BusinessBase.Identity Implements Base.BusinessBase.IRequestDemandBase.RDFunction
+    Private Property RDFunction As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IRequestDemandBase.RDFunction
         Get
             Return mCPVars.GetProperty("RDFunction")
         End Get
-        Set(value As Base.BusinessBase.Identity)
+        Set(value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("RDFunction", value)
         End Set
     End Property

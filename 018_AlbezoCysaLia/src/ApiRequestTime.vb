@@ -360,8 +360,8 @@ Public Class ApiRequestTime
         Me.mCPEx = New ApiException
         setMetadataFields()
 
-        Me._CreatedBy = New Albezo.Base.BusinessBase.Signature
-        Me._UpdatedBy = New Albezo.Base.BusinessBase.Signature
+        Me._CreatedBy = New Albezo.CommonServices.DataTypes.Signature
+        Me._UpdatedBy = New Albezo.CommonServices.DataTypes.Signature
         Me.RequestTimeId = String.Empty
         Me.StartTime = Now()
         Me.AdjustmentTimeParent = String.Empty
@@ -369,20 +369,20 @@ Public Class ApiRequestTime
         Me.Description = String.Empty
         Me.HistoryComments = String.Empty
         Me.AdjustmentStatus = False
-        Me.Request = New Albezo.Base.BusinessBase.Identity
-        Me.Resource = New Albezo.Base.BusinessBase.Identity
-        Me.BookedByResource = New Albezo.Base.BusinessBase.Identity
-        Me.WorkLocationGroup = New Albezo.Base.BusinessBase.Identity(Me._NullId)
-        Me.WorkLocation = New Albezo.Base.BusinessBase.Identity(Me._NullId)
-        Me.WorkCodeCategory = New Albezo.Base.BusinessBase.Identity(Me._NullId)
-        Me.WorkCode = New Albezo.Base.BusinessBase.Identity(Me._NullId)
+        Me.Request = New Albezo.CommonServices.DataTypes.Identity
+        Me.Resource = New Albezo.CommonServices.DataTypes.Identity
+        Me.BookedByResource = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(Me._NullId)
+        Me.WorkLocation = New Albezo.CommonServices.DataTypes.Identity(Me._NullId)
+        Me.WorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity(Me._NullId)
+        Me.WorkCode = New Albezo.CommonServices.DataTypes.Identity(Me._NullId)
 
-        Me.TimeCode1 = New Albezo.Base.BusinessBase.Identity
-        Me.TimeCode2 = New Albezo.Base.BusinessBase.Identity
-        Me.TimeCode3 = New Albezo.Base.BusinessBase.Identity
-        Me.TimeZone = New Albezo.Base.BusinessBase.Identity
-        Me.mCPVars.SetProperty("Customer", New Albezo.Base.BusinessBase.Identity(""), "", "")
-        Me.mCPVars.SetProperty("Engagement", New Albezo.Base.BusinessBase.Identity(""), "", "")
+        Me.TimeCode1 = New Albezo.CommonServices.DataTypes.Identity
+        Me.TimeCode2 = New Albezo.CommonServices.DataTypes.Identity
+        Me.TimeCode3 = New Albezo.CommonServices.DataTypes.Identity
+        Me.TimeZone = New Albezo.CommonServices.DataTypes.Identity
+        Me.mCPVars.SetProperty("Customer", New Albezo.CommonServices.DataTypes.Identity(""), "", "")
+        Me.mCPVars.SetProperty("Engagement", New Albezo.CommonServices.DataTypes.Identity(""), "", "")
 
         Me.ByPassLagDayCheck = False
 
@@ -2014,11 +2014,11 @@ Public Class ApiRequestTime
                 If objbt IsNot Nothing Then '(ITC-40) Customer id and Engagement id get from Tblrequest
                     ' Customer, Engagement and BookedByResource are written through mCPVars
                     ' because their property setters discard values.
-                    mCPVars.SetProperty("Customer", New Albezo.Base.BusinessBase.Identity(objbt.CustomerId.ToString(), objbt.CustomerId.Name, objbt.CustomerId.AlternateName), "", "")
-                    mCPVars.SetProperty("Engagement", New Albezo.Base.BusinessBase.Identity(objbt.EngagementId.ToString(), objbt.EngagementId.Name, objbt.EngagementId.AlternateName), "", "")
-                    Me.Request = New Albezo.Base.BusinessBase.Identity(objbt.RequestId.ToString, objbt.RequestId.Name)
-                    Me.Resource = New Albezo.Base.BusinessBase.Identity(objbt.ResourceID.ToString, objbt.ResourceName, objbt.ResourceAltName)
-                    Me.mCPVars.SetProperty("BookedByResource", New Albezo.Base.BusinessBase.Identity(objbt.BookedByID.ToString, objbt.BookedByName, objbt.BookedByAltName), "", "")
+                    mCPVars.SetProperty("Customer", New Albezo.CommonServices.DataTypes.Identity(objbt.CustomerId.ToString(), objbt.CustomerId.Name, objbt.CustomerId.AlternateName), "", "")
+                    mCPVars.SetProperty("Engagement", New Albezo.CommonServices.DataTypes.Identity(objbt.EngagementId.ToString(), objbt.EngagementId.Name, objbt.EngagementId.AlternateName), "", "")
+                    Me.Request = New Albezo.CommonServices.DataTypes.Identity(objbt.RequestId.ToString, objbt.RequestId.Name)
+                    Me.Resource = New Albezo.CommonServices.DataTypes.Identity(objbt.ResourceID.ToString, objbt.ResourceName, objbt.ResourceAltName)
+                    Me.mCPVars.SetProperty("BookedByResource", New Albezo.CommonServices.DataTypes.Identity(objbt.BookedByID.ToString, objbt.BookedByName, objbt.BookedByAltName), "", "")
                     Me.RequestTimeId = COMUtility.DBNull2Empty(objbt.RequestTimeId.ToString(), DbType.String)
                     ' StartTime keeps only the date, so every loaded entry starts at midnight.
                     ' CreatedOn and UpdatedOn are also cut to the date.
@@ -2037,18 +2037,18 @@ Public Class ApiRequestTime
 
                     ' Time codes and adjustment fields are replaced only when the record has
                     ' values. Otherwise the instance keeps what it held before.
-                    If COMUtility.DBNull2Nothing(objbt.TimeCode1Id) IsNot Nothing Then Me.TimeCode1 = New Albezo.Base.BusinessBase.Identity(objbt.TimeCode1Id.ToString, objbt.TimeCode1Id.Name)
-                    If COMUtility.DBNull2Nothing(objbt.TimeCode2Id) IsNot Nothing Then Me.TimeCode2 = New Albezo.Base.BusinessBase.Identity(objbt.TimeCode2Id.ToString, objbt.TimeCode2Id.Name)
-                    If COMUtility.DBNull2Nothing(objbt.TimeCode3Id) IsNot Nothing Then Me.TimeCode3 = New Albezo.Base.BusinessBase.Identity(objbt.TimeCode3Id.ToString, objbt.TimeCode3Id.Name)
+                    If COMUtility.DBNull2Nothing(objbt.TimeCode1Id) IsNot Nothing Then Me.TimeCode1 = New Albezo.CommonServices.DataTypes.Identity(objbt.TimeCode1Id.ToString, objbt.TimeCode1Id.Name)
+                    If COMUtility.DBNull2Nothing(objbt.TimeCode2Id) IsNot Nothing Then Me.TimeCode2 = New Albezo.CommonServices.DataTypes.Identity(objbt.TimeCode2Id.ToString, objbt.TimeCode2Id.Name)
+                    If COMUtility.DBNull2Nothing(objbt.TimeCode3Id) IsNot Nothing Then Me.TimeCode3 = New Albezo.CommonServices.DataTypes.Identity(objbt.TimeCode3Id.ToString, objbt.TimeCode3Id.Name)
                     If COMUtility.DBNull2Nothing(objbt.AdjustmentTimeParent) IsNot Nothing Then Me.AdjustmentTimeParent = COMUtility.DBNull2Empty(objbt.AdjustmentTimeParent, DbType.String)
                     If COMUtility.DBNull2Nothing(objbt.AdjustmentStatus) IsNot Nothing Then Me.AdjustmentStatus = COMUtility.DBNull2Empty(objbt.AdjustmentStatus, DbType.String)
                     Me.AdjustmentTimeStatus = COMUtility.DBNull2Empty(objbt.AdjustmentTimeStatus, DbType.String)
 
-                    Me.TimeZone = New Albezo.Base.BusinessBase.Identity(COMUtility.DBNull2Empty(objbt.TimeZone, DbType.String), COMUtility.DBNull2Empty(objbt.TimeZoneDesc, DbType.String))
-                    Me.WorkCode = New Albezo.Base.BusinessBase.Identity(objbt.WorkCodeId.Id.ToString, objbt.WorkCodeId.Name)
-                    Me.WorkCodeCategory = New Albezo.Base.BusinessBase.Identity(objbt.WorkcodeCategoryId.Id.ToString, objbt.WorkcodeCategoryId.Name)
-                    Me.WorkLocation = New Albezo.Base.BusinessBase.Identity(objbt.WorkLocationId.Id.ToString, objbt.WorkLocationId.Name)
-                    Me.WorkLocationGroup = New Albezo.Base.BusinessBase.Identity(objbt.WorkLocationGroupId.Id.ToString, objbt.WorkLocationGroupId.Name)
+                    Me.TimeZone = New Albezo.CommonServices.DataTypes.Identity(COMUtility.DBNull2Empty(objbt.TimeZone, DbType.String), COMUtility.DBNull2Empty(objbt.TimeZoneDesc, DbType.String))
+                    Me.WorkCode = New Albezo.CommonServices.DataTypes.Identity(objbt.WorkCodeId.Id.ToString, objbt.WorkCodeId.Name)
+                    Me.WorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity(objbt.WorkcodeCategoryId.Id.ToString, objbt.WorkcodeCategoryId.Name)
+                    Me.WorkLocation = New Albezo.CommonServices.DataTypes.Identity(objbt.WorkLocationId.Id.ToString, objbt.WorkLocationId.Name)
+                    Me.WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity(objbt.WorkLocationGroupId.Id.ToString, objbt.WorkLocationGroupId.Name)
                     mCPVars.SetProperty("FedAudit", DbType.Boolean, objbt.FedAudit, "", "", False)
                     mCPVars.SetProperty("Editable", DbType.Boolean, objbt.Editable.ToString, "", "", False)
                     Me.Description = COMUtility.DBNull2Empty(objbt.Description, DbType.String)

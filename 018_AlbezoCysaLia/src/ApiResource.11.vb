@@ -475,7 +475,7 @@ Partial Public Class ApiResource
 
                         'Set resource with ID and Name only
                         If rate.Resource.Id = String.Empty Then
-                            rate.Resource = New Base.BusinessBase.Identity(ResourceId, Name)
+                            rate.Resource = New Albezo.CommonServices.DataTypes.Identity(ResourceId, Name)
                         End If
 
                         rate.CPConnection = mCPCon

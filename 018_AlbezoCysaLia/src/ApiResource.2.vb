@@ -85,17 +85,17 @@ Partial Public Class ApiResource
     End Property
 
     'Property TimeZone
-    Public Property TimeZone() As Base.BusinessBase.Identity
+    Public Property TimeZone() As Albezo.CommonServices.DataTypes.Identity
         Get
             ' EST is returned only when mCPVars holds no TimeZone value. A new Identity is built
             ' on each read and is not stored.
             If Me.mCPVars.HasValue("TimeZone") Then
-                Return CType(Me.mCPVars.GetProperty("TimeZone"), Base.BusinessBase.Identity)
+                Return CType(Me.mCPVars.GetProperty("TimeZone"), Albezo.CommonServices.DataTypes.Identity)
             Else
-                Return New Albezo.Base.BusinessBase.Identity(_DEFTIMEZONE)
+                Return New Albezo.CommonServices.DataTypes.Identity(_DEFTIMEZONE)
             End If
         End Get
-        Set(ByVal Value As Base.BusinessBase.Identity)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
             Me.mCPVars.SetProperty("TimeZone", Value, "", "")
         End Set
     End Property
@@ -203,7 +203,7 @@ Partial Public Class ApiResource
                                     _ApiResourceRates.Add(oApiResourceRate.ResourceRateId, oApiResourceRate)
 
                                 Else
-                                    oApiResourceRate.Resource = New Albezo.Base.BusinessBase.Identity(ResourceId)
+                                    oApiResourceRate.Resource = New Albezo.CommonServices.DataTypes.Identity(ResourceId)
                                     SetRates(oApiResourceRate)
                                 End If
 
@@ -357,13 +357,13 @@ Partial Public Class ApiResource
         Me.mCPVars.SetProperty("WebPassword", DbType.String, String.Empty, "", "webpassword", False)
         MailURL = String.Empty
         AlternateName = String.Empty
-        PrimaryFunction = New Base.BusinessBase.Identity("")
+        PrimaryFunction = New Albezo.CommonServices.DataTypes.Identity("")
         PrimaryFuncEffectiveDate = Now.Date
-        GlobalWorkgroup = New Albezo.Base.BusinessBase.Identity("")
-        Workgroup = New Albezo.Base.BusinessBase.Identity("")
+        GlobalWorkgroup = New Albezo.CommonServices.DataTypes.Identity("")
+        Workgroup = New Albezo.CommonServices.DataTypes.Identity("")
         ' Id-valued links (ReportsTo, CostCenter, approvers) default to the all-zero GUID, whereas
         ' PrimaryFunction, GlobalWorkgroup, Workgroup and TimeZone default to an empty id.
-        ReportsTo = New Base.BusinessBase.Identity(_NULLGUID)
+        ReportsTo = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
         Language = String.Empty
         BaseCurrency = String.Empty
         sxmlUDF = String.Empty
@@ -371,14 +371,14 @@ Partial Public Class ApiResource
         ' 1753-01-01 is the earliest value a SQL Server datetime column accepts. It serves here as
         ' the empty date.
         TerminationDate = New DateTime(1753, 1, 1)
-        CostCenter = New Base.BusinessBase.Identity(_NULLGUID)
-        TimeApprover = New Base.BusinessBase.Identity(_NULLGUID)
+        CostCenter = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
+        TimeApprover = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
         ' DelegateTimeApprover is written through mCPVars with its DB field and then through its
         ' property. DelegateExpenseApprover below is set only through mCPVars.
-        Me.mCPVars.SetProperty("DelegateTimeApprover", New Base.BusinessBase.Identity(_NULLGUID), "", "delegatetimeapprover")
-        DelegateTimeApprover = New Base.BusinessBase.Identity(_NULLGUID)
-        ExpenseApprover = New Base.BusinessBase.Identity(_NULLGUID)
-        Me.mCPVars.SetProperty("DelegateExpenseApprover", New Base.BusinessBase.Identity(_NULLGUID), "", "delegateexpenseapprover")
+        Me.mCPVars.SetProperty("DelegateTimeApprover", New Albezo.CommonServices.DataTypes.Identity(_NULLGUID), "", "delegatetimeapprover")
+        DelegateTimeApprover = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
+        ExpenseApprover = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
+        Me.mCPVars.SetProperty("DelegateExpenseApprover", New Albezo.CommonServices.DataTypes.Identity(_NULLGUID), "", "delegateexpenseapprover")
         ' These later assignments win. After initial, TitleEffectiveDate and
         ' PrimaryFuncEffectiveDate hold 1753-01-01, while InitializeOnAdd defaults unassigned ones
         ' to today.
@@ -386,7 +386,7 @@ Partial Public Class ApiResource
         PrimaryFuncEffectiveDate = New DateTime(1753, 1, 1)
         PrimaryFuncEffectiveDate = New DateTime(1753, 1, 1)
         InOutMsg = String.Empty
-        TimeZone = New Albezo.Base.BusinessBase.Identity("")
+        TimeZone = New Albezo.CommonServices.DataTypes.Identity("")
 
         'Init Security Profile
         Me._ResourceRoles = New List(Of String)
@@ -449,19 +449,19 @@ Partial Public Class ApiResource
             AlternateName = String.Empty
         End If
         If Not Me.mCPVars.Item("PrimaryFunction").ValueAssigned Then
-            PrimaryFunction = New Base.BusinessBase.Identity("")
+            PrimaryFunction = New Albezo.CommonServices.DataTypes.Identity("")
         End If
         If Not Me.mCPVars.Item("PrimaryFuncEffectiveDate").ValueAssigned Then
             PrimaryFuncEffectiveDate = Now.Date
         End If
         If Not Me.mCPVars.Item("GlobalWorkgroup").ValueAssigned Then
-            GlobalWorkgroup = New Albezo.Base.BusinessBase.Identity("")
+            GlobalWorkgroup = New Albezo.CommonServices.DataTypes.Identity("")
         End If
         If Not Me.mCPVars.Item("Workgroup").ValueAssigned Then
-            Workgroup = New Albezo.Base.BusinessBase.Identity("")
+            Workgroup = New Albezo.CommonServices.DataTypes.Identity("")
         End If
         If Not Me.mCPVars.Item("ReportsTo").ValueAssigned Then
-            ReportsTo = New Base.BusinessBase.Identity(_NULLGUID)
+            ReportsTo = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
         End If
         If Not Me.mCPVars.Item("Language").ValueAssigned Then
             Language = String.Empty
@@ -477,25 +477,25 @@ Partial Public Class ApiResource
             TerminationDate = New DateTime(1753, 1, 1)
         End If
         If Not Me.mCPVars.Item("CostCenter").ValueAssigned Then
-            CostCenter = New Base.BusinessBase.Identity(_NULLGUID)
+            CostCenter = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
         End If
         If Not Me.mCPVars.Item("TimeApprover").ValueAssigned Then
-            TimeApprover = New Base.BusinessBase.Identity(_NULLGUID)
+            TimeApprover = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
         End If
         If Not Me.mCPVars.Item("DelegateTimeApprover").ValueAssigned Then
-            DelegateTimeApprover = New Base.BusinessBase.Identity(_NULLGUID)
+            DelegateTimeApprover = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
         End If
         If Not Me.mCPVars.Item("ExpenseApprover").ValueAssigned Then
-            ExpenseApprover = New Base.BusinessBase.Identity(_NULLGUID)
+            ExpenseApprover = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
         End If
         If Not Me.mCPVars.Item("DelegateExpenseApprover").ValueAssigned Then
-            DelegateExpenseApprover = New Base.BusinessBase.Identity(_NULLGUID)
+            DelegateExpenseApprover = New Albezo.CommonServices.DataTypes.Identity(_NULLGUID)
         End If
         If Not Me.mCPVars.Item("InOutMsg").ValueAssigned Then
             InOutMsg = String.Empty
         End If
         If Not Me.mCPVars.Item("TimeZone").ValueAssigned Then
-            TimeZone = New Albezo.Base.BusinessBase.Identity("")
+            TimeZone = New Albezo.CommonServices.DataTypes.Identity("")
         End If
 
 

@@ -20,7 +20,7 @@ Partial Public Class ApiResource
 
 #Region "private parameters "
     Private _mVersion As String = "15.00"
-    Private _Entity As CPEntity = CPEntity.CPEntityResources
+    Private _Entity As CPEntity = CPEntity.Resource
     Private _Deleted As Boolean = False
     Private _ActiveRateIndex As Integer = -1
     Private _bCurrDataLoaded As Boolean = False
@@ -282,7 +282,7 @@ Partial Public Class ApiResource
                 oLookupApi.CPConnection = mCPCon
                 ' The UDF result replaces the add result, so a UDF failure returns nonzero even
                 ' though the resource row is already inserted.
-                resultOfAdd = oLookupApi.SaveUDF(CPEntity.CPEntityResources, ResourceId, sxmlUDF, mCPCon.LoginUser.WorkgroupId, True, BypassMetadataCheck)
+                resultOfAdd = oLookupApi.SaveUDF(CPEntity.Resource, ResourceId, sxmlUDF, mCPCon.LoginUser.WorkgroupId, True, BypassMetadataCheck)
 
                 If resultOfAdd = 0 Then
                     mCPEx.SetLogs(CPLogLevelType.CPDebug, ResourceId, "Add Resource [" & Me.Name & "] successfully, new ResourceId:")

@@ -83,10 +83,10 @@ Partial Public Class ApiResource
                     ' all-zero GUID before ValidatedId. The same two variables are reused for
                     ' UpdatedBy below.
                     sCreatedBy = IIf(IsValidId(DBNull2Nothing(_oResource.CreatedBy.Id.ToString), False), DBNull2Nothing(_oResource.CreatedBy.Id).ToString, _NULLGUID)
-                    CreatedBy = New Base.BusinessBase.Signature(ValidatedId(sCreatedBy, True, True), _oResource.CreatedBy.Name, _oResource.CreatedBy.AlternateName, dCreatedOn)
+                    CreatedBy = New Albezo.CommonServices.DataTypes.Signature(ValidatedId(sCreatedBy, True, True), _oResource.CreatedBy.Name, _oResource.CreatedBy.AlternateName, dCreatedOn)
                     dCreatedOn = IIf(IsDate(DBNull2Nothing(_oResource.UpdatedOn.Date)), DBNull2Nothing(_oResource.UpdatedOn.Date), Now().Date)
                     sCreatedBy = IIf(IsValidId(DBNull2Nothing(_oResource.UpdatedBy.Id.ToString), False), DBNull2Nothing(_oResource.UpdatedBy.Id.ToString), _NULLGUID)
-                    UpdatedBy = New Base.BusinessBase.Signature(ValidatedId(sCreatedBy, True, True), _oResource.UpdatedBy.Name, _oResource.UpdatedBy.AlternateName, dCreatedOn)
+                    UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(ValidatedId(sCreatedBy, True, True), _oResource.UpdatedBy.Name, _oResource.UpdatedBy.AlternateName, dCreatedOn)
 
                     Deleted = DBNull2Nothing(_oResource.Deleted)
 
@@ -102,7 +102,7 @@ Partial Public Class ApiResource
                     ManagePersonalPortal = DBNull2Nothing(_oResource.ManagePersonalPortal)
 
                     If Guid2String(_oResource.ReportsTo.Id) IsNot Nothing Then
-                        ReportsTo = New Albezo.Base.BusinessBase.Identity(Guid2String(_oResource.ReportsTo.Id), _oResource.ReportsTo.Name, _oResource.ReportsTo.AlternateName)
+                        ReportsTo = New Albezo.CommonServices.DataTypes.Identity(Guid2String(_oResource.ReportsTo.Id), _oResource.ReportsTo.Name, _oResource.ReportsTo.AlternateName)
                     End If
 
                     If DBNull2Nothing(_oResource.EmployeeType) IsNot Nothing Then
@@ -114,7 +114,7 @@ Partial Public Class ApiResource
                     MailURL = DBNull2Nothing(_oResource.MailURL)
 
                     If Guid2String(_oResource.PrimaryFunction.Id) IsNot Nothing Then
-                        PrimaryFunction = New Albezo.Base.BusinessBase.Identity(Guid2String(_oResource.PrimaryFunction.Id), _oResource.PrimaryFunction.Name)
+                        PrimaryFunction = New Albezo.CommonServices.DataTypes.Identity(Guid2String(_oResource.PrimaryFunction.Id), _oResource.PrimaryFunction.Name)
                     End If
                     ' Read after the If, so it holds the loaded value, or whatever PrimaryFunction
                     ' already held when the record has none.
@@ -126,7 +126,7 @@ Partial Public Class ApiResource
                     NTUserId = DBNull2Nothing(_oResource.NTLoginID)
 
                     If Guid2String(_oResource.CostCenter.Id) IsNot Nothing Then
-                        CostCenter = New Albezo.Base.BusinessBase.Identity(Guid2String(_oResource.CostCenter.Id), _oResource.CostCenter.Name)
+                        CostCenter = New Albezo.CommonServices.DataTypes.Identity(Guid2String(_oResource.CostCenter.Id), _oResource.CostCenter.Name)
                     End If
 
                     ' Captured here rather than next to the ReportsTo assignment; it still
@@ -134,12 +134,12 @@ Partial Public Class ApiResource
                     _sOrigReportTo = ReportsTo.Id
 
                     If Guid2String(CType(_oResource.TimeApprover.Id, Guid)) IsNot Nothing Then
-                        TimeApprover = New Albezo.Base.BusinessBase.Identity(Guid2String(CType(_oResource.TimeApprover.Id, Guid)), _oResource.TimeApprover.Name, _oResource.TimeApprover.AlternateName)
+                        TimeApprover = New Albezo.CommonServices.DataTypes.Identity(Guid2String(CType(_oResource.TimeApprover.Id, Guid)), _oResource.TimeApprover.Name, _oResource.TimeApprover.AlternateName)
                     End If
                     _sOrigTimeApprover = TimeApprover.Id
 
                     If Guid2String(CType(_oResource.ExpenseApprover.Id, Guid)) IsNot Nothing Then
-                        ExpenseApprover = New Albezo.Base.BusinessBase.Identity(Guid2String(CType(_oResource.ExpenseApprover.Id, Guid)), _oResource.ExpenseApprover.Name, _oResource.ExpenseApprover.AlternateName)
+                        ExpenseApprover = New Albezo.CommonServices.DataTypes.Identity(Guid2String(CType(_oResource.ExpenseApprover.Id, Guid)), _oResource.ExpenseApprover.Name, _oResource.ExpenseApprover.AlternateName)
                     End If
                     _sOrigExpenseApprover = ExpenseApprover.Id
 
@@ -147,12 +147,12 @@ Partial Public Class ApiResource
                         ' The delegate approvers are written through mCPVars.SetProperty instead
                         ' of a direct assignment. The following line reads the value back through
                         ' the DelegateTimeApprover property.
-                        mCPVars.SetProperty("DelegateTimeApprover", New Albezo.Base.BusinessBase.Identity(Guid2String(CType(_oResource.DelegateTimeApprover.Id, Guid)), _oResource.DelegateTimeApprover.Name, _oResource.DelegateTimeApprover.AlternateName), "", "")
+                        mCPVars.SetProperty("DelegateTimeApprover", New Albezo.CommonServices.DataTypes.Identity(Guid2String(CType(_oResource.DelegateTimeApprover.Id, Guid)), _oResource.DelegateTimeApprover.Name, _oResource.DelegateTimeApprover.AlternateName), "", "")
                     End If
                     _sOrigDelegateTimeApprover = DelegateTimeApprover.Id
 
                     If Guid2String(CType(_oResource.DelegateExpenseApprover.Id, Guid)) IsNot Nothing Then
-                        mCPVars.SetProperty("DelegateExpenseApprover", New Albezo.Base.BusinessBase.Identity(Guid2String(CType(_oResource.DelegateExpenseApprover.Id, Guid)), _oResource.DelegateExpenseApprover.Name, _oResource.DelegateExpenseApprover.AlternateName), "", "")
+                        mCPVars.SetProperty("DelegateExpenseApprover", New Albezo.CommonServices.DataTypes.Identity(Guid2String(CType(_oResource.DelegateExpenseApprover.Id, Guid)), _oResource.DelegateExpenseApprover.Name, _oResource.DelegateExpenseApprover.AlternateName), "", "")
                     End If
                     _sOrigDelegateExpApprover = DelegateExpenseApprover.Id
 
@@ -160,11 +160,11 @@ Partial Public Class ApiResource
                     TimeApprovalDelegated = DBNull2Nothing(_oResource.TimeApprovalDelegated)
 
                     If Guid2String(_oResource.GlobalWorkgroup.Id) IsNot Nothing Then
-                        GlobalWorkgroup = New Albezo.Base.BusinessBase.Identity(Guid2String(_oResource.GlobalWorkgroup.Id), _oResource.GlobalWorkgroup.Name)
+                        GlobalWorkgroup = New Albezo.CommonServices.DataTypes.Identity(Guid2String(_oResource.GlobalWorkgroup.Id), _oResource.GlobalWorkgroup.Name)
                     End If
 
                     If Guid2String(_oResource.Workgroup.Id) IsNot Nothing Then
-                        Workgroup = New Albezo.Base.BusinessBase.Identity(Guid2String(_oResource.Workgroup.Id), _oResource.Workgroup.Name, _oResource.Workgroup.AlternateName)
+                        Workgroup = New Albezo.CommonServices.DataTypes.Identity(Guid2String(_oResource.Workgroup.Id), _oResource.Workgroup.Name, _oResource.Workgroup.AlternateName)
                     End If
                     ' The original workgroup ids are taken only after both workgroup properties
                     ' are set.
@@ -177,7 +177,7 @@ Partial Public Class ApiResource
                     InOut = DBNull2Nothing(_oResource.InoutStatus)
 
                     If DBNull2Nothing(_oResource.TimeZone) IsNot Nothing Then
-                        TimeZone = New Albezo.Base.BusinessBase.Identity(_oResource.TimeZone.Id, _oResource.TimeZone.Name)
+                        TimeZone = New Albezo.CommonServices.DataTypes.Identity(_oResource.TimeZone.Id, _oResource.TimeZone.Name)
                     End If
 
                     InOutMsg = DBNull2Nothing(_oResource.InoutMsg)
@@ -187,17 +187,17 @@ Partial Public Class ApiResource
                     With Address
                         .ResourceId = ValidatedId(ResourceId, True, True)
                         If Guid2String(_oResource.AddressLocation.Id) IsNot Nothing Then
-                            .Location = New Albezo.Base.BusinessBase.Identity(Guid2String(_oResource.AddressLocation.Id), _oResource.AddressLocation.Name)
+                            .Location = New Albezo.CommonServices.DataTypes.Identity(Guid2String(_oResource.AddressLocation.Id), _oResource.AddressLocation.Name)
                         End If
                         .AddressLine = DBNull2Nothing(_oResource.Address)
                         .City = DBNull2Nothing(_oResource.City)
 
                         If Guid2String(_oResource.Province.Id) IsNot Nothing Then
-                            .StateProvince = New Albezo.Base.BusinessBase.Identity(Guid2String(_oResource.Province.Id), _oResource.Province.Name)
+                            .StateProvince = New Albezo.CommonServices.DataTypes.Identity(Guid2String(_oResource.Province.Id), _oResource.Province.Name)
                         End If
 
                         If DBNull2Nothing(_oResource.Country) IsNot Nothing Then
-                            .Country = New Albezo.Base.BusinessBase.Identity(_oResource.Country.Id, _oResource.Country.Name)
+                            .Country = New Albezo.CommonServices.DataTypes.Identity(_oResource.Country.Id, _oResource.Country.Name)
                         End If
 
                         .PostalCode = DBNull2Nothing(_oResource.PostalCode)
@@ -222,7 +222,7 @@ Partial Public Class ApiResource
                         ' signature matches the main one.
                         dCreatedOn = IIf(IsDate(DBNull2Nothing(_oResource.UpdatedOn.Date)), DBNull2Nothing(_oResource.UpdatedOn.Date), Now().Date)
                         sCreatedBy = IIf(IsValidId(DBNull2Nothing(_oResource.UpdatedBy.Id.ToString), False), DBNull2Nothing(_oResource.UpdatedBy.Id.ToString), _NULLGUID)
-                        .UpdatedBy = New Base.BusinessBase.Signature(ValidatedId(sCreatedBy, True, True), _oResource.UpdatedBy.Name, _oResource.UpdatedBy.AlternateName, dCreatedOn)
+                        .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(ValidatedId(sCreatedBy, True, True), _oResource.UpdatedBy.Name, _oResource.UpdatedBy.AlternateName, dCreatedOn)
 
                         .BypassMetadataCheck = CPMetadataCheck.NoBypass
 
@@ -258,11 +258,11 @@ Partial Public Class ApiResource
 
                         .FirstPayroll = DBNull2Nothing(_oResource.FirstPayroll.Date)
                         If DBNull2Nothing(_oResource.PayrollCycle) IsNot Nothing Then
-                            .PayrollCycle = New Albezo.Base.BusinessBase.Identity(_oResource.PayrollCycle.ToString, _oResource.PayrollCycle.Name)
+                            .PayrollCycle = New Albezo.CommonServices.DataTypes.Identity(_oResource.PayrollCycle.ToString, _oResource.PayrollCycle.Name)
                         End If
 
                         If DBNull2Nothing(_oResource.CertificationCycle) IsNot Nothing Then
-                            .CertificationCycle = New Albezo.Base.BusinessBase.Identity(_oResource.CertificationCycle.ToString, _oResource.CertificationCycle.Name)
+                            .CertificationCycle = New Albezo.CommonServices.DataTypes.Identity(_oResource.CertificationCycle.ToString, _oResource.CertificationCycle.Name)
                         End If
 
                         If DBNull2Nothing(_oResource.CertificationHours) IsNot Nothing Then
@@ -313,7 +313,7 @@ Partial Public Class ApiResource
                         End If
 
                         If DBNull2Nothing(_oResource.ResourcePayrollUpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New Base.BusinessBase.Signature(CStr(_oResource.ResourcePayrollUpdatedBy.Id.ToString), _oResource.ResourcePayrollUpdatedBy.Name, _oResource.ResourcePayrollUpdatedBy.AlternateName, DBNull2Nothing(_oResource.ResourcePayrollUpdatedOn.Date))
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(CStr(_oResource.ResourcePayrollUpdatedBy.Id.ToString), _oResource.ResourcePayrollUpdatedBy.Name, _oResource.ResourcePayrollUpdatedBy.AlternateName, DBNull2Nothing(_oResource.ResourcePayrollUpdatedOn.Date))
                         End If
 
                         .BypassMetadataCheck = CPMetadataCheck.NoBypass
@@ -329,7 +329,7 @@ Partial Public Class ApiResource
 
                         ' The identity id comes from the rate row, but its name and alternate name
                         ' come from the resource.
-                        _oApiResourceRate.Resource = New Albezo.Base.BusinessBase.Identity(ValidatedId(CType(oRateElem.ResourceId, Global.System.Guid).ToString, True, True), _oResource.Name, _oResource.AlternateName)
+                        _oApiResourceRate.Resource = New Albezo.CommonServices.DataTypes.Identity(ValidatedId(CType(oRateElem.ResourceId, Global.System.Guid).ToString, True, True), _oResource.Name, _oResource.AlternateName)
 
                         ' These six rates are read through .Value without a null check. Rate1 to
                         ' Rate3 below are set only when present.
@@ -351,7 +351,7 @@ Partial Public Class ApiResource
                         End If
 
                         If DBNull2Nothing(oRateElem.UpdatedBy) IsNot Nothing Then
-                            _oApiResourceRate.UpdatedBy = New Base.BusinessBase.Signature(CStr(DBNull2Nothing(oRateElem.UpdatedBy.Id.ToString)), oRateElem.UpdatedBy.Name, oRateElem.UpdatedBy.AlternateName, DBNull2Nothing(oRateElem.UpdatedOn.Date))
+                            _oApiResourceRate.UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(CStr(DBNull2Nothing(oRateElem.UpdatedBy.Id.ToString)), oRateElem.UpdatedBy.Name, oRateElem.UpdatedBy.AlternateName, DBNull2Nothing(oRateElem.UpdatedOn.Date))
                         End If
 
                         _oApiResourceRate.ResourceRateId = DBNull2Nothing(oRateElem.ResourceRateId)
@@ -405,7 +405,7 @@ Partial Public Class ApiResource
                     End If
 
                     'Populate the Resource User Defined Fields and the xml.
-                    sxmlUDF = oLookup.GetUDF(CPEntity.eResource, CPUDFReturnType.CP5Format, sId, mCPCon.LoginUser.WorkgroupId, mCPCon.AlbezoUserId)
+                    sxmlUDF = oLookup.GetUDF(CPEntity.Resource, CPUDFReturnType.CP5Format, sId, mCPCon.LoginUser.WorkgroupId, mCPCon.AlbezoUserId)
 
 
                     'Flag object as not dirty / Not new / Do not bypass metadata and data validation

@@ -40,7 +40,7 @@ Public Class ApiResourceAddress
 	''' values override it, then save through the resource entity in Update.
 	''' </summary>
 	Private _mVersion As String = "15.00"
-	Private _Entity As Albezo.Base.BusinessBase.CPEntity = Base.BusinessBase.CPEntity.ResourceAddress
+	Private _Entity As Albezo.CommonServices.Enumerations.CPEntity = Albezo.CommonServices.Enumerations.CPEntity.ResourceAddress
 	Private _Deleted As Boolean = False
 
 	Private _Action As Albezo.Base.BusinessBase.CPObjectAction
@@ -77,7 +77,7 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
-	Public ReadOnly Property Entity() As Albezo.Base.BusinessBase.CPEntity
+	Public ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity
 		Get
 			Return _Entity
 		End Get
@@ -90,22 +90,22 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
-	Public Property UpdatedBy() As Albezo.Base.BusinessBase.Signature
+	Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature
 		Get
 			'' Return the Signature object for the UpdatedBy List
 			If mCPVars.HasValue("UpdatedById") Then
 				' A missing name or alternate name becomes String.Empty and a missing date
 				' becomes Date.MinValue. Without UpdatedById, a signature built from _NULLGUID
 				' is returned.
-				Return New Albezo.Base.BusinessBase.Signature(CStr(mCPVars.GetProperty("UpdatedById")), _
+				Return New Albezo.CommonServices.DataTypes.Signature(CStr(mCPVars.GetProperty("UpdatedById")), _
 					CStr(IIf(mCPVars.GetProperty("UpdatedByName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByName"))),
 					CStr(IIf(mCPVars.GetProperty("UpdatedByAlternateName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByAlternateName"))),
 					CDate(IIf(mCPVars.GetProperty("UpdatedOn") Is Nothing, CDate(Date.MinValue), mCPVars.GetProperty("UpdatedOn"))))
 			Else
-				Return New Albezo.Base.BusinessBase.Signature(_NULLGUID)
+				Return New Albezo.CommonServices.DataTypes.Signature(_NULLGUID)
 			End If
 		End Get
-		Set(ByVal Value As Albezo.Base.BusinessBase.Signature)
+		Set(ByVal Value As Albezo.CommonServices.DataTypes.Signature)
 			'' Write the event data into mCPVars collection
 			If Not Value Is Nothing Then
 				mCPVars.SetProperty("UpdatedById", DbType.Guid, Value.ActionPerson.Id, "", "updatedby", False)
@@ -173,11 +173,11 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
-	Public Property StateProvince() As Albezo.Base.BusinessBase.Identity Implements Base.BusinessBase.IResourceAddressBase.StateProvince
+	Public Property StateProvince() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IResourceAddressBase.StateProvince
 		Get
-			Return CType(mCPVars.GetProperty("StateProvince"), Albezo.Base.BusinessBase.Identity)
+			Return CType(mCPVars.GetProperty("StateProvince"), Albezo.CommonServices.DataTypes.Identity)
 		End Get
-		Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+		Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("StateProvince", Value)
 		End Set
 	End Property
@@ -189,11 +189,11 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
-	Public Property Country() As Albezo.Base.BusinessBase.Identity Implements Base.BusinessBase.IResourceAddressBase.Country
+	Public Property Country() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IResourceAddressBase.Country
 		Get
-			Return CType(mCPVars.GetProperty("Country"), Albezo.Base.BusinessBase.Identity)
+			Return CType(mCPVars.GetProperty("Country"), Albezo.CommonServices.DataTypes.Identity)
 		End Get
-		Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+		Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Country", Value)
 		End Set
 	End Property
@@ -244,11 +244,11 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
-	Public Property Location() As Albezo.Base.BusinessBase.Identity Implements Base.BusinessBase.IResourceAddressBase.Location
+	Public Property Location() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IResourceAddressBase.Location
 		Get
-			Return CType(mCPVars.GetProperty("Location"), Albezo.Base.BusinessBase.Identity)
+			Return CType(mCPVars.GetProperty("Location"), Albezo.CommonServices.DataTypes.Identity)
 		End Get
-		Set(ByVal Value As Albezo.Base.BusinessBase.Identity)
+		Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
 			mCPVars.SetProperty("Location", Value)
 		End Set
 	End Property
@@ -658,12 +658,12 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' <returns></returns>
-	Private Function ValidateMetadata() As Base.UIBase.CPLogs
+	Private Function ValidateMetadata() As Albezo.CommonServices.DataTypes.CPLogs
 		' Add validates the current values only. Update loads the stored copy into a separate
 		' instance and passes both sets. If that load fails, or for any other action, an empty
 		' log list is returned. Exceptions are logged, not thrown.
 		Dim sResId As String
-		Dim mLogs As New Base.UIBase.CPLogs
+		Dim mLogs As New Albezo.CommonServices.DataTypes.CPLogs
 		Dim oApiResAddr As ApiResourceAddress
 
 		Dim oExTemp As ApiException = mCPEx.Clone

@@ -23,7 +23,7 @@ Partial Public Class ApiResourcePayroll
     End Sub
 
     Private _mVersion As String = "15.00"
-    Private _Entity As Base.BusinessBase.CPEntity = CPEntity.ResourcePayroll
+    Private _Entity As Albezo.CommonServices.Enumerations.CPEntity = CPEntity.ResourcePayroll
     Private _Action As CPObjectAction
 
     Private _oResource As Resource.ResourceEntity
@@ -357,7 +357,7 @@ Partial Public Class ApiResourcePayroll
             If Not Cpex.HasError And BypassMetadataCheck <> Albezo.Base.UIBase.CPMetadataCheck.BypassAll Then
 
 
-                Dim oLogs As Albezo.Base.UIBase.CPLogs = ValidateMetadata()
+                Dim oLogs As Albezo.CommonServices.DataTypes.CPLogs = ValidateMetadata()
                 If oLogs.Count > 0 Then
                     Dim i As Int16
                     For i = 0 To oLogs.Count - 1
@@ -391,10 +391,10 @@ Partial Public Class ApiResourcePayroll
     ''' the stored record and its values are passed along with the new ones, and validation is
     ''' skipped if that read does not return 0. Any other action returns an empty log list.
     ''' </summary>
-    Private Function ValidateMetadata() As Albezo.Base.UIBase.CPLogs
+    Private Function ValidateMetadata() As Albezo.CommonServices.DataTypes.CPLogs
         Dim Cpex As ApiException = mCPEx.Clone()
         Dim mCPStk As New System.Diagnostics.StackFrame
-        Dim oLogs As New Albezo.Base.UIBase.CPLogs
+        Dim oLogs As New Albezo.CommonServices.DataTypes.CPLogs
         Dim objResourcePayroll As ApiResourcePayroll
 
         Try
@@ -811,7 +811,7 @@ Partial Public Class ApiResourcePayroll
         Return iRetValue
     End Function
 #Region " IResourcePayrollBase Interface "
-    Public ReadOnly Property Entity() As Base.BusinessBase.CPEntity Implements Base.BusinessBase.IResourcePayrollBase.Entity
+    Public ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity Implements Base.BusinessBase.IResourcePayrollBase.Entity
         Get
             Return _Entity
         End Get
@@ -824,21 +824,21 @@ Partial Public Class ApiResourcePayroll
 
 #Region " Properties "
 
-    Public Property UpdatedBy() As Base.BusinessBase.Signature Implements Base.BusinessBase.IResourcePayrollBase.UpdatedBy
+    Public Property UpdatedBy() As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IResourcePayrollBase.UpdatedBy
         Get
             ' Without UpdatedById, a signature holding the null GUID is returned, and Update
             ' detects that and replaces it with the connected user.
             If mCPVars.HasValue("UpdatedById") Then
-                Return New Base.BusinessBase.Signature(mCPVars.GetProperty("UpdatedById"), _
+                Return New Albezo.CommonServices.DataTypes.Signature(mCPVars.GetProperty("UpdatedById"), _
                             IIf(mCPVars.GetProperty("UpdatedByName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByName")), _
                             IIf(mCPVars.GetProperty("UpdatedByAlternateName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByAlternateName")), _
                             IIf(mCPVars.GetProperty("UpdatedOn") Is Nothing, Now.Date(), mCPVars.GetProperty("UpdatedOn")))
             Else
                 'Using NULL Guid instead of '' here as Guid can't be '' 
-                Return New Base.BusinessBase.Signature(_NULLGUID)
+                Return New Albezo.CommonServices.DataTypes.Signature(_NULLGUID)
             End If
         End Get
-        Set(ByVal value As Base.BusinessBase.Signature)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Signature)
             If Not value Is Nothing Then
                 mCPVars.SetProperty("UpdatedById", DbType.Guid, value.ActionPerson.Id, "", "updatedby", False)
                 mCPVars.SetProperty("UpdatedByName", DbType.String, value.ActionPerson.Name, String.Empty, String.Empty, False)
@@ -867,11 +867,11 @@ Partial Public Class ApiResourcePayroll
             mCPVars.SetProperty("AnnualVacationHours", DbType.Double, Value, "", "annualvacationhours", False)
         End Set
     End Property
-    Public Property CertificationCycle() As Base.BusinessBase.Identity Implements Base.BusinessBase.IResourcePayrollBase.CertificationCycle
+    Public Property CertificationCycle() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IResourcePayrollBase.CertificationCycle
         Get
             Return mCPVars.GetProperty("CertificationCycle")
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("CertificationCycle", value, "", String.Empty)
 
         End Set
@@ -920,11 +920,11 @@ Partial Public Class ApiResourcePayroll
             mCPVars.SetProperty("LieuCarryOver", DbType.Double, Value, "", "lieucarryover", False)
         End Set
     End Property
-    Public Property PayrollCycle() As Base.BusinessBase.Identity Implements Base.BusinessBase.IResourcePayrollBase.PayrollCycle
+    Public Property PayrollCycle() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IResourcePayrollBase.PayrollCycle
         Get
             Return mCPVars.GetProperty("PayrollCycle")
         End Get
-        Set(ByVal value As Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("PayrollCycle", value, "", String.Empty)
 
         End Set
@@ -1074,8 +1074,8 @@ ContinueProc:
             If Not COMUtility.DBNull2Nothing(_oResource.AnnualTargetHours) Is Nothing Then AnnualTargetHours = Convert.ToDouble(_oResource.AnnualTargetHours)
             PayrollGroup = COMUtility.DBNull2Nothing(_oResource.PayrollGroup)
             FirstPayroll = COMUtility.DBNull2Nothing(_oResource.FirstPayroll.Date)
-            If Not COMUtility.DBNull2Nothing(_oResource.PayrollCycle) Is Nothing Then PayrollCycle = New Base.BusinessBase.Identity(_oResource.PayrollCycle.ToString, _oResource.PayrollCycle.Name)
-            If Not COMUtility.DBNull2Nothing(_oResource.CertificationCycle) Is Nothing Then CertificationCycle = New Base.BusinessBase.Identity(_oResource.CertificationCycle.ToString, _oResource.CertificationCycle.Name)
+            If Not COMUtility.DBNull2Nothing(_oResource.PayrollCycle) Is Nothing Then PayrollCycle = New Albezo.CommonServices.DataTypes.Identity(_oResource.PayrollCycle.ToString, _oResource.PayrollCycle.Name)
+            If Not COMUtility.DBNull2Nothing(_oResource.CertificationCycle) Is Nothing Then CertificationCycle = New Albezo.CommonServices.DataTypes.Identity(_oResource.CertificationCycle.ToString, _oResource.CertificationCycle.Name)
             If Not COMUtility.DBNull2Nothing(_oResource.CertificationHours) Is Nothing Then CertificationHours = Convert.ToDouble(_oResource.CertificationHours)
             If Not COMUtility.DBNull2Nothing(_oResource.LieuTimeCarryOver) Is Nothing Then LieuCarryOver = Convert.ToDouble(_oResource.LieuTimeCarryOver.Value)
             If Not COMUtility.DBNull2Nothing(_oResource.HolidayCarryOver) Is Nothing Then VacationCarryOver = Convert.ToDouble(_oResource.HolidayCarryOver.Value)
@@ -1105,7 +1105,7 @@ ContinueProc:
                 NonWorkingDay = _NONWORKDAY
             End If
             If Not COMUtility.DBNull2Nothing(_oResource.PayrollLagDays) Is Nothing Then PayrollLagDays = _oResource.PayrollLagDays
-            If Not COMUtility.DBNull2Nothing(_oResource.ResourcePayrollUpdatedBy) Is Nothing Then UpdatedBy = New Base.BusinessBase.Signature(_oResource.ResourcePayrollUpdatedBy.ToString, _oResource.ResourcePayrollUpdatedBy.Name, _oResource.ResourcePayrollUpdatedBy.AlternateName, COMUtility.DBNull2Nothing(_oResource.ResourcePayrollUpdatedOn.Date))
+            If Not COMUtility.DBNull2Nothing(_oResource.ResourcePayrollUpdatedBy) Is Nothing Then UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(_oResource.ResourcePayrollUpdatedBy.ToString, _oResource.ResourcePayrollUpdatedBy.Name, _oResource.ResourcePayrollUpdatedBy.AlternateName, COMUtility.DBNull2Nothing(_oResource.ResourcePayrollUpdatedOn.Date))
 
             ' The properties that are not needed for compatibility.
             ' =====================================================
@@ -1168,7 +1168,7 @@ ContinueProc:
             End If
 
             ' A signature without an id falls back to the connected user and today's date.
-            If UpdatedBy.ActionPerson.Id = _NULLGUID Or UpdatedBy.ActionPerson.Id = String.Empty Then UpdatedBy = New Base.BusinessBase.Signature(mCPCon.AlbezoUserId, Now.Date)
+            If UpdatedBy.ActionPerson.Id = _NULLGUID Or UpdatedBy.ActionPerson.Id = String.Empty Then UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(mCPCon.AlbezoUserId, Now.Date)
             mCPVars.SetProperty("UpdatedOn", DbType.Date, Now.Date, "", "", False)
             'set the data as setvalues is not called if none of the resource payroll attributes are set
             InitializeOnAdd()

@@ -30,13 +30,13 @@ Public Class ApiTaskAssignment
 #End Region
 
 #Region "Properties"
-    Public Property CreatedBy As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.CreatedBy
+    Public Property CreatedBy As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.CreatedBy
 
     ''' <summary>
     ''' Its backing field _Deleted is set by Delete after the assignment and its UDF were removed.
     ''' </summary>
     Public Property Deleted As Boolean Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Deleted
-    Public ReadOnly Property Entity As Albezo.Base.BusinessBase.CPEntity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Entity
+    Public ReadOnly Property Entity As Albezo.CommonServices.Enumerations.CPEntity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Entity
         Get
             Return _Entity
         End Get
@@ -48,7 +48,7 @@ Public Class ApiTaskAssignment
             Return _mVersion
         End Get
     End Property
-    Public Property UpdatedBy As Albezo.Base.BusinessBase.Signature Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.UpdatedBy
+    Public Property UpdatedBy As Albezo.CommonServices.DataTypes.Signature Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.UpdatedBy
     Public Property AllowTALocOverride As Boolean Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.AllowTALocOverride
         Get
             Return mCPVars.GetProperty("AllowTALocOverride")
@@ -65,19 +65,19 @@ Public Class ApiTaskAssignment
             mCPVars.SetProperty("AllowTAWorkCodeOverride", DbType.Boolean, Value, , , False)
         End Set
     End Property
-    Public Property BillingRole As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.BillingRole
+    Public Property BillingRole As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.BillingRole
         Get
             Return CType(mCPVars.GetProperty("BillingRole"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("BillingRole", value, "", "")
         End Set
     End Property
-    Public Property Functions As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Functions
+    Public Property Functions As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Functions
         Get
             Return CType(mCPVars.GetProperty("Functions"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Functions", value, "", "")
         End Set
     End Property
@@ -121,11 +121,11 @@ Public Class ApiTaskAssignment
             mCPVars.SetProperty("PlannedStart", DbType.DateTime, Value, , , False)
         End Set
     End Property
-    Public Property Resource As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Resource
+    Public Property Resource As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Resource
         Get
             Return CType(mCPVars.GetProperty("Resource"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Resource", value, "", "")
         End Set
     End Property
@@ -142,11 +142,11 @@ Public Class ApiTaskAssignment
     ''' sxmlUDF.
     ''' </summary>
     Public Property sxmlUDF As String Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.sxmlUDF
-    Public Property Task As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Task
+    Public Property Task As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.Task
         Get
             Return CType(mCPVars.GetProperty("Task"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("Task", value, "", "")
         End Set
     End Property
@@ -169,39 +169,39 @@ Public Class ApiTaskAssignment
             mCPVars.SetProperty("StatusNotRequired", DbType.Boolean, Value, , , False)
         End Set
     End Property
-    Public Property WorkCode As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.WorkCode
+    Public Property WorkCode As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.WorkCode
         Get
             Return CType(mCPVars.GetProperty("WorkCode"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkCode", value, "", "")
         End Set
     End Property
 
-    Public Property WorkCodeCategory As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.WorkCodeCategory
+    Public Property WorkCodeCategory As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.WorkCodeCategory
         Get
             Return CType(mCPVars.GetProperty("WorkCodeCategory"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkCodeCategory", value, "", "")
         End Set
     End Property
 
-    Public Property WorkLocation As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.WorkLocation
+    Public Property WorkLocation As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.WorkLocation
         Get
             Return CType(mCPVars.GetProperty("WorkLocation"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkLocation", value, "", "")
         End Set
     End Property
 
 
-    Public Property WorkLocationGroup As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.WorkLocationGroup
+    Public Property WorkLocationGroup As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.WorkLocationGroup
         Get
             Return CType(mCPVars.GetProperty("WorkLocationGroup"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("WorkLocationGroup", value, "", "")
         End Set
     End Property
@@ -292,11 +292,11 @@ Public Class ApiTaskAssignment
             mCPVars.SetProperty("BaselineStart", DbType.DateTime, Value, , , False)
         End Set
     End Property
-    Public Property BaselineResourceAssigned As Albezo.Base.BusinessBase.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.BaselineResourceAssigned
+    Public Property BaselineResourceAssigned As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.ITaskAssignmentBase.BaselineResourceAssigned
         Get
             Return CType(mCPVars.GetProperty("BaselineResourceAssigned"), Identity)
         End Get
-        Set(ByVal value As Albezo.Base.BusinessBase.Identity)
+        Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
             mCPVars.SetProperty("BaselineResourceAssigned", value, "", "")
         End Set
     End Property
@@ -326,15 +326,15 @@ Public Class ApiTaskAssignment
 
         ' Every Identity starts as an empty object, so code that reads .Id, such as validateMe and
         ' createSaveXMLStr, gets an empty id instead of a null reference.
-        Me.BillingRole = New Albezo.Base.BusinessBase.Identity
-        Me.Functions = New Albezo.Base.BusinessBase.Identity
-        Me.Resource = New Albezo.Base.BusinessBase.Identity
-        Me.Task = New Albezo.Base.BusinessBase.Identity
-        Me.WorkCode = New Albezo.Base.BusinessBase.Identity
-        Me.WorkCodeCategory = New Albezo.Base.BusinessBase.Identity
-        Me.WorkLocation = New Albezo.Base.BusinessBase.Identity
-        Me.WorkLocationGroup = New Albezo.Base.BusinessBase.Identity
-        Me.BaselineResourceAssigned = New Albezo.Base.BusinessBase.Identity
+        Me.BillingRole = New Albezo.CommonServices.DataTypes.Identity
+        Me.Functions = New Albezo.CommonServices.DataTypes.Identity
+        Me.Resource = New Albezo.CommonServices.DataTypes.Identity
+        Me.Task = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkCode = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkCodeCategory = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkLocation = New Albezo.CommonServices.DataTypes.Identity
+        Me.WorkLocationGroup = New Albezo.CommonServices.DataTypes.Identity
+        Me.BaselineResourceAssigned = New Albezo.CommonServices.DataTypes.Identity
     End Sub
 
     '===================================================
@@ -1945,7 +1945,7 @@ Public Class ApiTaskAssignment
         Try
             _ApiException.SetLogs(CPLogLevelType.Debuginfo, retOption, "retOption:")
             Dim oUDF As New ApiUDF
-            oUDF.Entity = Albezo.Base.BusinessBase.CPEntity.TaskAssignment
+            oUDF.Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment
             If Len(TaskAssignmentId) > 0 Then
                 oUDF.EntityId = TaskAssignmentId
             End If

@@ -71,7 +71,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Returns the Signature for the creating resource of the time data.
   ''' </summary>
-  Public Property CreatedBy As Base.BusinessBase.Signature Implements Base.BusinessBase.IBusinessPropertyBase.CreatedBy
+  Public Property CreatedBy As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IBusinessPropertyBase.CreatedBy
 
   ''' <summary>
   ''' Retrieves or sets the date stamp for when the time was created.
@@ -102,7 +102,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Returns the Signature for the resource who most recently updated the time data.
   ''' </summary>
-  Public Property UpdatedBy As Base.BusinessBase.Signature Implements Base.BusinessBase.IBusinessPropertyBase.UpdatedBy
+  Public Property UpdatedBy As Albezo.CommonServices.DataTypes.Signature Implements Base.BusinessBase.IBusinessPropertyBase.UpdatedBy
 
   ''' <summary>
   ''' Retrieves or sets the date stamp for the most recently updated time data.
@@ -192,12 +192,12 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves the id of the resource who booked the time.
   ''' </summary>
-  Public Property BookedByResource As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.BookedByResource
+  Public Property BookedByResource As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.BookedByResource
     Get
       ' The setter ignores its value, so this identity changes only through mCPVars.
       Return mCPVars.GetProperty("BookedByResource")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
     End Set
   End Property
 
@@ -228,12 +228,12 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves the Customer identity for the time entity.
   ''' </summary>
-  Public Property Customer As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeEngagementItem.Customer
+  Public Property Customer As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Customer
     Get
       ' The setter ignores its value; initial() writes the default directly into mCPVars.
       Return mCPVars.GetProperty("Customer")
     End Get
-    Set(ByVal Value As Base.BusinessBase.Identity)
+    Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
     End Set
   End Property
 
@@ -264,12 +264,12 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' Returns the identity of the engagement.
   ''' </summary>
   ''' <remarks>The value of engagement updated on the resource spreadsheet can be retrieved using this property. A get only property</remarks>
-  Public Property Engagement As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeEngagementItem.Engagement
+  Public Property Engagement As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Engagement
     Get
       ' The setter ignores its value; initial() writes the default directly into mCPVars.
       Return mCPVars.GetProperty("Engagement")
     End Get
-    Set(ByVal Value As Base.BusinessBase.Identity)
+    Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
     End Set
   End Property
 
@@ -301,12 +301,12 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves the Project identity for the time
   ''' </summary>
-  Public Property Project As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeEngagementItem.Project
+  Public Property Project As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Project
     Get
       ' The setter ignores its value; initial() writes the default directly into mCPVars.
       Return mCPVars.GetProperty("Project")
     End Get
-    Set(ByVal Value As Base.BusinessBase.Identity)
+    Set(ByVal Value As Albezo.CommonServices.DataTypes.Identity)
     End Set
   End Property
 
@@ -325,11 +325,11 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the Resource identity
   ''' </summary>
-  Public Property Resource As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.Resource
+  Public Property Resource As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.Resource
     Get
       Return mCPVars.GetProperty("Resource")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       ' Stored without a DbType, unlike the scalar properties.
       mCPVars.SetProperty("Resource", value)
     End Set
@@ -350,22 +350,22 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets task identity for the time entity.
   ''' </summary>
-  Public Property Task As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeEngagementItem.Task
+  Public Property Task As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Task
     Get
       Return mCPVars.GetProperty("Task")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       mCPVars.SetProperty("Task", value)
     End Set
   End Property
   ''' <summary>
   ''' Retrieves or sets time code1
   ''' </summary>
-  Public Property TimeCode1 As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.TimeCode1
+  Public Property TimeCode1 As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.TimeCode1
     Get
       Return mCPVars.GetProperty("TimeCode1")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       mCPVars.SetProperty("TimeCode1", value)
     End Set
   End Property
@@ -373,11 +373,11 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets time code2
   ''' </summary>
-  Public Property TimeCode2 As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.TimeCode2
+  Public Property TimeCode2 As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.TimeCode2
     Get
       Return mCPVars.GetProperty("TimeCode2")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       mCPVars.SetProperty("TimeCode2", value)
     End Set
   End Property
@@ -385,11 +385,11 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets time code3
   ''' </summary>
-  Public Property TimeCode3 As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.TimeCode3
+  Public Property TimeCode3 As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.TimeCode3
     Get
       Return mCPVars.GetProperty("TimeCode3")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       mCPVars.SetProperty("TimeCode3", value)
     End Set
   End Property
@@ -423,11 +423,11 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the Work Code identity.
   ''' </summary>
-  Public Property WorkCode As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.WorkCode
+  Public Property WorkCode As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.WorkCode
     Get
       Return mCPVars.GetProperty("WorkCode")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       mCPVars.SetProperty("WorkCode", value)
     End Set
   End Property
@@ -435,11 +435,11 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets Work Code Category identity.
   ''' </summary>
-  Public Property WorkCodeCategory As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.WorkCodeCategory
+  Public Property WorkCodeCategory As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.WorkCodeCategory
     Get
       Return mCPVars.GetProperty("WorkCodeCategory")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       mCPVars.SetProperty("WorkCodeCategory", value)
     End Set
   End Property
@@ -447,11 +447,11 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the work location identity. 
   ''' </summary>
-  Public Property WorkLocation As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.WorkLocation
+  Public Property WorkLocation As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.WorkLocation
     Get
       Return mCPVars.GetProperty("WorkLocation")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       mCPVars.SetProperty("WorkLocation", value)
     End Set
   End Property
@@ -459,11 +459,11 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the Work location group identity
   ''' </summary>
-  Public Property WorkLocationGroup As Base.BusinessBase.Identity Implements Base.BusinessBase.ITimeBase.WorkLocationGroup
+  Public Property WorkLocationGroup As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeBase.WorkLocationGroup
     Get
       Return mCPVars.GetProperty("WorkLocationGroup")
     End Get
-    Set(ByVal value As Base.BusinessBase.Identity)
+    Set(ByVal value As Albezo.CommonServices.DataTypes.Identity)
       mCPVars.SetProperty("WorkLocationGroup", value)
     End Set
   End Property

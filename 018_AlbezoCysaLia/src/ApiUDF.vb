@@ -36,7 +36,7 @@ Friend Class ApiUDF
     Private _EntityId As String
     Private _AdditionalId As String
     Private _ResourceId As String
-    Private _Fields As Albezo.Base.UIBase.CPFields
+    Private _Fields As Albezo.CommonServices.DataTypes.CPFields
     Private _MetadataCheck As Albezo.Base.UIBase.CPMetadataCheck
     Private _EntityAlias As String
     Private _sxmlUDF As String
@@ -90,11 +90,11 @@ Friend Class ApiUDF
         End Set
     End Property
 
-    Public Property Fields() As Base.UIBase.CPFields Implements Base.UIBase.ICPUDF.Fields
+    Public Property Fields() As Albezo.CommonServices.DataTypes.CPFields Implements Base.UIBase.ICPUDF.Fields
         Get
             Return _Fields
         End Get
-        Set(ByVal Value As Base.UIBase.CPFields)
+        Set(ByVal Value As Albezo.CommonServices.DataTypes.CPFields)
             _Fields = Value
         End Set
     End Property
@@ -189,12 +189,12 @@ Friend Class ApiUDF
     Private Shadows Sub initial()
         mCPEx = New ApiException
 
-        _Entity = Base.BusinessBase.CPEntity.None
+        _Entity = Albezo.CommonServices.Enumerations.CPEntity.UnKnown
         _EntityId = String.Empty
         _AdditionalId = String.Empty
         _ResourceId = String.Empty
         _sxmlUDF = String.Empty
-        _Fields = New Albezo.Base.UIBase.CPFields
+        _Fields = New Albezo.CommonServices.DataTypes.CPFields
 
         'Set current thread culture to English(United States)
         Try
@@ -213,19 +213,19 @@ Friend Class ApiUDF
 
     Private Sub setAlias()
         Select Case _Entity
-            Case Base.BusinessBase.CPEntity.Engagement
+            Case Albezo.CommonServices.Enumerations.CPEntity.Engagement
                 _AdditionalActual = "BillingOfficeId"
                 _EntityAlias = ApiUDF.EntityName(_Entity)
-            Case Base.BusinessBase.CPEntity.Request
+            Case Albezo.CommonServices.Enumerations.CPEntity.Request
                 _AdditionalActual = "RequestType"
                 _EntityAlias = ApiUDF.EntityName(_Entity)
-            Case Base.BusinessBase.CPEntity.Resources
+            Case Albezo.CommonServices.Enumerations.CPEntity.Resource
                 _AdditionalActual = "WorkgroupId"
                 _EntityAlias = ApiUDF.EntityName(_Entity)
             ' For task assignments the alias Task is the prefix of field keys, while UDF tables
             ' and procedures are given TaskAssignment. That is why many calls below test for
             ' TaskAssignments separately.
-            Case Base.BusinessBase.CPEntity.TaskAssignments
+            Case Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment
                 _AdditionalActual = String.Empty
                 ' TaskAssignment is mapping UDFEntity table
                 _EntityAlias = "Task"
@@ -246,7 +246,7 @@ Friend Class ApiUDF
 
         Dim globalId As String = ""
         Try
-            If _Entity = Base.BusinessBase.CPEntity.Resources Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Resource Then
                 Dim lk As New ApiLookup() With {.CPConnection = mCPCon}
 
                 Dim ds As DataSet = lk.GetGlobalWorkgroupIds(_AdditionalId)
@@ -282,7 +282,7 @@ Friend Class ApiUDF
             _ResourceId = mCPCon.AlbezoUserId
             ' Only the first of these failures is reported. An empty EntityId is accepted and
             ' later selects default values instead of stored ones.
-            If _Entity = Base.BusinessBase.CPEntity.None Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.UnKnown Then
                 err.SetError(ApiErrors.EntityNotSet, "", True, "")
             ElseIf Not COMUtility.IsValidId(_ResourceId, False) Then
                 err.SetError(ApiErrors.ResourceIdNotSet, "", True, "")
@@ -296,13 +296,13 @@ Friend Class ApiUDF
                 ' The additional id required depends on the entity: a valid id for engagements, a
                 ' valid id for resources unless BypassWorkgroup, and any non-empty string for
                 ' requests unless BypassRequestType.
-                Case Base.BusinessBase.CPEntity.Engagement
+                Case Albezo.CommonServices.Enumerations.CPEntity.Engagement
                     If Not COMUtility.IsValidId(_AdditionalId, False) Then err.SetError(ApiErrors.AdditionalIdNotSet, "", True, "")
-                Case Base.BusinessBase.CPEntity.Resources
+                Case Albezo.CommonServices.Enumerations.CPEntity.Resource
                     If vLevel <> ValidateLevel.BypassWorkgroup Then
                         If Not COMUtility.IsValidId(_AdditionalId, False) Then err.SetError(ApiErrors.AdditionalIdNotSet, "", True, "")
                     End If
-                Case Base.BusinessBase.CPEntity.Request
+                Case Albezo.CommonServices.Enumerations.CPEntity.Request
                     If vLevel <> ValidateLevel.BypassRequestType And Len(_AdditionalId) = 0 Then err.SetError(ApiErrors.AdditionalIdNotSet, "", True, "")
             End Select
 
@@ -330,7 +330,7 @@ Friend Class ApiUDF
             ' Engagements pass type EG and the billing office, requests pass the request type, and
             ' other entities pass an empty type. Only engagements leave out @FromAPI.
             Select Case _Entity
-                Case Base.BusinessBase.CPEntity.Engagement
+                Case Albezo.CommonServices.Enumerations.CPEntity.Engagement
                     With prms
                         .Add(New CPDBParameter("@Entity", DbType.String, "Engagement"))
                         .Add(New CPDBParameter("@Fields", DbType.String, Field))
@@ -340,7 +340,7 @@ Friend Class ApiUDF
                         .Add(New CPDBParameter("@EntityType", DbType.String, "EG"))
                         .Add(New CPDBParameter("@BillingOfficeId", DbType.Guid, COMUtility.String2Guid(_AdditionalId, False)))
                     End With
-                Case Base.BusinessBase.CPEntity.Request
+                Case Albezo.CommonServices.Enumerations.CPEntity.Request
                     With prms
                         .Add(New CPDBParameter("@Entity", DbType.String, "Request"))
                         .Add(New CPDBParameter("@Fields", DbType.String, Field))
@@ -391,10 +391,10 @@ Friend Class ApiUDF
         Dim ret As Integer = ApiErrors.spFailed
 
         Try
-            _Fields = New Albezo.Base.UIBase.CPFields
+            _Fields = New Albezo.CommonServices.DataTypes.CPFields
             Dim ds As New DataSet
-            Dim aItem As Albezo.Base.UIBase.CPFieldItem
-            Dim aCode As Albezo.Base.UIBase.CPCode = Nothing, aText As Albezo.Base.UIBase.CPText
+            Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
+            Dim aCode As Albezo.CommonServices.DataTypes.CPCode = Nothing, aText As Albezo.CommonServices.DataTypes.CPText
             Dim i, j As Integer
             Dim index As Integer = 0
             'get code fields structure
@@ -404,7 +404,7 @@ Friend Class ApiUDF
             ds = getFieldAttributes("Code")
 
             Dim conditionalFlag As New DataSet()
-            If _Entity <> Base.BusinessBase.CPEntity.TaskAssignments Then
+            If _Entity <> Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                 conditionalFlag = getConditionalFlag()
                 If conditionalFlag IsNot Nothing AndAlso conditionalFlag.Tables.Count > 0 AndAlso conditionalFlag.Tables(0).Rows.Count > 0 Then
                     conditionalAdd = True
@@ -414,19 +414,19 @@ Friend Class ApiUDF
             With ds.Tables(0)
                 For i = 0 To .Rows.Count - 1
                     If CBool(.Rows(i).Item("UnUsed")) Then Continue For
-                    aItem = New Albezo.Base.UIBase.CPFieldItem
+                    aItem = New Albezo.CommonServices.DataTypes.CPFieldItem
                     ' index runs on across both loops: with three code fields and two text fields,
                     ' the codes get 0 to 2 and the texts get 3 and 4. Rows flagged UnUsed are
                     ' skipped before a number is used, so the indexes have no gaps.
                     aItem.Index = index
                     aItem.FieldName = CStr(.Rows(i).Item("Item"))
-                    aItem.FieldFormat = Base.UIBase.CPFieldType.CodeField
+                    aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Code
 
                     'field attributes
-                    aCode = New Albezo.Base.UIBase.CPCode
+                    aCode = New Albezo.CommonServices.DataTypes.CPCode
                     aCode.Caption = CStr(.Rows(i).Item("Caption"))
                     aCode.EntityBased = CBool(.Rows(i).Item("EntityBased"))
-                    aCode.FieldFormat = Base.UIBase.CPFieldType.CodeField
+                    aCode.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Code
                     aCode.FieldName = CStr(.Rows(i).Item("Item"))
                     aCode.ItemName = CStr(.Rows(i).Item("Field"))
                     aCode.MultiSelect = CBool(.Rows(i).Item("Multiple"))
@@ -438,7 +438,7 @@ Friend Class ApiUDF
                         aCode.Mandatory = True
                     End If
 
-                    If _Entity = Base.BusinessBase.CPEntity.Engagement AndAlso CBool(.Rows(i).Item("EngagementMandatory")) Then
+                    If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Engagement AndAlso CBool(.Rows(i).Item("EngagementMandatory")) Then
                         aCode.Mandatory = True
                     End If
 
@@ -470,21 +470,21 @@ Friend Class ApiUDF
             With ds.Tables(0)
                 For i = 0 To .Rows.Count - 1
                     If CBool(.Rows(i).Item("UnUsed")) Then Continue For
-                    aItem = New Albezo.Base.UIBase.CPFieldItem
+                    aItem = New Albezo.CommonServices.DataTypes.CPFieldItem
                     aItem.Index = index
                     aItem.FieldName = CStr(.Rows(i).Item("Item"))
                     ' FieldFormat 3 is a number, 4 a date, and anything else text; CPText keeps
                     ' the raw format value.
                     Select Case .Rows(i).Item("FieldFormat").ToString
                         Case "3"
-                            aItem.FieldFormat = Base.UIBase.CPFieldType.NumberField
+                            aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Numeric
                         Case "4"
-                            aItem.FieldFormat = Base.UIBase.CPFieldType.DateField
+                            aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.DateTime
                         Case Else
-                            aItem.FieldFormat = Base.UIBase.CPFieldType.TextField
+                            aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Text
                     End Select
 
-                    aText = New Albezo.Base.UIBase.CPText
+                    aText = New Albezo.CommonServices.DataTypes.CPText
                     aText.Caption = CStr(.Rows(i).Item("Caption"))
                     aText.FieldFormat = CByte(.Rows(i).Item("FieldFormat"))
                     aText.FieldName = CStr(.Rows(i).Item("Item"))
@@ -496,7 +496,7 @@ Friend Class ApiUDF
 
                     If CBool(.Rows(i).Item("Mandatory")) Or CBool(.Rows(i).Item("SystemMandatory")) Then aText.Mandatory = True
 
-                    If _Entity = Base.BusinessBase.CPEntity.Engagement AndAlso CBool(.Rows(i).Item("EngagementMandatory")) Then aText.Mandatory = True
+                    If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Engagement AndAlso CBool(.Rows(i).Item("EngagementMandatory")) Then aText.Mandatory = True
 
                     ' Maximum and Minimum are read as Double, and validateMetadata treats zero as
                     ' no bound.
@@ -545,14 +545,14 @@ Friend Class ApiUDF
             Dim strSql As String
             ' Engagement conditions are limited to the current billing office; other entities are
             ' filtered by entity name only. Parameters bind to the ? markers by position.
-            If _Entity = Base.BusinessBase.CPEntity.Engagement Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Engagement Then
                 strSql = "SELECT DISTINCT Field,CodeTypeSummary FROM UDFConditionFieldFormula WITH (NOLOCK)  " & _
                             "WHERE UPPER(Entity)='ENGAGEMENT' AND BillingOfficeId=?"
                 prms.Add(New CPDBParameter("@BillingOfficeId", DbType.Guid, COMUtility.String2Guid(_AdditionalId, False)))
             Else
                 strSql = "SELECT DISTINCT Field,CodeTypeSummary FROM UDFConditionFieldFormula WITH (NOLOCK)  " & _
                             "WHERE UPPER(Entity)=?"
-                If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+                If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                     prms.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
                 Else
                     prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -591,7 +591,7 @@ Friend Class ApiUDF
             Dim lk As New ApiLookup
             lk.CPConnection = mCPCon
             Select Case _Entity
-                Case Base.BusinessBase.CPEntity.Resources
+                Case Albezo.CommonServices.Enumerations.CPEntity.Resource
                     ' Resource defaults depend on the global workgroup. When none can be found, an
                     ' empty DataSet is returned and no defaults apply.
                     If Len(_GlobalWorkgroupId) = 0 Then _GlobalWorkgroupId = setGlobalWorkgroupId()
@@ -603,7 +603,7 @@ Friend Class ApiUDF
                         End With
                         ds = lk.executeDataSet("GetSysDefUDFValuesforRes", prms, CommandType.StoredProcedure)
                     End If
-                Case Base.BusinessBase.CPEntity.Engagement
+                Case Albezo.CommonServices.Enumerations.CPEntity.Engagement
                     With prms
                         .Add(New CPDBParameter("@Entity", DbType.String, "Engagement"))
                         .Add(New CPDBParameter("@ResourceId", DbType.Guid, COMUtility.String2Guid(_ResourceId, False)))
@@ -642,7 +642,7 @@ Friend Class ApiUDF
         Try
             Dim prms As New ArrayList()
             Dim lk As New ApiLookup With {.CPConnection = mCPCon}
-            If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                 prms.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
             Else
                 prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -679,7 +679,7 @@ Friend Class ApiUDF
             End If
 
             If Not ds Is Nothing AndAlso ds.Tables.Count > 0 Then
-                Dim aItem As Base.UIBase.CodeItem
+                Dim aItem As Albezo.CommonServices.DataTypes.CodeItem
                 For i As Integer = 0 To ds.Tables(0).Rows.Count - 1
                     With ds.Tables(0)
                         ' Rows for fields that are not in _Fields, such as fields flagged UnUsed,
@@ -690,22 +690,22 @@ Friend Class ApiUDF
 
                                     ' Each code row adds one selected option, so a multi-select
                                     ' field with three stored codes gets three items.
-                                    aItem = New Albezo.Base.UIBase.CodeItem
+                                    aItem = New Albezo.CommonServices.DataTypes.CodeItem
                                     ' Column 2 holds the option text, by position.
                                     aItem.Text = .Rows(i).Item(2).ToString()
                                     aItem.Value = COMUtility.FormatGuid(.Rows(i).Item("UDFCode"), True)
                                     aItem.Selected = True
-                                    CType(_Fields.Item(.Rows(i).Item("ItemName")).item, Base.UIBase.CPCode).CodeItems.Add(aItem)
+                                    CType(_Fields.Item(.Rows(i).Item("ItemName")).item, Albezo.CommonServices.DataTypes.CPCode).CodeItems.Add(aItem)
 
                                 Case "3"
-                                    CType(_Fields.Item(.Rows(i).Item("ItemName")).Item, Albezo.Base.UIBase.CPText).Value = CDec(.Rows(i).Item("UDFNumber"))
+                                    CType(_Fields.Item(.Rows(i).Item("ItemName")).Item, Albezo.CommonServices.DataTypes.CPText).Value = CDec(.Rows(i).Item("UDFNumber"))
                                 Case "4"
                                     ' Dates are kept in the sortable "s" form,
                                     ' yyyy-MM-ddTHH:mm:ss, after the column text is parsed under
                                     ' the en-US culture.
-                                    CType(_Fields.Item(.Rows(i).Item("ItemName")).Item, Albezo.Base.UIBase.CPText).Value = CDate(.Rows(i).Item("UDFDate").ToString).ToString("s")
+                                    CType(_Fields.Item(.Rows(i).Item("ItemName")).Item, Albezo.CommonServices.DataTypes.CPText).Value = CDate(.Rows(i).Item("UDFDate").ToString).ToString("s")
                                 Case Else
-                                    CType(_Fields.Item(.Rows(i).Item("ItemName")).Item, Albezo.Base.UIBase.CPText).Value = .Rows(i).Item("UDFText").ToString
+                                    CType(_Fields.Item(.Rows(i).Item("ItemName")).Item, Albezo.CommonServices.DataTypes.CPText).Value = .Rows(i).Item("UDFText").ToString
                             End Select
                         End If
                     End With
@@ -877,7 +877,7 @@ Friend Class ApiUDF
 
         Try
             Dim ht As New Hashtable
-            Dim aCode As Albezo.Base.UIBase.CPCode = _Fields.Item(fieldName).Item
+            Dim aCode As Albezo.CommonServices.DataTypes.CPCode = _Fields.Item(fieldName).Item
             If aCode Is Nothing Then err.SetError(ApiErrors.FieldItemNotExist, fieldName, True, "")
 
             Dim i As Integer
@@ -887,9 +887,9 @@ Friend Class ApiUDF
                 ht.Add(COMUtility.ValidatedId(aCode.CodeItems.Item(i).Value, False, False), vbNull)
             Next
 
-            Dim aItem As Base.UIBase.CodeItem
+            Dim aItem As Albezo.CommonServices.DataTypes.CodeItem
             For i = 0 To ds.Tables(0).Rows.Count - 1
-                aItem = New Albezo.Base.UIBase.CodeItem
+                aItem = New Albezo.CommonServices.DataTypes.CodeItem
                 aItem.Text = ds.Tables(0).Rows(i).Item(2).ToString()
                 aItem.Value = ds.Tables(0).Rows(i).Item(1).ToString()
                 aItem.Selected = False
@@ -930,12 +930,12 @@ Friend Class ApiUDF
                 If Len(udfudfXML) = 0 Then err.SetError(ApiErrors.ConvertFailed, "Fail to convert UDFUDF string.", True, "")
 
                 Dim entry As DictionaryEntry
-                Dim aItem As Albezo.Base.UIBase.CPFieldItem
-                Dim aCode As Albezo.Base.UIBase.CPCode
+                Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
+                Dim aCode As Albezo.CommonServices.DataTypes.CPCode
 
                 For Each entry In _Fields
-                    aItem = CType(entry.Value, Albezo.Base.UIBase.CPFieldItem)
-                    If aItem.FieldFormat = Base.UIBase.CPFieldType.CodeField Then
+                    aItem = CType(entry.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
+                    If aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Code Then
                         aCode = aItem.Item
                         ' Entity-based and conditional codes are skipped. Their options are not
                         ' loaded here, so getFieldsFromXML accepts their codeitems without
@@ -986,7 +986,7 @@ Friend Class ApiUDF
             ' Resources are searched by global workgroup and workgroup. Every other entity uses
             ' SearchUDFCodes, with a billing office only for engagements and the name
             ' TaskAssignment for task assignments.
-            If _Entity = Base.BusinessBase.CPEntity.Resources Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Resource Then
                 prms.Add(New CPDBParameter("@ResourceId", DbType.Guid, COMUtility.String2Guid(_ResourceId, False)))
                 prms.Add(New CPDBParameter("@CodeTypes", DbType.String, fieldName))
                 prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -1000,11 +1000,11 @@ Friend Class ApiUDF
                 ds = lk.executeDataSet("SearchUDFCodesForRes", prms, CommandType.StoredProcedure)
             Else
                 Dim additionalId As String = ""
-                If _Entity = Base.BusinessBase.CPEntity.Engagement Then additionalId = _AdditionalId
+                If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Engagement Then additionalId = _AdditionalId
 
                 prms.Add(New CPDBParameter("@ResourceId", DbType.Guid, COMUtility.String2Guid(_ResourceId, False)))
                 prms.Add(New CPDBParameter("@CodeTypes", DbType.String, fieldName))
-                If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+                If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                     prms.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
                 Else
                     prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -1064,11 +1064,11 @@ Friend Class ApiUDF
 
       If Not _Fields Is Nothing Then
         Dim entry As DictionaryEntry
-        Dim aItem As Albezo.Base.UIBase.CPFieldItem
+        Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
         Dim i As Integer
 
         For Each entry In _Fields
-          aItem = CType(entry.Value, Albezo.Base.UIBase.CPFieldItem)
+          aItem = CType(entry.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
           itemNode = xmlDoc.CreateElement("fielditem")
 
           attrNode = xmlDoc.CreateAttribute("index")
@@ -1084,51 +1084,51 @@ Friend Class ApiUDF
           attrNode.Value = CStr(CByte(aItem.FieldFormat))
           itemNode.Attributes.Append(attrNode)
 
-          If aItem.FieldFormat = Base.UIBase.CPFieldType.CodeField Then
+          If aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Code Then
             elementNode = xmlDoc.CreateElement("cpcode")
 
             attrNode = xmlDoc.CreateAttribute("name")
-            attrNode.Value = CType(aItem.Item, Base.UIBase.CPCode).ItemName
+            attrNode.Value = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).ItemName
             elementNode.Attributes.Append(attrNode)
 
             attrNode = xmlDoc.CreateAttribute("caption")
-            attrNode.Value = CType(aItem.Item, Base.UIBase.CPCode).Caption
+            attrNode.Value = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).Caption
             elementNode.Attributes.Append(attrNode)
 
             attrNode = xmlDoc.CreateAttribute("multiselect")
-            attrNode.Value = CStr(IIf(CType(aItem.Item, Base.UIBase.CPCode).MultiSelect, 1, 0))
+            attrNode.Value = CStr(IIf(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).MultiSelect, 1, 0))
             elementNode.Attributes.Append(attrNode)
 
             attrNode = xmlDoc.CreateAttribute("entitybased")
-            attrNode.Value = CStr(IIf(CType(aItem.Item, Base.UIBase.CPCode).EntityBased, 1, 0))
+            attrNode.Value = CStr(IIf(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).EntityBased, 1, 0))
             elementNode.Attributes.Append(attrNode)
 
             attrNode = xmlDoc.CreateAttribute("conditional")
-            attrNode.Value = CStr(IIf(CType(aItem.Item, Base.UIBase.CPCode).Conditional, 1, 0))
+            attrNode.Value = CStr(IIf(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).Conditional, 1, 0))
             elementNode.Attributes.Append(attrNode)
 
             ' With metadata, code fields get only the mandatory flag. Text fields also get their
             ' bounds and their lock, edit and duplicate flags.
             If withMetadata Then
               attrNode = xmlDoc.CreateAttribute("mandatory")
-              attrNode.Value = CStr(IIf(CType(aItem.Item, Base.UIBase.CPCode).Mandatory, 1, 0))
+              attrNode.Value = CStr(IIf(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).Mandatory, 1, 0))
               elementNode.Attributes.Append(attrNode)
             End If
 
-            If CType(aItem.Item, Base.UIBase.CPCode).CodeItems.Count > 0 Then
-              For i = 0 To CType(aItem.Item, Base.UIBase.CPCode).CodeItems.Count - 1
+            If CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).CodeItems.Count > 0 Then
+              For i = 0 To CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).CodeItems.Count - 1
                 codeItemNode = xmlDoc.CreateElement("codeitem")
 
                 attrNode = xmlDoc.CreateAttribute("text")
-                attrNode.Value = CType(aItem.Item, Base.UIBase.CPCode).CodeItems(i).Text
+                attrNode.Value = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).CodeItems(i).Text
                 codeItemNode.Attributes.Append(attrNode)
 
                 attrNode = xmlDoc.CreateAttribute("value")
-                attrNode.Value = CType(aItem.Item, Base.UIBase.CPCode).CodeItems(i).Value
+                attrNode.Value = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).CodeItems(i).Value
                 codeItemNode.Attributes.Append(attrNode)
 
                 attrNode = xmlDoc.CreateAttribute("selected")
-                attrNode.Value = CStr(IIf(CType(aItem.Item, Base.UIBase.CPCode).CodeItems(i).Selected, 1, 0))
+                attrNode.Value = CStr(IIf(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode).CodeItems(i).Selected, 1, 0))
                 codeItemNode.Attributes.Append(attrNode)
 
                 elementNode.AppendChild(codeItemNode)
@@ -1138,42 +1138,42 @@ Friend Class ApiUDF
             elementNode = xmlDoc.CreateElement("cptext")
 
             attrNode = xmlDoc.CreateAttribute("name")
-            attrNode.Value = CType(aItem.Item, Base.UIBase.CPText).ItemName
+            attrNode.Value = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).ItemName
             elementNode.Attributes.Append(attrNode)
 
             attrNode = xmlDoc.CreateAttribute("caption")
-            attrNode.Value = CType(aItem.Item, Base.UIBase.CPText).Caption
+            attrNode.Value = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).Caption
             elementNode.Attributes.Append(attrNode)
 
             attrNode = xmlDoc.CreateAttribute("value")
             ' An unset value becomes an empty string, which removeEmptyNodes then treats as an
             ' empty field.
-            attrNode.Value = CStr(CType(aItem.Item, Base.UIBase.CPText).Value)
+            attrNode.Value = CStr(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).Value)
             elementNode.Attributes.Append(attrNode)
 
             If withMetadata Then
               attrNode = xmlDoc.CreateAttribute("mandatory")
-              attrNode.Value = CStr(IIf(CType(aItem.Item, Base.UIBase.CPText).Mandatory, 1, 0))
+              attrNode.Value = CStr(IIf(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).Mandatory, 1, 0))
               elementNode.Attributes.Append(attrNode)
 
               attrNode = xmlDoc.CreateAttribute("maximum")
-              attrNode.Value = CStr(CType(aItem.Item, Base.UIBase.CPText).Maximum)
+              attrNode.Value = CStr(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).Maximum)
               elementNode.Attributes.Append(attrNode)
 
               attrNode = xmlDoc.CreateAttribute("minimum")
-              attrNode.Value = CStr(CType(aItem.Item, Base.UIBase.CPText).Minimum)
+              attrNode.Value = CStr(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).Minimum)
               elementNode.Attributes.Append(attrNode)
 
               attrNode = xmlDoc.CreateAttribute("noteditable")
-              attrNode.Value = CStr(IIf(CType(aItem.Item, Base.UIBase.CPText).notEditable, 1, 0))
+              attrNode.Value = CStr(IIf(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).notEditable, 1, 0))
               elementNode.Attributes.Append(attrNode)
 
               attrNode = xmlDoc.CreateAttribute("lockedafterentry")
-              attrNode.Value = CStr(IIf(CType(aItem.Item, Base.UIBase.CPText).LockedAfterEntry, 1, 0))
+              attrNode.Value = CStr(IIf(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).LockedAfterEntry, 1, 0))
               elementNode.Attributes.Append(attrNode)
 
               attrNode = xmlDoc.CreateAttribute("duplicatecheck")
-              attrNode.Value = CStr(IIf(CBool(CType(aItem.Item, Base.UIBase.CPText).DuplicateCheck), 1, 0))
+              attrNode.Value = CStr(IIf(CBool(CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText).DuplicateCheck), 1, 0))
               elementNode.Attributes.Append(attrNode)
             End If
           End If
@@ -1412,8 +1412,8 @@ Friend Class ApiUDF
 
         Dim xmlDoc As New XmlDocument
         Dim fieldNodes As XmlNodeList
-        Dim aCode As Albezo.Base.UIBase.CPCode
-        Dim aItem As Albezo.Base.UIBase.CodeItem
+        Dim aCode As Albezo.CommonServices.DataTypes.CPCode
+        Dim aItem As Albezo.CommonServices.DataTypes.CodeItem
         Dim i, j As Integer
         Dim matching As Boolean
         Dim fieldName As String
@@ -1447,7 +1447,7 @@ Friend Class ApiUDF
                             fieldName = fieldNodes(i).Attributes("fieldname").Value
                             If Not _Fields.Contains(fieldName) Then err.SetError(-12, "FieldItem [" & fieldName & "] does not exist.", True, "")
 
-                            If _Fields.Item(fieldName).FieldFormat = Base.UIBase.CPFieldType.CodeField Then
+                            If _Fields.Item(fieldName).FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Code Then
                                 aCode = _Fields.Item(fieldName).Item
                                 If fieldNodes(i).FirstChild.HasChildNodes AndAlso fieldNodes(i).FirstChild.ChildNodes.Count > 0 Then
                                     ' A non-conditional field that has no options yet but has a
@@ -1488,7 +1488,7 @@ Friend Class ApiUDF
                                         ' codes. The caller's codeitems are taken as they are,
                                         ' without checking them against the database.
                                         For j = 0 To fieldNodes(i).FirstChild.ChildNodes.Count - 1
-                                            aItem = New Albezo.Base.UIBase.CodeItem
+                                            aItem = New Albezo.CommonServices.DataTypes.CodeItem
                                             aItem.Text = fieldNodes(i).FirstChild.ChildNodes(j).Attributes("text").Value
                                             aItem.Value = fieldNodes(i).FirstChild.ChildNodes(j).Attributes("value").Value
                                             If Not fieldNodes(i).FirstChild.ChildNodes(j).Attributes("selected") Is Nothing Then
@@ -1504,7 +1504,7 @@ Friend Class ApiUDF
                                 ' For text, number and date fields, the value attribute of the
                                 ' first child (the cptext) is copied as is. The format is checked
                                 ' later in validateFormat.
-                                CType(_Fields.Item(fieldName).Item, Base.UIBase.CPText).Value = fieldNodes(i).FirstChild.Attributes("value").Value
+                                CType(_Fields.Item(fieldName).Item, Albezo.CommonServices.DataTypes.CPText).Value = fieldNodes(i).FirstChild.Attributes("value").Value
                             End If
                         End If
                     Next
@@ -1541,10 +1541,10 @@ Friend Class ApiUDF
         Dim itemNode As XmlNode
         Dim attrNode As XmlAttribute
         Dim item As DictionaryEntry
-        Dim aItem As Albezo.Base.UIBase.CPFieldItem
-        Dim aCode As Albezo.Base.UIBase.CPCode
-        Dim aCodeItem As Albezo.Base.UIBase.CodeItem
-        Dim aText As Albezo.Base.UIBase.CPText
+        Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
+        Dim aCode As Albezo.CommonServices.DataTypes.CPCode
+        Dim aCodeItem As Albezo.CommonServices.DataTypes.CodeItem
+        Dim aText As Albezo.CommonServices.DataTypes.CPText
 
         Try
             ' The output has one element for the entity, with lists of codes, texts, numbers and
@@ -1562,13 +1562,13 @@ Friend Class ApiUDF
 
             If Not _Fields Is Nothing AndAlso _Fields.Count > 0 Then
                 For Each item In _Fields
-                    aItem = CType(item.Value, Albezo.Base.UIBase.CPFieldItem)
+                    aItem = CType(item.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
                     Select Case aItem.FieldFormat
-                        Case Base.UIBase.CPFieldType.CodeField
+                        Case Albezo.CommonServices.Enumerations.CPFieldType.Code
                             assignedItem = False
                             fieldsNode = xmlDoc.SelectSingleNode("//codes")
                             If Not aItem.Item Is Nothing Then
-                                aCode = CType(aItem.Item, Albezo.Base.UIBase.CPCode)
+                                aCode = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode)
 
                                 For Each aCodeItem In aCode.CodeItems
                                     If aCodeItem.Selected = True Then
@@ -1603,11 +1603,11 @@ Friend Class ApiUDF
                                 fieldsNode.AppendChild(itemNode)
                             End If
 
-                        Case Base.UIBase.CPFieldType.TextField
+                        Case Albezo.CommonServices.Enumerations.CPFieldType.Text
 
                             fieldsNode = xmlDoc.SelectSingleNode("//texts")
                             If Not aItem.Item Is Nothing Then
-                                aText = CType(aItem.Item, Albezo.Base.UIBase.CPText)
+                                aText = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText)
 
                                 itemNode = xmlDoc.CreateElement("text")
                                 attrNode = xmlDoc.CreateAttribute("itemname")
@@ -1645,12 +1645,12 @@ Friend Class ApiUDF
                             End If
 
 
-                        Case Base.UIBase.CPFieldType.NumberField
+                        Case Albezo.CommonServices.Enumerations.CPFieldType.Numeric
 
                             fieldsNode = xmlDoc.SelectSingleNode("//numbers")
 
                             If Not aItem.Item Is Nothing Then
-                                aText = CType(aItem.Item, Albezo.Base.UIBase.CPText)
+                                aText = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText)
                                 itemNode = xmlDoc.CreateElement("number")
                                 attrNode = xmlDoc.CreateAttribute("itemname")
                                 attrNode.Value = aItem.FieldName
@@ -1684,12 +1684,12 @@ Friend Class ApiUDF
                                 fieldsNode.AppendChild(itemNode)
                             End If
 
-                        Case Base.UIBase.CPFieldType.DateField
+                        Case Albezo.CommonServices.Enumerations.CPFieldType.DateTime
 
                             fieldsNode = xmlDoc.SelectSingleNode("//dates")
 
                             If Not aItem.Item Is Nothing Then
-                                aText = CType(aItem.Item, Albezo.Base.UIBase.CPText)
+                                aText = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText)
                                 itemNode = xmlDoc.CreateElement("date")
                                 attrNode = xmlDoc.CreateAttribute("itemname")
                                 attrNode.Value = aItem.FieldName
@@ -1755,7 +1755,7 @@ Friend Class ApiUDF
             If _Entity > 0 Then
                 aNode = xmlDoc.SelectSingleNode("//entity")
                 If Not aNode Is Nothing Then
-                    If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+                    If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                         ' TaskAssignment is mapping UDFEntity table
                         aNode.InnerText = "TaskAssignment"
                     Else
@@ -1784,7 +1784,7 @@ Friend Class ApiUDF
                 If Len(_AdditionalId) > 0 Then
                     ' For a request, additionalid holds the request type, not an id, so it is
                     ' written as is. SetPropertiesByXML reads it back the same way.
-                    If _Entity = Base.BusinessBase.CPEntity.Request Then
+                    If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Request Then
                         aNode.InnerText = _AdditionalId
                     Else
                         aNode.InnerText = COMUtility.FormatGuid(_AdditionalId, True)
@@ -1850,7 +1850,7 @@ Friend Class ApiUDF
             ' is looked up first. Task assignments are looked up as TaskAssignment, not as the
             ' alias Task. Parameters bind to the ? markers by position.
             strSql = "SELECT dbo.F_UDFEntityToAbbr(?)"
-            If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                 prms.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
             Else
                 prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -1883,7 +1883,7 @@ Friend Class ApiUDF
                         err.SetLogs(Base.UIBase.CPLogLevelType.TopLevelLogs, CStr(saveByXML), "Update UDF calculate fields failed, error number:")
                     End If
 
-                  If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then _EntityAlias = "TaskAssignment"
+                  If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then _EntityAlias = "TaskAssignment"
                   Dim tabelName As String
                   ' The table name differs from the alias only for Resource and Task; the key
                   ' column is always the alias plus Id. With alias Resource the statement is
@@ -1940,7 +1940,7 @@ Friend Class ApiUDF
                 Dim lk As New ApiLookup
                 lk.CPConnection = mCPCon
                 strSql = "SELECT ItemName, UDFText, UDFNumber, UDFDate, FieldFormat FROM dbo.FT_GetUDFValues(?,?) WHERE FieldFormat<>1"
-                If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+                If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                     prms.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
                 Else
                     prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -1975,7 +1975,7 @@ Friend Class ApiUDF
                 Dim lk As New ApiLookup
                 lk.CPConnection = mCPCon
                 strSql = "SELECT ItemName, UDFCode FROM dbo.FT_GetUDFValues(?,?) WHERE FieldFormat=1"
-                If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+                If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                     prms.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
                 Else
                     prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -2004,26 +2004,26 @@ Friend Class ApiUDF
         Dim err As ApiException = mCPEx.Clone
         err.SetSource(New System.Diagnostics.StackFrame)
         Dim item As DictionaryEntry
-        Dim aItem As Albezo.Base.UIBase.CPFieldItem
-        Dim aCode As Albezo.Base.UIBase.CPCode
-        Dim aText As Albezo.Base.UIBase.CPText
+        Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
+        Dim aCode As Albezo.CommonServices.DataTypes.CPCode
+        Dim aText As Albezo.CommonServices.DataTypes.CPText
         Dim selectedCount As Integer
 
         Try
             If Not _Fields Is Nothing AndAlso _Fields.Count > 0 Then
 
                 For Each item In _Fields
-                    aItem = CType(item.Value, Albezo.Base.UIBase.CPFieldItem)
+                    aItem = CType(item.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
                     If Not aItem.Item Is Nothing Then
 
                         Select Case aItem.FieldFormat
-                            Case Base.UIBase.CPFieldType.CodeField
-                                aCode = CType(aItem.Item, Albezo.Base.UIBase.CPCode)
+                            Case Albezo.CommonServices.Enumerations.CPFieldType.Code
+                                aCode = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode)
                                 ' Single-select code fields fail when more than one option is
                                 ' selected. Each extra selection adds the same error again.
                                 If Not aCode.MultiSelect And aCode.CodeItems.Count > 0 Then
                                     selectedCount = 0
-                                    For Each aCodeItem As Albezo.Base.UIBase.CodeItem In aCode.CodeItems
+                                    For Each aCodeItem As Albezo.CommonServices.DataTypes.CodeItem In aCode.CodeItems
                                         If aCodeItem.Selected Then
                                             selectedCount = selectedCount + 1
                                             If selectedCount > 1 Then err.SetError(ApiErrors.FieldFormatInvalid, aItem.FieldName + " is not multi-selected field.", True, "")
@@ -2031,19 +2031,19 @@ Friend Class ApiUDF
                                     Next
                                 End If
                             Case Else
-                                aText = CType(aItem.Item, Albezo.Base.UIBase.CPText)
+                                aText = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText)
                                 ' Empty values are not format-checked; whether they are required
                                 ' is decided in validateMetadata.
                                 If Not aText.Value Is Nothing AndAlso Len(aText.Value) > 0 Then
                                     ' IsNumeric and IsDate follow the en-US culture set in
                                     ' initial, so a comma is read as a group separator, not a
                                     ' decimal point.
-                                    If (aItem.FieldFormat = Base.UIBase.CPFieldType.NumberField) AndAlso Not IsNumeric(aText.Value) Then
+                                    If (aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Numeric) AndAlso Not IsNumeric(aText.Value) Then
                                         err.SetError(ApiErrors.FieldFormatInvalid, aItem.FieldName + " is not Numeric.", True, "")
                                         If Not COMUtility.ValidateNumeric(aText.Value, 1000000000000000000000000D) Then
                                             err.SetError(ApiErrors.FieldFormatInvalid, aItem.FieldName + " exceeds the maximum length.", True, "")
                                         End If
-                                    ElseIf (aItem.FieldFormat = Base.UIBase.CPFieldType.DateField) AndAlso Not IsDate(aText.Value) Then
+                                    ElseIf (aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.DateTime) AndAlso Not IsDate(aText.Value) Then
                                         err.SetError(ApiErrors.FieldFormatInvalid, aItem.FieldName + " is not Date.", True, "")
                                     End If
                                 End If
@@ -2060,24 +2060,24 @@ Friend Class ApiUDF
 
     End Sub
 
-    Private Function checkMandatoryFields() As Base.UIBase.CPLogs
+    Private Function checkMandatoryFields() As Albezo.CommonServices.DataTypes.CPLogs
         Dim err As ApiException = mCPEx.Clone
         err.SetSource(New System.Diagnostics.StackFrame)
 
-        checkMandatoryFields = New Base.UIBase.CPLogs
+        checkMandatoryFields = New Albezo.CommonServices.DataTypes.CPLogs
         Try
             Dim item As DictionaryEntry
-            Dim aItem As Albezo.Base.UIBase.CPFieldItem
+            Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
 
             For Each item In _Fields
-                aItem = CType(item.Value, Albezo.Base.UIBase.CPFieldItem)
+                aItem = CType(item.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
 
                 If aItem.FieldFormat <> 0 Then
                     ' Values are not looked at here: every field flagged Mandatory gives an
                     ' ItemNotFound warning.
-                    If aItem.FieldFormat = Base.UIBase.CPFieldType.CodeField Then
-                        If (CType(aItem.Item, Albezo.Base.UIBase.CPCode)).Mandatory Then err.SetWarnings(ApiErrors.ItemNotFound, "[" + aItem.FieldName + "]")
-                    ElseIf (CType(aItem.Item, Albezo.Base.UIBase.CPText)).Mandatory Then
+                    If aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Code Then
+                        If (CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode)).Mandatory Then err.SetWarnings(ApiErrors.ItemNotFound, "[" + aItem.FieldName + "]")
+                    ElseIf (CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText)).Mandatory Then
                         err.SetWarnings(ApiErrors.ItemNotFound, "[" + aItem.FieldName + "]")
                     End If
                 End If
@@ -2095,21 +2095,21 @@ Friend Class ApiUDF
 
     End Function
 
-    Private Function validateMetadata() As Base.UIBase.CPLogs
+    Private Function validateMetadata() As Albezo.CommonServices.DataTypes.CPLogs
         Dim err As ApiException = mCPEx.Clone
         err.SetSource(New System.Diagnostics.StackFrame)
 
-        validateMetadata = New Base.UIBase.CPLogs
+        validateMetadata = New Albezo.CommonServices.DataTypes.CPLogs
 
         Dim textExists As Boolean = False
         Dim codeExists As Boolean = False
 
         Try
             Dim item As DictionaryEntry
-            Dim aItem As Albezo.Base.UIBase.CPFieldItem
-            Dim aCode As Albezo.Base.UIBase.CPCode
-            Dim aText As Albezo.Base.UIBase.CPText
-            Dim aItemCode As Albezo.Base.UIBase.CodeItem
+            Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
+            Dim aCode As Albezo.CommonServices.DataTypes.CPCode
+            Dim aText As Albezo.CommonServices.DataTypes.CPText
+            Dim aItemCode As Albezo.CommonServices.DataTypes.CodeItem
             Dim bIsDate As Boolean
             Dim i As Integer
 
@@ -2131,12 +2131,12 @@ Friend Class ApiUDF
                 Dim sItem As String
                 Dim noChanged As Boolean = False
                 For Each item In _Fields
-                    aItem = CType(item.Value, Albezo.Base.UIBase.CPFieldItem)
+                    aItem = CType(item.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
                     Select Case aItem.FieldFormat
-                        Case Base.UIBase.CPFieldType.CodeField
+                        Case Albezo.CommonServices.Enumerations.CPFieldType.Code
                             bIsDate = False
                             noChanged = False
-                            aCode = CType(aItem.Item, Albezo.Base.UIBase.CPCode)
+                            aCode = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPCode)
                             'validate Mandatory? Field
                             If aCode.Mandatory Then
                                 If Not aCode.CodeItems Is Nothing AndAlso aCode.CodeItems.Count > 0 Then
@@ -2215,8 +2215,8 @@ Friend Class ApiUDF
 
                             End If
 
-                        Case Base.UIBase.CPFieldType.TextField
-                            aText = CType(aItem.Item, Albezo.Base.UIBase.CPText)
+                        Case Albezo.CommonServices.Enumerations.CPFieldType.Text
+                            aText = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText)
                             sItem = ""
                             If Not COMUtility.Empty2Nothing(aText.Value, DbType.AnsiString, COMUtility.CPRetType.ReturnNothing, "") Is Nothing Then sItem = CStr(aText.Value)
                             If aText.Mandatory AndAlso sItem = "" Then
@@ -2278,8 +2278,8 @@ Friend Class ApiUDF
                                 End If
 
                             End If
-                        Case Base.UIBase.CPFieldType.NumberField
-                            aText = CType(aItem.Item, Albezo.Base.UIBase.CPText)
+                        Case Albezo.CommonServices.Enumerations.CPFieldType.Numeric
+                            aText = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText)
                             sItem = ""
                             If Not COMUtility.Empty2Nothing(aText.Value, DbType.AnsiString, COMUtility.CPRetType.ReturnNothing, "") Is Nothing Then sItem = CStr(aText.Value)
                             If aText.Mandatory AndAlso sItem = "" Then
@@ -2343,8 +2343,8 @@ Friend Class ApiUDF
                                     End If
                                 End If
                             End If
-                        Case Base.UIBase.CPFieldType.DateField
-                            aText = CType(aItem.Item, Albezo.Base.UIBase.CPText)
+                        Case Albezo.CommonServices.Enumerations.CPFieldType.DateTime
+                            aText = CType(aItem.Item, Albezo.CommonServices.DataTypes.CPText)
                             sItem = ""
                             If Not COMUtility.Empty2Nothing(aText.Value, DbType.Date, COMUtility.CPRetType.ReturnNothing, "") Is Nothing Then sItem = CStr(aText.Value)
                             If aText.Mandatory AndAlso sItem = "" Then
@@ -2418,12 +2418,12 @@ Friend Class ApiUDF
             Dim lk As New ApiLookup With {.CPConnection = mCPCon}
             Dim prms As New ArrayList()
 
-            If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                 prms.Add(New CPDBParameter("@sEntity", DbType.String, "TaskAssignment"))
             Else
                 prms.Add(New CPDBParameter("@sEntity", DbType.String, _EntityAlias))
             End If
-            If _Entity = Base.BusinessBase.CPEntity.Engagement Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Engagement Then
                 prms.Add(New CPDBParameter("@sBillingOfficeId", DbType.Guid, COMUtility.String2Guid(_AdditionalId, False)))
             End If
             updateCalculatedFields = lk.executeNonQuery("ValidateFormulas", prms, CommandType.StoredProcedure)
@@ -2431,13 +2431,13 @@ Friend Class ApiUDF
 
             prms = New ArrayList
 
-            If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                 prms.Add(New CPDBParameter("@sEntity", DbType.String, "TaskAssignment"))
             Else
                 prms.Add(New CPDBParameter("@sEntity", DbType.String, _EntityAlias))
             End If
             prms.Add(New CPDBParameter("@sEntityId", DbType.Guid, COMUtility.String2Guid(_EntityId, False)))
-            If _Entity = Base.BusinessBase.CPEntity.Engagement Then prms.Add(New CPDBParameter("@sBillingOfficeId", DbType.Guid, COMUtility.String2Guid(_AdditionalId, False)))
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Engagement Then prms.Add(New CPDBParameter("@sBillingOfficeId", DbType.Guid, COMUtility.String2Guid(_AdditionalId, False)))
             updateCalculatedFields = lk.executeNonQuery("dbo.UpdateUDFCalculationField", prms, CommandType.StoredProcedure)
             err.SetLogs(Base.UIBase.CPLogLevelType.DetailLogs, CStr(updateCalculatedFields), "Run Update Calculation returning:")
 
@@ -2558,7 +2558,7 @@ Friend Class ApiUDF
                     ' Without bIgnoreEmpty, the header is reset first, so any element missing from
                     ' the XML leaves its property empty. GetFromXML passes True to keep the
                     ' current values.
-                    _Entity = Base.BusinessBase.CPEntity.None
+                    _Entity = Albezo.CommonServices.Enumerations.CPEntity.UnKnown
                     _EntityId = ""
                     _AdditionalId = ""
                     _ResourceId = ""
@@ -2570,7 +2570,7 @@ Friend Class ApiUDF
                     ' workgroup lookup in the AdditionalId setter does not run here.
                     ' getDefaultValues looks it up when needed.
                     _Entity = EntityName2Byte(aNode.InnerText)
-                    If _Entity <> Base.BusinessBase.CPEntity.None Then setAlias()
+                    If _Entity <> Albezo.CommonServices.Enumerations.CPEntity.UnKnown Then setAlias()
                 End If
 
                 aNode = xmlDoc.SelectSingleNode("//entityid")
@@ -2580,7 +2580,7 @@ Friend Class ApiUDF
 
                 aNode = xmlDoc.SelectSingleNode("//additionalid")
                 If Not aNode Is Nothing AndAlso aNode.InnerText.Length > 0 Then
-                    If _Entity = Base.BusinessBase.CPEntity.Request Then
+                    If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Request Then
                         _AdditionalId = aNode.InnerText
                     Else
                         _AdditionalId = COMUtility.FormatGuid(aNode.InnerText, False)
@@ -2633,7 +2633,7 @@ Friend Class ApiUDF
             validateConnection()
             ' For resources, URTmetaFields skips the workgroup check. Values, including the
             ' workgroup-based defaults, are not loaded for that return type.
-            If _Entity = Base.BusinessBase.CPEntity.Resources And retOption = Base.UIBase.CPUDFReturnType.URTmetaFields Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Resource And retOption = Base.UIBase.CPUDFReturnType.URTmetaFields Then
                 validateMe(ValidateLevel.BypassWorkgroup)
             Else
                 validateMe(ValidateLevel.FullValidation)
@@ -2704,11 +2704,11 @@ Friend Class ApiUDF
 
             ' Only conditional code fields have filter fields; for any other field the result is
             ' "<root/>".
-            If CType(_Fields.Item(fieldName).Item, Albezo.Base.UIBase.CPCode).Conditional Then
+            If CType(_Fields.Item(fieldName).Item, Albezo.CommonServices.DataTypes.CPCode).Conditional Then
                 Dim xmlDoc As XmlDocument = New XmlDocument
                 xmlDoc.LoadXml(emptyXML)
                 Dim aNode As XmlNode = xmlDoc.SelectSingleNode("root/entity")
-                If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+                If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                     aNode.Attributes("value").Value = "TaskAssignment"
                 Else
                     aNode.Attributes("value").Value = _EntityAlias
@@ -2725,10 +2725,10 @@ Friend Class ApiUDF
 
                 Dim ds As DataSet
                 Dim addintionalId As String = ""
-                If _Entity = Base.BusinessBase.CPEntity.Engagement Then addintionalId = _AdditionalId
+                If _Entity = Albezo.CommonServices.Enumerations.CPEntity.Engagement Then addintionalId = _AdditionalId
 
                 strSql = "SELECT * FROM dbo.FT_UDF_getFilterFields(?,?,?)"
-                If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+                If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                     prms.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
                 Else
                     prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -2872,7 +2872,7 @@ Friend Class ApiUDF
 
             strSql = "SELECT dbo.F_UDFEntityToAbbr(?)"
 
-            If _Entity = Base.BusinessBase.CPEntity.TaskAssignments Then
+            If _Entity = Albezo.CommonServices.Enumerations.CPEntity.TaskAssignment Then
                 prms.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
             Else
                 prms.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
@@ -2916,7 +2916,7 @@ Friend Class ApiUDF
         Dim ret As Integer = ApiErrors.FieldValidateFailed
         ' lg starts as an empty list. A path that collects no warnings, including
         ' ValidateOnlyMandatoryFields with fields loaded, returns noError.
-        Dim lg As Base.UIBase.CPLogs = New Base.UIBase.CPLogs
+        Dim lg As Albezo.CommonServices.DataTypes.CPLogs = New Albezo.CommonServices.DataTypes.CPLogs
 
         err.SetLogs(Base.UIBase.CPLogLevelType.DeepLogs, sxmlUDF, "XML UDF string:")
 

@@ -805,7 +805,7 @@ Partial Friend Class ApiUDF2
                 For Each dicEntry In CType(_Fields, System.Collections.Specialized.HybridDictionary)
                     'Stage 5: Get Available options for code field only.
                     cpf = CType(dicEntry.Value, CPFieldItem)
-                    If cpf.FieldFormat = CPFieldType.UT_Code Then
+                    If cpf.FieldFormat = CPFieldType.Code Then
                         cpc = CType(cpf.Item, CPCode)
                         ' Entity-based and conditional code fields are not filled here.
                         If cpc.EntityBased = False And cpc.Conditional = False Then
@@ -859,7 +859,7 @@ Partial Friend Class ApiUDF2
                     xmlAtt = xdocUDF.CreateAttribute("fieldformat")
                     xmlAtt.Value = CStr(cpf.FieldFormat)
                     nodFieldItem.Attributes.Append(xmlAtt)
-                    If cpf.FieldFormat = CPFieldType.UT_Code Then
+                    If cpf.FieldFormat = CPFieldType.Code Then
                         nodFieldOption = xdocUDF.CreateElement("cpcode")
                         xmlAtt = xdocUDF.CreateAttribute("name")
                         xmlAtt.Value = CType(cpf.Item, CPCode).ItemName
@@ -1215,7 +1215,7 @@ Partial Friend Class ApiUDF2
                             If _Fields.Contains(strFieldName) = False Then clEx.SetError(-12, "FieldItem [" & strFieldName & "] does not exist.", True, "")
                             ' Text, number and date values are copied as strings with no
                             ' format check; validateFormat checks them separately.
-                            If _Fields(strFieldName).FieldFormat = CPFieldType.UT_Code Then
+                            If _Fields(strFieldName).FieldFormat = CPFieldType.Code Then
                                 cpc = _Fields(strFieldName).Item
                                 'Code field
                                 If fieldItems(iI).FirstChild.HasChildNodes = True Then
@@ -1509,7 +1509,7 @@ Partial Friend Class ApiUDF2
                     cpf = CType(dicEntry.Value, CPFieldItem)
                     If Not cpf.Item Is Nothing Then
                         Select Case cpf.FieldFormat
-                            Case CPFieldType.UT_Code
+                            Case CPFieldType.Code
                                 Dim cpc As CPCode = CType(cpf.Item, CPCode)
                                 ' A single-select code field with more than one selected
                                 ' option records -57 once per extra selection; three selected
@@ -1530,14 +1530,14 @@ Partial Friend Class ApiUDF2
                                 ' Empty values are not checked. IsNumeric and IsDate follow
                                 ' the current culture.
                                 If Not cpt.Value Is Nothing AndAlso Len(cpt.Value) > 0 Then
-                                    If cpf.FieldFormat = CPFieldType.UT_Number Then
+                                    If cpf.FieldFormat = CPFieldType.Numeric Then
                                         If Not IsNumeric(cpt.Value) Then
                                             clEx.SetError(-57, cpf.FieldName & " is not Numeric.", True, "")
                                             If Not COMUtility.ValidateNumeric(cpt.Value, 1000000000000000000000000D) Then
                                                 clEx.SetError(-57, cpf.FieldName & " exceeds the maximum length.", True, "")
                                             End If
                                         End If
-                                    ElseIf cpf.FieldFormat = CPFieldType.UT_Date Then
+                                    ElseIf cpf.FieldFormat = CPFieldType.DateTime Then
                                         If Not IsDate(cpt.Value) Then
                                             clEx.SetError(-57, cpf.FieldName & " is not Date.", True, "")
                                         End If
@@ -1574,9 +1574,9 @@ Partial Friend Class ApiUDF2
             For Each dicEntry In CType(_Fields, System.Collections.Specialized.HybridDictionary)
                 cpf = CType(dicEntry.Value, CPFieldItem)
                 Select Case cpf.FieldFormat
-                    Case CPFieldType.UT_Nothing
+                    Case CPFieldType.UnKnown
                         'Do nothing
-                    Case CPFieldType.UT_Code
+                    Case CPFieldType.Code
                         If CType(cpf.Item, CPCode).Mandatory Then
                             clEx.SetError(-80, "", False, "[" & cpf.FieldName & "]")
                         End If
@@ -1866,7 +1866,7 @@ Partial Friend Class ApiUDF2
                     ' setGlobalWorkgroupId does not run here. setAlias runs only for a
                     ' recognized entity.
                     _Entity = EntityName2Byte(nodProperty.InnerText)
-                    If _Entity <> CPEntity.None_Renamed Then
+                    If _Entity <> CPEntity.UnKnown Then
                         setAlias()
                     End If
                 End If

@@ -97,7 +97,7 @@ Public Class COMUtility
         ' Nothing and DBNull are tested before the String conversion, and an Identity is
         ' excluded before it, so none of them reaches CType. Any other value with no String
         ' conversion throws InvalidCastException here, and it is not caught.
-        If Not IsNothing(vObj) AndAlso Not IsDBNull(vObj) AndAlso Not TypeOf vObj Is Albezo.Base.BusinessBase.Identity AndAlso CType(vObj, String) <> String.Empty Then
+        If Not IsNothing(vObj) AndAlso Not IsDBNull(vObj) AndAlso Not TypeOf vObj Is Albezo.CommonServices.DataTypes.Identity AndAlso CType(vObj, String) <> String.Empty Then
 
             Select Case dataType
 
@@ -140,7 +140,7 @@ Public Class COMUtility
 
         Else
             ' An Identity passes through unchanged whatever iRetType asks for.
-            If TypeOf vObj Is Albezo.Base.BusinessBase.Identity Then
+            If TypeOf vObj Is Albezo.CommonServices.DataTypes.Identity Then
 
                 value = vObj
 
@@ -189,7 +189,7 @@ Public Class COMUtility
                 value = Nothing
         End Select
 
-        If Not IsNothing(vObj) AndAlso Not IsDBNull(vObj) AndAlso Not TypeOf vObj Is Albezo.Base.BusinessBase.Identity AndAlso CType(vObj, String) <> String.Empty Then
+        If Not IsNothing(vObj) AndAlso Not IsDBNull(vObj) AndAlso Not TypeOf vObj Is Albezo.CommonServices.DataTypes.Identity AndAlso CType(vObj, String) <> String.Empty Then
 
             Select Case dataType
 
@@ -660,9 +660,9 @@ Public Class COMUtility
 
         ' An Identity counts as mini when its Id is empty or the braced null Guid. The
         ' unbraced form counts as not mini.
-        If TypeOf vObj Is Albezo.Base.BusinessBase.Identity Then
-            If CType(vObj, Albezo.Base.BusinessBase.Identity).Id = NullId OrElse _
-                CType(vObj, Albezo.Base.BusinessBase.Identity).Id = String.Empty Then
+        If TypeOf vObj Is Albezo.CommonServices.DataTypes.Identity Then
+            If CType(vObj, Albezo.CommonServices.DataTypes.Identity).Id = NullId OrElse _
+                CType(vObj, Albezo.CommonServices.DataTypes.Identity).Id = String.Empty Then
                 Return True
             Else
                 Return False

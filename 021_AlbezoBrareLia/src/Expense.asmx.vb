@@ -993,7 +993,7 @@ Public Class Expense
             apiLogObj.CPClientCulture = Culture
             ' The entity is always CP_ENTITY_EXPENSE in this service. Only the return option,
             ' entity id and action resource id come from the caller.
-            retVal.value = apiLogObj.GetUDF(CPEntity.CP_ENTITY_EXPENSE, retOption, entityId, String.Empty, actionResourceId)
+            retVal.value = apiLogObj.GetUDF(CPEntity.Expense, retOption, entityId, String.Empty, actionResourceId)
             mWSEx.CopyError(apiLogObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)

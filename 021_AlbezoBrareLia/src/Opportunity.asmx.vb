@@ -699,7 +699,7 @@ Imports Albezo.Base.UIBase
             lookup.CPConnection = Me.getConnection()
 
             ' The empty fourth argument leaves that optional parameter at its default.
-            ws.value = lookup.GetUDF(Base.BusinessBase.CPEntity.EntOpportunity, retOption, entityId, , actionResourceId)
+            ws.value = lookup.GetUDF(Albezo.CommonServices.Enumerations.CPEntity.Opportunity, retOption, entityId, , actionResourceId)
             mWSEx.CopyError(lookup.CPException, False)
         Catch ex As Exception
             mWSEx.CopyError(ex, False)

@@ -1069,7 +1069,7 @@ Public Class Product
     End Function
 
     <WebMethod()> _
-    Public Function GetUDF(ByVal entity As Albezo.Base.BusinessBase.CPEntity _
+    Public Function GetUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity _
                     , ByVal retOption As Base.UIBase.CPUDFReturnType _
         , ByVal entityId As String _
         , ByVal actionResourceId As String) As WSString
@@ -1084,7 +1084,7 @@ Public Class Product
             mWSEx.SetLogs(CPLogLevelType.Initial, actionResourceId, "actionResourceId:")
             oLk.CPConnection = Me.getConnection
             ' The empty argument leaves that optional parameter of GetUDF at its default.
-            ret.value = oLk.GetUDF(CPEntity.cpProduct, retOption, entityId, , actionResourceId)
+            ret.value = oLk.GetUDF(CPEntity.Product, retOption, entityId, , actionResourceId)
             mWSEx.CopyError(oLk.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)

@@ -437,7 +437,7 @@ Public Class Project
 
             ' The entity type is fixed to project, so this method reads only project UDFs
             ' whatever entityId holds.
-            rtnVal.value = apiLookupObj.GetUDF(Albezo.Base.BusinessBase.CPEntity.CPEnt_Project, _
+            rtnVal.value = apiLookupObj.GetUDF(Albezo.CommonServices.Enumerations.CPEntity.Project, _
                     retOption, entityId, "", actionResourceId)
 
             mWSEx.CopyError(apiLookupObj.CPException)

@@ -345,7 +345,7 @@ Public Class Task
 			' ALWAYS Connect to calling service!::Create connection from HTTP header variables to call CP API Web Services
 			apiObj.CPConnection = getConnection()
 			' Call the API method
-			ret.value = apiObj.GetUDF(CPEntity.clTask, retOption, entityId, "", actionResourceId)
+			ret.value = apiObj.GetUDF(CPEntity.Task, retOption, entityId, "", actionResourceId)
 
 			' copy exception from API object
 			mWSEx.CopyError(apiObj.CPException)

@@ -280,7 +280,7 @@ Public Class TaskAssignment
 
             getUDFApiObj.CPConnection = getConnection()
             ' The empty string fills the argument between entityId and actionResourceId.
-            res.value = getUDFApiObj.GetUDF(CPEntity.eTaskAssignment, retOption, entityId, "", actionResourceId)
+            res.value = getUDFApiObj.GetUDF(CPEntity.TaskAssignment, retOption, entityId, "", actionResourceId)
             mWSEx.CopyError(getUDFApiObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)

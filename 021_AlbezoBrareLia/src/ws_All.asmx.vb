@@ -618,7 +618,7 @@ Imports Albezo.CommonServices.SSO
     End Function
 
     <WebMethod()> _
-    Public Function GetNameById(ByVal iEntity As Albezo.Base.BusinessBase.CPEntity, ByVal sId As String) As WSIdentity
+    Public Function GetNameById(ByVal iEntity As Albezo.CommonServices.Enumerations.CPEntity, ByVal sId As String) As WSIdentity
         mWSEx.SetSource(New System.Diagnostics.StackFrame)
         Dim ws As New WSIdentity
         Dim oAPI As New CysaLia.ApiLookup
@@ -667,7 +667,7 @@ Imports Albezo.CommonServices.SSO
     End Function
 
     <WebMethod()> _
-    Public Function GetUDF(ByVal entity As Albezo.Base.BusinessBase.CPEntity, ByVal retOption As Albezo.Base.UIBase.CPUDFReturnType, ByVal entityId As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
+    Public Function GetUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal retOption As Albezo.Base.UIBase.CPUDFReturnType, ByVal entityId As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
         mWSEx.SetSource(New System.Diagnostics.StackFrame)
         Dim ws As New WSString
         Dim oAPI As New CysaLia.ApiLookup
@@ -715,7 +715,7 @@ Imports Albezo.CommonServices.SSO
     End Function
 
     <WebMethod()> _
-    Public Function DeleteUDF(ByVal entity As Albezo.Base.BusinessBase.CPEntity, ByVal entityId As String, ByVal actionResourceId As String) As WSInt32
+    Public Function DeleteUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal entityId As String, ByVal actionResourceId As String) As WSInt32
         mWSEx.SetSource(New System.Diagnostics.StackFrame)
         Dim ws As New WSInt32
         Dim oAPI As New CysaLia.ApiLookup
@@ -738,7 +738,7 @@ Imports Albezo.CommonServices.SSO
     End Function
 
     <WebMethod()> _
-    Public Function ValidateUDF(ByVal entity As Albezo.Base.BusinessBase.CPEntity, ByVal sxmlUDF As String, ByVal entityId As String, ByVal additionalId As String, ByVal metadataCheck As Albezo.Base.UIBase.CPMetadataCheck) As WSInt32
+    Public Function ValidateUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal sxmlUDF As String, ByVal entityId As String, ByVal additionalId As String, ByVal metadataCheck As Albezo.Base.UIBase.CPMetadataCheck) As WSInt32
         mWSEx.SetSource(New System.Diagnostics.StackFrame)
         Dim ws As New WSInt32
         Dim oAPI As New CysaLia.ApiLookup
@@ -763,7 +763,7 @@ Imports Albezo.CommonServices.SSO
     End Function
 
     <WebMethod()> _
-    Public Function GetUDFCodeOptions(ByVal entity As Albezo.Base.BusinessBase.CPEntity, ByVal codeName As String, ByVal filterFieldsXML As String, ByVal searchString As String, ByVal entityId As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
+    Public Function GetUDFCodeOptions(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal codeName As String, ByVal filterFieldsXML As String, ByVal searchString As String, ByVal entityId As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
         mWSEx.SetSource(New System.Diagnostics.StackFrame)
         Dim ws As New WSString
         Dim oAPI As New CysaLia.ApiLookup
@@ -790,7 +790,7 @@ Imports Albezo.CommonServices.SSO
     End Function
 
     <WebMethod()> _
-    Public Function GetUDFFilterFields(ByVal entity As Albezo.Base.BusinessBase.CPEntity, ByVal codeName As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
+    Public Function GetUDFFilterFields(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal codeName As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
         mWSEx.SetSource(New System.Diagnostics.StackFrame)
         Dim ws As New WSString
         Dim oAPI As New CysaLia.ApiLookup
@@ -814,7 +814,7 @@ Imports Albezo.CommonServices.SSO
     End Function
 
     <WebMethod()> _
-    Public Function GetIdByUDFText(ByVal iEntity As Albezo.Base.BusinessBase.CPEntity, ByVal sUDFField As String, ByVal sUDFValue As String) As WSString
+    Public Function GetIdByUDFText(ByVal iEntity As Albezo.CommonServices.Enumerations.CPEntity, ByVal sUDFField As String, ByVal sUDFValue As String) As WSString
         Dim sf As New System.Diagnostics.StackFrame
         mWSEx.SetSource(sf)
         Dim ws As New WSString

@@ -20,4 +20,6 @@ Public Interface IEngWorkCodeBase
     Property DefaultWorkCode() As Identity
     Property sxmlWorkCodes() As String
 
+    Property BypassMetadataCheck() As Albezo.Base.UIBase.CPMetadataCheck
+
 End Interface

@@ -17,4 +17,6 @@ Public Interface IEngWorkLocationBase
     Property DefaultWorkLocation() As Identity
     Property sxmlWorkLocations() As String
 
+    Property BypassMetadataCheck() As Albezo.Base.UIBase.CPMetadataCheck
+
 End Interface

@@ -215,4 +215,15 @@ Public Interface IEngagementBase
     Property BillToWorkLocationGroup() As Identity
     Property BillToWorkLocation() As Identity
 
+    Function GetById(Optional ByVal sId As String = "") As Integer
+    Function GetByName(ByVal sName As String) As DataSet
+    Function GetByUserDefinedId(ByVal sUserDefinedEngagementId As String) As Integer
+    Function GetByXML(Optional ByVal sXML As String = "", Optional ByVal sEngagementId As String = "") As String
+    Function GetCustomerById(ByVal sId As String) As DataSet
+    Function GetCustomers() As DataSet
+    Function GetPreferredResources(ByVal sEngagementId As String, Optional ByVal sResourceId As String = "") As DataSet
+    Function GetResourcesWithEngAccess() As DataSet
+    Function GetWorkDefaults(ByVal sId As String) As DataSet
+    Function HasP2AInvoice(ByVal sId As String) As Boolean
+
 End Interface

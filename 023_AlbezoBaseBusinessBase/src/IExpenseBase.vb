@@ -6,6 +6,7 @@ Imports Albezo.Licensing.UsageTracking
 
 Public Interface IExpenseBase
     Inherits IBusinessPropertyBase
+    Inherits IBusinessUDF
 
     Property Customer() As Identity
     Property Engagement() As Identity
@@ -40,5 +41,12 @@ Public Interface IExpenseBase
     Property ChangeReason() As String
     Property ReimbursableExpense() As Boolean
     Property sxmlUDF() As String
+
+    Function CreateByXML(ByVal sXML As String, Optional ByRef sId As String = "") As Integer
+    Function GetById(Optional ByVal sId As String = "") As Integer
+    Function GetCategories(Optional ByVal sSearchString As String = "") As DataSet
+    Function GetUDFCodeOptions(ByVal sCodeName As String, Optional ByVal sSearchString As String = "") As String
+    Function GetUDF(Optional retOption As Albezo.Base.UIBase.CPUDFReturnType = Albezo.Base.UIBase.CPUDFReturnType.Formatted, Optional actionResourceId As String = "") As String
+    Function SaveUDF(Optional ByVal sUDF As String = "") As Integer
 
 End Interface

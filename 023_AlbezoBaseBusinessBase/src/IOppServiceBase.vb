@@ -46,6 +46,14 @@ Public Interface IOppServiceBase
     Property IsFixedFee() As Boolean
     Property Action() As CPObjectAction
 
+    Function Exists(Optional ByVal sId As String = "") As Boolean
+    Function GetBillingOfficeList(ByVal salesRepId As String, Optional ByVal searchCriteria As String = "") As DataSet
+    Function GetBillingRoleList(Optional ByVal billingOfficeId As String = "") As DataSet
+    Function GetCurrencyByBillingRoleList(ByVal billingRoleId As String, ByVal effectiveDate As Date) As DataSet
+    Function GetFixedFeeList(Optional ByVal sOpportunityId As String = "") As DataSet
+    Function GetList(ByVal sOpportunityId As String, Optional ByVal iRetRows As Short = -1) As DataSet
+    Function GetResourceList(Optional ByVal searchCriteria As String = "") As DataSet
+
 End Interface
 
 ''' <summary>

@@ -54,4 +54,6 @@ Public Interface IOpportunityBase
     Property ByPassWorkflow() As Boolean
     Property sxmlUDF() As [String]
 
+    Function GetUDF(Optional ByVal UDFOption As Albezo.Base.UIBase.CPUDFReturnType = Albezo.Base.UIBase.CPUDFReturnType.CPUDFReturnType_Label, Optional ByVal sOpportunityId As String = "", Optional ByVal actionResourceId As String = "") As String
+
 End Interface

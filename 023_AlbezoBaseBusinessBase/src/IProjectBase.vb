@@ -78,4 +78,9 @@ Public Interface IProjectBase
     Property PPWorkspaceId() As String
     Property PPWorkspaceLink() As String
 
+    Function GetBaselineHistory(ByVal sProjectId As String) As DataSet
+    Function GetIdByUDFText(ByVal sUDFField As String, ByVal sUDFValue As String) As String
+    Function GetUDFCodeOptions(codeName As String, Optional searchString As String = "") As String
+    Function SaveBaseline(ByVal sProjectId As String) As Integer
+
 End Interface

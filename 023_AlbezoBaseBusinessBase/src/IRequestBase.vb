@@ -56,4 +56,12 @@ Public Interface IRequestBase
     ''' </summary>
     Property RequestDemand() As String
 
+    Function Delete(Optional ByVal sId As String = "") As Integer
+    Function Exists(Optional ByVal sId As String = "") As Boolean
+    Function GetById(Optional ByVal sId As String = "") As Integer
+    Function GetByXML(Optional ByVal sXML As String = "", Optional ByVal sRequestId As String = "") As String
+    Function GetList(Optional ByVal iRetRows As Int16 = -1) As DataSet
+    Function GetXMLStructure() As String
+    Function Update() As Integer
+
 End Interface

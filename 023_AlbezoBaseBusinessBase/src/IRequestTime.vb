@@ -41,4 +41,22 @@ Public Interface IRequestTime : Inherits IBusinessPropertyBase, IWorkCodeLocatio
     Property Editable() As Boolean
     Property ByPassLagDayCheck() As Boolean
 
+    Function Add(Optional ByRef sId As String = "") As Integer
+    Function ApproveOrReject(ByVal sResourceId As String, ByVal sRequestId As String, ByVal daStartDate As DateTime, ByVal daEndDate As DateTime, ByVal bAction As Boolean, Optional ByVal sReason As String = "") As Integer
+    Function CreateByXML(ByVal sXML As String, Optional ByRef sId As String = "") As Integer
+    Property CreatedOn() As Date
+    Function Delete(Optional ByVal sId As String = "") As Integer
+    Function Exists(Optional ByVal sId As String = "") As Boolean
+    Function GetById(Optional ByVal sId As String = "") As Integer
+    Function GetByRequest(ByVal sRequestId As String, ByVal daStartDate As DateTime, ByVal daEndDate As DateTime) As DataSet
+    Function GetByRes(ByVal sResourceId As String, ByVal daStartDate As DateTime, ByVal daEndDate As DateTime) As DataSet
+    Function GetByXML(Optional ByVal sXML As String = "", Optional ByVal sRequestTimeId As String = "") As String
+    Function GetIdsWithinPeriod(ByVal daStartDate As DateTime, ByVal daEndDate As DateTime) As DataSet
+    Function GetList(Optional ByVal iRetRows As Short = -1) As DataSet
+    Function GetXMLStructure() As String
+    Function Submit(ByVal sResourceId As String, ByVal daStartDate As DateTime, ByVal daEndDate As DateTime) As Integer
+    Function UpdateByXML(ByVal sXML As String, Optional ByVal sId As String = "") As Integer
+    Property UpdatedOn() As Date
+    Function Update() As Integer
+
 End Interface

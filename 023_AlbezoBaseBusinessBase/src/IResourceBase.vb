@@ -69,5 +69,17 @@ Public Interface IResourceBase
     Property TimeZone() As Identity
     Property sxmlUDF() As String
 
+    Function Delete(Optional ByVal sId As String = "") As Integer
+    Function Exists(Optional ByVal sId As String = "") As Boolean
+    Function GetAllNames() As DataSet
+    Function GetByXML(ByVal sXML As String, Optional ByVal sResourceId As String = "") As String
+    Function GetResourceIdsByName(ByVal sResourceName As String, Optional ByVal sNameFormat As String = "111") As DataSet
+    Function GetResourcesByUserDefinedId(ByVal sUserDefinedId As String) As DataSet
+    Function GetResTypes() As DataSet
+    Function GetUDFCodeOptions(ByVal sCodeName As String, Optional ByVal sSearchString As String = "") As String
+    Function GetUDF(ByVal sWorkgroupId As String, Optional ByVal sActionResourceId As String = "", Optional ByVal sResourceId As String = "", Optional ByVal retOption As Albezo.Base.UIBase.CPUDFReturnType = Albezo.Base.UIBase.CPUDFReturnType.ALL) As String
+    Function UnassignResource(ByVal sResourceId As String, Optional ByVal dEffectiveDate As Date = #1/1/1753#, Optional ByVal bCheckIfCanUnassign As Boolean = True) As Integer
+    Function UpdateRolesAndFeatures(sResourceId As String, sRoles As String, sFeatures As String) As Integer
+    Function Update() As Integer
 
 End Interface

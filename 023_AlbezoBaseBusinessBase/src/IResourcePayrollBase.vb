@@ -32,4 +32,11 @@ Public Interface IResourcePayrollBase
     Property NonWorkingDay() As String
     Property ConversionToDay() As Double
 
+    Property BypassMetadataCheck() As Albezo.Base.UIBase.CPMetadataCheck
+    ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity
+    Function GetById(Optional ByVal sId As String = "") As Integer
+    ReadOnly Property mVersion() As String
+    Property UpdatedBy() As Signature
+    Function Update() As Integer
+
 End Interface

@@ -25,5 +25,8 @@ Public Interface IResourceRateBase
     Property Rate2() As Decimal
     Property Rate3() As Decimal
 
+    Property BypassMetadataCheck() As Albezo.Base.UIBase.CPMetadataCheck
+    ReadOnly Property Entity() As Albezo.CommonServices.Enumerations.CPEntity
+    Property UpdatedBy() As Signature
 
 End Interface

@@ -1,5 +1,6 @@
 Public Interface ITaskAssignmentBase
 	Inherits IBusinessPropertyBase
+	Inherits IWorkCodeLocation
 
 	Property TaskAssignmentId() As String
 	Property Task() As Identity

@@ -6,6 +6,7 @@ Imports System
 
 Public Interface ITimeBase
     Inherits IBusinessPropertyBase
+    Inherits ITimeEngagementItem
 
     Property TimeId() As String
     Property Billable() As Boolean
@@ -57,4 +58,21 @@ Public Interface ITimeBase
     Property ByPassLagDayCheck() As Boolean
     Property FedAudit() As Boolean
     Property Comments() As String
+
+    Function Add(Optional ByRef sId As String = "") As Integer
+    Function ApproveRejectTimes(sResourceId As String, sTaskId As String, daStartDate As Date, daEndDate As Date, bAction As Boolean, Optional sReason As String = "") As Integer
+    Function CreateByXML(sXML As String, Optional ByRef sId As String = "") As Integer
+    Function Delete(Optional ByVal sId As String = "") As Integer
+    Function Exists(Optional ByVal sId As String = "") As Boolean
+    Function GetByXML(Optional ByVal sXML As String = "", Optional ByVal sTimeId As String = "") As String
+    Function GetList(Optional ByVal iRetRows As Short = -1) As DataSet
+    Function GetWorkCodeCategories(sResourceId As String, sTaskId As String, Optional sSearchString As String = "") As DataSet
+    Function GetWorkCodes(sResourceId As String, sTaskId As String, sWorkCodeCategoryId As String, Optional sSearchString As String = "") As DataSet
+    Function GetWorkLocationGroups(sResourceId As String, sTaskId As String, Optional sSearchString As String = "") As DataSet
+    Function GetWorkLocations(sResourceId As String, sTaskId As String, sWorkLocationGroupId As String, Optional sSearchString As String = "") As DataSet
+    Function GetXMLStructure() As String
+    Function SubmitTimes(sResourceId As String, sTaskId As String, daStartDate As Date, daEndDate As Date) As Integer
+    Function UpdateByXML(sXML As String, Optional sId As String = "") As Integer
+    Function Update() As Integer
+
 End Interface

@@ -48,6 +48,11 @@ Public Class CPLog
         End Set
     End Property
 
+    ''' <summary>
+    ''' Label a log file writes before the message, such as "Source:".
+    ''' </summary>
+    Public Property Caption() As String = String.Empty
+
 #Region "Constructors"
 
     Public Sub New()

@@ -118,5 +118,16 @@ Namespace Enumerations
 		''' OPPFROMPR is 38; new members belong after it. As a Byte enum, no value may exceed 255.
 		''' </summary>
 		OPPFROMPR
+
+		''' <summary>
+		''' Entities of the API layer (CysaLia), numbered on from OPPFROMPR.
+		''' </summary>
+		Workgroup
+		AttachmentItem
+		OppProduct
+		OppFixedFee
+		OppExpense
+		OpportunityService
+		EngProductSplitBillOverride
 	End Enum
 End Namespace

@@ -27,7 +27,7 @@ Namespace WCF
         ''' The parameter order is entity, retOption, entityId, actionResourceId; parts bind by
         ''' name, so renaming any of them changes the contract.
         ''' </summary>
-        <OperationContract()> Function GetUDF(ByVal entity As Albezo.Base.BusinessBase.CPEntity,
+        <OperationContract()> Function GetUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity,
                                               ByVal retOption As Albezo.Base.UIBase.CPUDFReturnType,
                                               ByVal entityId As String, ByVal actionResourceId As String) As WSString
 

@@ -25,7 +25,7 @@ Namespace WCF
         ''' This has the same signature as ITask.GetUDF, and renaming any parameter changes the
         ''' contract.
         ''' </summary>
-        <OperationContract()> Function GetUDF(ByVal entity As Albezo.Base.BusinessBase.CPEntity, ByVal retOption As Albezo.Base.UIBase.CPUDFReturnType, ByVal entityId As String, ByVal actionResourceId As String) As WSString
+        <OperationContract()> Function GetUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal retOption As Albezo.Base.UIBase.CPUDFReturnType, ByVal entityId As String, ByVal actionResourceId As String) As WSString
 
         <OperationContract()> Function SaveUDF(ByVal sxmlUDF As String, ByVal needValidate As Boolean, ByVal bypassMetadata As Albezo.Base.UIBase.CPMetadataCheck) As WSInt32
 

@@ -122,7 +122,7 @@ Public Class Product
     ''' <summary>
     ''' Unlike the project and request versions, this GetUDF takes the entity type from the caller.
     ''' </summary>
-    Public Function GetUDF(entity As Albezo.Base.BusinessBase.CPEntity, retOption As Base.UIBase.CPUDFReturnType, entityId As String, actionResourceId As String) As WSString Implements IProduct.GetUDF
+    Public Function GetUDF(entity As Albezo.CommonServices.Enumerations.CPEntity, retOption As Base.UIBase.CPUDFReturnType, entityId As String, actionResourceId As String) As WSString Implements IProduct.GetUDF
         Return _product.GetUDF(entity, retOption, entityId, actionResourceId)
     End Function
 

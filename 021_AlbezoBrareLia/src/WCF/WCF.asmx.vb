@@ -465,7 +465,7 @@ Namespace WCF
         ''' iEntity is an enum, so the rule at GetUDF in IExpense applies: a value unknown to the
         ''' other side fails serialization.
         ''' </summary>
-        <OperationContract()> Function GetNameById(ByVal iEntity As Base.BusinessBase.CPEntity, ByVal sId As String) As WSIdentity
+        <OperationContract()> Function GetNameById(ByVal iEntity As Albezo.CommonServices.Enumerations.CPEntity, ByVal sId As String) As WSIdentity
 
         <OperationContract()> Function GetLookupFields(ByVal sTableName As String, ByVal sRetColumn1 As String, ByVal sRetColumn2 As String, ByVal sRetColumn3 As String, ByVal sFilter As String) As WSDataSet
 #End Region
@@ -478,7 +478,7 @@ Namespace WCF
         ''' action.
         ''' </summary>
         <OperationContract()>
-        Function GetUDF(ByVal entity As Base.BusinessBase.CPEntity, ByVal retOption As Base.UIBase.CPUDFReturnType, ByVal entityId As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
+        Function GetUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal retOption As Base.UIBase.CPUDFReturnType, ByVal entityId As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
 
         <OperationContract()>
         Function SaveUDF(ByVal sxmlUDF As String, ByVal needValidate As Boolean, ByVal bypassMetadata As Albezo.Base.UIBase.CPMetadataCheck) As WSInt32
@@ -488,23 +488,23 @@ Namespace WCF
         ''' one sends Nothing for it.
         ''' </summary>
         <OperationContract()>
-        Function DeleteUDF(ByVal entity As Base.BusinessBase.CPEntity, ByVal entityId As String, ByVal actionResourceId As String) As WSInt32
+        Function DeleteUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal entityId As String, ByVal actionResourceId As String) As WSInt32
 
         <OperationContract()>
-        Function ValidateUDF(ByVal entity As Base.BusinessBase.CPEntity, ByVal sxmlUDF As String, ByVal entityId As String, ByVal additionalId As String, ByVal metadataCheck As Albezo.Base.UIBase.CPMetadataCheck) As WSInt32
+        Function ValidateUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal sxmlUDF As String, ByVal entityId As String, ByVal additionalId As String, ByVal metadataCheck As Albezo.Base.UIBase.CPMetadataCheck) As WSInt32
 
         <OperationContract()> _
-        Function GetUDFCodeOptions(ByVal entity As Base.BusinessBase.CPEntity, ByVal codeName As String, ByVal filterFieldsXML As String, ByVal searchString As String, ByVal entityId As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
+        Function GetUDFCodeOptions(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal codeName As String, ByVal filterFieldsXML As String, ByVal searchString As String, ByVal entityId As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
 
         <OperationContract()> _
-        Function GetUDFFilterFields(ByVal entity As Base.BusinessBase.CPEntity, ByVal codeName As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
+        Function GetUDFFilterFields(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal codeName As String, ByVal additionalId As String, ByVal actionResourceId As String) As WSString
 
 #End Region
 
 #Region "GetIdByUDFText"
         'Added to support getting GUID from UDF field
         <OperationContract()>
-        Function GetIdByUDFText(ByVal iEntity As Base.BusinessBase.CPEntity, ByVal sUDFField As String, ByVal sUDFValue As String) As WSString
+        Function GetIdByUDFText(ByVal iEntity As Albezo.CommonServices.Enumerations.CPEntity, ByVal sUDFField As String, ByVal sUDFValue As String) As WSString
 #End Region
 
     End Interface
@@ -827,7 +827,7 @@ Namespace WCF
 #End Region
 
         <OperationContract()>
-        Function GetUDF(ByVal entity As Base.BusinessBase.CPEntity, ByVal retOption As Base.UIBase.CPUDFReturnType, ByVal entityId As String, ByVal actionResourceId As String) As WSString
+        Function GetUDF(ByVal entity As Albezo.CommonServices.Enumerations.CPEntity, ByVal retOption As Base.UIBase.CPUDFReturnType, ByVal entityId As String, ByVal actionResourceId As String) As WSString
 
         <OperationContract()>
         Function GetUDFCodeOptions(ByVal sProductId As String, ByVal codeName As String, ByVal searchString As String) As WSString

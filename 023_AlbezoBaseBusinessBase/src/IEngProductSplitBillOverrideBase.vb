@@ -1,0 +1,16 @@
+''' <summary>
+''' Contract of one API object: the members its implementing class maps to it.
+''' </summary>
+Public Interface IEngProductSplitBillOverrideBase
+    Inherits IBusinessPropertyBase
+
+    Property Amount() As Decimal
+    Property Customer() As Identity
+    Property EngagementProduct() As Identity
+    Property MainContact() As Identity
+    Property MainEngagement() As Identity
+    Property Percentage() As Decimal
+    Property SplitByAmount() As Boolean
+    Property SplitEngagementId() As String
+
+End Interface

@@ -1,0 +1,19 @@
+''' <summary>
+''' The kind of application an API connection or exception runs for.
+''' </summary>
+Public Enum CPAppType
+
+    ' A COM or web API V2 caller: no settings are read and log files are prefixed com.
+    None = 0
+
+    ' The web services: ApiException reads LogLevel and LogFilePath from the application settings
+    ' and log files are prefixed ws.
+    WebService = 1
+    Web = 1
+    BrareLia = 1
+    cpAlbezo = 1
+    CollaborativeProjectingCmdCenter = 1
+
+    ' The production interface, which ApiConnection treats on its own.
+    ProductionInterface = 2
+End Enum
