@@ -5,11 +5,9 @@ using System.Data.Common;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
-using Albezo.BusinessServices.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.WorkflowSupport;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices;
 

@@ -1,13 +1,10 @@
 using System;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data;
-using Albezo.BusinessServices.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices;
-using Albezo.BusinessServices.TimeAndExpense;
-using Albezo.CommonServices.BO.WorkflowSupport;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.BO.DataTypes;
 

@@ -8,14 +8,10 @@ using System.Data.OleDb;
 
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Extensions;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Localization;
 using Albezo.CommonServices.Rules;
-using Albezo.CommonServices.Crypto;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Albezo.CommonServices.Enumerations;
 
@@ -123,6 +119,7 @@ namespace Albezo.BusinessServices.Budget
             ReviseItemsWithFF,
             GetBudgetItemUDFDataset,
             IsBudgetOrBItemsAssociated,
+            SaveExtraProperties,
         }
 
         /// <summary>

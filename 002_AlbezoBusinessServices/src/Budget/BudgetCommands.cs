@@ -6,11 +6,7 @@ using System.Diagnostics.CodeAnalysis;
 using System.Security;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Enumerations;
-using Albezo.CommonServices.CommandLog;
-using Albezo.CommonServices.Data;
 using Albezo.CommonServices.Security;
-using Albezo.Controls.DataMapping.Enumerations;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 
@@ -108,44 +104,6 @@ namespace Albezo.BusinessServices.Budget
         }
 
         #region Command Types
-
-        // Each value is a distinct power of two. Every factory sets exactly one value, so
-        // CommandType never holds a combination even though the enum is marked Flags. A new member
-        // must take the next power of two, 536870912, and the largest that still fits in an int is
-        // 1073741824. Going further would overflow the default int base type.
-        [Flags]
-        private enum BudgetCommandType
-        {
-            ReviseBudget = 1,
-            GetPreviousPeriodValues = 2,
-            CheckProductTotals = 4,
-            CheckServicesTotals = 8,
-            GetBudgetFixedFeeTotals = 16,
-            GetFPItemCount = 32,
-            BudgetItemsExist = 64,
-            DeleteBudgetItems = 128,
-            ShouldRebalance = 256,
-            AllowPrjResourceRequest = 512,
-            BudgetItemsUseRevRecExist = 1024,
-            FForPRODUseRevRecExist = 2048,
-            ExpenseorSrvUseRevRecExist = 4096,
-            CheckReplacePastEnabled = 8192,
-            ReplacePastWithActuals = 16384,
-            GetCurrentRevision = 32768,
-            DoesBudgetExist = 65536,
-            HasPastFiscalPeriods = 131072,
-            DoesRevisionCommited = 262144,
-            DoesRevisionExists = 524288,
-            BudgetFixedFeeUsedInService = 1048576,
-            GetRequestAssociation = 2097152,
-            SaveRequestAssociation = 4194304,
-            GetAotoScheduleTotal = 8388608,
-            GetAotoMilestoneTotal = 16777216,
-            GetItemMinBillingDate = 33554432,
-            GetMinItemDate = 67108864,
-            GetPastFPAmount = 134217728,
-            SaveExtraProperties = 268435456
-        }
 
         #endregion //Command Types
 

@@ -4,8 +4,6 @@ using System.Linq;
 using Csla;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Interfaces;
-using Albezo.CommonServices.BO.Security;
 using Albezo.BusinessServices.Budget;
 using Albezo.CommonServices.BO.DataTypes;
 using Microsoft.Practices.EnterpriseLibrary.Data;

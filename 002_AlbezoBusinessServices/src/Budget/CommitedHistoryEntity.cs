@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Linq;
 using Csla;
-using Csla.Security;
 using Csla.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.Common;
@@ -12,11 +11,7 @@ using System.Text;
 
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Security;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.ExtensionMethods;
-using Albezo.CommonServices.BO.Exceptions;
-using Albezo.CommonServices.BO.Extensions;
 using Albezo.BusinessServices.Budget;
 
 namespace Albezo.BusinessServices.Budget

@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using Csla;
-using Csla.Security;
 using Csla.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.Common;
@@ -13,7 +12,6 @@ using System.Text;
 
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Security;
 using Albezo.CommonServices.BO.DataTypes;
 
 namespace Albezo.BusinessServices.Budget

@@ -18,16 +18,10 @@ namespace Albezo.BusinessServices.Budget
     using Csla.Data;
     using Microsoft.Practices.EnterpriseLibrary.Data;
     using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
-    using Albezo.CommonServices.Versioning;
     using Albezo.CommonServices.BO;
     using Albezo.CommonServices.BO.Data;
     using Albezo.CommonServices.BO.Globalization;
     using Albezo.CommonServices.BO.Rules;
-    using Albezo.CommonServices.Core.Extensions;
-    using Security;	
-    using Albezo.CommonServices.BO.LogCPBOSecurity;
-    using Albezo.CommonServices.Serialization;
-    using Albezo.CommonServices.Expression;
     using Microsoft.CSharp.RuntimeBinder;
          
 	/// <summary>

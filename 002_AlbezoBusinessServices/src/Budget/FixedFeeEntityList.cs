@@ -4,7 +4,6 @@ using Albezo.CommonServices.BO;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.Common;
 using System.Data;
-using Albezo.CommonServices.Crypto;
 using System.Security.Cryptography;
 using Albezo.CommonServices.BO.Rules;
 using System.Linq;

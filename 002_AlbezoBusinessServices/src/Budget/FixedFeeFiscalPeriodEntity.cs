@@ -9,11 +9,7 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.Config;
-using Albezo.CommonServices.BO.CommonRules;
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.CommonServices.Caching;
-using Albezo.CommonServices.Pages;
 
 namespace Albezo.BusinessServices.Budget
 {

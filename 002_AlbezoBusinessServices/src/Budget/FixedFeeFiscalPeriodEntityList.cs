@@ -4,12 +4,7 @@ using System.Linq;
 using Csla;
 
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Cache;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Extensions;
-using Albezo.CommonServices.BO.Localization;
-using Albezo.CommonServices.BO.Logging;
-using Albezo.CommonServices.BO.Security;
 
 namespace Albezo.BusinessServices.Budget
 {

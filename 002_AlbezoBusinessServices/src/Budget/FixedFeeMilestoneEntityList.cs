@@ -4,7 +4,6 @@ namespace Albezo.BusinessServices.Budget
     using System;
     using System.Web;    
     using Csla;
-    using Csla.Security;
     using Albezo.CommonServices.BO;
     using Albezo.CommonServices.BO.Data;
     using Microsoft.Practices.EnterpriseLibrary.Data;

@@ -1,17 +1,10 @@
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Cache;
-using Albezo.CommonServices.BO.Controller;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Security;
-using Albezo.CommonServices.Core;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.CommonServices.SchemaTypes.Lists;
-using Albezo.CommonServices.SchemaTypes.Revenues;
-using Albezo.CommonServices.Validation;
 using Csla;
 using Csla.Core;
 using Csla.Data;

@@ -10,7 +10,6 @@ using Albezo.CommonServices.Extensions;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BackgroundJobs;
-using Albezo.CommonServices.Context;
 
 namespace Albezo.BusinessServices.Budget
 {

@@ -1,4 +1,3 @@
-using Albezo.CommonServices.Exceptions;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.BO;
@@ -18,8 +17,6 @@ using Albezo.CommonServices.BO.DataTypes;
 using System.Collections.Generic;
 using Albezo.BusinessServices.Opportunity;
 using Newtonsoft.Json;
-using Albezo.BusinessServices.Time;
-using Albezo.CommonServices.MemCache;
 using Albezo.CommonServices.BO.Globalization;
 using SmartDate = Csla.SmartDate;
 

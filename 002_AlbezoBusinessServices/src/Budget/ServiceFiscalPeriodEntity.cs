@@ -15,7 +15,6 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.DbCache;
 using Albezo.BusinessServices.Shared;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Crypto;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.Enumerations;

@@ -17,8 +17,6 @@ namespace Albezo.BusinessServices.Budget
     using Albezo.CommonServices.BO;
     using Albezo.CommonServices.BO.Data;
     using Albezo.CommonServices.BO.Rules;
-    using Albezo.CommonServices.Serialization;
-    using Albezo.CommonServices.Expression;
 
 	[Serializable()]
 	public class ServiceFiscalPeriodEntityList : CPBusinessListBase<ServiceFiscalPeriodEntityList, ServiceFiscalPeriodEntity> 

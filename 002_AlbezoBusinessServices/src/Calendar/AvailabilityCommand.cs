@@ -11,14 +11,11 @@ using Csla;
 
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Interfaces;
 
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Web;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.BO.Extensions;
-using Albezo.CommonServices.Transform;
 using Dapper;
 using Newtonsoft.Json;
 

@@ -18,13 +18,8 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.SaveRecord;
-using Albezo.CommonServices.BO.Validation;
-using Albezo.CommonServices.Crypto;
 using Albezo.CommonServices.Framework;
 using Albezo.CommonServices.Locking;
-using Albezo.CommonServices.MemCache;
-using Albezo.CommonServices.Reporting;
 using Albezo.CommonServices.Shared;
 
 using Csla;

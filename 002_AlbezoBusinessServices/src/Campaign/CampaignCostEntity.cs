@@ -13,9 +13,7 @@ using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Rules;
 using System.Text;
-using Albezo.CommonServices.BO.Invoicing;
 using Newtonsoft.Json.Linq;
-using Albezo.CommonServices.BO.OData;
 using Albezo.CommonServices.MetaDataV2;
 
 namespace Albezo.BusinessServices.Campaign

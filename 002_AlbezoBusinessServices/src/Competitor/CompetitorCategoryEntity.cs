@@ -5,15 +5,11 @@ using Csla;
 using System.Data.SqlClient;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using CPUtilities = Albezo.CommonServices.BO.CPUtilities;
+using CPUtilities = CPUtilities;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Common;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Validation;
 using System.Linq;
-using Albezo.CommonServices.DataValidation.ValidationFx;
-using Albezo.CommonServices.DataValidation.ValidationFx.DataAnnotation;
 using Albezo.CommonServices.MetaDataV2;
 
 namespace Albezo.BusinessServices.Competitor

@@ -10,8 +10,6 @@ using Albezo.BusinessServices;
 using Csla.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.BusinessServices.Competitor;
-using Albezo.CommonServices.BO.DataTypes.ListInfo;
-using Albezo.CommonServices.BO.DataTypes.ValidationRules.Sync;
 
 namespace Albezo.BusinessServices.Competitor
 {

@@ -5,8 +5,6 @@ using System.Text;
 using Csla;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.DataTypes.ListInfo;
-using Albezo.CommonServices.BO.DataTypes.ValidationRules.Sync;
 using Albezo.BusinessServices;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 

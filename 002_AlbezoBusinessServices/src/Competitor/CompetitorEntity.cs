@@ -262,7 +262,7 @@ namespace Albezo.BusinessServices.Competitor
 			InitializeIdentityFields();
 			InitializeLists();
 
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             using (DbCommand cmd = CPUtilities.GetStoredProcCommand(db, "daCompetitor_GetPK"))
             {
                 db.AddInParameter(cmd, "@CompetitorId", System.Data.DbType.Guid, criteria.Value);
@@ -315,7 +315,7 @@ namespace Albezo.BusinessServices.Competitor
             LoadProperty(CreatedByProperty, new IdentityField<Guid>(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
             LoadProperty(UpdatedByProperty, new IdentityField<Guid?>(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
 
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
 
             StringBuilder cmdText = new StringBuilder();
             cmdText.Append("INSERT INTO  [Competitors] (");
@@ -399,7 +399,7 @@ namespace Albezo.BusinessServices.Competitor
             // Every update records the current user as the last editor.
             LoadProperty(UpdatedByProperty,new IdentityField<Guid?>(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
             
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
 
             StringBuilder cmdText = new StringBuilder();
             // CreatedOn and CreatedBy are left out so an update never changes who created the row
@@ -470,7 +470,7 @@ namespace Albezo.BusinessServices.Competitor
             // LoggedInUser set.
             LoadProperty(UpdatedByProperty, new IdentityField<Guid?>(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
             
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
 
             using (SqlConnection connection = (SqlConnection)db.CreateConnection())
             {

@@ -8,7 +8,6 @@ using Albezo.CommonServices.BO.Data;
 using System.Data;
 using System.Data.Common;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BackgroundJobs.BusinessObjects;
 
 
 namespace Albezo.BusinessServices.Contact

@@ -4,7 +4,6 @@ using Albezo.CommonServices.BO;
 
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BackgroundJobs.BusinessObjects;
 using System.Xml.Serialization;
 
 

@@ -1,5 +1,4 @@
 using System;
-using Albezo.BusinessServices.Profile;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;

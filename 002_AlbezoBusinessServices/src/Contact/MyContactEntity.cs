@@ -10,7 +10,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.SqlTypes;
 using System.Data.Common;
-using Csla.Server;
 
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;

@@ -7,14 +7,9 @@ using System.Text;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.Shared;
-using Albezo.CommonServices.Shared.BOExtensions;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Security;
-using Albezo.CommonServices.Enumerations.Security;
-using Albezo.CommonServices.Enumerations.Classifications;
 using Albezo.CommonServices.CPCache;
-using Albezo.BusinessServices.Engine.Assignments.Common.BO;
 using System.Security;
 
 namespace Albezo.BusinessServices.Country {

@@ -15,9 +15,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.BusinessServices;
-using Albezo.CommonServices.BO.DomainValueTypes;
-using Albezo.CommonServices.BO.Metadata;
 
 using Albezo.CommonServices.CPCache;
 

@@ -12,7 +12,6 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.CPCache;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Shared.BO;
 using Csla.Rules;
 using Csla.Core;
 using Albezo.CommonServices.Shared.CommandObjects;

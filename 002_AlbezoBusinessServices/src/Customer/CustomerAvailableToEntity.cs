@@ -14,11 +14,7 @@ using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.BO.Rules;
 using System.Text;
 using Albezo.CommonServices.Shared;
-using Albezo.CommonServices.Shared.Services;
-using Albezo.CommonServices.Shared.Services.FieldAccess;
-using Albezo.CommonServices.BO.Toolbar;
 using Csla.Core;
-using Albezo.CommonServices.BO.Properties;
 
 namespace Albezo.BusinessServices.Customer
 {

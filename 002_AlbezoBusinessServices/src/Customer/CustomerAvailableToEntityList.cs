@@ -9,7 +9,6 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Shared;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Shared.Extensions;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using System.Data.Common;
 

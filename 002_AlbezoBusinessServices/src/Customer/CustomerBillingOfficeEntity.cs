@@ -13,9 +13,6 @@ using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.MetaDataV2;
 using System.Data;
 using System.Data.Common;
-using Albezo.CommonServices.MetaDataV2.Internal.BusinessRulesV2;
-using Albezo.CommonServices.BO.Rules.Base.RuleBases;
-using Albezo.CommonServices.BO.Rules.Loader;
 
 
 namespace Albezo.BusinessServices.Customer

@@ -2,7 +2,6 @@ using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.MetaDataV2;
 using Csla;
 using System;
-using Csla.DataPortalClient;
 using Albezo.CommonServices.Shared.NameValueLists;
 using System.Security;
 

@@ -8,7 +8,6 @@ using Albezo.CommonServices.BO.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data;
 using System.Data.Common;
-using Albezo.CommonServices.BusinessServices.Interface.ContactV2;
 using System.Security.Principal;
 
 namespace Albezo.BusinessServices.Customer

@@ -8,14 +8,10 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.CommonServices.BO.Rules.Base.RuleBases;
-using Albezo.CommonServices.BO.Rules.Loader;
-using Albezo.CommonServices.BusinessServices.Interface.CustomerV2;
 using System.Data;
 using System.Data.Common;
 using Albezo.CommonServices.Enumerations;
 using System.Security.Principal;
-using Albezo.CommonServices.CustomEnumerations.Engagement;
 
 namespace Albezo.BusinessServices.Customer
 {

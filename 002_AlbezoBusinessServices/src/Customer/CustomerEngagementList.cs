@@ -6,10 +6,8 @@ using Albezo.CommonServices.BO.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data;
 using System.Data.Common;
-using Albezo.CommonServices.BusinessServices.Interface.CustomerV2;
 using System.Security.Principal;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.CustomEnumerations.Engagement;
 
 namespace Albezo.BusinessServices.Customer
 {

@@ -1,10 +1,8 @@
 using System;
 using Albezo.BusinessServices.Resource;
-using Albezo.BusinessServices.Security;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.FieldManagement;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.MetaDataV2;

@@ -15,9 +15,7 @@ using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
 
 using Albezo.BusinessServices;
-using Albezo.BusinessServices.BusinessConstants;
 
-using CommonServices.BusinessConstants;
 
 namespace Albezo.BusinessServices.Customer
 {

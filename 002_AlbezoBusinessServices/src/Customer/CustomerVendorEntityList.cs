@@ -4,7 +4,6 @@ using System.Data.Common;
 using System.Data.SqlClient;
 
 using Albezo.BusinessServices;
-using Albezo.BusinessServices.BusinessConstants;
 
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO.Data;

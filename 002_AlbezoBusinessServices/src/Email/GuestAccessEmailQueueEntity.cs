@@ -119,7 +119,7 @@ namespace Albezo.BusinessServices.Email
         {
             string sqlQuery = string.Empty;
             string result;
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
 
             if (userType.Equals("R", StringComparison.InvariantCultureIgnoreCase))
             {
@@ -134,7 +134,7 @@ namespace Albezo.BusinessServices.Email
             {
                 conn.Open();
 
-                using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
+                using (var cmd = CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
                 {
                     cmd.Connection = conn;
                     db.AddInParameter(cmd, "@Id", DbType.Guid, userId);
@@ -151,7 +151,7 @@ namespace Albezo.BusinessServices.Email
         {
             string sqlQuery = string.Empty;
             string result;
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
 
             if (userType.Equals("R", StringComparison.InvariantCultureIgnoreCase))
             {
@@ -166,7 +166,7 @@ namespace Albezo.BusinessServices.Email
             {
                 conn.Open();
 
-                using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
+                using (var cmd = CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
                 {
                     cmd.Connection = conn;
                     db.AddInParameter(cmd, "@Id", DbType.Guid, userId);
@@ -182,7 +182,7 @@ namespace Albezo.BusinessServices.Email
         private string GetURL()
         {
 
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             string sqlQuery = "SELECT EmailMergeGuestURL FROM ServerSettings  WITH (NOLOCK)";
 
             string result;
@@ -190,7 +190,7 @@ namespace Albezo.BusinessServices.Email
             {
                 conn.Open();
 
-                using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
+                using (var cmd = CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
                 {
                     cmd.Connection = conn;
                     result = (string)cmd.ExecuteScalar();
@@ -205,7 +205,7 @@ namespace Albezo.BusinessServices.Email
         private string GetLogon(Guid contactId)
         {
 
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             string sqlQuery = "SELECT Email1 FROM Contact  WITH (NOLOCK) WHERE ContactId = @ContactId";
 
             string result;
@@ -213,7 +213,7 @@ namespace Albezo.BusinessServices.Email
             {
                 conn.Open();
 
-                using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
+                using (var cmd = CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
                 {
                     cmd.Connection = conn;
                     db.AddInParameter(cmd, "@ContactId", DbType.Guid, contactId);
@@ -229,7 +229,7 @@ namespace Albezo.BusinessServices.Email
         private string GetPassword(Guid contactId)
         {
 
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             string sqlQuery = "SELECT WebPassword FROM Contact  WITH (NOLOCK) WHERE ContactId = @ContactId";
 
             string result;
@@ -237,7 +237,7 @@ namespace Albezo.BusinessServices.Email
             {
                 conn.Open();
 
-                using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
+                using (var cmd = CPUtilities.GetSqlStringCommand(db, sqlQuery.ToString()))
                 {
                     cmd.Connection = conn;
                     db.AddInParameter(cmd, "@ContactId", DbType.Guid, contactId);

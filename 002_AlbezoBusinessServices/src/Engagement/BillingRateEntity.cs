@@ -18,7 +18,6 @@ using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Shared;
 using Formatting = Albezo.CommonServices.BO.DataTypes.Formatting;
 using System.Linq.Expressions;
-using Albezo.CommonServices.BO.Exceptions;
 using System.Text;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.MetaDataV2;

@@ -1,7 +1,6 @@
 using Albezo.BusinessServices.Engagement;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Extensions;
 using Albezo.CommonServices.Shared.CommandObjects;
 using System;
 using System.Collections.Generic;

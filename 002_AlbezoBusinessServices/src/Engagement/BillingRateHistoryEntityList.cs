@@ -1,9 +1,7 @@
 using System;
-using Albezo.BusinessServices.BillingRates;
 using Albezo.CommonServices.BO;
 using Csla;
 using Albezo.CommonServices.BO.DataTypes;
-using Csla.DataPortalClient;
 using Albezo.CommonServices.BO.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.SqlClient;

@@ -2,16 +2,9 @@ using System;
 using System.Security;
 using System.Security.Principal;
 using Csla;
-using Csla.Security;
-using Csla.Server;
-using Csla.Server.Hosts;
-using Csla.Validation;
 using System.Xml.Serialization;
-using Albezo.BusinessServices.CommonUtility;
 using Albezo.BusinessServices.Invoice;
-using Albezo.BusinessServices.FileManagement;
 using Albezo.BusinessServices.Engagement;
-using Albezo.BusinessServices.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.Enumerations;
 

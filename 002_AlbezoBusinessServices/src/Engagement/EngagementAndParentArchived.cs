@@ -6,7 +6,6 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using System.Data;
 using System.Linq.Expressions;
-using Albezo.CommonServices.BO.Utilities.Security;
 
 namespace Albezo.BusinessServices.Engagement
 {

@@ -6,7 +6,6 @@ using Albezo.CommonServices.BO.DataTypes;
 using System.Data;
 using System.Data.Common;
 using System.Linq.Expressions;
-using Albezo.CommonServices.BO.Utilities.Security;
 
 namespace Albezo.BusinessServices.Engagement
 {

@@ -1,10 +1,8 @@
 using System;
-using Albezo.BusinessServices.BillingRates;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
 using Csla;
-using Csla.DataPortalClient;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.SqlClient;
 

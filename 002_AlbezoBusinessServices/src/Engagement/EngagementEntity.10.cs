@@ -24,7 +24,6 @@ using System.Data.Common;
 
 using MoreLinq;
 using Albezo.BusinessServices.ResourceScheduling;
-using Albezo.CommonServices.Domain.Extensions;
 
 namespace Albezo.BusinessServices.Engagement
 {

@@ -9,13 +9,7 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Globalization;
 using Csla.Serialization.Mobile;
-using Albezo.CommonServices.Util;
 using System.Data.SqlClient;
-using Albezo.BusinessServices.Database;
-using Albezo.BusinessServices.BO.Rules;
-using Albezo.CommonServices.SysConfig;
-using Albezo.CommonServices.VersionControl;
-using Albezo.CommonServices.Globalization;
 
 
 namespace Albezo.BusinessServices.Engagement

@@ -10,20 +10,12 @@ using Csla.Rules;
 using Csla.Rules.CommonRules;
 
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
-using Albezo.CommonServices.BO.Commands;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Constants.Common;
-using Albezo.CommonServices.Utilities;
-using Albezo.CommonServices.BO.Metadata;
 using System.Data.SqlTypes;
-using Albezo.CommonServices.BO.ComponentAccess;
 using Albezo.CommonServices.DataAccess;
 using Albezo.CommonServices.Shared;
-using Albezo.Controls.GridsAndLabels.ColumnItems;
-using Albezo.BusinessServices.ResourcePool;
 using Albezo.BusinessServices.Resource;
 
 namespace Albezo.BusinessServices.Engagement

@@ -1,6 +1,5 @@
 namespace Albezo.BusinessServices.Engagement
 {
-    using Albezo.BusinessServices.Reporting;
     using Albezo.BusinessServices.Shared;
     using Albezo.BusinessServices.TeamFolder;
     using Albezo.CommonServices.BO;

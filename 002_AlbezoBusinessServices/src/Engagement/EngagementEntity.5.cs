@@ -5,7 +5,6 @@ using Albezo.CommonServices.BO;
 using Csla;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Extensions;
 
 namespace Albezo.BusinessServices.Engagement
 {

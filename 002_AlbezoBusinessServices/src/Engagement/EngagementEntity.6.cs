@@ -12,8 +12,6 @@ using Csla.Rules.CommonRules;
 
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Validation.Rules;
-using Albezo.CommonServices.BO.JSON;
 
 namespace Albezo.BusinessServices.Engagement
 {

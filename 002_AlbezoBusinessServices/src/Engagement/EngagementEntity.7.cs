@@ -9,12 +9,9 @@ using Csla.Data;
 using System.ComponentModel.DataAnnotations;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
-using Albezo.CommonServices.BO.AuthorizationRules;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Enumerations.BusinessServices.Engagement;
 
 #pragma warning disable 0168
 #pragma warning disable 1591

@@ -10,7 +10,6 @@ using Albezo.BusinessServices;
 using Albezo.WebApi.Models;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.CQuery;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 namespace Albezo.BusinessServices.Engagement

@@ -5,15 +5,11 @@ using System.Data.SqlClient;
 using System.Security.Principal;
 using System.Xml.XPath;
 using Csla;
-using Csla.Validation;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using MoreLinq;
-using Albezo.Controls.Licensing;
-using Albezo.Contracts;
-using Albezo.CommonServices.ObjectLoading;
 
 namespace Albezo.BusinessServices.Engagement
 {

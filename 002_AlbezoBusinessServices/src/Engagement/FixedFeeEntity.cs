@@ -10,9 +10,7 @@ using System.Data.SqlTypes;
 using System.Xml;
 
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Rules.Comparisons;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Security;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO;
@@ -597,8 +595,8 @@ namespace Albezo.BusinessServices.Engagement
 			base.InitializeIdentityFields();
 			InitializeLists();
 
-			Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
-			using (DbCommand dbCommand = Albezo.CommonServices.BO.CPUtilities.GetStoredProcCommand(db, "daFixedFeeEdit_GetPK"))
+			Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase db = CPUtilities.CreateDatabase();
+			using (DbCommand dbCommand = CPUtilities.GetStoredProcCommand(db, "daFixedFeeEdit_GetPK"))
 			{
 				db.AddInParameter(dbCommand, "@FixedFeeId", DbType.Guid, criteria.Value);
 				// Both the user id and the language are read from GlobalContext. If either entry
@@ -792,7 +790,7 @@ namespace Albezo.BusinessServices.Engagement
 			// is built, so @CreatedBy always reflects the user who saves, not any value set
 			// earlier.
 			LoadProperty<Albezo.CommonServices.BO.DataTypes.IdentityField<System.Guid>>(createdByProperty, new Albezo.CommonServices.BO.DataTypes.IdentityField<System.Guid>(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
-			Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+			Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase db = CPUtilities.CreateDatabase();
 			using (SqlConnection connection = (SqlConnection)db.CreateConnection())
 			{
 				connection.Open();
@@ -801,7 +799,7 @@ namespace Albezo.BusinessServices.Engagement
 				DbTransaction transaction = connection.BeginTransaction();
 				try
 				{
-					using (DbCommand dbCommand = Albezo.CommonServices.BO.CPUtilities.GetStoredProcCommand(db, "daFixedFeeSchedule_Insert"))
+					using (DbCommand dbCommand = CPUtilities.GetStoredProcCommand(db, "daFixedFeeSchedule_Insert"))
 					{
 						// The command from GetStoredProcCommand has to be pointed at this
 						// connection and transaction explicitly. Otherwise it would run outside
@@ -904,14 +902,14 @@ namespace Albezo.BusinessServices.Engagement
 			// The updater is stamped from the logged-in user in GlobalContext on every update,
 			// replacing any value that was loaded.
 			LoadProperty<Albezo.CommonServices.BO.DataTypes.IdentityField<System.Nullable<System.Guid>>>(updatedByProperty, new Albezo.CommonServices.BO.DataTypes.IdentityField<System.Nullable<System.Guid>>(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
-			Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+			Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase db = CPUtilities.CreateDatabase();
 			using (SqlConnection connection = (SqlConnection)db.CreateConnection())
 			{
 				connection.Open();
 				DbTransaction transaction = connection.BeginTransaction();
 				try
 				{
-					using (DbCommand dbCommand = Albezo.CommonServices.BO.CPUtilities.GetStoredProcCommand(db, "daFixedFeeSchedule_Update"))
+					using (DbCommand dbCommand = CPUtilities.GetStoredProcCommand(db, "daFixedFeeSchedule_Update"))
 					{
 						dbCommand.Connection = transaction.Connection;
 						dbCommand.Transaction = transaction;
@@ -1007,13 +1005,13 @@ namespace Albezo.BusinessServices.Engagement
 			// The updater is stamped before the delete so the procedure receives who removed the
 			// item.
 			LoadProperty<Albezo.CommonServices.BO.DataTypes.IdentityField<System.Nullable<System.Guid>>>(updatedByProperty, new Albezo.CommonServices.BO.DataTypes.IdentityField<System.Nullable<System.Guid>>(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
-			Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+			Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase db = CPUtilities.CreateDatabase();
 			using (SqlConnection connection = (SqlConnection)db.CreateConnection())
 			{
 				connection.Open();
 				// This path opens no transaction. The procedure runs under the connection's
 				// default behaviour.
-				using (DbCommand dbCommand = Albezo.CommonServices.BO.CPUtilities.GetStoredProcCommand(db, "daFixedFee_Delete"))
+				using (DbCommand dbCommand = CPUtilities.GetStoredProcCommand(db, "daFixedFee_Delete"))
 				{
 					dbCommand.Connection = connection;
                     // Builds an XML list holding a single item so that the procedure can take one

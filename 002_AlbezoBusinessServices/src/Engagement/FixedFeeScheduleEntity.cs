@@ -12,14 +12,11 @@ using Csla.Rules;
 using Csla.Serialization;
 using Csla.Serialization.Mobile;
 using System.Xml;
-using Albezo.CommonServices.BO.DataTypes.Mappings;
-using Albezo.CommonServices.BO.WorkflowActions;
 using static System.Math;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Security;
 using static Albezo.CommonServices.Security.CPPrincipal;
-using Albezo.BusinessServices.Engagement.Enumerations;
 
 namespace Albezo.BusinessServices.Engagement
 {

@@ -10,7 +10,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.Shared.ApplicationPath;
 using Albezo.CommonServices.BO.Globalization;
 
 namespace Albezo.BusinessServices.Engagement

@@ -14,7 +14,6 @@ using Csla;
 using Csla.Core;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Interfaces;
 
 namespace Albezo.BusinessServices.Engagement
 {

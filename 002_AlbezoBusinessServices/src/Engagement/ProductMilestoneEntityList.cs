@@ -3,11 +3,8 @@ using System.Security.Permissions;
 using Csla;
 using Csla.Data;
 using Albezo.CommonServices;
-using Albezo.CommonServices.Validations;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.DataPortal;
-using Albezo.CommonServices.BO.Params;
 
 namespace Albezo.BusinessServices.Engagement
 {

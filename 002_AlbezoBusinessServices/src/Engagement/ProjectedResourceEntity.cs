@@ -19,7 +19,6 @@ using Albezo.BusinessServices.Publishers;
 using Albezo.CommonServices.Framework;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
-using Albezo.CommonServices.Crypto;
 namespace Albezo.BusinessServices.Engagement
 {
     /// <summary>

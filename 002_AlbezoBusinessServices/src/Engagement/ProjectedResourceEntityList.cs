@@ -5,7 +5,6 @@ using Csla.Core;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Utilities.Security;
 
 namespace Albezo.BusinessServices.Engagement
 {

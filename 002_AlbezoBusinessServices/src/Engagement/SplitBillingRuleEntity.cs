@@ -4,7 +4,6 @@ using System.Data;
 using System.Data.SqlClient;
 using Csla;
 using Csla.Data;
-using Csla.Validation;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using  Albezo.CommonServices.BO;
@@ -12,8 +11,6 @@ using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.BO.CPValidationRules;
-using Albezo.CommonServices.BO.Rules.BusinessRules;
 
 namespace Albezo.BusinessServices.Engagement
 {

@@ -4,14 +4,12 @@ using System.Data;
 using System.Data.SqlClient;
 using Csla;
 using Csla.Data;
-using Csla.Validation;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using  Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.BO.CPValidationRules;
 
 namespace Albezo.BusinessServices.Engagement
 {

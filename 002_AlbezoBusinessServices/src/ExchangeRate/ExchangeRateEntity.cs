@@ -10,8 +10,6 @@ using Csla.Core;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Csla.Serialization.Mobile;
 using System.Collections.Generic;
-using Csla.Security;
-using Albezo.BusinessServices.Company;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.BusinessServices;

@@ -11,7 +11,6 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.DataProxy.Contracts.Settings;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Shared;

@@ -12,7 +12,6 @@ using System.Data.SqlClient;
 using System.Data.Common;
 
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Extensions;
 using Albezo.CommonServices.BO.Data;
 
 using Csla;

@@ -6,11 +6,8 @@ using System.Text;
 using Albezo.BusinessServices.Resource;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Auditing;
-using Albezo.CommonServices.BO.CommandObjects;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Validations;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Shared;
 using Csla;
@@ -21,7 +18,6 @@ using Albezo.CommonServices.Shared.CommandObjects;
 using Albezo.CommonServices.MetaDataV2;
 using System.Data;
 using Albezo.CommonServices.CPCache;
-using Albezo.CommonServices.BO.DomainValues;
 
 namespace Albezo.BusinessServices.Expense
 {

@@ -15,7 +15,6 @@ using System.Text;
 using System.Data.Common;
 using Csla.Core;
 using Csla.Rules;
-using Albezo.CommonServices.BO.Collections;
 using System.ComponentModel.DataAnnotations;
 using Globalization = Albezo.CommonServices.BO.Globalization;
 

@@ -5,24 +5,17 @@ using System.Data.SqlClient;
 using System.Text;
 using System.Web;
 using Albezo.CommonServices.Security;
-using Albezo.CommonServices.Caching;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Csla;
 using Csla.Core;
 using DataPortalException = Csla.DataPortalException;
 using System.Linq;
-using Albezo.CommonServices.DependencyInjection;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Types;
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.CommonServices.BO.Fields;
-using Albezo.CommonServices.BO.Logging;
-using Albezo.CommonServices.BO.Props;
-using Albezo.CommonServices.Auditing;
 
 namespace Albezo.BusinessServices.GLAccounts
 {

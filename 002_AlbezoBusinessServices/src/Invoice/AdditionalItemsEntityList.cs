@@ -6,7 +6,6 @@ using System.Data.Common;
 using Csla;
 using Csla.Data;
 
-using Albezo.BusinessServices.AppSecurity;
 using BO = Albezo.CommonServices.BO;
 
 
@@ -111,10 +110,10 @@ namespace Albezo.BusinessServices.Invoice
 
         protected void Child_Fetch(SingleCriteria<AdditionalItemsEntity,InvoiceEntity> criteria)
         {
-            Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase DB = BO.CPUtilities.CreateDatabase();
+            Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase DB = CPUtilities.CreateDatabase();
 
             //create the command
-            using (DbCommand cmd = BO.CPUtilities.GetStoredProcCommand(DB, "daAdditionalItemsEdit_GetPK"))
+            using (DbCommand cmd = CPUtilities.GetStoredProcCommand(DB, "daAdditionalItemsEdit_GetPK"))
             {
                 //add the parameters to the store proc
                 DB.AddInParameter(cmd, "@InvoiceId", DbType.Guid, criteria.Value.InvoiceID);
@@ -235,10 +234,10 @@ namespace Albezo.BusinessServices.Invoice
         /// <param name="criteria">The criteria for the retrieval</param>
         protected void Child_Fetch(CriteriaGetAdditionalItems criteria)
         {
-            Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase DB = BO.CPUtilities.CreateDatabase();
+            Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase DB = CPUtilities.CreateDatabase();
 
             //create the command
-            using (DbCommand cmd = BO.CPUtilities.GetStoredProcCommand(DB, "daAdditionalItemsEdit_GetPK"))
+            using (DbCommand cmd = CPUtilities.GetStoredProcCommand(DB, "daAdditionalItemsEdit_GetPK"))
             {
                 //add the parameters to the store proc
                 DB.AddInParameter(cmd, "@InvoiceId", DbType.Guid, criteria.InvoiceId);

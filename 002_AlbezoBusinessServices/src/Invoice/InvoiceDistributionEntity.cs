@@ -12,7 +12,6 @@ using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Rules;
 using Csla;
 using Csla.Core;
-using Csla.Security;
 using Csla.Serialization;
 
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;

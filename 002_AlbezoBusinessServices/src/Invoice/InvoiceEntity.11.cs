@@ -14,15 +14,8 @@ using Albezo.BusinessServices.Invoice;
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Specialized;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.NotificationCommon.BO;
-using Albezo.CommonServices.NotificationCommon.BO.NotificationContents;
-using Albezo.CommonServices.Shared.BO;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.Shared.CommandObjects.InvoiceApprovalQueue;
-using Albezo.CommonServices.Shared.CommandObjects.InvoiceDelivery;
-using Albezo.CommonServices.SharedResources.Globalization;
 
 namespace Albezo.BusinessServices.Invoice
 {

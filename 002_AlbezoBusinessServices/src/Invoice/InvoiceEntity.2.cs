@@ -6,7 +6,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Enumerations;
 using Albezo.CommonServices.Shared.CommandObjects;
 using Albezo.CommonServices.BO.Rules;
 

@@ -8,13 +8,9 @@ using System.Data.SqlClient;
 using System.Xml.Linq;
 
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
-using Albezo.CommonServices.BO.Constants;
-using Albezo.CommonServices.BO.Validations;
 using Albezo.CommonServices.Extensions;
 
 using Csla;
-using Csla.Validation;
 
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;

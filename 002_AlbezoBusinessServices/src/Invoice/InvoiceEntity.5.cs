@@ -6,24 +6,18 @@ using System.Transactions;
 using System.Web;
 
 using Csla;
-using Csla.Validation;
 using Csla.Core;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.Common;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.ChangeTracking;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.Collections;
-using Albezo.CommonServices.Crypto;
 using Albezo.CommonServices.Extensions;
 using System.Xml.Linq;
 using System.Data.SqlClient;
 using System.Text;
-using Albezo.CommonServices.BO.CompanyAccessConfiguration;
 using Albezo.CommonServices.Enumerations;
 using Change = Albezo.CommonServices.BO.ChangeTracking.Change;
-using Albezo.CommonServices.BusinessObjectQueue;
 using System.IO.Compression;
 using System.Web.Caching;
 

@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Diagnostics;
-using Albezo.CommonServices.Authentication;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Shared;
@@ -12,7 +11,6 @@ using Csla.Data;
 using Csla.Serialization.Mobile;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Albezo.CommonServices;
-using Albezo.CommonServices.BO.IFactory;
 using Albezo.CommonServices.Locking;
 
 

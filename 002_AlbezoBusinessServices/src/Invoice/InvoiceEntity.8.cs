@@ -2,17 +2,10 @@ using System;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Locking;
-using Albezo.CommonServices.Locking.Exceptions;
 using Csla;
-using Albezo.CommonServices.Locking.Service;
-using Albezo.WebApi.Models.SelfService;
 using Albezo.WebApi.Models;
 using Albezo.CommonServices.Extensions;
-using Albezo.BusinessServices.Invoice.Service;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.Extensions.FilterExtensions;
-using Albezo.CommonServices.Crypto;
-using Albezo.CommonServices.DbCache.Entities;
 
 
 namespace Albezo.BusinessServices.Invoice

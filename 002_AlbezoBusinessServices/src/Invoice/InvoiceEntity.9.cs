@@ -6,20 +6,13 @@ using Csla.Core;
 using Csla.Rules.CommonRules;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Resources;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Enumerations.BO.Invoice;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Localization;
 using Albezo.CommonServices.Logging;
 using Albezo.CommonServices.Shared;
-using Albezo.CommonServices.Shared.Business.Scheduling;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.Shared.Models;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using MoreLinq;
-using Albezo.BusinessServices.Invoice.Common;
-using Albezo.CommonServices.Enumerations.BO.GlobalItems;
 
 namespace Albezo.BusinessServices.Invoice
 {

@@ -1,15 +1,12 @@
 using System;
 
 using Csla;
-using Csla.Validation;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.MetaDataV2;
 using Newtonsoft.Json;
 using Csla.Core;
-using Albezo.BusinessServices.Invoice.Hosting;
-using Albezo.CommonServices.Settings;
 
 namespace Albezo.BusinessServices.Invoice
 {

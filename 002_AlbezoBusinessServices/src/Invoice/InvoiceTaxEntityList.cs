@@ -10,19 +10,14 @@ using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.CommonServices.HelperFunctions;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.DataTypes;
 using Csla;
 using Csla.Core;
 using Csla.Data;
-using Csla.Validation;
-using Albezo.CommonServices.BO.Attributes;
 using Albezo.CommonServices.DataAccess;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.Exceptions;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.BO.ExceptionHandling;
 
 namespace Albezo.BusinessServices.Invoice
 {

@@ -3,7 +3,6 @@ using Csla;
 using Csla.Core;
 using System.Xml.Linq;
 using System.Globalization;
-using Albezo.CommonServices.BO.Errors;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;

@@ -10,7 +10,6 @@ using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Validation;
 using Albezo.CommonServices.BO.Rules;
 
 namespace Albezo.BusinessServices.Invoice

@@ -9,17 +9,12 @@ using Csla;
 using Csla.Data;
 using Csla.Rules;
 using Csla.Rules.CommonRules;
-using Csla.Validation;
-using Csla.Security;
-using Albezo.CommonServices.BO.General;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO;
-using Albezo.General;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.BusinessRules;
 using Albezo.CommonServices.MetaDataV2;
 
 

@@ -410,7 +410,7 @@ namespace Albezo.BusinessServices.Invoice
         /// </summary>
         protected void Child_Fetch(Csla.SingleCriteria<InvoicedProductEntityList, Albezo.BusinessServices.Invoice.InvoiceEntity> criteria)
         {
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             DbCommand cmd = SetProductsParameters(criteria, db);
             // Each row becomes one child in result-set order. No rows gives an empty list, not
             // null.
@@ -426,7 +426,7 @@ namespace Albezo.BusinessServices.Invoice
         }
         protected void Child_Fetch(CriteriaGetInvoicedProductList criteria)
         {
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             DbCommand cmd = SetProductsParameters(criteria, db);
             using (CPSafeDataReader dataReader = new CPSafeDataReader(db.ExecuteReader(cmd)))
             {
@@ -445,11 +445,11 @@ namespace Albezo.BusinessServices.Invoice
         /// </summary>
         protected void Child_Fetch(CriteriaGetAvailableProductForInvoice criteria)
         {
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             // Every parameter is a plain value from the criteria. A null RequestIdsXML or
             // BillingCurrency is passed on as is, and the procedure decides what an empty value
             // means.
-            using (DbCommand cmd = Albezo.CommonServices.BO.CPUtilities.GetStoredProcCommand(db, "daInvoicedProduct_GetAvailableForInvoice"))
+            using (DbCommand cmd = CPUtilities.GetStoredProcCommand(db, "daInvoicedProduct_GetAvailableForInvoice"))
             {
                 db.AddInParameter(cmd, "@RequestIdsXML", DbType.String, criteria.RequestIdsXML);
                 db.AddInParameter(cmd, "@InvoiceDate", DbType.DateTime, criteria.InvoiceDate);

@@ -7,7 +7,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Cache.CacheHandlers;
 using Albezo.CommonServices.Extensions;
 using Csla;
 using Csla.Core;
@@ -15,11 +14,6 @@ using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.MetaDataV2;
 
 using System.Data;
-using Albezo.BusinessServices.Managers;
-using Albezo.BusinessServices.Time;
-using Albezo.CommonServices.BO.Database.Commands;
-using Albezo.CommonServices.BO.FieldManager;
-using Albezo.CommonServices.Database;
 
 #endregion
 

@@ -12,10 +12,8 @@ using System.Xml.Schema;
 using System.Xml.Linq;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Types;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices;
-using Albezo.CommonServices.RuleFramework;
 using Albezo.CommonServices.BO.Rules;
 
 

@@ -6,7 +6,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Globalization;
 using Csla;
 using Csla.Core;
 using Microsoft.Practices.EnterpriseLibrary.Data;

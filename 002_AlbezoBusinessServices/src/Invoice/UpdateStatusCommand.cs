@@ -8,7 +8,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using System.Data.Common;
-using Albezo.CommonServices.BackgroundJobs.Models;
 using System.Data.SqlClient;
 using System.Transactions;
 using System.Security;

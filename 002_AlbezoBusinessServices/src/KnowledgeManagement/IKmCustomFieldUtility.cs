@@ -1,4 +1,3 @@
-using Albezo.BusinessServices.ConfigurableFields.Mapping;
 using Albezo.CommonServices.Framework;
 using System.Collections.Generic;
 

@@ -18,7 +18,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Notifications;
-using Albezo.CommonServices.Notifications.Enumerations;
 using Albezo.CommonServices.Shared;
 
 using Microsoft.Practices.EnterpriseLibrary.Data;

@@ -195,8 +195,8 @@ namespace Albezo.BusinessServices.Material
 		{
 			// Asks the database which actions are still open for this office, user, record type
 			// and date.
-			var query = CommonServices.BO.CPUtilities.CreateDatabase();
-			using (var dc = CommonServices.BO.CPUtilities.GetStoredProcCommand(query, "Fin_GetClosedPeriodDate"))
+			var query = CPUtilities.CreateDatabase();
+			using (var dc = CPUtilities.GetStoredProcCommand(query, "Fin_GetClosedPeriodDate"))
 			{
 				// Both id strings must parse as Guids, or the constructor throws before the query
 				// runs.

@@ -1,17 +1,11 @@
 using Albezo.BusinessServices.Engagement;
-using Albezo.BusinessServices.Payroll;
-using Albezo.BusinessServices.SystemSettings;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.UpdatedJournal;
-using Albezo.CommonServices.Enumerations.SharedInventory;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.MemCache;
-using Albezo.CommonServices.MemCache.Enumerations;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Shared;
 using Albezo.CommonServices.Shared.CommandObjects;

@@ -10,10 +10,8 @@ using Csla.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Authorization;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Exceptions;
 
 
 namespace Albezo.BusinessServices.Opportunity

@@ -15,7 +15,6 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Serialization;
 using Albezo.CommonServices.DbCache;
 using Albezo.CommonServices.Framework;
 using Albezo.CommonServices.Locking;

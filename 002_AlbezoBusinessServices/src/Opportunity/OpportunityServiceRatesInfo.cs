@@ -1,6 +1,5 @@
 using System;
 using Albezo.CommonServices.BO;
-using Albezo.BusinessServices.Trans;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Csla;

@@ -1,6 +1,5 @@
 using System;
 using System.Text;
-using Albezo.CommonServices.BO.Column;
 using Albezo.CommonServices.BO.Globalization;
 using System.Collections.Generic;
 

@@ -8,9 +8,7 @@ using FluentValidation;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.DataTypes.ValidationRules;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.Validation;
 
 namespace Albezo.BusinessServices.Opportunity
 {

@@ -6,11 +6,8 @@ using System.Text;
 using Csla;
 using Csla.Data;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.DataTypes.ValidationRules;
-using Albezo.CommonServices.Validation;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 namespace Albezo.BusinessServices.Opportunity

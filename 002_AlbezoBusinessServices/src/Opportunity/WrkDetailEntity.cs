@@ -13,17 +13,14 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.Logging;
-using Albezo.CommonServices.SystemConfigurationSettings;
 using Albezo.CommonServices.BackgroundJobs;
 using System.Security.Principal;
 using Albezo.CommonServices.BO.Data;
 using System.Data.SqlClient;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Metadata;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Security;
-using Albezo.CommonServices.Utilities;
 
 namespace Albezo.BusinessServices.Opportunity
 {

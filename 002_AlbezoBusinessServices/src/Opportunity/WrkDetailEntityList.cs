@@ -3,7 +3,6 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Linq;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Model;
 using Csla;
 using Csla.Data;
 

@@ -6,7 +6,6 @@ using System.Text;
 
 using Csla;
 using Csla.Data;
-using Csla.Security;
 using Csla.Rules;
 using Csla.Rules.CommonRules;
 using Microsoft.Practices.EnterpriseLibrary.Data;

@@ -1,11 +1,7 @@
 using System;
 using Csla;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
-using Albezo.CommonServices.BO.Validation;
-using Albezo.CommonServices.BO.Permissions;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.VB;
 using Albezo.CommonServices;
 using System.Linq;
 using Albezo.CommonServices.DbCache;

@@ -13,15 +13,11 @@ using Csla.Data;
 using FluentValidation;
 
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Exceptions;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Crypto;
-using Albezo.CommonServices.Globalization;
 using Albezo.CommonServices.DbCache;
 using Albezo.BusinessServices.Shared;
-using Albezo.CommonServices.ServiceMessages;
 
 
 

@@ -9,10 +9,8 @@ namespace Albezo.BusinessServices.Portfolio
     using Albezo.CommonServices.BO;
     using Albezo.CommonServices.BO.Data;
     using Albezo.CommonServices.BO.DataTypes;
-    using Albezo.CommonServices.BO.Exceptions;
     using Albezo.CommonServices.BO.Globalization;
     using Albezo.CommonServices.BO.Rules;
-    using Albezo.CommonServices.BO.Security;
     using Csla;
     using Csla.Core;
 

@@ -12,7 +12,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Security.NameValueLists;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Locking;
 using Albezo.CommonServices.Shared;

@@ -1,14 +1,9 @@
 using System;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Csla;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Exceptions;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Helpers;
-using Albezo.CommonServices.BO.PortfolioSelectorContainer;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.MemCache;
 using Csla;
 using Csla.Core;
 using Csla.Data;

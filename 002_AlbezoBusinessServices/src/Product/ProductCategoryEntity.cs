@@ -10,14 +10,12 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Csla.Rules;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.BR;
 using Albezo.CommonServices.BO.DataTypes;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using System.Data.SqlClient;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.WebApi.Models;
-using Albezo.CommonServices.MemCache;
 
 namespace Albezo.BusinessServices.Product
 {

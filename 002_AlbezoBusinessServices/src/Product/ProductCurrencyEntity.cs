@@ -9,8 +9,6 @@ using Csla;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.ObjectReferenceService;
-using Albezo.CommonServices.BO.Validation;
 
 using System.Data;
 using Csla.Data;

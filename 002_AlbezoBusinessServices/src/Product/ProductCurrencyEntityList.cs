@@ -1,7 +1,6 @@
 using System;
 
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.ObjectReferenceService;
 using Albezo.CommonServices.BO.Data;
 using Csla.Data;
 

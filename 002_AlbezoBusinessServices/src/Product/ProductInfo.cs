@@ -4,7 +4,6 @@ using Csla;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.WebApi.Models.BillingModels;
 
 namespace Albezo.BusinessServices.Product
 {

@@ -4,7 +4,6 @@ using System.Text;
 using Csla;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.Enumerations.Project;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO.Data;
 using System.Data;

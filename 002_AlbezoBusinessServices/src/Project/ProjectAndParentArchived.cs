@@ -12,7 +12,6 @@ using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Authorization;
 using System.Data.Common;
 
 namespace Albezo.BusinessServices.Project

@@ -1,26 +1,17 @@
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.CrossEvents;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.Utility;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Security.Roles;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.Shared.Exceptions;
-using Albezo.CommonServices.Events;
 using Csla;
 using Csla.Core;
 using Csla.Rules;
 using Csla.Rules.CommonRules;
-using Csla.Security;
 using Dapper;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Data.SqlClient;
-using Albezo.CommonServices.Foundation;
-using Albezo.CommonServices.Shared.TableValueArrays;
-using Albezo.TimePeriod.Schedules.Events;
 using System.Security.Permissions;
 using Albezo.WebApi.Models;
 

@@ -6,24 +6,13 @@ namespace Albezo.BusinessServices.Project
     using System.Data.SqlClient;
     using System.Linq;
 
-    using Albezo.BusinessServices.Activity;
-    using Albezo.BusinessServices.Project.RoleAccessRule;
-    using Albezo.BusinessServices.Project.RoleAccessType;
-    using Albezo.BusinessServices.Project.RoleReport;
-    using Albezo.BusinessServices.Project.Validation;
     using Albezo.BusinessServices.Publishers;
     using Albezo.CommonServices.BackgroundJobs;
     using Albezo.CommonServices.BO;
-    using Albezo.CommonServices.BO.Codes;
     using Albezo.CommonServices.BO.Data;
     using Albezo.CommonServices.BO.DataTypes;
-    using Albezo.CommonServices.BO.Enum;
-    using Albezo.CommonServices.BOConstants;
     using Albezo.CommonServices.Enumerations;
     using Albezo.CommonServices.Extensions;
-    using Albezo.CommonServices.Localizations;
-    using Albezo.CommonServices.MemCache;
-    using Albezo.CommonServices.Resources;
 
     using Csla;
     using Csla.Data;

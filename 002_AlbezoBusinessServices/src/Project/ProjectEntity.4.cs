@@ -1,8 +1,6 @@
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Utilities;
 using Albezo.CommonServices.DataAccess;
-using Albezo.CommonServices.MethodResults;
 using Albezo.CommonServices.Shared;
 using Csla;
 using Csla.Core;

@@ -13,8 +13,6 @@ using Albezo.BusinessServices;
 using System.Data.SqlClient;
 using Albezo.CommonServices.Shared;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.MemCache;
-using Albezo.CommonServices.Shared.BusinessObjects;
 using Albezo.BusinessServices.Shared;
 
 namespace Albezo.BusinessServices.Project

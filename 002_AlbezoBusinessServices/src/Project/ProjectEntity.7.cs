@@ -8,35 +8,15 @@ using Albezo.BusinessServices.Resource;
 using Albezo.BusinessServices.Timesheet;
 using Albezo.BusinessServices.Customer;
 using Albezo.BusinessServices.Engagement;
-using Albezo.BusinessServices.Accounting;
-using Albezo.BusinessServices.Contract;
-using Albezo.BusinessServices.ExpenseReport;
 using Albezo.BusinessServices.Material;
-using Albezo.BusinessServices.Extensions;
-using Albezo.BusinessServices.Client;
-using Albezo.BusinessServices.Competency;
-using Albezo.BusinessServices.TimesheetProcessing;
-using Albezo.BusinessServices.ExchangeRates;
-using Albezo.BusinessServices.Workflow;
-using Albezo.BusinessServices.UserSecurity;
-using Albezo.BusinessServices.CustomRepeater;
-using Albezo.BusinessServices.Notification;
 using Albezo.BusinessServices.Expense;
-using Albezo.BusinessServices.Financial;
 using Albezo.BusinessServices.Task;
-using Albezo.BusinessServices.Filters;
-using Albezo.BusinessServices.CustomField;
 using CM = Albezo.CommonServices.BO.CPConstants.OneProject;
-using Albezo.BusinessServices.Security;
-using Albezo.BusinessServices.TimesheetProcessing.Approval;
 
 using BO = Albezo.CommonServices.BO;
 using DF = Albezo.CommonServices.BO.DataTypes;
 using MPLF = Albezo.BusinessServices.BatchLaunchForm.BatchLaunchFormReader;
-using Albezo.BusinessServices.Timesheet.TimeTypes;
-using Albezo.BusinessServices.Security.DeploymentTokenSecurity;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Extensions;
 
 namespace Albezo.BusinessServices.Project
 {
@@ -67,14 +47,14 @@ namespace Albezo.BusinessServices.Project
             string newPT = "SR";
 
             //Change UpdatedOn ProjectType
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder SQL = new StringBuilder();
             // ISNULL turns a NULL type into an empty string. An empty type matches neither branch
             // below, so nothing is changed.
             SQL.Append("SELECT  ISNULL(projecttype, '') projecttype ");
             SQL.Append("FROM     dbo.Project WITH (NOLOCK) ");
             SQL.Append("WHERE   ProjectId = @ProjectId ");
-            DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString());
+            DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString());
             dc.Connection = tx.Connection;
             db.AddInParameter(dc, "@ProjectId", DbType.Guid, ReadProperty(ProjectIdProperty));
 
@@ -104,7 +84,7 @@ namespace Albezo.BusinessServices.Project
                 SQL.Append("SET     StatusNotRequired = 1 ");
                 SQL.Append("WHERE   ProjectId = @ProjectId1 ");
 
-                using (dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
+                using (dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
                 {
                     dc.Connection = tx.Connection;
                     dc.Transaction = tx;
@@ -123,7 +103,7 @@ namespace Albezo.BusinessServices.Project
                 SQL.Append("SET     StatusNotRequired = 0 ");
                 SQL.Append("WHERE   ProjectId = @ProjectId1 ");
 
-                using (dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
+                using (dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
                 {
                     dc.Connection = tx.Connection;
                     dc.Transaction = tx;
@@ -141,7 +121,7 @@ namespace Albezo.BusinessServices.Project
         /// </summary>
         private void UpdateDisplaySubProjects(DbTransaction tx)
         {
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder SQL = new StringBuilder();
             SQL.Append("UPDATE  dbo.Project ");
             SQL.Append("SET     DisplaySubProject = 1 ");
@@ -156,7 +136,7 @@ namespace Albezo.BusinessServices.Project
             // the update.
             SQL.Append("        AND ProjectId != @ProjectId2 AND Deleted = 0) ");
 
-            using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
+            using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
             {
                 dc.Connection = tx.Connection;
                 dc.Transaction = tx;
@@ -173,8 +153,8 @@ namespace Albezo.BusinessServices.Project
         /// </summary>
         private void UpdateProjectStatus(DbTransaction tx)
         {
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
-            using (DbCommand dc = BO.CPUtilities.GetStoredProcCommand(db, "UpdateProjectStatus"))
+            SqlDatabase db = CPUtilities.CreateDatabase();
+            using (DbCommand dc = CPUtilities.GetStoredProcCommand(db, "UpdateProjectStatus"))
             {
                 dc.Connection = tx.Connection;
                 dc.Transaction = tx;
@@ -191,8 +171,8 @@ namespace Albezo.BusinessServices.Project
         /// </summary>
         private void LockTasks(DbTransaction tx)
         {
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
-            using (DbCommand dc = BO.CPUtilities.GetStoredProcCommand(db, "SetLockAllTask"))
+            SqlDatabase db = CPUtilities.CreateDatabase();
+            using (DbCommand dc = CPUtilities.GetStoredProcCommand(db, "SetLockAllTask"))
             {
                 dc.Connection = tx.Connection;
                 dc.Transaction = tx;
@@ -208,8 +188,8 @@ namespace Albezo.BusinessServices.Project
         /// </summary>
         private void UpdateTaskBillableChangedDate(DbTransaction tx)
         {
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
-            using (DbCommand dc = BO.CPUtilities.GetStoredProcCommand(db, "RollBackTaskBillableStatus"))
+            SqlDatabase db = CPUtilities.CreateDatabase();
+            using (DbCommand dc = CPUtilities.GetStoredProcCommand(db, "RollBackTaskBillableStatus"))
             {
                 dc.Connection = tx.Connection;
                 dc.Transaction = tx;
@@ -227,7 +207,7 @@ namespace Albezo.BusinessServices.Project
         /// </summary>
         private void UpdateProjectIncludePlanned(DbTransaction tx)
         {
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder SQL = new StringBuilder();
             SQL.Append("UPDATE  dbo.Project ");
             SQL.Append("SET     IncludePlannedInRollup = @IncludePlannedInRollup ");
@@ -250,7 +230,7 @@ namespace Albezo.BusinessServices.Project
             SQL.Append("       AND P.OBS LIKE '%' + @OBS + '%' ");
             SQL.Append("       INNER JOIN SubProject SP  WITH (NOLOCK) ON T.TaskId = SP.TaskId) ");
 
-            using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
+            using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
             {
                 dc.Connection = tx.Connection;
                 dc.Transaction = tx;
@@ -270,7 +250,7 @@ namespace Albezo.BusinessServices.Project
         /// </summary>
         private void UpdateProjectAllowSBLWOUppTSK(DbTransaction tx)
         {
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder SQL = new StringBuilder();
             SQL.Append("UPDATE  dbo.Project ");
             SQL.Append("SET     AllowSBLWOUppTSK = @AllowSBLWOUppTSK ");
@@ -281,7 +261,7 @@ namespace Albezo.BusinessServices.Project
             SQL.Append("        WHERE OBS LIKE '%' + @OBS + '%' ");
             SQL.Append("        AND ProjectId != @ProjectId AND Deleted = 0) ");
 
-            using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
+            using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
             {
                 dc.Connection = tx.Connection;
                 dc.Transaction = tx;
@@ -299,8 +279,8 @@ namespace Albezo.BusinessServices.Project
         /// </summary>
         private void UpdateInheritManagers(DbTransaction tx)
         {
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
-            using (DbCommand dc = BO.CPUtilities.GetStoredProcCommand(db, "UpdateSubProjectInheritance"))
+            SqlDatabase db = CPUtilities.CreateDatabase();
+            using (DbCommand dc = CPUtilities.GetStoredProcCommand(db, "UpdateSubProjectInheritance"))
             {
                 dc.Connection = tx.Connection;
                 dc.Transaction = tx;
@@ -327,7 +307,7 @@ namespace Albezo.BusinessServices.Project
                 // children.
                 var statusNotRequired = (ReadProperty(ProjectTypeProperty).Id == "SN");
 
-                SqlDatabase db = BO.CPUtilities.CreateDatabase();
+                SqlDatabase db = CPUtilities.CreateDatabase();
                 StringBuilder SQL = new StringBuilder();
                 SQL.Append("UPDATE  dbo.tasks ");
                 SQL.Append("SET     statusnotrequired = @StatusNotRequired ");
@@ -336,7 +316,7 @@ namespace Albezo.BusinessServices.Project
                 SQL.Append("SET     statusnotrequired = @StatusNotRequired1 ");
                 SQL.Append("WHERE   ProjectId = @ProjectId1 ");
 
-                using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
+                using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
                 {
                     dc.Connection = tx.Connection;
                     dc.Transaction = tx;
@@ -376,7 +356,7 @@ namespace Albezo.BusinessServices.Project
             // True when at least one non-deleted product in a non-deleted category is shown on
             // engagements or opportunities and is open today.
             bool productExist = false;
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
 
             StringBuilder SQL = new StringBuilder();
             SQL.Append("SELECT Top 1 1 FROM Product p  WITH (NOLOCK) INNER JOIN ProductCategory pc  WITH (NOLOCK) ON p.ProductCategoryId=pc.ProductCategoryId ");
@@ -391,7 +371,7 @@ namespace Albezo.BusinessServices.Project
             SQL.Append("AND DATEDIFF(DAY, GETDATE(), p.ProductOpenDate) <= 0 AND DATEDIFF(DAY, GETDATE(), p.ProductCloseDate) >= 0)) ");
             SQL.Append("AND (showonEng=1 OR showonOpp=1)");
 
-            using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
+            using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString()))
             using (BO.Data.CPSafeDataReader sdr = new BO.Data.CPSafeDataReader(db.ExecuteReader(dc))) {
                 if (sdr.Read()) {
                     productExist = true;
@@ -409,7 +389,7 @@ namespace Albezo.BusinessServices.Project
         /// way against AltSecondLevelApprovalId.
         /// </summary>
         public static void ClearProjectDelegateApprover(int iActionType, string projectId) {
-            SqlDatabase db = BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder SQL = new StringBuilder();
 
             if (iActionType == 0) {
@@ -430,7 +410,7 @@ namespace Albezo.BusinessServices.Project
             // Runs on its own connection with no transaction, so the update commits on its own.
             using (SqlConnection conn = (SqlConnection)db.CreateConnection()) {
                 conn.Open();
-                using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
+                using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
                     dc.Connection = conn;
                     // projectId must parse as a Guid; otherwise the Guid constructor throws before
                     // any SQL runs.
@@ -453,11 +433,11 @@ namespace Albezo.BusinessServices.Project
             // ToUpper lets an upper- or lower-case all-zero input match. Any other non-empty input
             // must parse as a Guid.
             if (resourceId.Length > 0 && resourceId.ToUpper() != delegateAltApproverId) {
-                SqlDatabase db = BO.CPUtilities.CreateDatabase();
+                SqlDatabase db = CPUtilities.CreateDatabase();
                 StringBuilder SQL = new StringBuilder();
 
                 SQL.Append("SELECT MyAltTimeDelegateId FROM ResourceApproval WITH (NOLOCK) WHERE resourceId = @resourceId AND MyAltTimeDelegateId IS NOT NULL");
-                using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
+                using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
                     db.AddInParameter(dc, "@resourceId", DbType.Guid, new Guid(resourceId));
 
                     using (BO.Data.CPSafeDataReader sdr = new BO.Data.CPSafeDataReader(db.ExecuteReader(dc))) {
@@ -484,11 +464,11 @@ namespace Albezo.BusinessServices.Project
             string originalDelegateApproverId = "00000000-0000-0000-0000-000000000000";
 
             if (resourceId.Length > 0 && resourceId.ToUpper() != delegateApproverId) {
-                SqlDatabase db = BO.CPUtilities.CreateDatabase();
+                SqlDatabase db = CPUtilities.CreateDatabase();
                 StringBuilder SQL = new StringBuilder();
 
                 SQL.Append("SELECT myTimeDelegateId FROM ResourceApproval WITH (NOLOCK) WHERE resourceId = @resourceId AND myTimeDelegateId IS NOT NULL");
-                using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
+                using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
                     db.AddInParameter(dc, "@resourceId", DbType.Guid, new Guid(resourceId));
 
                     using (BO.Data.CPSafeDataReader sdr = new BO.Data.CPSafeDataReader(db.ExecuteReader(dc))) {
@@ -516,7 +496,7 @@ namespace Albezo.BusinessServices.Project
         public static TaskAssignmentResult GetTaskAssignmentId(string taskId, string resourceId) {
             TaskAssignmentResult ret = new TaskAssignmentResult();
             if (taskId.Length > 0) {
-                SqlDatabase db = BO.CPUtilities.CreateDatabase();
+                SqlDatabase db = CPUtilities.CreateDatabase();
                 StringBuilder SQL = new StringBuilder();
 
                 SQL.Append("SELECT C.CustomerId, C.Name, E.EngagementId, e.Name eName, TaskAssignmentId, B.ForceProjectStatus, E.SplitBilling ");
@@ -528,7 +508,7 @@ namespace Albezo.BusinessServices.Project
                 // assignment existed.
                 SQL.Append("INNER JOIN BillingOfficeInvoiceDefaults B WITH (NOLOCK) ON E.BillingOfficeID = B.BillingOfficeID ");
                 SQL.Append("WHERE TA.TaskID = @taskId AND TA.ResourceId = @resourceId AND TA.Deleted = 0");
-                using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
+                using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
                     db.AddInParameter(dc, "@taskId", DbType.Guid, new Guid(taskId));
                     // resourceId is only parsed when taskId is non-empty, and it must then be a
                     // valid Guid.
@@ -550,11 +530,11 @@ namespace Albezo.BusinessServices.Project
         public static int GetTasksNumber(string projectId) {
             int ret = 0;
             if (projectId.Length > 0) {
-                SqlDatabase db = BO.CPUtilities.CreateDatabase();
+                SqlDatabase db = CPUtilities.CreateDatabase();
                 StringBuilder SQL = new StringBuilder();
 
                 SQL.Append("select count(*) from tasks WITH (NOLOCK) where projectid = @projectId and deleted=0");
-                using (DbCommand dc = BO.CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
+                using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, SQL.ToString())) {
                     db.AddInParameter(dc, "@projectId", DbType.Guid, new Guid(projectId));
                     using (BO.Data.CPSafeDataReader sdr = new BO.Data.CPSafeDataReader(db.ExecuteReader(dc))) {
                         if (sdr.Read()) {

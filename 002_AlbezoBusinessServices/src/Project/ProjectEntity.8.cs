@@ -1,6 +1,5 @@
 using System;
 using Csla;
-using Csla.Security;
 using System.Text;
 using System.Data;
 using System.Data.Common;

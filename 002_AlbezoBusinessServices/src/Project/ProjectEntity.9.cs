@@ -1,5 +1,3 @@
-using Albezo.BusinessServices.CodeGenExtensions.TypedXmlTable;
-using Albezo.BusinessServices.Common;
 using Albezo.BusinessServices.Shared;
 using Albezo.BusinessServices.TeamFolder;
 using Albezo.CommonServices.BO;

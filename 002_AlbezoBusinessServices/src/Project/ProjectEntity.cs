@@ -1,13 +1,8 @@
-using Albezo.BusinessServices.AssignmentLevelAllocation;
-using Albezo.BusinessServices.Billing;
 using Albezo.BusinessServices.Shared;
-using Albezo.BusinessServices.Staffing;
 using Albezo.BusinessServices.Task;
-using Albezo.BusinessServices.WorkflowRequest;
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.FieldList;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Globalization.Enums;
@@ -19,8 +14,6 @@ using System;
 using System.Data.SqlTypes;
 using System.Security.Principal;
 using System.Xml;
-using Albezo.CommonServices.Shared.CommandObjects.Common;
-using Albezo.CommonServices.Context;
 
 namespace Albezo.BusinessServices.Project
 {

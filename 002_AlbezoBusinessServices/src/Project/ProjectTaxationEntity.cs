@@ -14,23 +14,14 @@ using Csla.Data;
 
 using Microsoft.Practices.EnterpriseLibrary.Data;
 
-using Albezo.CommonServices.ExceptionsV2;
-using Albezo.CommonServices.ExtensionMethods;
-using Albezo.CommonServices.Linq.SqlServer;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Dates;
-using Albezo.CommonServices.BO.Exceptions;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Validation;
-using Albezo.CommonServices.BusinessServices;
-using Albezo.CommonServices.Configuration;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.CommonServices.Security.AccessControl;
 
 using System.Reflection;
 using System.Linq.Expressions;

@@ -6,12 +6,10 @@ using System.Web;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Validation;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Data;
 
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.CommonServices.MemCache;
 
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Microsoft.Practices.EnterpriseLibrary.Data;

@@ -13,12 +13,7 @@ using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.SearchConditions;
-using Albezo.CommonServices.BO.DataPortalProxies;
 using Albezo.BusinessServices.Portfolio;
-using Albezo.BusinessServices.Resources;
-using Albezo.BusinessServices.PlanningAndScheduling;
-using Csla.Threading;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 

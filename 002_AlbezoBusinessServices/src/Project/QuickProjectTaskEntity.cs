@@ -11,7 +11,6 @@ namespace Albezo.BusinessServices.Project
     using Albezo.CommonServices.BO.Data;
     using Albezo.CommonServices.BO.DataTypes;
     using Albezo.CommonServices.Enumerations;
-    using Albezo.CommonServices.Enumerations.Project;
 
     using Csla;
     using Csla.Core;

@@ -9,13 +9,7 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.DbCache;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.BO.CacheRefresh;
-using Albezo.CommonServices.DataPortalServiceReference;
-using Albezo.CommonServices.BO.Security.CacheRefresh;
-using Albezo.CommonServices.Crypto;
 
-using Albezo.BusinessServices.Logging;
-using Albezo.BusinessServices.Project.CacheRefresh;
 #endregion
 
 namespace Albezo.BusinessServices.Project

@@ -12,19 +12,11 @@ using Csla.Data;
 
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Utilities;
 
 using Albezo.CommonServices.DbCache;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.BO.CacheRefresh;
-using Albezo.CommonServices.BO.ClientSession;
-using Albezo.CommonServices.DataPortalServiceReference;
-using Albezo.CommonServices.BO.Security.CacheRefresh;
 
-using Albezo.BusinessServices.Logging;
-using Albezo.BusinessServices.Project.CacheRefresh;
-using Albezo.BusinessServices.Security;
 #endregion
 
 namespace Albezo.BusinessServices.Project

@@ -11,7 +11,6 @@ using Csla;
 using Csla.Data;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Utilities;
 using Albezo.CommonServices.DbCache;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Enumerations;

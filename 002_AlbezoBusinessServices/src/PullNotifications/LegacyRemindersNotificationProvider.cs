@@ -6,7 +6,6 @@ using System.Threading;
 using System.Threading.Tasks;
 using Albezo.BusinessServices.Reminder;
 using Albezo.BusinessServices.Repositories.ResourceReminder;
-using Albezo.BusinessServices.Workflow;
 using Albezo.BusinessServices.WebEntities.ResourceReminder;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO.Globalization;

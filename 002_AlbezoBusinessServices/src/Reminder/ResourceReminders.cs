@@ -3,9 +3,6 @@ using Csla;
 using System.Data.SqlClient;
 
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Localization;
-using Albezo.CommonServices.BO.Security;
-using Albezo.CommonServices.BO.Extensions;
 
 
 namespace Albezo.BusinessServices.Reminder

@@ -4,7 +4,6 @@ using System.Linq;
 using Albezo.BusinessServices.WebEntities;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
-using Albezo.CommonServices.Framework.Dynamic;
 using Dapper;
 
 namespace Albezo.BusinessServices.Repositories

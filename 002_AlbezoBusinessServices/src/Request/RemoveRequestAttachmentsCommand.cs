@@ -1,23 +1,17 @@
 using System;
 using System.Collections.Generic;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Common;
 using System.Linq;
 using Csla;
 using System.Data;
 using System.Text;
-using Albezo.CommonServices.BO.Resources;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Csla.Security;
 using Csla.Core;
-using Albezo.CommonServices.CommonInformation.Validation;
 using FluentValidation;
 using FluentValidation.Results;
 using Csla.Rules;
-using Albezo.CommonServices.CommonInformation;
-using Albezo.CommonServices.Soap;
 using System.Web.UI.WebControls;
 using Csla.Serialization.Mobile;
 

@@ -411,7 +411,7 @@ namespace Albezo.BusinessServices.Request
             // SQL runs.
             LoadProperty(CreatedByProperty, new Albezo.CommonServices.BO.DataTypes.IdentityField<System.Guid>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
             LoadProperty(UpdatedByProperty, new Albezo.CommonServices.BO.DataTypes.IdentityField<Nullable<System.Guid>>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder commandText = new StringBuilder();
             commandText.Append("INSERT INTO RequestAttachment ");
             commandText.Append("           (RequestId, ");
@@ -432,7 +432,7 @@ namespace Albezo.BusinessServices.Request
             // CreatedOn and UpdatedOn use Getdate(), so the timestamps come from the database
             // server clock, not the client.
             commandText.Append("VALUES     (@RequestId,@CustomerId,@EngagementId,@AttachmentId,@Name,@Description,@Shared,@FileName,@Attachment,Getdate(),@CreatedBy,Getdate(),@UpdatedBy,@FileExtension,@WFStepId)");
-            using (DbCommand dbCommand = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, commandText.ToString()))
+            using (DbCommand dbCommand = CPUtilities.GetSqlStringCommand(db, commandText.ToString()))
             {
                 // The caller's connection is used and left open; this method only disposes the
                 // command.
@@ -466,7 +466,7 @@ namespace Albezo.BusinessServices.Request
             // Only UpdatedBy is reset; CreatedBy and CreatedOn are left out of the UPDATE so the
             // original creator and time are kept.
             LoadProperty(UpdatedByProperty, new Albezo.CommonServices.BO.DataTypes.IdentityField<Nullable<System.Guid>>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             StringBuilder commandText = new StringBuilder();
             commandText.Append("UPDATE RequestAttachment ");
             commandText.Append("SET    RequestId = @RequestId, ");
@@ -484,7 +484,7 @@ namespace Albezo.BusinessServices.Request
             // Matches on AttachmentId alone; if no row has that id the update affects nothing and
             // no error is raised.
             commandText.Append("WHERE  AttachmentId = @AttachmentId");
-            using (DbCommand dbCommand = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, commandText.ToString()))
+            using (DbCommand dbCommand = CPUtilities.GetSqlStringCommand(db, commandText.ToString()))
             {
                 dbCommand.Connection = connection;
                 db.AddInParameter(dbCommand, "@AttachmentId", DbType.Guid, ReadProperty(AttachmentIdProperty));
@@ -509,12 +509,12 @@ namespace Albezo.BusinessServices.Request
         /// </summary>
         protected void Child_DeleteSelf(SqlConnection connection)
         {
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
 
             StringBuilder commandText = new StringBuilder();
             commandText.Append("DELETE FROM [RequestAttachment] ");
             commandText.Append("WHERE       AttachmentId = @AttachmentId");
-            using (DbCommand dbCommand = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, commandText.ToString()))
+            using (DbCommand dbCommand = CPUtilities.GetSqlStringCommand(db, commandText.ToString()))
             {
                 db.AddInParameter(dbCommand, "@AttachmentId", DbType.Guid, ReadProperty(AttachmentIdProperty));
                 dbCommand.Connection = connection;

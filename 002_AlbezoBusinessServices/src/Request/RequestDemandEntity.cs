@@ -11,21 +11,13 @@ using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.Locking;
-using Albezo.SysAdmin.BusinessServices;
 using Albezo.BusinessServices.Publishers;
 using Albezo.CommonServices.Framework;
-using Albezo.CommonServices.BO.CPBusinessRule;
-using Albezo.CommonServices.BO.CPBusinessRuleTypes;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.SysAdmin.BusinessServices.PersonalPreferences.Settings.FieldMap;
-using Albezo.SysAdmin.BusinessServices.PersonalPreferences.Settings.PageContent;
-using Albezo.SysAdmin.BusinessServices.TimeAndBilling.Functions;
-using Albezo.Timesheet.BusinessServices.ControlTables;
-using Albezo.WebApi.Shared;
 
 
 namespace Albezo.BusinessServices.Request

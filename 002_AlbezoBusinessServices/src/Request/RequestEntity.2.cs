@@ -13,7 +13,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Extensions;
 using System.Resources;
-using Albezo.CommonServices.BO.Exceptions;
 using Albezo.CommonServices.Enumerations;
 
 namespace Albezo.BusinessServices.Request

@@ -1,10 +1,7 @@
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.Exceptions;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.MemCache;
-using Albezo.CommonServices.MemCache.External;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.Locking;
 using System;
@@ -15,11 +12,8 @@ using System.Text;
 using System.Xml.Xsl;
 using Csla;
 using Csla.Data;
-using Albezo.CommonServices.Serialization;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
-using Albezo.CommonServices.BackgroundJobs.Server;
-using Albezo.CommonServices.BO.Views;
 
 namespace Albezo.BusinessServices.Request
 {

@@ -1,4 +1,3 @@
-using Albezo.CommonServices.BO.Serialization;
 using System;
 using System.Text;
 using System.Data;
@@ -10,7 +9,6 @@ using Csla.Serialization.Mobile;
 
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.BusinessRules;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Locking;
 

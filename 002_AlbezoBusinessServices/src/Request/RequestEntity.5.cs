@@ -4,17 +4,13 @@ using System.Data.Common;
 using System.Data.SqlClient;
 using Csla;
 using Csla.Data;
-using Albezo.BusinessServices.Acl;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.VariableDefinitions;
 using Albezo.CommonServices.DbCache;
 using Albezo.CommonServices.Locking;
-using Albezo.CommonServices.Utilities;
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.CommonServices.Extensions;
 using Microsoft.Practices.EnterpriseLibrary.Data;
-using Albezo.BusinessServices.Notifications;
 
 namespace Albezo.BusinessServices.Request
 {

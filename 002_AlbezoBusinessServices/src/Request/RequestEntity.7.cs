@@ -1,8 +1,5 @@
-using Albezo.BusinessServices.CustomerCompanyProject;
-using Albezo.BusinessServices.Demand;
 using Albezo.BusinessServices.TeamFolder;
 using Albezo.CommonServices;
-using Albezo.CommonServices.AdvancedRules;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;

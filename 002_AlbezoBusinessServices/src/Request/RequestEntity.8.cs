@@ -19,7 +19,6 @@ namespace Albezo.BusinessServices.Request
     using Albezo.CommonServices.Locking;
 
     using Albezo.BusinessServices.Project;
-    using Albezo.BusinessServices.Contact2;
     using Albezo.CommonServices.Shared.NameValueLists;
     using Albezo.CommonServices.Shared.CommandObjects;
 

@@ -6,30 +6,16 @@ using System.Linq.Expressions;
 
 #region Albezo Using Statements
 
-using Albezo.BusinessServices.Common;
-using Albezo.BusinessServices.GLAccount;
 using Albezo.BusinessServices.Project;
-using Albezo.BusinessServices.Rules;
-using Albezo.BusinessServices.Common.Utilities;
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Security.ObjectAccessRights;
-using Albezo.CommonServices.BO.Common;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Enumerations;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.ErrorHandling;
-using Albezo.CommonServices.BO.Parameter;
-using Albezo.CommonServices.BO.ProfitCenter;
 using Albezo.CommonServices.DbCache;
-using Albezo.CommonServices.SharedDataBC.Website;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Locking;
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.CommonServices.Workflow;
-using Albezo.CommonServices.Workflow.Task;
-using Albezo.CommonServices.XmlHelper;
 using Csla;
 using Csla.Core;
 using Csla.Data;

@@ -6,27 +6,19 @@ using System.Text;
 
 #region Albezo Using Statements
 
-using Albezo.BusinessServices.Common;
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Common;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.BO.Security.ObjectAccessRights;
 using Albezo.CommonServices.Locking;
 using Albezo.CommonServices.MetaDataV2;
 using Csla;
 using Csla.Core;
 using Csla.Data;
-using Csla.Reflection;
 using Csla.Rules;
 using System.Linq.Expressions;
-using Albezo.CommonServices.Workflow;
-using Albezo.CommonServices.Workflow.Task;
-using Albezo.CommonServices.XmlHelper;
-using Albezo.BusinessServices.Rules;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 #endregion

@@ -3,12 +3,10 @@ using System;
 #region Albezo Using Statements
 
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Common;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.MetaDataV2;
 using Csla;
 using Csla.Data;
-using Csla.Reflection;
 
 #endregion
 

@@ -5,7 +5,6 @@ using System.Data.Common;
 using System.Text;
 using Csla;
 using Csla.Data;
-using Csla.Validation;		 
 using System.Linq;
 using System.Transactions;
 using Microsoft.Practices.EnterpriseLibrary.Data;

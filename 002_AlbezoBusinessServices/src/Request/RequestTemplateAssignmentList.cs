@@ -7,7 +7,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Csla;
 using Csla.Data;
-using Csla.Validation;		 	
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
  

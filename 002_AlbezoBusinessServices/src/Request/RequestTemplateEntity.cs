@@ -3,7 +3,6 @@ using System.Data.SqlClient;
 using System.Data.Common;
 using Csla;
 using Csla.Data;
-using Csla.Validation;		 
 using System.Transactions;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;

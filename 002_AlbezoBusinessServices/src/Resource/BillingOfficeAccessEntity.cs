@@ -2,7 +2,6 @@ using System;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Csla;
-using Csla.Security;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data;
 using System.Text;

@@ -5,8 +5,6 @@ using Csla.Data;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Enumerations;
-using Albezo.CommonServices.Exchange;
-using Csla.Validation;
 
 namespace Albezo.BusinessServices.Resource
 {

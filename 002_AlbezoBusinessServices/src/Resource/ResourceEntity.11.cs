@@ -10,20 +10,15 @@ using Albezo.CommonServices.BO.Rules;
 
 using Albezo.CommonServices.BO.Globalization;
 
-using Albezo.CommonServices.Shared.DataRows;
 using Albezo.BusinessServices.Shared;
 
-using System.Linq.Dynamic;
 using FluentValidation;
-using Albezo.BusinessServices.Global.Holidays;
 using System.Transactions;
 using Albezo.CommonServices.Shared.CommandObjects;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Albezo.BusinessServices.Timesheet;
 using Albezo.CommonServices.Shared;
 using Newtonsoft.Json;
-using Albezo.WebApi.Models.ResourceAvailability;
-using Albezo.WebApi.Models.ResourceDashboard;
 using Dapper;
 
 namespace Albezo.BusinessServices.Resource {

@@ -329,7 +329,7 @@ namespace Albezo.BusinessServices.Resource
         /// </summary>
         protected void DataPortal_Create(CriteriaCreateFromWorkgroup criteria)
         {
-            SqlDatabase db = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase db = CPUtilities.CreateDatabase();
             System.Text.StringBuilder sb = new System.Text.StringBuilder();
             InitializeIdentityFields();
             InitializeLists();
@@ -344,7 +344,7 @@ namespace Albezo.BusinessServices.Resource
             sb.Append("WHERE w.WorkGroupId=@WorkGroupId And w.GlobalWorkGroupID=@GlobalWorkGroupID AND w.Deleted=0");
             string workgroupName;
             Albezo.CommonServices.BO.Data.CPSafeDataReader reader;
-            using (var command = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(db, sb.ToString()))
+            using (var command = CPUtilities.GetSqlStringCommand(db, sb.ToString()))
             {
                 db.AddInParameter(command, "@WorkGroupId", DbType.Guid, criteria.WorkgroupId);
                 db.AddInParameter(command, "@GlobalWorkGroupID", DbType.Guid, criteria.GlobalWorkgroupId);

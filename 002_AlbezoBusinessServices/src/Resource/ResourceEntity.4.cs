@@ -5,15 +5,11 @@ using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Enums;
-using Albezo.WebApi.Models.DTOs.BusinessServices.Resource;
 using Csla;
-using Csla.Security;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using LocalResources = Albezo.CommonServices.BO.Resources.Globalization.ResourceEntity;
 using PreferencesOptions = Albezo.CommonServices.BO.Preferences.PreferencesOptions;
 using CommonResources = Albezo.CommonServices.BO.Resources.Globalization.CommonResources;
-using Albezo.BusinessServices.Common;
 
 
 namespace Albezo.BusinessServices.Resource

@@ -12,7 +12,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.CPCache;
 using Albezo.CommonServices.Shared;
-using Albezo.CommonServices.ExchangeRates;
 using Albezo.CommonServices.Extensions;
 using System.ComponentModel.DataAnnotations;
 

@@ -6,14 +6,11 @@ using Csla.Data;
 using Csla.Rules.CommonRules;
 using Albezo.CommonServices.BO;
 using Dapper;
-using Albezo.BusinessServices.Common;
 using Microsoft.Practices.EnterpriseLibrary.Data;
-using Albezo.BusinessServices.Shared.SharedCalculations;
 using ResourceEntityHierarchicalTree = Albezo.BusinessServices.Resource.HierarchicalTree;
 using Albezo.CommonServices.Extensions;
 using Albezo.BusinessServices.Shared;
 using System.Reflection;
-using Albezo.BusinessServices.WebPortal.TRS.Shared;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Logging;
@@ -21,7 +18,6 @@ using System.Linq.Expressions;
 using FluentValidation;
 using static Albezo.BusinessServices.Shared.ValidationUtilities;
 using ResourceNonWorkingDayDate = Albezo.WebApi.Models.TRS.ResourceNonWorkingDayDate;
-using Albezo.BusinessServices.CodeMaster;
 using System.Transactions;
 
 namespace Albezo.BusinessServices.Resource

@@ -118,7 +118,7 @@ namespace Albezo.BusinessServices.Resource
         {
             // The command runs on the caller's transaction connection, so the insert commits or
             // rolls back with the rest of the save.
-            SqlDatabase database = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase database = CPUtilities.CreateDatabase();
 
 			StringBuilder sb = new StringBuilder();
 
@@ -130,7 +130,7 @@ namespace Albezo.BusinessServices.Resource
 			sb.Append("            ,@WorkgroupAccessResourceId ");
 			sb.Append(")");
 
-			using (System.Data.Common.DbCommand command = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(database, sb.ToString()))
+			using (System.Data.Common.DbCommand command = CPUtilities.GetSqlStringCommand(database, sb.ToString()))
 			{
                 // Both Connection and Transaction must be set to the shared transaction; a command
                 // on a separate connection would not see or join the uncommitted work.
@@ -168,7 +168,7 @@ namespace Albezo.BusinessServices.Resource
         /// </param>
         protected void Child_DeleteSelf(System.Data.Common.DbTransaction tx)
         {
-            SqlDatabase database = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            SqlDatabase database = CPUtilities.CreateDatabase();
 
             StringBuilder sb = new StringBuilder();
             // The delete matches on both keys, so it removes only this workgroup/resource pair; if
@@ -177,7 +177,7 @@ namespace Albezo.BusinessServices.Resource
             sb.Append("WHERE   WorkgroupId = @WorkgroupId ");
             sb.Append("AND     WorkgroupAccessResourceId = @WorkgroupAccessResourceId ");
 
-            using (System.Data.Common.DbCommand command = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(database, sb.ToString()))
+            using (System.Data.Common.DbCommand command = CPUtilities.GetSqlStringCommand(database, sb.ToString()))
             {
                 command.Connection = tx.Connection;
                 // Runs inside the caller's transaction so a failed save rolls the delete back too.

@@ -8,7 +8,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO.Data;
 using System.Data;
-using Csla.Validation;
 using System.ComponentModel.DataAnnotations;
 using System.ComponentModel;
 using Albezo.CommonServices.BO.DataTypes;

@@ -15,9 +15,6 @@ using Albezo.CommonServices;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.Shared.CommandObjects;
-using Albezo.CommonServices.Shared.BusinessRules.DataAnnotations;
-using Albezo.CommonServices.Shared.BusinessRules;
-using Albezo.CommonServices.Shared.AttributeExtension;
 
 namespace Albezo.BusinessServices.ResourceRequest
 {

@@ -8,7 +8,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BoundaryLayer;
 
 namespace Albezo.BusinessServices.Shared
 {

@@ -2,11 +2,9 @@ using System;
 using System.Collections.Generic;
 using Albezo.BusinessServices.Repositories.WorkEntity;
 using Albezo.BusinessServices.Timesheet;
-using Albezo.BusinessServices.WebEntities.WorkEntity;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Framework;
-using Albezo.CommonServices.Framework.Authorization;
 
 namespace Albezo.BusinessServices.Shared
 {

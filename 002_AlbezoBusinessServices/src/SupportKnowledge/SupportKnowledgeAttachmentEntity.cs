@@ -1,8 +1,6 @@
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.ActiveDirectory;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.SharedUtilities;
 using Albezo.CommonServices.BO;
 using Csla;
 using Csla.Core;

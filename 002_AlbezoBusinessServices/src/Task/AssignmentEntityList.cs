@@ -4,7 +4,6 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using System.Xml.Linq;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
 using Albezo.CommonServices.BO.Data;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;

@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using System.Xml.Linq;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Attributes;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;

@@ -7,7 +7,6 @@ using System.Data.Common;
 using System.Linq;
 using System.Text;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Enums;
 using Albezo.CommonServices.BO.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;

@@ -2,12 +2,10 @@ using System;
 using System.Data.Common;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.Interfaces;
 using Csla;
 using Csla.Rules;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Exceptions;
 using Albezo.CommonServices.BO.Globalization;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 

@@ -1,4 +1,3 @@
-using Albezo.BusinessServices.Configuration;
 using Albezo.CommonServices;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System;
@@ -13,7 +12,6 @@ using System.Xml;
 using System.Web;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.Framework;
-using Albezo.BusinessServices.Metadata;
 using Albezo.BusinessServices.Repositories.Tasks;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Data;
@@ -21,7 +19,6 @@ using Albezo.CommonServices.BO.Globalization;
 using Albezo.BusinessServices.Publishers;
 using Csla.Rules;
 using Microsoft.Practices.EnterpriseLibrary.Common;
-using Albezo.BusinessServices.Metadata.ObjectTypes;
 using Albezo.CommonServices.Locking;
 
 namespace Albezo.BusinessServices.Task

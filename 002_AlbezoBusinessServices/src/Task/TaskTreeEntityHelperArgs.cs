@@ -6,7 +6,6 @@ using Csla;
 using Albezo.CommonServices.Enumerations;
 using System.Data.SqlClient;
 using System.Transactions;
-using Albezo.CommonServices.Crypto;
 
 namespace Albezo.BusinessServices.Task
 {

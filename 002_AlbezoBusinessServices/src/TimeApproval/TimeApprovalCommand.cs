@@ -7,7 +7,6 @@ using System.Xml.Linq;
 using System.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Crypto;
 using Albezo.CommonServices.Notifications;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;

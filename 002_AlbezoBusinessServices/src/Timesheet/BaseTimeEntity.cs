@@ -1,12 +1,7 @@
-using Albezo.BusinessServices.AccessControlTypes;
-using Albezo.BusinessServices.Enumerations;
 using Albezo.BusinessServices.Shared;
-using Albezo.BusinessServices.Shared.TrackChanges;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.FactoryActions;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.BO.InsertedKey;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Shared;
 using Csla;

@@ -1,7 +1,6 @@
 using System;
 using Csla;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.MetaData;
 
 namespace Albezo.BusinessServices.Timesheet
 {

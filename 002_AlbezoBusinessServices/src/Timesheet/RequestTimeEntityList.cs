@@ -2,11 +2,8 @@ using System;
 using Csla;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.Extensions;
-using Albezo.BusinessServices.Timesheet.Validation;
-using Albezo.CommonServices.Attributes;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Logging;
-using Albezo.CommonServices.BO.Proxy;
 
 namespace Albezo.BusinessServices.Timesheet
 {

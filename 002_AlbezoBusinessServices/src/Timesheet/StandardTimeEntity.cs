@@ -13,15 +13,12 @@ using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.MetaData.Interfaces;
 using Albezo.CommonServices.Shared;
 using Albezo.CommonServices.Shared.CommandObjects;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using System.Data;
 using System.Data.Common;
 using System.Data.SqlClient;
-using Albezo.CommonServices.BO.Authorization;
-using Albezo.CommonServices.WebApi.Models;
 
 namespace Albezo.BusinessServices.Timesheet
 {

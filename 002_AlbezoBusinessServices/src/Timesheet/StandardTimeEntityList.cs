@@ -6,10 +6,8 @@ using Csla.Data;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Helpers;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Logging;
-using Albezo.CommonServices.RecordLocking;
 #endregion // Using
 
 namespace Albezo.BusinessServices.Timesheet

@@ -10,14 +10,9 @@ using Csla.Data;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Helpers;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Core;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Globalization;
-using Albezo.CommonServices.HelperMethods;
 using Albezo.CommonServices.Logging;
-using Albezo.CommonServices.Objects;
 #endregion // Using
 
 namespace Albezo.BusinessServices.Timesheet

@@ -2,10 +2,8 @@ using System;
 using System.Security.Permissions;
 using Csla;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Helpers;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.Objects;
 using Csla.Data;
 using Albezo.CommonServices.Logging;
 

@@ -2,12 +2,9 @@ using System;
 using System.Data;
 using Csla;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.Localization;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.BussinessRules;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Logging;
-using Albezo.BusinessServices.ProjectManagement;
 using FluentValidation.Results;
 
 namespace Albezo.BusinessServices.Timesheet

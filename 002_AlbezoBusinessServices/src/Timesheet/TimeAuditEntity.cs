@@ -6,7 +6,6 @@ using Albezo.CommonServices.BO.Data;
 using System.ComponentModel.DataAnnotations;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Helpers;
 using Albezo.CommonServices.BO.Globalization;
 
 namespace Albezo.BusinessServices.Timesheet

@@ -20,8 +20,6 @@ using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Shared;
 using Albezo.CommonServices.BO.Globalization;
-using Albezo.CommonServices.WebApi.Models;
-using Albezo.CommonServices.WebApi.Models.Validation;
 using Albezo.BusinessServices.Shared;
 
 namespace Albezo.BusinessServices.Timesheet

@@ -1,14 +1,8 @@
 using System;
 using System.Collections.Generic;
-using Albezo.BusinessServices.Custom;
-using Albezo.CommonServices.ALS;
 using Albezo.CommonServices.BO;
-using Albezo.CommonServices.BO.BOObjectValidation;
-using Albezo.CommonServices.BO.BOValidation;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.CSV;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.SourceOptionVisibility;
 using Csla.Core;
 
 namespace Albezo.BusinessServices.Timesheet

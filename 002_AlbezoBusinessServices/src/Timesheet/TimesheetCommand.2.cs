@@ -5,8 +5,6 @@ using Albezo.CommonServices.Enumerations;
 using Codes = Albezo.CommonServices.BaseApplicationCodes;
 using IDA = Albezo.CommonServices.InstanceDataAccess;
 using MLA = Albezo.CommonServices.BaseApplicationMessageLabels;
-using Albezo.CommonServices.ComplexDataType.NonEntity;
-using Albezo.CommonServices.ComplexDataType.Enumerations;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 

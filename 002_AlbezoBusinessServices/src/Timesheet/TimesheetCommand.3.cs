@@ -1,11 +1,7 @@
 using Csla;
 using System;
-using Albezo.CommonServices.CSLA;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Entity;
-using Albezo.CommonServices.BO.DataLoader;
-using Albezo.CommonServices.BO.Security;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.BO.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data;
@@ -16,11 +12,8 @@ using System.Data;
 using System.Data.Common;
 using System.Collections.Generic;
 using FluentValidation;
-using Albezo.BusinessServices.ServiceRequest;
 using Albezo.BusinessServices.Resource;
-using Albezo.BusinessServices.Audit;
 using Albezo.BusinessServices.Project;
-using Albezo.BusinessServices.ClientOrganization;
 using Albezo.BusinessServices.Task;
 
 namespace Albezo.BusinessServices.Timesheet

@@ -9,7 +9,6 @@ using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Security;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data;
-using Albezo.CommonServices.Crypto;
 using Albezo.CommonServices.DbCache;
 using System.Linq;
 using System.Security;

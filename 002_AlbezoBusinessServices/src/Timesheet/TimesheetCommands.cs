@@ -14,11 +14,7 @@ using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
-using Albezo.CommonServices.BO.Exceptions;
 using Albezo.CommonServices.Shared;
-using Albezo.CommonServices.Shared.BO.Extensions;
-using Albezo.CommonServices.Shared.Exceptions;
-using Albezo.CommonServices.Shared.Request;
 
 namespace Albezo.BusinessServices.Timesheet
 {

@@ -13,7 +13,6 @@ using Albezo.CommonServices.CPCache;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Shared;
-using Albezo.CommonServices.MetaData;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.Common;
 using System.Diagnostics.CodeAnalysis;

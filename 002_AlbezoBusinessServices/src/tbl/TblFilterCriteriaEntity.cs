@@ -307,8 +307,8 @@ namespace Albezo.BusinessServices.tbl
 			InitializeIdentityFields();
 			InitializeLists();
 
-			var paramDB = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
-			using (var paramCommand = Albezo.CommonServices.BO.CPUtilities.GetStoredProcCommand(paramDB, "daTblFilterCriteriaEdit_GetPK"))
+			var paramDB = CPUtilities.CreateDatabase();
+			using (var paramCommand = CPUtilities.GetStoredProcCommand(paramDB, "daTblFilterCriteriaEdit_GetPK"))
 			{
 				paramDB.AddInParameter(paramCommand, "@criteriaId", DbType.Guid, criteria.Value);
 				// The stored procedure also gets the user, language and a flag that is true only
@@ -391,7 +391,7 @@ namespace Albezo.BusinessServices.tbl
 			LoadProperty(CreatedByProperty, new DataTypes.IdentityField<Guid>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
             LoadProperty(UpdatedByProperty, new DataTypes.IdentityField<Guid?>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
 			
-            var cmdDb = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var cmdDb = CPUtilities.CreateDatabase();
             var sql = new System.Text.StringBuilder(512);
 
             sql.Append("INSERT INTO   dbo.TblFilterCriteria (");
@@ -447,7 +447,7 @@ namespace Albezo.BusinessServices.tbl
                 var trans = connection.BeginTransaction();
                 try
                 {
-                    using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(cmdDb, sql.ToString()))
+                    using (var cmd = CPUtilities.GetSqlStringCommand(cmdDb, sql.ToString()))
                     {
                         cmd.Connection = connection;
                         cmd.Transaction = trans;
@@ -505,7 +505,7 @@ namespace Albezo.BusinessServices.tbl
 			// list, so the original creator and creation time are kept.
 			LoadProperty(UpdatedByProperty, new DataTypes.IdentityField<Guid?>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
 
-            var cmdDb = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var cmdDb = CPUtilities.CreateDatabase();
             var sql = new System.Text.StringBuilder(512);
 
             sql.Append("UPDATE   dbo.TblFilterCriteria ");
@@ -536,7 +536,7 @@ namespace Albezo.BusinessServices.tbl
                 var trans = connection.BeginTransaction();
                 try
                 {
-                    using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(cmdDb, sql.ToString()))
+                    using (var cmd = CPUtilities.GetSqlStringCommand(cmdDb, sql.ToString()))
                     {
                         cmd.Connection = connection;
                         cmd.Transaction = trans;
@@ -593,7 +593,7 @@ namespace Albezo.BusinessServices.tbl
 			// UpdatedBy is set on the object only; the DELETE statement does not use it.
 			LoadProperty(UpdatedByProperty, new DataTypes.IdentityField<Guid?>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
 			
-			var cmdDb = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+			var cmdDb = CPUtilities.CreateDatabase();
 			var sql = new System.Text.StringBuilder(512);
 			
 			sql.Append("Delete dbo.TblFilterCriteria ");
@@ -605,7 +605,7 @@ namespace Albezo.BusinessServices.tbl
 				var trans = connection.BeginTransaction();
 				try
 				{
-					using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(cmdDb, sql.ToString()))
+					using (var cmd = CPUtilities.GetSqlStringCommand(cmdDb, sql.ToString()))
 					{
 						cmd.Connection = connection;
 						cmd.Transaction = trans;

@@ -6,7 +6,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.CPValidationRules;
 using Albezo.CommonServices.BO.Globalization;
 using Csla;
 using Albezo.CommonServices;
@@ -146,8 +145,8 @@ namespace Albezo.BusinessServices.tbl {
             InitializeLists();
 
             //Load from database
-            var database = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
-            using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetStoredProcCommand(database, "daTblFilterExpressionEdit_GetPK")) {
+            var database = CPUtilities.CreateDatabase();
+            using (var cmd = CPUtilities.GetStoredProcCommand(database, "daTblFilterExpressionEdit_GetPK")) {
                 database.AddInParameter(cmd, "@FilterId", DbType.Guid, criteria.Value);
                 database.AddInParameter(cmd, "@LoggedInUserId", DbType.Guid, new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
                 database.AddInParameter(cmd, "@Language", DbType.String, ApplicationContext.GlobalContext["Language"].ToString());
@@ -179,7 +178,7 @@ namespace Albezo.BusinessServices.tbl {
             LoadProperty(CreatedByProperty, new IdentityField<Guid>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
             LoadProperty(UpdatedByProperty, new IdentityField<Guid?>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
 
-            var database = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var database = CPUtilities.CreateDatabase();
             StringBuilder query = new StringBuilder(512);
             query.Append("INSERT INTO   dbo.TblFilterExpression (");
             query.Append("             ExpressionId ");
@@ -203,7 +202,7 @@ namespace Albezo.BusinessServices.tbl {
                 connection.Open();
                 SqlTransaction transaction = connection.BeginTransaction();
                 try {
-                    using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(database, query.ToString())) {
+                    using (var cmd = CPUtilities.GetSqlStringCommand(database, query.ToString())) {
                         cmd.Connection = connection;
                         cmd.Transaction = transaction;
 
@@ -235,7 +234,7 @@ namespace Albezo.BusinessServices.tbl {
         protected override void DataPortal_Update() {
             LoadProperty(UpdatedByProperty, new IdentityField<Guid?>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
 
-            var database = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var database = CPUtilities.CreateDatabase();
             StringBuilder query = new StringBuilder(512);
             query.Append("UPDATE   dbo.TblFilterExpression ");
             query.Append("SET     Expression = @expression ");
@@ -247,7 +246,7 @@ namespace Albezo.BusinessServices.tbl {
                 connection.Open();
                 SqlTransaction transaction = connection.BeginTransaction();
                 try {
-                    using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(database, query.ToString())) {
+                    using (var cmd = CPUtilities.GetSqlStringCommand(database, query.ToString())) {
                         cmd.Connection = connection;
                         cmd.Transaction = transaction;
 
@@ -281,7 +280,7 @@ namespace Albezo.BusinessServices.tbl {
             //This supports IdentityFields
             LoadProperty(UpdatedByProperty, new IdentityField<Guid?>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
 
-            var database = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+            var database = CPUtilities.CreateDatabase();
             StringBuilder query = new StringBuilder(512);
             query.Append("Delete dbo.TblFilterExpression ");
             query.Append("WHERE ExpressionId = @ExpressionId ");
@@ -290,7 +289,7 @@ namespace Albezo.BusinessServices.tbl {
                 connection.Open();
                 SqlTransaction transaction = connection.BeginTransaction();
                 try {
-                    using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetSqlStringCommand(database, query.ToString())) {
+                    using (var cmd = CPUtilities.GetSqlStringCommand(database, query.ToString())) {
                         cmd.Connection = connection;
                         cmd.Transaction = transaction;
 
@@ -320,9 +319,9 @@ namespace Albezo.BusinessServices.tbl {
             StringBuilder sql = new StringBuilder(512);
             sql.Append("SELECT 1 WHERE " + strExp);
             try {
-                var database = Albezo.CommonServices.BO.CPUtilities.CreateDatabase();
+                var database = CPUtilities.CreateDatabase();
                 //The statement is compiled by the server and described, but not run
-                using (var cmd = Albezo.CommonServices.BO.CPUtilities.GetStoredProcCommand(database, "sys.sp_describe_first_result_set")) {
+                using (var cmd = CPUtilities.GetStoredProcCommand(database, "sys.sp_describe_first_result_set")) {
                     database.AddInParameter(cmd, "@tsql", DbType.String, sql.ToString());
                     using (new CPSafeDataReader(database.ExecuteReader(cmd))) { }
                 }

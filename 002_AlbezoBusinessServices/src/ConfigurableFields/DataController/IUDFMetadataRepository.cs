@@ -2,7 +2,6 @@ namespace Albezo.BusinessServices.ConfigurableFields.DataController
 {
     using System;
 
-    using Albezo.BusinessServices.ConfigurableFields.Mapping;
 
     /// <summary>
     /// Contract for loading the metadata of user defined fields, selected by the supplied

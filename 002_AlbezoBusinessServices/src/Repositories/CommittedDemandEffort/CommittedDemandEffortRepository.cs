@@ -6,7 +6,6 @@ namespace Albezo.BusinessServices.Repositories.CommittedDemandEffort
     using System.Xml.Linq;
     using Albezo.BusinessServices.WebEntities.DemandEffort;
     using Albezo.CommonServices;
-    using Albezo.CommonServices.DAL;
     using Albezo.CommonServices.Extensions;
     using Albezo.CommonServices.Framework;
     using Dapper;

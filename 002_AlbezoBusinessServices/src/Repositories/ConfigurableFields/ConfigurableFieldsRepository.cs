@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Albezo.BusinessServices.Repositories.Interfaces;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Dapper;

@@ -8,7 +8,6 @@ namespace Albezo.BusinessServices.Repositories.ConfigurableFields
     using Albezo.BusinessServices.WebEntities.ConfigurableFields;
     using Albezo.CommonServices;
     using Albezo.CommonServices.CPCache;
-    using Albezo.CommonServices.DAL;
     using Albezo.CommonServices.Framework;
     using Dapper;
 

@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using Albezo.BusinessServices.WebEntities.ErrorLog;
-using Albezo.BusinessServices.WebEntities.ExceptionManagement;
-using Albezo.CommonServices.ExceptionHandling;
 using Albezo.CommonServices.Framework;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Albezo.WebApi.Models;

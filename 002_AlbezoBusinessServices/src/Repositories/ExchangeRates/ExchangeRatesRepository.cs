@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using Albezo.CommonServices.ExceptionHandling;
 using Albezo.CommonServices.Framework;
 using Albezo.BusinessServices.WebEntities.ExchangeRates;
 using System.Linq;

@@ -1,6 +1,5 @@
 using Albezo.BusinessServices.Opportunity;
 using Albezo.BusinessServices.Repositories.EntityFilter;
-using Albezo.BusinessServices.WebEntities.KnowledgeManagement;
 
 namespace Albezo.BusinessServices.Repositories.KnowledgeManagement
 {

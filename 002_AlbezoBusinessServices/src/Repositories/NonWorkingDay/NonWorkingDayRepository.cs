@@ -8,7 +8,6 @@ using Albezo.BusinessServices.WebEntities.NonWorkingDay;
 using Albezo.CommonServices;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
-using Albezo.CommonServices.Framework.Dynamic;
 using Dapper;
 
 namespace Albezo.BusinessServices.Repositories.NonWorkingDay

@@ -231,7 +231,7 @@ END;";
         /// <summary>
         /// Replaces all workgroup and role restrictions of a task in a single batch.
         /// </summary>
-        public async Task PreserveOpenTask(IExecutionContext executionContext, Guid projectId, Guid taskId, OpenTaskRestrictionModel openTask)
+        public async System.Threading.Tasks.Task PreserveOpenTask(IExecutionContext executionContext, Guid projectId, Guid taskId, OpenTaskRestrictionModel openTask)
         {
             if (executionContext is null)
             {

@@ -3,7 +3,6 @@ namespace Albezo.BusinessServices.Repositories.Opportunity
     using System;
     using Albezo.BusinessServices.Opportunity;
     using Albezo.BusinessServices.Repositories.EntityFilter;
-    using Albezo.CommonServices.Enumerations.RecentAccess;
     using Albezo.CommonServices.Extensions;
 
     /// <summary>

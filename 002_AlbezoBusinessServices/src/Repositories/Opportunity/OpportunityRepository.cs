@@ -1,8 +1,5 @@
 using Albezo.BusinessServices.Repositories.NameValueLists;
 using Albezo.CommonServices.BO.DataTypes;
-using Albezo.CommonServices.BO.Dtos;
-using Albezo.CommonServices.BO.Enums;
-using Albezo.CommonServices.Crypto;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Albezo.WebApi.Models.KnowledgeManagement;

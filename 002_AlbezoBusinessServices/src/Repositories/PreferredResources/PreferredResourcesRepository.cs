@@ -1,7 +1,6 @@
 namespace Albezo.BusinessServices.Repositories.PreferredResources
 {
     using Albezo.BusinessServices.WebEntities.PreferredResources;
-    using Albezo.CommonServices.Application;
     using Albezo.CommonServices.Framework;
 
     using Dapper;

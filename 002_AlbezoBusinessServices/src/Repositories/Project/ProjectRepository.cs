@@ -1,4 +1,3 @@
-using Albezo.BusinessServices.Extensions;
 using Albezo.BusinessServices.Project;
 using Albezo.BusinessServices.Repositories.EntityFilter;
 using Albezo.BusinessServices.Repositories.NameValueLists;

@@ -1,7 +1,6 @@
 using Albezo.CommonServices;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
-using Albezo.WebApi.Interfaces.ResourceScheduling;
 using Albezo.WebApi.Models.ResourceScheduling;
 using Dapper;
 using System;

@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using System.Transactions;
-using Albezo.BusinessServices.Repositories.ResourceScheduling.Abstractions;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Albezo.WebApi.Models.ResourceScheduling;

@@ -1,5 +1,4 @@
 using System;
-using Albezo.BusinessServices.Repositories.ResourceScheduling.Abstractions;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandDefaults;
 using Albezo.CommonServices;
 using Albezo.CommonServices.Extensions;

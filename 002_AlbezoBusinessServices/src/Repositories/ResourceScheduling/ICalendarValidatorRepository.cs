@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 
-using Albezo.BusinessServices.Repositories.ResourceScheduling.DemandUpdateData;
 using Albezo.CommonServices.Framework;
 using Albezo.WebApi.Models.ResourceScheduling;
 

@@ -1,4 +1,3 @@
-using Albezo.BusinessServices.Repositories.ResourceScheduling.Interfaces;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Albezo.WebApi.Models;

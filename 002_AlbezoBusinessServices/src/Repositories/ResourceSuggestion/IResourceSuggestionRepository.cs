@@ -1,5 +1,4 @@
 using Albezo.CommonServices.Framework;
-using Albezo.CommonServices.Utility;
 using Albezo.WebApi.Models.ResourceSuggestion;
 using System.Collections.Generic;
 using System.Threading.Tasks;

@@ -8,7 +8,6 @@ namespace Albezo.BusinessServices.Repositories.ServiceScheduler
     using CommonServices.Extensions;
     using CommonServices.Framework;
     using Dapper;
-    using Helpers.JobHelpers;
 
     /// <summary>
     /// Provides access to the Service Scheduler committed items 

@@ -1,5 +1,4 @@
 using Albezo.BusinessServices.WebEntities.TaskDependency;
-using Albezo.WebApi.Models.TaskDependency;
 using System.Collections.Generic;
 
 namespace Albezo.BusinessServices.Repositories.TaskDependency

@@ -4,7 +4,6 @@ using System.Threading.Tasks;
 
 using Albezo.BusinessServices.WebEntities.TaskStatus;
 using Albezo.CommonServices.Framework;
-using Albezo.WebApi.Models.Schema;
 
 namespace Albezo.BusinessServices.Repositories.TaskStatus
 {

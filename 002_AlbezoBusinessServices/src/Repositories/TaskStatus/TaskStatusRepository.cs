@@ -8,7 +8,6 @@ using Albezo.BusinessServices.Timesheet;
 using Albezo.BusinessServices.WebEntities.TaskStatus;
 using Albezo.CommonServices.Framework;
 using Albezo.CommonServices.MetaDataV2;
-using Albezo.WebApi.Models.Schema;
 using Albezo.WebApi.Models.Task;
 using Dapper;
 

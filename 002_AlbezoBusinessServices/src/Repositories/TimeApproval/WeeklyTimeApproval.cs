@@ -1,8 +1,6 @@
 using System;
 using System.Data;
-using Albezo.BusinessServices.Extensions;
 using Albezo.BusinessServices.WebEntities.TimeApproval;
-using Albezo.CommonServices.ExceptionHandling;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Dapper;

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 
-using Albezo.BusinessServices.WebEntities.WorkEntity;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.Framework;
 

@@ -1,20 +1,14 @@
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
-using Albezo.BusinessServices.Repositories.Engagement;
-using Albezo.BusinessServices.Repositories.TimeRow;
 using Albezo.BusinessServices.Repositories.Project;
-using Albezo.BusinessServices.WebEntities.WorkEntity;
 using Dapper;
 using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
-using Albezo.BusinessServices.WebEntities.TimeRow;
 using System.Threading.Tasks;
 using System.Transactions;
-using Albezo.BusinessServices.WebEntities.TimeLine;
-using Albezo.BusinessServices.WebEntities.Request;
 
 namespace Albezo.BusinessServices.Repositories.WorkEntity
 {

@@ -1,4 +1,3 @@
-using Albezo.BusinessServices.Workflow;
 using Albezo.CommonServices.Framework;
 using System;
 using System.Threading.Tasks;

@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using Albezo.BusinessServices.Extensions;
-using Albezo.BusinessServices.Workflow;
 using Dapper;
 
 namespace Albezo.BusinessServices.Repositories.Workflow

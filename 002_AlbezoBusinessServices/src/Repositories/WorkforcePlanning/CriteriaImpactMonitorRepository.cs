@@ -239,7 +239,7 @@ SET NOCOUNT  OFF;
         /// </summary>
         /// <param name="executionMarker">The execution marker.</param>
         /// <returns></returns>
-        public async Task DeleteAsync(int executionMarker)
+        public async System.Threading.Tasks.Task DeleteAsync(int executionMarker)
         {
             // Every change record with RowId at or below the marker is removed. With the marker -1
             // from an empty table, nothing matches and nothing is deleted.
@@ -306,7 +306,7 @@ SET NOCOUNT  OFF;
         /// Removes the unmonitored resources asynchronous.
         /// </summary>
         /// <returns></returns>
-        public async Task RemoveUnmonitoredResourcesAsync()
+        public async System.Threading.Tasks.Task RemoveUnmonitoredResourcesAsync()
         {
          
             // The ambient transaction is suppressed, so both deletes in the batch run outside any

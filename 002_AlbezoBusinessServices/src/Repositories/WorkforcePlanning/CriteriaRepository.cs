@@ -253,7 +253,7 @@ IF @@ROWCOUNT = 1
             return this.Get(executionContext);
         }
 
-        public async Task DeleteAsync(Guid resourceManagerId)
+        public async System.Threading.Tasks.Task DeleteAsync(Guid resourceManagerId)
         {
             // An empty Guid is ignored without touching the database.
             if (resourceManagerId == default(Guid))

@@ -130,7 +130,7 @@ SET NOCOUNT OFF;";
         /// deleting first would lose those changes, and a larger value would drop changes never
         /// read.
         /// </summary>
-        public async Task DeleteAsync(int executionMarker)
+        public async System.Threading.Tasks.Task DeleteAsync(int executionMarker)
         {
             var query = @"
                 DELETE [WorkforcePlanning].DemandChanges

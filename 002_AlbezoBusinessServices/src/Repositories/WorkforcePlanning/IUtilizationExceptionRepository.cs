@@ -1,7 +1,6 @@
 using Albezo.BusinessServices.ResourceScheduling;
 using Albezo.BusinessServices.WebEntities.WorkforcePlanning;
 using Albezo.CommonServices.Framework;
-using Albezo.WebApi.Models.Schema;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;

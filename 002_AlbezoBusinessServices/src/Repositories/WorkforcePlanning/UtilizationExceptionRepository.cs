@@ -1,7 +1,5 @@
 using Albezo.BusinessServices.ResourceScheduling;
-using Albezo.BusinessServices.WebEntities.ResourceCapacity;
 using Albezo.BusinessServices.WebEntities.WorkforcePlanning;
-using Albezo.BusinessServices.WebEntities.WorkforcePlanning.Aggregation;
 using Albezo.CommonServices.Framework;
 using Albezo.WebApi.Models;
 using Dapper;
@@ -31,7 +29,7 @@ namespace Albezo.BusinessServices.Repositories.WorkforcePlanning
 		/// Only resourceManagerId is sent as a parameter. The threshold, demand type and resources
 		/// are applied by the query provider when it builds the SQL.
 		/// </summary>
-		public async Task CreateAsync(Guid resourceManagerId, DemandType demandType, decimal capacityThreshold, bool includeSysNonWorkingDays, params CriteriaMember[] resources)
+		public async System.Threading.Tasks.Task CreateAsync(Guid resourceManagerId, DemandType demandType, decimal capacityThreshold, bool includeSysNonWorkingDays, params CriteriaMember[] resources)
 		{
 			using (var connection = _connectionProvider.GetConnection())
 			{
@@ -44,7 +42,7 @@ namespace Albezo.BusinessServices.Repositories.WorkforcePlanning
 		/// Silently does nothing when criteriaImpact is null, has an empty ResourceManager or has
 		/// no impacted members. Callers get no error in those cases.
 		/// </summary>
-		public async Task CreateAsync(CriteriaImpact criteriaImpact)
+		public async System.Threading.Tasks.Task CreateAsync(CriteriaImpact criteriaImpact)
 		{
 			if (criteriaImpact == null)
 			{

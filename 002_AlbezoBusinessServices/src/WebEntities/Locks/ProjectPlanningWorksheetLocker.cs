@@ -2,7 +2,6 @@ namespace Albezo.BusinessServices.WebEntities.Locks
 {
     using Albezo.CommonServices.Framework;
     using Albezo.CommonServices.Locking;
-    using Albezo.CommonServices.Locking.Entities;
     using Albezo.WebApi.Models;
 
     /// <summary>

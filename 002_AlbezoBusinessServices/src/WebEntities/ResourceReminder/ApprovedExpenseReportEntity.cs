@@ -25,7 +25,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// <summary>
         /// Populates the approved expense report notifications.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The repository is looked up by its concrete type. A null result means no expense
             // report source is registered, and the run posts nothing.

@@ -4,7 +4,6 @@ using System.Diagnostics;
 using Albezo.BusinessServices.Repositories.ResourceReminder;
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Utility;
 
 namespace Albezo.BusinessServices.WebEntities.ResourceReminder
 {

@@ -25,7 +25,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// <summary>
         /// Populates the credit note approve notifications.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The repository is looked up by its concrete type. A null result means the credit
             // note source is not registered, and nothing is posted.

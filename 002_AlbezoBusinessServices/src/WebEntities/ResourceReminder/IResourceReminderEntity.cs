@@ -7,6 +7,6 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
     /// </summary>
     public interface IResourceReminderEntity
     {
-        Task PopulateNotificationsAsync();
+        System.Threading.Tasks.Task PopulateNotificationsAsync();
     }
 }

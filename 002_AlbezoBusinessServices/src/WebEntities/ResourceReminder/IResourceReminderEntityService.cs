@@ -7,6 +7,6 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
     /// </summary>
     public interface IResourceReminderEntityService<T> where T : IResourceReminderEntity
     {
-        Task PopulateNotificationsAsync();
+        System.Threading.Tasks.Task PopulateNotificationsAsync();
     }
 }

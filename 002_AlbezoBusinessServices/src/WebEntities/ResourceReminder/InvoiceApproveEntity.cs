@@ -25,7 +25,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// Reads pending invoice approvals and stores them as InvoiceApproveReminder notifications
         /// for each resource.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The lookup is by the exact runtime type of the registered InvoiceApproveRepository.
             var resourceReminderRepository = ResourceReminderRepositories[typeof(InvoiceApproveRepository)];

@@ -3,7 +3,6 @@ using System.Configuration;
 using System.Diagnostics;
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Utility;
 
 namespace Albezo.BusinessServices.WebEntities.ResourceReminder
 {

@@ -27,7 +27,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// <summary>
         /// Populates the open requests notifications.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The repository is looked up by its concrete type. A null result means no
             // open-requests source is registered, and nothing is posted.

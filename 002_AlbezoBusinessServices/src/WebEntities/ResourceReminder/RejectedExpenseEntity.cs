@@ -25,7 +25,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// Reads rejected expenses and stores them as RejectedExpenseReminder notifications for
         /// each resource.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The lookup is by the exact runtime type of the registered RejectedExpenseRepository.
             var resourceReminderRepository = ResourceReminderRepositories[typeof(RejectedExpenseRepository)];

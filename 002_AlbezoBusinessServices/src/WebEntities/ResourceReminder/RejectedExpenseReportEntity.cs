@@ -25,7 +25,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// Reads rejected expense reports and stores them as RejectedExpenseReportReminder
         /// notifications for each resource.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The lookup is by the exact runtime type of the registered
             // RejectedExpenseReportRepository.

@@ -9,7 +9,6 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
     using Albezo.CommonServices.BackgroundJobs;
     using Albezo.CommonServices.Extensions;
     using Albezo.CommonServices.Notifications;
-    using Albezo.CommonServices.Utility;
 
     /// <summary>
     /// Collects rejected time entries per person and stores them as reminder notifications.

@@ -28,7 +28,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// Explicit implementation: this method is reachable only through the
         /// IResourceReminderEntityService&lt;T&gt; interface, as the scheduled jobs call it.
         /// </summary>
-        Task IResourceReminderEntityService<T>.PopulateNotificationsAsync()
+        System.Threading.Tasks.Task IResourceReminderEntityService<T>.PopulateNotificationsAsync()
         {
             var resourceReminderEntity = _resourceReminderEntities[typeof(T)];
 

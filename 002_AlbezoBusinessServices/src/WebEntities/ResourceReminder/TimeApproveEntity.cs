@@ -25,7 +25,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// Reads pending time approvals and stores them as TimeApproveReminder notifications for
         /// each resource.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The lookup is by the exact runtime type of the registered TimeApproveRepository.
             var resourceReminderRepository = ResourceReminderRepositories[typeof(TimeApproveRepository)];

@@ -25,7 +25,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// Reads unsubmitted expense reports and stores them as UnsubmittedExpenseReportsReminder
         /// notifications for each resource.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The lookup is by the exact runtime type of the registered
             // UnsubmittedExpenseReportsRepository.

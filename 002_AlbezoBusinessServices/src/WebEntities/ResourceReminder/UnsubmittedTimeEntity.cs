@@ -25,7 +25,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         /// Reads the pending unsubmitted-time rows and stores them as UnsubmittedTimeReminder
         /// notifications for each resource.
         /// </summary>
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // The key is the concrete repository type, so only an UnsubmittedTimeRepository
             // instance registered under exactly that type is found here.

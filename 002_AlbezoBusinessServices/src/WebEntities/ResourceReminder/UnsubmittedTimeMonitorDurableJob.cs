@@ -6,7 +6,6 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
 
     using Albezo.CommonServices.BackgroundJobs;
     using Albezo.CommonServices.Extensions;
-    using Albezo.CommonServices.Utility;
 
     /// <summary>
     /// Registers the unsubmitted time check as a recurring background job on a configurable minute

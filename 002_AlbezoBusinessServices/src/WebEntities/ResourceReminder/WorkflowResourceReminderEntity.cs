@@ -3,7 +3,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using Albezo.BusinessServices.Repositories.ResourceReminder;
 using Albezo.BusinessServices.WebEntities.Locks;
-using Albezo.BusinessServices.WebEntities.Notifications.ResourceReminderNotification;
 using Albezo.CommonServices.Notifications;
 
 namespace Albezo.BusinessServices.WebEntities.ResourceReminder
@@ -24,7 +23,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
         #region WorkflowResourceReminderEntity.PopulateNotifications
 
         /// <inheritdoc />
-        public async Task PopulateNotificationsAsync()
+        public async System.Threading.Tasks.Task PopulateNotificationsAsync()
         {
             // get the repository
             if (!(ResourceReminderRepositories[typeof(WorkflowResourceReminderRepository)] is IResourceReminderRepository repo))

@@ -1,7 +1,6 @@
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.Framework;
-using Albezo.CommonServices.Framework.Common;
 
 namespace Albezo.BusinessServices.WebEntities.Tbl
 {

@@ -2,7 +2,6 @@
 
 using System;
 using System.Collections.Generic;
-using Albezo.BusinessServices.Repositories.Tasks.TimeAddTasks;
 
 #endregion
 

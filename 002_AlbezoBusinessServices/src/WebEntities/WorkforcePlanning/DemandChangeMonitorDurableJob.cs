@@ -2,7 +2,6 @@
 
 using Albezo.CommonServices.BackgroundJobs;
 using Albezo.CommonServices.Extensions;
-using Albezo.CommonServices.Utility;
 
 using System;
 using System.Configuration;

@@ -20,7 +20,7 @@ namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
         /// <summary>
         /// Removes the criteria held by that resource manager.
         /// </summary>
-        Task DeleteAsync(Guid resourceManagerId);
+        System.Threading.Tasks.Task DeleteAsync(Guid resourceManagerId);
 
         CriteriaModel Get(ExecutionContext executionContext);
 

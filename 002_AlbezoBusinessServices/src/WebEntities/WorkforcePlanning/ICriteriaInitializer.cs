@@ -12,13 +12,13 @@ namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
     {
         void Initialize(Guid resourceManagerId);
 
-        Task InitializeAsync(Guid resourceManagerId);
+        System.Threading.Tasks.Task InitializeAsync(Guid resourceManagerId);
 
         /// <summary>
         /// Impact-based overloads work from the changes gathered by IImpactedMembersEntity.
         /// </summary>
         void Initialize(CriteriaImpacts criteriaImpacts);
 
-        Task InitializeAsync(CriteriaImpacts criteriaImpacts);
+        System.Threading.Tasks.Task InitializeAsync(CriteriaImpacts criteriaImpacts);
     }
 }

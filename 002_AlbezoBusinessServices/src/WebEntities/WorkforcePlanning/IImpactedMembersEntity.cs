@@ -9,7 +9,7 @@ namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
     /// </summary>
     public interface IImpactedMembersEntity
     {
-        Task ProcessCriteriaImpactsAsync();
+        System.Threading.Tasks.Task ProcessCriteriaImpactsAsync();
         Task<CriteriaImpacts> GetDemandChangesAsync();
         Task<CriteriaImpacts> GetCriteriaImpactsAsync();
     }

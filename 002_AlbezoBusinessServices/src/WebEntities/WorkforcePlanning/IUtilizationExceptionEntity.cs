@@ -29,7 +29,7 @@ namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
         /// <summary>
         /// Handles exceptions whose period has ended.
         /// </summary>
-        Task ProcessExpiredUtilizationExceptionsAsync();
+        System.Threading.Tasks.Task ProcessExpiredUtilizationExceptionsAsync();
 
         Task<IEnumerable<UtilizationExceptions>> GetExceptionsByPriorityAsync(
             ExecutionContext executionContext,

@@ -35,7 +35,7 @@ namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
 		/// The removal of unmonitored resources runs alongside both fetches and must finish before
 		/// merging, but its outcome does not affect the merge.
 		/// </summary>
-		public async Task ProcessCriteriaImpactsAsync()
+		public async System.Threading.Tasks.Task ProcessCriteriaImpactsAsync()
 		{
 			var taskGetDemandChangesAsync = GetDemandChangesAsync();
 			var taskGetCriteriaImpactsAsync = GetCriteriaImpactsAsync();
@@ -93,7 +93,7 @@ namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
 			});
 		}
 
-		private Task RemoveUnmonitoredResourcesAsync()
+		private System.Threading.Tasks.Task RemoveUnmonitoredResourcesAsync()
 		{
 			return _criteriaImpactMonitorRepository.RemoveUnmonitoredResourcesAsync();
 		}

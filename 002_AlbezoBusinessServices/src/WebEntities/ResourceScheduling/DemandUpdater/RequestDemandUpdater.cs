@@ -6,7 +6,6 @@ using System.Linq;
 using Albezo.BusinessServices.Publishers;
 using Albezo.BusinessServices.ResourceScheduling;
 using Albezo.CommonServices;
-using Albezo.CommonServices.Enumerations.Framework;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 

@@ -4,7 +4,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using Albezo.BusinessServices.Repositories.ResourceScheduling;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData;
-using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewFilterTree;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Albezo.WebApi.Models.ResourceScheduling;

@@ -1,14 +1,11 @@
 using System.Collections.Generic;
 using System.Linq;
 using Albezo.BusinessServices.ResourceScheduling;
-using Albezo.BusinessServices.WebEntities.ResourceScheduling.AllocationRole;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.DataProviders;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.DataSubProviders;
-using Albezo.BusinessServices.WebEntities.ResourceScheduling.PendingResourceDemand;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Albezo.WebApi.Models.ResourceScheduling;
-using Microsoft.JScript;
 
 namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData
 {

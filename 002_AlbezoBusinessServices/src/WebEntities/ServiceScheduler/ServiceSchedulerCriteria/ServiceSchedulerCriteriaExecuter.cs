@@ -1,5 +1,4 @@
 using Albezo.CommonServices;
-using Albezo.CommonServices.Enumerations.PageContents;
 using Albezo.CommonServices.Extensions;
 using System;
 using System.Collections.Generic;

@@ -7,7 +7,6 @@ namespace Albezo.BusinessServices.WebEntities.ServiceScheduler.Validators
 	using Albezo.BusinessServices.WebEntities.Locks;
 	using Albezo.CommonServices.Framework;
 	using Albezo.CommonServices.Shared;
-	using Albezo.CommonServices.Validation;
 	using System.Collections.Generic;
 
 	#endregion
