@@ -2002,7 +2002,7 @@ namespace Albezo.CommonServices.Cognos
                 options[0] = vos;
 
                 var searchPathMultipleObject = new searchPathMultipleObject() { Value = reportSearchPath };
-                report[] reports = CognosGlobal.ContentManagerService.query(searchPathMultipleObject, contentManagerProperties, new sort[0], new queryOptions());
+                report[] reports = CognosGlobal.ContentManagerService.query(searchPathMultipleObject, contentManagerProperties, new sort[0], new queryOptions()).Cast<report>().ToArray();
 
                 foreach (report report in reports)
                 {
@@ -2126,7 +2126,7 @@ namespace Albezo.CommonServices.Cognos
                 options[0] = vos;
 
                 var searchPathMultipleObject = new searchPathMultipleObject() { Value = reportSearchPath };
-                report[] reports = CognosGlobal.ContentManagerService.query(searchPathMultipleObject, contentManagerProperties, new sort[0], new queryOptions());
+                report[] reports = CognosGlobal.ContentManagerService.query(searchPathMultipleObject, contentManagerProperties, new sort[0], new queryOptions()).Cast<report>().ToArray();
 
                 foreach (report report in reports)
                 {
@@ -2653,7 +2653,7 @@ namespace Albezo.CommonServices.Cognos
 
             foreach (ZipEntry entry in zip.Entries)
             {
-                entry.ExtractWithPassword(ModelPath, ExtractExistingFileAction.OverwriteSilently, zip.Password);
+                entry.Extract(ModelPath, ExtractExistingFileAction.OverwriteSilently);
             }
         }
 

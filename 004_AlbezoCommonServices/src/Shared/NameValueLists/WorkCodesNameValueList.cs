@@ -37,7 +37,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 _workcodes = Csla.DataPortal.Fetch<WorkCodesNameValueList>();
                 // The list is put in the cache only after it has been fully loaded and made
                 // read-only by DataPortal_Fetch, so cache readers never see a half-filled list.
-                _workcodes.CachePut(CPCache.CacheKeys.WorkCodesNameValueList, CPCache.CacheRegion.Static, false);
+                _workcodes.CachePut(CPCache.CacheKeys.WorkCodesNameValueList, CPCache.CacheRegion.Static, compress: false);
             }
             return _workcodes;
         }

@@ -1,0 +1,9 @@
+namespace Albezo.CommonServices.Cognos
+{
+    /// <summary>
+    /// A module definition of a module group (see CognosModules).
+    /// </summary>
+    public class CognosModule
+    {
+    }
+}
