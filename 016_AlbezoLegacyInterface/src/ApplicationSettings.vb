@@ -4,7 +4,7 @@ Friend Class ApplicationSettings
     Inherits Object
 
     ''' <summary>
-    ''' Any exception, such as no COM+ context or no "Application" property, gives an empty string.
+    ''' Any exception, such as a missing "Application" property, gives an empty string.
     ''' A Nothing result is not turned into an empty string here, unlike in GetSessionProperty.
     ''' </summary>
     Friend Shared Function GetApplicationProperty(ByVal key As String) As String
@@ -12,15 +12,23 @@ Friend Class ApplicationSettings
         Try
             ' Indexing the object returned by GetNamedProperty is a late-bound call resolved at
             ' run time.
-            sValue = CStr(System.EnterpriseServices.ContextUtil.GetNamedProperty("Application")(key))
+            sValue = CStr(GetNamedProperty("Application")(key))
         Catch ex As Exception
             sValue = ""
         End Try
         Return sValue
     End Function
 
+    ''' <summary>
+    ''' Outside a COM+ context (no classic ASP host; on Mono ContextUtil always throws) the host
+    ''' program's appSettings stand for the ASP Application and Session values, read by key.
+    ''' </summary>
     Friend Shared Function GetNamedProperty(key As String) As Object
-        Return System.EnterpriseServices.ContextUtil.GetNamedProperty(key)
+        Try
+            Return System.EnterpriseServices.ContextUtil.GetNamedProperty(key)
+        Catch ex As Exception When key = "Application" OrElse key = "Session"
+            Return System.Configuration.ConfigurationManager.AppSettings
+        End Try
     End Function
 
     Friend Shared Function GetSessionProperty(ByVal key As String) As String
@@ -36,7 +44,7 @@ Friend Class ApplicationSettings
             If sValue IsNot Nothing AndAlso sValue <> String.Empty Then
                 Return sValue
             Else
-                sValue = CStr(System.EnterpriseServices.ContextUtil.GetNamedProperty("Session")(key))
+                sValue = CStr(GetNamedProperty("Session")(key))
                 ' Nothing from the context is stored as String.Empty, so the cache never receives
                 ' Nothing.
                 If sValue Is Nothing Then

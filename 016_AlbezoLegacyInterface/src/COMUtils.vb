@@ -7,6 +7,10 @@ Module COMUtils
     Public Const UPPER As String = "UPPER"
     Public msDatabaseType As String
     Public Const SQLSERVER As String = "SQL SERVER"
+    ''' <summary>
+    ''' Result of an Integer-returning COM method that failed; success is 0.
+    ''' </summary>
+    Public Const ERROR_VALUE As Integer = -1
 
     ''' <summary>
     ''' Set only by the execute-only path, and reset to 0 before every stored procedure call.
@@ -394,10 +398,10 @@ BailLessOut:
             CloseConnection(oConnection)
         End If
 
-        ' ReleaseComObject is repeated until the count reaches zero, so that the COM command is
+        ' For a COM command, ReleaseComObject is repeated until the count reaches zero, so that it is
         ' freed now rather than at garbage collection.
         Do
-            Dim cr = Runtime.InteropServices.Marshal.ReleaseComObject(oCmd)
+            Dim cr = If(Runtime.InteropServices.Marshal.IsComObject(oCmd), Runtime.InteropServices.Marshal.ReleaseComObject(oCmd), 0)
             If cr <= 0 Then Exit Do
         Loop
         oCmd = Nothing
@@ -599,7 +603,7 @@ BailLessOut:
         End If
 
         Do
-            Dim cr = Runtime.InteropServices.Marshal.ReleaseComObject(oCmd)
+            Dim cr = If(Runtime.InteropServices.Marshal.IsComObject(oCmd), Runtime.InteropServices.Marshal.ReleaseComObject(oCmd), 0)
             If cr <= 0 Then Exit Do
         Loop
         oCmd = Nothing
@@ -808,7 +812,7 @@ BailLessOut:
         End If
 
         Do
-            Dim cr = Runtime.InteropServices.Marshal.ReleaseComObject(oCmd)
+            Dim cr = If(Runtime.InteropServices.Marshal.IsComObject(oCmd), Runtime.InteropServices.Marshal.ReleaseComObject(oCmd), 0)
             If cr <= 0 Then Exit Do
         Loop
 
@@ -1441,7 +1445,7 @@ skip:
             If oConnection.State = ADODB.ObjectStateEnum.adStateOpen Then
                 oConnection.Close()
                 Do
-                Loop While Runtime.InteropServices.Marshal.ReleaseComObject(oConnection) > 0
+                Loop While Runtime.InteropServices.Marshal.IsComObject(oConnection) AndAlso Runtime.InteropServices.Marshal.ReleaseComObject(oConnection) > 0
 
                 oConnection = Nothing
             End If

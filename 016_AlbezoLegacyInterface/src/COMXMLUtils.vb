@@ -182,7 +182,7 @@ L0:
                 ' Repeats until the runtime callable wrapper's count reaches zero, so the COM
                 ' stream is released at once rather than at garbage collection.
                 Do
-                Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oStream) > 0
+                Loop While System.Runtime.InteropServices.Marshal.IsComObject(oStream) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oStream) > 0
                 oStream = Nothing
 
                 Do While .Parameters.Count > 0
@@ -223,7 +223,7 @@ L0:
                 CloseConnection(oConnection)
             End If
             Do
-            Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oCommand) > 0
+            Loop While System.Runtime.InteropServices.Marshal.IsComObject(oCommand) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oCommand) > 0
             oCommand = Nothing
             oStream = Nothing
         Catch ex As Exception
@@ -526,7 +526,7 @@ L0:
             If oConnection.State = 1 Then
                 oConnection.Close()
                 Do
-                Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oConnection) > 0
+                Loop While System.Runtime.InteropServices.Marshal.IsComObject(oConnection) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oConnection) > 0
                 ' oConnection is ByVal, so the caller's reference is left unchanged.
                 oConnection = Nothing
             End If

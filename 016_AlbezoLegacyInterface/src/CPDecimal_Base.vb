@@ -196,7 +196,7 @@ L0:
         End If
 
         'At this point, dNum1 is a Decimal
-        Dim NumberFormat As NumberFormatInfo = CType(Globalization.CultureInfo.GetCultureInfo(usrLCID).NumberFormat.Clone, Globalization.NumberFormatInfo)
+        Dim NumberFormat As NumberFormatInfo = CType(System.Globalization.CultureInfo.GetCultureInfo(usrLCID).NumberFormat.Clone, System.Globalization.NumberFormatInfo)
         ' Cultures from GetCultureInfo are read-only, hence the clone before any setting changes.
         ' NumberDecimalDigits accepts only 0 to 99.
         If NumDigitsAfterDecimal >= 0 Then NumberFormat.NumberDecimalDigits = max(0, min(99, NumDigitsAfterDecimal))

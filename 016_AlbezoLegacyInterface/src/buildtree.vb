@@ -7,7 +7,7 @@ Imports System.Xml
 ''' an MSXML document.
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("DesubmitTime.BuildTree"), System.Runtime.InteropServices.ComVisible(True), System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.AutoDual), System.Runtime.InteropServices.Guid("5868d7d2-f555-46a3-a30f-664800ff741a")> Public Class buildtree
-	Inherits Albezo.COMShared.DBConnectedObject
+	Inherits DBConnectedObject
 	
 	''' <summary>
 	''' LoadRequestORTime creates its elements from this shared document, so it must be assigned
@@ -66,7 +66,7 @@ Imports System.Xml
 
 		' sUserId and sId are sent as GUIDs; the length of 38 matches a GUID written with
 		' braces.
-		oRecordset = Albezo.COMUtils.MainExecuteSP(msConnectionString, msConnectionString, True, "DesubmitTreeViewByType", New Object() {paraArray})
+		oRecordset = COMUtils.MainExecuteSP(msConnectionString, msConnectionString, True, "DesubmitTreeViewByType", New Object() {paraArray})
 		
 		If Not oRecordset.EOF Then
 			' GetRows returns fields by rows, so values are read as result(column, row) and
@@ -271,7 +271,7 @@ ErrHandler:
            paraArray(4) = New Object() {"sdate", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, Nothing, sDate}
            paraArray(5) = New Object() {"edate", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, Nothing, eDate}
 		
-		oRecordset = Albezo.COMUtils.MainExecuteSP(msConnectionString, msConnectionString, True, "DesubmitTreeByRequestORTime", New Object() {paraArray})
+		oRecordset = COMUtils.MainExecuteSP(msConnectionString, msConnectionString, True, "DesubmitTreeByRequestORTime", New Object() {paraArray})
 		
            ' Maps the two types to the itype attribute. A request gets 2 when iType2 is 0 and 3
            ' when it is 1. A task gets 0 when iType2 is 0 and 11 when it is 1. Any other iType2

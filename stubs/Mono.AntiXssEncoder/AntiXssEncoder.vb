@@ -1,7 +1,8 @@
 ' Stand-in for System.Web.Security.AntiXss.AntiXssEncoder on Mono.
 ' Mono's System.Web has no AntiXssEncoder, so every method that names it fails there with
 ' TypeLoadException (011 Utility.ConvToHTML, CP_encodeURL and, through them, Download). This file is
-' compiled into 011 (AlbezoCommonServices) as source, where it takes the place of System.Web's class
+' compiled into 011 (AlbezoCommonServices) and 016 (AlbezoLegacyInterface: Utility.Main's HTML
+' encoding) as source, where it takes the place of System.Web's class
 ' (Friend, so that parts referencing 011 and System.Web see no second AntiXssEncoder).
 ' Only the members the suite calls are here; each does the encoding itself.
 Imports System.Text

@@ -9,7 +9,7 @@ Namespace Budget
 	COM.ComVisible(True),
 	COM.Guid("dd48a7c0-4388-4ab0-817f-1d6f8dfc4df3"),
 	COM.ProgId("JalroVio.Product")>
-	Public Class Product : Inherits Framework.Executor
+	Public Class Product : Inherits Executor
 
 		Private Const msOBJECT_NAME As String = "Albezo.Budget.Product"
 

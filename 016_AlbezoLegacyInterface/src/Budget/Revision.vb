@@ -10,7 +10,7 @@ Namespace Budget
 	COM.ComVisible(True),
 	COM.Guid("a70b2860-ca87-4a36-9644-6af7f416db98"),
 	COM.ProgId("JalroVio.Revision")>
-	Public Class Revision : Inherits Framework.Executor
+	Public Class Revision : Inherits Executor
 		Private Const msOBJECT_NAME As String = "Albezo.Budget.Revision"
 
 #Region " GetRevisions "

@@ -9,7 +9,7 @@ Namespace Budget
 	COM.ComVisible(True),
 	COM.Guid("74659d8f-7ff4-4383-bf51-1e4e34e38dff"),
 	COM.ProgId("JalroVio.Services")>
-	Public Class Services : Inherits Framework.Executor
+	Public Class Services : Inherits Executor
 
 		Private Const msOBJECT_NAME As String = "Albezo.Budget.Services"
 

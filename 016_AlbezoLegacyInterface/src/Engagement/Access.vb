@@ -8,7 +8,7 @@ Namespace Engagement
 	''' COM class for engagement access lookups.
 	''' </summary>
 	<System.Runtime.InteropServices.ProgId("CPEngagement.Access"), System.Runtime.InteropServices.ComVisible(True), System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.AutoDual), System.Runtime.InteropServices.Guid("a930fb29-4637-4e9f-9b76-073864a665b7")> Public Class Access
-		Inherits Albezo.COMShared.DBConnectedObject
+		Inherits DBConnectedObject
 		
         Private Const msOBJECT_NAME As String = "Albezo.Engagement.Access"
 
@@ -35,11 +35,11 @@ Namespace Engagement
                 paraArray(1) = New Object() {"EngagementId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, Nothing, System.DBNull.Value}
             End If
 
-            GetPreferredResources = Albezo.COMUtils.MainExecuteSP(oDBConnection, msConnectionString, True, "GetEngAccessPreferredResource", New Object() {paraArray})
+            GetPreferredResources = COMUtils.MainExecuteSP(oDBConnection, msConnectionString, True, "GetEngAccessPreferredResource", New Object() {paraArray})
 
             Exit Function
 ErrHandler: 
-            Call Albezo.COMUtils.RaiseErrorToEventLog(True)
+            Call COMUtils.RaiseErrorToEventLog(True)
         End Function
 
     End Class

@@ -8,7 +8,7 @@ Namespace Engagement
 	''' COM class listing currency and billing-type lookup values.
 	''' </summary>
 	<System.Runtime.InteropServices.ProgId("CPEngagement.Billing"), System.Runtime.InteropServices.ComVisible(True), System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.AutoDual), System.Runtime.InteropServices.Guid("76fa6944-d1ed-4275-93ca-f74837543f48")> Public Class Billing
-		Inherits Albezo.COMShared.DBConnectedObject
+		Inherits DBConnectedObject
 		
         Private Const msOBJECT_NAME As String = "Albezo.Engagement.Billing"
 
@@ -31,11 +31,11 @@ Namespace Engagement
                 sSQL = "SELECT CD.Code, CD.Description FROM Currency C  WITH (NOLOCK) " & "INNER JOIN CurrencyDescription CD  WITH (NOLOCK) ON C.Code = CD.Code WHERE C.Deleted = 0 ORDER BY CD.Description"
             End If
 
-            GetCurrencies = Albezo.COMUtils.MainExecute(oDBConnection, msConnectionString, True, sSQL)
+            GetCurrencies = COMUtils.MainExecute(oDBConnection, msConnectionString, True, sSQL)
             
             Exit Function
 ErrHandler: 
-            Call Albezo.COMUtils.RaiseErrorToEventLog(True)
+            Call COMUtils.RaiseErrorToEventLog(True)
         End Function
 		
 		
@@ -54,11 +54,11 @@ ErrHandler:
             'and order them consistently
             sSQL = "SELECT Code, Description FROM BillingType  WITH (NOLOCK) WHERE Deleted = 0 ORDER BY Description"
 
-            GetBillingTypes = Albezo.COMUtils.MainExecute(oDBConnection, msConnectionString, True, sSQL)
+            GetBillingTypes = COMUtils.MainExecute(oDBConnection, msConnectionString, True, sSQL)
             Exit Function
 
 ErrHandler: 
-            Call Albezo.COMUtils.RaiseErrorToEventLog(True)
+            Call COMUtils.RaiseErrorToEventLog(True)
         End Function
 		
 		

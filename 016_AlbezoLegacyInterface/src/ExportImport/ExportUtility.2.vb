@@ -109,7 +109,7 @@ ExitError:
     'Out    bool - false if no duplicates exist, true if there are duplicates
     'Date   2003-11-11
     '**********************************************************
-    Private Function fDuplicates(ByVal sFieldName As String, ByVal arrHeader) As Boolean
+    Private Function fDuplicates(ByVal sFieldName As String, ByVal arrHeader As Object) As Boolean
 
         On Error GoTo ExitError
 

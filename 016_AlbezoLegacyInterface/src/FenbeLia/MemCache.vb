@@ -63,7 +63,7 @@ Namespace FenbeLia
 
         ' Reads whether the cache is enabled.
         Sub New()
-            Boolean.TryParse(ContextUtil.GetNamedProperty("Application")("cache.Enabled"), CacheEnabled)
+            Boolean.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.Enabled"), CacheEnabled)
         End Sub
 
 #Region "Public Functions"
@@ -100,7 +100,7 @@ Namespace FenbeLia
             Else
                 Return From value As RedisValue
                        In db.SetMembers(ExternalRegions)
-                       Select value.ToString
+                       Select member = value.ToString
             End If
         End Function
 
@@ -272,7 +272,7 @@ Namespace FenbeLia
                 Dim serializer As Func(Of Tuple(Of T, Long), Boolean, String) = GetSerializer(Of T)(cacheSerializer)
 
                 ' Add value to the remote cache.
-                Dim operation As Task = db.HashSetAsync(
+                Dim operation As System.Threading.Tasks.Task = db.HashSetAsync(
                         region,
                         New HashEntry() {
                             New KeyValuePair(Of RedisValue, RedisValue)(key, serializer(item, compress))
@@ -613,7 +613,7 @@ Namespace FenbeLia
             RaiseMessageToEventLog(
                     AlbezoEventSource.Albezo,
                     EventLogEntryType.Warning,
-                    $"Unable to connect to configured cache server(s): {CStr(ContextUtil.GetNamedProperty("Application")("cache.Servers"))}"
+                    $"Unable to connect to configured cache server(s): {CStr(ApplicationSettings.GetNamedProperty("Application")("cache.Servers"))}"
                 )
 
             Return Nothing
@@ -640,35 +640,35 @@ Namespace FenbeLia
             Dim logCacheMisses As Boolean
             Dim writeBuffer As Integer
 
-            If Not Boolean.TryParse(ContextUtil.GetNamedProperty("Application")("cache.AbortOnConnectFail"), abortOnConnectFail) Then
+            If Not Boolean.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.AbortOnConnectFail"), abortOnConnectFail) Then
                 abortOnConnectFail = False
             End If
 
-            If Not Integer.TryParse(ContextUtil.GetNamedProperty("Application")("cache.Index"), cacheIndex) Then
+            If Not Integer.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.Index"), cacheIndex) Then
                 cacheIndex = Nothing
             End If
 
-            If Not Integer.TryParse(ContextUtil.GetNamedProperty("Application")("cache.KeepAlive"), keepAlive) Then
+            If Not Integer.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.KeepAlive"), keepAlive) Then
                 keepAlive = redisConfigurationOptions.KeepAlive
             End If
 
-            If Not Integer.TryParse(ContextUtil.GetNamedProperty("Application")("cache.SyncTimeout"), syncTimeout) Then
+            If Not Integer.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.SyncTimeout"), syncTimeout) Then
                 syncTimeout = redisConfigurationOptions.SyncTimeout
             End If
 
-            If Not Boolean.TryParse(ContextUtil.GetNamedProperty("Application")("cache.LogCacheMisses"), logCacheMisses) Then
+            If Not Boolean.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.LogCacheMisses"), logCacheMisses) Then
                 logCacheMisses = False
             End If
 
-            If Not Integer.TryParse(ContextUtil.GetNamedProperty("Application")("cache.ConnectRetry"), connectRetry) Then
+            If Not Integer.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.ConnectRetry"), connectRetry) Then
                 connectRetry = redisConfigurationOptions.ConnectRetry
             End If
 
-            If Not Integer.TryParse(ContextUtil.GetNamedProperty("Application")("cache.ConnectTimeout"), connectTimeout) Then
+            If Not Integer.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.ConnectTimeout"), connectTimeout) Then
                 connectTimeout = redisConfigurationOptions.ConnectTimeout
             End If
 
-            If Not Integer.TryParse(ContextUtil.GetNamedProperty("Application")("cache.WriteBuffer"), writeBuffer) Then
+            If Not Integer.TryParse(ApplicationSettings.GetNamedProperty("Application")("cache.WriteBuffer"), writeBuffer) Then
                 writeBuffer = redisConfigurationOptions.WriteBuffer
             End If
 
@@ -676,18 +676,18 @@ Namespace FenbeLia
                 Throw New ConfigurationErrorsException(CacheIndexConfigError)
             End If
 
-            Dim cacheServers As String = ContextUtil.GetNamedProperty("Application")("cache.Servers")
+            Dim cacheServers As String = ApplicationSettings.GetNamedProperty("Application")("cache.Servers")
 
-            Dim cacheServiceName As String = If(ContextUtil.GetNamedProperty("Application")("cache.ServiceName"), String.Empty)
+            Dim cacheServiceName As String = If(ApplicationSettings.GetNamedProperty("Application")("cache.ServiceName"), String.Empty)
 
-            Dim cachePassword As String = ContextUtil.GetNamedProperty("Application")("cache.Password")
+            Dim cachePassword As String = ApplicationSettings.GetNamedProperty("Application")("cache.Password")
 
             Dim configuration As CacheConfiguration
 
             configuration = New CacheConfiguration With {
                                     .RedisConfigurationOptions = New ConfigurationOptions With {
                                         .AbortOnConnectFail = abortOnConnectFail,
-                                        .ChannelPrefix = CStr(If(ContextUtil.GetNamedProperty("Application")("cache.ChannelPrefix"),
+                                        .ChannelPrefix = CStr(If(ApplicationSettings.GetNamedProperty("Application")("cache.ChannelPrefix"),
                                             "Albezo")),
                                         .ConnectRetry = connectRetry,
                                         .ConnectTimeout = connectTimeout,
@@ -721,7 +721,7 @@ Namespace FenbeLia
             Next
 
             ' Load disabled region settings.
-            Dim disabledRegions As String = ContextUtil.GetNamedProperty("Application")("cache.ExternalRegions.Disabled")
+            Dim disabledRegions As String = ApplicationSettings.GetNamedProperty("Application")("cache.ExternalRegions.Disabled")
 
             If Not String.IsNullOrWhiteSpace(disabledRegions) Then
                 configuration.DisabledRegions = disabledRegions.Split("|"c).ToList

@@ -1980,7 +1980,7 @@ PROC_ERR:
     ''' </summary>
     Private Function CreateSignature(ByVal oDBConnection As Object, ByVal sResourceId As String, ByVal iType As Short, ByVal sPartKey As Object) As String
 
-        Dim oSecurity As Albezo.LegacyInterface.Resource.Security
+        Dim oSecurity As Albezo.LegacyInterface.Security
         Dim sKey As String = vbNullString
         Dim sText As String = vbNullString
         Const sPROCEDURE_NAME As String = "CreateSignature"

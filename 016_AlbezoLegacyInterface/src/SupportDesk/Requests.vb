@@ -35,8 +35,8 @@ Namespace SupportDesk
 		 ByVal HistoryText As Object, ByVal ProjectId As Object, ByVal sHistoryId As String, ByVal sTimeStamp As Date, ByVal bProcess As String, ByVal ParamArray vParameters() As Object) As Object
 
 			Dim oTxnHelper As New TransactionHelper( _
-			 oDB:=oDBConnection, _
-			 sConnectionString:=msConnectionString)
+			 oDBConnection:=oDBConnection, _
+			 sEncryptedConnectionString:=msConnectionString)
 			bAvailable2Portal = CBool(bAvailable2Portal)
 			Dim sSQL As String
 			Dim vValues As Object
@@ -406,8 +406,8 @@ L1:
 			'clone of the saveRequest Function
 			'we are only inserting into kmRequest and routingslip table
 			Dim oTxnHelper As New TransactionHelper( _
-			 oDB:="", _
-			 sConnectionString:=msConnectionString)
+			 oDBConnection:="", _
+			 sEncryptedConnectionString:=msConnectionString)
 			Dim oPrevRst As ADODB.Recordset = Nothing
 			Dim sSQL As String
 			Dim sSupportDeskId As String = String.Empty
@@ -660,8 +660,8 @@ L23:
 		ByVal Initiator As Object, ByVal RequestType As Object, ByVal ProjectId As Object) As Object
 
 			Dim oTxnHelper As New TransactionHelper( _
-			 oDB:="", _
-			 sConnectionString:=msConnectionString)
+			 oDBConnection:="", _
+			 sEncryptedConnectionString:=msConnectionString)
             Dim sSQL As String
 			Dim vValues As Object = Nothing
 			Dim bAvailable As Boolean
@@ -1271,8 +1271,8 @@ L0:
 			 ByVal pAssignment As Object, ByVal pAssignmentType As Object, _
 			 ByVal pKMId As Object) As Integer
 			Dim oTxnHelper As New TransactionHelper( _
-			 oDB:="", _
-			 sConnectionString:=msConnectionString)
+			 oDBConnection:="", _
+			 sEncryptedConnectionString:=msConnectionString)
 			Dim vCustomerId As Object = Nothing
 			Dim vEngagementId As Object = Nothing
 			Dim vCurAssignment As Object = Nothing
@@ -1525,8 +1525,8 @@ L0:
 			 ByVal pRequestId As Object, ByVal pResourceId As Object, _
 			 ByVal pReason As Object, ByVal pKM As Boolean) As Integer
 			Dim oTxnHelper As New TransactionHelper( _
-			 oDB:="", _
-			 sConnectionString:=msConnectionString)
+			 oDBConnection:="", _
+			 sEncryptedConnectionString:=msConnectionString)
 			Dim vCustomerId As Object = Nothing
 			Dim vEngagementId As Object = Nothing
 			Dim vValues As Object = Nothing

@@ -6,7 +6,7 @@ Imports Albezo.LegacyInterface.Common
 Namespace Task
     <System.Runtime.InteropServices.Guid("e3d0a972-a673-4975-9ada-e29003afddb5"), System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.AutoDual), System.Runtime.InteropServices.ComVisible(True), System.Runtime.InteropServices.ProgId("CPTask.Task")> _
     Public Class Task
-        Inherits Albezo.LegacyInterface.Common.Executor
+        Inherits Executor
         '********************************************************************************************
         '*	Module Name: Tasks Module
         '*
