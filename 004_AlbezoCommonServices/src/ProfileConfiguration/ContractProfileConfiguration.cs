@@ -37,5 +37,15 @@ namespace Albezo.CommonServices.ProfileConfiguration
         private readonly SummaryCardConfigModel _summaryCard;
         private readonly StandardCardConfigModel _timeExpenseCard;
         private readonly StandardCardConfigModel _workLocationAndWorkCodesCard;
+
+        /// <summary>
+        /// Keeps the caller's context for the planning-unit labels. The layouts of the contract's
+        /// own cards are not part of this source, so those fields stay empty and Get() leaves
+        /// them out.
+        /// </summary>
+        public ContractProfileConfiguration(IExecutionContext executionContext)
+        {
+            _executionContext = executionContext ?? throw new System.ArgumentNullException(nameof(executionContext));
+        }
     }
 }

@@ -9,8 +9,10 @@ namespace Albezo.CommonServices.ServerCookie
     {
         /// <summary>
         /// Parsed form of XMLStr, filled only by fetch; stays null when the text is empty or not
-        /// valid XML.
+        /// valid XML. XElement is not serializable, so the parse stays out of the object's
+        /// serialized form (the data portal clones the object on save).
         /// </summary>
+        [System.NonSerialized]
         private XElement _cookieXml;
 
         #region Methods

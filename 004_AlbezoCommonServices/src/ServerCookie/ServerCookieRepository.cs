@@ -6,6 +6,7 @@ using Dapper;
 
 namespace Albezo.CommonServices.ServerCookie
 {
+    [Serializable]
     public class ServerCookieRepository : IServerCookieRepository
     {
         #region SQL Statements

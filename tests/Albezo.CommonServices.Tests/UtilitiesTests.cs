@@ -1,0 +1,61 @@
+using System;
+using System.Configuration;
+using Albezo.CommonServices.Shared.NameValueLists;
+using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
+using Xunit;
+
+namespace Albezo.CommonServices.Tests
+{
+    public class UtilitiesTests
+    {
+        public UtilitiesTests()
+        {
+            TestContext.Set();
+        }
+
+        [Fact]
+        public void CreateDatabaseDecryptsTheSqlSettings()
+        {
+            Assert.NotNull(ConfigurationManager.AppSettings["SQLSettings"]);
+            SqlDatabase db = CPUtilities.CreateDatabase();
+            Assert.Contains("Initial Catalog=Albezo", db.ConnectionString);
+            Assert.Contains("127.0.0.1,1", db.ConnectionString);
+            Assert.NotEqual(ConfigurationManager.AppSettings["SQLSettings"], db.ConnectionString);
+        }
+
+        [Fact]
+        public void NameValueListsFetchThroughTheConfiguredSqlServer()
+        {
+            // Not cached: the list is fetched through CreateDatabase and SQL Server is opened.
+            var ex = Record.Exception(() => TimeZoneNameValueList.GetTimeZonesWithOffsets(true));
+            Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString());
+        }
+
+        [Fact]
+        public void ValidateCrcComparesTheCrc32OfTheValue()
+        {
+            // CRC-32 of "123456789" is 0xCBF43926.
+            Assert.True(CPUtilities.ValidateCRC("123456789", unchecked((int)0xCBF43926)));
+            Assert.False(CPUtilities.ValidateCRC("123456780", unchecked((int)0xCBF43926)));
+            // No value compares with the CRC of nothing.
+            Assert.True(CPUtilities.ValidateCRC(null, -739108616));
+        }
+
+        [Fact]
+        public void ValidationHelpersAcceptOnlyWellFormedLists()
+        {
+            Assert.True(CPUtilities.ValidateGuidList(Guid.NewGuid() + "," + Guid.NewGuid() + ","));
+            Assert.False(CPUtilities.ValidateGuidList(Guid.NewGuid() + ",x"));
+            Assert.True(CPUtilities.ValidateStringList("a|B", new System.Collections.Generic.List<string> { "A", "b" }, '|'));
+            Assert.False(CPUtilities.ValidateStringList("a|c", new System.Collections.Generic.List<string> { "A", "b" }, '|'));
+            Assert.False(CPUtilities.ValidateChar("ab"));
+        }
+
+        [Fact]
+        public void ErrorCodesTravelInTheMessage()
+        {
+            CPUtilities.ExtractCodeFromMessage(CPUtilities.AppendCodeToMessage("Name is required.", 4101), out var message, out var code);
+            Assert.Equal(("Name is required.", 4101), (message, code));
+        }
+    }
+}
