@@ -57,6 +57,21 @@ namespace Albezo.CommonServices.Extensions
             return Utility.ConvToHTML(value, sanitize, textArea);
         }
 
+        public static string ConvToJs(this string value, bool sanitize = true, bool textArea = false)
+        {
+            return Utility.ConvToJs(value, sanitize, textArea);
+        }
+
+        public static bool IsMobile(this string userAgent)
+        {
+            return Utility.IsMobile(userAgent);
+        }
+
+        public static bool IsTablet(this string userAgent)
+        {
+            return Utility.IsTablet(userAgent);
+        }
+
         /// <summary>
         /// Uses DataContractJsonSerializer, so it is the counterpart of ToJson, not of
         /// ToJsonString. Member names must match the data contract.

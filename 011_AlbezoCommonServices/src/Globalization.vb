@@ -1248,4 +1248,12 @@ Public Class Globalization
     End Sub
 #End Region
 
+    ''' <summary>
+    ''' Unit of the column widths of 014's CPTable, by the number of its ColumnWidthUnitType.
+    ''' </summary>
+    Public Enum CPColumnWidthUnit As Integer
+        WidthUnitPercent = 0
+        WidthUnitPixel = 1
+    End Enum
+
 End Class

@@ -2544,6 +2544,14 @@ Public Class Utility
         WFRules = 17
         BusinessServices = 18
         Application = 19
+        Unspecified = 20
+        Controls = 21
+        CPGrid = 22
+        CommonServices = 23
+        Tbl = 24
+        TSR = 25
+        Text = 26
+        eTbl = 27
     End Enum
 
     Public Enum CPReturnType As Integer

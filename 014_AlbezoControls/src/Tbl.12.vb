@@ -443,6 +443,8 @@ Partial Public Class Tbl
         colInteger = 2
         colNumber = 3
         colDate = 4
+        ' TblCell's name for colString: the cells made colString (Tbl.7) are the ones it sanitizes.
+        colText = 0
     End Enum
 
     Public Enum ColumnMapByStyle
@@ -461,12 +463,18 @@ Partial Public Class Tbl
         List = 0
         Paging_Redraw = 1
         Paging_Stack = 2
+        ' The grid render's names: None buffers nothing (List); Scrolling and Continue are the
+        ' buffered modes whose scroll height spans TotalRow.
+        None = 0
+        Scrolling = 1
+        [Continue] = 2
     End Enum
 
     Public Enum IndentStyle
         None = 0
         Line = 1
         Space = 2
+        NoIndent = 0
     End Enum
 
     Public Enum LinkType
@@ -483,12 +491,14 @@ Partial Public Class Tbl
     Public Enum PropertiesSetting
         normal = 0
         profile = 1
+        Prototype = 2
     End Enum
 
     Public Enum SelectionStyle
         None = 0
         SingleRow = 1
         MultipleRow = 2
+        NoSelection = 0
     End Enum
 
     Public Enum SummaryLineType
@@ -502,12 +512,32 @@ Partial Public Class Tbl
         Normal = 0
         Crosstab = 1
         Group = 2
+        ' Tbl.8 compares m_intType with it: "Calendar mode (1)".
+        Calendar = 1
     End Enum
 
     Public Enum TableUIStyle
         Table = 0
         Grid = 1
         Excel = 2
+        ' The names the render files use. The constructor sets Table, the default mode (plain
+        ' table, hidden columns by style, _TH/_TF/_cgMn ids); the other two render the grid
+        ' (_tblHeader/_cgHd ids, nobr cells).
+        TableStyle = 0
+        DefaultTableUIstyle = 0
+        TableUIStyleDefault = 0
+        DEFAULT_NORMAL = 0
+        GridStyle = 1
+        GridStyle2 = 2
+        Albezo3TableUIstyle = 1
+        ColumnBandTableUIstyle = 2
+        TableUIStyleClassic = 1
+        TableUIStyleNew = 2
+        READ_MODE_ONLY = 1
+        CHECK_IN_CHECK_OUT = 2
+        Tree_Normal = 1
+        Tree_Indent = 2
+        Tree = 2
     End Enum
 
 End Class

@@ -83,7 +83,6 @@ Partial Public Class Tbl
     ''' covers must be a positioned container.
     ''' </summary>
     Private Const DISABLEDCSSSTYLE As String = "background-color: rgba(204, 204, 204, 0.25); cursor: not-allowed; position: absolute;z-index:2147483647;"
-    Private Const EncryptionKey As String = "<ENCRYPTION-KEY>"
 
 #End Region
 
@@ -113,12 +112,12 @@ Partial Public Class Tbl
     Private _bolDisplayTitle As Boolean
     Private _strEditableColor As String
     Private _strNoneditableColor As String
-    Private _strAddDivClass As String
+    Private _strAddDivClass As String = String.Empty
     Private _bolAutoCreateColumn As Boolean
 
-    Private _strRootPath As String
+    Private _strRootPath As String = String.Empty
     Private _strAcceptLanguage As String
-    Private _strScriptName As String
+    Private _strScriptName As String = String.Empty
     Private _oPage As System.Web.UI.Page
     Private _oReq As HttpRequest
     Private _bolIsIE As Boolean
@@ -127,7 +126,7 @@ Partial Public Class Tbl
     ''' <summary>
     ''' Script text collected while the table is built.
     ''' </summary>
-    Private sScript As StringBuilder
+    Private sScript As New StringBuilder(32767)
     Private _bolCalledLoad As Boolean
 
     Private _intTableType As TableType
@@ -146,46 +145,45 @@ Partial Public Class Tbl
     ''' </summary>
     Protected Friend m_strDateFormat As String
 
-    Private _strOnTblLoad As String
-    Private _strOnBeforeTblResize As String
-    Private _strOnAfterTblResize As String
-    Private _strBeforeRowOnClick As String
-    Private _strBeforeRowOnUpdate As String
-    Private _strAfterRowOnUpdate As String
-    Private _strOnRowBlur As String
-    Private _strOnCellClick As String
-    Private _strBeforeCellOnClick As String
-    Private _strBeforeCellOnUpdate As String
-    Private _strAfterCellOnUpdate As String
-    Private _strBeforeShowMenu As String
-    Private _strOnShowMenu As String
-    Private _strAfterShowMenu As String
-    Private _strOnFixedColClick As String
-    Private _strOnInsertRow As String
-    Private _strOnAfterInsertRow As String
-    Private _strOnBeforeDeleteRow As String
-    Private _strOnAfterDeleteRow As String
-    Private _strOnExportToExcel As String
-    Private _strOnRowDblClick As String
-    Private _strOnEmptySpaceClick As String
-    Private _strOnBeforeRowSelected As String
-    Private m_strOnBeforeExpandAll As String
-    Private m_strOnBeforeExpand As String
-    Private m_strOnExpand As String
-    Private m_strOnAfterExpandAll As String
-    Private m_strOnAfterExpand As String
-    Private m_strOnBeforeCollapseAll As String
-    Private m_strOnBeforeCollapse As String
-    Private m_strOnAfterCollapse As String
-    Private _strBeforeCellOnSelected As String
-    Private _strBeforeColOnResize As String
-    Private _strOnKeyNavigation As String
-    Private _strOnBeforeReloadView As String
-    Private _strOnAfterReloadView As String
-    Private _strOnBeforePaging As String
-    Private _strOnPagingRowRender As String
-    Private _strOnByPassSorting As String
-
+    Private _strOnTblLoad As String = String.Empty
+    Private _strOnBeforeTblResize As String = String.Empty
+    Private _strOnAfterTblResize As String = String.Empty
+    Private _strBeforeRowOnClick As String = String.Empty
+    Private _strBeforeRowOnUpdate As String = String.Empty
+    Private _strAfterRowOnUpdate As String = String.Empty
+    Private _strOnRowBlur As String = String.Empty
+    Private _strOnCellClick As String = String.Empty
+    Private _strBeforeCellOnClick As String = String.Empty
+    Private _strBeforeCellOnUpdate As String = String.Empty
+    Private _strAfterCellOnUpdate As String = String.Empty
+    Private _strBeforeShowMenu As String = String.Empty
+    Private _strOnShowMenu As String = String.Empty
+    Private _strAfterShowMenu As String = String.Empty
+    Private _strOnFixedColClick As String = String.Empty
+    Private _strOnInsertRow As String = String.Empty
+    Private _strOnAfterInsertRow As String = String.Empty
+    Private _strOnBeforeDeleteRow As String = String.Empty
+    Private _strOnAfterDeleteRow As String = String.Empty
+    Private _strOnExportToExcel As String = String.Empty
+    Private _strOnRowDblClick As String = String.Empty
+    Private _strOnEmptySpaceClick As String = String.Empty
+    Private _strOnBeforeRowSelected As String = String.Empty
+    Private m_strOnBeforeExpandAll As String = String.Empty
+    Private m_strOnBeforeExpand As String = String.Empty
+    Private m_strOnExpand As String = String.Empty
+    Private m_strOnAfterExpandAll As String = String.Empty
+    Private m_strOnAfterExpand As String = String.Empty
+    Private m_strOnBeforeCollapseAll As String = String.Empty
+    Private m_strOnBeforeCollapse As String = String.Empty
+    Private m_strOnAfterCollapse As String = String.Empty
+    Private _strBeforeCellOnSelected As String = String.Empty
+    Private _strBeforeColOnResize As String = String.Empty
+    Private _strOnKeyNavigation As String = String.Empty
+    Private _strOnBeforeReloadView As String = String.Empty
+    Private _strOnAfterReloadView As String = String.Empty
+    Private _strOnBeforePaging As String = String.Empty
+    Private _strOnPagingRowRender As String = String.Empty
+    Private _strOnByPassSorting As String = String.Empty
     Private _intRowParamCount As Integer
     Private _intHeaderHeight As Integer
     Private _intHeaderWidth As Integer
@@ -223,17 +221,17 @@ Partial Public Class Tbl
     ''' Handed out by reference through JsProperties, so a caller that adds entries changes this
     ''' instance's table.
     ''' </summary>
-    Private _hshJsProperties As System.Collections.Hashtable
+    Private _hshJsProperties As New System.Collections.Hashtable
     Private _rowColumns As TblRow
 
-    Private _tblHeader As System.Web.UI.WebControls.Table
+    Private _tblHeader As New System.Web.UI.WebControls.Table
     Private _tblFixedCol As System.Web.UI.WebControls.Table
     Private _tblCorner As System.Web.UI.WebControls.Table
-    Private _tblFixedColFt As System.Web.UI.WebControls.Table
-    Private _tblMainFt As System.Web.UI.WebControls.Table
+    Private _tblFixedColFt As New System.Web.UI.WebControls.Table
+    Private _tblMainFt As New System.Web.UI.WebControls.Table
 
-    Private _objMenuHeaderRow As PopupMenu
-    Private _objMenuMainRow As PopupMenu
+    Private _objMenuHeaderRow As New PopupMenu
+    Private _objMenuMainRow As New PopupMenu
 
 
     Private _intTableUIMode As TableUIStyle
@@ -263,9 +261,9 @@ Partial Public Class Tbl
 #Region "ONLY for ROW QUERY"
     Private _strSourceFile As String
     Private _bolLoadData As Boolean
-    Private _htInputParam As Hashtable
+    Private _htInputParam As New Hashtable
     Private _objDataSource As DataSet
-    Private _htRowParams As Hashtable
+    Private _htRowParams As New Hashtable
     Private _intColumnMapBy As ColumnMapByStyle
     Private _intDataSourceBy As DataSourceByType
 
@@ -283,9 +281,9 @@ Partial Public Class Tbl
     Private _bolPersistHideColumn As Boolean
     Private _bolPersistSortOrder As Boolean
     Private _bolPersistColumnOrder As Boolean
-    Private _strOnBeforeSaveCookie As String
+    Private _strOnBeforeSaveCookie As String = String.Empty
     'how many rows of columns are created.
-    Private _htRowColumns As Hashtable
+    Private _htRowColumns As New Hashtable
     'cookie value are used in the RECALCULATETableView.
     Private _strCookiesXml As String
     Private _strResizeCK As String
@@ -309,8 +307,8 @@ Partial Public Class Tbl
     Private m_intLevelStart As Short
     Private _strParentId As String
 
-    Private _htSubTable As Hashtable
-    Private _strSerializeXML As String
+    Private _htSubTable As New Hashtable
+    Private _strSerializeXML As String = String.Empty
 #End Region
 
 #Region "Cross tab table properties"
@@ -319,9 +317,9 @@ Partial Public Class Tbl
 #End Region
 
 #Region "Empty table properties"
-    Private m_tblEmptyCorner As System.Web.UI.WebControls.Table
-    Private m_tblEmptyCol As System.Web.UI.WebControls.Table
-    Private m_tblEmptyFooter As System.Web.UI.WebControls.Table
+    Private m_tblEmptyCorner As New System.Web.UI.WebControls.Table
+    Private m_tblEmptyCol As New System.Web.UI.WebControls.Table
+    Private m_tblEmptyFooter As New System.Web.UI.WebControls.Table
     Private m_intEmptyTblWidth As Short
     Private m_sbEmptyCol As System.Text.StringBuilder
 #End Region
@@ -357,7 +355,7 @@ Partial Public Class Tbl
 
     Private _strViewAndFilterSourceFile As String
     Private _strViewANdFitlerHeader As StringBuilder
-    Private _strViewId As String
+    Private _strViewId As String = String.Empty
     Private _sViewList As String
     Private _strFilterId As String
     Private _sFilterList As String
@@ -373,7 +371,7 @@ Partial Public Class Tbl
     Protected m_intColRowIdx As Integer
     Protected m_intType As Integer
     Protected m_intEditMode As eTbl.EditStyle
-    Protected m_sbEditControlList As StringBuilder
+    Protected m_sbEditControlList As New StringBuilder
 
     Protected m_bolUsedRowColumns As Boolean
 
@@ -389,7 +387,7 @@ Partial Public Class Tbl
     ''' Exposed read-only through SqlParameters. Callers fill this table in place rather than
     ''' replace it.
     ''' </summary>
-    Protected m_htParameter As Hashtable
+    Protected m_htParameter As New Hashtable
 
 #End Region
 
@@ -536,6 +534,7 @@ Partial Public Class Tbl
             Return _strRootPath
         End Get
         Set(ByVal value As String)
+            _strRootPath = value
         End Set
     End Property
 

@@ -42,12 +42,15 @@ Public Class TblCell
         CheckBox = 4
         MonthForInteger = 5
         Hyperlink = 6
+        ' Unset: Tbl.7 tests an unset display mode as 0.
+        NotSet = 0
     End Enum
 
     Public Enum DisplayColumnStyle
         Display = 0
         Hidden = 1
         NeverDisplay = 2
+        AlwaysDisplay = 0
     End Enum
 
 

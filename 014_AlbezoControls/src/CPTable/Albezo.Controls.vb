@@ -17,15 +17,15 @@ Partial Public Class Table
         ''' every sub-table below it. When oXmlCrossTabHeaderColumns is given, the children of its
         ''' root are copied into a CrossTabTableParentHeader element at every level.
         ''' </summary>
-        Public Function Serialize(ByVal AppPath As String, ByVal CurrentFile As String, Optional ByVal oXmlCrossTabHeaderColumns As Xml.XmlDocument = Nothing) As Xml.XmlDocument
-            Dim oXml As New Xml.XmlDocument
+        Public Function Serialize(ByVal AppPath As String, ByVal CurrentFile As String, Optional ByVal oXmlCrossTabHeaderColumns As System.Xml.XmlDocument = Nothing) As System.Xml.XmlDocument
+            Dim oXml As New System.Xml.XmlDocument
 
             ' The root holds a list because nested sub-tables are appended beside this one at the
             ' end.
             oXml.LoadXml("<subtables/>")
 
 
-            Dim oRoot, oNode, oChildNode As Xml.XmlElement
+            Dim oRoot, oNode, oChildNode As System.Xml.XmlElement
 
 
             oRoot = oXml.DocumentElement

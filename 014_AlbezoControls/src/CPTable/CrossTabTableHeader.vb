@@ -54,7 +54,7 @@ Public Class CrossTabTableHeader
     Private m_iRowIdColumnIndex As Integer
     Private m_iRowColumnLength As Integer
     Private m_iDataValueStartIndex As Integer
-    Private m_sConnectionString As String = Configuration.ConfigurationManager.AppSettings("SQLSettings")
+    Private m_sConnectionString As String = System.Configuration.ConfigurationManager.AppSettings("SQLSettings")
     ''' <summary>
     ''' Highest output index given to a data cell. Row total columns take the indexes that follow
     ''' it.

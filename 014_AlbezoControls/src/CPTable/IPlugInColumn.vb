@@ -61,6 +61,7 @@ Namespace CPTable
         Enum ColumnTotalCalcuType
             AutoCalcu
             Customize
+            Calculated = AutoCalcu
         End Enum
 
         Enum SummaryType

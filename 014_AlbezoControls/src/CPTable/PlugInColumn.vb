@@ -5,7 +5,7 @@ Namespace CPTable
 ''' Abstract base for table plug-in columns: it holds shared settings, keeps running totals through
 ''' AddToSum, and formats them through Sum and Avg. Subclasses supply the cell HTML.
 ''' </summary>
-Public MustInherit Class PlugInColumn
+Public MustInherit Class CPTableColumn
     Implements IPlugInColumn
 
     Sub New()
@@ -52,6 +52,16 @@ Public MustInherit Class PlugInColumn
     Public Overrides Function ToString() As String
         Return "PlugInColumn"
     End Function
+
+    ''' <summary>
+    ''' Width unit of a cell, the WidthUnit of ToHTML: Table passes its ColumnWidthUnitType
+    ''' (Percentage = 0, Pixel = 1).
+    ''' </summary>
+    Public Enum UnitType As Integer
+        Percent = 0
+        Pixel = 1
+        None = 2
+    End Enum
 
 
 #Region "Private member variables"

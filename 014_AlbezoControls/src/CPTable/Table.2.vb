@@ -22,26 +22,26 @@ Partial Public Class Table
 
 
 
-    Shared Function getCPTableDataTypeBySqlType(ByVal SqlType As String) As CPTable.ColumnDataType
+    Shared Function getCPTableDataTypeBySqlType(ByVal SqlType As String) As Table.ColumnDataType
         Select Case SqlType.ToLower
             Case "uniqueidentifier"
-                Return CPTable.ColumnDataType.ColumnTypeGuid
+                Return Table.ColumnDataType.ColumnTypeGuid
             Case "datetime", "smalldatetime"
-                Return CPTable.ColumnDataType.ColumnTypeDateTime
+                Return Table.ColumnDataType.ColumnTypeDateTime
             Case "boolean", "bit"
-                Return CPTable.ColumnDataType.ColumnTypeBoolean
+                Return Table.ColumnDataType.ColumnTypeBoolean
             Case "int"
-                Return CPTable.ColumnDataType.ColumnTypeInt32
+                Return Table.ColumnDataType.ColumnTypeInt32
             Case "smallint", "tinyint"
-                Return CPTable.ColumnDataType.ColumnTypeInt16
+                Return Table.ColumnDataType.ColumnTypeInt16
             Case "money", "numeric", "decimal", "smallmoney"
-                Return CPTable.ColumnDataType.ColumnTypeDecimal
+                Return Table.ColumnDataType.ColumnTypeDecimal
             Case "float", "double", "real"
-                Return CPTable.ColumnDataType.ColumnTypeDouble
+                Return Table.ColumnDataType.ColumnTypeDouble
             Case "bigint"
-                Return CPTable.ColumnDataType.ColumnTypeInt64
+                Return Table.ColumnDataType.ColumnTypeInt64
             Case Else
-                Return CPTable.ColumnDataType.ColumnTypeString
+                Return Table.ColumnDataType.ColumnTypeString
         End Select
     End Function
 
@@ -175,7 +175,7 @@ Partial Public Class Table
         End If
 
         If _bCrossTabTable Then
-            CrossTabTableheader = CrossTabTableHeader.DeSerialize(CType(oEle.SelectSingleNode("CrossTabTableHeader"), XmlElement), New Column)
+            CrossTabTableheader = CPTable.CrossTabTableHeader.DeSerialize(CType(oEle.SelectSingleNode("CrossTabTableHeader"), XmlElement), New Column)
             _oCrossTabTableheader.SetCrossTabParentHeaderXML(CType(oEle.SelectSingleNode("CrossTabTableParentHeader"), XmlElement), New Column, New ColumnGroup)
             _oCrossTabTableheader.LoadingSubTable = True
 
@@ -185,7 +185,7 @@ Partial Public Class Table
                 sInvalidParamIndex = ","
                 Dim iParamAmountInTab1 As Integer = _oCrossTabTableheader.DataSqlParameterAmount
                 For iCurIndex = 0 To oCols.Count - 1
-                    oSqlParam = CrossTabTableHeader.SqlParameter.DeSerialize(CType(oCols(iCurIndex), XmlElement))
+                    oSqlParam = CPTable.CrossTabTableHeader.SqlParameter.DeSerialize(CType(oCols(iCurIndex), XmlElement))
                     If oSqlParam.Value.Equals(DBNull.Value) Then
                         bInvalidParameter = True
                         sInvalidParamIndex &= (iCurIndex + iParamAmountInTab1).ToString & ","

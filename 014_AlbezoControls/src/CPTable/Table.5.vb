@@ -17,8 +17,8 @@ Partial Public Class Table
         ''' Builds a standalone document with root &lt;column&gt;. DeSerialize takes an element and
         ''' does not check its name.
         ''' </summary>
-        Public Function Serialize() As Xml.XmlDocument
-            Dim oDom As New Xml.XmlDocument
+        Public Function Serialize() As System.Xml.XmlDocument
+            Dim oDom As New System.Xml.XmlDocument
             oDom.LoadXml("<column/>")
             Dim oDocumentNode As XmlElement = oDom.DocumentElement
 
@@ -89,7 +89,7 @@ Partial Public Class Table
         ''' are case-sensitive. For example, the column type is stored under "Type" and the date
         ''' format under "Format".
         ''' </summary>
-        Public Shared Function DeSerialize(ByRef oNode As Xml.XmlElement) As Column
+        Public Shared Function DeSerialize(ByRef oNode As System.Xml.XmlElement) As Column
             Dim oColumn As New Column
 
             With oColumn
@@ -422,8 +422,8 @@ Partial Public Class Table
         ''' SqlIndex is not written, so a deserialized RowParam always has SqlIndex -1 from the
         ''' constructor.
         ''' </summary>
-        Public Function Serialize() As Xml.XmlDocument
-            Dim oDom As New Xml.XmlDocument
+        Public Function Serialize() As System.Xml.XmlDocument
+            Dim oDom As New System.Xml.XmlDocument
             oDom.LoadXml("<RowParam/>")
             Dim oDocumentNode As XmlElement = oDom.DocumentElement
 
@@ -438,7 +438,7 @@ Partial Public Class Table
             Return oDom
         End Function
 
-        Public Shared Function DeSerialize(ByRef oNode As Xml.XmlElement) As RowParam
+        Public Shared Function DeSerialize(ByRef oNode As System.Xml.XmlElement) As RowParam
             ' Order, pid and Name are required, and a missing element throws a
             ' NullReferenceException. Order must be text that CShort accepts.
             Dim oDataType As New RowParam With {
@@ -581,10 +581,10 @@ Partial Public Class Table
 
         End Sub
 
-        Public Sub Serialize(ByRef oNode As Xml.XmlElement)
+        Public Sub Serialize(ByRef oNode As System.Xml.XmlElement)
             ' The element has to be created by the document that owns oNode. An element from
             ' another XmlDocument would make AppendChild throw an ArgumentException.
-            Dim oDocumentNode As Xml.XmlElement = oNode.OwnerDocument.CreateElement("HoverParam")
+            Dim oDocumentNode As System.Xml.XmlElement = oNode.OwnerDocument.CreateElement("HoverParam")
             ' The attribute names are the stored form of a hover setting in saved layouts.
             ' Renaming a private field does not rename its attribute.
             oDocumentNode.SetAttribute("_iHoverStringType", _iHoverStringType.ToString)

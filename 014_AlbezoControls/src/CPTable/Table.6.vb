@@ -685,6 +685,7 @@ Namespace CPTable
         Public Enum ColumnTotalCalcuType As Integer
             AutoCalcu
             Customize
+            SUM = AutoCalcu
         End Enum
         Public Enum SummaryLineType As Integer
             None
@@ -722,6 +723,8 @@ Namespace CPTable
             StaticString
             DataOfField
             DynamicString
+            CustomString_NoDataOfField = StaticString
+            CustomString_WithDataOfField = DynamicString
         End Enum
         Public Enum SQLParameterSourceType
             FromRowParameter
@@ -731,6 +734,7 @@ Namespace CPTable
         Public Enum PassDataInfor
             BySQL
             ByDataSet
+            ByDataReader = BySQL
         End Enum
 
         Public Enum ColumnDataType

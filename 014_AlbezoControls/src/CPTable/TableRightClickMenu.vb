@@ -310,7 +310,7 @@ Namespace CPTable
             ''' Section makes the row a heading. Line makes it a separator, which takes precedence
             ''' in ToHTML.
             ''' </summary>
-            Public Sub New(ByVal Id As String, ByVal Text As String, ByVal Section As Boolean, ByVal Line As Boolean)
+            Public Sub New(ByVal Id As String, ByVal Text As String, Optional ByVal Section As Boolean = False, Optional ByVal Line As Boolean = False)
                 _sId = Id
                 _sText = Text
                 _bSectionItem = Section
