@@ -9,6 +9,7 @@ using Albezo.CommonServices.CPCache;
 
 namespace Albezo.CommonServices.SSO
 {
+	// The keys are tested with "is null": Mono's SessionSecurityTokenCacheKey has no == / != (they throw).
 	public class CPSessionSecurityTokenCache : SessionSecurityTokenCache
 	{
 		private TimeSpan? timeOut;
@@ -21,7 +22,7 @@ namespace Albezo.CommonServices.SSO
 
 		public override void AddOrUpdate(SessionSecurityTokenCacheKey key, SessionSecurityToken value, DateTime expiryTime)
 		{
-			if (key != null)
+			if (!(key is null))
 			{
 				lock (this.syncRoot)
 				{
@@ -38,7 +39,7 @@ namespace Albezo.CommonServices.SSO
 		{
 			object obj;
 
-			if (key != null)
+			if (!(key is null))
 			{
 				lock (this.syncRoot)
 				{
@@ -55,7 +56,7 @@ namespace Albezo.CommonServices.SSO
 
 		public override void Remove(SessionSecurityTokenCacheKey key)
 		{
-			if (key != null)
+			if (!(key is null))
 			{
 				lock (this.syncRoot)
 				{
