@@ -204,8 +204,8 @@ L0:
         ' 0 turns grouping off.
         If GroupDigits = TriState.False Then NumberFormat.NumberGroupSizes = New Integer(0) {}
         If GroupDigits = TriState.True Then NumberFormat.NumberGroupSizes = New Integer() {3}
-        If UseParensForNegativeNumbers = TriState.False Then NumberFormat.NumberNegativePattern = 0
-        If UseParensForNegativeNumbers = TriState.True Then NumberFormat.NumberNegativePattern = 1
+        If UseParensForNegativeNumbers = TriState.False Then NumberFormat.NumberNegativePattern = 1
+        If UseParensForNegativeNumbers = TriState.True Then NumberFormat.NumberNegativePattern = 0
 
         ' With NumDigitsAfterDecimal at -1, the culture's own digit count applies. For example,
         ' 1234567.891 with 1033 and 2 digits gives "1,234,567.89".

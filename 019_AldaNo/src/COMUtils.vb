@@ -424,10 +424,10 @@ NotArray:
         '   this allow for another array the initial one
         If UBound(avParam) > -1 Then
             If UBound(avParam(0)) > -1 Then
-                ' Wrapping avParam makes Is4DArray test whether avParam(0)(0) is itself an array.
-                ' Either way the rows are then taken from avTempParams(0): that is avParam(0)
-                ' without nesting and avParam(0)(0) with it.
-                If Is4DArray(New Object() {avParam}) Then
+                ' Is4DArray tests whether avParam(0)(0)(0) is an array, that is whether the rows
+                ' come nested once more. Either way the rows are then taken from avTempParams(0):
+                ' that is avParam(0) without nesting and avParam(0)(0) with it.
+                If Is4DArray(avParam) Then
                     avTempParams = avParam(0)
                 Else
                     avTempParams = avParam

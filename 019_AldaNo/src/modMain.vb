@@ -83,7 +83,7 @@ Module modMain
 
             ' Arguments are comma separated and element 0 is ignored, so "x,SRV01,CPDB" gives
             ' server SRV01 and database CPDB.
-            sArray = Split(Command(), ",")
+            sArray = Split(Interaction.Command(), ",")
 
             ' No arguments (a blank command line splits to one element) means (Local) and
             ' Albezo, with Windows authentication.
@@ -184,7 +184,7 @@ ErrorHandler:
         ' dated today or earlier is due. Rows are ordered by date so earlier changes are applied
         ' first.
         vSearchArgs(0) = New Object() {"effdate", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, 0, Now}
-        rsMember = MainExecute(gConnection, "", False, sSQL, vSearchArgs)
+        rsMember = MainExecute(gConnection, "", False, sSQL, New Object() {vSearchArgs})
 
         Do While rsMember.EOF = False
 
@@ -428,7 +428,7 @@ LogFailure:
         ' oldest first.
         vSearchArgs(0) = New Object() {"effdate", DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, 0, Now}
 
-        rsManager = MainExecute(gConnection, "", False, sSQL, vSearchArgs)
+        rsManager = MainExecute(gConnection, "", False, sSQL, New Object() {vSearchArgs})
 
         Do While rsManager.EOF = False
             bRollBack = False
@@ -509,7 +509,7 @@ ErrorHandler:
         vSearchArgs(1) = New Object() {"p1", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, sResourceId}
 
         ' Returns 0 on success and -1 after an error has been logged.
-        rsTerms = MainExecute(gConnection, "", False, sSQL, vSearchArgs)
+        rsTerms = MainExecute(gConnection, "", False, sSQL, New Object() {vSearchArgs})
 
 NormalExit:
 
@@ -529,7 +529,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         p1(0) = New Object() {"r1", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, sResourceId}
         ' The procedure is only run for its effect; the returned fields are not read.
-        With MainExecuteSP(gConnection, "", False, "UnassignResource_RemoveApprovers", p1).Fields
+        With MainExecuteSP(gConnection, "", False, "UnassignResource_RemoveApprovers", New Object() {p1}).Fields
         End With
         RemoveApprovers = 0
 

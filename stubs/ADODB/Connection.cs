@@ -33,6 +33,9 @@ namespace ADODB
                 throw AdoError.Make(3705, "Operation is not allowed when the object is open.");
             if (!string.IsNullOrEmpty(ConnectionString))
                 this.ConnectionString = ConnectionString;
+            // With no connection string ADO falls back on the ODBC driver manager, which has no default source.
+            if (string.IsNullOrWhiteSpace(this.ConnectionString))
+                throw AdoError.Make(-2147467259, "Data source name not found and no default driver specified");
             var builder = ToSqlClient(this.ConnectionString);
             if (!string.IsNullOrEmpty(UserID)) builder.UserID = UserID;
             if (!string.IsNullOrEmpty(Password)) builder.Password = Password;

@@ -1,0 +1,48 @@
+Imports Albezo.LegacyInterface.FenbeLia
+Imports Xunit
+
+Public Class CacheAndEncodingTests
+
+    ''' <summary>
+    ''' Captions put through Utility.Main go to the Redis that the program's configuration names,
+    ''' so every web server sees them, and are gone once removed.
+    ''' </summary>
+    <Fact>
+    Public Sub CaptionsAreSharedThroughRedis()
+        Dim oMain As Object = CreateObject("CPUtility.Main")
+        Dim key As String = "Caption" & Guid.NewGuid().ToString("N")
+        Dim before As Long = MemCache.GetObjectCount("Captions")
+
+        oMain.LegacyCachePut(key, "Customer name")
+        Dim deadline As Date = Now.AddSeconds(5)
+        While MemCache.GetObjectCount("Captions") = before AndAlso Now < deadline
+            Threading.Thread.Sleep(50)
+        End While
+        Assert.Equal(before + 1, MemCache.GetObjectCount("Captions"))
+        Assert.Equal("Customer name", oMain.LegacyCacheGet(key))
+
+        MemCache.CacheRemove(key, CacheRegion.Captions)
+        Assert.Equal("", oMain.LegacyCacheGet(key))
+        Assert.Equal(before, MemCache.GetObjectCount("Captions"))
+    End Sub
+
+    <Fact>
+    Public Sub TextIsEncodedForJavaScript()
+        Dim oMain As Object = CreateObject("CPUtility.Main")
+        Assert.Equal("it\u0027s \u003cb\u003e\""x\""", oMain.ConvToJs("it's <b>""x"""))
+        ' A written \n stays a line break for the script.
+        Assert.Equal("line1\nline2", oMain.ConvToJs("line1\nline2"))
+        Assert.Equal("", oMain.ConvToJs(Nothing))
+    End Sub
+
+    ''' <summary>
+    ''' HTML encoding lets through the tags that the server settings allow, so it needs the
+    ''' database first.
+    ''' </summary>
+    <Fact>
+    Public Sub HtmlEncodingNeedsTheAllowedTags()
+        Dim oMain As Object = CreateObject("CPUtility.Main")
+        Assert.ThrowsAny(Of Exception)(Function() oMain.ConvToHTML("<b>bold</b>"))
+    End Sub
+
+End Class

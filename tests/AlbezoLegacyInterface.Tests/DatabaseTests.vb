@@ -1,0 +1,66 @@
+Imports ADODB
+Imports Xunit
+
+Public Class DatabaseTests
+
+    ''' <summary>
+    ''' A COM method hands its connection (an encrypted connection string) to COMUtils, which
+    ''' decrypts it with the connection-string key and opens it over ADODB: the failure then comes
+    ''' from SqlClient opening the server, with the parameters already built. A string encrypted
+    ''' under another key never decrypts and never reaches a server.
+    ''' </summary>
+    <Fact>
+    Public Sub EncryptedConnectionIsDecryptedAndOpened()
+        Dim oExecutor As Object = CreateObject("CPUtility.Main")
+        Dim avParameters(0) As Object
+        avParameters(0) = New Object() {"p1", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, "{00000000-0000-0000-0000-000000000001}"}
+
+        Dim opened = Assert.ThrowsAny(Of Exception)(Function() oExecutor.Execute(Encrypt(ConnectionKey, UnreachableServer), "SELECT Name FROM Resources WHERE ResourceId = ?", avParameters))
+        Assert.Contains("SqlClient Data Provider", opened.Message)
+
+        Dim undecrypted = Assert.ThrowsAny(Of Exception)(Function() oExecutor.Execute(Encrypt("{ANOTHER-KEY}", UnreachableServer), "SELECT 1"))
+        Assert.DoesNotContain("SqlClient Data Provider", undecrypted.Message)
+    End Sub
+
+    ''' <summary>
+    ''' The checks the COM methods make before they reach the database.
+    ''' </summary>
+    <Fact>
+    Public Sub ArgumentsAreCheckedBeforeTheDatabase()
+        Dim oPortfolio As Object = CreateObject("CPPM.PortfolioManagement")
+        Dim caption As Object = Nothing
+        Assert.Equal(-1, oPortfolio.GetCodeTextCaptions(Nothing, "Project", "", caption, caption, caption, caption, caption, caption))
+        Assert.Equal(-1, oPortfolio.IsCodeTextUnUsed(Nothing, "", "E", caption, caption, caption, caption, caption, caption))
+
+        Dim oMain As Object = CreateObject("CPUtility.Main")
+        Assert.Equal(-1, oMain.SPXML(Nothing, ""))
+        Assert.Null(oMain.Execute(Nothing, ""))
+        Assert.Null(oMain.ExecuteSP(Nothing, ""))
+    End Sub
+
+    ''' <summary>
+    ''' BuildTree reads its rows from the session's database; when that fails it logs and hands
+    ''' back no document instead of raising.
+    ''' </summary>
+    <Fact>
+    Public Sub BuildTreeGivesNoDocumentWithoutItsRows()
+        Dim oTree As Object = CreateObject("DesubmitTime.BuildTree")
+        Assert.Null(oTree.LoadTreeViewByTypes("{00000000-0000-0000-0000-000000000001}", "{00000000-0000-0000-0000-000000000002}", "Client", 0, #1/1/2024#, #1/31/2024#))
+    End Sub
+
+    ''' <summary>
+    ''' The import raises through its own error chain, each step adding its tag.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportReportsEachFailingStep()
+        Dim oImport As Object = CreateObject("CPExportImport.Import")
+        ' A customer field without "name!value" form.
+        Dim badFields = Assert.ThrowsAny(Of Exception)(Function() oImport.ImportSingleCustomer("", "<import><customerfields>Name</customerfields></import>"))
+        Assert.Contains("<ImportSingleCustomer>", badFields.Message)
+
+        ' A file import starts by reading its field settings from the database.
+        Dim noDatabase = Assert.ThrowsAny(Of Exception)(Function() oImport.ImportFile("", "", "{00000000-0000-0000-0000-000000000003}", 5, False, "127.0.0.1", "C"))
+        Assert.Contains("<ImportFile>: <SubInit>", noDatabase.Message)
+    End Sub
+
+End Class
