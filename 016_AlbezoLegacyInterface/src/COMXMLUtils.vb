@@ -125,8 +125,7 @@ L0:
                         .ActiveConnection = oConnection
                     Else
                         COMUtils.GetDatabaseType(oDBConnection)
-                        COMUtils.DecryptString(oDBConnection)
-                        oConnection = CreateConnection(sConnection)
+                        oConnection = CreateConnection(CStr(COMUtils.DecryptString(oDBConnection)))
                         .ActiveConnection = oConnection
                     End If
                 Else

@@ -13,15 +13,13 @@ Namespace Global.Microsoft.VisualBasic.Compatibility.VB6
     Friend Module Support
 
         Public Function Format(ByVal Expression As Object, Optional ByVal Style As String = "") As String
+            If Style = ">" Then Return UCase(CStr(Expression))
+            If Style = "<" Then Return LCase(CStr(Expression))
             If TypeOf Expression Is String Then
                 If IsNumeric(Expression) Then
                     Expression = CDbl(Expression)
                 ElseIf IsDate(Expression) Then
                     Expression = CDate(Expression)
-                ElseIf Style = ">" Then
-                    Return UCase(Expression)
-                ElseIf Style = "<" Then
-                    Return LCase(Expression)
                 Else
                     Return Expression
                 End If

@@ -18,6 +18,11 @@ Public Class DatabaseTests
         Dim opened = Assert.ThrowsAny(Of Exception)(Function() oExecutor.Execute(Encrypt(ConnectionKey, UnreachableServer), "SELECT Name FROM Resources WHERE ResourceId = ?", avParameters))
         Assert.Contains("SqlClient Data Provider", opened.Message)
 
+        ' So does a method that reads FOR XML output.
+        Dim oTaxLink As Object = CreateObject("CPTax.TaxLink")
+        Dim xmlRead = Assert.ThrowsAny(Of Exception)(Function() oTaxLink.LoadXMLbySP(Encrypt(ConnectionKey, UnreachableServer), "{00000000-0000-0000-0000-000000000004}", "XML_GetTaxLink"))
+        Assert.Contains("SqlClient Data Provider", xmlRead.Message)
+
         Dim undecrypted = Assert.ThrowsAny(Of Exception)(Function() oExecutor.Execute(Encrypt("{ANOTHER-KEY}", UnreachableServer), "SELECT 1"))
         Assert.DoesNotContain("SqlClient Data Provider", undecrypted.Message)
     End Sub

@@ -251,7 +251,7 @@ ProcError:
 
             End If
             rcParameters(0) = New Object() {"TaxLinkId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, Nothing, sTaxLinkId}
-            LoadXMLbySP = MainExecuteSPString(oDBConnection, msConnectionString, True, sXMLSP, "", rcParameters)
+            LoadXMLbySP = MainExecuteSPString(oDBConnection, msConnectionString, True, sXMLSP, "", New Object() {rcParameters})
             Exit Function
 
 ProcError:
