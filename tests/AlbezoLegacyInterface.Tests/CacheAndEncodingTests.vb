@@ -36,6 +36,27 @@ Public Class CacheAndEncodingTests
     End Sub
 
     ''' <summary>
+    ''' The validation script for a user's culture: separators, the date pattern and where day,
+    ''' month and year stand in it.
+    ''' </summary>
+    <Fact>
+    Public Sub ValidationScriptFollowsTheCulture()
+        StartWebRuntime()
+        Dim oMain As Object = CreateObject("CPUtility.Main")
+        Dim us As String = oMain.BuildCultrueInfoJsValidate(1033)
+        Assert.Contains("var jvusrGroupDelimiter = "","";", us)
+        Assert.Contains("var jvusrMonthIndex = 0;", us)
+        Assert.Contains("var jvusrDayIndex = 1;", us)
+        Assert.Contains("var jvusrYearIndex = 2;", us)
+
+        Dim german As String = oMain.BuildCultrueInfoJsValidate(1031)
+        Assert.Contains("var jvusrPoint = "","";", german)
+        Assert.Contains("var jvusrDayIndex = 0;", german)
+        Assert.Contains("var jvusrMonthIndex = 1;", german)
+        Assert.Contains("var jvusrRegExDateFormat = /\d{1,2}\.\d{1,2}\.\d{2,4}/;", german)
+    End Sub
+
+    ''' <summary>
     ''' HTML encoding lets through the tags that the server settings allow, so it needs the
     ''' database first.
     ''' </summary>
