@@ -84,11 +84,11 @@ namespace ADODB
             {
                 if (!(Properties["Output Stream"].Value is Stream output))
                     throw AdoError.Make(3001, "The Output Stream property is not set to an open Stream.");
-                RecordsAffected = RunToStream(output, options & 0xFF);
+                RecordsAffected = RunToStream(output, options & 0x0F);
                 return null;
             }
             var recordset = new Recordset();
-            RecordsAffected = recordset.Fill(this, options & 0xFF);
+            RecordsAffected = recordset.Fill(this, options & 0x0F);
             return (options & (int)ExecuteOptionEnum.adExecuteNoRecords) != 0 ? null : recordset;
         }
 

@@ -85,13 +85,13 @@ namespace ADODB
             if (LockType != LockTypeEnum.adLockUnspecified) this.LockType = LockType;
             if (Source is Command command)
             {
-                Fill(command, Options == -1 ? 0 : Options & 0xFF);
+                Fill(command, Options == -1 ? 0 : Options & 0x0F);
             }
             else if (Source is string sql && !string.IsNullOrEmpty(sql))
             {
                 var connection = ActiveConnection is System.Reflection.Missing ? this.ActiveConnection : ActiveConnection;
                 var text = new Command { ActiveConnection = connection, CommandText = sql, CommandType = CommandTypeEnum.adCmdText };
-                Fill(text, Options == -1 ? 0 : Options & 0xFF);
+                Fill(text, Options == -1 ? 0 : Options & 0x0F);
             }
             else
             {
