@@ -445,7 +445,7 @@ Namespace Address
 
                         If Len(sCompanyName) > 0 Then vp = Utility.ConvToHTML(sCompanyNameText, True, False) & stSeparator
                         If Len(sPrefix) > 0 Then vc = sPrefix & htmlSpace
-                        If Len(sName) > 0 Then vc = sName & stSeparator
+                        If Len(sName) > 0 Then vc = vc & sName & stSeparator
                         vp = vp & vc
 
                         '.
@@ -707,7 +707,7 @@ Namespace Address
                         '.
                         ' compose the city/state line for 000000fg
                         '.
-                        If Len(sCity) > 0 Or Len(sProv) > 0 Then vp = vp & sCity & ",&nbsp;&nbsp;" & LookupProvince(sCountry, sProv) & stSeparator
+                        If Len(sCity) > 0 Or Len(sProv) > 0 Then vp = vp & sCity & "," & htmlSpace_2 & LookupProvince(sCountry, sProv) & stSeparator
                         '.
                         ' compose the postal line for 000000fg
                         '.
@@ -808,7 +808,7 @@ Namespace Address
                         ' LookupProvince returns "" for a missing or unmatched province, so the
                         ' comma is written only when a name is found.
                         vs = LookupProvince(sCountry, sProv)
-                        If Len(vs) > 0 Then vp = vp & ",&nbsp;" & vs
+                        If Len(vs) > 0 Then vp = vp & "," & htmlSpace & vs
 
                         If Len(sPostalCode) > 0 Then vp = vp & htmlSpace_2 & sPostalCode
 

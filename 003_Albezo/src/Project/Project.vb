@@ -49,7 +49,7 @@ Namespace Project
 
             Try
 
-                If miCpAction = CpActionType.View Then
+                If miCpAction = CPAction.GetProjectValues Then
 
                     ' Column names are joined with commas and placed into the SQL as given, so
                     ' each must name a column of the Project table. A Nothing or empty list

@@ -106,7 +106,7 @@ Namespace Project
             End If
 
             ' A resource id rejected by ValidateGuidList returns 0 without opening a connection.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sResourceId) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sResourceId) Then
                 Return 0
             End If
 
@@ -199,7 +199,7 @@ Namespace Project
 
             ' An id rejected by ValidateGuidList returns an empty DataSet and leaves strError
             ' untouched.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sResourceId) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sResourceId) Then
                 Return ds
             End If
 

@@ -34,8 +34,8 @@ Public Class UDFService
 			If ui <> "G" AndAlso Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
 				Return HandleSessionExpired()
 			End If
-			Dim ConfigurableFields As New ConfigurableFields.ConfigurableFields With {.Entity = CType(entity, Byte), .EntityId = entityId, .AdditionalId = additionalId, .ResourceId = actionResourceId}
-			udfConfig = ConfigurableFields.GetUDFConfig("Edit", "")
+			Dim ConfigurableFields As New BusinessServices.ConfigurableFields.ConfigurableFields With {.Entity = CType(entity, Byte), .EntityId = entityId, .AdditionalId = additionalId, .ResourceId = actionResourceId}
+			udfConfig = ConfigurableFields.GetUDFConfigString("Edit", "")
 		Catch ex As Exception
 			udfConfig = ""
 
@@ -56,7 +56,7 @@ Public Class UDFService
 				Return HandleSessionExpired()
 			End If
 
-			Dim ConfigurableFields As New ConfigurableFields.ConfigurableFields With { _
+			Dim ConfigurableFields As New BusinessServices.ConfigurableFields.ConfigurableFields With { _
 								.Entity = CType(entity, Byte), _
 								.EntityId = entityId, _
 								.AdditionalId = additionalId, _
@@ -85,7 +85,7 @@ Public Class UDFService
 			End If
 			myEx.SetLog(CPLogLevelType.DebugInfo, sxmlUDF, "[sxmlUDF]")
 			If (Len(sxmlUDF) > 0) Then
-				Dim ConfigurableFields As New ConfigurableFields.ConfigurableFields
+				Dim ConfigurableFields As New BusinessServices.ConfigurableFields.ConfigurableFields
 				With ConfigurableFields
 					.IsClientPortal = IIf(clientPortal = "1", True, False)
 					.IsTemplate = IIf(requestTemplate = "1", True, False)
@@ -98,7 +98,7 @@ Public Class UDFService
 				nReturnValue = -7
 			End If
 
-		Catch ex As ConfigurableFields.UDFCalcException
+		Catch ex As BusinessServices.ConfigurableFields.UDFCalcException
 			Throw New System.Exception("UdfCalcErr")
 		Catch ex As Exception
 			nReturnValue = -2
@@ -122,7 +122,7 @@ Public Class UDFService
 				Return HandleSessionExpired()
 			End If
 
-			Dim oFields As New ConfigurableFields.ConfigurableFields
+			Dim oFields As New BusinessServices.ConfigurableFields.ConfigurableFields
 			Dim oCodeItems As New CodeItems
 			Dim oCodeItem As CodeItem
 			Dim jss As New JavaScriptSerializer
@@ -167,8 +167,8 @@ Public Class UDFService
 				Return HandleSessionExpired()
 			End If
 
-			Dim oUDFCondExp As ConfigurableFields.UDFConditionExpression ' v2.0.6.0
-			oUDFCondExp = New ConfigurableFields.UDFConditionExpression(sEntity, sBillingOfficeId) ' v2.0.5.3 ' v2.0.6.0
+			Dim oUDFCondExp As BusinessServices.ConfigurableFields.UDFConditionExpression ' v2.0.6.0
+			oUDFCondExp = New BusinessServices.ConfigurableFields.UDFConditionExpression(sEntity, sBillingOfficeId) ' v2.0.5.3 ' v2.0.6.0
 			_Criteria = oUDFCondExp.GetSelectedExpressions ' v2.0.6.0
 		Catch ex As Exception
 			myEx.CopyError(ex, True)
@@ -204,8 +204,8 @@ Public Class UDFService
 					nodeXad = xNodelist.Item(1).OuterXml
 
 					If (nodeXpato.Length > 0 And nodeXad.Length > 0) Then
-						Dim oUDFCondExp As ConfigurableFields.UDFConditionExpression
-						oUDFCondExp = New ConfigurableFields.UDFConditionExpression(sEntity, sBillingOfficeId) ' v2.0.5.3
+						Dim oUDFCondExp As BusinessServices.ConfigurableFields.UDFConditionExpression
+						oUDFCondExp = New BusinessServices.ConfigurableFields.UDFConditionExpression(sEntity, sBillingOfficeId) ' v2.0.5.3
 						_Criteria = oUDFCondExp.Get_UDF_PurgeSelectedOptions(actionResourceId, nodeXpato, nodeXad)
 
 						' start added v2.0.6.3

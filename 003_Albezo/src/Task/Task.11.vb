@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Xml
 Imports Albezo.CommonServices.BO
-Imports Albezo.CommonServices.BO.CPUtilities
+Imports Albezo.CommonServices.CPUtilities
 Imports Albezo.CommonServices.Framework
 Imports Albezo.CommonServices.DataAccess
 Imports Albezo.BusinessServices.Publishers

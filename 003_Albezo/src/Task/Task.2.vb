@@ -12,19 +12,6 @@ Namespace Task
 #Region "Standard Albezo Task Configuration"
 
         ''' <summary>
-        ''' This flag lives in its own field outside oHashTable, so SetTaskProperty never receives
-        ''' it.
-        ''' </summary>
-        Public Property IsProductReadyToInvoice As Boolean
-            Get
-                Return _isProductReadyToInvoice
-            End Get
-            Set(value As Boolean)
-                _isProductReadyToInvoice = value
-            End Set
-        End Property
-
-        ''' <summary>
         ''' Each keyed setting follows one pattern: the getter reads the CPStructure stored under
         ''' its key and converts its CPValue. If the key is absent, the Get ends without a Return,
         ''' so Visual Basic returns the type's default value, which is False here.

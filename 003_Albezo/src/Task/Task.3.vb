@@ -1,6 +1,6 @@
 Imports Albezo.BusinessServices.Publishers
 Imports Albezo.BusinessServices.ResourceScheduling
-Imports Albezo.CommonServices.BO.CPUtilities
+Imports Albezo.CommonServices.CPUtilities
 Imports Albezo.CommonServices.DataAccess
 Imports Albezo.CommonServices.Framework
 

@@ -147,7 +147,7 @@ Namespace Task
             Dim dtAppDate As String = String.Empty
 
             ' Change to accepting Guid list.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sTaskId) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sTaskId) Then
                 ' Invalid input returns 1 without touching the ByRef outputs, the same value a
                 ' successful call returns.
                 Return 1
@@ -261,7 +261,7 @@ Namespace Task
             Dim bIsResRequestEnable As Boolean
 
             ' Change to accepting Guid list.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sEntityID) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sEntityID) Then
                 Return False
             End If
 
@@ -329,7 +329,7 @@ Namespace Task
             Dim dr As IDataReader = Nothing
             Dim bIsResourceManager As Boolean = False
             ' change to accept comma separated list
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sRID) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sRID) Then
                 Return False
             End If
 
@@ -401,7 +401,7 @@ Namespace Task
             Dim dr As IDataReader = Nothing
             Dim status As Boolean = False
             ' change to accept comma separated list.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sEntityID) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sEntityID) Then
                 Return False
             End If
 
@@ -465,7 +465,7 @@ Namespace Task
             Dim dr As IDataReader = Nothing
             Dim status As Boolean = False
             'change to accept comma separated list.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sEntityID) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sEntityID) Then
                 Return False
             End If
 
@@ -651,7 +651,7 @@ Namespace Task
             Dim bRetVal As Boolean = False
 
             ' Change to accepting Guid list.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sTaskId) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sTaskId) Then
                 Return (bRetVal)
             End If
 
@@ -714,7 +714,7 @@ Namespace Task
             Dim bRetVal As Boolean = False
 
             ' Change to accepting Guid list.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sTaskId) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sTaskId) Then
                 Return (bRetVal)
             End If
 
@@ -779,7 +779,7 @@ Namespace Task
             Dim bRetVal As Boolean = False
 
             ' Change to accepting Guid list.
-            If Not Albezo.CommonServices.BO.CPUtilities.ValidateGuidList(sTaskId) Then
+            If Not Albezo.CommonServices.CPUtilities.ValidateGuidList(sTaskId) Then
                 Return (bRetVal)
             End If
 

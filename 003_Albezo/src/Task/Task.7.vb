@@ -488,9 +488,9 @@ Namespace Task
 
                 ' The dialect is chosen from the Provider app setting, not from msProvider. Any
                 ' other setting value leaves sSQL empty.
-                If (Configuration.ConfigurationManager.AppSettings("Provider") = "SqlClient") Then
+                If (System.Configuration.ConfigurationManager.AppSettings("Provider") = "SqlClient") Then
                     sSQL = "SELECT [dbo].[F_CheckTaskIsDependent](?)"
-                ElseIf (Configuration.ConfigurationManager.AppSettings("Provider") = "OleDB") Then
+                ElseIf (System.Configuration.ConfigurationManager.AppSettings("Provider") = "OleDB") Then
                     sSQL = "SELECT [dbo].[F_CheckTaskIsDependent](?) FROM DUAL"
                 End If
 

@@ -22,17 +22,6 @@ Namespace Task
     Partial Public Class Task
 
         Public oWorkLocations As Worklocations
-        ''' <summary>
-        ''' A Structure, so each CType read from oHashTable unboxes a copy. Changing CPName, CPValue
-        ''' or CPDbType on that copy leaves the stored entry as it was. To change a value, go
-        ''' through the property setter.
-        ''' </summary>
-        Private Structure CPStructure
-            Dim CPName As String
-            Dim CPValue As Object
-            Dim CPDbType As System.Data.DbType
-        End Structure
-
         Private oCPStructure As CPStructure
         ''' <summary>
         ''' These values are plain fields, not entries in oHashTable. The keyed accessors and the

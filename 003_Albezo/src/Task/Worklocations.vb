@@ -15,7 +15,7 @@ Namespace Task
 Public Class Worklocations
 
     Protected oHashTable As Hashtable = New Hashtable
-    Public oUtility As Utility
+    Public oUtility As CommonServices.Utility
     Private oCPStructure As CPStructure
     Private W_WorkLocationGroupName As String
     Private W_WorkLocationName As String

@@ -35,5 +35,12 @@ Namespace Enumerations
 		''' LongText takes the implicit value 5; UnKnown is 0, the value an unset field holds.
 		''' </summary>
 		LongText
+
+		' Names 003 gives the field types above, and the currency format.
+		ffCode = Code
+		ffText = Text
+		ffNumber = Numeric
+		ffDate = DateTime
+		ffCurrency = 6
 	End Enum
 End Namespace

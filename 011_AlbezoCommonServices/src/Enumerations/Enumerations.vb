@@ -28,6 +28,8 @@ Namespace Enumerations
 		''' Warn If Similar Field Value
 		''' </summary>
 		WarnIfSimilar
+
+		None = NotCheck
 	End Enum
 
 
@@ -118,6 +120,12 @@ Namespace Enumerations
 		''' OPPFROMPR is 38; new members belong after it. As a Byte enum, no value may exceed 255.
 		''' </summary>
 		OPPFROMPR
+		' Names 003 gives the entities above; the last one repeats OPPFROMPR, so members after it
+		' keep their numbers.
+		nullENTITY = UnKnown
+		EngagementRevenueRecognition = EngRevRec
+		StaffingRequest = Requisition
+		OpportunityFromPurchaseRequest = OPPFROMPR
 
 		''' <summary>
 		''' Entities of the API layer (CysaLia), numbered on from OPPFROMPR.

@@ -1908,7 +1908,7 @@ Namespace BusinessServices.ConfigurableFields
                       ' measured as text. For example, Maximum 10 rejects an 11-character value.
                       If (tNode.Maximum > 0) Or (tNode.Minimum > 0) Then
 
-                        If tNode.Value.ToString.Length > tNode.Maximum Then
+                        If tNode.Maximum > 0 AndAlso tNode.Value.ToString.Length > tNode.Maximum Then
                           myEx.SetError(-14, fItem.FieldName & " exceeds the maximum length.", False)
                         End If
                         If tNode.Value.ToString.Length < tNode.Minimum Then

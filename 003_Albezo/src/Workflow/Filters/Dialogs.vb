@@ -31,13 +31,6 @@ Partial Public Class Dialogs
     Private Const COL_TODATEVALUE As Integer = 11
     Private Const COL_TONUMERICVALUE As Integer = 12
 
-    Private Structure EntityInfo
-        Dim strEntityId As String
-        Dim strAdditionalLookUpStatement As String
-        Dim strItemName As String
-
-    End Structure
-
     ''' <summary>
     ''' An empty connection string falls back to the SQLSettings app setting.
     ''' </summary>
@@ -202,7 +195,7 @@ Partial Public Class Dialogs
         Dim oDataSetGood As New DataSet
         Dim dsWFFilterDataSet As New DataSet
         Dim dsWFDataSet As New DataSet
-        Dim oAction As New Process()
+        Dim oAction As New Instances.Process()
         Dim sTriggerDefinition As String
         Dim oDTWorkflowFilters As New DataTable
         Try

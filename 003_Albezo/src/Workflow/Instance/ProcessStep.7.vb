@@ -390,6 +390,132 @@ Partial Public Class ProcessStep
 
     End Function
 
+    ''' <summary>
+    ''' Split by value: the step's value is its own status (DecisionType 2), the status of the
+    ''' previous step that has one (3), or the output of the stored procedure DecisionType names
+    ''' (any other value). Each split row whose Condition (SplitConditions) holds between that
+    ''' value and its DecisionValue leads to its next step, which is activated as ProcessSplits
+    ''' activates the steps of an AND split and added to NextStepPathIds for WFSetActive.
+    ''' </summary>
+    Private Sub ProcessStepStatusSplit(ByVal oToken As Albezo.Core.SecurityToken, ByVal sProcessStepInstanceId As String)
+        Dim dataAccess As DBAccess = Nothing
+        Dim arParams As New ArrayList
+        Dim dtSplits As DataTable
+        Dim sValue As String = String.Empty
+        Dim asChosen As New ArrayList
+        Dim processLog As Albezo.Workflow.ProcessInstance.ProcessLog
+        Try
+            If String.Compare(sConnString, String.Empty) = 0 Then
+                dataAccess = New DBAccess
+            Else
+                dataAccess = New DBAccess(sConnString, sProviderString)
+            End If
+            arParams.Add(New CPDBParameter("@ProcessStepInstanceId", System.Data.DbType.Guid, Utility.GetGUID(sProcessStepInstanceId)))
+            dtSplits = dataAccess.ExecuteDataSet("SELECT NextStepInstanceId, DecisionType, Condition, DecisionValue FROM WorkflowProcessSplitInstance  WITH (NOLOCK) WHERE ProcessStepInstanceId=?", arParams, CommandType.Text, MissingSchemaAction.Add, iCommandTimeOut).Tables(0)
+            arParams.Clear()
+
+            structProcessStepInstance.NextStepPathIds = New ArrayList
+            structProcessStepInstance.AutoApprove = New ArrayList
+            If dtSplits.Rows.Count = 0 Then Exit Sub
+
+            Select Case dtSplits.Rows(0)("DecisionType").ToString.Trim
+                Case CStr(CInt(SplitTypes.CURRENT_STEP_STATUS_SPLIT))
+                    sValue = GetStepStatus(sProcessStepInstanceId)
+                Case CStr(CInt(SplitTypes.PREVIOUS_STEP_STATUS_SPLIT))
+                    GetPreviousSteps(sProcessStepInstanceId)
+                    If structProcessStepInstance.PreviousStepIds.Count > 0 Then sValue = GetStepStatus(GetStepThatHasStatus())
+                Case Else
+                    If ExecuteStoredProcedure(sProcessStepInstanceId) Then sValue = structProcessStepInstance.StoredProcedureReturnValue
+            End Select
+
+            For Each drSplit As DataRow In dtSplits.Rows
+                If Not IsDBNull(drSplit("NextStepInstanceId")) AndAlso asChosen.IndexOf(drSplit("NextStepInstanceId").ToString) < 0 _
+                    AndAlso IsSplitConditionMet(sValue, drSplit("Condition").ToString, drSplit("DecisionValue").ToString) Then
+                    asChosen.Add(drSplit("NextStepInstanceId").ToString)
+                End If
+            Next
+
+            For Each sNextStepId As String In asChosen
+                GetPreviousSteps(sNextStepId)
+                If IsPreviousStepsComplete(oToken, sNextStepId) Then
+                    If sConnString = String.Empty Then
+                        processLog = New Albezo.Workflow.ProcessInstance.ProcessLog()
+                    Else
+                        processLog = New Albezo.Workflow.ProcessInstance.ProcessLog(sConnString, sProviderString)
+                    End If
+                    Dim bActivate As Boolean = True
+                    If IsSystemDefinedResource(sNextStepId) Then bActivate = AssignSystemDefinedResource(oToken, sNextStepId)
+                    If bActivate Then bActivate = IsValidResource(oToken, sNextStepId)
+                    Dim bIsLoopBack As Boolean = False
+                    Dim intRowsAffected As Integer = 0
+                    If bActivate Then
+                        If IsEscalationData(sNextStepId) Then AssignSystemDefinedResource_EscalationTable(sNextStepId)
+                        If IsEMailEnabled(oToken, sNextStepId) Then WFSendEmail(sNextStepId, "")
+                        bIsLoopBack = IsLoopBack(sNextStepId)
+                        arParams.Add(New CPDBParameter("@ProcessStepInstanceId", System.Data.DbType.Guid, Utility.GetGUID(sNextStepId)))
+                        intRowsAffected = dataAccess.ExecuteNonQuery("UPDATE WorkflowProcessStepInstance SET Active=0x1, Completed=0x0, StepStatus='', StartTime=GetDate(),StoredProcedureResult='' WHERE ProcessStepInstanceId=?", arParams, CommandType.Text, iCommandTimeOut)
+                        arParams.Clear()
+                        If intRowsAffected > 0 Then processLog.WFCreateSetActiveLog(oToken, sNextStepId)
+                    End If
+                    structProcessStepInstance.NextStepPathIds.Add(sNextStepId)
+                    structProcessStepInstance.AutoApprove.Add(bActivate AndAlso structProcessStepInstance.bAutoApprove)
+                    structProcessStepInstance.bAutoApprove = False
+                    If Not bActivate OrElse intRowsAffected > 0 Then
+                        Dim alSkipstep As ArrayList = getSkipStep(structProcessStepInstance.RemainingStepIds)
+                        MarkStepsAsSkipped(alSkipstep)
+                        processLog.WFCreateSetSkipLog(oToken, alSkipstep)
+                        MarkStepsAsCompleted(structProcessStepInstance.RemainingStepIds)
+                        If bIsLoopBack Then MarkDescendantsNotComplete(sNextStepId)
+                    End If
+                End If
+            Next
+        Catch ex As Exception
+            Throw New Exception(ex.Message, ex.InnerException)
+        Finally
+            If Not dataAccess Is Nothing Then
+                dataAccess.ReleaseObjects()
+                dataAccess = Nothing
+            End If
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Compares a split value with a decision value under a SplitConditions code: numbers when
+    ''' both read as numbers, dates when both read as dates, otherwise text ignoring case; Like
+    ''' takes % and _ as its wildcards.
+    ''' </summary>
+    Friend Shared Function IsSplitConditionMet(ByVal sValue As String, ByVal sCondition As String, ByVal sDecisionValue As String) As Boolean
+        Dim iCompare As Integer
+        Dim dValue, dDecision As Decimal
+        Dim dtValue, dtDecision As Date
+        Dim iCondition As Integer = CInt(Val(sCondition))
+        sValue = If(sValue, String.Empty).Trim
+        sDecisionValue = If(sDecisionValue, String.Empty).Trim
+
+        If iCondition = SplitConditions.LikeCondition Then
+            Return sValue.ToUpperInvariant Like sDecisionValue.ToUpperInvariant.Replace("[", "[[]").Replace("*", "[*]").Replace("?", "[?]").Replace("#", "[#]").Replace("%", "*").Replace("_", "?")
+        End If
+        If Decimal.TryParse(sValue, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, dValue) AndAlso _
+            Decimal.TryParse(sDecisionValue, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, dDecision) Then
+            iCompare = dValue.CompareTo(dDecision)
+        ElseIf Date.TryParse(sValue, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dtValue) AndAlso _
+            Date.TryParse(sDecisionValue, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dtDecision) Then
+            iCompare = dtValue.CompareTo(dtDecision)
+        Else
+            iCompare = String.Compare(sValue, sDecisionValue, True)
+        End If
+
+        Select Case iCondition
+            Case SplitConditions.EqualTo : Return iCompare = 0
+            Case SplitConditions.NotEqualTo : Return iCompare <> 0
+            Case SplitConditions.LessThanEqualTo : Return iCompare <= 0
+            Case SplitConditions.LessThan : Return iCompare < 0
+            Case SplitConditions.GreaterThanEqualTo : Return iCompare >= 0
+            Case SplitConditions.GreaterThan : Return iCompare > 0
+            Case Else : Return False
+        End Select
+    End Function
+
 
 #End Region
 

@@ -59,7 +59,7 @@ Public Class ProcessDefinition
       Dim icDropDownList As ICollection
 
       ' Retrieve drop down list
-      icDropDownList = wob.GetList(structDropDownList)
+      icDropDownList = wob.GetComboBoxList(structDropDownList)
 
       ' Return function value
       Return icDropDownList

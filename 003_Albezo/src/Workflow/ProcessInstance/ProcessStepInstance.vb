@@ -25,7 +25,7 @@ Namespace Workflow.ProcessInstance
     ''' </summary>
     Public Class ProcessStepInstance
 
-        Public structDropDownList As DropDownList = New DropDownList
+        Public structDropDownList As CommonUIComponents.DropDownList = New CommonUIComponents.DropDownList
         ''' <summary>
         ''' Working copy of one step instance. It is the input for the status, reassignment and
         ''' completion writes and the output of WFGetProcessStepInstance. ResourceId is written as
@@ -125,7 +125,7 @@ Namespace Workflow.ProcessInstance
         ''' </summary>
         Public ReadOnly Property GetList() As ICollection
             Get
-                Return New CommonUIComponents(structDropDownList)
+                Return New CommonUIComponents().GetComboBoxList(structDropDownList)
             End Get
         End Property
 

@@ -12,7 +12,7 @@ Namespace Workflow.ProcessTransition
     ''' reads and writes. Calls on the same instance therefore share and overwrite that state.
     ''' </summary>
     Public Class ProcessStepTransitionUI
-        Public structDropDownList As DropDownList
+        Public structDropDownList As CommonUIComponents.DropDownList
 
         Public structProcessTransition As ProcessStepTransition
 
@@ -34,7 +34,7 @@ Namespace Workflow.ProcessTransition
                 ' The list is built from structDropDownList, whose Query and other fields are
                 ' empty after construction. They must be filled before reading this property.
                 Dim ui As New CommonUIComponents
-                Return ui.PopulateDropDownList(structDropDownList)
+                Return ui.GetComboBoxList(structDropDownList)
             End Get
         End Property
 

@@ -56,7 +56,7 @@ Namespace Workflow.Report
                 Throw ex
             End Try
         End Function
-        Public Function GetState(ByVal oToken As Core.SecurityToken, ByVal strEntity As String, ByVal strField As String, ByVal blnRemoveDeleted As Boolean) As Data.DataSet
+        Public Function GetState(ByVal oToken As Core.SecurityToken, ByVal strEntity As String, ByVal strField As String, ByVal blnRemoveDeleted As Boolean) As System.Data.DataSet
             If oToken Is Nothing Or strEntity Is Nothing Or strField Is Nothing Then Throw New ArgumentException()
             If Not CPFeatures.CheckFeature(oToken.ResourceId, "WFA") Then Throw New Exception("Albezo.Workflow.Report.ResetWorkflow.GetState() - User Does not have required feature!")
             Try
@@ -114,7 +114,7 @@ Namespace Workflow.Report
         Private Function WFGetEntity() As System.Data.DataSet
 
             Dim oDb As New DBAccess()
-            Dim oResult As Data.DataSet = New DataSet
+            Dim oResult As System.Data.DataSet = New DataSet
             Dim oParameters As New ArrayList()
             Dim sSQL As String
 
@@ -148,7 +148,7 @@ Namespace Workflow.Report
         Private Function WFGetField(ByVal strEntity As String) As System.Data.DataSet
             Dim oDb As New DBAccess()
             Dim oParameters As New ArrayList()
-            Dim oResult As New Data.DataSet
+            Dim oResult As New System.Data.DataSet
             Dim sSQL As String
 
             Try
@@ -179,7 +179,7 @@ Namespace Workflow.Report
         Private Function WFGetState(ByVal strEntity As String, ByVal strField As String, ByVal blnRemoveDeleted As Boolean) As System.Data.DataSet
             Dim oDb As New DBAccess()
             Dim oParameters As New ArrayList()
-            Dim oResult As New Data.DataSet
+            Dim oResult As New System.Data.DataSet
             Dim oDr As IDataReader = Nothing
             Dim sSQL As String
 
@@ -235,7 +235,7 @@ Namespace Workflow.Report
         Private Function WFSearchState(ByVal strEntity As String, ByVal strField As String, ByVal strState As String, ByVal strSearch As String) As System.Data.DataSet
             Dim oDb As New DBAccess()
             Dim oParameters As New ArrayList()
-            Dim oResult As New Data.DataSet
+            Dim oResult As New System.Data.DataSet
             Dim oDr As IDataReader = Nothing
             Dim sSQL As String = String.Empty
             Dim soSQL As New StringBuilder
@@ -345,7 +345,7 @@ Namespace Workflow.Report
         Private Function WFGetProcess(ByVal strEntity As String) As System.Data.DataSet
             Dim oDb As New DBAccess()
             Dim oParameters As New ArrayList()
-            Dim oResult As New Data.DataSet
+            Dim oResult As New System.Data.DataSet
             Dim soSQL As New StringBuilder
 
             Try
@@ -379,7 +379,7 @@ Namespace Workflow.Report
         Private Function WFSearchProcess(ByVal strEntity As String, ByVal strProcessDefId As String, ByVal strSearch As String) As System.Data.DataSet
             Dim oDb As New DBAccess()
             Dim oParameters As New ArrayList()
-            Dim oResult As New Data.DataSet
+            Dim oResult As New System.Data.DataSet
             Dim oDr As IDataReader = Nothing
             Dim sSQL As String = String.Empty
             Dim sSearchId As String = String.Empty
@@ -440,7 +440,7 @@ Namespace Workflow.Report
             Dim oDb As New DBAccess()
             Dim oParameters As New ArrayList()
             Dim oDr As IDataReader = Nothing
-            Dim oProcess As New Process
+            Dim oProcess As New Instances.Process
             Dim sProcessInstanceId As String = String.Empty
             Dim oFL As New FunctionLibrary
             Dim sColumnName As String
@@ -588,7 +588,7 @@ Namespace Workflow.Report
             Dim oDb As New DBAccess()
             Dim oParameters As New ArrayList()
             Dim oDr As IDataReader = Nothing
-            Dim oProcess As New Process
+            Dim oProcess As New Instances.Process
             Dim sStateCodePrev As String = String.Empty
             Dim sStateCodeNext As String = String.Empty
             Dim sProcessInstanceId As String = String.Empty

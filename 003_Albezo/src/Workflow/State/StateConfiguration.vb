@@ -86,7 +86,7 @@ Namespace Workflow.State
         ' Builds the list from whatever structDropDownList currently describes. After construction
         ' its Query is empty.
         Dim uimain As CommonUIComponents = New CommonUIComponents
-        Return uimain.GetDropDownList(structDropDownList)
+        Return uimain.GetComboBoxList(structDropDownList)
       End Get
     End Property
 

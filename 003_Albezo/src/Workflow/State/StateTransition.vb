@@ -40,7 +40,7 @@ Namespace Workflow.State
 		''' </summary>
 		Public ReadOnly Property GetList() As ICollection
 			Get
-				Return (New CommonUIComponents).PopulateDropDownList(structDropDownList)
+				Return (New CommonUIComponents).GetComboBoxList(structDropDownList)
 			End Get
 		End Property
 

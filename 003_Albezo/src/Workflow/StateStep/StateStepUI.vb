@@ -20,7 +20,7 @@ Namespace Workflow.StateStep
         ''' </summary>
         Public ReadOnly Property GetList() As ICollection
             Get
-                Return New CommonUIComponents().dropDownList(structDropDownList)
+                Return New CommonUIComponents().GetComboBoxList(structDropDownList)
             End Get
         End Property
         Public ReadOnly Property GetConnectedTransitions() As String

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="UDFService.asmx.vb" Class="Albezo.Service.UDFService" %>
