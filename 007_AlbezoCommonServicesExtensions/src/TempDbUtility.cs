@@ -103,14 +103,19 @@ namespace Albezo.CommonServices.Extensions
                 TBL,
                 SP,
                 FUNC,
-                QUERY
+                QUERY,
+                StoredProcedure = SP,
+                Table = TBL,
+                StoreProc = SP,
+                StoreProcNoDeps = SP,
+                TableFunc = FUNC
             }
 
             /// <summary>
             /// Only names that start with '~' are accepted. This is the same marker the query
             /// rewriter looks for, so an object without it would never be mapped to a schema.
             /// </summary>
-            public static TempDbObject Make(string objectName, TempDbObjectType objectType)
+            public static TempDbObject Make(string objectName, TempDbObjectType objectType = TempDbObjectType.TBL)
             {
                 if (string.IsNullOrEmpty(objectName)) { throw new ArgumentNullException(); }
                 if (objectName[0] != '~') { throw new ArgumentException(

@@ -5,7 +5,6 @@ using Csla;
 using System.Data.SqlClient;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using CPUtilities = CPUtilities;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;

@@ -14,6 +14,7 @@ using Albezo.CommonServices.BO.Rules;
 using Albezo.BusinessServices.Shared;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.MetaDataV2;
+using Csla.Core;
 
 namespace Albezo.BusinessServices.Competitor
 {

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using Albezo.BusinessServices.ConfigurableFields.DataController;
+using Albezo.BusinessServices.ConfigurableFields;
 
 namespace Albezo.BusinessServices.ConfigurableFields
 {

@@ -11,6 +11,7 @@ using Albezo.CommonServices;
 using System.Data.Common;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.SqlClient;
+using Csla.Core;
 
 namespace Albezo.BusinessServices.Contact {
     [Serializable()]

@@ -16,6 +16,7 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.MetaDataV2;
+using Csla.Core;
 
 namespace Albezo.BusinessServices.Contact
 {

@@ -16,7 +16,6 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Shared;
-using Formatting = Albezo.CommonServices.BO.DataTypes.Formatting;
 using System.Linq.Expressions;
 using System.Text;
 using Albezo.CommonServices.BO.DataTypes;

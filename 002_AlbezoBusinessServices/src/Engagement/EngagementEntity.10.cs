@@ -16,7 +16,6 @@ using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.Framework;
 using Microsoft.Practices.EnterpriseLibrary.Data;
-using LocalizationFacade = Albezo.CommonServices.FeatureFacade.Localization;
 
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
@@ -24,6 +23,7 @@ using System.Data.Common;
 
 using MoreLinq;
 using Albezo.BusinessServices.ResourceScheduling;
+using Csla.Core;
 
 namespace Albezo.BusinessServices.Engagement
 {

@@ -16,12 +16,9 @@ using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.DataAccess;
 using System.Data.SqlTypes;
 using Albezo.CommonServices.Security;
-using Albezo.CommonServices.Globalization.CultureInfo;
-using Albezo.CommonServices.Globalization.General.Exceptions;
 using Albezo.CommonServices.Shared.CommandObjects;
 using FluentValidation;
 using Albezo.CommonServices.Shared;
-using LogLevel = Albezo.CommonServices.BO.Globalization.Localization.FluentValidation.LogLevel;
 using TEntity = Albezo.BusinessServices.Engagement.EngagementEntity;
 
 

@@ -15,7 +15,7 @@ using Albezo.CommonServices.BO.Data;
 
 namespace Albezo.BusinessServices.Engagement
 {
-    public partial class EngagementEntity : CPBusinessBase<EngagementEntity>, IChangeTracking, IPropertyTracking, IMetadata
+    public partial class EngagementEntity : CPBusinessBase<EngagementEntity>, Albezo.CommonServices.BO.IChangeTracking, IPropertyTracking, IMetadata
     {
         #region Data Access
 

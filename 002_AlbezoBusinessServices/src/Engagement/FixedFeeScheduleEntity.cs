@@ -16,7 +16,6 @@ using static System.Math;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Security;
-using static Albezo.CommonServices.Security.CPPrincipal;
 
 namespace Albezo.BusinessServices.Engagement
 {

@@ -5,6 +5,7 @@ using Albezo.BusinessServices.WebEntities.Expenses;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Csla;
+using Albezo.CommonServices.BO.Data;
 
 namespace Albezo.BusinessServices.Expense
 {

@@ -4,7 +4,6 @@ using System.Linq;
 using System.Text;
 using Csla;
 using Albezo.CommonServices.BO;
-using CPCSm = Albezo.CommonServices.BO.CPSharedManager;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Shared.NameValueLists;
 using Albezo.CommonServices;

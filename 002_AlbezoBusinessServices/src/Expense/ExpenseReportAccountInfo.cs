@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using System.Text;
 using Csla;
-using CPCSm = Albezo.CommonServices.BO.CPSharedManager;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO.Data;

@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using Csla;
-using CPCSm = Albezo.CommonServices.BO.CPSharedManager;
 using Albezo.CommonServices.BO;
 using System.Data.SqlClient;
 using Albezo.CommonServices.BO.Data;

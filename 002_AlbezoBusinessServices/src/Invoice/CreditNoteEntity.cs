@@ -16,6 +16,7 @@ using System.Data.Common;
 using Albezo.BusinessServices.Invoice;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Xml.Serialization;
+using Csla.Core;
 
 
 namespace Albezo.BusinessServices.Invoice

@@ -17,7 +17,6 @@ using System.Xml.Linq;
 using System.Data.SqlClient;
 using System.Text;
 using Albezo.CommonServices.Enumerations;
-using Change = Albezo.CommonServices.BO.ChangeTracking.Change;
 using System.IO.Compression;
 using System.Web.Caching;
 

@@ -18,6 +18,7 @@ using Csla.Data;
 using Albezo.CommonServices.DataAccess;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.Enumerations;
+using Albezo.BusinessServices.Invoice;
 
 namespace Albezo.BusinessServices.Invoice
 {

@@ -6,6 +6,7 @@ using Csla;
 using Csla.Core;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
+using Albezo.BusinessServices.Invoice;
 
 namespace Albezo.BusinessServices.Invoice
 {

@@ -4,12 +4,10 @@ using System.Linq;
 using System.Data;
 using Albezo.CommonServices.BO.Data;
 using Csla;
-using DataProperty = Albezo.CommonServices.BO.Data.DataProperty;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Data.SqlClient;
 using System.Data.Common;
 using System.Linq.Expressions;
-using CPBaseUtilities = Albezo.CommonServices.BO.Utilities;
 using System.Text;
 
 namespace Albezo.BusinessServices.Invoice

@@ -1,3 +1,4 @@
+using Csla.Rules;
 namespace Albezo.BusinessServices.Portfolio
 {
     using System;

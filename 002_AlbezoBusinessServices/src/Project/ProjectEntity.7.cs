@@ -11,11 +11,9 @@ using Albezo.BusinessServices.Engagement;
 using Albezo.BusinessServices.Material;
 using Albezo.BusinessServices.Expense;
 using Albezo.BusinessServices.Task;
-using CM = Albezo.CommonServices.BO.CPConstants.OneProject;
 
 using BO = Albezo.CommonServices.BO;
 using DF = Albezo.CommonServices.BO.DataTypes;
-using MPLF = Albezo.BusinessServices.BatchLaunchForm.BatchLaunchFormReader;
 using Albezo.CommonServices.BO.Data;
 
 namespace Albezo.BusinessServices.Project
@@ -23,7 +21,6 @@ namespace Albezo.BusinessServices.Project
     /// <summary>
     /// Albezo system object
     /// </summary>
-    [Serializable]
     public partial class ProjectEntity : BO.CPBusinessBase<ProjectEntity>, BO.IPNDMetadata
     {
         #region Fields

@@ -6,6 +6,7 @@ using Csla;
 using Csla.Core;
 using Csla.Serialization;
 using System;
+using Albezo.BusinessServices.Task;
 
 namespace Albezo.BusinessServices.Project
 {

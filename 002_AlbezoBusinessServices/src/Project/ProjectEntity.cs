@@ -5,7 +5,6 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
-using Albezo.CommonServices.Globalization.Enums;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Shared.CommandObjects;
 using Csla.Core;

@@ -2,7 +2,6 @@ using System;
 
 namespace Albezo.BusinessServices.Project
 {
-    [Serializable]
     public partial class ProjectEntity : Albezo.CommonServices.BO.CPBusinessBase<ProjectEntity>, Albezo.CommonServices.BO.IPNDMetadata, Albezo.CommonServices.BO.IMetadata
     {
         /// <summary>

@@ -5,10 +5,8 @@ using System.Data.SqlClient;
 using System.Text;
 using Csla;
 using Csla.Rules;
-using MetaDataValidation = Albezo.CommonServices.MetaDataV2.Validation;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO.Rules;
-using eResourceDAL = Albezo.BusinessServices.eResourceDAL;
 
 namespace Albezo.BusinessServices.Request
 {

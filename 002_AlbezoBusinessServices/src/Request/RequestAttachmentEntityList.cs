@@ -3,7 +3,6 @@ using System.Data.SqlClient;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Csla;
 using Albezo.CommonServices.BO;
-using eResourceDAL = Albezo.BusinessServices.eResourceDAL;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 namespace Albezo.BusinessServices.Request

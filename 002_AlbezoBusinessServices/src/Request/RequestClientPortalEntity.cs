@@ -3,7 +3,6 @@ using System.Data.SqlClient;
 using Csla;
 using Csla.Rules;
 using Albezo.CommonServices.BO;
-using eResourceDAL = Albezo.BusinessServices.eResourceDAL;
 using Albezo.CommonServices.BO.Rules;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Transactions;

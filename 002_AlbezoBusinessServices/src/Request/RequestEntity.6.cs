@@ -28,7 +28,6 @@ using System.Threading.Tasks;
 using Albezo.BusinessServices.Publishers;
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.Extensions;
-using static Albezo.CommonServices.Shared.Events.TransactionalEvent;
 using Newtonsoft.Json;
 
 #endregion //Using Statements

@@ -21,7 +21,6 @@ using Csla.Core;
 using Csla.Data;
 using Csla.Rules;
 using Csla.Rules.CommonRules;
-using EVERESTUtility = Albezo.BusinessServices.EVERESTUtility;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 
 #endregion

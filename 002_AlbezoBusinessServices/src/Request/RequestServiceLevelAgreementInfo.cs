@@ -9,7 +9,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using CV = Albezo.CommonServices.BO.CPValidators;
 
 namespace Albezo.BusinessServices.Request
 {

@@ -11,7 +11,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using CV = Albezo.CommonServices.BO.CPValidators;  
 
 namespace Albezo.BusinessServices.Request
 {

@@ -8,7 +8,6 @@ using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
-using CV = Albezo.CommonServices.BO.CPValidators;
 using Albezo.BusinessServices;
 
 namespace Albezo.BusinessServices.Request

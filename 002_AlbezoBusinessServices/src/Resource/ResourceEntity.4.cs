@@ -7,9 +7,6 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
-using LocalResources = Albezo.CommonServices.BO.Resources.Globalization.ResourceEntity;
-using PreferencesOptions = Albezo.CommonServices.BO.Preferences.PreferencesOptions;
-using CommonResources = Albezo.CommonServices.BO.Resources.Globalization.CommonResources;
 
 
 namespace Albezo.BusinessServices.Resource

@@ -16,10 +16,8 @@ using Albezo.CommonServices.Enumerations;
 using Albezo.BusinessServices.Shared;
 using Albezo.CommonServices.CPCache;
 using Albezo.CommonServices.BackgroundJobs;
-using static Albezo.CommonServices.Shared.Enumerators;
 using System.Transactions;
 using Albezo.CommonServices.Shared;
-using Resp = Albezo.BusinessServices.Resource.ResourceResources;
 
 namespace Albezo.BusinessServices.Resource
 {

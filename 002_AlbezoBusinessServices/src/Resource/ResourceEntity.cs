@@ -7,7 +7,6 @@ using Csla.Rules.CommonRules;
 using Albezo.CommonServices.BO;
 using Dapper;
 using Microsoft.Practices.EnterpriseLibrary.Data;
-using ResourceEntityHierarchicalTree = Albezo.BusinessServices.Resource.HierarchicalTree;
 using Albezo.CommonServices.Extensions;
 using Albezo.BusinessServices.Shared;
 using System.Reflection;
@@ -16,8 +15,6 @@ using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Logging;
 using System.Linq.Expressions;
 using FluentValidation;
-using static Albezo.BusinessServices.Shared.ValidationUtilities;
-using ResourceNonWorkingDayDate = Albezo.WebApi.Models.TRS.ResourceNonWorkingDayDate;
 using System.Transactions;
 
 namespace Albezo.BusinessServices.Resource

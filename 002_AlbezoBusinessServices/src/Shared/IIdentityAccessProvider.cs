@@ -12,6 +12,6 @@ namespace Albezo.BusinessServices.Shared
         /// <summary>
         /// The filter fields are optional; an empty identities array gives nothing to update.
         /// </summary>
-        System.Threading.Tasks.Task UpdateIdentityAccessAsync(ExecutionContext executionContext, string filterFields = null, params (string type, object id, string workgroupId)[] identities);
+        System.Threading.Tasks.Task UpdateIdentityAccessAsync(ExecutionContext executionContext, string filterFields = null, params (string Abbreviation, object Dataset, string Field)[] identities);
     }
 }

@@ -5,6 +5,7 @@ using Albezo.BusinessServices.Timesheet;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Framework;
+using Albezo.BusinessServices.WebEntities.WorkEntity;
 
 namespace Albezo.BusinessServices.Shared
 {

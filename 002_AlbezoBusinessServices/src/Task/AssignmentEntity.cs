@@ -1,3 +1,4 @@
+using Albezo.BusinessServices.ConfigurableFields.DataController;
 namespace Albezo.BusinessServices.Task
 {
     using System;

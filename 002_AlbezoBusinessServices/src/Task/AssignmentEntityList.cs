@@ -7,6 +7,8 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Csla;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
+using Csla.Core;
+using Albezo.CommonServices.BO.DataTypes;
 
 namespace Albezo.BusinessServices.Task
 {

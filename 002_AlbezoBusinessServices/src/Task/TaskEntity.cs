@@ -18,6 +18,7 @@ using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Globalization;
 using System.Globalization;
 using SmartDate = Csla.SmartDate;
+using Albezo.BusinessServices.ConfigurableFields.DataController;
 
 namespace Albezo.BusinessServices.Task
 {

@@ -12,6 +12,7 @@ using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.Globalization;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using System.Xml;
+using Csla.Core;
 
 namespace Albezo.BusinessServices.Task
 {

@@ -20,6 +20,7 @@ using Albezo.BusinessServices.Publishers;
 using Csla.Rules;
 using Microsoft.Practices.EnterpriseLibrary.Common;
 using Albezo.CommonServices.Locking;
+using Albezo.BusinessServices.ConfigurableFields.DataController;
 
 namespace Albezo.BusinessServices.Task
 {

@@ -17,6 +17,7 @@ using Csla;
 using Csla.Core;
 using System.ComponentModel;
 using Csla.Rules;
+using Albezo.CommonServices.BO.Data;
 
 namespace Albezo.BusinessServices.Timesheet
 {

@@ -4,6 +4,7 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Logging;
+using Albezo.BusinessServices.Timesheet;
 
 namespace Albezo.BusinessServices.Timesheet
 {

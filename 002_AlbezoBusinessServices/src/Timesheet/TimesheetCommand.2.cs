@@ -2,9 +2,6 @@ using System;
 using Csla;
 using System.Security.Principal;
 using Albezo.CommonServices.Enumerations;
-using Codes = Albezo.CommonServices.BaseApplicationCodes;
-using IDA = Albezo.CommonServices.InstanceDataAccess;
-using MLA = Albezo.CommonServices.BaseApplicationMessageLabels;
 using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 

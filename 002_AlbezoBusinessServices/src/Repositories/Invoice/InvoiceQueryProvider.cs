@@ -3,6 +3,7 @@ using System;
 using Albezo.BusinessServices.Repositories.EntityFilter;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
+using Albezo.CommonServices;
 
 namespace Albezo.BusinessServices.Repositories.Invoice
 {

@@ -11,6 +11,7 @@ using Albezo.BusinessServices.Repositories.NameValueLists;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
+using Albezo.CommonServices;
 
 namespace Albezo.BusinessServices.Repositories.Invoice
 {

@@ -1,3 +1,4 @@
+using Albezo.BusinessServices.Repositories.Invoice;
 namespace Albezo.BusinessServices.Repositories.NameValueLists
 {
     using System;

@@ -20,6 +20,7 @@ using System.ComponentModel;
 using System.Data;
 using System.Linq;
 using System.Transactions;
+using Albezo.BusinessServices.Repositories.Invoice;
 
 
 

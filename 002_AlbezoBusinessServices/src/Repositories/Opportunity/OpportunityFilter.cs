@@ -1,3 +1,4 @@
+using Albezo.BusinessServices.Repositories.NameValueLists;
 namespace Albezo.BusinessServices.Repositories.Opportunity
 {
     using System;

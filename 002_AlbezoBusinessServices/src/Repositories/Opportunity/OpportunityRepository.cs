@@ -9,7 +9,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using System.Threading.Tasks;
-using static Albezo.CommonServices.BO.Enums.EntityEnums;
 
 namespace Albezo.BusinessServices.Repositories.Opportunity
 {

@@ -7,7 +7,7 @@ namespace Albezo.BusinessServices.Repositories.Project
     /// Builds SQL conditions for the project list. Each condition starts with AND, so it is
     /// appended after an existing WHERE clause.
     /// </summary>
-    public class ProjectFilter : EntityFilter, IProjectFilter
+    public class ProjectFilter : EntityFilter.EntityFilter, IProjectFilter
     {
         /// <summary>
         /// All name filters use '|' as the LIKE escape character, so callers must escape %, _ and |

@@ -9,6 +9,6 @@ namespace Albezo.BusinessServices.Repositories.ProjectPlanning
     /// </summary>
     public interface IProjectPlanningSavingListenersRepository : IPublisherRepository
     {
-        (Guid PublisherId, string PublisherName) Get(Guid ProjectId);
+        (Guid ProjectId, string Name) Get(Guid ProjectId);
     }
 }

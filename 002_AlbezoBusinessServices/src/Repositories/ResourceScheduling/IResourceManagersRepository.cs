@@ -1,4 +1,5 @@
 using System;
+using Albezo.BusinessServices.ResourceScheduling;
 
 namespace Albezo.BusinessServices.Repositories.ResourceScheduling
 {

@@ -4,6 +4,7 @@ using Albezo.WebApi.Models;
 using Dapper;
 using System;
 using System.Collections.Concurrent;
+using Albezo.BusinessServices.ResourceScheduling;
 
 namespace Albezo.BusinessServices.Repositories.ResourceScheduling
 {

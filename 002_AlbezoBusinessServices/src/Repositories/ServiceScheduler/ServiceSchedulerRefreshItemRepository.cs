@@ -10,6 +10,7 @@ using CommonServices::Albezo.CommonServices;
 using CommonServices::Albezo.CommonServices.Extensions;
 using CommonServices::Albezo.CommonServices.Framework;
 using Dapper;
+using Albezo.CommonServices;
 
 namespace Albezo.BusinessServices.Repositories.ServiceScheduler
 {

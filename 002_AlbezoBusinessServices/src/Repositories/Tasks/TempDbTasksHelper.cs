@@ -7,6 +7,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
 using System.Xml.Linq;
+using Albezo.BusinessServices.Repositories.Tasks;
 
 namespace Albezo.BusinessServices.Repositories.Tasks
 {

@@ -5,6 +5,7 @@ using Albezo.BusinessServices.ConfigurableFields.DataController;
 using Albezo.BusinessServices.Task;
 using Albezo.BusinessServices.WebEntities.Tbl;
 using Albezo.CommonServices;
+using Albezo.BusinessServices.Repositories.Views;
 
 namespace Albezo.BusinessServices.Repositories.Views
 {

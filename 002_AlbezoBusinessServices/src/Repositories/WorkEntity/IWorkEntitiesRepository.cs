@@ -4,6 +4,7 @@ using System.Threading.Tasks;
 
 using Albezo.CommonServices.Enumerations;
 using Albezo.CommonServices.Framework;
+using Albezo.BusinessServices.WebEntities.WorkEntity;
 
 namespace Albezo.BusinessServices.Repositories.WorkEntity
 {

@@ -9,6 +9,7 @@ using System.Data;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Transactions;
+using Albezo.BusinessServices.WebEntities.WorkEntity;
 
 namespace Albezo.BusinessServices.Repositories.WorkEntity
 {

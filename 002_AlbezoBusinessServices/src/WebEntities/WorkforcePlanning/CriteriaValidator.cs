@@ -4,6 +4,7 @@ using Albezo.WebApi.Models.WorkforcePlanning;
 using System.Collections.Generic;
 using System.Linq;
 using Albezo.CommonServices.Shared;
+using Albezo.CommonServices;
 
 namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
 {

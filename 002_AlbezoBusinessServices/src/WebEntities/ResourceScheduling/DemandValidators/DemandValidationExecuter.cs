@@ -3,6 +3,7 @@ using System.Linq;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.Validators;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
+using Albezo.BusinessServices.ResourceScheduling;
 
 namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandValidators
 {

@@ -1,3 +1,4 @@
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.Validators;
 namespace Albezo.BusinessServices.WebEntities.ServiceScheduler.Validators
 {
 	#region Using Directives

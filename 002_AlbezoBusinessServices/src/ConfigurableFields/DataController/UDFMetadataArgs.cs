@@ -1,0 +1,6 @@
+namespace Albezo.BusinessServices.ConfigurableFields.DataController
+{
+    public class UDFMetadataArgs
+    {
+    }
+}

@@ -1,0 +1,6 @@
+namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
+{
+    public class UtilizationExceptions
+    {
+    }
+}
