@@ -1,7 +1,9 @@
 // Stand-in for the ADODB COM library: Recordset, Fields and Field. A recordset is client-side: the
 // rows of the command's first result are fetched at once and the recordset is then disconnected,
 // as the callers' adUseClient / adOpenStatic recordsets are. A recordset may also be built in
-// memory (Fields.Append, Open, AddNew, Update). A uniqueidentifier reads as "{...}" text, as in ADO.
+// memory (Fields.Append, Open, AddNew, Update). A recordset opened from a command with a lock type
+// other than read-only writes Update back to the row's base table, by its key columns. A
+// uniqueidentifier reads as "{...}" text, as in ADO.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -20,6 +22,11 @@ namespace ADODB
         object[] pending;
         bool open;
         string sort = "";
+        // For an updatable recordset: each column's base table, column and key flag, the connection
+        // the changes go back through, and the values rows held before they were changed.
+        List<(string Table, string Column, bool Key)> baseColumns;
+        Connection updateConnection;
+        readonly Dictionary<object[], object[]> originals = new Dictionary<object[], object[]>();
 
         public Recordset()
         {
@@ -105,12 +112,27 @@ namespace ADODB
         internal int Fill(Command command, int commandType)
         {
             int affected;
+            var updatable = LockType != LockTypeEnum.adLockReadOnly && LockType != LockTypeEnum.adLockUnspecified;
             using (var sql = command.Build(commandType))
             {
-                using (var reader = sql.ExecuteReader())
+                using (var reader = sql.ExecuteReader(updatable ? System.Data.CommandBehavior.KeyInfo : System.Data.CommandBehavior.Default))
                 {
                     columns.Clear();
                     rows = new List<object[]>();
+                    originals.Clear();
+                    baseColumns = null;
+                    if (reader.FieldCount > 0 && updatable)
+                    {
+                        baseColumns = new List<(string, string, bool)>();
+                        foreach (System.Data.DataRow info in reader.GetSchemaTable().Rows)
+                        {
+                            var schema = Convert.ToString(info["BaseSchemaName"]);
+                            var table = Convert.ToString(info["BaseTableName"]);
+                            baseColumns.Add((string.IsNullOrEmpty(table) ? null : (string.IsNullOrEmpty(schema) ? "" : Quote(schema) + ".") + Quote(table),
+                                Convert.ToString(info["BaseColumnName"]), info["IsKey"] is bool key && key));
+                        }
+                        updateConnection = command.ActiveConnection as Connection;
+                    }
                     if (reader.FieldCount > 0)
                     {
                         for (var i = 0; i < reader.FieldCount; i++)
@@ -180,8 +202,37 @@ namespace ADODB
             RequireOpen();
             if (!(Fields is System.Reflection.Missing) && Fields != null)
                 Assign(Fields, Values);
+            if (pending == null && position >= 0 && position < rows.Count && originals.TryGetValue(rows[position], out var original))
+            {
+                WriteBack(rows[position], original);
+                originals.Remove(rows[position]);
+            }
             Commit();
         }
+
+        // UPDATE of the changed columns of the row's base table, found by the key columns' values as read.
+        void WriteBack(object[] row, object[] original)
+        {
+            var changed = Enumerable.Range(0, columns.Count).Where(i => baseColumns[i].Table != null && !Equals(row[i], original[i])).ToList();
+            if (changed.Count == 0) return;
+            var keys = Enumerable.Range(0, columns.Count).Where(i => baseColumns[i].Key).ToList();
+            if (keys.Count == 0 || updateConnection == null)
+                throw AdoError.Make(-2147467259, "Insufficient key column information for updating or refreshing.");
+            using (var command = updateConnection.CreateSqlCommand())
+            {
+                var set = changed.Select((c, n) => Quote(baseColumns[c].Column) + " = @S" + n);
+                var where = keys.Select((k, n) => Quote(baseColumns[k].Column) + " = @K" + n);
+                command.CommandText = "UPDATE " + baseColumns[keys[0]].Table + " SET " + string.Join(", ", set) + " WHERE " + string.Join(" AND ", where);
+                for (var n = 0; n < changed.Count; n++)
+                    command.Parameters.Add(new SqlParameter("@S" + n, AdoTypes.ToSqlDbType(columns[changed[n]].Type)) { Value = AdoTypes.ToSql(columns[changed[n]].Type, row[changed[n]]) });
+                for (var n = 0; n < keys.Count; n++)
+                    command.Parameters.Add(new SqlParameter("@K" + n, AdoTypes.ToSqlDbType(columns[keys[n]].Type)) { Value = AdoTypes.ToSql(columns[keys[n]].Type, original[keys[n]]) });
+                if (command.ExecuteNonQuery() == 0)
+                    throw AdoError.Make(-2147217864, "Row cannot be located for updating. Some values may have been changed since it was last read.");
+            }
+        }
+
+        static string Quote(string name) => "[" + name.Replace("]", "]]") + "]";
 
         // The rows from the current one on, as an array (field, row); the recordset ends at EOF.
         public object GetRows(int Rows = -1, object Start = null, object Fields = null)
@@ -224,6 +275,15 @@ namespace ADODB
             if (open)
                 throw AdoError.Make(3219, "Operation is not allowed in this context.");
             columns.Add(new InternalField(this, columns.Count, name, type) { DefinedSize = size });
+        }
+
+        // A change to a row read from an updatable recordset keeps the row's values as read, for Update.
+        internal void SetValue(int ordinal, object value)
+        {
+            var row = CurrentRow();
+            if (baseColumns != null && pending == null && !originals.ContainsKey(row))
+                originals[row] = (object[])row.Clone();
+            row[ordinal] = value;
         }
 
         internal object[] CurrentRow()
@@ -305,6 +365,7 @@ namespace ADODB
         readonly int ordinal;
         object chunkRow;
         int chunkOffset;
+        object appendRow;
 
         internal Field(Recordset recordset, int ordinal, string name, DataTypeEnum type)
         {
@@ -321,7 +382,7 @@ namespace ADODB
         public object Value
         {
             get => recordset.CurrentRow()[ordinal];
-            set => recordset.CurrentRow()[ordinal] = value is Field other ? other.Value : value ?? DBNull.Value;
+            set => recordset.SetValue(ordinal, value is Field other ? other.Value : value ?? DBNull.Value);
         }
 
         // Bytes held by the value: a binary's length, two a character for Unicode text.
@@ -366,21 +427,23 @@ namespace ADODB
             return DBNull.Value;
         }
 
+        // The first chunk appended on a row replaces the value; the next ones add to it.
         public void AppendChunk(object Data)
         {
             var row = recordset.CurrentRow();
-            var current = row[ordinal];
+            var current = ReferenceEquals(row, appendRow) ? row[ordinal] : DBNull.Value;
+            appendRow = row;
             if (Data is byte[] more)
             {
                 var before = current as byte[] ?? new byte[0];
                 var joined = new byte[before.Length + more.Length];
                 before.CopyTo(joined, 0);
                 more.CopyTo(joined, before.Length);
-                row[ordinal] = joined;
+                recordset.SetValue(ordinal, joined);
             }
             else
             {
-                row[ordinal] = (current is DBNull ? "" : Convert.ToString(current)) + Convert.ToString(Data);
+                recordset.SetValue(ordinal, (current is DBNull ? "" : Convert.ToString(current)) + Convert.ToString(Data));
             }
         }
 
