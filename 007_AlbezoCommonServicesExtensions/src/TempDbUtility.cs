@@ -103,12 +103,7 @@ namespace Albezo.CommonServices.Extensions
                 TBL,
                 SP,
                 FUNC,
-                QUERY,
-                StoredProcedure = SP,
-                Table = TBL,
-                StoreProc = SP,
-                StoreProcNoDeps = SP,
-                TableFunc = FUNC
+                QUERY
             }
 
             /// <summary>
