@@ -328,7 +328,7 @@ Partial Public Class Tbl
             ' Offset by the empty table width so the Excel-style empty column sits to the left
             ' of the fixed columns.
             .AppendFormat("style=""z-Index:1001; padding-top:{0}px; width:{1}px; left:{2}px;""> ", _intHeaderHeight.ToString, _intFixedColWidth.ToString, m_intEmptyTblWidth.ToString)
-            .AppendFormat("<div id=""{0}_divFLR"" style=""width:1px; height:1px; POSITION:absolute;{1} ""></div>", m_strId, IIf(intDisplayMnHeight > 0, "left:0px; top:{0}px" & intDisplayMnHeight.ToString, String.Empty))
+            .AppendFormat("<div id=""{0}_divFLR"" style=""width:1px; height:1px; POSITION:absolute;{1} ""></div>", m_strId, IIf(intDisplayMnHeight > 0, "left:0px; top:" & intDisplayMnHeight.ToString & "px", String.Empty))
             .Append(_strFixedColHTML)
             .Append("</div>")
             ' End of fixed col division
@@ -337,7 +337,7 @@ Partial Public Class Tbl
             ' Start of main table division
             .AppendFormat("<div id=""{0}_divMain"" class=""TblMain{1}"" onscroll=""{0}.Scroll();"" style=""z-Index:1000; padding-top:{2}px;padding-left:{3}px;{4} "" >",
                           m_strId, IIf(AddDivClass.Length > 0, " " & AddDivClass, String.Empty), _intHeaderHeight.ToString, (_intFixedColWidth + m_intEmptyTblWidth).ToString, IIf(AllowScrolling, "overflow:auto;", String.Empty))
-            .AppendFormat("<div id=""{0}_divMLR"" style=""width:1px; height:1px; POSITION:absolute;{1}""></div>", m_strId, IIf(intDisplayMnHeight > 0, "left:0px; top:{0}px" & intDisplayMnHeight.ToString, String.Empty))
+            .AppendFormat("<div id=""{0}_divMLR"" style=""width:1px; height:1px; POSITION:absolute;{1}""></div>", m_strId, IIf(intDisplayMnHeight > 0, "left:0px; top:" & intDisplayMnHeight.ToString & "px", String.Empty))
             .Append(_strMainHTML)
             .Append("</div>")
             ' End of main table  division
@@ -381,7 +381,7 @@ Partial Public Class Tbl
                                   m_intEmptyTblWidth.ToString)
 
 
-                    .AppendFormat("<div id=""{0}_divELR"" style=""width:1px; height:1px; POSITION:absolute;{1}""></div>", m_strId, IIf(intDisplayMnHeight > 0, "left:0px; top:{0}px" & intDisplayMnHeight.ToString, String.Empty))
+                    .AppendFormat("<div id=""{0}_divELR"" style=""width:1px; height:1px; POSITION:absolute;{1}""></div>", m_strId, IIf(intDisplayMnHeight > 0, "left:0px; top:" & intDisplayMnHeight.ToString & "px", String.Empty))
                     ' For subtables the empty column is built from the prebuilt row text
                     ' instead of m_tblEmptyCol. Both branches close the divEmptyCol div.
                     If SubtableExpandable Then

@@ -95,6 +95,7 @@ Namespace CPTable
                     sb.Append("' ")
                 End If
 
+                sb.Append(">")
                 ' ForCell True makes this call honour SqlIndex and feed the column totals and
                 ' checked IDs.
                 sb.Append(GetFieldString(True, basepoint, order, column, oData, pid, column.ColumnType, column.DisplayType, column.ColumnDateFormat, column.DisplayType, column.NumDigitsAfterDecimal, bFromDataset, oCrossTabConditionRow))
