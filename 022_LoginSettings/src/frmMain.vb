@@ -162,8 +162,8 @@ Public Class frmMain
         Dim RetVal As DialogResult
 
         ' The selected setting decides which files the dialog offers. Web.config-based settings
-        ' preset the file name.
-        Select Case cbSettings.SelectedValue.ToString()
+        ' preset the file name. With no setting chosen, SelectedValue is Nothing and Case Else asks for one.
+        Select Case CStr(cbSettings.SelectedValue)
             Case ENT_SETTINGS, ENT_RPT_SETTINGS
                 dlgFile.Filter = "Global.asa|global.asa"
                 dlgFile.FileName = String.Empty
@@ -566,7 +566,7 @@ Public Class frmMain
     End Sub
 
     Private Sub txtSQLId_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtSQLId.Enter
-        If cbProvider.SelectedValue = ENT_SETTINGS Then
+        If cbSettings.SelectedValue = ENT_SETTINGS Then
             UpdateConnectionString(mConnection.Trusted, "No")
         End If
     End Sub

@@ -227,7 +227,8 @@ Module SQLImpMain
                         ' final reported error.
                         strErrors = strErrors.Substring(strErrors.LastIndexOf("!!!"))
                     End If
-                    WriteToLogFile(strLogFile, strErrors, CBool(IIf(Environment.ExitCode = 1, bSilent, Not bSilent)))
+                    ' Nothing to apply is no error: no message box for it (a silent run must not stop on one).
+                    WriteToLogFile(strLogFile, strErrors, CBool(IIf(Environment.ExitCode = 1, False, Not bSilent)))
                 Else
                     Environment.ExitCode = 1
                 End If
