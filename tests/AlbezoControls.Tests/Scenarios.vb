@@ -45,6 +45,16 @@ Public Class Scenarios
         page.Body.Controls.Add(oTbl)
     End Sub
 
+    Public Shared Sub TblBySql(ByVal page As ScenarioPage)
+        Dim oTbl As New Tbl With {.ID = "tblSql", .ViewId = String.Empty, .ConnectionString = CommonServices.Utility.ConnectionString}
+        oTbl.DataSourceBy = Tbl.DataSourceByType.BySQL
+        oTbl.SQL = "SELECT Name, Hours FROM TimeEntry WHERE ResourceId = @ResourceId"
+        oTbl.AddSqlParameter("@ResourceId", DbType.Guid, Guid.NewGuid())
+        oTbl.AddColumn(New TblColumn("Resource", "c0", Tbl.ColumnDataType.colString, New Unit(150)))
+        oTbl.DataBind()
+        page.Body.Controls.Add(oTbl)
+    End Sub
+
     Public Shared Sub TblEmpty(ByVal page As ScenarioPage)
         Dim oTbl As Tbl = HoursTbl(0)
         oTbl.DataBind()

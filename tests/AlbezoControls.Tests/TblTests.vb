@@ -32,6 +32,16 @@ Public Class TblTests
     End Sub
 
     <Fact>
+    Public Sub TblBySqlReadsFromTheConfiguredSqlServer()
+        ' SQLSettings names a SQL Server on this machine that does not answer: the query gets as far as the connection.
+        Dim html As String = Render("TblBySql")
+
+        Assert.StartsWith("Exception: ", html)
+        Assert.Contains("Tbl:DataBind>", html)
+        Assert.Contains("SqlClient", html)
+    End Sub
+
+    <Fact>
     Public Sub TblWithoutRowsRendersItsColumnsOnly()
         Dim html As String = Render("TblEmpty")
 

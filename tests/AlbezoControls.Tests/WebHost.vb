@@ -58,7 +58,7 @@ Friend Module WebHost
                                                              Catch ex As IOException
                                                              End Try
                                                          End Sub
-        For Each file As String In Directory.GetFiles(example, "*.aspx", SearchOption.AllDirectories)
+        For Each file As String In Directory.GetFiles(example, "*.as?x", SearchOption.AllDirectories)
             Dim target As String = Path.Combine(root, file.Substring(example.Length + 1))
             Directory.CreateDirectory(Path.GetDirectoryName(target))
             IO.File.Copy(file, target)
@@ -72,7 +72,7 @@ Friend Module WebHost
         Dim config As New XmlDocument
         config.Load(Path.Combine(example, "web.config"))
         SetAppSetting(config, "GlobalDebug", "true")
-        SetAppSetting(config, "cache.Index", "13")
+        SetAppSetting(config, "cache.Index", "7")
         SetAppSetting(config, "cache.ChannelPrefix", "AlbezoControlsTests")
         config.Save(Path.Combine(root, "web.config"))
 
