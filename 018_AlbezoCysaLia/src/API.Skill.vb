@@ -78,7 +78,7 @@ Public Class ApiSkill
     ''' returned. Callers must test the result, because nothing is thrown.
     ''' </summary>
     Public Function Add(ByRef oSkill As ApiSkill) As String
-        Dim oUtil As New Utility.Main
+        Dim oUtil As New LegacyInterface.Utility.Main
         Dim sSQL As String = ""
         Dim iRetVal As Integer
         Dim sSkillId As String = ""
@@ -113,7 +113,7 @@ Public Class ApiSkill
             ' ignored on insert.
             sSkillId = Guid2String(Guid.NewGuid)
 
-            Dim oExec As New Utility.Main
+            Dim oExec As New LegacyInterface.Utility.Main
             ' Deleted is written as 0 so the new row passes the Deleted=0 filters in GetSkills
             ' and GetSkill.
             sSQL = " INSERT INTO Skill (SkillCategoryCode, SkillCode, Name, Description, CreatedOn, CreatedBy, UpdatedOn, UpdatedBy, Deleted) " & _
@@ -151,7 +151,7 @@ Public Class ApiSkill
     ''' category.
     ''' </summary>
     Public Function Update(ByRef oSkill As ApiSkill) As Integer
-        Dim oUtil As New Utility.Main
+        Dim oUtil As New LegacyInterface.Utility.Main
         Dim sSQL As String = ""
         Dim iRetVal As Integer
         Dim oEx As ApiException = mCPEx.Clone
@@ -173,7 +173,7 @@ Public Class ApiSkill
                 Return iRetVal
             End If
 
-            Dim oExec As New Utility.Main
+            Dim oExec As New LegacyInterface.Utility.Main
             ' The row is matched on SkillCode alone, regardless of its Deleted flag.
             sSQL = "UPDATE Skill SET Name=?, Description=?, UpdatedOn=GetDate(), UpdatedBy=? Where SkillCode=?"
 
@@ -207,7 +207,7 @@ Public Class ApiSkill
     ''' raised.
     ''' </summary>
     Public Function GetSkills(ByRef sSkillCategoryId As String) As DataSet
-        Dim oUtil As New Utility.Main
+        Dim oUtil As New LegacyInterface.Utility.Main
         Dim oRs As ADODB.Recordset
         Dim sSQL As String
         Dim iRetVal As Integer
@@ -223,7 +223,7 @@ Public Class ApiSkill
                 oEx.SetError(iRetVal, "SkillCategoryId is not valid", True)
             End If
 
-            Dim oExec As New Utility.Main
+            Dim oExec As New LegacyInterface.Utility.Main
             ' NOLOCK lets the read see uncommitted rows instead of waiting on writers' locks.
             sSQL = "SELECT SkillCode, Name FROM Skill WITH (NOLOCK) " & _
                     " WHERE Deleted=0 and SkillCategoryCode=? ORDER BY Name"
@@ -249,7 +249,7 @@ Public Class ApiSkill
     ''' </summary>
     Public Function GetSkill(ByRef sSkillId As String) As ApiSkill
         Dim oSkill As New ApiSkill
-        Dim oUtil As New Utility.Main
+        Dim oUtil As New LegacyInterface.Utility.Main
         Dim oRs As ADODB.Recordset
         Dim sSQL As String
         Dim iRetVal As Integer
@@ -265,7 +265,7 @@ Public Class ApiSkill
                 oEx.SetError(iRetVal, "SkillId is not valid", True)
             End If
 
-            Dim oExec As New Utility.Main
+            Dim oExec As New LegacyInterface.Utility.Main
             sSQL = "SELECT SkillCategoryCode, Name, Description FROM Skill WITH (NOLOCK) " & _
                     " WHERE Deleted=0 AND SkillCode=?"
 

@@ -67,7 +67,7 @@ Public Class ApiSkillCategory
     ''' failure or an exception, it returns an empty string and leaves the error in mCPEx.
     ''' </summary>
     Public Function Add(ByRef oSkillCategory As ApiSkillCategory) As String
-        Dim oUtil As New Utility.Main
+        Dim oUtil As New LegacyInterface.Utility.Main
         Dim sSQL As String = ""
         Dim iRetVal As Integer
         Dim sSkillCategoryId As String = ""
@@ -103,7 +103,7 @@ Public Class ApiSkillCategory
             ' ignored on insert.
             sSkillCategoryId = Guid2String(Guid.NewGuid)
 
-            Dim oExec As New Utility.Main
+            Dim oExec As New LegacyInterface.Utility.Main
             ' Deleted is written as 0 so the row is returned by the Deleted=0 reads.
             sSQL = " INSERT INTO SkillCategory (Code, Name, Description, CreatedOn, CreatedBy, UpdatedOn, UpdatedBy, Deleted) VALUES (?, ?, ?, GetDate(), ?, Getdate(), ?, 0)"
 
@@ -135,7 +135,7 @@ Public Class ApiSkillCategory
     ''' Returns 0 on success, otherwise an error code that is also recorded in mCPEx.
     ''' </summary>
     Public Function Update(ByRef oSkillCategory As ApiSkillCategory) As Integer
-        Dim oUtil As New Utility.Main
+        Dim oUtil As New LegacyInterface.Utility.Main
         Dim sSQL As String = ""
         Dim iRetVal As Integer
 
@@ -157,7 +157,7 @@ Public Class ApiSkillCategory
                 Return iRetVal
             End If
 
-            Dim oExec As New Utility.Main
+            Dim oExec As New LegacyInterface.Utility.Main
             ' Rows are matched on Code alone, regardless of the Deleted flag.
             sSQL = "UPDATE SkillCategory SET Name=?, Description=?, UpdatedOn=Getdate(), UpdatedBy=? WHERE Code=?"
 
@@ -191,7 +191,7 @@ Public Class ApiSkillCategory
     ''' Nothing if an exception is raised.
     ''' </summary>
     Public Function GetSkillCategories() As DataSet
-        Dim oUtil As New Utility.Main
+        Dim oUtil As New LegacyInterface.Utility.Main
         Dim oRs As ADODB.Recordset
         Dim sSQL As String = ""
 
@@ -201,7 +201,7 @@ Public Class ApiSkillCategory
         Try
             validateConnection()
 
-            Dim oExec As New Utility.Main
+            Dim oExec As New LegacyInterface.Utility.Main
             ' NOLOCK lets the read see uncommitted rows instead of blocking on writers.
             sSQL = "SELECT Code, Name FROM SkillCategory WITH (NOLOCK) " & _
                     " WHERE Deleted=0 ORDER BY Name"
@@ -225,7 +225,7 @@ Public Class ApiSkillCategory
     ''' </summary>
     Public Function GetSkillCategory(ByRef sSkillCategoryId As String) As ApiSkillCategory
         Dim oSkillCategory As New ApiSkillCategory
-        Dim oUtil As New Utility.Main
+        Dim oUtil As New LegacyInterface.Utility.Main
         Dim oRs As ADODB.Recordset
         Dim sSQL As String
         Dim iRetVal As Integer
@@ -241,7 +241,7 @@ Public Class ApiSkillCategory
                 oEx.SetError(iRetVal, "SkillCategoryId is not valid", True)
             End If
 
-            Dim oExec As New Utility.Main
+            Dim oExec As New LegacyInterface.Utility.Main
             sSQL = "SELECT Name, Description FROM SkillCategory WITH (NOLOCK) " & _
                     " WHERE Deleted=0 AND Code=?"
 

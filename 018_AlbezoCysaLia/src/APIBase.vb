@@ -152,6 +152,8 @@ Public MustInherit Class APIBase
     Public Enum EntityStringType As Byte
         EntityName = 0
         TableName = 1
+        ' The table holding an entity's rows: ApiLookup.GetNameById selects its Name "FROM dbo." it.
+        ItemDetailTable = TableName
     End Enum
     '******** EntityName function ********
     Public Shared Function EntityName(ByVal iEntity As CPEntity, ByVal iStrType As APIBase.EntityStringType) As String

@@ -8,7 +8,6 @@ Imports Albezo.Base.BusinessBase
 Partial Public Class ApiEngagement
 	Inherits APIEntityBase
 	Implements Albezo.Base.BusinessBase.IEngagementBase
-	Implements IEngBillingRate
 
 
     ''' <summary>

@@ -23,7 +23,6 @@ Imports Albezo.CommonServices.Enumerations.Enumerations
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements Albezo.Base.BusinessBase.IEngagementBase
-    Implements Albezo.Base.BusinessBase.IEngBillingRate
 #Region "Friend Members"
 
     ''' <summary>
@@ -37,7 +36,7 @@ Partial Public Class ApiEngagement
 
         With mEngagement
             .ExternalClient = True
-            .SetMetaDataCheck(CPMetadataCheck.[Default])
+            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.[Default])
 
             ' The customer is only assigned on add. An edit keeps the engagement's existing
             ' customer whatever Customer.Id holds.
@@ -49,7 +48,7 @@ Partial Public Class ApiEngagement
             .Name = Trim(Name)
             ' An empty opportunity id is replaced by NullId before conversion, so
             ' Empty2IdentityField never receives an empty string here.
-            .OpportunityId = CType(COMUtility.Empty2IdentityField(CStr(IIf(Opportunity.Id = "", NullId, Opportunity.Id))), BO.DataTypes.IdentityField(Of Guid))
+            .OpportunityId = CType(COMUtility.Empty2IdentityField(CStr(IIf(Opportunity.Id = "", NullId, Opportunity.Id))), Albezo.CommonServices.BO.DataTypes.IdentityField(Of Guid))
             .AlternateName = COMUtility.Empty2Nothing(AlternateName, DbType.String)
             ' Optional references follow one rule throughout: the entity field is set only
             ' when the id is non-empty. An empty id leaves the entity's existing value as is,
@@ -62,7 +61,7 @@ Partial Public Class ApiEngagement
             If (Not String.IsNullOrEmpty(BillingOffice.Id)) Then
                 .BillingOfficeId = New IdentityField(Of Guid?)(New Guid(BillingOffice.Id))
             End If
-            .EngagementStatus = New BO.DataTypes.IdentityField(Of String)(Trim(EngagementStatus))
+            .EngagementStatus = New Albezo.CommonServices.BO.DataTypes.IdentityField(Of String)(Trim(EngagementStatus))
             If (Not String.IsNullOrEmpty(LineOfBusiness.Id)) Then
                 .LineOfBusiness = New IdentityField(Of Guid?)(New Guid(LineOfBusiness.Id))
             End If
@@ -220,7 +219,7 @@ Partial Public Class ApiEngagement
             .AllowProjectOveride = AllowProjectOverride
             .AllowPrjMgrBillCont = AllowPrjMgrBillCont
 
-            .BillingType = New BO.DataTypes.IdentityField(Of String)(Trim(BillingType))
+            .BillingType = New Albezo.CommonServices.BO.DataTypes.IdentityField(Of String)(Trim(BillingType))
             'Actually this has a default value after the update from previous versions.
             'Due to CSR 23479, we need to set an initial value for this field 
             'for the client, which is also when the client's engagement setup defaults are set.
@@ -239,7 +238,7 @@ Partial Public Class ApiEngagement
             End If
 
             .ForceFixedFeeSelection = ForceFixedFeeSelection
-            .ExpenseBillingType = New BO.DataTypes.IdentityField(Of String)(Trim(ExpenseBillingType))
+            .ExpenseBillingType = New Albezo.CommonServices.BO.DataTypes.IdentityField(Of String)(Trim(ExpenseBillingType))
             If (ExpenseBillingPercentage <> -1) Then
                 .ExpenseBillingPercentage = ExpenseBillingPercentage
             End If

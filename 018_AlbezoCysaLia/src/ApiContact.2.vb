@@ -71,19 +71,6 @@ Partial Public Class ApiContact
 
 #Region "Properties"
     ''' <summary>
-    ''' Property values live in mCPVars keyed by the property name, so the getter and setter
-    ''' strings must match exactly. A missing Identity value comes back as Nothing.
-    ''' </summary>
-    Public Property OtherWorkLocation() As Identity
-        Get
-            Return CType(mCPVars.GetProperty("OtherWorkLocation"), Identity)
-        End Get
-        Set(ByVal value As Identity)
-            mCPVars.SetProperty("OtherWorkLocation", value, "", "")
-        End Set
-    End Property
-
-    ''' <summary>
     ''' CStr of a missing value returns Nothing, not an empty string.
     ''' </summary>
     Public Property NickName() As String

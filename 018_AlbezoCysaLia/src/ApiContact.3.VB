@@ -20,7 +20,7 @@ Partial Public Class ApiContact
 #Region " Contact methods "
 
 
-    Public Function AddContact(ByVal mContact As ApiContact, Optional ByRef sContactId As String = "") As Integer Implements Albezo.Base.BusinessBase.IContactBase.AddContact
+    Public Function AddContact(ByVal mContact As ApiContact, Optional ByRef sContactId As String = "") As Integer
 
         Dim CPEx As ApiException = mCPEx.Clone
         CPEx.SetSource(New StackFrame)
@@ -67,7 +67,7 @@ Partial Public Class ApiContact
             With mContact
                 .ContactId = COMUtility.Guid2String(System.Guid.NewGuid)
                 Dim cs As Cp.Contact.ContactEntity = Cp.Contact.ContactEntity.NewContact(New Guid(.ContactId))
-                cs.SetMetaDataCheck(CPMetadataCheck.NoCheck)
+                cs.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoCheck)
 
                 cs.CustomerId = COMUtility.Empty2IdentityField(.Customer.Id)
                 cs.Name = .Name
@@ -188,7 +188,7 @@ Partial Public Class ApiContact
 
     End Function
 
-    Public Function UpdateContact(ByVal mContact As ApiContact) As Integer Implements Albezo.Base.BusinessBase.IContactBase.UpdateContact
+    Public Function UpdateContact(ByVal mContact As ApiContact) As Integer
 
         Dim CPEx As ApiException = mCPEx.Clone
         CPEx.SetSource(New StackFrame)
@@ -235,7 +235,7 @@ Partial Public Class ApiContact
 
             Dim updates As String = "Updated through API: " & COMUtility.Empty2Nothing(mContact.HistoryUpdates, DbType.String, COMUtility.CPRetType.ReturnDataTypeMini, "")
             With mContact
-                cs.SetMetaDataCheck(CPMetadataCheck.NoCheck)
+                cs.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoCheck)
 
                 cs.CustomerId = COMUtility.Empty2IdentityField(.Customer.Id)
                 cs.Name = .Name

@@ -46,9 +46,9 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
 
             _Action = Base.BusinessBase.CPObjectAction.Edit
 
-            c_mCPEx.SetLogs(CPLogLevelType.Info, "sXML")
-            c_mCPEx.SetLogs(CPLogLevelType.Info, IIf(sContactId = "", "missing", sContactId), "sContactId: ")
-            c_mCPEx.SetLogs(CPLogLevelType.Trace, "Begin ApiContact.UpdateByXML", "UpdateByXML")
+            c_mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Info, "sXML")
+            c_mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Info, IIf(sContactId = "", "missing", sContactId), "sContactId: ")
+            c_mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Begin ApiContact.UpdateByXML", "UpdateByXML")
 
             ' Malformed XML throws here and ends up in the Catch.
             xDOMDoc.LoadXml(COMUtility.CleanXMLString(sXML))
@@ -71,7 +71,7 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
 
             If sId.Length > 0 Then
                 If Not (COMUtility.IsValidId(sId, True)) Then
-                    lErr = mCPErrs.eCPInvalidInput
+                    lErr = CPErrors.eCPInvalidInput
                     c_mCPEx.SetError(lErr, "The contact id is missing or not correct")
                 End If
             Else
@@ -125,7 +125,7 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
             ' This also catches the case where the key lookup returned no id without raising an
             ' error, since Exists("") is False.
             If Not Exists(sId) Then
-                lErr = mCPErrs.eCPObjectDoesNotExist
+                lErr = CPErrors.eCPObjectDoesNotExist
                 c_mCPEx.SetError(lErr, "Contact: " & sId & " does not exist")
             Else
                 oContact.CPConnection = mCPCon
@@ -155,7 +155,7 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
                         If (lErr <> 0) Then
                             c_mCPEx.SetError(lErr, "Error in ApiContact.UpdateByXML for contact: " & oContact.Name)
                         Else
-                            c_mCPEx.SetLogs(CPLogLevelType.Trace, "Successful updating contact: " & oContact.Name, "Update Contact")
+                            c_mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Successful updating contact: " & oContact.Name, "Update Contact")
                         End If
                     End If
                 Else
@@ -204,7 +204,7 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
 
             If Not (COMUtility.IsValidId(sId, True)) Then
                 Exists = False
-                mCPEx.SetError(mCPErrs.eCPInvalidInput, "Invalid or missing parameter.")
+                mCPEx.SetError(CPErrors.eCPInvalidInput, "Invalid or missing parameter.")
             Else
                 _oLookup.CPConnection = mCPCon
                 ' The Guid constructor accepts both the 36- and 38-character forms, so either
@@ -247,8 +247,8 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
             c_mCPEx.SetSource(o)
             o = Nothing
 
-            c_mCPEx.SetLogs(CPLogLevelType.Info, sUDFField, "sUDFField: ")
-            c_mCPEx.SetLogs(CPLogLevelType.Info, sUDFValue, "sUDFValue: ")
+            c_mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Info, sUDFField, "sUDFField: ")
+            c_mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Info, sUDFValue, "sUDFValue: ")
 
             If (Len(sUDFField) = 0) Or (Len(sUDFValue) = 0) Then
                 c_mCPEx.SetError(CPErrors.eCPInvalidInput)

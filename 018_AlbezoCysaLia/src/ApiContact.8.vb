@@ -294,6 +294,67 @@ Partial Public Class ApiContact
    End Function
 
    ''' <summary>
+   ''' Loads a contact element (CreateByXML, UpdateByXML) into this object: its fields through the
+   ''' property metadata, ids for references given only by name or user-defined id, and the
+   ''' bypassmetadatacheck setting. With bNotInitialize False the object is reset first. Returns 0,
+   ''' -7 for an invalid contact id, -9 when the XML cannot be read.
+   ''' </summary>
+   Public Function SetPropertiesByXML(ByVal sXML As String, Optional ByVal bNotInitialize As Boolean = True) As Integer
+      Dim oCPEx As ApiException = mCPEx.Clone()
+      Dim iRet As Integer = -9
+      Dim dsIds As System.Data.DataSet = Nothing
+      Dim xDoc As XElement
+      Dim sContactId As String = String.Empty
+
+      Try
+         oCPEx.SetSource(New System.Diagnostics.StackFrame)
+
+         If sXML.LastIndexOf("/root") > 0 Then
+            sXML = sXML.Replace("<root>", String.Empty)
+            sXML = sXML.Replace("</root>", String.Empty)
+         End If
+
+         xDoc = XElement.Parse(COMUtility.CleanXMLString(sXML))
+
+         dsIds = getInternalIds(xDoc.ToString)
+
+         If Not bNotInitialize Then
+            initial()
+         End If
+
+         If Not xDoc.Element("contactid") Is Nothing Then
+            sContactId = Trim(xDoc.Element("contactid").Value)
+            If sContactId.Length > 0 AndAlso Not COMUtility.IsValidId(sContactId, False) Then
+               iRet = -7
+               oCPEx.SetError(iRet, "Invalid ContactId.", True, "")
+            End If
+         End If
+
+         If Not xDoc.Element("bypassmetadatacheck") Is Nothing Then
+            Dim sCheck As String = xDoc.Element("bypassmetadatacheck").Value
+            Me.BypassMetadataCheck = BypassMetadataCheckConvert(sCheck, IsNumeric(sCheck))
+            xDoc.Element("bypassmetadatacheck").Remove()
+         End If
+
+         xmlNodeToEntity(New System.Xml.XmlDocument().ReadNode(xDoc.CreateReader()), False)
+
+         SetInternalIds(dsIds)
+
+         If sContactId.Length > 0 Then ContactId = sContactId
+
+         iRet = 0
+      Catch ex As Exception
+         oCPEx.CopyError(ex, False)
+      Finally
+         mCPEx.CopyError(oCPEx, False)
+         mCPEx.WriteLogs(False)
+         oCPEx.Dispose()
+      End Try
+
+      Return iRet
+   End Function
+
+   ''' <summary>
    ''' setup an element node attributes with values 
    ''' </summary>
    ''' <param name="oNode">element node</param>
@@ -437,24 +498,24 @@ Partial Public Class ApiContact
    ''' <param name="bisInputNumeric"></param>
    ''' <returns></returns>
    ''' <remarks></remarks>
-   Private Function BypassMetadataCheckConvert(ByVal oSwitchSetting As Object, ByVal bisInputNumeric As Boolean) As CPMetadataCheck
+   Private Function BypassMetadataCheckConvert(ByVal oSwitchSetting As Object, ByVal bisInputNumeric As Boolean) As Albezo.Base.UIBase.CPMetadataCheck
       If bisInputNumeric Then
          Select Case CType(oSwitchSetting, String)
             Case "1"
-               Return CPMetadataCheck.BypassMetadataCheck_Disabled
+               Return Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck_Disabled
             Case "2"
-               Return CPMetadataCheck.BypassMetadataCheck_Enabled
+               Return Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck_Enabled
             Case Else
-               Return CPMetadataCheck.DefaultBypassMetadataCheck
+               Return Albezo.Base.UIBase.CPMetadataCheck.DefaultBypassMetadataCheck
          End Select
       Else
          Select Case oSwitchSetting.ToString
-            Case CPMetadataCheck.BypassMetadataCheck_Disabled.ToString
-               Return CPMetadataCheck.BypassMetadataCheck_Disabled
-            Case CPMetadataCheck.BypassMetadataCheck_Enabled.ToString
-               Return CPMetadataCheck.BypassMetadataCheck_Enabled
+            Case Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck_Disabled.ToString
+               Return Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck_Disabled
+            Case Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck_Enabled.ToString
+               Return Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck_Enabled
             Case Else
-               Return CPMetadataCheck.DefaultBypassMetadataCheck
+               Return Albezo.Base.UIBase.CPMetadataCheck.DefaultBypassMetadataCheck
          End Select
       End If
    End Function

@@ -44,7 +44,7 @@ Public Class ApiCreditNote
     Private mdAmount As Decimal
     Private mdCreditTax1 As Decimal
     Private mdCreditTax2 As Decimal
-    Private oUtility As Utility.Main
+    Private oUtility As LegacyInterface.Utility.Main
 #Region "Property Get Set"
 
     Public Property CreditNoteId() As String

@@ -17,6 +17,95 @@ Partial Public Class ApiCustomer
     Implements ICustomerBase
 
     ''' <summary>
+    ''' Loads a customer element (CreateByXML, UpdateByXML) into this object: its fields through the
+    ''' property metadata, the three customeraddress elements (id 1 to 3) into BusinessAddress1 to 3,
+    ''' the billing offices, the udf section and the bypassmetadatacheck setting; references given
+    ''' only by name or user-defined id get their ids from getInternalIds. With bNotInitialize False
+    ''' the object is reset first. Returns 0, -7 for an invalid customer id, -9 when the XML cannot
+    ''' be read.
+    ''' </summary>
+    Public Function SetPropertiesByXML(ByVal sXML As String, Optional ByVal bNotInitialize As Boolean = True) As Integer
+        Dim lEx As ApiException = mCPEx.Clone()
+        Dim iRet As Integer = -9
+        Dim dsIds As DataSet = Nothing
+        Dim xmlDoc As New XmlDocument
+        Dim oCustomerNode As XmlNode
+        Dim sCustomerId As String = String.Empty
+
+        Try
+            lEx.SetSource(New StackFrame)
+
+            If sXML.LastIndexOf("/root") > 0 Then
+                sXML = sXML.Replace("<root>", String.Empty)
+                sXML = sXML.Replace("</root>", String.Empty)
+            End If
+
+            xmlDoc.LoadXml(COMUtility.CleanXMLString(sXML))
+            oCustomerNode = xmlDoc.DocumentElement
+
+            If Not bNotInitialize Then
+                initial()
+            End If
+
+            ' Billing offices given with their id are added to BillingOffices here; the others
+            ' come back as rows to resolve.
+            dsIds = getInternalIds(xmlDoc.OuterXml)
+
+            If Not oCustomerNode.SelectSingleNode("customerid") Is Nothing Then
+                sCustomerId = Trim(oCustomerNode.SelectSingleNode("customerid").InnerText)
+                If sCustomerId.Length > 0 AndAlso Not COMUtility.IsValidId(sCustomerId, False) Then
+                    iRet = -7
+                    lEx.SetError(iRet, "Invalid CustomerId.", True, "")
+                End If
+            End If
+
+            Dim oNode As XmlNode = oCustomerNode.SelectSingleNode("bypassmetadatacheck")
+            If Not oNode Is Nothing Then
+                Me.BypassMetadataCheck = BypassMetadataCheckConvert(oNode.InnerText, IsNumeric(oNode.InnerText))
+                oCustomerNode.RemoveChild(oNode)
+            End If
+
+            oNode = oCustomerNode.SelectSingleNode("udf")
+            If Not oNode Is Nothing Then
+                If oNode.HasChildNodes Then sxmlUDF = oNode.OuterXml
+                oCustomerNode.RemoveChild(oNode)
+            End If
+
+            For Each oAddress As XmlNode In oCustomerNode.SelectNodes("customeraddresses/customeraddress")
+                Dim oTarget As ApiCustomerAddress = Nothing
+                Select Case If(oAddress.Attributes("id") Is Nothing, "", oAddress.Attributes("id").Value)
+                    Case "1"
+                        oTarget = BusinessAddress1
+                    Case "2"
+                        oTarget = BusinessAddress2
+                    Case "3"
+                        oTarget = BusinessAddress3
+                End Select
+                If Not oTarget Is Nothing AndAlso oAddress.HasChildNodes Then
+                    oTarget.CPConnection = mCPCon
+                    If oTarget.SetPropertiesByXML(oAddress.OuterXml, True) <> 0 Then lEx.CopyError(oTarget.CPException, False)
+                End If
+            Next
+
+            xmlNodeToEntity(oCustomerNode, False)
+
+            SetInternalIds(dsIds, xmlDoc)
+
+            If sCustomerId.Length > 0 Then CustomerId = sCustomerId
+
+            iRet = 0
+        Catch e As Exception
+            lEx.CopyError(e, False)
+        Finally
+            mCPEx.CopyError(lEx, False)
+            mCPEx.WriteLogs(False)
+            lEx.Dispose()
+        End Try
+
+        Return iRet
+    End Function
+
+    ''' <summary>
     ''' Copies ids resolved from names onto this object's lookup fields and billing offices, then
     ''' converts UDF descriptions back to codes.
     ''' </summary>
@@ -255,7 +344,7 @@ Partial Public Class ApiCustomer
             ' for a caller id that passed IsValidId.
             Dim customer As CustomerEntity = CustomerEntity.NewCustomer(New Guid(Me.CustomerId))
             With customer
-                .SetMetaDataCheck(CMD.CPMetadataCheck.None)  ' for force it apply to table
+                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.None)  ' for force it apply to table
                 .HistoryComment = sComments
                 .Name = Me.Name
                 .AlternateName = COMUtility.Empty2Nothing(Me.AlternateName, DbType.String, COMUtility.CPRetType.ReturnNothing, "")

@@ -636,9 +636,9 @@ Partial Public Class ApiCustomer
                 Case "1"
                     _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.checkall
                 Case "2"
-                    _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.ignoreall
+                    _CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.ignoreall
                 Case Else
-                    _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.checkRequired
+                    _CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.checkRequired
             End Select
         Else
             ' This path compares text against the enum member names. "checkall" gives
@@ -649,13 +649,13 @@ Partial Public Class ApiCustomer
 
 
                     _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.checkall
-                Case Albezo.CommonServices.BO.CPMetadataCheck.ignoreall.ToString
+                Case Albezo.Base.UIBase.CPMetadataCheck.ignoreall.ToString
 
 
-                    _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.ignoreall
+                    _CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.ignoreall
                 Case Else
 
-                    _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.checkRequired
+                    _CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.checkRequired
             End Select
         End If
 

@@ -162,6 +162,15 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
 			mCPVars.SetProperty("RateId", DbType.String, value, "", "", False)
 		End Set
 	End Property
+
+	''' <summary>
+	''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+	''' </summary>
+	Friend ReadOnly Property Id() As String
+	    Get
+	        Return LCase(RateId)
+	    End Get
+	End Property
 	Public Property BillingOffice() As Identity Implements IEngBillingRate.BillingOffice
 		Get
 			Return mCPVars.GetProperty("BillingOffice")
@@ -1568,7 +1577,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
         With item
             .ExternalClient = _ExternalClient
             ' The entity skips its own metadata check; Add has already run validateMetadata.
-            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.None_Bypass_Metadata_Check)
+            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.None_Bypass_Metadata_Check)
             If String.IsNullOrEmpty(BillingOffice.Id) Then
                 .BillingOfficeId = New IdentityField(Of Guid?)(Nothing)
             Else

@@ -103,6 +103,15 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             mCPVars.SetProperty("BillingRatesEffectiveDatesId", DbType.String, value)
         End Set
     End Property
+
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(BillingRatesEffectiveDatesId)
+        End Get
+    End Property
     Public Property Active As Boolean Implements Base.BusinessBase.IEngBillingRateHistoryBase.Active
         Get
             Return CBool(mCPVars.GetProperty("Active"))
@@ -384,7 +393,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
         Try
             Dim lIndex As Int32
 
-            validateEffectiveDate = CPError.INVALID_ERROR_NUMBER
+            validateEffectiveDate = Albezo.Base.BusinessBase.CPError.INVALID_ERROR_NUMBER
 
             Dim ds As DataSet = GetByBillingRateId(BillingRateId)
             If ds Is Nothing OrElse ds.Tables(0).Rows.Count <= 0 Then
@@ -888,7 +897,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
         Dim xElem As Xml.Linq.XElement, sId As String = String.Empty
         Dim sVal As String
         Dim bisInputNumeric As Boolean
-        Dim lRet As Integer = CPError.API_UNKNOWN
+        Dim lRet As Integer = Albezo.Base.BusinessBase.CPError.API_UNKNOWN
 
         Try
             theErrors.SetSource(st)
@@ -936,14 +945,14 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
                             ' Function still runs Finally, so the error reaches mCPEx.
                             If Not Exists(sId) Then
                                 theErrors.SetError(Base.BusinessBase.CPError.API_NO_DATA_FOUND, "Invalid BillingRatesEffectiveDatesId.", False)
-                                SetPropertiesByXML = CPError.API_NO_DATA_FOUND
+                                SetPropertiesByXML = Albezo.Base.BusinessBase.CPError.API_NO_DATA_FOUND
                                 Exit Function
                             End If
                         End If
                         BillingRatesEffectiveDatesId = sId
                     Else
                         theErrors.SetError(Base.BusinessBase.CPError.API_UNKNOWN, "Invalid BillingRatesEffectiveDatesId.", False)
-                        SetPropertiesByXML = CPError.API_UNKNOWN
+                        SetPropertiesByXML = Albezo.Base.BusinessBase.CPError.API_UNKNOWN
                         Exit Function
                     End If
                 End If
@@ -983,7 +992,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
                 If Len(BillingRatesEffectiveDatesId) = 0 Then BillingRatesEffectiveDatesId = sId
             End If
 
-            lRet = CPError.API_NO_ERROR
+            lRet = Albezo.Base.BusinessBase.CPError.API_NO_ERROR
         Catch ex As Exception
             theErrors.CopyError(ex)
         Finally
@@ -1007,7 +1016,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             theError.SetSource(st)
             st = Nothing
 
-            Dim result As Base.BusinessServices.BusinessServiceResult
+            Dim result As Albezo.BusinessServices.Engagement.CheckCommand
 
             ' _mAction stays at Verify after this returns. Logic that branches on the action
             ' must set it again.
@@ -1089,7 +1098,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
 
         Dim oApiEngBillingRate As ApiEngBillingRate
         Dim oCheckApiEngBillingRate As ApiEngBillingRate = Nothing
-        Dim lRet As Int32 = CPError.API_UNKNOWN
+        Dim lRet As Int32 = Albezo.Base.BusinessBase.CPError.API_UNKNOWN
         Dim EngBillingRateEntityList As Albezo.BusinessServices.Engagement.BillingRateEntityList = Nothing
         Dim sLockUser As String = String.Empty
         Dim oApiEngagement As ApiEngagement = Nothing
@@ -1118,7 +1127,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             oCheckApiEngBillingRate.RateId = BillingRateId
             lRet = oCheckApiEngBillingRate.GetById()
 
-            If lRet <> CPError.API_NO_ERROR Then
+            If lRet <> Albezo.Base.BusinessBase.CPError.API_NO_ERROR Then
                 myError.SetError(lRet, "ApiEngBillingRate.GetById failed.", False)
                 GoTo Exit_Function
             End If
@@ -1130,15 +1139,15 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             ' existing history row for BillingRateId; a rate with no history rows makes
             ' validateEffectiveDate return API_UNKNOWN.
             If Not validateMe() Then
-                lRet = CPError.API_VALIDATE_FAILED
-                myError.SetError(CPError.API_VALIDATE_FAILED, "Validation failed.", False)
+                lRet = Albezo.Base.BusinessBase.CPError.API_VALIDATE_FAILED
+                myError.SetError(Albezo.Base.BusinessBase.CPError.API_VALIDATE_FAILED, "Validation failed.", False)
                 GoTo Exit_Function
             End If
 
             ' Under federal audit a non-blank comment is required. The check runs after
             ' validateMe, so validation failures are reported first.
             If oCheckApiEngBillingRate._FederalAudit And Trim(Comments).Length = 0 Then
-                lRet = CPError.API_ENGBILLRATE_RATE_COMMENT_REQUIRED
+                lRet = Albezo.Base.BusinessBase.CPError.API_ENGBILLRATE_RATE_COMMENT_REQUIRED
                 myError.SetError(lRet)
                 GoTo Exit_Function
             End If
@@ -1275,7 +1284,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
                             ' The object takes the new id only after Save returns.
                             BillingRatesEffectiveDatesId = sTempEngagementBillingRateID
 
-                            lRet = CPError.API_NO_ERROR
+                            lRet = Albezo.Base.BusinessBase.CPError.API_NO_ERROR
                             mCPEx.SetLogs(Base.UIBase.CPLogLevelType.Success, "Successfully saved new engagement billing rate.")
                             GoTo Release_Engagement              ' Run through all activities
                         Catch ex As Exception
@@ -1286,7 +1295,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
                     End If
 
                     ' Cannot Save the engBillingRate
-                    lRet = CPError.API_UNKNOWN
+                    lRet = Albezo.Base.BusinessBase.CPError.API_UNKNOWN
                     BillingRatesEffectiveDatesId = String.Empty
                     sTempEngagementBillingRateID = ""
                     Dim sMsg As New Text.StringBuilder
@@ -1364,7 +1373,7 @@ Exit_Function:
             .ExternalClient = True
             ' Range checking on the entity is turned off here. The rates are range-checked by
             ' validateMe, which Add runs before this.
-            .SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassRange)
+            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassRange)
 
             ' Add starts a new trail holding only this comment. Modify prepends to the
             ' existing one.
@@ -1461,7 +1470,7 @@ Exit_Function:
         Try
             Dim oNVList As Albezo.CommonServices.Shared.NameValueLists.EngagementBillingRateHistoryNameValueList
 
-            GetById = CPError.INVALID_ERROR_NUMBER
+            GetById = Albezo.Base.BusinessBase.CPError.INVALID_ERROR_NUMBER
 
             mCPEx.SetLogs(Base.UIBase.CPLogLevelType.Verbose, sId, "sId:")
             If Trim(sId).Length > 0 Then BillingRatesEffectiveDatesId = sId
@@ -1506,9 +1515,9 @@ Exit_Function:
                 ' A loaded object always starts with metadata checks on.
                 BypassMetadataCheck = Base.UIBase.CPMetadataCheck.None
 
-                GetById = CPError.API_NO_ERROR
+                GetById = Albezo.Base.BusinessBase.CPError.API_NO_ERROR
             Else
-                GetById = CPError.API_NO_DATA_FOUND
+                GetById = Albezo.Base.BusinessBase.CPError.API_NO_DATA_FOUND
                 myError.SetError(Base.BusinessBase.CPError.API_NO_DATA_FOUND, "No data found.")
             End If
 
@@ -1528,7 +1537,7 @@ Exit_Function:
         st = Nothing
 
         Dim ds As DataSet
-        Dim lRet As Int32 = CPError.API_UNKNOWN
+        Dim lRet As Int32 = Albezo.Base.BusinessBase.CPError.API_UNKNOWN
         Dim EngBillingRateEntityList As Albezo.BusinessServices.Engagement.BillingRateEntityList = Nothing
         Dim sLockUser As String = String.Empty
         Dim oApiEngagement As ApiEngagement = Nothing
@@ -1589,12 +1598,12 @@ Exit_Function:
 
             If Not ds Is Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                 If ds.Tables(0).Rows(0).Item("FedAudit") And Trim(Comments).Length = 0 Then
-                    lRet = CPError.API_ENGBILLRATE_RATE_COMMENT_REQUIRED
+                    lRet = Albezo.Base.BusinessBase.CPError.API_ENGBILLRATE_RATE_COMMENT_REQUIRED
                     myErrors.SetError(lRet)
                     GoTo Exit_Function
                 End If
             Else
-                lRet = CPError.API_UNKNOWN
+                lRet = Albezo.Base.BusinessBase.CPError.API_UNKNOWN
                 myErrors.SetError(lRet, "Failed to get Engagement Info.", False)
                 GoTo Exit_Function
             End If
@@ -1615,7 +1624,7 @@ Exit_Function:
                     For i = 0 To mValidateLogs.Count - 1
                         myErrors.AddLog(mValidateLogs(i))
                     Next
-                    lRet = CPError.API_METADATA_VALIDATION_FAILED
+                    lRet = Albezo.Base.BusinessBase.CPError.API_METADATA_VALIDATION_FAILED
                     myErrors.SetError(lRet, mValidateLogs.Count & " items failed.", False)
                     GoTo Exit_Function
                 End If
@@ -1659,7 +1668,7 @@ Exit_Function:
                         Try
                             EngBillingRateEntityList.Save()
 
-                            lRet = CPError.API_NO_ERROR
+                            lRet = Albezo.Base.BusinessBase.CPError.API_NO_ERROR
                             mCPEx.SetLogs(Base.UIBase.CPLogLevelType.Success, "Successfully updated existing engagement billing rate.")
                             GoTo Release_Engagement              ' Run through all activities
                         Catch ex As Exception
@@ -1669,7 +1678,7 @@ Exit_Function:
                     End If
 
                     ' Cannot Save the engBillingRate
-                    lRet = CPError.API_UNKNOWN
+                    lRet = Albezo.Base.BusinessBase.CPError.API_UNKNOWN
                     ' The id is cleared when the list cannot be saved.
                     BillingRatesEffectiveDatesId = ""
                     Dim sMsg As New Text.StringBuilder

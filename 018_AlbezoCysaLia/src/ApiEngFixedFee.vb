@@ -111,6 +111,15 @@ Public Class ApiEngFixedFee
         End Set
     End Property
 
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(FixedFeeId)
+        End Get
+    End Property
+
     Public Property Billed() As Boolean Implements IEngFixedFee.Billed
         Get
             Return CBool(mCPVars.GetProperty("Billed"))
@@ -864,7 +873,7 @@ Public Class ApiEngFixedFee
                     .ExternalClient = True
                     ' The entity's own metadata check is turned off. Validation was already done
                     ' through validateMe before this call.
-                    .SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.ByPass)
+                    .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.ByPass)
 
                     .Billed = Me.Billed
 

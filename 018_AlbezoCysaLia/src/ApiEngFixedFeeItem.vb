@@ -1681,7 +1681,7 @@ Public Class ApiEngFixedFeeItem
                                    'Set _ExternalClient for all ability control for DataPortal.
                                    .ExternalClient = True
                                    'Set MetaDataCheck
-                                   .SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.Yes)
+                                   .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Yes)
 
 
                                    'Billed 
@@ -2057,6 +2057,15 @@ Public Class ApiEngFixedFeeItem
            Set(ByVal value As String)
                mCPVars.SetProperty("FixedFeeId", DbType.String, value, "", "", False)
            End Set
+       End Property
+
+       ''' <summary>
+       ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+       ''' </summary>
+       Friend ReadOnly Property Id() As String
+           Get
+               Return LCase(FixedFeeId)
+           End Get
        End Property
 
        Public Property Billed() As Boolean Implements Base.BusinessBase.IEngFixedFeeItemBase.Billed

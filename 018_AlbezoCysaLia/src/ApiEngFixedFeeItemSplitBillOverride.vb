@@ -81,6 +81,15 @@ Public Class ApiEngFixedFeeItemSplitBillOverride
             mCPVars.SetProperty("SplitEngagementId", DbType.String, Value, "", "", False)
         End Set
     End Property
+
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(SplitEngagementId)
+        End Get
+    End Property
     Public Property EngagementFixedFee() As Identity Implements IEngFixedFeeItemSplitBillOverrideBase.EngagementFixedFee
         Get
             Return mCPVars.GetProperty("EngagementFixedFee")
@@ -311,7 +320,7 @@ Public Class ApiEngFixedFeeItemSplitBillOverride
                         objEx.SetError(-845, "[Engagement Split Billing Rules].", True, "")
                 End Select
             End If
-        Catch ex As CPApplicationException
+        Catch ex As ApiException
             'err is handled above and should propagate
             Throw ex
         Catch ex As System.Exception

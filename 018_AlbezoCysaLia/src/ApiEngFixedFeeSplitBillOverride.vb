@@ -72,6 +72,15 @@ Public Property SplitEngagementId() As String
         End Set
     End Property
 
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(SplitEngagementId)
+        End Get
+    End Property
+
 
     <Description("Engagement Fixed Fee Link", "Engagement Fixed Fee Link")> _
     Public Property EngagementFixedFee() As Albezo.CommonServices.DataTypes.Identity

@@ -110,6 +110,15 @@ Public Class ApiEngProduct
 
        End Property
 
+       ''' <summary>
+       ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+       ''' </summary>
+       Friend ReadOnly Property Id() As String
+           Get
+               Return LCase(EngProductId)
+           End Get
+       End Property
+
 
        ''' <summary>
        ''' Gets or sets a short description of the engagement product. 
@@ -1141,7 +1150,7 @@ Public Class ApiEngProduct
                        .ExternalClient = _ExternalClient   'always true
                        ' The business object is always told to require metadata, whatever
                        ' BypassMetadataCheck the caller set on this API object.
-                       .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.REQUIRE)
+                       .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.REQUIRE)
 
                        .Comments = Me.Description
                        .FixedCost = Me.FixedCost

@@ -86,6 +86,15 @@ Public Class ApiEngProductSplitBillOverride
         End Set
     End Property
 
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(SplitEngagementId)
+        End Get
+    End Property
+
     Public Property EngagementProduct As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngProductSplitBillOverrideBase.EngagementProduct
         Get
             Return CType(mCPVars.GetProperty("EngagementProduct"), Albezo.CommonServices.DataTypes.Identity)
@@ -191,7 +200,7 @@ Public Class ApiEngProductSplitBillOverride
 
     Friend Function SetPropertiesByXML(ByVal sXML As String, Optional ByVal bNotInitialize As Boolean = True) As Int32
         ' Store the current error state so the below error is not overwritten
-        Dim errState As Base.UIBase.ApiException = mCPEx.Clone()
+        Dim errState As ApiException = mCPEx.Clone()
         Dim oStackFrame As New StackFrame()
         Dim oXML As XElement
         Dim sSplitEngagementId As String = String.Empty
@@ -289,7 +298,7 @@ Public Class ApiEngProductSplitBillOverride
 
     Private Function ConvertAction(ByVal oSwitchSetting As Object, ByVal bisInputNumeric As Boolean) As CPObjectAction
         Dim oStackFrame As New StackFrame()
-        Dim errState As Base.UIBase.ApiException = mCPEx.Clone()
+        Dim errState As ApiException = mCPEx.Clone()
         errState.SetSource(oStackFrame)
         oStackFrame = Nothing
 
@@ -328,7 +337,7 @@ Public Class ApiEngProductSplitBillOverride
 
     Friend Function getSplitEngagementId(ByVal sEngProductId As String, ByVal sCustomerId As String) As String
         Dim oStackFrame As New StackFrame()
-        Dim errState As Base.UIBase.ApiException = mCPEx.Clone()
+        Dim errState As ApiException = mCPEx.Clone()
         Dim sSplitEngagementId As String = String.Empty
 
         Try

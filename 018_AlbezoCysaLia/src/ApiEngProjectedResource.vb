@@ -65,12 +65,12 @@ Public Class ApiEngProjectedResource
             _Deleted = Value
         End Set
     End Property
-    Public ReadOnly Property Entity() As CPEntity
+    Public ReadOnly Property Entity() As CPEntity Implements IBusinessBase.Entity
         Get
             Return _Entity
         End Get
     End Property
-    Public ReadOnly Property mVersion() As String
+    Public ReadOnly Property mVersion() As String Implements IBusinessBase.mVersion
         Get
             Return _mVersion
         End Get
@@ -109,6 +109,15 @@ Public Class ApiEngProjectedResource
         Set(ByVal Value As String)
             mCPVars.SetProperty("ProjectedResourceId", DbType.String, Value)
         End Set
+    End Property
+
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(ProjectedResourceId)
+        End Get
     End Property
 
     Public Property BillingOffice() As Albezo.CommonServices.DataTypes.Identity Implements IEngProjectedResourceBase.BillingOffice
@@ -741,7 +750,7 @@ Public Class ApiEngProjectedResource
                 .ExternalClient = True
                 ' The child's own metadata and custom-field check is reduced, because this API
                 ' runs its own metadata validation in validateMe.
-                .SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.ExcludeCustomFieldsAndMetaData)
+                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.ExcludeCustomFieldsAndMetaData)
 
                 ' BillingRoleId As Albezo.CommonServices.BO.DataTypes.IdentityField(Of Global.System.Nullable(Of System.Guid)),
                 If String.IsNullOrEmpty(Me.BillingRole.Id) Then

@@ -71,6 +71,15 @@ Public Class ApiEngRequestProcessingRule
         End Set
     End Property
 
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(EngRequestBillingRuleId)
+        End Get
+    End Property
+
 #End Region
 
 #Region "Other Property"
@@ -1111,7 +1120,7 @@ Public Class ApiEngRequestProcessingRule
 
         With ar
             .ExternalClient = _ExternalClient
-            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.SkipMetadataCheck) 'BypassNoMetadataCheck
+            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.SkipMetadataCheck) 'BypassNoMetadataCheck
 
             ' An empty id is written as NullId_Value, so the field always receives a Guid value.
             If String.IsNullOrEmpty(Me.BillingRole.Id) Then
@@ -1471,16 +1480,16 @@ Public Class ApiEngRequestProcessingRule
                 Me.EngRequestBillingRuleId = col.Item(0).Value.EngRequestProcessingRuleId.ToString()
                 Me.Customer = New Identity(col.Item(0).Value.CustomerId.ToString(), col.Item(0).Value.CustomerName, col.Item(0).Value.CustomerAltName)
                 Me.Engagement = New Identity(col.Item(0).Value.EngagementId.ToString(), col.Item(0).Value.EngagementName, col.Item(0).Value.EngagementAltName)
-                Me.RequestBillingType = CType(Albezo.CommonServices.COMUtility.DBNull2Nothing(col.Item(0).Value.RequestBillingType), System.Int16)
+                Me.RequestBillingType = CType(COMUtility.DBNull2Nothing(col.Item(0).Value.RequestBillingType), System.Int16)
                 Me.RequestTypeDescription = col.Item(0).Value.RequestBillingTypeDescription
                 Me.RequestType = col.Item(0).Value.RequestType
                 ' A null id leaves the current BillingRole.Id as it was. Only the name is always
                 ' replaced.
-                If Albezo.CommonServices.COMUtility.DBNull2Nothing(col.Item(0).Value.BillingRoleId) IsNot Nothing Then
+                If COMUtility.DBNull2Nothing(col.Item(0).Value.BillingRoleId) IsNot Nothing Then
                     Me.BillingRole.Id = col.Item(0).Value.BillingRoleId.ToString()
                 End If
                 Me.BillingRole.Name = col.Item(0).Value.BillingRoleName
-                If Albezo.CommonServices.COMUtility.DBNull2Nothing(col.Item(0).Value.FixedFeeId) IsNot Nothing Then
+                If COMUtility.DBNull2Nothing(col.Item(0).Value.FixedFeeId) IsNot Nothing Then
                     Me.FixedFee.Id = col.Item(0).Value.FixedFeeId.ToString()
                 End If
                 Me.FixedFee.Name = col.Item(0).Value.FixedFeeName
@@ -1490,12 +1499,12 @@ Public Class ApiEngRequestProcessingRule
                 Me.SLARequiredToGuest = col.Item(0).Value.SLARequiredToGuest
                 Me.TrackSLA = col.Item(0).Value.TrackSLA
 
-                If Albezo.CommonServices.COMUtility.DBNull2Nothing(col.Item(0).Value.CreatedBy) IsNot Nothing Then
-                    Me.CreatedBy = New Signature(COMUtility.ValidatedId(col.Item(0).Value.CreatedBy.ToString(), True), col.Item(0).Value.CreatedByName, col.Item(0).Value.CreatedByAltName, Albezo.CommonServices.COMUtility.DBNull2Nothing(col.Item(0).Value.CreatedOn.Date))
+                If COMUtility.DBNull2Nothing(col.Item(0).Value.CreatedBy) IsNot Nothing Then
+                    Me.CreatedBy = New Signature(COMUtility.ValidatedId(col.Item(0).Value.CreatedBy.ToString(), True), col.Item(0).Value.CreatedByName, col.Item(0).Value.CreatedByAltName, COMUtility.DBNull2Nothing(col.Item(0).Value.CreatedOn.Date))
                 End If
 
-                If Albezo.CommonServices.COMUtility.DBNull2Nothing(col.Item(0).Value.UpdatedBy) IsNot Nothing Then
-                    Me.UpdatedBy = New Signature(COMUtility.ValidatedId(col.Item(0).Value.UpdatedBy.ToString(), True), col.Item(0).Value.UpdatedByName, col.Item(0).Value.UpdatedByAltName, Albezo.CommonServices.COMUtility.DBNull2Nothing(col.Item(0).Value.UpdatedOn.Date))
+                If COMUtility.DBNull2Nothing(col.Item(0).Value.UpdatedBy) IsNot Nothing Then
+                    Me.UpdatedBy = New Signature(COMUtility.ValidatedId(col.Item(0).Value.UpdatedBy.ToString(), True), col.Item(0).Value.UpdatedByName, col.Item(0).Value.UpdatedByAltName, COMUtility.DBNull2Nothing(col.Item(0).Value.UpdatedOn.Date))
                 End If
 
                 ' Loaded objects are set to InvokeRuleFunction, so a later validateMe runs the

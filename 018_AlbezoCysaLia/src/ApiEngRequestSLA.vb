@@ -119,6 +119,15 @@ Public Class ApiEngRequestSLA
         End Set
     End Property
 
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(EngagementSLAId)
+        End Get
+    End Property
+
     Public Property By24x7() As Boolean Implements IEngRequestSLABase.By24x7
         Get
             Return CBool(mCPVars.GetProperty("By24x7"))
@@ -1453,7 +1462,7 @@ Public Class ApiEngRequestSLA
             ' System metadata validation is switched off on the item. validateMe has already run
             ' validateMetadata unless it was bypassed.
             .ExternalClient = True
-            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.NoSysValidation)
+            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoSysValidation)
 
             ' A blank product id leaves the item's product unchanged.
             If String.IsNullOrEmpty(Me.Product.Id) = False Then

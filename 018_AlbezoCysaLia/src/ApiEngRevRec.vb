@@ -7,6 +7,11 @@ Partial Public Class ApiEngRevRec
     Inherits APIBase
     Implements Albezo.Base.BusinessBase.IEngRevRecBase, IApiEngRevRec
 
+    ' The action of the save in progress (ApiEngagement sets it for its revenue recognition child),
+    ' and the stored values an edit is compared with.
+    Friend _mAction As Albezo.Base.BusinessBase.CPObjectAction
+    Friend objOriginal As ApiEngRevRec
+
     ''' <summary>
     ''' The three flags RRChg, RRExpChg and RRTimeChg together encode RevRecMethod. Update sets
     ''' exactly one of them, or none, and GetById reads the method back from them.
@@ -772,7 +777,7 @@ Partial Public Class ApiEngRevRec
             .ExternalClient = True
             ' The entity's own metadata check is bypassed because validateMe has already applied
             ' this object's metadata rules, unless the caller chose to bypass them.
-            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassMetadataCheck)
+            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck)
 
             .CostCenterType = Me.CostCenterType
             ' An empty GL id becomes Guid.Empty here, because New Guid would throw on an empty

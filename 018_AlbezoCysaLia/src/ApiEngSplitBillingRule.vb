@@ -120,6 +120,15 @@ Public Class ApiEngSplitBillingRule
         End Set
     End Property
 
+    ''' <summary>
+    ''' The key ApiEngagement matches this child against, in lower case like the XML ids it reads.
+    ''' </summary>
+    Friend ReadOnly Property Id() As String
+        Get
+            Return LCase(SplitEngagementId)
+        End Get
+    End Property
+
     Public Property Customer() As Albezo.CommonServices.DataTypes.Identity _
         Implements Base.BusinessBase.IEngSplitBillingRuleBase.Customer
         Get
@@ -1210,7 +1219,7 @@ Public Class ApiEngSplitBillingRule
             End If
 
             oMainEngagement.ExternalClient = True
-            oMainEngagement.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.Enabled)
+            oMainEngagement.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Enabled)
             ' Must come after validateAll, which fills the save list read here.
             PopulateSplitBillingRules(oMainEngagement)
 

@@ -52,19 +52,19 @@ Public Class ApiEngWorkLocation
     ''' </summary>
     Private _sxmlWorkLocationsTemplate As String = "<root><engworklocation><worklocationgroupid/><userdefinedwlgid/><worklocationgroup/><worklocationid/><userdefinedwlid/><worklocation/><selected/></engworklocation></root>"
 
-    Public ReadOnly Property Entity() As CPEntity
+    Public ReadOnly Property Entity() As CPEntity Implements IBusinessBase.Entity
         Get
             Return _Entity
         End Get
     End Property
 
-    Public ReadOnly Property mVersion() As String
+    Public ReadOnly Property mVersion() As String Implements IBusinessBase.mVersion
         Get
             Return _mVersion
         End Get
     End Property
 
-    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity
+    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngWorkLocationBase.Engagement
         Get
             Return CType(mCPVars.GetProperty("Engagement"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -73,7 +73,7 @@ Public Class ApiEngWorkLocation
         End Set
     End Property
 
-    Public Property AllLocations() As Boolean
+    Public Property AllLocations() As Boolean Implements Base.BusinessBase.IEngWorkLocationBase.AllLocations
         Get
             Return CBool(mCPVars.GetProperty("AllLocations"))
         End Get
@@ -82,7 +82,7 @@ Public Class ApiEngWorkLocation
         End Set
     End Property
 
-    Public Property AllowRTLocOverride() As Boolean
+    Public Property AllowRTLocOverride() As Boolean Implements Base.BusinessBase.IEngWorkLocationBase.AllowRTLocOverride
         Get
             Return CBool(mCPVars.GetProperty("AllowRTLocOverride"))
         End Get
@@ -91,7 +91,7 @@ Public Class ApiEngWorkLocation
         End Set
     End Property
 
-    Public Property DefaultWorkLocationGroup() As Albezo.CommonServices.DataTypes.Identity
+    Public Property DefaultWorkLocationGroup() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngWorkLocationBase.DefaultWorkLocationGroup
         Get
             Return CType(mCPVars.GetProperty("DefaultWorkLocationGroup"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -100,7 +100,7 @@ Public Class ApiEngWorkLocation
         End Set
     End Property
 
-    Public Property DefaultWorkLocation() As Albezo.CommonServices.DataTypes.Identity
+    Public Property DefaultWorkLocation() As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.IEngWorkLocationBase.DefaultWorkLocation
         Get
             Return CType(mCPVars.GetProperty("DefaultWorkLocation"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -109,7 +109,7 @@ Public Class ApiEngWorkLocation
         End Set
     End Property
 
-    Public Property sxmlWorkLocations() As String
+    Public Property sxmlWorkLocations() As String Implements Base.BusinessBase.IEngWorkLocationBase.sxmlWorkLocations
         Get
             Return CStr(mCPVars.GetProperty("sxmlWorkLocations"))
         End Get
@@ -244,7 +244,7 @@ Public Class ApiEngWorkLocation
                         rowValue.selected = .Item("selected")
                     End With
 
-                    datasetToArray(rowidx) = rowValue
+                    datasetToArray.SetValue(rowValue, rowidx)
                 Next
             Else
                 datasetToArray = Nothing
@@ -565,7 +565,7 @@ Public Class ApiEngWorkLocation
             ' PopulateWorkLocation must have loaded it first.
             logs = objMetadata.Validate(CPEntity.EngWorkLocation, mCPVars, BypassMetadataCheck, CPObjectAction.cpList, Engagement.Id, _objOriginal.mCPVars)
 
-            If (ioEx.NoError) Then
+            If (Not ioEx.HasError) Then
                 If logs.Count() = 0 Then
                     ioEx.SetLogs(CPLogLevelType.cpLOGMIN, "Validate Metadata successfully.")
                 Else
@@ -956,7 +956,7 @@ Public Class ApiEngWorkLocation
 
             With mEngagementTaxation
                 .ExternalClient = True
-                .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.cpBypass)
+                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.cpBypass)
                 .AllLocOver = AllowRTLocOverride
 
                 ' An empty id is sent as a null identity. Any other value must be a GUID

@@ -13,7 +13,7 @@ Imports Albezo.Projects.BusinessServices
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements Base.BusinessBase.IEngagementBase, Base.BusinessBase.IEngBillingRate
+    Implements Base.BusinessBase.IEngagementBase
 
 #Region " Private methods "
 

@@ -8,7 +8,6 @@ Imports Albezo.Base.UIBase
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements IEngagementBase
-    Implements IEngBillingRate
 
 #Region " Get Child Nodes "
     ''' <summary>

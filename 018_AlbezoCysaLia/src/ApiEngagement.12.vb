@@ -6,7 +6,7 @@ Imports System.Xml.Linq
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements IEngagementBase, IEngBillingRate
+    Implements IEngagementBase
 
 #Region " Methods "
 

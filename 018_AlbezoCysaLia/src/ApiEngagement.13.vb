@@ -3,7 +3,6 @@ Imports Albezo.Base.BusinessBase
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements IEngagementBase ' CP 8.2.0.463
-    Implements IEngBillingRate ' Bug #72748
 
 #Region "Private Declarations"
 #End Region

@@ -4,7 +4,6 @@ Imports Albezo.Base.UIBase
 Imports Albezo.Base.BusinessBase
 
 Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.Base.BusinessBase.IEngagementBase
-    Implements Albezo.Base.BusinessBase.IEngBillingRate
 
     ''' <summary>
     ''' Fills in the id element of one engagement child record, and changes oXmlNode in place.

@@ -14,7 +14,7 @@ Imports Csla
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements Albezo.Base.BusinessBase.IEngagementBase, Albezo.Base.BusinessBase.IEngBillingRate
+    Implements Albezo.Base.BusinessBase.IEngagementBase
 
 #Region "Properties"
 

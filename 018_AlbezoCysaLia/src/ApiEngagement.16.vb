@@ -311,7 +311,7 @@ Partial Public Class ApiEngagement
                                             ' engagementbillingrate element must have a
                                             ' billingrateindex child, since its Value is read
                                             ' without a null check.
-                                            relements2 = (mXmlDoc.Element("engagementbillingrates")).Elements("engagementbillingrate").Where(Function(itm) ((AreEqual(itm.Element("billingrateindex").Value.Trim, element.Element("billingrateindex").Value.Trim))))
+                                            relements2 = (mXmlDoc.Element("engagementbillingrates")).Elements("engagementbillingrate").Where(Function(itm) ((NumberEqual(itm.Element("billingrateindex").Value.Trim, element.Element("billingrateindex").Value.Trim))))
                                             If Not relements2 Is Nothing Then
                                                 ' Exactly one rate with the same index is required.
                                                 ' Zero matches or several leave billingrateid unset.

@@ -9,7 +9,6 @@ Imports Albezo.LegacyUtilities
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements IEngagementBase
-    Implements IEngBillingRate
 #Region "Private Function"
 
     ''' <summary>
@@ -22,9 +21,9 @@ Partial Public Class ApiEngagement
         Dim mCPEx2 As ApiException = mCPEx.Clone
         mCPEx2.SetSource(New System.Diagnostics.StackFrame)
         Try
-            mCPEx2.SetLogs(CPLogLevelType.Debug, sEngagementId, "sEngagementId:")
+            mCPEx2.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Debug, sEngagementId, "sEngagementId:")
             ' An id that fails IsValidId records error -7 on the clone.
-            If COM.COMUtility.IsValidId(sEngagementId, False) = False Then
+            If COMUtility.IsValidId(sEngagementId, False) = False Then
                 mCPEx2.SetError(-7, "[sEngagementId]", True, "")
             End If
             validateConnection()
@@ -37,9 +36,9 @@ Partial Public Class ApiEngagement
                     "INNER JOIN BillingOffice bo ON bo.BillingOfficeId = e.Billingofficeid AND bo.Deleted = 0 " & _
             "WHERE e.EngagementId=?"
             Dim parameters As ArrayList = New ArrayList
-            parameters.Add(New CPDBParameter("@EngagementId", DbType.Guid, COM.COMUtility.String2Guid(sEngagementId, False)))
+            parameters.Add(New CPDBParameter("@EngagementId", DbType.Guid, COMUtility.String2Guid(sEngagementId, False)))
             bValidHere = (New ApiLookup With {.CPConnection = mCPCon}).exists(sValidEngagementQuery, parameters)
-            mCPEx2.SetLogs(CPLogLevelType.Information, bValidHere, "")
+            mCPEx2.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Information, bValidHere, "")
             parameters = Nothing
         Catch ex As Exception
             ' Any exception, including a failed query, yields False. The error is kept on the
@@ -68,7 +67,7 @@ Partial Public Class ApiEngagement
         ' merged into mCPEx in the Finally block.
         Dim mCPEx2 As ApiException = mCPEx.Clone
         mCPEx2.SetSource(New System.Diagnostics.StackFrame)
-        mCPEx2.SetLogs(CPLogLevelType.Debug, sId, "sId:")
+        mCPEx2.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Debug, sId, "sId:")
         mAction = CPObjectAction.Add
 
         Dim mEntity As BusinessServices.Engagement.EngagementEntity
@@ -84,19 +83,19 @@ Partial Public Class ApiEngagement
             ' A non-empty sId is used as the new engagement's id and must pass IsValidId, or
             ' error -7 is recorded. An empty sId gets a freshly generated GUID.
             If sId.Length > 0 Then
-                If COM.COMUtility.IsValidId(sId, False) = False Then
+                If COMUtility.IsValidId(sId, False) = False Then
                     mCPEx2.SetError(-7, "[sId]", True, "")
                 End If
                 EngagementId = sId
             Else
-                EngagementId = COM.COMUtility.Guid2String(System.Guid.NewGuid)
+                EngagementId = COMUtility.Guid2String(System.Guid.NewGuid)
             End If
 
             validateConnection()
 
             ' When no valid creator was set, the connection's user becomes the creator. The
             ' action date is today's date with no time part.
-            If COM.COMUtility.IsValidId(_CreatedBy.ActionPerson.Id, False) = False Then
+            If COMUtility.IsValidId(_CreatedBy.ActionPerson.Id, False) = False Then
                 _CreatedBy = New Signature(mCPCon.AlbezoUserId)
             End If
             _CreatedBy.ActionDate = DateAndTime.Today
@@ -104,7 +103,7 @@ Partial Public Class ApiEngagement
             ' The custom field XML gets its action markers before validation. Empty XML is
             ' left as it is.
             If (sxmlUDF <> "") Then
-                sxmlUDF = COM.COMUtility.AddActionForUDF(sxmlUDF, mCPEx)
+                sxmlUDF = COMUtility.AddActionForUDF(sxmlUDF, mCPEx)
             End If
 
             If validateMe() = False Then
@@ -120,7 +119,7 @@ Partial Public Class ApiEngagement
             ' office is not found, so the check's result is inverted here. BillingOffice.Id
             ' must be a GUID string, or New Guid throws and the add ends in the outer Catch.
             _RROn = Not BusinessServices.Engagement.CheckCommand.RecognizeRevenue(New Guid(BillingOffice.Id)).Found
-            mCPEx2.SetLogs(CPLogLevelType.Trace, "Successfully get Revenue Recognition Config.", "")
+            mCPEx2.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Successfully get Revenue Recognition Config.", "")
 
             'set default value for OT%
             If BillingType = "D" OrElse BillingType = "MD" Then
@@ -260,7 +259,7 @@ Partial Public Class ApiEngagement
                     ' an exception. The check after this block uses iRet = 0 to decide whether
                     ' custom fields are saved.
                     iRet = 0
-                    mCPEx.SetLogs(CPLogLevelType.Trace, "Successfully saved new engagement.", "")
+                    mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Successfully saved new engagement.", "")
                 Catch ex As Exception
                     iSaveUDF = iRet
                     mCPEx2.CopyError(ex, True)
@@ -282,7 +281,7 @@ Partial Public Class ApiEngagement
             End If
 
             If iRet = 0 Then
-                mCPEx2.SetLogs(CPLogLevelType.Trace, iRet, "AddWithId returns:")
+                mCPEx2.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, iRet, "AddWithId returns:")
                 ' sId is set before the custom fields are saved and is not cleared if that
                 ' save fails. The caller then gets a non-zero code together with the id of an
                 ' engagement that was already inserted.
@@ -290,7 +289,7 @@ Partial Public Class ApiEngagement
                 iSaveUDF = interSaveUDF("", True)
                 If iSaveUDF <> 0 Then
                     iRet = iSaveUDF
-                    mCPEx2.SetLogs(CPLogLevelType.Warn, "Engagement [" & Me.Name & "] has been inserted, but save UDF failed.", "")
+                    mCPEx2.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Warn, "Engagement [" & Me.Name & "] has been inserted, but save UDF failed.", "")
                     mCPEx2.SetError(iRet, "Save UDF failed.", True, "")
                 End If
             Else
@@ -341,7 +340,7 @@ Partial Public Class ApiEngagement
     Private sEngagementIdForSFI As String = String.Empty
     Private bUpdateEng As Boolean = False
     Private bUpdateEngInfoFromBillingRate As Boolean = False
-    Private bRecordLocked As Boolean = False
+    Friend bRecordLocked As Boolean = False
 
     ''' <summary>
     ''' This is an empty XML skeleton of an engagement and its child collections. Each

@@ -7,7 +7,7 @@ Imports Albezo.Base.BusinessBase
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements IEngagementBase, IEngBillingRate
+    Implements IEngagementBase
 
 #Region "Private Variable"
 #End Region
@@ -86,7 +86,7 @@ Partial Public Class ApiEngagement
                             If (Not mPRCreate Is Nothing) Then
 
                                 mPRCreate.ExternalClient = True
-                                mPRCreate.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.Field)
+                                mPRCreate.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Field)
                                 ' An empty id clears the field to null. Billing office and task
                                 ' are handled differently: an empty id there leaves the current
                                 ' value unchanged.
@@ -268,7 +268,7 @@ Partial Public Class ApiEngagement
                             If (Not mSLACreate Is Nothing) Then
 
                                 mSLACreate.ExternalClient = True
-                                mSLACreate.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.Field)
+                                mSLACreate.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Field)
 
                                 ' An empty product id leaves the current product unchanged.
                                 If Not String.IsNullOrEmpty(slaEntity.Product.Id) Then

@@ -7,7 +7,7 @@ Imports Csla.Core
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements IEngagementBase, IEngBillingRate
+    Implements IEngagementBase
 
 #Region "Populate RPR Rule"
 
@@ -75,7 +75,7 @@ Partial Public Class ApiEngagement
 
                         If Not crRule Is Nothing Then
                             crRule.ExternalClient = True
-                            crRule.SetMetaDataCheck(CPMetadataCheck.SaveChanges)
+                            crRule.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.SaveChanges)
 
 #Region "Required common fields code to update entity object"
 
@@ -251,7 +251,7 @@ Partial Public Class ApiEngagement
 
                     If Not sbRule Is Nothing Then
                         sbRule.ExternalClient = True
-                        sbRule.SetMetaDataCheck(CPMetadataCheck.SaveChanges)
+                        sbRule.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.SaveChanges)
 
                         ' Empty customer or contact ids and a Decimal.MinValue percentage leave
                         ' the stored values unchanged.

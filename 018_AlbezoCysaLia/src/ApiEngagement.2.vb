@@ -11,7 +11,6 @@ Imports System.EnterpriseServices
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements IEngagementBase
-    Implements IEngBillingRate
 
 #Region "Primitive Properties - LISTED ALPHBETICALLY"
 
@@ -20,7 +19,7 @@ Partial Public Class ApiEngagement
     ''' reads and writes through mCPVars by key. The getter converts or casts the returned Object to
     ''' the property type.
     ''' </summary>
-    Public Property MainContact() As Identity
+    Public Property MainContact() As Identity Implements IEngagementBase.MainContact
         Get
             ' DirectCast does no conversion. The value stored under this key must be an Identity
             ' or Nothing, or this getter throws InvalidCastException. The same rule holds for
@@ -34,7 +33,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("MainContact", Value, "", "")
         End Set
     End Property
-    Public Property MaximumAmount() As Decimal
+    Public Property MaximumAmount() As Decimal Implements IEngagementBase.MaximumAmount
         Get
             ' CDec turns a stored Nothing into 0, so this property reads an unset maximum and a
             ' zero maximum the same way. The *Limit properties below return Decimal? instead.
@@ -44,7 +43,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("MaximumAmount", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property Name() As String
+    Public Property Name() As String Implements IEngagementBase.Name
         Get
             Return CStr(mCPVars.GetProperty("Name"))
         End Get
@@ -52,7 +51,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("Name", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property Opportunity() As Identity
+    Public Property Opportunity() As Identity Implements IEngagementBase.Opportunity
         Get
             Return DirectCast(mCPVars.GetProperty("Opportunity"), Identity)
         End Get
@@ -60,7 +59,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("Opportunity", Value, "", "")
         End Set
     End Property
-    Public Property OtherBillingInformation() As String
+    Public Property OtherBillingInformation() As String Implements IEngagementBase.OtherBillingInformation
         Get
             Return CStr(mCPVars.GetProperty("OtherBillingInformation"))
         End Get
@@ -68,7 +67,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("OtherBillingInformation", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property OverrideTaskRestriction() As Boolean
+    Public Property OverrideTaskRestriction() As Boolean Implements IEngagementBase.OverrideTaskRestriction
         Get
             ' CBool turns a stored Nothing into False, so every Boolean property in this class
             ' reads an unset key as False.
@@ -94,7 +93,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("OvertimePercentage", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property PaymentTerms() As String
+    Public Property PaymentTerms() As String Implements IEngagementBase.PaymentTerms
         Get
             Return CStr(mCPVars.GetProperty("PaymentTerms"))
         End Get
@@ -112,7 +111,7 @@ Partial Public Class ApiEngagement
             End If
         End Set
     End Property
-    Public Property PreventTaxChanges() As Boolean
+    Public Property PreventTaxChanges() As Boolean Implements IEngagementBase.PreventTaxChanges
         Get
             Return CBool(mCPVars.GetProperty("PreventTaxChanges"))
         End Get
@@ -120,7 +119,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("PreventTaxChanges", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property RemitToAddress() As Identity
+    Public Property RemitToAddress() As Identity Implements IEngagementBase.RemitToAddress
         Get
             Return DirectCast(mCPVars.GetProperty("RemitToAddress"), Identity)
         End Get
@@ -128,7 +127,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RemitToAddress", Value, "", "")
         End Set
     End Property
-    Public Property Request() As Identity
+    Public Property Request() As Identity Implements IEngagementBase.Request
         Get
             Return DirectCast(mCPVars.GetProperty("Request"), Identity)
         End Get
@@ -136,7 +135,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("Request", Value, "", "")
         End Set
     End Property
-    Public Property RequestTimeCapital() As Boolean
+    Public Property RequestTimeCapital() As Boolean Implements IEngagementBase.RequestTimeCapital
         Get
             Return CBool(mCPVars.GetProperty("RequestTimeCapital"))
         End Get
@@ -172,7 +171,7 @@ Partial Public Class ApiEngagement
             _arrResAllowdView = Value
         End Set
     End Property
-    Public Property SecondLevelApprover() As Identity
+    Public Property SecondLevelApprover() As Identity Implements IEngagementBase.SecondLevelApprover
         Get
             Return DirectCast(mCPVars.GetProperty("SecondLevelApprover"), Identity)
         End Get
@@ -180,7 +179,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("SecondLevelApprover", Value, "", "")
         End Set
     End Property
-    Public Property SplitBilling() As Boolean
+    Public Property SplitBilling() As Boolean Implements IEngagementBase.SplitBilling
         Get
             Return CBool(mCPVars.GetProperty("SplitBilling"))
         End Get
@@ -188,7 +187,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("SplitBilling", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property SplitChangeDate() As Date
+    Public Property SplitChangeDate() As Date Implements IEngagementBase.SplitChangeDate
         Get
             ' CDate turns a stored Nothing into the Date default value rather than failing.
             ' Callers therefore see that default for an unset split change date and cannot tell it
@@ -199,7 +198,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("SplitChangeDate", DbType.DateTime, Value, "", "", False)
         End Set
     End Property
-    Public Property SupportDesk() As Identity
+    Public Property SupportDesk() As Identity Implements IEngagementBase.SupportDesk
         Get
             Return DirectCast(mCPVars.GetProperty("SupportDesk"), Identity)
         End Get
@@ -207,7 +206,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("SupportDesk", Value, "", "")
         End Set
     End Property
-    Public Property SupportDeskOverride() As Boolean
+    Public Property SupportDeskOverride() As Boolean Implements IEngagementBase.SupportDeskOverride
         Get
             Return CBool(mCPVars.GetProperty("SupportDeskOverride"))
         End Get
@@ -227,7 +226,7 @@ Partial Public Class ApiEngagement
             _sxmlUDF = Value
         End Set
     End Property
-    Public Property TaxOnRecordDate() As Boolean
+    Public Property TaxOnRecordDate() As Boolean Implements IEngagementBase.TaxOnRecordDate
         Get
             Return CBool(mCPVars.GetProperty("TaxOnRecordDate"))
         End Get
@@ -235,7 +234,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("TaxOnRecordDate", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property Template() As Boolean
+    Public Property Template() As Boolean Implements IEngagementBase.Template
         Get
             Return CBool(mCPVars.GetProperty("Template"))
         End Get
@@ -243,7 +242,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("Template", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property TimeApprovalDelegated() As Boolean
+    Public Property TimeApprovalDelegated() As Boolean Implements IEngagementBase.TimeApprovalDelegated
         Get
             Return CBool(mCPVars.GetProperty("TimeApprovalDelegated"))
         End Get
@@ -251,7 +250,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("TimeApprovalDelegated", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property TimeApprover() As Identity
+    Public Property TimeApprover() As Identity Implements IEngagementBase.TimeApprover
         Get
             Return DirectCast(mCPVars.GetProperty("TimeApprover"), Identity)
         End Get
@@ -259,7 +258,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("TimeApprover", Value, "", "")
         End Set
     End Property
-    Public Property UserDefinedEngagementId() As String
+    Public Property UserDefinedEngagementId() As String Implements IEngagementBase.UserDefinedEngagementId
         Get
             Return CStr(mCPVars.GetProperty("UserDefinedEngagementId"))
         End Get
@@ -267,7 +266,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("UserDefinedEngagementId", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property UseTwoLevelApproval() As Boolean
+    Public Property UseTwoLevelApproval() As Boolean Implements IEngagementBase.UseTwoLevelApproval
         Get
             Return CBool(mCPVars.GetProperty("UseTwoLevelApproval"))
         End Get
@@ -275,7 +274,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("UseTwoLevelApproval", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property UseTwoLevelOnContractOverage() As Boolean
+    Public Property UseTwoLevelOnContractOverage() As Boolean Implements IEngagementBase.UseTwoLevelOnContractOverage
         Get
             Return CBool(mCPVars.GetProperty("UseTwoLevelOnContractOverage"))
         End Get
@@ -283,7 +282,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("UseTwoLevelOnContractOverage", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property UseTwoLevelOnWOffs() As Boolean
+    Public Property UseTwoLevelOnWOffs() As Boolean Implements IEngagementBase.UseTwoLevelOnWOffs
         Get
             Return CBool(mCPVars.GetProperty("UseTwoLevelOnWOffs"))
         End Get
@@ -292,7 +291,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property BillToWorkLocation() As Identity
+    Public Property BillToWorkLocation() As Identity Implements IEngagementBase.BillToWorkLocation
         Get
             Return DirectCast(mCPVars.GetProperty("BillToWorkLocation"), Identity)
         End Get
@@ -300,7 +299,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("BillToWorkLocation", Value, "", "")
         End Set
     End Property
-    Public Property BillToWorkLocationGroup() As Identity
+    Public Property BillToWorkLocationGroup() As Identity Implements IEngagementBase.BillToWorkLocationGroup
         Get
             Return DirectCast(mCPVars.GetProperty("BillToWorkLocationGroup"), Identity)
         End Get
@@ -308,7 +307,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("BillToWorkLocationGroup", Value, "", "")
         End Set
     End Property
-    Public Property WorkPerformedFor() As Identity
+    Public Property WorkPerformedFor() As Identity Implements IEngagementBase.WorkPerformedFor
         Get
             Return DirectCast(mCPVars.GetProperty("WorkPerformedFor"), Identity)
         End Get
@@ -325,7 +324,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property RemoveAllFixedFee() As Boolean
+    Public Property RemoveAllFixedFee() As Boolean Implements IEngagementBase.RemoveAllFixedFee
         Get
             Return CBool(mCPVars.GetProperty("RemoveAllFixedFee"))
         End Get
@@ -334,7 +333,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property RemoveAllProduct() As Boolean
+    Public Property RemoveAllProduct() As Boolean Implements IEngagementBase.RemoveAllProduct
         Get
             Return CBool(mCPVars.GetProperty("RemoveAllProduct"))
         End Get
@@ -342,7 +341,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RemoveAllProduct", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property UseBODailyConversion() As Boolean
+    Public Property UseBODailyConversion() As Boolean Implements IEngagementBase.UseBODailyConversion
         Get
             Return CBool(mCPVars.GetProperty("UseBODailyConversion"))
         End Get
@@ -351,7 +350,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property TaxOnSum() As Boolean
+    Public Property TaxOnSum() As Boolean Implements IEngagementBase.TaxOnSum
         Get
             Return CBool(mCPVars.GetProperty("TaxOnSum"))
         End Get
@@ -360,7 +359,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property GroupByProjectResourceAndRate() As Boolean
+    Public Property GroupByProjectResourceAndRate() As Boolean Implements IEngagementBase.GroupByProjectResourceAndRate
         Get
             Return CBool(mCPVars.GetProperty("GroupByProjectResourceAndRate"))
         End Get
@@ -369,7 +368,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property AllItemsAmountLimit() As Decimal?
+    Public Property AllItemsAmountLimit() As Decimal? Implements IEngagementBase.AllItemsAmountLimit
         Get
             ' DirectCast to Decimal? lets a stored Nothing come back as a null limit instead of 0,
             ' so an unset limit stays distinct from a zero limit. The stored object must be
@@ -388,7 +387,7 @@ Partial Public Class ApiEngagement
     ''' The Reject and Warn flags are separate keys. This class sets each one on its own and does
     ''' not relate them to each other or to the limit value.
     ''' </summary>
-    Public Property RejectAllItemsAmount() As Boolean
+    Public Property RejectAllItemsAmount() As Boolean Implements IEngagementBase.RejectAllItemsAmount
         Get
             Return CBool(mCPVars.GetProperty("RejectAllItemsAmount"))
         End Get
@@ -396,7 +395,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectAllItemsAmount", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnAllItemsAmount() As Boolean
+    Public Property WarnAllItemsAmount() As Boolean Implements IEngagementBase.WarnAllItemsAmount
         Get
             Return CBool(mCPVars.GetProperty("WarnAllItemsAmount"))
         End Get
@@ -405,7 +404,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property TimeAmountLimit() As Decimal?
+    Public Property TimeAmountLimit() As Decimal? Implements IEngagementBase.TimeAmountLimit
         Get
             Return DirectCast(mCPVars.GetProperty("TimeAmountLimit"), Decimal?)
         End Get
@@ -413,7 +412,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("TimeAmountLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectTimeAmount() As Boolean
+    Public Property RejectTimeAmount() As Boolean Implements IEngagementBase.RejectTimeAmount
         Get
             Return CBool(mCPVars.GetProperty("RejectTimeAmount"))
         End Get
@@ -421,7 +420,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectTimeAmount", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnTimeAmount() As Boolean
+    Public Property WarnTimeAmount() As Boolean Implements IEngagementBase.WarnTimeAmount
         Get
             Return CBool(mCPVars.GetProperty("WarnTimeAmount"))
         End Get
@@ -430,7 +429,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property TimeEffortLimit() As Decimal?
+    Public Property TimeEffortLimit() As Decimal? Implements IEngagementBase.TimeEffortLimit
         Get
             Return DirectCast(mCPVars.GetProperty("TimeEffortLimit"), Decimal?)
         End Get
@@ -438,7 +437,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("TimeEffortLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectTimeEffort() As Boolean
+    Public Property RejectTimeEffort() As Boolean Implements IEngagementBase.RejectTimeEffort
         Get
             Return CBool(mCPVars.GetProperty("RejectTimeEffort"))
         End Get
@@ -446,7 +445,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectTimeEffort", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnTimeEffort() As Boolean
+    Public Property WarnTimeEffort() As Boolean Implements IEngagementBase.WarnTimeEffort
         Get
             Return CBool(mCPVars.GetProperty("WarnTimeEffort"))
         End Get
@@ -455,7 +454,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property RequestTimeAmountLimit() As Decimal?
+    Public Property RequestTimeAmountLimit() As Decimal? Implements IEngagementBase.RequestTimeAmountLimit
         Get
             Return DirectCast(mCPVars.GetProperty("RequestTimeAmountLimit"), Decimal?)
         End Get
@@ -463,7 +462,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RequestTimeAmountLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectRequestTimeAmount() As Boolean
+    Public Property RejectRequestTimeAmount() As Boolean Implements IEngagementBase.RejectRequestTimeAmount
         Get
             Return CBool(mCPVars.GetProperty("RejectRequestTimeAmount"))
         End Get
@@ -471,7 +470,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectRequestTimeAmount", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnRequestTimeAmount() As Boolean
+    Public Property WarnRequestTimeAmount() As Boolean Implements IEngagementBase.WarnRequestTimeAmount
         Get
             Return CBool(mCPVars.GetProperty("WarnRequestTimeAmount"))
         End Get
@@ -480,7 +479,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property RequestTimeEffortLimit() As Decimal?
+    Public Property RequestTimeEffortLimit() As Decimal? Implements IEngagementBase.RequestTimeEffortLimit
         Get
             Return DirectCast(mCPVars.GetProperty("RequestTimeEffortLimit"), Decimal?)
         End Get
@@ -488,7 +487,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RequestTimeEffortLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectRequestTimeEffort() As Boolean
+    Public Property RejectRequestTimeEffort() As Boolean Implements IEngagementBase.RejectRequestTimeEffort
         Get
             Return CBool(mCPVars.GetProperty("RejectRequestTimeEffort"))
         End Get
@@ -496,7 +495,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectRequestTimeEffort", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnRequestTimeEffort() As Boolean
+    Public Property WarnRequestTimeEffort() As Boolean Implements IEngagementBase.WarnRequestTimeEffort
         Get
             Return CBool(mCPVars.GetProperty("WarnRequestTimeEffort"))
         End Get
@@ -505,7 +504,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property ProductAmountLimit() As Decimal?
+    Public Property ProductAmountLimit() As Decimal? Implements IEngagementBase.ProductAmountLimit
         Get
             Return DirectCast(mCPVars.GetProperty("ProductAmountLimit"), Decimal?)
         End Get
@@ -513,7 +512,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ProductAmountLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectProductAmount() As Boolean
+    Public Property RejectProductAmount() As Boolean Implements IEngagementBase.RejectProductAmount
         Get
             Return CBool(mCPVars.GetProperty("RejectProductAmount"))
         End Get
@@ -521,7 +520,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectProductAmount", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnProductAmount() As Boolean
+    Public Property WarnProductAmount() As Boolean Implements IEngagementBase.WarnProductAmount
         Get
             Return CBool(mCPVars.GetProperty("WarnProductAmount"))
         End Get
@@ -530,7 +529,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property ProductQuantityLimit() As Decimal?
+    Public Property ProductQuantityLimit() As Decimal? Implements IEngagementBase.ProductQuantityLimit
         Get
             Return DirectCast(mCPVars.GetProperty("ProductQuantityLimit"), Decimal?)
         End Get
@@ -538,7 +537,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ProductQuantityLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectProductQuantity() As Boolean
+    Public Property RejectProductQuantity() As Boolean Implements IEngagementBase.RejectProductQuantity
         Get
             Return CBool(mCPVars.GetProperty("RejectProductQuantity"))
         End Get
@@ -546,7 +545,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectProductQuantity", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnProductQuantity() As Boolean
+    Public Property WarnProductQuantity() As Boolean Implements IEngagementBase.WarnProductQuantity
         Get
             Return CBool(mCPVars.GetProperty("WarnProductQuantity"))
         End Get
@@ -555,7 +554,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property ExpenseAmountLimit() As Decimal?
+    Public Property ExpenseAmountLimit() As Decimal? Implements IEngagementBase.ExpenseAmountLimit
         Get
             Return DirectCast(mCPVars.GetProperty("ExpenseAmountLimit"), Decimal?)
         End Get
@@ -563,7 +562,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ExpenseAmountLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectExpenseAmount() As Boolean
+    Public Property RejectExpenseAmount() As Boolean Implements IEngagementBase.RejectExpenseAmount
         Get
             Return CBool(mCPVars.GetProperty("RejectExpenseAmount"))
         End Get
@@ -571,7 +570,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectExpenseAmount", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnExpenseAmount() As Boolean
+    Public Property WarnExpenseAmount() As Boolean Implements IEngagementBase.WarnExpenseAmount
         Get
             Return CBool(mCPVars.GetProperty("WarnExpenseAmount"))
         End Get
@@ -580,7 +579,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property ExpenseQuantityLimit() As Decimal?
+    Public Property ExpenseQuantityLimit() As Decimal? Implements IEngagementBase.ExpenseQuantityLimit
         Get
             Return DirectCast(mCPVars.GetProperty("ExpenseQuantityLimit"), Decimal?)
         End Get
@@ -588,7 +587,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ExpenseQuantityLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectExpenseQuantity() As Boolean
+    Public Property RejectExpenseQuantity() As Boolean Implements IEngagementBase.RejectExpenseQuantity
         Get
             Return CBool(mCPVars.GetProperty("RejectExpenseQuantity"))
         End Get
@@ -596,7 +595,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("RejectExpenseQuantity", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property WarnExpenseQuantity() As Boolean
+    Public Property WarnExpenseQuantity() As Boolean Implements IEngagementBase.WarnExpenseQuantity
         Get
             Return CBool(mCPVars.GetProperty("WarnExpenseQuantity"))
         End Get
@@ -605,7 +604,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property FixedFeeAmountLimit() As Decimal?
+    Public Property FixedFeeAmountLimit() As Decimal? Implements IEngagementBase.FixedFeeAmountLimit
         Get
             Return DirectCast(mCPVars.GetProperty("FixedFeeAmountLimit"), Decimal?)
         End Get
@@ -613,7 +612,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("FixedFeeAmountLimit", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property RejectFixedFeeAmount() As Boolean
+    Public Property RejectFixedFeeAmount() As Boolean Implements IEngagementBase.RejectFixedFeeAmount
         Get
             Return CBool(mCPVars.GetProperty("RejectFixedFeeAmount"))
         End Get

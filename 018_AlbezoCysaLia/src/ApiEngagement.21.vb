@@ -8,7 +8,6 @@ Imports Albezo.CommonServices.Utilities
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements Base.BusinessBase.IEngagementBase
-    Implements Base.BusinessBase.IEngBillingRate
 #Region "Private Variables"
 
 #End Region
@@ -100,7 +99,7 @@ Partial Public Class ApiEngagement
                                         'Set External client
                                         mFixedFeeScheduleAdapter.ExternalClient = True
                                         ' Defaulting the metadata bypass flag to execute the metadata checks.
-                                        mFixedFeeScheduleAdapter.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.Execute)
+                                        mFixedFeeScheduleAdapter.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Execute)
                                         mFixedFeeScheduleAdapter.Billed = item.Billed
                                         ' Decimal.MinValue marks an amount that was not
                                         ' supplied. The stored value is then left as it is,

@@ -14,11 +14,8 @@ Imports System.Xml.Schema
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements IEngagementBase
-    Implements IEngBillingRate
 
 #Region "Properties"
-
-    Public Property EngFFISplitBillOverrides As List(Of ApiEngFixedFeeItemSplitBillOverride)
 
 #End Region
 #Region "VariablesDeclaration"
@@ -122,7 +119,7 @@ Partial Public Class ApiEngagement
                                         oFixedFeeItem.ExternalClient = True
                                         oFixedFeeScheduleItem.ExternalClient = True
 
-                                        oFFSplitBilling.SetMetaDataCheck(CPMetadataCheck.Required)
+                                        oFFSplitBilling.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Required)
 
                                         If Not String.IsNullOrEmpty(oSplitFFI.EngagementFixedFee.Id) Then
                                             oFFSplitBilling.EngagementFixedFeeId = New Guid(oSplitFFI.EngagementFixedFee.Id)
@@ -307,7 +304,7 @@ Partial Public Class ApiEngagement
                 oSplitBillRule = mList.NewItem(oFFSplitBilling.SplitEngagementId)
                 If oSplitBillRule IsNot Nothing Then
                     oSplitBillRule.ExternalClient = True
-                    oSplitBillRule.SetMetaDataCheck(CPMetadataCheck.Required)
+                    oSplitBillRule.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Required)
                     If Not String.IsNullOrEmpty(oFFSplitBilling.CustomerId.Id.ToString()) Then
                         oSplitBillRule.CustomerId = New IdentityField(Of Guid)(oFFSplitBilling.CustomerId.Id)
                     End If
@@ -324,7 +321,7 @@ Partial Public Class ApiEngagement
                 oSplitBillRule = mList.NewItem(oProSplitBilling.SplitEngagementId)
                 If oSplitBillRule IsNot Nothing Then
                     oSplitBillRule.ExternalClient = True
-                    oSplitBillRule.SetMetaDataCheck(CPMetadataCheck.Required)
+                    oSplitBillRule.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Required)
                     If Not String.IsNullOrEmpty(oProSplitBilling.CustomerId.Id.ToString()) Then
                         oSplitBillRule.CustomerId = New IdentityField(Of Guid)(oProSplitBilling.CustomerId.Id)
                     End If

@@ -12,7 +12,7 @@ Imports Csla.Core
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements Albezo.Base.BusinessBase.IEngagementBase, Albezo.Base.BusinessBase.IEngBillingRate
+    Implements Albezo.Base.BusinessBase.IEngagementBase
 
 
 #Region "Declaration"
@@ -87,7 +87,7 @@ Partial Public Class ApiEngagement
                         ' an item with a RateId is just recorded as kept.
                         If Not mBillingRate Is Nothing Then
                             mBillingRate.ExternalClient = True
-                            mBillingRate.SetMetaDataCheck(CPMetadataCheck.Skip)
+                            mBillingRate.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Skip)
                             If String.IsNullOrEmpty(eRate.BillingOffice.Id) Then
                                 mBillingRate.BillingOfficeId = New IdentityField(Of Guid?)()
                             Else
@@ -293,7 +293,7 @@ Partial Public Class ApiEngagement
 
             If eBillingRateIds.Count > 0 Then
                 For Each sId As String In eBillingRateIds
-                    mBillingRateHistoryList = EngBillingRatesHistory.FindAll(Function(newEntry) (CompareId((newEntry.BillingRateId), sId)) = True).ToList
+                    mBillingRateHistoryList = EngBillingRatesHistory.FindAll(Function(newEntry) (CompareGuid((newEntry.BillingRateId), sId)) = True).ToList
                     ' Entries are skipped entirely when the rate list is empty or, below, when
                     ' no stored rate has this id.
                     If (Not mBillingRateHistoryList Is Nothing) AndAlso (Not mBillingRateList Is Nothing) AndAlso (mBillingRateList.Count > 0) Then
@@ -334,7 +334,7 @@ Partial Public Class ApiEngagement
                                     eRateHistory._mAction = CPObjectAction.Modify
                                     If Not objOriginal Is Nothing Then
                                         If Not objOriginal.EngBillingRatesHistory Is Nothing AndAlso objOriginal.EngBillingRatesHistory.Count > 0 Then
-                                            eRateHistory._objOriginal = objOriginal.EngBillingRatesHistory.Find(Function(newEntry) (CompareId(newEntry.BillingRatesEffectiveDatesId, eRateHistory.BillingRatesEffectiveDatesId) = True))
+                                            eRateHistory._objOriginal = objOriginal.EngBillingRatesHistory.Find(Function(newEntry) (CompareGuid(newEntry.BillingRatesEffectiveDatesId, eRateHistory.BillingRatesEffectiveDatesId) = True))
                                         End If
                                     End If
                                 End If
@@ -391,7 +391,7 @@ Partial Public Class ApiEngagement
                                         End If
                                         If Not mBillingRateHistory Is Nothing Then
                                             mBillingRateHistory.ExternalClient = True
-                                            mBillingRateHistory.SetMetaDataCheck(CPMetadataCheck.Skip)
+                                            mBillingRateHistory.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Skip)
                                             ' Runs before HistoryComments is copied below, so
                                             ' the copied text includes this update.
                                             eRateHistory.updateCommentHistory(bCreate)

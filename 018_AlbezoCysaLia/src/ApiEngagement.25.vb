@@ -19,7 +19,7 @@ Imports System.Xml.Linq
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements Base.BusinessBase.IEngagementBase, Base.BusinessBase.IEngBillingRate
+    Implements Base.BusinessBase.IEngagementBase
 
 #Region "Extended method - others"
 
@@ -88,7 +88,7 @@ Partial Public Class ApiEngagement
 
                         If Not mProductEntity Is Nothing Then
                             mProductEntity.ExternalClient = True
-                            mProductEntity.SetMetaDataCheck(CPMetadataCheck.Yes)
+                            mProductEntity.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Yes)
                             mProductEntity.Comments = mEngProduct.Description
                             mProductEntity.FixedCost = mEngProduct.FixedCost
                             mProductEntity.EngagementFixed = mEngProduct.FixedCostOverride

@@ -16,7 +16,7 @@ Imports cp = Albezo.CommonServices.CPControlWS
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements Base.BusinessBase.IEngagementBase, Base.BusinessBase.IEngBillingRate
+    Implements Base.BusinessBase.IEngagementBase
 
 #Region "Methods"
     ''' -----------------------------------------------------------------------------
@@ -28,7 +28,7 @@ Partial Public Class ApiEngagement
     ''' <remarks>
     ''' </remarks>
     ''' -----------------------------------------------------------------------------
-    Public Overrides Function GetById(Optional ByVal sId As String = "") As System.Int32 Implements Base.BusinessBase.IEngagementBase.GetById, IEngBillingRate.GetById
+    Public Overrides Function GetById(Optional ByVal sId As String = "") As System.Int32 Implements Base.BusinessBase.IEngagementBase.GetById
         ' Errors for this call are gathered on a clone of the shared exception object. The Finally
         ' block copies them back and writes the logs on every path, including when an exception
         ' escapes.

@@ -5,7 +5,6 @@ Imports Albezo.CommonServices.Shared.NameValueLists
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements Base.BusinessBase.IEngagementBase
-    Implements Base.BusinessBase.IEngBillingRate
     ''Property Variables
 
     Public Overrides Function Update() As Integer

@@ -9,7 +9,6 @@ Imports Albezo.BusinessServices.Engagement
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements Albezo.Base.BusinessBase.IEngBillingRate
     Implements Albezo.Base.BusinessBase.IEngagementBase
 
     '######################################################################################################
@@ -460,7 +459,7 @@ Partial Public Class ApiEngagement
     ''' <returns>XML string containing Read/Write UDF</returns>
     ''' <remarks></remarks>
     Public Function GetUDF(
-                Optional ByVal retOption As CPUDFReturnType = CPUDFReturnType.CPUDFRetWrite) As String Implements Albezo.Base.BusinessBase.IEngBillingRate.GetUDF
+                Optional ByVal retOption As CPUDFReturnType = CPUDFReturnType.CPUDFRetWrite) As String
 
         Dim mCPEx As ApiException = Me.mCPEx.Clone()
         mCPEx.SetSource(New StackFrame())
@@ -513,7 +512,7 @@ Partial Public Class ApiEngagement
     ''' </remarks>
     Public Function GetUDFCodeOptions(
                         ByVal codeName As String, _
-               Optional ByVal searchString As String = "") As String Implements Albezo.Base.BusinessBase.IEngBillingRate.GetUDFCodeOptions
+               Optional ByVal searchString As String = "") As String
 
         Dim mCPEx As ApiException = Me.mCPEx.Clone()
         mCPEx.SetSource(New StackFrame())
@@ -784,7 +783,7 @@ Partial Public Class ApiEngagement
 
     Public Function LockEngagement(
                         ByVal sEngagementId As String, _
-                        ByVal bLock As Boolean) As String Implements Albezo.Base.BusinessBase.IEngBillingRate.LockEngagement
+                        Optional ByVal bLock As Boolean = True) As String
 
 
         Dim mCPEx As ApiException = Me.mCPEx.Clone()

@@ -2,7 +2,7 @@ Imports Albezo.Base.BusinessBase
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements IEngagementBase, IEngBillingRate
+    Implements IEngagementBase
 
 #Region "Fields"
     'Standard properties
@@ -14,15 +14,6 @@ Partial Public Class ApiEngagement
 #End Region
 
 #Region "New Fields"
-    ''' <summary>
-    ''' Only a setter is exposed, so this property cannot read the flag back. The value still goes
-    ''' into mCPVars under "RejectFixedFeeAmount", the key registered in setMetadataFields.
-    ''' </summary>
-    Public WriteOnly Property RejectFixedFeeAmount As Boolean Implements IEngagementBase.RejectFixedFeeAmount
-        Set(value As Boolean)
-            mCPVars.SetProperty("RejectFixedFeeAmount", DbType.Boolean, value, "", "", False)
-        End Set
-    End Property
 
     Public Property WarnFixedFeeAmount As Boolean Implements IEngagementBase.WarnFixedFeeAmount
         Get
@@ -183,7 +174,7 @@ Partial Public Class ApiEngagement
     ''' Later changes to the caller's list show through this property. The same holds for every list
     ''' property in this region.
     ''' </summary>
-    Public Property EngProjectedResources As List(Of ApiEngProjectedResource) Implements IEngagementBase.EngProjectedResources
+    Public Property EngProjectedResources As List(Of ApiEngProjectedResource)
         Get
             Return _engProjectedResources
         End Get
@@ -192,7 +183,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngRequestSLAs As List(Of ApiEngRequestSLA) Implements IEngagementBase.EngRequestSLAs
+    Public Property EngRequestSLAs As List(Of ApiEngRequestSLA)
         Get
             Return _engRequestSLAs
         End Get
@@ -201,7 +192,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngWorkLocation As ApiEngWorkLocation Implements IEngagementBase.EngWorkLocation
+    Public Property EngWorkLocation As ApiEngWorkLocation
         Get
             Return _engWorkLocation
         End Get
@@ -213,7 +204,7 @@ Partial Public Class ApiEngagement
     ''' <summary>
     ''' Work Code Object
     ''' </summary>
-    Public Property EngWorkCode As ApiEngWorkCode Implements IEngagementBase.EngWorkCode
+    Public Property EngWorkCode As ApiEngWorkCode
         Get
             Return _engWorkCode
         End Get
@@ -222,7 +213,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngSplitBillingRules As List(Of ApiEngSplitBillingRule) Implements IEngagementBase.EngSplitBillingRules
+    Public Property EngSplitBillingRules As List(Of ApiEngSplitBillingRule)
         Get
             Return _engSplitBillingRules
         End Get
@@ -231,7 +222,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngRequestProcessingRules As List(Of ApiEngRequestProcessingRule) Implements IEngagementBase.EngRequestProcessingRules
+    Public Property EngRequestProcessingRules As List(Of ApiEngRequestProcessingRule)
         Get
             Return _engRequestProcessingRules
         End Get
@@ -240,7 +231,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
     ' Revenue Recognition
-    Public Property EngRevRec As ApiEngRevRec Implements IEngagementBase.EngRevRec
+    Public Property EngRevRec As ApiEngRevRec
         Get
             Return _engRevRec
         End Get
@@ -249,7 +240,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngBillingRates As List(Of ApiEngBillingRate) Implements IEngagementBase.EngBillingRates
+    Public Property EngBillingRates As List(Of ApiEngBillingRate)
         Get
             Return _engBillingRates
         End Get
@@ -258,7 +249,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngProducts As List(Of ApiEngProduct) Implements IEngagementBase.EngProducts
+    Public Property EngProducts As List(Of ApiEngProduct)
         Get
             Return _engProducts
         End Get
@@ -267,7 +258,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngFixedFees As List(Of ApiEngFixedFee) Implements IEngagementBase.EngFixedFees
+    Public Property EngFixedFees As List(Of ApiEngFixedFee)
         Get
             Return _engFixedFees
         End Get
@@ -276,7 +267,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngFixedFeeItems As List(Of ApiEngFixedFeeItem) Implements IEngagementBase.EngFixedFeeItems
+    Public Property EngFixedFeeItems As List(Of ApiEngFixedFeeItem)
         Get
             Return _engFixedFeeItems
         End Get
@@ -285,7 +276,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngBillingRatesHistory As List(Of ApiEngBillingRateHistory) Implements IEngagementBase.EngBillingRatesHistory
+    Public Property EngBillingRatesHistory As List(Of ApiEngBillingRateHistory)
         Get
             Return _engBillingRatesHistory
         End Get
@@ -294,7 +285,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngProductSplitBillOverrides As List(Of ApiEngProductSplitBillOverride) Implements IEngagementBase.EngProductSplitBillOverrides
+    Public Property EngProductSplitBillOverrides As List(Of ApiEngProductSplitBillOverride)
         Get
             Return _EngProductSplitBillOverrides
         End Get
@@ -303,7 +294,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngFFSplitBillOverrides As List(Of ApiEngFixedFeeSplitBillOverride) Implements IEngagementBase.EngFFSplitBillOverrides
+    Public Property EngFFSplitBillOverrides As List(Of ApiEngFixedFeeSplitBillOverride)
         Get
             Return _EngFFSplitBillOverrides
         End Get
@@ -312,7 +303,7 @@ Partial Public Class ApiEngagement
         End Set
     End Property
 
-    Public Property EngFFISplitBillOverrides As List(Of ApiEngFixedFeeItemSplitBillOverride) Implements IEngagementBase.EngFFISplitBillOverrides
+    Public Property EngFFISplitBillOverrides As List(Of ApiEngFixedFeeItemSplitBillOverride)
         Get
             Return _EngFFISplitBillOverrides
         End Get

@@ -11,7 +11,7 @@ Imports Albezo.CysaLia.utils
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements IEngagementBase, IEngBillingRate
+    Implements IEngagementBase
 
 #Region "APIEngagement Methods"
 

@@ -16,7 +16,7 @@ Imports Albezo.CysaLia.EngagementParser
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements IEngagementBase, IEngBillingRate
+    Implements IEngagementBase
 
 #Region "Declarations"
 

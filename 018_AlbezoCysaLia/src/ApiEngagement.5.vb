@@ -10,7 +10,6 @@ Imports Albezo.CommonServices.DataAccess
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements Albezo.Base.BusinessBase.IEngagementBase
-    Implements Albezo.Base.BusinessBase.IEngBillingRate
 
     ''' <summary>
     ''' Runs every check and collects all errors rather than stopping at the first, so one save
@@ -447,7 +446,7 @@ Partial Public Class ApiEngagement
         Try
             Dim oAUDF As New ApiUDF
             With oAUDF
-                .Entity = Albezo.Base.BusinessBase.CPEntities.Engagement
+                .Entity = CPEntity.Engagement
                 .EntityId = EngagementId
                 .AdditionalId = BillingOffice.Id
                 .CPConnection = mCPCon

@@ -4,7 +4,7 @@ Imports Albezo.Base.UIBase
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements IEngagementBase, IEngBillingRate
+    Implements IEngagementBase
 
 #Region "Member Functions"
 

@@ -12,7 +12,7 @@ Imports Albezo.Base.BusinessBase
 Imports Albezo.CysaLia.ObjectNameEnumerations
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements Albezo.Base.BusinessBase.IEngagementBase, Albezo.Base.BusinessBase.IEngBillingRate
+    Implements Albezo.Base.BusinessBase.IEngagementBase
 
     '------------------------------------------------------------------------------
 #Region "Get Internal Ids For Children"

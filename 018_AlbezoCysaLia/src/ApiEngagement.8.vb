@@ -11,7 +11,7 @@ Imports Albezo.Base.BusinessObjects
 
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
-    Implements IEngagementBase, IEngBillingRate
+    Implements IEngagementBase
 
 #Region "Internal ids"
 

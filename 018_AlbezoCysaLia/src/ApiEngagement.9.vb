@@ -18,7 +18,6 @@ Imports Albezo.Common.Business.SecurityServices
 Partial Public Class ApiEngagement
     Inherits APIEntityBase
     Implements Albezo.Base.BusinessBase.IEngagementBase
-    Implements Albezo.Base.BusinessBase.IEngBillingRate
 #Region "Declarations"
 #End Region
 

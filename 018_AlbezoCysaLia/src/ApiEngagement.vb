@@ -11,7 +11,6 @@ Imports Albezo.ComponentConsts
 Partial Public Class ApiEngagement
     Inherits CysaLia.APIEntityBase
     Implements Base.BusinessBase.IEngagementBase
-    Implements Base.BusinessBase.IEngBillingRate
 
 #Region "Data"
 
@@ -123,21 +122,21 @@ Partial Public Class ApiEngagement
     ''' declaration order. Inserting, removing or reordering properties shifts that layout for
     ''' early-bound clients.
     ''' </summary>
-    Public Property AllLocations As Boolean
+    Public Property AllLocations As Boolean Implements Base.BusinessBase.IEngagementBase.AllLocations
         Get
             Return mCPVars.GetProperty("AllLocations")
         End Get
         Set(value As Boolean)
         End Set
     End Property
-    Public Property AllWorkCodes As Boolean
+    Public Property AllWorkCodes As Boolean Implements Base.BusinessBase.IEngagementBase.AllWorkCodes
         Get
             Return mCPVars.GetProperty("AllWorkCodes")
         End Get
         Set(value As Boolean)
         End Set
     End Property
-    Public Property CreatedBy As Signature
+    Public Property CreatedBy As Signature Implements IBusinessBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
@@ -146,7 +145,7 @@ Partial Public Class ApiEngagement
             _CreatedBy = Value
         End Set
     End Property
-    Public Property Deleted As Boolean
+    Public Property Deleted As Boolean Implements IBusinessPropertyBase.Deleted
         Get
             Return _Deleted
         End Get
@@ -154,17 +153,17 @@ Partial Public Class ApiEngagement
             _Deleted = Value
         End Set
     End Property
-    Public ReadOnly Property Entity As Albezo.CommonServices.Enumerations.CPEntity
+    Public ReadOnly Property Entity As Albezo.CommonServices.Enumerations.CPEntity Implements IBusinessBase.Entity
         Get
             Return _Entity
         End Get
     End Property
-    Public ReadOnly Property mVersion As String
+    Public ReadOnly Property mVersion As String Implements IBusinessBase.mVersion
         Get
             Return _mVersion
         End Get
     End Property
-    Public Property UpdatedBy As Signature
+    Public Property UpdatedBy As Signature Implements IBusinessBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
@@ -174,7 +173,7 @@ Partial Public Class ApiEngagement
     End Property
 
     'Eng Custom Props 
-    Public Property AdditionalContact As Identity
+    Public Property AdditionalContact As Identity Implements Base.BusinessBase.IEngagementBase.AdditionalContact
         Get
             Return mCPVars.GetProperty("AdditionalContact")
         End Get
@@ -184,7 +183,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AdditionalContact", Value, "", "")
         End Set
     End Property
-    Public Property AllowEditToAll As Boolean
+    Public Property AllowEditToAll As Boolean Implements Base.BusinessBase.IEngagementBase.AllowEditToAll
         Get
             Return mCPVars.GetProperty("AllowEditToAll")
         End Get
@@ -195,7 +194,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AllowEditToAll", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property AllowPrjMgrBillCont As Boolean
+    Public Property AllowPrjMgrBillCont As Boolean Implements Base.BusinessBase.IEngagementBase.AllowPrjMgrBillCont
         Get
             Return mCPVars.GetProperty("AllowPrjMgrBillCont")
         End Get
@@ -203,7 +202,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AllowPrjMgrBillCont", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property AllowProjectOverride As Boolean
+    Public Property AllowProjectOverride As Boolean Implements Base.BusinessBase.IEngagementBase.AllowProjectOverride
         Get
             Return mCPVars.GetProperty("AllowProjectOverride")
         End Get
@@ -211,7 +210,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AllowProjectOverride", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property AlternateName As String
+    Public Property AlternateName As String Implements Base.BusinessBase.IEngagementBase.AlternateName
         Get
             Return mCPVars.GetProperty("AlternateName")
         End Get
@@ -220,7 +219,7 @@ Partial Public Class ApiEngagement
 
         End Set
     End Property
-    Public Property AltExpenseApprovalDelegated As Boolean
+    Public Property AltExpenseApprovalDelegated As Boolean Implements Base.BusinessBase.IEngagementBase.AltExpenseApprovalDelegated
         Get
             Return mCPVars.GetProperty("AltExpenseApprovalDelegated")
         End Get
@@ -228,7 +227,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AltExpenseApprovalDelegated", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property AltExpenseApprover As Identity
+    Public Property AltExpenseApprover As Identity Implements Base.BusinessBase.IEngagementBase.AltExpenseApprover
         Get
             Return mCPVars.GetProperty("AltExpenseApprover")
         End Get
@@ -236,7 +235,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AltExpenseApprover", Value, "", "")
         End Set
     End Property
-    Public Property AltTimeApprover As Identity
+    Public Property AltTimeApprover As Identity Implements Base.BusinessBase.IEngagementBase.AltTimeApprover
         Get
             Return mCPVars.GetProperty("AltTimeApprover")
         End Get
@@ -244,7 +243,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AltTimeApprover", Value, "", "")
         End Set
     End Property
-    Public Property AltTimeApproverDelegated As Boolean
+    Public Property AltTimeApproverDelegated As Boolean Implements Base.BusinessBase.IEngagementBase.AltTimeApproverDelegated
         Get
             Return mCPVars.GetProperty("AltTimeApproverDelegated")
         End Get
@@ -252,7 +251,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AltTimeApproverDelegated", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property AssociatedEngagement As Identity
+    Public Property AssociatedEngagement As Identity Implements Base.BusinessBase.IEngagementBase.AssociatedEngagement
         Get
             Return mCPVars.GetProperty("AssociatedEngagement")
         End Get
@@ -260,7 +259,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AssociatedEngagement", Value, "", "")
         End Set
     End Property
-    Public Property AssociatedWorkGroup As Identity
+    Public Property AssociatedWorkGroup As Identity Implements Base.BusinessBase.IEngagementBase.AssociatedWorkGroup
         Get
             Return mCPVars.GetProperty("AssociatedWorkGroup")
         End Get
@@ -268,7 +267,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AssociatedWorkGroup", Value, "", "")
         End Set
     End Property
-    Public Property AuditDetail As String
+    Public Property AuditDetail As String Implements Base.BusinessBase.IEngagementBase.AuditDetail
         Get
             Return mCPVars.GetProperty("AuditDetail")
         End Get
@@ -281,7 +280,7 @@ Partial Public Class ApiEngagement
     ''' This reads and writes the store entry "AuditEnabledDate". The _mAuditEnabledDate field is a
     ''' separate value and is not touched here.
     ''' </summary>
-    Public Property AuditEnabledDate As Date
+    Public Property AuditEnabledDate As Date Implements Base.BusinessBase.IEngagementBase.AuditEnabledDate
         Get
             Return mCPVars.GetProperty("AuditEnabledDate")
         End Get
@@ -289,7 +288,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AuditEnabledDate", DbType.DateTime, Value, "", "", False)
         End Set
     End Property
-    Public Property AvailableToAll As Boolean
+    Public Property AvailableToAll As Boolean Implements Base.BusinessBase.IEngagementBase.AvailableToAll
         Get
             Return mCPVars.GetProperty("AvailableToAll")
         End Get
@@ -297,7 +296,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("AvailableToAll", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property Billable As Boolean
+    Public Property Billable As Boolean Implements Base.BusinessBase.IEngagementBase.Billable
         Get
             Return mCPVars.GetProperty("Billable")
         End Get
@@ -308,7 +307,7 @@ Partial Public Class ApiEngagement
     ''' <summary>
     ''' Integer is 32-bit in VB, which matches the DbType.Int32 passed to the store.
     ''' </summary>
-    Public Property BillingAddress As Integer
+    Public Property BillingAddress As Integer Implements Base.BusinessBase.IEngagementBase.BillingAddress
         Get
             Return mCPVars.GetProperty("BillingAddress")
         End Get
@@ -316,7 +315,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("BillingAddress", DbType.Int32, Value, "", "", False)
         End Set
     End Property
-    Public Property BillingCurrency As String
+    Public Property BillingCurrency As String Implements Base.BusinessBase.IEngagementBase.BillingCurrency
         Get
             Return mCPVars.GetProperty("BillingCurrency")
         End Get
@@ -324,7 +323,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("BillingCurrency", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property BillingOffice As Identity
+    Public Property BillingOffice As Identity Implements Base.BusinessBase.IEngagementBase.BillingOffice
         Get
             Return mCPVars.GetProperty("BillingOffice")
         End Get
@@ -332,7 +331,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("BillingOffice", Value, "", "")
         End Set
     End Property
-    Public Property BillingType As String
+    Public Property BillingType As String Implements Base.BusinessBase.IEngagementBase.BillingType
         Get
             Return mCPVars.GetProperty("BillingType")
         End Get
@@ -345,7 +344,7 @@ Partial Public Class ApiEngagement
     ''' The Decimal property type is paired with DbType.Decimal, as it is for
     ''' ExpenseBillingPercentage and ExpenseMinimum.
     ''' </summary>
-    Public Property ContractAmount As Decimal
+    Public Property ContractAmount As Decimal Implements Base.BusinessBase.IEngagementBase.ContractAmount
         Get
             Return mCPVars.GetProperty("ContractAmount")
         End Get
@@ -357,7 +356,7 @@ Partial Public Class ApiEngagement
     ''' VB Date is System.DateTime, hence DbType.DateTime. The same pairing holds for
     ''' ContractStartDate and AuditEnabledDate.
     ''' </summary>
-    Public Property ContractEndDate As Date
+    Public Property ContractEndDate As Date Implements Base.BusinessBase.IEngagementBase.ContractEndDate
         Get
             Return mCPVars.GetProperty("ContractEndDate")
         End Get
@@ -365,7 +364,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ContractEndDate", DbType.DateTime, Value, "", "", False)
         End Set
     End Property
-    Public Property ContractNumber As String
+    Public Property ContractNumber As String Implements Base.BusinessBase.IEngagementBase.ContractNumber
         Get
             Return mCPVars.GetProperty("ContractNumber")
         End Get
@@ -373,7 +372,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ContractNumber", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property ContractStartDate As Date
+    Public Property ContractStartDate As Date Implements Base.BusinessBase.IEngagementBase.ContractStartDate
         Get
             Return mCPVars.GetProperty("ContractStartDate")
         End Get
@@ -381,7 +380,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ContractStartDate", DbType.DateTime, Value, "", "", False)
         End Set
     End Property
-    Public Property ContractType As String
+    Public Property ContractType As String Implements Base.BusinessBase.IEngagementBase.ContractType
         Get
             Return mCPVars.GetProperty("ContractType")
         End Get
@@ -401,7 +400,7 @@ Partial Public Class ApiEngagement
             End If
         End Set
     End Property
-    Public Property Customer As Identity
+    Public Property Customer As Identity Implements Base.BusinessBase.IEngagementBase.Customer
         Get
             Return mCPVars.GetProperty("Customer")
         End Get
@@ -417,7 +416,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("DefaultBillingRole", Value, "", "")
         End Set
     End Property
-    Public Property DelegateAltExpenseApprover As Identity
+    Public Property DelegateAltExpenseApprover As Identity Implements Base.BusinessBase.IEngagementBase.DelegateAltExpenseApprover
         Get
             Return mCPVars.GetProperty("DelegateAltExpenseApprover")
         End Get
@@ -425,7 +424,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("DelegateAltExpenseApprover", Value, "", "")
         End Set
     End Property
-    Public Property DelegateAltTimeApprover As Identity
+    Public Property DelegateAltTimeApprover As Identity Implements Base.BusinessBase.IEngagementBase.DelegateAltTimeApprover
         Get
             Return mCPVars.GetProperty("DelegateAltTimeApprover")
         End Get
@@ -433,7 +432,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("DelegateAltTimeApprover", Value, "", "")
         End Set
     End Property
-    Public Property DelegateExpenseApprover As Identity
+    Public Property DelegateExpenseApprover As Identity Implements Base.BusinessBase.IEngagementBase.DelegateExpenseApprover
         Get
             Return mCPVars.GetProperty("DelegateExpenseApprover")
         End Get
@@ -441,7 +440,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("DelegateExpenseApprover", Value, "", "")
         End Set
     End Property
-    Public Property DelegateTimeApprover As Identity
+    Public Property DelegateTimeApprover As Identity Implements Base.BusinessBase.IEngagementBase.DelegateTimeApprover
         Get
             Return mCPVars.GetProperty("DelegateTimeApprover")
         End Get
@@ -449,7 +448,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("DelegateTimeApprover", Value, "", "")
         End Set
     End Property
-    Public Property Description As String
+    Public Property Description As String Implements Base.BusinessBase.IEngagementBase.Description
         Get
             Return mCPVars.GetProperty("Description")
         End Get
@@ -473,7 +472,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("EnableAutoUpdateRate", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property EnableBatchInvoice As Boolean
+    Public Property EnableBatchInvoice As Boolean Implements Base.BusinessBase.IEngagementBase.EnableBatchInvoice
         Get
             Return mCPVars.GetProperty("EnableBatchInvoice")
         End Get
@@ -481,7 +480,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("EnableBatchInvoice", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property EnableProjectTimeApproval As Boolean
+    Public Property EnableProjectTimeApproval As Boolean Implements Base.BusinessBase.IEngagementBase.EnableProjectTimeApproval
         Get
             Return mCPVars.GetProperty("EnableProjectTimeApproval")
         End Get
@@ -489,7 +488,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("EnableProjectTimeApproval", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property EngagementId As String
+    Public Property EngagementId As String Implements Base.BusinessBase.IEngagementBase.EngagementId
         Get
             Return mCPVars.GetProperty("EngagementId")
         End Get
@@ -497,7 +496,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("EngagementId", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property EngagementManager As Identity
+    Public Property EngagementManager As Identity Implements Base.BusinessBase.IEngagementBase.EngagementManager
         Get
             Return mCPVars.GetProperty("EngagementManager")
         End Get
@@ -505,7 +504,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("EngagementManager", Value, "", "")
         End Set
     End Property
-    Public Property EngagementStatus As String
+    Public Property EngagementStatus As String Implements Base.BusinessBase.IEngagementBase.EngagementStatus
         Get
             Return mCPVars.GetProperty("EngagementStatus")
         End Get
@@ -514,7 +513,7 @@ Partial Public Class ApiEngagement
 
         End Set
     End Property
-    Public Property ExpenseApprovalDelegated As Boolean
+    Public Property ExpenseApprovalDelegated As Boolean Implements Base.BusinessBase.IEngagementBase.ExpenseApprovalDelegated
         Get
             Return mCPVars.GetProperty("ExpenseApprovalDelegated")
         End Get
@@ -522,7 +521,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ExpenseApprovalDelegated", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property ExpenseApprover As Identity
+    Public Property ExpenseApprover As Identity Implements Base.BusinessBase.IEngagementBase.ExpenseApprover
         Get
             Return mCPVars.GetProperty("ExpenseApprover")
         End Get
@@ -530,7 +529,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ExpenseApprover", Value, "", "")
         End Set
     End Property
-    Public Property ExpenseBillingPercentage As Decimal
+    Public Property ExpenseBillingPercentage As Decimal Implements Base.BusinessBase.IEngagementBase.ExpenseBillingPercentage
         Get
             Return mCPVars.GetProperty("ExpenseBillingPercentage")
         End Get
@@ -538,7 +537,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ExpenseBillingPercentage", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property ExpenseBillingType As String
+    Public Property ExpenseBillingType As String Implements Base.BusinessBase.IEngagementBase.ExpenseBillingType
         Get
             Return mCPVars.GetProperty("ExpenseBillingType")
         End Get
@@ -546,7 +545,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ExpenseBillingType", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property ExpenseGLA As String
+    Public Property ExpenseGLA As String Implements Base.BusinessBase.IEngagementBase.ExpenseGLA
         Get
             Return mCPVars.GetProperty("ExpenseGLA")
         End Get
@@ -562,7 +561,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ExpenseMinimum", DbType.Decimal, Value, "", "", False)
         End Set
     End Property
-    Public Property FederalAudit As Boolean
+    Public Property FederalAudit As Boolean Implements Base.BusinessBase.IEngagementBase.FederalAudit
         Get
             Return mCPVars.GetProperty("FederalAudit")
         End Get
@@ -570,7 +569,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("FederalAudit", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property ForceFixedFeeSelection As Boolean
+    Public Property ForceFixedFeeSelection As Boolean Implements Base.BusinessBase.IEngagementBase.ForceFixedFeeSelection
         Get
             Return mCPVars.GetProperty("ForceFixedFeeSelection")
         End Get
@@ -578,7 +577,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("ForceFixedFeeSelection", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property InternalContact As Identity
+    Public Property InternalContact As Identity Implements Base.BusinessBase.IEngagementBase.InternalContact
         Get
             Return mCPVars.GetProperty("InternalContact")
         End Get
@@ -587,7 +586,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("InternalContact", value, "", "")
         End Set
     End Property
-    Public Property InvoiceComments As String
+    Public Property InvoiceComments As String Implements Base.BusinessBase.IEngagementBase.InvoiceComments
         Get
             Return mCPVars.GetProperty("InvoiceComments")
         End Get
@@ -595,7 +594,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("InvoiceComments", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property InvoiceFormat As Identity
+    Public Property InvoiceFormat As Identity Implements Base.BusinessBase.IEngagementBase.InvoiceFormat
         Get
             Return mCPVars.GetProperty("InvoiceFormat")
         End Get
@@ -603,7 +602,7 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("InvoiceFormat", Value, "", "")
         End Set
     End Property
-    Public Property InvoiceMaximum As Boolean
+    Public Property InvoiceMaximum As Boolean Implements Base.BusinessBase.IEngagementBase.InvoiceMaximum
         Get
             Return mCPVars.GetProperty("InvoiceMaximum")
         End Get
@@ -611,20 +610,12 @@ Partial Public Class ApiEngagement
             mCPVars.SetProperty("InvoiceMaximum", DbType.Boolean, Value, "", "", False)
         End Set
     End Property
-    Public Property LineOfBusiness As Identity
+    Public Property LineOfBusiness As Identity Implements Base.BusinessBase.IEngagementBase.LineOfBusiness
         Get
             Return mCPVars.GetProperty("LineOfBusiness")
         End Get
         Set(value As Identity)
             mCPVars.SetProperty("LineOfBusiness", Value, "", "")
-        End Set
-    End Property
-    Public Property MainContact As Identity
-        Get
-            Return mCPVars.GetProperty("MainContact")
-        End Get
-        Set(value As Identity)
-
         End Set
     End Property
 

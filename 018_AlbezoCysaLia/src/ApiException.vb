@@ -76,7 +76,7 @@ Public Class ApiException
         End Set
     End Property
 
-    Public Property LogLevel() As Byte
+    Public Property LogLevel() As Byte Implements ICPException.LogLevel
         Get
             Return _LogLevel
         End Get
@@ -86,7 +86,7 @@ Public Class ApiException
 
     End Property
 
-    Public Property LogPath() As String
+    Public Property LogPath() As String Implements ICPException.LogPath
         Get
             Return _LogPath
         End Get
@@ -112,13 +112,13 @@ Public Class ApiException
         End Get
     End Property
 
-    ReadOnly Property mVersion() As String
+    ReadOnly Property mVersion() As String Implements ICPException.mVersion
         Get
             Return _mVersion
         End Get
     End Property
 
-    Public Property Number() As Integer
+    Public Property Number() As Integer Implements ICPException.Number
 
         Get
             Return _Number

@@ -29,7 +29,7 @@ Partial Public Class ApiExpense
         Try
             Call InitializeGlobalContext()
 
-            cpExp.SetLogs(CPLogLevelType.Debug, sId, "[sId]:")
+            cpExp.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Debug, sId, "[sId]:")
             ' An empty argument falls back to the ExpenseId already held, so a call with no
             ' argument reloads the current expense.
             If sId = String.Empty AndAlso Not ExpenseId Is Nothing Then sId = ExpenseId
@@ -97,7 +97,7 @@ Partial Public Class ApiExpense
                 mCPVars.SetProperty("ReimbursableExpense", DbType.Boolean, _oExpense.ReimbursableExpense.ToString(), "", "", False)
 
                 'Get UDF
-                sxmlUDF = GetUDF(CPUDFReturnType.CPUDFReturnType_XML, "")
+                sxmlUDF = GetUDF(Albezo.Base.UIBase.CPUDFReturnType.CPUDFReturnType_XML, "")
 
             Else
                 ' Both an empty ID and an ID that fails IsValidId report

@@ -33,7 +33,7 @@ Partial Public Class ApiExpense
         cpex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, CStr(iRetRows), "iRetRows:")
 
         'Make sure that we return at least an empty dataset
-        Dim ds As New Data.DataSet
+        Dim ds As New System.Data.DataSet
         Dim da As New Csla.Data.ObjectAdapter()
 
         Dim dt As Object = Nothing
@@ -244,7 +244,7 @@ Partial Public Class ApiExpense
                 xDoc.Element("bypassmetadatacheck").Remove()
             Else
                 ' Without the element the metadata check is set to None.
-                Me.BypassMetadataCheck = CPMetadataCheck.None
+                Me.BypassMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.None
             End If
 
             SetInternalIds(dsIds)

@@ -33,10 +33,10 @@ Partial Public Class ApiExpense
 
         Dim internalDataSet As New DataSet
 
-        aCPEx.SetLogs(CPLogLevelType.AppTrace, "Get customer list.", "[GetCustomers]")
+        aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.AppTrace, "Get customer list.", "[GetCustomers]")
         Try
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sResourceId, "sResourceId: ")
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sSearchString, "sSearchString: ")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sResourceId, "sResourceId: ")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sSearchString, "sSearchString: ")
 
             ' Apart from this check, New Guid below throws FormatException for text that is
             ' not a GUID. That exception ends in the catch with a Nothing result.
@@ -104,11 +104,11 @@ Partial Public Class ApiExpense
         Dim maxSearchResult As Int16
         Dim result
 
-        aCPEx.SetLogs(CPLogLevelType.AppTrace, "Get engagement list.", "[GetEngagements]")
+        aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.AppTrace, "Get engagement list.", "[GetEngagements]")
         Try
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sResourceId, "sResourceId:")
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sCustomerId, "sCustomerId:")
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sSearchString, "sSearchString:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sResourceId, "sResourceId:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sCustomerId, "sCustomerId:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sSearchString, "sSearchString:")
 
             ' As in GetCustomers, New Guid below throws for text that is not a GUID, which
             ' also ends in the catch.
@@ -164,11 +164,11 @@ Partial Public Class ApiExpense
         Dim maxSearchResult As Int16
         Dim result
 
-        aCPEx.SetLogs(CPLogLevelType.AppTrace, "Get project list.", "[GetProjects]")
+        aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.AppTrace, "Get project list.", "[GetProjects]")
         Try
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sResourceId, "sResourceId:")
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sEngagementId, "sEngagementId:")
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sSearchString, "sSearchString:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sResourceId, "sResourceId:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sEngagementId, "sEngagementId:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sSearchString, "sSearchString:")
 
             If COMUtility.IsValidId(sResourceId, False) = False Then
                 aCPEx.SetError(-7, "The ResourceId is not valid.", True, "")
@@ -224,11 +224,11 @@ Partial Public Class ApiExpense
         Dim maxSearchResult As Int16
         Dim result
 
-        aCPEx.SetLogs(CPLogLevelType.AppTrace, "Get associated task list.", "[GetAssociatedTasks]")
+        aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.AppTrace, "Get associated task list.", "[GetAssociatedTasks]")
         Try
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sResourceId, "sResourceId:")
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sProjectId, "sProjectId:")
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sSearchString, "sSearchString:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sResourceId, "sResourceId:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sProjectId, "sProjectId:")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sSearchString, "sSearchString:")
 
             If COMUtility.IsValidId(sResourceId, False) = False Then
                 aCPEx.SetError(-7, "The ResourceId is not valid.", True, "")
@@ -283,9 +283,9 @@ Partial Public Class ApiExpense
         Dim oNameValuePair As Csla.NameValueListBase(Of Guid, String).NameValuePair
         Dim objectAdapter As New Csla.Data.ObjectAdapter
 
-        aCPEx.SetLogs(CPLogLevelType.AppTrace, "Get fixedfee list.", "[GetFixedFees]")
+        aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.AppTrace, "Get fixedfee list.", "[GetFixedFees]")
         Try
-            aCPEx.SetLogs(CPLogLevelType.Parameters, sEngagementId, "sEngagementId: ")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, sEngagementId, "sEngagementId: ")
 
             If COMUtility.IsValidId(sEngagementId, False) = False Then
                 aCPEx.SetError(-7, "The EngagementId is not valid.", True, "")
@@ -340,7 +340,7 @@ Partial Public Class ApiExpense
         Dim oNameValuePair As Csla.NameValueListBase(Of String, String).NameValuePair
         Dim objectAdapter As New Csla.Data.ObjectAdapter
 
-        aCPEx.SetLogs(CPLogLevelType.AppTrace, "Get currency list.", "[GetCurrency]")
+        aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.AppTrace, "Get currency list.", "[GetCurrency]")
         Try
             CurrencyList = CurrencyNameValueList.GetCurrencies(Nothing, 0)
 
@@ -424,10 +424,10 @@ Partial Public Class ApiExpense
         Dim dataSet As DataSet = Nothing
         Dim apiLook As ApiLookup = Nothing
 
-        aCPEx.SetLogs(CPLogLevelType.AppTrace, "Get Mandatory fields.", "[Expense.GetMetadataMandatoryEntityFields]")
+        aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.AppTrace, "Get Mandatory fields.", "[Expense.GetMetadataMandatoryEntityFields]")
         Try
             ' The entity name is fixed to "Expense" and is logged under the sEntity label.
-            aCPEx.SetLogs(CPLogLevelType.Parameters, "Expense", "sEntity: ")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, "Expense", "sEntity: ")
 
             apiLook = New ApiLookup
             apiLook.CPConnection = mCPCon
@@ -457,10 +457,10 @@ Partial Public Class ApiExpense
         Dim dataSet As DataSet = Nothing
         Dim apiLook As ApiLookup = Nothing
 
-        aCPEx.SetLogs(CPLogLevelType.AppTrace, "Get Hidden fields.", "[Expense.GetMetadataHiddenEntityFields]")
+        aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.AppTrace, "Get Hidden fields.", "[Expense.GetMetadataHiddenEntityFields]")
         Try
             ' The entity name is fixed to "Expense" and is logged under the sEntity label.
-            aCPEx.SetLogs(CPLogLevelType.Parameters, "Expense", "sEntity: ")
+            aCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameters, "Expense", "sEntity: ")
 
             apiLook = New ApiLookup
             apiLook.CPConnection = mCPCon

@@ -83,7 +83,7 @@ Partial Public Class ApiExpense
     ''' <summary>
     ''' The setter discards the value, so callers cannot change Customer.
     ''' </summary>
-    Public Property Customer As Identity
+    Public Property Customer As Identity Implements Base.BusinessBase.IExpenseBase.Customer
         Get
             Return mCPVars.GetProperty("Customer")
         End Get
@@ -91,7 +91,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property Engagement As Identity
+    Public Property Engagement As Identity Implements Base.BusinessBase.IExpenseBase.Engagement
         Get
             Return mCPVars.GetProperty("Engagement")
         End Get
@@ -99,7 +99,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property Project As Identity
+    Public Property Project As Identity Implements Base.BusinessBase.IExpenseBase.Project
         Get
             Return mCPVars.GetProperty("Project")
         End Get
@@ -108,7 +108,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property Resource As Identity
+    Public Property Resource As Identity Implements Base.BusinessBase.IExpenseBase.Resource
         Get
             Return mCPVars.GetProperty("Resource")
         End Get
@@ -117,7 +117,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property AssociatedTask As Identity
+    Public Property AssociatedTask As Identity Implements Base.BusinessBase.IExpenseBase.AssociatedTask
         Get
             Return mCPVars.GetProperty("AssociatedTask")
         End Get
@@ -126,7 +126,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property Billable As Boolean
+    Public Property Billable As Boolean Implements Base.BusinessBase.IExpenseBase.Billable
         Get
             Return mCPVars.GetProperty(EXPBILLABLE)
         End Get
@@ -138,7 +138,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property Category As Identity
+    Public Property Category As Identity Implements Base.BusinessBase.IExpenseBase.Category
         Get
             Return mCPVars.GetProperty(EXPCATEGORY)
         End Get
@@ -147,7 +147,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property Currency As Identity
+    Public Property Currency As Identity Implements Base.BusinessBase.IExpenseBase.Currency
         Get
             Return mCPVars.GetProperty("Currency")
         End Get
@@ -156,7 +156,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property Description As String
+    Public Property Description As String Implements Base.BusinessBase.IExpenseBase.Description
         Get
             Return mCPVars.GetProperty("Description")
         End Get
@@ -168,7 +168,7 @@ Partial Public Class ApiExpense
     ''' <summary>
     ''' The setter discards the value. Editable is seeded True in initial().
     ''' </summary>
-    Public Property Editable As Boolean
+    Public Property Editable As Boolean Implements Base.BusinessBase.IExpenseBase.Editable
         Get
             Return mCPVars.GetProperty("Editable")
         End Get
@@ -176,7 +176,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property ExchangeRate As Decimal
+    Public Property ExchangeRate As Decimal Implements Base.BusinessBase.IExpenseBase.ExchangeRate
         Get
             Return mCPVars.GetProperty("ExchangeRate")
         End Get
@@ -188,7 +188,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property ExpenseDate As Date
+    Public Property ExpenseDate As Date Implements Base.BusinessBase.IExpenseBase.ExpenseDate
         Get
             Return mCPVars.GetProperty(EXPDATE)
         End Get
@@ -197,7 +197,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property ExpenseId As String
+    Public Property ExpenseId As String Implements Base.BusinessBase.IExpenseBase.ExpenseId
         Get
             Return mCPVars.GetProperty("ExpenseId")
         End Get
@@ -206,7 +206,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property ExpenseType As Identity
+    Public Property ExpenseType As Identity Implements Base.BusinessBase.IExpenseBase.ExpenseType
         Get
             Return mCPVars.GetProperty(EXPTYPE)
         End Get
@@ -215,7 +215,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property FixedFee As Identity
+    Public Property FixedFee As Identity Implements Base.BusinessBase.IExpenseBase.FixedFee
         Get
             Return mCPVars.GetProperty("FixedFee")
         End Get
@@ -224,7 +224,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property Quantity As Double
+    Public Property Quantity As Double Implements Base.BusinessBase.IExpenseBase.Quantity
         Get
             Return mCPVars.GetProperty(EXPQUANTITY)
         End Get
@@ -236,7 +236,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property RecoverableTax As Identity
+    Public Property RecoverableTax As Identity Implements Base.BusinessBase.IExpenseBase.RecoverableTax
         Get
             Return mCPVars.GetProperty("RecoverableTax")
         End Get
@@ -247,7 +247,7 @@ Partial Public Class ApiExpense
     ''' <summary>
     ''' The setter discards the value, so callers cannot set this flag.
     ''' </summary>
-    Public Property SubmittedForApproval As Boolean
+    Public Property SubmittedForApproval As Boolean Implements Base.BusinessBase.IExpenseBase.SubmittedForApproval
         Get
             Return mCPVars.GetProperty("SubmittedForApproval")
         End Get
@@ -255,7 +255,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property TaxAmount As Double
+    Public Property TaxAmount As Double Implements Base.BusinessBase.IExpenseBase.TaxAmount
         Get
             Return mCPVars.GetProperty("TaxAmount")
         End Get
@@ -267,7 +267,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property UnitPrice As Double
+    Public Property UnitPrice As Double Implements Base.BusinessBase.IExpenseBase.UnitPrice
         Get
             Return mCPVars.GetProperty(EXPUNITPRICE)
         End Get
@@ -279,7 +279,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property WorkCodeCategory As Identity
+    Public Property WorkCodeCategory As Identity Implements Base.BusinessBase.IExpenseBase.WorkCodeCategory
         Get
             Return mCPVars.GetProperty("WorkCodeCategory")
         End Get
@@ -288,7 +288,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property WorkCode As Identity
+    Public Property WorkCode As Identity Implements Base.BusinessBase.IExpenseBase.WorkCode
         Get
             Return mCPVars.GetProperty("WorkCode")
         End Get
@@ -297,7 +297,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property WorkLocationGroup As Identity
+    Public Property WorkLocationGroup As Identity Implements Base.BusinessBase.IExpenseBase.WorkLocationGroup
         Get
             Return mCPVars.GetProperty("WorkLocationGroup")
         End Get
@@ -306,7 +306,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property WorkLocation As Identity
+    Public Property WorkLocation As Identity Implements Base.BusinessBase.IExpenseBase.WorkLocation
         Get
             Return mCPVars.GetProperty("WorkLocation")
         End Get
@@ -318,14 +318,14 @@ Partial Public Class ApiExpense
     ''' <summary>
     ''' The setter discards the value.
     ''' </summary>
-    Public Property FedAudit As Boolean
+    Public Property FedAudit As Boolean Implements Base.BusinessBase.IExpenseBase.FedAudit
         Get
             Return mCPVars.GetProperty("FedAudit")
         End Get
         Set(Value As Boolean)
         End Set
     End Property
-    Public Property ChangeReason As String
+    Public Property ChangeReason As String Implements Base.BusinessBase.IExpenseBase.ChangeReason
         Get
             Return mCPVars.GetProperty("ChangeReason")
         End Get
@@ -334,7 +334,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property ReimbursableExpense As Boolean
+    Public Property ReimbursableExpense As Boolean Implements Base.BusinessBase.IExpenseBase.ReimbursableExpense
         Get
             Return mCPVars.GetProperty("ReimbursableExpense")
         End Get
@@ -342,7 +342,7 @@ Partial Public Class ApiExpense
         End Set
     End Property
 
-    Public Property sxmlUDF As String Implements Base.BusinessBase.IBusinessUDF.sxmlUDF
+    Public Property sxmlUDF As String Implements Base.BusinessBase.IBusinessUDF.sxmlUDF, Base.BusinessBase.IExpenseBase.sxmlUDF
         Get
             Return _sxmlUDF
         End Get

@@ -73,12 +73,12 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 	''' </summary>
 	Public Function Add(ByRef oFunctionDescription As ApiFunctionDescription) As String
 		Dim GUID As String = ""
-		Dim oUtil As Utility.Main
+		Dim oUtil As LegacyInterface.Utility.Main
 		Dim sStmt As String
 		Dim oCPEx As ApiException = mCPEx.Clone
 		Dim lErrNo As Integer = 0
 
-		oUtil = New Utility.Main
+		oUtil = New LegacyInterface.Utility.Main
 		oCPEx.SetSource(New StackFrame)
 
 		Try
@@ -97,7 +97,7 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 			Else
 				GUID = Guid2String(System.Guid.NewGuid)
 
-				oUtil = New Utility.Main
+				oUtil = New LegacyInterface.Utility.Main
 				sStmt = " INSERT INTO FunctionDescription (FunctionId, Name, Description, CreatedOn, CreatedBy, Deleted) " & _
 					" VALUES (?, ?, ?, GetDate(), ?, 0)"
 				With oFunctionDescription
@@ -147,7 +147,7 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 			If lErrNo <> 0 Then
 				oCPEx.SetError(lErrNo, "Validation failed.", False)
 			Else
-				Dim oUtil As New Utility.Main
+				Dim oUtil As New LegacyInterface.Utility.Main
 
 
 				sStmt = "UPDATE FunctionDescription SET Name=?, Description=?, UpdatedOn=Getdate(), UpdatedBy=? WHERE FunctionId=?"
@@ -177,20 +177,20 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 
 
 	Public Function GetFunctions() As DataSet
-		Dim oUtil As Utility.Main
+		Dim oUtil As LegacyInterface.Utility.Main
 		Dim pDS As DataSet
 		Dim oCPEx As ApiException = mCPEx.Clone
 
 		Dim sStmt As String
 
 		oCPEx.SetSource(New StackFrame)
-		oUtil = New Utility.Main
+		oUtil = New LegacyInterface.Utility.Main
 		pDS = Nothing
 
 		Try
 			validateConnection()
 
-			oUtil = New Utility.Main
+			oUtil = New LegacyInterface.Utility.Main
 
 			' NOLOCK reads may include uncommitted rows. Soft-deleted rows are excluded, and
 			' the rows are ordered by Name.
@@ -216,11 +216,11 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 	''' </summary>
 	Public Function GetFunction(ByRef sFunctionId As String) As ApiFunctionDescription
 		Dim pF As New ApiFunctionDescription
-		Dim oUtil As Utility.Main
+		Dim oUtil As LegacyInterface.Utility.Main
 		Dim oCPEx As ApiException = mCPEx.Clone
 		Dim mds As ADODB.Recordset
 
-		oUtil = New Utility.Main
+		oUtil = New LegacyInterface.Utility.Main
 		oCPEx.SetSource(New StackFrame)
 
 		Try
@@ -229,7 +229,7 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 			If Not IsValidId(sFunctionId, False) Then
 				oCPEx.SetError(-607, "FunctionId is not valid", True)
 			Else
-				oUtil = New Utility.Main
+				oUtil = New LegacyInterface.Utility.Main
 
 				mds = oUtil.Execute(mCPCon.ADOConnectionString, _
 					"SELECT Name, Description FROM FunctionDescription " & _
@@ -261,11 +261,11 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 	''' </summary>
 	Public Function GetFunctionByBillingRole(ByRef sBillingRoleId As String) As String
 		Dim sFunctionId As String = ""
-		Dim oUtil As Utility.Main
+		Dim oUtil As LegacyInterface.Utility.Main
 		Dim mds As ADODB.Recordset
 		Dim oCPEx As ApiException = mCPEx.Clone
 
-		oUtil = New Utility.Main
+		oUtil = New LegacyInterface.Utility.Main
 		oCPEx.SetSource(New StackFrame)
 
 		Try
@@ -274,7 +274,7 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 			If Not IsValidId(sBillingRoleId, False) Then
 				oCPEx.SetError(-608, "BillingRoleId is not valid", True)
 			End If
-			oUtil = New Utility.Main
+			oUtil = New LegacyInterface.Utility.Main
 			mds = oUtil.Execute(mCPCon.ADOConnectionString, _
 					"SELECT FunctionId FROM BillingRole " & _
 					" WITH (NOLOCK) WHERE Deleted=0 AND BillingRoleId=?", _
@@ -300,7 +300,7 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 
 	Public Function UptBillingRoleWithFunction(ByRef sBillingRoleId As String, _
 		ByRef sFunctionId As String) As Integer
-		Dim oUtil As New Utility.Main
+		Dim oUtil As New LegacyInterface.Utility.Main
 		Dim oCPEx As ApiException = mCPEx.Clone
 		Dim lErr As Integer = 0
 
@@ -320,7 +320,7 @@ System.Runtime.InteropServices.Guid("F2565667-4327-4225-AB64-EE0DB81A4F27")>
 				oCPEx.SetError(lErr, "", True)
 			End If
 
-			oUtil = New Utility.Main
+			oUtil = New LegacyInterface.Utility.Main
 
 			oUtil.Execute(mCPCon.ADOConnectionString, "UPDATE BillingRole " & _
 				" SET FunctionId=? WHERE Deleted=0 AND BillingRoleId=?", _

@@ -652,7 +652,7 @@ L0:
             ' it into 0, so any positive total returns 1 and a zero total returns 0. The total is
             ' written into the text with the invariant culture so its decimal separator is always
             ' a dot.
-            strsql = "SELECT case when (" & dInvoiceTotal.ToString(Globalization.CultureInfo.InvariantCulture) & " - isNull(sum(round(Case when I.InvoiceCurrency = PI.PaymentCurrency then 1 else isNull(ER.Rate,0) end * PI.PaymentAmount,2)),0))>0 then 1 else 0 end as Total FROM PaymentInfo PI WITH (NOLOCK) JOIN Invoice i WITH (NOLOCK) on PI.Invoiceid = I.Invoiceid Left Outer Join ExchangeRates ER WITH (NOLOCK) on PI.PaymentExchangeRate = ER.ExchangeRateId where PI.InvoiceId = ? And PI.Deleted=0"
+            strsql = "SELECT case when (" & dInvoiceTotal.ToString(System.Globalization.CultureInfo.InvariantCulture) & " - isNull(sum(round(Case when I.InvoiceCurrency = PI.PaymentCurrency then 1 else isNull(ER.Rate,0) end * PI.PaymentAmount,2)),0))>0 then 1 else 0 end as Total FROM PaymentInfo PI WITH (NOLOCK) JOIN Invoice i WITH (NOLOCK) on PI.Invoiceid = I.Invoiceid Left Outer Join ExchangeRates ER WITH (NOLOCK) on PI.PaymentExchangeRate = ER.ExchangeRateId where PI.InvoiceId = ? And PI.Deleted=0"
             orsCompareInoviceTotal = oUtility.Execute(mCPCon.ADOConnectionString, strsql, "P1", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, Nothing, InvoiceId)
 
             ' When the connection or id check fails, or no row comes back, the function returns
@@ -789,7 +789,7 @@ L0:
             ' Status goes in as a parameter sized to the length of its code.
             orsTemp = oUtility.Execute(mCPCon.ADOConnectionString, "Select I.Invoiceid, I.CustomerID, I.EngagementID, I.DisplayInvoiceID, I.Status from Invoice I WITH (NOLOCK) where I.Deleted = 0 and I.Status = ? and I.Invoiceid" & sTestBatch & "in (select ID from APIBatches WITH (NOLOCK) where BatchType = 'Invoice')" & sLineCriteria & " order by I.DisplayInvoiceID", New String() {"Status", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(sStatus), sStatus})
             If Not orsTemp Is Nothing Then
-                GetInvoices = Albezo.CommonServices.COMUtility.Recordset2DataSet(orsTemp, "NewTable")
+                GetInvoices = COMUtility.Recordset2DataSet(orsTemp, "NewTable")
             End If
 
         Catch e As Exception

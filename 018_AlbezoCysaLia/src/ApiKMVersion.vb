@@ -63,7 +63,7 @@ Public Class ApiKMVersion
 	Private mvarTextList As Array
 	Private mComment As String
 
-	Private oUtility As Utility.Main
+	Private oUtility As LegacyInterface.Utility.Main
 	''' <summary>
 	''' This is filled in initial and searched by ValidateKMData to accept a ReferenceTable.
 	''' </summary>
@@ -425,7 +425,7 @@ Public Class ApiKMVersion
 	Public Sub New()
 		MyBase.New()
 		Call initial()
-		oUtility = New Utility.Main
+		oUtility = New LegacyInterface.Utility.Main
 	End Sub
 
 	''' <summary>

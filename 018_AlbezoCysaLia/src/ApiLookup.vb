@@ -12,7 +12,7 @@ Imports System.Text
 Imports System.Xml
 Imports System.Runtime.InteropServices
 
-<ClassInterface(ClassInterfaceType.AutoDual), Guid(ClassId)>
+<ClassInterface(ClassInterfaceType.AutoDual), Guid(ApiLookup.ClassId)>
 Public Class ApiLookup
     Inherits APIBase
 #Region "Variable Declarations"
@@ -78,8 +78,8 @@ Public Class ApiLookup
         Dim objResult As New Identity
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(iEntity), "[iEntity]")
-            clog.SetLogs(CPLogLevelType.Method, sId, "[sId]")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(iEntity), "[iEntity]")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sId, "[sId]")
 
             If iEntity = CPEntity.Empty Then
                 clog.SetError(CPError.API_INVALID_ENTITY, "[iEntity]")
@@ -115,7 +115,7 @@ Public Class ApiLookup
                         clog.SetError(CPError.API_INVALID_ENTITY, "[iEntity]")
                 End Select
 
-                clog.SetLogs(CPLogLevelType.Data, sSQL, "SQL statement: ")
+                clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, sSQL, "SQL statement: ")
                 If sSQL.Length > 0 Then
                     If Not validateSQL(sSQL) Then
                         clog.SetError(CPError.API_INVALID_SQL, "Invalid SQL statement.")
@@ -137,7 +137,7 @@ Public Class ApiLookup
                                 If dre.FieldCount = 2 Then
                                     objResult.AlternateName = CStr(DBNull2Empty(dre(1), DbType.String))
                                 End If
-                                clog.SetLogs(CPLogLevelType.Data, "Record is returned.")
+                                clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "Record is returned.")
                             Else
                                 clog.SetError(CPError.API_INVALID_ID, String.Empty)
                             End If
@@ -179,11 +179,11 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, sTableName, "sTableName:")
-            clog.SetLogs(CPLogLevelType.Method, sRetColumn1, "sRetColumn1:")
-            clog.SetLogs(CPLogLevelType.Method, sRetColumn2, "sRetColumn2:")
-            clog.SetLogs(CPLogLevelType.Method, sRetColumn3, "sRetColumn3:")
-            clog.SetLogs(CPLogLevelType.Method, sFilter, "sFilter:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sTableName, "sTableName:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sRetColumn1, "sRetColumn1:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sRetColumn2, "sRetColumn2:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sRetColumn3, "sRetColumn3:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sFilter, "sFilter:")
 
             If IsNothing(sTableName) OrElse Len(sTableName) = 0 Then
                 clog.SetError(-7, "sTableName", False, "")
@@ -217,7 +217,7 @@ Public Class ApiLookup
                 End If
                 Dim sSQL As String = "SELECT " + sRetColumn1 + sColumn2 + sColumn3 + " FROM dbo." + sTableName + " WITH (NOLOCK) " + sExtentedFilter
 
-                clog.SetLogs(CPLogLevelType.Data, sSQL, "SQL statement:")
+                clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, sSQL, "SQL statement:")
 
                 If Not validateSQL(sSQL) Then
                     clog.SetError(-9, "Invalid SQL statement.", True, "")
@@ -247,7 +247,7 @@ Public Class ApiLookup
 
         Dim ds As New DataSet
         Try
-            clog.SetLogs(CPLogLevelType.Method, WorkgroupId, "WorkgroupId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, WorkgroupId, "WorkgroupId:")
             If Len(WorkgroupId) > 0 Then
                 If Not IsValidId(WorkgroupId, False) Then
                     clog.SetError(-7, "[WorkgroupId]", True, "")
@@ -305,7 +305,7 @@ Public Class ApiLookup
             Else
                 sCode = String.Empty
             End If
-            clog.SetLogs(CPLogLevelType.Result, sCode, "")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, sCode, "")
         Catch ex As Exception
             clog.CopyError(ex, True)
         Finally
@@ -484,7 +484,7 @@ Public Class ApiLookup
         Dim ds As DataSet = Nothing
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sResourceId.ToString, "sResourceId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sResourceId.ToString, "sResourceId:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sResourceId.ToString, False) Then
@@ -541,12 +541,12 @@ Public Class ApiLookup
         ' Initialize variables
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
-        clog.SetLogs(CPLogLevelType.Data, "Get work location group list.", "[GetWorkLocationGroups]")
+        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "Get work location group list.", "[GetWorkLocationGroups]")
         Dim ds As DataSet = Nothing
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, sProjectId, "sProjectId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sProjectId, "sProjectId:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sProjectId, False) Then
@@ -619,12 +619,12 @@ Public Class ApiLookup
         ' Initialize variables
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
-        clog.SetLogs(CPLogLevelType.Data, "Get work location list.", "[GetWorkLocations]")
+        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "Get work location list.", "[GetWorkLocations]")
         Dim ds As DataSet
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sProjectId.ToString, "sProjectId:")
-            clog.SetLogs(CPLogLevelType.Method, sWorkLocationGroupId.ToString, "sWorkLocationGroupId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sProjectId.ToString, "sProjectId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sWorkLocationGroupId.ToString, "sWorkLocationGroupId:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sProjectId.ToString, False) Then
@@ -684,12 +684,12 @@ Public Class ApiLookup
         ' Initialize variables
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
-        clog.SetLogs(CPLogLevelType.Data, "Get work code category list.", "[GetWorkCodeCategories]")
+        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "Get work code category list.", "[GetWorkCodeCategories]")
         Dim ds As DataSet = Nothing
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, sProjectId, "sProjectId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sProjectId, "sProjectId:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sProjectId, False) Then
@@ -723,13 +723,13 @@ Public Class ApiLookup
         ' Initialize variables
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
-        clog.SetLogs(CPLogLevelType.Data, "Get work code list.", "[GetWorkCodes]")
+        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "Get work code list.", "[GetWorkCodes]")
         Dim ds As DataSet
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, sProjectId, "sProjectId:")
-            clog.SetLogs(CPLogLevelType.Method, sWorkCodeCategoryId, "sWorkCodeCategoryId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sProjectId, "sProjectId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sWorkCodeCategoryId, "sWorkCodeCategoryId:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sProjectId, False) Then
@@ -891,7 +891,7 @@ Public Class ApiLookup
         Dim ds As DataSet = Nothing
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sCustomerId, "[sCustomerId]:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sCustomerId, "[sCustomerId]:")
             If Not IsValidId(sCustomerId, False) Then
                 clog.SetError(-7, "[sCustomerId]", True, "")
             End If
@@ -921,9 +921,9 @@ Public Class ApiLookup
         Dim ds As DataSet = Nothing
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, customerName, "[CustomerName]:")
-            clog.SetLogs(CPLogLevelType.Method, contactFirstName, "[contactFirstName]:")
-            clog.SetLogs(CPLogLevelType.Method, contactLastName, "[contactLastName]:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, customerName, "[CustomerName]:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, contactFirstName, "[contactFirstName]:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, contactLastName, "[contactLastName]:")
 
             If Len(customerName) = 0 Then
                 clog.SetError(-7, "[CustomerName]", True, "")
@@ -1183,8 +1183,8 @@ Public Class ApiLookup
         Dim ds As DataSet = Nothing
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sResourceId, "ResourceId:")
-            clog.SetLogs(CPLogLevelType.Method, sSearchString, "sSearchString:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sResourceId, "ResourceId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sSearchString, "sSearchString:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sResourceId, False) Then
@@ -1242,8 +1242,8 @@ Public Class ApiLookup
         Dim al As New ArrayList
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sResourceId.ToString, "sResourceId:")
-            clog.SetLogs(CPLogLevelType.Method, sSearchString, "sSearchString:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sResourceId.ToString, "sResourceId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sSearchString, "sSearchString:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sResourceId.ToString, False) Then
@@ -1291,9 +1291,9 @@ Public Class ApiLookup
         Dim al As New ArrayList
         Dim ds As DataSet = Nothing
         Try
-            clog.SetLogs(CPLogLevelType.Method, sResourceId, "sResourceId:")
-            clog.SetLogs(CPLogLevelType.Method, sCustomerId, "sCustomerId:")
-            clog.SetLogs(CPLogLevelType.Method, sSearchString, "sSearchString:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sResourceId, "sResourceId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sCustomerId, "sCustomerId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sSearchString, "sSearchString:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sResourceId, False) Then
@@ -1347,9 +1347,9 @@ Public Class ApiLookup
         Dim al As New ArrayList
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sResourceId, "sResourceId:")
-            clog.SetLogs(CPLogLevelType.Method, sEngagementId, "sEngagementId:")
-            clog.SetLogs(CPLogLevelType.Method, sSearchString, "sSearchString:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sResourceId, "sResourceId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sEngagementId, "sEngagementId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sSearchString, "sSearchString:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sResourceId, False) Then
@@ -1402,9 +1402,9 @@ Public Class ApiLookup
         Dim al As New ArrayList
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sResourceId, "sResourceId:")
-            clog.SetLogs(CPLogLevelType.Method, sProjectId, "sProjectId:")
-            clog.SetLogs(CPLogLevelType.Method, sSearchString, "sSearchString:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sResourceId, "sResourceId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sProjectId, "sProjectId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sSearchString, "sSearchString:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sResourceId, False) Then
@@ -1456,7 +1456,7 @@ Public Class ApiLookup
         Dim al As New ArrayList
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sEngagementId, "sEngagementId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sEngagementId, "sEngagementId:")
 
             '--- Enforce ID validations where possible
             If Not IsValidId(sEngagementId, False) Then
@@ -1492,11 +1492,11 @@ Public Class ApiLookup
     Friend Function GetMetadataMandatoryEntityFields(ByVal sEntity As String) As DataSet
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
-        clog.SetLogs(CPLogLevelType.Data, "Mandatory fields", "[GetMetadataMandatoryEntityFields]")
+        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "Mandatory fields", "[GetMetadataMandatoryEntityFields]")
         Dim ds As DataSet = Nothing
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sEntity, "sEntity:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sEntity, "sEntity:")
 
             If sEntity.Length = 0 Then
                 clog.SetError(-7, "The Entity is not valid.", True, "")
@@ -1528,11 +1528,11 @@ Public Class ApiLookup
     Friend Function GetMetadataHiddenEntityFields(ByVal sEntity As String) As DataSet
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
-        clog.SetLogs(CPLogLevelType.Data, "Hidden fields", "[GetMetadataHiddenEntityFields]")
+        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "Hidden fields", "[GetMetadataHiddenEntityFields]")
         Dim ds As DataSet = Nothing
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sEntity, "sEntity:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sEntity, "sEntity:")
 
             If sEntity.Length = 0 Then
                 clog.SetError(-7, "The Entity is not valid.", True, "")
@@ -1564,11 +1564,11 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(entity), "entity")
-            clog.SetLogs(CPLogLevelType.Method, CByte(retOption), "retOption")
-            clog.SetLogs(CPLogLevelType.Method, entityId, "entityId")
-            clog.SetLogs(CPLogLevelType.Method, additionalId, "additionalId")
-            clog.SetLogs(CPLogLevelType.Method, actionResourceId, "actionResourceId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(entity), "entity")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(retOption), "retOption")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, entityId, "entityId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, additionalId, "additionalId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, actionResourceId, "actionResourceId")
 
             If Not validateUDFEntity(entity) Then
                 clog.SetError(CPError.API_INVALID_ENTITY, "[entity]")
@@ -1586,7 +1586,7 @@ Public Class ApiLookup
                     .ResourceId = actionResourceId
                     .CPClientCulture = mClientCulture
                     sxmlUDF = .GetUDF(retOption)
-                    clog.SetLogs(CPLogLevelType.Result, sxmlUDF, "GetUDF returns")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, sxmlUDF, "GetUDF returns")
                 End With
                 oUDF.Dispose()
             Else
@@ -1598,7 +1598,7 @@ Public Class ApiLookup
                     .AdditionalId = additionalId
                     .ResourceId = actionResourceId
                     sxmlUDF = .GetUDF(retOption)
-                    clog.SetLogs(CPLogLevelType.Result, sxmlUDF, "GetUDF returns")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, sxmlUDF, "GetUDF returns")
                 End With
                 oUDF.Dispose()
 
@@ -1626,8 +1626,8 @@ Public Class ApiLookup
         Dim oUDF As ApiUDF
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
-            clog.SetLogs(CPLogLevelType.Method, CByte(retOption), "retOption")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(retOption), "retOption")
 
             validateConnection()
             oUDF = New ApiUDF
@@ -1637,7 +1637,7 @@ Public Class ApiLookup
                 stat = .SetPropertiesByXML(sxmlUDF)
                 If stat = CPError.API_NOERR Then
                     sxmlUDFB2 = .GetUDF(retOption)
-                    clog.SetLogs(CPLogLevelType.Result, sxmlUDFB2, "GetUDFStructureByXML returns")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, sxmlUDFB2, "GetUDFStructureByXML returns")
                 Else
                     clog.SetError(stat, "Set UDF object failed.")
                 End If
@@ -1666,14 +1666,14 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(entity), "entity")
-            clog.SetLogs(CPLogLevelType.Method, codeName, "codeName")
-            clog.SetLogs(CPLogLevelType.Method, filterFieldsXML, "filterFieldsXML")
-            clog.SetLogs(CPLogLevelType.Method, searchString, "searchString")
-            clog.SetLogs(CPLogLevelType.Method, udfXML, "udfXML")
-            clog.SetLogs(CPLogLevelType.Method, entityId, "entityId")
-            clog.SetLogs(CPLogLevelType.Method, additionalId, "additionalId")
-            clog.SetLogs(CPLogLevelType.Method, actionResourceId, "actionResourceId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(entity), "entity")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, codeName, "codeName")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, filterFieldsXML, "filterFieldsXML")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, searchString, "searchString")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, udfXML, "udfXML")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, entityId, "entityId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, additionalId, "additionalId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, actionResourceId, "actionResourceId")
 
             If Not validateUDFEntity(entity) Then
                 clog.SetError(CPError.API_INVALID_ENTITY, "[entity]")
@@ -1690,7 +1690,7 @@ Public Class ApiLookup
                     .AdditionalId = additionalId
                     .ResourceId = actionResourceId
                     sUDF = .GetCodeOptions(codeName, filterFieldsXML, searchString, udfXML)
-                    clog.SetLogs(CPLogLevelType.Result, sUDF, "GetCodeOptions returns")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, sUDF, "GetCodeOptions returns")
                 End With
                 oUDF.Dispose()
             Else
@@ -1702,7 +1702,7 @@ Public Class ApiLookup
                     .AdditionalId = additionalId
                     .ResourceId = actionResourceId
                     sUDF = .GetCodeOptions(codeName, filterFieldsXML, searchString, udfXML)
-                    clog.SetLogs(CPLogLevelType.Result, sUDF, "GetCodeOptions returns")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, sUDF, "GetCodeOptions returns")
                 End With
                 oUDF.Dispose()
             End If
@@ -1728,10 +1728,10 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(entity), "entity")
-            clog.SetLogs(CPLogLevelType.Method, codeName, "codeName")
-            clog.SetLogs(CPLogLevelType.Method, additionalId, "additionalId")
-            clog.SetLogs(CPLogLevelType.Method, actionResourceId, "actionResourceId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(entity), "entity")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, codeName, "codeName")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, additionalId, "additionalId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, actionResourceId, "actionResourceId")
 
             If Not validateUDFEntity(entity) Then
                 clog.SetError(CPError.API_INVALID_ENTITY, "[entity]")
@@ -1747,7 +1747,7 @@ Public Class ApiLookup
                     .AdditionalId = additionalId
                     .ResourceId = actionResourceId
                     sxmlUDF = .GetFilterFields(codeName)
-                    clog.SetLogs(CPLogLevelType.Result, sxmlUDF, "GetFilterFields returns")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, sxmlUDF, "GetFilterFields returns")
                 End With
                 oUDF.Dispose()
             Else
@@ -1758,7 +1758,7 @@ Public Class ApiLookup
                     .AdditionalId = additionalId
                     .ResourceId = actionResourceId
                     sxmlUDF = .GetFilterFields(codeName)
-                    clog.SetLogs(CPLogLevelType.Result, sxmlUDF, "GetFilterFields returns")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, sxmlUDF, "GetFilterFields returns")
                 End With
                 oUDF.Dispose()
 
@@ -1780,16 +1780,16 @@ Public Class ApiLookup
     '''<summary>Save UDF to database. Year attribute for each period is required in XML string. </summary> 
     '''<returns>Saving UDF succeeds or fails depends on return code, 0 = sucess, otherwise < 0. </returns> 
     '''<remarks>This method can be called from ASP or .NET.</remarks>     
-    Public Function SaveUDF(ByVal sxmlUDF As String, Optional ByVal needValidate As Boolean = True, Optional ByVal bypassMetadata As CPMetadataCheck = CPMetadataCheck.NoMetadataCheck) As Integer
+    Public Function SaveUDF(ByVal sxmlUDF As String, Optional ByVal needValidate As Boolean = True, Optional ByVal bypassMetadata As Albezo.Base.UIBase.CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.NoMetadataCheck) As Integer
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
         Dim stat As Integer = CPError.API_INVALID_DOCUMENT
         Dim entity As Byte  '---This variable is taking only the first entity in the cpudfstruct
 
         Try
-            clog.SetLogs(CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
-            clog.SetLogs(CPLogLevelType.Method, needValidate, "needValidate")
-            clog.SetLogs(CPLogLevelType.Method, CByte(bypassMetadata), "bypassMetadata")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, needValidate, "needValidate")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(bypassMetadata), "bypassMetadata")
 
             If needValidate And Len(sxmlUDF) = 0 Then
                 clog.SetError(CPError.API_MISSING_COMPULSORY_PARAMETER, "Can not validate UDF while the UDF string is empty. [sxmlUDF]")
@@ -1813,16 +1813,16 @@ Public Class ApiLookup
                 With oUDF3
                     .CPConnection = mCPCon
                     stat = .GetFromXML(sxmlUDF)
-                    clog.SetLogs(CPLogLevelType.Data, stat, "GetFromXML() returns:")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, stat, "GetFromXML() returns:")
                     If stat = CPError.API_NOERR Then
                         If needValidate Then
                             .MetadataCheck = bypassMetadata
                         Else
-                            .MetadataCheck = CPMetadataCheck.NoMetadataCheck
+                            .MetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.NoMetadataCheck
                         End If
                         stat = .Save(True)
                     End If
-                    clog.SetLogs(CPLogLevelType.Result, stat, "")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, stat, "")
                 End With
                 oUDF3.Dispose()
             Else
@@ -1830,19 +1830,19 @@ Public Class ApiLookup
                 With oUDF
                     .CPConnection = mCPCon
                     stat = .GetFromXML(sxmlUDF)
-                    clog.SetLogs(CPLogLevelType.Data, stat, "GetFromXML() returns:")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, stat, "GetFromXML() returns:")
                     If stat = CPError.API_NOERR Then
                         If needValidate Then
                             .MetadataCheck = bypassMetadata
                             stat = .Validate
-                            clog.SetLogs(CPLogLevelType.Data, stat, "ValidateUDF() returns:")
+                            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, stat, "ValidateUDF() returns:")
                         End If
                     End If
                     If stat = CPError.API_NOERR Then
-                        clog.SetLogs(CPLogLevelType.Data, "UDF validation passed.", "")
+                        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "UDF validation passed.", "")
                         stat = .Save(False)
                     End If
-                    clog.SetLogs(CPLogLevelType.Result, stat, "")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, stat, "")
                 End With
                 oUDF.Dispose()
 
@@ -1867,7 +1867,7 @@ Public Class ApiLookup
 
     ''' <returns>Saving UDF succeeds or fails depends on return code, 0 = sucess, otherwise < 0. </returns> 
     '''<remarks>This method can be called from ASP or .NET.</remarks>     
-    Public Function SaveUDF(ByVal entity As CPEntity, ByVal entityId As String, ByVal sxmlUDF As String, Optional ByVal additionalId As String = "", Optional ByVal needValidate As Boolean = True, Optional ByVal bypassMetadata As CPMetadataCheck = CPMetadataCheck.NoMetadataCheck) As Integer
+    Public Function SaveUDF(ByVal entity As CPEntity, ByVal entityId As String, ByVal sxmlUDF As String, Optional ByVal additionalId As String = "", Optional ByVal needValidate As Boolean = True, Optional ByVal bypassMetadata As Albezo.Base.UIBase.CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.NoMetadataCheck) As Integer
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
         Dim stat As Integer = CPError.API_INVALID_DOCUMENT
@@ -1875,12 +1875,12 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(entity), "entity")
-            clog.SetLogs(CPLogLevelType.Method, entityId, "entityId")
-            clog.SetLogs(CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
-            clog.SetLogs(CPLogLevelType.Method, additionalId, "additionalId")
-            clog.SetLogs(CPLogLevelType.Method, needValidate, "needValidate")
-            clog.SetLogs(CPLogLevelType.Method, CByte(bypassMetadata), "bypassMetadata")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(entity), "entity")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, entityId, "entityId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, additionalId, "additionalId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, needValidate, "needValidate")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(bypassMetadata), "bypassMetadata")
 
             If Not validateUDFEntity(entity) Then
                 clog.SetError(CPError.API_INVALID_ENTITY, "[entity]")
@@ -1909,10 +1909,10 @@ Public Class ApiLookup
                     If needValidate Then
                         .MetadataCheck = bypassMetadata
                     Else
-                        .MetadataCheck = CPMetadataCheck.NoMetadataCheck
+                        .MetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.NoMetadataCheck
                     End If
                     stat = .Save(True)
-                    clog.SetLogs(CPLogLevelType.Result, stat, "")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, stat, "")
                 End With
                 oUDF3.Dispose()
             Else
@@ -1928,13 +1928,13 @@ Public Class ApiLookup
                     If needValidate Then
                         .MetadataCheck = bypassMetadata
                         stat = .Validate
-                        clog.SetLogs(CPLogLevelType.Data, stat, "ValidateUDF() returns:")
+                        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, stat, "ValidateUDF() returns:")
                     End If
                     If stat = CPError.API_NOERR Then
-                        clog.SetLogs(CPLogLevelType.Data, "UDF validation passed.", "")
+                        clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Data, "UDF validation passed.", "")
                         stat = .Save(False)
                     End If
-                    clog.SetLogs(CPLogLevelType.Result, stat, "")
+                    clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, stat, "")
                 End With
                 oUDF.Dispose()
             End If
@@ -1965,9 +1965,9 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(entity), "entity")
-            clog.SetLogs(CPLogLevelType.Method, entityId, "entityId")
-            clog.SetLogs(CPLogLevelType.Method, actionResourceId, "actionResourceId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(entity), "entity")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, entityId, "entityId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, actionResourceId, "actionResourceId")
 
             If Not validateUDFEntity(entity) Then
                 clog.SetError(CPError.API_INVALID_ENTITY, "[entity]")
@@ -1981,7 +1981,7 @@ Public Class ApiLookup
                 .EntityId = entityId
                 .ResourceId = actionResourceId
                 stat = .Delete("")
-                clog.SetLogs(CPLogLevelType.Result, stat, "DeleteUDF returns")
+                clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, stat, "DeleteUDF returns")
             End With
             oUDF.Dispose()
         Catch ex As Exception
@@ -2001,7 +2001,7 @@ Public Class ApiLookup
     '''<returns>Validating UDF succeeds or fails depends on return code, 0 = sucess, otherwise < 0. </returns> 
     '''<remarks>This method can be called from ASP or .NET.</remarks>     
     Public Function ValidateUDF(ByVal entity As CPEntity, ByVal sxmlUDF As String, Optional ByVal entityId As String = "",
-                            Optional ByVal additionalId As String = "", Optional ByVal metadataCheck As CPMetadataCheck = CPMetadataCheck.UseDefault) As Integer
+                            Optional ByVal additionalId As String = "", Optional ByVal metadataCheck As Albezo.Base.UIBase.CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.UseDefault) As Integer
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
         Dim stat As Integer = CPError.API_INVALID_DOCUMENT
@@ -2021,11 +2021,11 @@ Public Class ApiLookup
                 additionalId = String.Empty
             End If
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(entity), "entity")
-            clog.SetLogs(CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
-            clog.SetLogs(CPLogLevelType.Method, entityId, "entityId")
-            clog.SetLogs(CPLogLevelType.Method, additionalId, "additionalId")
-            clog.SetLogs(CPLogLevelType.Method, CByte(metadataCheck), "metadataCheck")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(entity), "entity")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, entityId, "entityId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, additionalId, "additionalId")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(metadataCheck), "metadataCheck")
 
             If Not validateUDFEntity(entity) Then
                 clog.SetError(CPError.API_INVALID_ENTITY, "[entity]")
@@ -2042,13 +2042,13 @@ Public Class ApiLookup
                 .sxmlUDF = sxmlUDF
 
                 If Len(sxmlUDF) = 0 Then
-                    .MetadataCheck = CPMetadataCheck.FullMetadataCheck
+                    .MetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.FullMetadataCheck
                 Else
                     .MetadataCheck = metadataCheck
                 End If
 
                 stat = .Validate
-                clog.SetLogs(CPLogLevelType.Result, stat, "")
+                clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, stat, "")
             End With
             oUDF.Dispose()
 
@@ -2073,9 +2073,9 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(entity), "entity")
-            clog.SetLogs(CPLogLevelType.Method, fieldName, "fieldName")
-            clog.SetLogs(CPLogLevelType.Method, id, "id")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(entity), "entity")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, fieldName, "fieldName")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, id, "id")
 
             If Not validateUDFEntity(entity) Then
                 clog.SetError(CPError.API_INVALID_ENTITY, "[entity]")
@@ -2144,15 +2144,15 @@ Public Class ApiLookup
 
     '''<summary>Validate a cpudfstruct string only.</summary> 
     '''<returns>Validating UDF succeeds or fails depends on return code, 0 = sucess, otherwise < 0. </returns> 
-    Public Function ValidateUDF(ByVal sxmlUDF As String, Optional ByVal metadataCheck As CPMetadataCheck = CPMetadataCheck.UseDefault) As Integer
+    Public Function ValidateUDF(ByVal sxmlUDF As String, Optional ByVal metadataCheck As Albezo.Base.UIBase.CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.UseDefault) As Integer
         Dim clog As ApiException = mCPEx.Clone
         clog.SetSource(New System.Diagnostics.StackFrame)
         Dim stat As Integer = CPError.API_INVALID_DOCUMENT
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
-            clog.SetLogs(CPLogLevelType.Method, CByte(metadataCheck), "metadataCheck")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sxmlUDF, "sxmlUDF")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(metadataCheck), "metadataCheck")
 
             If Len(sxmlUDF) = 0 Then
                 clog.SetError(CPError.API_INVALID_VALUE, "[sxmlUDF]")
@@ -2168,7 +2168,7 @@ Public Class ApiLookup
                     .MetadataCheck = metadataCheck
                     stat = .Validate
                 End If
-                clog.SetLogs(CPLogLevelType.Result, stat, "")
+                clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, stat, "")
             End With
             oUDF.Dispose()
         Catch ex As Exception
@@ -2201,9 +2201,9 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, CByte(iEntity), "[iEntity]")
-            clog.SetLogs(CPLogLevelType.Method, sUDFField, "sUDFField:")
-            clog.SetLogs(CPLogLevelType.Method, sUDFValue, "sUDFValue:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, CByte(iEntity), "[iEntity]")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sUDFField, "sUDFField:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sUDFValue, "sUDFValue:")
 
             If iEntity = 0 Or Len(sUDFField) = 0 Or Len(sUDFValue) = 0 Then
                 clog.SetError(CPError.API_INVALID_VALUE)
@@ -2420,7 +2420,7 @@ Public Class ApiLookup
             End If
 
             validateIdExist = exists(sSQL, al)
-            clog.SetLogs(CPLogLevelType.Result, validateIdExist, "")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, validateIdExist, "")
 
         Catch ex As Exception
             validateIdExist = False
@@ -2451,10 +2451,10 @@ Public Class ApiLookup
 
         Try
 
-            clog.SetLogs(CPLogLevelType.Method, sRecordType, "sRecordType:")
-            clog.SetLogs(CPLogLevelType.Method, sRecordId, "sRecordId:")
-            clog.SetLogs(CPLogLevelType.Method, sDescription, "sDescription:")
-            clog.SetLogs(CPLogLevelType.Method, bLock, "bLock:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sRecordType, "sRecordType:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sRecordId, "sRecordId:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, sDescription, "sDescription:")
+            clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, bLock, "bLock:")
 
             If bLock = True Then
                 al.Add(New CPDBParameter("@RecordType", DbType.String, sRecordType))
@@ -2505,7 +2505,7 @@ Public Class ApiLookup
             clog.SetSource(New System.Diagnostics.StackFrame)
 
             Try
-                clog.SetLogs(CPLogLevelType.Method, oXmlUdf.ToString, "oXmlUdf: ")
+                clog.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, oXmlUdf.ToString, "oXmlUdf: ")
                 Dim sUdf As String = String.Empty
                 Dim sClearedUdfName As String = String.Empty
                 Dim oEntityNode As XmlNode = Nothing

@@ -68,7 +68,7 @@ Friend Class ApiMetadata
         Dim oMetas As CPMetadatas
         Dim oCPVarible As CPStructure
         Dim oItem As DictionaryEntry
-        Dim oMeta As CPMetadata
+        Dim oMeta As CPMetadata1
         Dim oLogs As CPLogs
 
         mCPEx.SetSource(oFrame)
@@ -234,7 +234,7 @@ Friend Class ApiMetadata
         Dim oTmpEx As ApiException
         Dim oFrame As StackFrame
         Dim oMetas As CPMetadatas                             'defined metadata collection object
-        Dim oMeta As CPMetadata                               '      metadata object
+        Dim oMeta As CPMetadata1                               '      metadata object
         Dim strEnity As String
         Dim dsMetadatas As DataSet
         Dim sEntityName As String
@@ -500,7 +500,7 @@ Friend Class ApiMetadata
                         ' into the Catch, and the method returns Nothing.
                         For i As Int16 = 0 To dsMetadatas.Tables(0).Rows.Count - 1
 
-                            oMeta = New CPMetadata                                       'create new CPMetadata object
+                            oMeta = New CPMetadata1                                       'create new CPMetadata object
                             With oMeta
                                 ' ItemName is the key in oMetas and must match the
                                 ' cpMetadataColumn of submitted variables.
@@ -570,7 +570,7 @@ Friend Class ApiMetadata
     ''' <returns>error ID.</returns>
     ''' <remarks>
     ''' </remarks>
-    Private Function validateField(ByVal oField As CPStructure, ByVal oMeta As CPMetadata, ByVal iBypassMeta As CPMetadataCheck, _
+    Private Function validateField(ByVal oField As CPStructure, ByVal oMeta As CPMetadata1, ByVal iBypassMeta As CPMetadataCheck, _
                                    Optional ByVal oOriginal As Object = Nothing) As Integer
         ' Checks run in this order. Mandatory runs in every mode. Only when the field is
         ' ValueAssigned and iBypassMeta is metaNone do the next checks run: hidden or unused, then

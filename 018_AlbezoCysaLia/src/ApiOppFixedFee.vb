@@ -14,7 +14,7 @@ Imports CPBase = Albezo.Base.BusinessBase
 ''' AutoDual publishes the class layout to COM clients. Adding or reordering public members changes
 ''' what early-bound clients see.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.AutoDual), Guid(ClassId)> _
+<ClassInterface(ClassInterfaceType.AutoDual), Guid(ApiOppFixedFee.ClassId)> _
 Public Class ApiOppFixedFee
     Inherits APIBase
     Implements IOppFixedFeeBase
@@ -71,7 +71,7 @@ Public Class ApiOppFixedFee
     ''' <summary>
     ''' Entity Type
     ''' </summary>
-    Public ReadOnly Property Entity() As CPEntity
+    Public ReadOnly Property Entity() As CPEntity Implements IBusinessBase.Entity
         Get
             Return _Entity
         End Get
@@ -79,7 +79,7 @@ Public Class ApiOppFixedFee
     ''' <summary>
     ''' Version Number of Current class
     ''' </summary>
-    Public ReadOnly Property mVersion() As String
+    Public ReadOnly Property mVersion() As String Implements IBusinessBase.mVersion
         Get
             Return _mVersion
         End Get
@@ -144,7 +144,7 @@ Public Class ApiOppFixedFee
             mCPVars.SetProperty("Comments", DbType.String, Value, "", "", False)
         End Set
     End Property
-    Public Property Action() As CPBase.CPObjectAction
+    Public Property Action() As CPBase.CPObjectAction Implements IOppFixedFeeBase.Action
         Get
             Return _Action
         End Get

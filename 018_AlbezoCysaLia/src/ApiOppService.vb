@@ -42,7 +42,7 @@ Public Class ApiOppService
     Friend _UserEnteredNegotiatedBillingRate As Boolean = False
     Private _fpDistribution As List(Of ApiOppServiceFiscalPeriod)
 
-    Public Property CreatedBy() As Signature
+    Public Property CreatedBy() As Signature Implements IBusinessBase.CreatedBy
         Get
             Return _CreatedBy
         End Get
@@ -60,19 +60,19 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public ReadOnly Property Entity() As CPEntity
+    Public ReadOnly Property Entity() As CPEntity Implements IBusinessBase.Entity
         Get
             Return _Entity
         End Get
     End Property
 
-    Public ReadOnly Property mVersion() As String
+    Public ReadOnly Property mVersion() As String Implements IBusinessBase.mVersion
         Get
             Return _mVersion
         End Get
     End Property
 
-    Public Property UpdatedBy() As Signature
+    Public Property UpdatedBy() As Signature Implements IBusinessBase.UpdatedBy
         Get
             Return _UpdatedBy
         End Get
@@ -81,7 +81,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property BillingOffice() As Identity
+    Public Property BillingOffice() As Identity Implements IOppServiceBase.BillingOffice
         Get
             Return CType(mCPVars.GetProperty("BillingOffice"), Identity)
         End Get
@@ -90,7 +90,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property BillingRole() As Identity
+    Public Property BillingRole() As Identity Implements IOppServiceBase.BillingRole
         Get
             Return CType(mCPVars.GetProperty("BillingRole"), Identity)
         End Get
@@ -99,7 +99,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property BOBillingCurrency() As Identity
+    Public Property BOBillingCurrency() As Identity Implements IOppServiceBase.BOBillingCurrency
         Get
             Return CType(mCPVars.GetProperty("BOBillingCurrency"), Identity)
         End Get
@@ -112,7 +112,7 @@ Public Class ApiOppService
     ''' Assignments through this setter are discarded. GetDefaults fills the value through
     ''' mCPVars.
     ''' </summary>
-    Public Property BOBillingRate() As Decimal
+    Public Property BOBillingRate() As Decimal Implements IOppServiceBase.BOBillingRate
         Get
             Return CDec(mCPVars.GetProperty("BOBillingRate"))
         End Get
@@ -120,7 +120,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property BOResourceCostRate() As Decimal
+    Public Property BOResourceCostRate() As Decimal Implements IOppServiceBase.BOResourceCostRate
         Get
             Return CDec(mCPVars.GetProperty("BOResourceCostRate"))
         End Get
@@ -128,7 +128,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property BORoleCostRate() As Decimal
+    Public Property BORoleCostRate() As Decimal Implements IOppServiceBase.BORoleCostRate
         Get
             Return CDec(mCPVars.GetProperty("BORoleCostRate"))
         End Get
@@ -136,7 +136,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property Comments() As String
+    Public Property Comments() As String Implements IOppServiceBase.Comments
         Get
             Return CStr(mCPVars.GetProperty("Comments"))
         End Get
@@ -148,7 +148,7 @@ Public Class ApiOppService
     ''' <summary>
     ''' Assignments are discarded. UpdateTotalCostAmount sets Cost to 0.
     ''' </summary>
-    Public Property Cost() As Decimal
+    Public Property Cost() As Decimal Implements IOppServiceBase.Cost
         Get
             Return CDec(mCPVars.GetProperty("Cost"))
         End Get
@@ -160,7 +160,7 @@ Public Class ApiOppService
     ''' Assignments are discarded. TotalCost is recomputed from NegotiatedCostRate and
     ''' EstimatedTime.
     ''' </summary>
-    Public Property TotalCost() As Decimal
+    Public Property TotalCost() As Decimal Implements IOppServiceBase.TotalCost
         Get
             Return CDec(mCPVars.GetProperty("TotalCost"))
         End Get
@@ -168,7 +168,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property Discount() As Decimal
+    Public Property Discount() As Decimal Implements IOppServiceBase.Discount
         Get
             Return CDec(mCPVars.GetProperty("Discount"))
         End Get
@@ -177,7 +177,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property EndDate() As Date
+    Public Property EndDate() As Date Implements IOppServiceBase.EndDate
         Get
             Return CDate(mCPVars.GetProperty("EndDate"))
         End Get
@@ -186,7 +186,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property EstimatedTime() As Double
+    Public Property EstimatedTime() As Double Implements IOppServiceBase.EstimatedTime
         Get
             Return CDbl(mCPVars.GetProperty("EstimatedTime"))
         End Get
@@ -195,7 +195,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property FixedFee() As Identity
+    Public Property FixedFee() As Identity Implements IOppServiceBase.FixedFee
         Get
             Return CType(mCPVars.GetProperty("FixedFee"), Identity)
         End Get
@@ -204,7 +204,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property Action() As CPObjectAction
+    Public Property Action() As CPObjectAction Implements IOppServiceBase.Action
         Get
             Return _Action
         End Get
@@ -213,7 +213,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property IsCapital() As Boolean
+    Public Property IsCapital() As Boolean Implements IOppServiceBase.IsCapital
         Get
             Return CBool(mCPVars.GetProperty("IsCapital"))
         End Get
@@ -222,7 +222,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property NegotiatedBillingRate() As Decimal
+    Public Property NegotiatedBillingRate() As Decimal Implements IOppServiceBase.NegotiatedBillingRate
         Get
             Return CDec(mCPVars.GetProperty("NegotiatedBillingRate"))
         End Get
@@ -234,7 +234,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property NegotiatedCostRate() As Decimal
+    Public Property NegotiatedCostRate() As Decimal Implements IOppServiceBase.NegotiatedCostRate
         Get
             Return CDec(mCPVars.GetProperty("NegotiatedCostRate"))
         End Get
@@ -246,7 +246,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property Resource() As Identity
+    Public Property Resource() As Identity Implements IOppServiceBase.Resource
         Get
             Return CType(mCPVars.GetProperty("Resource"), Identity)
         End Get
@@ -255,7 +255,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property ResourceCostRate() As Decimal
+    Public Property ResourceCostRate() As Decimal Implements IOppServiceBase.ResourceCostRate
         Get
             Return CDec(mCPVars.GetProperty("ResourceCostRate"))
         End Get
@@ -263,7 +263,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property OSFunction() As Identity
+    Public Property OSFunction() As Identity Implements IOppServiceBase.OSFunction
         Get
             Return CType(mCPVars.GetProperty("OSFunction"), Identity)
         End Get
@@ -274,7 +274,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property RoleCostRate() As Decimal
+    Public Property RoleCostRate() As Decimal Implements IOppServiceBase.RoleCostRate
         Get
             Return CDec(mCPVars.GetProperty("RoleCostRate"))
         End Get
@@ -282,7 +282,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property ServiceId() As String
+    Public Property ServiceId() As String Implements IOppServiceBase.ServiceId
         Get
             Return CStr(mCPVars.GetProperty("Service"))
         End Get
@@ -295,7 +295,7 @@ Public Class ApiOppService
     ''' Assignments are discarded. ServiceTotal is recomputed from NegotiatedBillingRate and
     ''' EstimatedTime.
     ''' </summary>
-    Public Property ServiceTotal() As Decimal
+    Public Property ServiceTotal() As Decimal Implements IOppServiceBase.ServiceTotal
         Get
             Return CDec(mCPVars.GetProperty("ServiceTotal"))
         End Get
@@ -303,7 +303,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property StandardBillingRate() As Decimal
+    Public Property StandardBillingRate() As Decimal Implements IOppServiceBase.StandardBillingRate
         Get
             Return CDec(mCPVars.GetProperty("StandardBillingRate"))
         End Get
@@ -311,7 +311,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property StandardCostRate() As Decimal
+    Public Property StandardCostRate() As Decimal Implements IOppServiceBase.StandardCostRate
         Get
             Return CDec(mCPVars.GetProperty("StandardCostRate"))
         End Get
@@ -319,7 +319,7 @@ Public Class ApiOppService
         End Set
     End Property
 
-    Public Property StartDate() As Date
+    Public Property StartDate() As Date Implements IOppServiceBase.StartDate
         Get
             Return CDate(mCPVars.GetProperty("StartDate"))
         End Get
@@ -332,7 +332,7 @@ Public Class ApiOppService
     ''' True only when FixedFee holds an id that is neither empty nor the empty Guid.
     ''' Assignments are discarded.
     ''' </summary>
-    Public Property IsFixedFee() As Boolean
+    Public Property IsFixedFee() As Boolean Implements IOppServiceBase.IsFixedFee
         Get
             If mCPVars.GetProperty("FixedFee") Is Nothing Then
                 Return False
@@ -593,7 +593,7 @@ Public Class ApiOppService
 
             If Not ex.HasError Then
                 ' check input metadata
-                If BypassMetadataCheck <> BO.CPMetadataCheck.ByPass Then
+                If BypassMetadataCheck <> Albezo.Base.UIBase.CPMetadataCheck.ByPass Then
                     ' filter object
                     Dim oLogs As CPLogs = ValidateMetadata(BypassMetadataCheck, objOriginal)
 
@@ -635,6 +635,46 @@ Public Class ApiOppService
             mCPEx.WriteLogs()
             ex.Dispose()
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The metadata check of an opportunity service: on add its values, on update its values
+    ''' against objOriginal's. Returns the fields that failed; other actions pass.
+    ''' </summary>
+    Private Function ValidateMetadata(ByVal BypassMetadataCheck As Albezo.Base.UIBase.CPMetadataCheck, Optional ByVal objOriginal As ApiOppService = Nothing) As CPLogs
+        Dim setEx As ApiException = mCPEx.Clone
+        Dim oCPLogs As New CPLogs
+
+        Try
+            setEx.SetSource(New System.Diagnostics.StackFrame)
+            setEx.SetLogs(CPLogLevelType.All, "validateMetadata", "")
+
+            _oMetaData.CPConnection = mCPCon
+            If Action = CPObjectAction.AddNew Then
+                oCPLogs = _oMetaData.Validate(_Entity, mCPVars, BypassMetadataCheck, Action, "", Nothing, "")
+            End If
+
+            If Action = CPObjectAction.Update Then
+                oCPLogs = _oMetaData.Validate(_Entity, mCPVars, BypassMetadataCheck, Action, ServiceId, objOriginal.mCPVars, "")
+            End If
+
+            If Not oCPLogs Is Nothing Then
+                If oCPLogs.Count = 0 Then
+                    setEx.SetLogs(CPLogLevelType.Info, "Validate Metadata successfully.", "")
+                Else
+                    setEx.SetLogs(CPLogLevelType.Info, CStr(oCPLogs.Count), "Total not valid fields:")
+                    setEx.Logs.Append(oCPLogs)
+                End If
+            End If
+        Catch ex As Exception
+            setEx.CopyError(ex, True)
+        Finally
+            mCPEx.CopyError(setEx, False)
+            setEx.WriteLogs(False)
+            setEx.Dispose()
+        End Try
+
+        Return oCPLogs
     End Function
 
     Private Function ValidateServiceFiscalPeriod(ByVal oOppServiceFiscalPeiod As ApiOppServiceFiscalPeriod, ByVal startDate As Date, ByVal endDate As Date, ByVal rateCalculationBased As ApiOppService.ServiceCalculationBase, ByVal serviceBillingRate As Decimal) As Boolean

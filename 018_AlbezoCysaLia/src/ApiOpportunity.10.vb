@@ -10,8 +10,6 @@ Partial Public Class ApiOpportunity
 
 #Region " Member Variables "
 #Region "Standard Properties"
-	Private _oOpportunityCSLA As OpportunityEntity
-	Private _oLookup As ApiLookup
 #End Region		'Standard Properties
 #End Region		'Member Variables
 

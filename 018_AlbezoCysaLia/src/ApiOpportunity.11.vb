@@ -433,7 +433,7 @@ Partial Public Class ApiOpportunity
                 ' element; a deeper node throws. The same applies to the udf node below.
                 oXmlDom.DocumentElement.RemoveChild(oXmlDom.SelectSingleNode("//bypassmetadatacheck"))
             Else
-                BypassMetadataCheck = CPMetadataCheck.DoCheck
+                BypassMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.DoCheck
             End If
             If Not oXmlDom.SelectSingleNode("//opportunityfixedfees") Is Nothing Then
                 Dim oCollection As New List(Of ApiOppFixedFee)

@@ -480,7 +480,7 @@ Partial Public Class ApiOpportunity
                 .ExternalClient = True
                 ' The entity's own metadata check is always suppressed. ValidateMe runs the
                 ' metadata check unless it is bypassed.
-                .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.Suppress)
+                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Suppress)
             End With
         Catch ex As Exception
             mCPExD.CopyError(ex)

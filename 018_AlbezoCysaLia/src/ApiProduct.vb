@@ -517,7 +517,7 @@ Public Class ApiProduct
     Public Function GetPrefRes() As DataSet
         ' The ADO recordset for the current user is converted into a DataSet whose single
         ' table is named NewTable.
-        Dim objPrefRes As New Utility.PreferredResource
+        Dim objPrefRes As New LegacyInterface.Utility.PreferredResource
         Dim rs As ADODB.Recordset
 
         Dim mErrEx As ApiException = mCPEx.Clone
@@ -529,7 +529,7 @@ Public Class ApiProduct
             'validate connection
             validateConnection()
 
-            objPrefRes = New Utility.PreferredResource
+            objPrefRes = New LegacyInterface.Utility.PreferredResource
 
             rs = objPrefRes.GetPreferredResources(mCPCon.ADOConnectionString, mCPCon.AlbezoUserId, "", "")
             GetPrefRes = Recordset2DataSet(rs, "NewTable")
@@ -1216,7 +1216,7 @@ Public Class ApiProduct
                 Dim oNewProduct As ProductEntity = ProductEntity.NewProduct(New Guid(.ProductId))
                 ' Metadata rules are checked earlier by ValidateMetadata inside
                 ' ValidateProductData. The entity's own metadata check is set to Ignore.
-                oNewProduct.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.Ignore)
+                oNewProduct.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Ignore)
                 ' Only the fields below are written. ProductDetailDescription,
                 ' ConvertOnCurrChg, the two RevRec GL codes, WorkgroupId and Deleted are
                 ' returned by the Get methods but keep the new entity's defaults here.
@@ -1373,7 +1373,7 @@ Public Class ApiProduct
                 oProduct = Albezo.BusinessServices.Product.ProductEntity.GetProduct(New System.Guid(.ProductId))
                 ' Metadata rules were checked in ValidateProductData. The entity's own
                 ' metadata check is set to Ignore.
-                oProduct.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.Ignore)
+                oProduct.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Ignore)
                 ' Only the fields below are written. ProductDetailDescription,
                 ' ConvertOnCurrChg, the two RevRec GL codes, WorkgroupId and Deleted keep
                 ' their stored values.

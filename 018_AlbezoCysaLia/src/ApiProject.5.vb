@@ -325,6 +325,57 @@ Partial Public Class ApiProject
         Return lReturn
     End Function
 
+    ''' <summary>
+    ''' UpdateByXML's load: the document's project element (lower case there) is laid over the
+    ''' values GetById loaded (with bNotInitialize True they stay where the XML has none), then its
+    ''' udf and BypassMetadataCheck sections and the split-bill overrides are read. Returns 0, or -7
+    ''' when the XML is empty or its element has no children.
+    ''' </summary>
+    Friend Function SetPropertiesByXML2(ByVal sXML As String, Optional ByVal bNotInitialize As Boolean = True) As Integer
+        Dim Ex As ApiException = mCPEx.Clone
+        Ex.SetSource(New System.Diagnostics.StackFrame)
+
+        Dim lReturn As Integer = -7
+
+        Try
+            If sXML.Length > 0 Then
+                Dim xmldoc As New XmlDocument
+                xmldoc.LoadXml(sXML)
+
+                Dim xmlNode As XmlNode = xmldoc.DocumentElement
+                If xmlNode Is Nothing OrElse Not (xmlNode.HasChildNodes) Then Exit Try
+                xmlNodeToEntity(xmlNode, Not bNotInitialize)
+
+                For Each oChild As XmlNode In xmlNode.ChildNodes
+                    Select Case oChild.Name.ToLower
+                        Case "udf"
+                            _sxmlUDF = ApiUDF.SetUDFByXMLNode(oChild, "Project", Me.ProjectId, String.Empty, String.Empty, True)
+                        Case "bypassmetadatacheck"
+                            Select Case oChild.InnerText
+                                Case "1"
+                                    BypassMetadataCheck = CPMetadataCheck.Yes
+                                Case "2"
+                                    BypassMetadataCheck = CPMetadataCheck.No
+                            End Select
+                    End Select
+                Next
+
+                lReturn = 0
+                SetPropertiesByXMLForProjectSB(sXML)
+            End If
+        Catch ex1 As Exception
+            Ex.CopyError(ex1, True)
+        End Try
+
+        If Ex.HasError Or Ex.Warnings.Count > 0 Then
+            mCPEx.CopyError(Ex, False)
+            Ex.WriteLogs(False)
+        End If
+        Ex.Dispose()
+
+        Return lReturn
+    End Function
+
     ' This function is to set some internal ids from the data set to the ApiProject instance (and passed in node XML doc) 
     ' for the properties which need to be set from data set.
     Private Sub SetInternalIds(ByVal dsIds As System.Data.DataSet, ByRef nodeXmlDoc As System.Xml.XmlDocument)

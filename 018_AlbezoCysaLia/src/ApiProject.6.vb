@@ -15,28 +15,28 @@ Partial Public Class ApiProject
     ''' Maps a stored switch setting to a metadata check mode. Any value that is not recognized
     ''' falls back to CheckAll.
     ''' </summary>
-    Private Function BypassMetadataCheckConvert(ByVal oSwitchSetting As Object, ByVal bisInputNumeric As Boolean) As CPMetadataCheck
+    Private Function BypassMetadataCheckConvert(ByVal oSwitchSetting As Object, ByVal bisInputNumeric As Boolean) As Albezo.Base.UIBase.CPMetadataCheck
         ' In numeric form, "1" means BypassAndSuppress, "2" means BypassChecksOnly, and
         ' anything else (including "0" or an empty value) means CheckAll.
         If bisInputNumeric Then
             Select Case CStr(oSwitchSetting)
                 Case "1"
-                    Return CPMetadataCheck.BypassAndSuppress
+                    Return Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress
                 Case "2"
-                    Return CPMetadataCheck.BypassChecksOnly
+                    Return Albezo.Base.UIBase.CPMetadataCheck.BypassChecksOnly
                 Case Else
-                    Return CPMetadataCheck.CheckAll
+                    Return Albezo.Base.UIBase.CPMetadataCheck.CheckAll
             End Select
         Else
             ' In text form, the value must match the enum member name exactly. A null setting
             ' throws here, because ToString is called on it directly.
             Select Case oSwitchSetting.ToString()
-                Case CPMetadataCheck.BypassAndSuppress.ToString
-                    Return CPMetadataCheck.BypassAndSuppress
-                Case CPMetadataCheck.BypassChecksOnly.ToString
-                    Return CPMetadataCheck.BypassChecksOnly
+                Case Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress.ToString
+                    Return Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress
+                Case Albezo.Base.UIBase.CPMetadataCheck.BypassChecksOnly.ToString
+                    Return Albezo.Base.UIBase.CPMetadataCheck.BypassChecksOnly
                 Case Else
-                    Return CPMetadataCheck.CheckAll
+                    Return Albezo.Base.UIBase.CPMetadataCheck.CheckAll
             End Select
         End If
     End Function
@@ -185,7 +185,7 @@ Partial Public Class ApiProject
             ' New Guid throws if ProjectId cannot be parsed. The outer Catch turns that into
             ' an error code.
             oProject = BusinessServices.Project.ProjectEntity.NewProject(New System.Guid(ProjectId))
-            oProject.SetMetaDataCheck(CPMetadataCheck.BypassAndSuppress)
+            oProject.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress)
             validateConnection()
 
             ' Exists checks the id just assigned against non-deleted projects, so reusing a
@@ -581,7 +581,7 @@ Partial Public Class ApiProject
 
             Dim oProject As BusinessServices.Project.ProjectEntity = BusinessServices.Project.ProjectEntity.GetProject(New System.Guid(ProjectId), True)
 
-            oProject.SetMetaDataCheck(CPMetadataCheck.BypassAndSuppress)
+            oProject.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress)
 
             assignValues(oProject, "OUT")
 

@@ -24,7 +24,7 @@ Partial Public Class ApiProject : Inherits APIEntityBase
   ''' </code>
   ''' </example>
   '''***************************************************************************
-  Function GetList(ByVal sCustomerId As String, ByVal sEngagementId As String, Optional ByVal iRetRows As Short = -1) As DataSet
+  Overloads Function GetList(ByVal sCustomerId As String, ByVal sEngagementId As String, Optional ByVal iRetRows As Short = -1) As DataSet
     ' This is a per-call clone, so this call's errors and logs are gathered separately and merged
     ' into mCPEx in Finally.
     Dim oEx As ApiException = mCPEx.Clone

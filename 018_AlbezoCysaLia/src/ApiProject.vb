@@ -128,7 +128,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property AllowExpenseOveride() As Boolean
+    Public Property AllowExpenseOveride() As Boolean Implements IProjectBase.AllowExpenseOveride
         Get
             ' The key and the template element are both spelled "Overide"; renaming one without
             ' the other stops them matching.
@@ -139,7 +139,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property AllowTransfer() As Boolean
+    Public Property AllowTransfer() As Boolean Implements IProjectBase.AllowTransfer
         Get
             ' If mCPVars returns Nothing, CType yields False, so an unset flag reads as not
             ' allowed.
@@ -150,7 +150,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property AlternateName() As String
+    Public Property AlternateName() As String Implements IProjectBase.AlternateName
         Get
             ' If mCPVars returns Nothing, CType keeps it Nothing, so an unset string does not read
             ' back as an empty string.
@@ -161,7 +161,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property AltSecondLevelApprover() As Albezo.CommonServices.DataTypes.Identity
+    Public Property AltSecondLevelApprover() As Albezo.CommonServices.DataTypes.Identity Implements IProjectBase.AltSecondLevelApprover
         Get
             Return CType(mCPVars.GetProperty("AltSecondLevelApprover"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -173,7 +173,7 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property AvailToGuest() As Boolean
+    Public Property AvailToGuest() As Boolean Implements IProjectBase.AvailToGuest
         Get
             Return CType(mCPVars.GetProperty("AvailToGuest"), Boolean)
         End Get
@@ -186,7 +186,7 @@ Partial Public Class ApiProject
     ''' The Baseline values appear in the create template only under Task, never at project level,
     ''' and not in the project template at all.
     ''' </summary>
-    Public Property BaselineFinish() As Date
+    Public Property BaselineFinish() As Date Implements IProjectBase.BaselineFinish
         Get
             ' If mCPVars returns Nothing, CType gives the default Date (its minimum value) rather
             ' than raising an error.
@@ -197,7 +197,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property BaseLineHours() As Double
+    Public Property BaseLineHours() As Double Implements IProjectBase.BaseLineHours
         Get
             ' The key is BaseLineHours with a capital L, matching the Task element in the create
             ' template, while BaselineStart and BaselineFinish use a lower-case l.
@@ -208,7 +208,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property BaselineStart() As Date
+    Public Property BaselineStart() As Date Implements IProjectBase.BaselineStart
         Get
             Return CType(mCPVars.GetProperty("BaselineStart"), Date)
         End Get
@@ -218,7 +218,7 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property Billable() As Boolean
+    Public Property Billable() As Boolean Implements IProjectBase.Billable
         Get
             Return CType(mCPVars.GetProperty("Billable"), Boolean)
         End Get
@@ -228,7 +228,7 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property BillingContact() As Albezo.CommonServices.DataTypes.Identity
+    Public Property BillingContact() As Albezo.CommonServices.DataTypes.Identity Implements IProjectBase.BillingContact
         Get
             Return CType(mCPVars.GetProperty("BillingContact"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -238,7 +238,7 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property CoMgrAddNewTask() As Boolean
+    Public Property CoMgrAddNewTask() As Boolean Implements IProjectBase.CoMgrAddNewTask
         Get
             Return CType(mCPVars.GetProperty("CoMgrAddNewTask"), Boolean)
         End Get
@@ -247,7 +247,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property CoMgrAssignSumTask() As Boolean
+    Public Property CoMgrAssignSumTask() As Boolean Implements IProjectBase.CoMgrAssignSumTask
         Get
             Return CType(mCPVars.GetProperty("CoMgrAssignSumTask"), Boolean)
         End Get
@@ -256,7 +256,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property CoMgrDeleteTask() As Boolean
+    Public Property CoMgrDeleteTask() As Boolean Implements IProjectBase.CoMgrDeleteTask
         Get
             Return CType(mCPVars.GetProperty("CoMgrDeleteTask"), Boolean)
         End Get
@@ -265,7 +265,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property CPProjectType() As Albezo.CommonServices.DataTypes.Identity
+    Public Property CPProjectType() As Albezo.CommonServices.DataTypes.Identity Implements IProjectBase.CPProjectType
         Get
             Return CType(mCPVars.GetProperty("CPProjectType"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -274,7 +274,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property Currency() As String
+    Public Property Currency() As String Implements IProjectBase.Currency
         Get
             Return CType(mCPVars.GetProperty("Currency"), String)
         End Get
@@ -283,7 +283,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property Customer() As Albezo.CommonServices.DataTypes.Identity
+    Public Property Customer() As Albezo.CommonServices.DataTypes.Identity Implements IProjectBase.Customer
         Get
             Return CType(mCPVars.GetProperty("Customer"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -292,7 +292,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property Description() As String
+    Public Property Description() As String Implements IProjectBase.Description
         Get
             Return CType(mCPVars.GetProperty("Description"), String)
         End Get
@@ -301,7 +301,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity
+    Public Property Engagement() As Albezo.CommonServices.DataTypes.Identity Implements IProjectBase.Engagement
         Get
             Return CType(mCPVars.GetProperty("Engagement"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -310,7 +310,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property ExpenseBudget() As Decimal
+    Public Property ExpenseBudget() As Decimal Implements IProjectBase.ExpenseBudget
         Get
             Return CType(mCPVars.GetProperty("ExpenseBudget"), Decimal)
         End Get
@@ -319,7 +319,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property FirstStatus() As Date
+    Public Property FirstStatus() As Date Implements IProjectBase.FirstStatus
         Get
             Return CType(mCPVars.GetProperty("FirstStatus"), Date)
         End Get
@@ -328,7 +328,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property LabourBudget() As Decimal
+    Public Property LabourBudget() As Decimal Implements IProjectBase.LabourBudget
         Get
             Return CType(mCPVars.GetProperty("LabourBudget"), Decimal)
         End Get
@@ -337,7 +337,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property MSP_ProjectId() As Nullable(Of Integer)
+    Public Property MSP_ProjectId() As Nullable(Of Integer) Implements IProjectBase.MSP_ProjectId
         Get
             ' Unlike the other numeric properties, an absent value stays Nothing here instead of
             ' collapsing to 0.
@@ -361,7 +361,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property OtherExpenseBudget() As Decimal
+    Public Property OtherExpenseBudget() As Decimal Implements IProjectBase.OtherExpenseBudget
         Get
             Return CType(mCPVars.GetProperty("OtherExpenseBudget"), Decimal)
         End Get
@@ -370,7 +370,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property PlannedFinish() As Date
+    Public Property PlannedFinish() As Date Implements IProjectBase.PlannedFinish
         Get
             Return CType(mCPVars.GetProperty("PlannedFinish"), Date)
         End Get
@@ -379,7 +379,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property PlannedHours() As Double
+    Public Property PlannedHours() As Double Implements IProjectBase.PlannedHours
         Get
             Return CType(mCPVars.GetProperty("PlannedHours"), Double)
         End Get
@@ -388,7 +388,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property PlannedStart() As Date
+    Public Property PlannedStart() As Date Implements IProjectBase.PlannedStart
         Get
             Return CType(mCPVars.GetProperty("PlannedStart"), Date)
         End Get
@@ -397,7 +397,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property ProjectContact() As Albezo.CommonServices.DataTypes.Identity
+    Public Property ProjectContact() As Albezo.CommonServices.DataTypes.Identity Implements IProjectBase.ProjectContact
         Get
             Return CType(mCPVars.GetProperty("ProjectContact"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -430,7 +430,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property ProjectPriority() As Double
+    Public Property ProjectPriority() As Double Implements IProjectBase.ProjectPriority
         Get
             Return CType(mCPVars.GetProperty("ProjectPriority"), Double)
         End Get
@@ -439,7 +439,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property ProjectStatus() As String
+    Public Property ProjectStatus() As String Implements IProjectBase.ProjectStatus
         Get
             Return CType(mCPVars.GetProperty("ProjectStatus"), String)
         End Get
@@ -448,7 +448,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property ProjectType() As String
+    Public Property ProjectType() As String Implements IProjectBase.ProjectType
         Get
             Return CType(mCPVars.GetProperty("ProjectType"), String)
         End Get
@@ -457,7 +457,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property ProjectValue() As Decimal
+    Public Property ProjectValue() As Decimal Implements IProjectBase.ProjectValue
         Get
             Return CType(mCPVars.GetProperty("ProjectValue"), Decimal)
         End Get
@@ -466,7 +466,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property ProposedPhase() As String
+    Public Property ProposedPhase() As String Implements IProjectBase.ProposedPhase
         Get
             Return CType(mCPVars.GetProperty("ProposedPhase"), String)
         End Get
@@ -475,7 +475,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property SecondLevelApproval() As Boolean
+    Public Property SecondLevelApproval() As Boolean Implements IProjectBase.SecondLevelApproval
         Get
             Return CType(mCPVars.GetProperty("SecondLevelApproval"), Boolean)
         End Get
@@ -484,7 +484,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property SecondLevelApprover() As Albezo.CommonServices.DataTypes.Identity
+    Public Property SecondLevelApprover() As Albezo.CommonServices.DataTypes.Identity Implements IProjectBase.SecondLevelApprover
         Get
             Return CType(mCPVars.GetProperty("SecondLevelApprover"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -494,7 +494,7 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property StatusFrequency() As Short
+    Public Property StatusFrequency() As Short Implements IProjectBase.StatusFrequency
         Get
             Return CType(mCPVars.GetProperty("StatusFrequency"), Short)
         End Get
@@ -505,7 +505,7 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property SubProjectOrder() As Integer
+    Public Property SubProjectOrder() As Integer Implements IProjectBase.SubProjectOrder
         Get
             Return CType(mCPVars.GetProperty("SubProjectOrder"), Integer)
         End Get
@@ -515,7 +515,7 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property SumMgrAddNewTask() As Boolean
+    Public Property SumMgrAddNewTask() As Boolean Implements IProjectBase.SumMgrAddNewTask
         Get
             Return CType(mCPVars.GetProperty("SumMgrAddNewTask"), Boolean)
         End Get
@@ -525,7 +525,7 @@ Partial Public Class ApiProject
     End Property
 
 
-    Public Property SumMgrDeleteTask() As Boolean
+    Public Property SumMgrDeleteTask() As Boolean Implements IProjectBase.SumMgrDeleteTask
         Get
             Return CType(mCPVars.GetProperty("SumMgrDeleteTask"), Boolean)
         End Get
@@ -534,7 +534,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property SumMgrEditTask() As Boolean
+    Public Property SumMgrEditTask() As Boolean Implements IProjectBase.SumMgrEditTask
         Get
             Return CType(mCPVars.GetProperty("SumMgrEditTask"), Boolean)
         End Get
@@ -565,7 +565,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property WorkPerformedFor() As Albezo.CommonServices.DataTypes.Identity
+    Public Property WorkPerformedFor() As Albezo.CommonServices.DataTypes.Identity Implements IProjectBase.WorkPerformedFor
         Get
             Return CType(mCPVars.GetProperty("WorkPerformedFor"), Albezo.CommonServices.DataTypes.Identity)
         End Get
@@ -588,7 +588,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property AllowExpenseLocOverride() As Boolean
+    Public Property AllowExpenseLocOverride() As Boolean Implements IProjectWorkCodeLocation.AllowExpenseLocOverride
         Get
             Return CType(mCPVars.GetProperty("AllowExpenseLocOverride"), Boolean)
         End Get
@@ -597,7 +597,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property AllowNonProjectLocations() As Boolean
+    Public Property AllowNonProjectLocations() As Boolean Implements IProjectWorkCodeLocation.AllowNonProjectLocations
         Get
             Return CType(mCPVars.GetProperty("AllowNonProjectLocations"), Boolean)
         End Get
@@ -625,7 +625,7 @@ Partial Public Class ApiProject
         End Set
     End Property
 
-    Public Property WorkCodeCategory() As Albezo.CommonServices.DataTypes.Identity
+    Public Property WorkCodeCategory() As Albezo.CommonServices.DataTypes.Identity Implements IWorkCodeLocation.WorkCodeCategory
         Get
             Return CType(mCPVars.GetProperty("WorkCodeCategory"), Albezo.CommonServices.DataTypes.Identity)
         End Get

@@ -32,7 +32,7 @@ Partial Public Class ApiRequest
 		Call mCPEx.SetSource(oSource)
 		oSource = Nothing
 
-		Call mCPEx.SetLogs(CPLogLevelType.Information, sId, "sId:")
+		Call mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Information, sId, "sId:")
 
 		If sId.Length > 0 Then
 			sRequestId = sId
@@ -109,7 +109,7 @@ Partial Public Class ApiRequest
 						If sRequestId = RequestId Then
 							Deleted = True
 						End If
-						Call mCPEx.SetLogs(CPLogLevelType.Debug, "Request " & sRequestId & " successfully deleted.")
+						Call mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Debug, "Request " & sRequestId & " successfully deleted.")
 					Else
 						iRtn = ApiErrors.BadObjErr
 					End If
@@ -199,7 +199,7 @@ out:
 				RequestId = sId
 			End If
 
-			Call mCPEx.SetLogs(CPLogLevelType.Information, RequestId, "RequestId:")
+			Call mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Information, RequestId, "RequestId:")
 
 			'Check Request Id is a valid guid
 			If Not COMUtility.IsValidId(RequestId) Then
@@ -434,7 +434,7 @@ out:
 					End If
 
 					With oBudReq
-						.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.PerformCheck)
+						.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.PerformCheck)
 						.HelpDeskId = COMUtility.Empty2IdentityField(HelpDesk.Id)
 						.Product = COMUtility.Empty2IdentityField(Product.Id)
 						.RequestType = COMUtility.Empty2CodeField(RequestType.Id)

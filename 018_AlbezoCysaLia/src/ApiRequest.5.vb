@@ -324,7 +324,7 @@ Partial Public Class ApiRequest
                 oDB = New DBAccess(mCPCon.ConnectionString, "SqlClient")
                 ' An empty sEngagementId is sent as _NULLGUID, the same as leaving the
                 ' parameter out.
-                alParams.Add(New CPDBParameter("@EngagementId", DbType.Guid, New Guid(IIf(sEngagementId = String.Empty, _NULLGUID, sEngagementId)), ParameterDirection.Input))
+                alParams.Add(New CPDBParameter("@EngagementId", DbType.Guid, New Guid(CStr(IIf(sEngagementId = String.Empty, _NULLGUID, sEngagementId))), ParameterDirection.Input))
                 sCompanyId = COMUtility.Guid2String(DirectCast(oDB.ExecuteScalar(sSQL, alParams, CommandType.Text, 0), Guid))
 
                 ' An empty RequestType.Id, or one longer than three characters, is replaced
@@ -337,9 +337,9 @@ Partial Public Class ApiRequest
                 ' The list is reused. Clearing it keeps the @EngagementId of the first query
                 ' from being sent to GetPriority ahead of @CustomerId.
                 alParams.Clear()
-                alParams.Add(New CPDBParameter("@CustomerId", DbType.Guid, New Guid(IIf(sCompanyId = String.Empty, _NULLGUID, sCompanyId)), ParameterDirection.Input))
-                alParams.Add(New CPDBParameter("@EngagementId", DbType.Guid, New Guid(IIf(sEngagementId = String.Empty, _NULLGUID, sEngagementId)), ParameterDirection.Input))
-                alParams.Add(New CPDBParameter("@ProductId", DbType.Guid, New Guid(IIf(sProductId = String.Empty, _NULLGUID, sProductId)), ParameterDirection.Input))
+                alParams.Add(New CPDBParameter("@CustomerId", DbType.Guid, New Guid(CStr(IIf(sCompanyId = String.Empty, _NULLGUID, sCompanyId))), ParameterDirection.Input))
+                alParams.Add(New CPDBParameter("@EngagementId", DbType.Guid, New Guid(CStr(IIf(sEngagementId = String.Empty, _NULLGUID, sEngagementId))), ParameterDirection.Input))
+                alParams.Add(New CPDBParameter("@ProductId", DbType.Guid, New Guid(CStr(IIf(sProductId = String.Empty, _NULLGUID, sProductId))), ParameterDirection.Input))
                 alParams.Add(New CPDBParameter("@ResourceId", DbType.Guid, New Guid(mCPCon.AlbezoUserId), ParameterDirection.Input))
                 alParams.Add(New CPDBParameter("@RequestType", DbType.String, RequestType.Id, ParameterDirection.Input))
                 ' bIsEngagementSLATracked and bSLARequired are never changed in this method,

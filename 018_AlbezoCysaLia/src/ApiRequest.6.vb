@@ -177,8 +177,8 @@ Partial Public Class ApiRequest
                ctx = Nothing
                Me._Action = CPObjectAction.View
 
-               oEx.SetLogs(CPLogLevelType.Trace, sRequestId, "sRequestId:")
-               oEx.SetLogs(CPLogLevelType.Trace, sActionResource, "sActionResource:")
+               oEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, sRequestId, "sRequestId:")
+               oEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, sActionResource, "sActionResource:")
 
                'Load the specified Request or create a new Request
                If (sRequestId = String.Empty) Or (Not IsValidId(sRequestId, False)) Then
@@ -289,7 +289,7 @@ Partial Public Class ApiRequest
                    ' An empty id is mapped to the null GUID because New Guid("") would throw; IIf
                    ' evaluates both branches, which is harmless here since both are strings.
                    parameters.Add(New CPDBParameter("@OtherId", DbType.Guid, _
-                       New Guid(IIf(sRequestCategoryId = String.Empty, _NULLGUID, sRequestCategoryId)), ParameterDirection.Input))
+                       New Guid(CStr(IIf(sRequestCategoryId = String.Empty, _NULLGUID, sRequestCategoryId))), ParameterDirection.Input))
                    parameters.Add(New CPDBParameter("@Hour", DbType.String, _
                        "0", ParameterDirection.Input))
 

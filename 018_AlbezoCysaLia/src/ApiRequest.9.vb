@@ -154,7 +154,7 @@ Partial Public Class ApiRequest
             Else
                 ' With no bypassmetadatacheck element, the setting goes back to CheckNone on
                 ' every call and does not carry over from an earlier call.
-                Me.BypassMetadataCheck = CPMetadataCheck.CheckNone
+                Me.BypassMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.CheckNone
             End If
 
             xmlNodeToEntity(xmlNode)
@@ -621,8 +621,8 @@ Partial Public Class ApiRequest
             StckFrm = Nothing
 
             ' Both inputs are written to the data-store log before any check.
-            ApiEx.SetLogs(CPLogLevelType.CPLogDataStore, sUDFField, "sUDFField: ")
-            ApiEx.SetLogs(CPLogLevelType.CPLogDataStore, sUDFValue, "sUDFValue: ")
+            ApiEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.CPLogDataStore, sUDFField, "sUDFField: ")
+            ApiEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.CPLogDataStore, sUDFValue, "sUDFValue: ")
 
             If Len(sUDFField) = 0 Or Len(sUDFValue) = 0 Then
 
@@ -632,7 +632,7 @@ Partial Public Class ApiRequest
 
             oLookup.CPConnection = mCPCon
 
-            strRequestId = oLookup.GetIdByUDFText(CPEntity.CPRequest, sUDFField, sUDFValue)
+            strRequestId = oLookup.GetIdByUDFText(CPEntity.Request, sUDFField, sUDFValue)
 
             ' Lookup errors are copied over and the id is cleared, so a result is never
             ' returned together with an error.

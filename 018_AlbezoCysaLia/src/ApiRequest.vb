@@ -288,7 +288,7 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property HistoryUpdate As String
+	Public Property HistoryUpdate As String Implements Base.BusinessBase.IRequestBase.HistoryUpdate
 		Get
 			Return mCPVars.GetProperty("HistoryUpdate").ToString
 		End Get
@@ -485,7 +485,7 @@ Partial Public Class ApiRequest
 		End Get
 	End Property
 
-	Public Property RequestDemand As String
+	Public Property RequestDemand As String Implements Base.BusinessBase.IRequestBase.RequestDemand
 		Get
 			''Change is made to resolve the issue in updating the request description and Extended Description
 			''Date: 13th Mar 2017
@@ -496,7 +496,7 @@ Partial Public Class ApiRequest
 		End Set
 	End Property
 
-	Public Property sxmlUDF As String
+	Public Property sxmlUDF As String Implements Base.BusinessBase.IRequestBase.sxmlUDF
 		Get
 			Return IIf(mCPVars.GetProperty("sxmlUDF") Is Nothing, String.Empty, mCPVars.GetProperty("sxmlUDF"))
 		End Get
@@ -515,7 +515,7 @@ Partial Public Class ApiRequest
 	End Property
 
 
-	Public Property ByPassWorkflow As Boolean
+	Public Property ByPassWorkflow As Boolean Implements Base.BusinessBase.IRequestBase.ByPassWorkflow
 		Get
 			' A missing value reads as False, so workflow is not bypassed unless this is set
 			' explicitly.

@@ -24,14 +24,14 @@ Public Class ApiRequestDemand
     ''' </summary>
     Friend Const ClassId As String = "8655A880-D7F5-4344-8872-57E6F12833C2"
     Const _mVersion As String = "15.00"
-    Public ReadOnly Property mVersion As String
+    Public ReadOnly Property mVersion As String Implements IBusinessBase.mVersion
         Get
             Return _mVersion
         End Get
     End Property
 
     Private _Entity As CPEntity = CPEntity.RequestDemand
-    Public ReadOnly Property Entity As CPEntity
+    Public ReadOnly Property Entity As CPEntity Implements IBusinessBase.Entity
         Get
             Return _Entity
         End Get

@@ -37,7 +37,7 @@ Partial Public Class ApiResource
         Try
             'reset error handling
             ocpEx.SetSource(New StackFrame)
-            _Action = CPObjectAction.Read
+            _Action = Albezo.Base.BusinessBase.CPObjectAction.Read
 
             'if no xml provided, pull the xml structure
             If sXML = String.Empty Then sXML = GetXMLStructure()

@@ -22,7 +22,7 @@ Partial Public Class ApiResource
 #Region " UI Base Members "
 
     'Property ExpenseApprovalDelegated
-    Public Property ExpenseApprovalDelegated() As Boolean
+    Public Property ExpenseApprovalDelegated() As Boolean Implements Albezo.Base.BusinessBase.IResourceBase.ExpenseApprovalDelegated
         Get
             ' IIf evaluates both branches, so GetProperty runs twice. A missing value reads as
             ' False, and the Object result is converted to Boolean on return.
@@ -53,7 +53,7 @@ Partial Public Class ApiResource
         End Set
     End Property
     'Property lsxmlUDF
-    Public Property sxmlUDF() As [String]
+    Public Property sxmlUDF() As [String] Implements Albezo.Base.BusinessBase.IResourceBase.sxmlUDF
         Get
             Return IIf(Me.mCPVars.GetProperty("sxmlUDF") Is Nothing, String.Empty, Me.mCPVars.GetProperty("sxmlUDF"))
 
@@ -65,7 +65,7 @@ Partial Public Class ApiResource
 
     'URT-220609
     'Property InOutMsg
-    Public Property InOut() As Boolean
+    Public Property InOut() As Boolean Implements Albezo.Base.BusinessBase.IResourceBase.InOut
         Get
             Return IIf(Me.mCPVars.GetProperty("InOut") Is Nothing, False, Me.mCPVars.GetProperty("InOut"))
         End Get
@@ -75,7 +75,7 @@ Partial Public Class ApiResource
     End Property
 
     'Property InOutMsg
-    Public Property InOutMsg() As [String]
+    Public Property InOutMsg() As [String] Implements Albezo.Base.BusinessBase.IResourceBase.InOutMsg
         Get
             Return IIf(Me.mCPVars.GetProperty("InOutMsg") Is Nothing, String.Empty, Me.mCPVars.GetProperty("InOutMsg"))
         End Get
@@ -85,7 +85,7 @@ Partial Public Class ApiResource
     End Property
 
     'Property TimeZone
-    Public Property TimeZone() As Albezo.CommonServices.DataTypes.Identity
+    Public Property TimeZone() As Albezo.CommonServices.DataTypes.Identity Implements Albezo.Base.BusinessBase.IResourceBase.TimeZone
         Get
             ' EST is returned only when mCPVars holds no TimeZone value. A new Identity is built
             ' on each read and is not stored.
@@ -101,7 +101,7 @@ Partial Public Class ApiResource
     End Property
 
     ' Property ExemptFromResRequest
-    Public Property ExemptFromResRequest() As Boolean
+    Public Property ExemptFromResRequest() As Boolean Implements Albezo.Base.BusinessBase.IResourceBase.ExemptFromResRequest
         Get
             Return IIf(Me.mCPVars.GetProperty("ExemptFromResRequest") Is Nothing, False, Me.mCPVars.GetProperty("ExemptFromResRequest"))
         End Get
@@ -112,7 +112,7 @@ Partial Public Class ApiResource
 
 
     ' Property ManagePersonalPortal
-    Public Property ManagePersonalPortal() As Boolean
+    Public Property ManagePersonalPortal() As Boolean Implements Albezo.Base.BusinessBase.IResourceBase.ManagePersonalPortal
         Get
             Return IIf(Me.mCPVars.GetProperty("ManagePersonalPortal") Is Nothing, False, Me.mCPVars.GetProperty("ManagePersonalPortal"))
         End Get
@@ -507,21 +507,21 @@ Partial Public Class ApiResource
             'Numeric switch settings were exposed in previous builds.
             Select Case CStr(oSwitchSetting)
                 Case "1"
-                    Return CommonServices.BO.CPMetadataCheck.Mandatory
+                    Return Albezo.Base.UIBase.CPMetadataCheck.Mandatory
                 Case "2"
-                    Return CommonServices.BO.CPMetadataCheck.HybridCulture
+                    Return Albezo.Base.UIBase.CPMetadataCheck.HybridCulture
                 Case Else
-                    Return CommonServices.BO.CPMetadataCheck.Disabled
+                    Return Albezo.Base.UIBase.CPMetadataCheck.Disabled
             End Select
         Else
             'This is used when string constant is passed in. getting the numberic equivvalent from enum object.
             Select Case oSwitchSetting.ToString
-                Case CommonServices.BO.CPMetadataCheck.Mandatory.ToString
-                    Return CommonServices.BO.CPMetadataCheck.Mandatory
-                Case CommonServices.BO.CPMetadataCheck.HybridCulture.ToString
-                    Return CommonServices.BO.CPMetadataCheck.HybridCulture
+                Case Albezo.Base.UIBase.CPMetadataCheck.Mandatory.ToString
+                    Return Albezo.Base.UIBase.CPMetadataCheck.Mandatory
+                Case Albezo.Base.UIBase.CPMetadataCheck.HybridCulture.ToString
+                    Return Albezo.Base.UIBase.CPMetadataCheck.HybridCulture
                 Case Else
-                    Return CommonServices.BO.CPMetadataCheck.Disabled
+                    Return Albezo.Base.UIBase.CPMetadataCheck.Disabled
             End Select
         End If
     End Function

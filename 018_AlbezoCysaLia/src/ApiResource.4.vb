@@ -530,6 +530,156 @@ Partial Public Class ApiResource
         End If
     End Sub
 
+    ''' <summary>
+    ''' Loads a resource element (CreateByXML, UpdateByXML) into this object: its fields through the
+    ''' property metadata, the address and payroll sections into Address and Payroll, the rates,
+    ''' roles, features and udf sections and the bypassmetadatacheck setting; references given only
+    ''' by name or user-defined id get their ids from getInternalIds. With bNotInitialize False the
+    ''' object is reset first. Returns 0, -7 for an invalid resource id, -9 when the XML cannot be
+    ''' read.
+    ''' </summary>
+    Public Function SetPropertiesByXML(ByVal sXML As String, Optional ByVal bNotInitialize As Boolean = True) As Integer
+        Dim oex As ApiException = mCPEx.Clone
+        Dim iRet As Integer = -9
+        Dim dsIds As DataSet = Nothing
+        Dim xmlDoc As New XmlDocument
+        Dim xResource As XmlNode
+        Dim oNode As XmlNode
+        Dim sResourceId As String = String.Empty
+
+        Try
+            oex.SetSource(New StackFrame)
+
+            If sXML.LastIndexOf("/root") > 0 Then
+                sXML = sXML.Replace("<root>", String.Empty)
+                sXML = sXML.Replace("</root>", String.Empty)
+            End If
+
+            xmlDoc.LoadXml(COMUtility.CleanXMLString(sXML))
+            xResource = xmlDoc.DocumentElement
+
+            If Not bNotInitialize Then
+                initial()
+            End If
+
+            ' Roles and features given with their id are added to the lists here; the other
+            ' references come back as rows to resolve.
+            dsIds = getInternalIds(xmlDoc.OuterXml)
+
+            oNode = xResource.SelectSingleNode("resourceid")
+            If Not oNode Is Nothing Then
+                sResourceId = Trim(oNode.InnerText)
+                If sResourceId.Length > 0 AndAlso Not COMUtility.IsValidId(sResourceId, False) Then
+                    iRet = -7
+                    oex.SetError(iRet, "Invalid ResourceId.", True, "")
+                End If
+            End If
+
+            oNode = xResource.SelectSingleNode("bypassmetadatacheck")
+            If Not oNode Is Nothing Then
+                Me.BypassMetadataCheck = BypassMetadataCheckConvert(oNode.InnerText, IsNumeric(oNode.InnerText))
+                xResource.RemoveChild(oNode)
+            End If
+
+            oNode = xResource.SelectSingleNode("udf")
+            If Not oNode Is Nothing Then
+                If oNode.HasChildNodes Then sxmlUDF = oNode.OuterXml
+                xResource.RemoveChild(oNode)
+            End If
+
+            oNode = xResource.SelectSingleNode("address")
+            If Not oNode Is Nothing Then
+                If oNode.HasChildNodes Then
+                    Address.CPConnection = mCPCon
+                    If Address.SetPropertiesByXML(oNode.OuterXml, True) <> 0 Then oex.CopyError(Address.CPException, False)
+                End If
+                xResource.RemoveChild(oNode)
+            End If
+
+            oNode = xResource.SelectSingleNode("payroll")
+            If Not oNode Is Nothing Then
+                If oNode.HasChildNodes Then
+                    Payroll.CPConnection = mCPCon
+                    If Payroll.SetPropertiesByXML(oNode.OuterXml, True) <> 0 Then oex.CopyError(Payroll.CPException, False)
+                End If
+                xResource.RemoveChild(oNode)
+            End If
+
+            xmlNodeToEntity(xResource, False)
+
+            If sResourceId.Length > 0 Then ResourceId = sResourceId
+
+            ' Ids resolved from names, user-defined ids or first and last names.
+            If Not dsIds Is Nothing AndAlso dsIds.Tables.Count > 0 Then
+                For Each oRow As DataRow In dsIds.Tables(0).Rows
+                    Dim sTag As String = oRow.Item("tagname").ToString.ToLower.Split("."c)(0)
+                    Dim sId As String = oRow.Item("id").ToString
+                    If sId = "multirow" Then
+                        oex.SetWarnings(-11, "Can't get internal id for [" & sTag & "] because duplicate name/userdefinedid exists in Albezo")
+                    ElseIf sId = "norow" Then
+                        oex.SetWarnings(-10, "Can't get internal id for [" & sTag & "] because name/userdefinedid doesn't exist in Albezo")
+                    Else
+                        Select Case sTag
+                            Case "reportsto"
+                                ReportsTo.Id = sId
+                            Case "timeapprover"
+                                TimeApprover.Id = sId
+                            Case "delegatetimeapprover"
+                                DelegateTimeApprover.Id = sId
+                            Case "expenseapprover"
+                                ExpenseApprover.Id = sId
+                            Case "delegateexpenseapprover"
+                                DelegateExpenseApprover.Id = sId
+                            Case "primaryfunction"
+                                PrimaryFunction.Id = sId
+                            Case "globalworkgroup"
+                                GlobalWorkgroup.Id = sId
+                            Case "workgroup"
+                                Workgroup.Id = sId
+                            Case "costcenter"
+                                CostCenter.Id = sId
+                            Case "timezone"
+                                TimeZone.Id = sId
+                            Case "country"
+                                Address.Country.Id = sId
+                            Case "stateprovince"
+                                Address.StateProvince.Id = sId
+                            Case "location"
+                                Address.Location.Id = sId
+                            Case "payrollcycle"
+                                Payroll.PayrollCycle.Id = sId
+                            Case "certificationcycle"
+                                Payroll.CertificationCycle.Id = sId
+                            Case "role"
+                                If ResourceRoles.Find(Function(sx) sx = sId) Is Nothing Then ResourceRoles.Add(sId)
+                            Case "feature"
+                                If ResourceFeatures.Find(Function(sx) sx = sId) Is Nothing Then ResourceFeatures.Add(sId)
+                        End Select
+                    End If
+                Next
+            End If
+
+            ' Rates come last: SetRates reads the resource id set above. It marks the object for
+            ' update, so the caller's action is put back.
+            oNode = xResource.SelectSingleNode("resourcerates")
+            If Not oNode Is Nothing AndAlso Not oNode.SelectSingleNode("rate/*[text()]") Is Nothing Then
+                Dim eAction As CPObjectAction = _Action
+                SetRates(oNode.OuterXml)
+                _Action = eAction
+            End If
+
+            iRet = 0
+        Catch ex As Exception
+            oex.CopyError(ex, False)
+        Finally
+            mCPEx.CopyError(oex, False)
+            mCPEx.WriteLogs(False)
+            oex.Dispose()
+        End Try
+
+        Return iRet
+    End Function
+
 #Region " Set Common Values "
     ''' <summary>
     ''' Chooses the effective date. The given date is used if set. Otherwise, for a new resource,

@@ -48,7 +48,7 @@ Partial Public Class ApiResource
 
             With _oResource
                 .ExternalClient = True
-                .SetMetaDataCheck(CPMetadataCheck.Metadata)
+                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Metadata)
 
                 .FirstName = FirstName
                 .LastName = LastName
@@ -390,7 +390,7 @@ Partial Public Class ApiResource
                 ' ======================
                 ' Manipulating Roles - As a check for existing roles is done, only add new roles and delete old roles
                 Dim existingRoles = New HashSet(Of String)(From x In .Roles
-                                                           Select x.RoleId.ToString)
+                                                           Select RoleId = x.RoleId.ToString)
 
                 'Note: Updated the roleId to match the Guid.ToString used by the Service Layer
                 Dim roleAdds = Me.ResourceRoles.Except(existingRoles, StringComparer.OrdinalIgnoreCase)

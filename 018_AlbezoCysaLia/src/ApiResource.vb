@@ -68,7 +68,7 @@ Imports Albezo.CommonServices.Crypto
 
 #Region " Identity Properties "
 
-    Public Property CreatedBy() As Signature
+    Public Property CreatedBy() As Signature Implements IBusinessBase.CreatedBy
         Get
             If mCPVars.HasValue("CreatedById") Then
                 ' A signature is built only when an id is stored. Missing name parts become empty
@@ -94,7 +94,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property Deleted() As Boolean
+    Public Property Deleted() As Boolean Implements IBusinessPropertyBase.Deleted
         Get
             Return _Deleted
         End Get
@@ -103,19 +103,19 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public ReadOnly Property Entity() As CPEntity
+    Public ReadOnly Property Entity() As CPEntity Implements IBusinessBase.Entity
         Get
             Return _Entity
         End Get
     End Property
 
-    Public ReadOnly Property mVersion() As String
+    Public ReadOnly Property mVersion() As String Implements IBusinessBase.mVersion
         Get
             Return _mVersion
         End Get
     End Property
 
-    Public Property UpdatedBy() As Signature
+    Public Property UpdatedBy() As Signature Implements IBusinessBase.UpdatedBy
         Get
             If mCPVars.HasValue("UpdatedById") Then
                 UpdatedBy = New Signature(CStr(mCPVars.GetProperty("UpdatedById")), _
@@ -145,7 +145,7 @@ Imports Albezo.CommonServices.Crypto
 
 #Region " Resource Properties "
 
-    Public Property ResourceId() As String
+    Public Property ResourceId() As String Implements IResourceBase.ResourceId
         Get
             ' Returns an empty string, never Nothing, when no id is stored.
             Return CStr(IIf(mCPVars.GetProperty("ResourceId") Is Nothing, String.Empty, mCPVars.GetProperty("ResourceId")))
@@ -169,13 +169,13 @@ Imports Albezo.CommonServices.Crypto
     ''' This is read-only; the value is set only through the FirstName, MiddleName and LastName
     ''' setters.
     ''' </summary>
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements IResourceBase.Name
         Get
             Return CStr(IIf(mCPVars.GetProperty("Name") Is Nothing, String.Empty, mCPVars.GetProperty("Name")))
         End Get
     End Property
 
-    Public Property ResourceType() As String
+    Public Property ResourceType() As String Implements IResourceBase.ResourceType
         Get
             ' The default of "E" applies only when the value is read. Nothing is written to the
             ' store until the setter runs.
@@ -186,7 +186,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property FirstName() As String
+    Public Property FirstName() As String Implements IResourceBase.FirstName
         Get
             Return CStr(IIf(mCPVars.GetProperty("FirstName") Is Nothing, String.Empty, mCPVars.GetProperty("FirstName")))
         End Get
@@ -199,7 +199,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property MiddleName() As String
+    Public Property MiddleName() As String Implements IResourceBase.MiddleName
         Get
             Return CStr(IIf(mCPVars.GetProperty("MiddleName") Is Nothing, String.Empty, mCPVars.GetProperty("MiddleName")))
         End Get
@@ -211,7 +211,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property LastName() As String
+    Public Property LastName() As String Implements IResourceBase.LastName
         Get
             Return CStr(IIf(mCPVars.GetProperty("LastName") Is Nothing, String.Empty, mCPVars.GetProperty("LastName")))
         End Get
@@ -223,7 +223,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property Description() As String
+    Public Property Description() As String Implements IResourceBase.Description
         Get
             Return CStr(IIf(mCPVars.GetProperty("Description") Is Nothing, String.Empty, mCPVars.GetProperty("Description")))
         End Get
@@ -232,7 +232,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property Title() As String
+    Public Property Title() As String Implements IResourceBase.Title
         Get
             Return CStr(IIf(mCPVars.GetProperty("Title") Is Nothing, String.Empty, mCPVars.GetProperty("Title")))
         End Get
@@ -241,7 +241,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property TitleEffectiveDate() As DateTime
+    Public Property TitleEffectiveDate() As DateTime Implements IResourceBase.TitleEffectiveDate
         Get
             ' An unset title date reads as today's date. The hire, termination and primary
             ' function dates read as 1/1/1753 instead.
@@ -252,7 +252,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property UserDefinedResourceId() As String
+    Public Property UserDefinedResourceId() As String Implements IResourceBase.UserDefinedResourceId
         Get
             Return CStr(IIf(mCPVars.GetProperty("UserDefinedResourceId") Is Nothing, String.Empty, mCPVars.GetProperty("UserDefinedResourceId")))
         End Get
@@ -261,7 +261,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property AlternateName() As String
+    Public Property AlternateName() As String Implements IResourceBase.AlternateName
         Get
             Return CStr(IIf(mCPVars.GetProperty("AlternateName") Is Nothing, String.Empty, mCPVars.GetProperty("AlternateName")))
         End Get
@@ -270,7 +270,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property SQLUserId() As String
+    Public Property SQLUserId() As String Implements IResourceBase.SQLUserId
         Get
             Return CStr(IIf(mCPVars.GetProperty("SQLUserId") Is Nothing, String.Empty, mCPVars.GetProperty("SQLUserId")))
         End Get
@@ -279,7 +279,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property NTUserId() As String
+    Public Property NTUserId() As String Implements IResourceBase.NTUserId
         Get
             Return CStr(IIf(mCPVars.GetProperty("NTUserId") Is Nothing, String.Empty, mCPVars.GetProperty("NTUserId")))
         End Get
@@ -288,7 +288,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property Licensed() As Boolean
+    Public Property Licensed() As Boolean Implements IResourceBase.Licensed
         Get
             ' An unset value reads as True, so a new record reports itself as licensed until
             ' Licensed is set to False.
@@ -299,7 +299,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property License() As Integer
+    Public Property License() As Integer Implements IResourceBase.License
         Get
             ' An unset licence reads as 0.
             Return CInt(IIf(mCPVars.GetProperty("License") Is Nothing, 0, mCPVars.GetProperty("License")))
@@ -309,7 +309,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property EmployeeType() As String
+    Public Property EmployeeType() As String Implements IResourceBase.EmployeeType
         Get
             ' An unset employee type reads as "FT". As with ResourceType, the store is not changed
             ' by reading.
@@ -320,7 +320,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property Signature() As String
+    Public Property Signature() As String Implements IResourceBase.Signature
         Get
             Return CStr(IIf(mCPVars.GetProperty("Signature") Is Nothing, String.Empty, mCPVars.GetProperty("Signature")))
         End Get
@@ -329,7 +329,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property WebPassword() As String
+    Public Property WebPassword() As String Implements IResourceBase.WebPassword
         Get
             Return CStr(IIf(mCPVars.GetProperty("WebPassword") Is Nothing, String.Empty, mCPVars.GetProperty("WebPassword")))
         End Get
@@ -338,7 +338,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property AllowGaps() As Boolean
+    Public Property AllowGaps() As Boolean Implements IResourceBase.AllowGaps
         Get
             ' An unset value reads as True, the same default as Licensed.
             Return CBool(IIf(mCPVars.GetProperty("AllowGaps") Is Nothing, True, mCPVars.GetProperty("AllowGaps")))
@@ -348,7 +348,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property MailURL() As String
+    Public Property MailURL() As String Implements IResourceBase.MailURL
         Get
             ' There is no default here. CStr of a missing value gives Nothing rather than an empty
             ' string, so callers must allow for Nothing.
@@ -359,7 +359,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property PrimaryFunction() As Identity
+    Public Property PrimaryFunction() As Identity Implements IResourceBase.PrimaryFunction
         Get
             ' Identity values are cast without a default, so an unset value reads as Nothing. The
             ' setter uses the SetProperty overload that takes no DbType.
@@ -370,7 +370,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property PrimaryFuncEffectiveDate() As DateTime
+    Public Property PrimaryFuncEffectiveDate() As DateTime Implements IResourceBase.PrimaryFuncEffectiveDate
         Get
             ' An unset value reads as 1/1/1753, the same placeholder that HireDate and
             ' TerminationDate use.
@@ -381,7 +381,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property GlobalWorkgroup() As Identity
+    Public Property GlobalWorkgroup() As Identity Implements IResourceBase.GlobalWorkgroup
         Get
             Return CType(mCPVars.GetProperty("GlobalWorkgroup"), Identity)
         End Get
@@ -390,7 +390,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property Workgroup() As Identity
+    Public Property Workgroup() As Identity Implements IResourceBase.Workgroup
         Get
             Return CType(mCPVars.GetProperty("Workgroup"), Identity)
         End Get
@@ -399,7 +399,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property ReportsTo() As Identity
+    Public Property ReportsTo() As Identity Implements IResourceBase.ReportsTo
         Get
             Return CType(mCPVars.GetProperty("ReportsTo"), Identity)
         End Get
@@ -408,7 +408,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property OrganizationalInfoEffectiveDate() As DateTime
+    Public Property OrganizationalInfoEffectiveDate() As DateTime Implements IResourceBase.OrganizationalInfoEffectiveDate
         Get
             ' A stored value equal to DateTime.MinValue is reported as today's date. Any other
             ' stored value is returned unchanged.
@@ -419,7 +419,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property Language() As String
+    Public Property Language() As String Implements IResourceBase.Language
         Get
             Return CStr(IIf(mCPVars.GetProperty("Language") Is Nothing, String.Empty, mCPVars.GetProperty("Language")))
         End Get
@@ -428,7 +428,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property BaseCurrency() As String
+    Public Property BaseCurrency() As String Implements IResourceBase.BaseCurrency
         Get
             Return CStr(IIf(mCPVars.GetProperty("BaseCurrency") Is Nothing, String.Empty, mCPVars.GetProperty("BaseCurrency")))
         End Get
@@ -437,7 +437,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property IndustryExperience() As Integer
+    Public Property IndustryExperience() As Integer Implements IResourceBase.IndustryExperience
         Get
             ' An unset value reads as 0 years.
             Return CInt(IIf(mCPVars.GetProperty("IndustryExperience") Is Nothing, 0, mCPVars.GetProperty("IndustryExperience")))
@@ -447,7 +447,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property HireDate() As DateTime
+    Public Property HireDate() As DateTime Implements IResourceBase.HireDate
         Get
             Return CDate(IIf(mCPVars.GetProperty("HireDate") Is Nothing, #1/1/1753#, mCPVars.GetProperty("HireDate")))
         End Get
@@ -456,7 +456,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property TerminationDate() As DateTime
+    Public Property TerminationDate() As DateTime Implements IResourceBase.TerminationDate
         Get
             Return CDate(IIf(mCPVars.GetProperty("TerminationDate") Is Nothing, #1/1/1753#, mCPVars.GetProperty("TerminationDate")))
         End Get
@@ -465,7 +465,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property CostCenter() As Identity
+    Public Property CostCenter() As Identity Implements IResourceBase.CostCenter
         Get
             Return CType(mCPVars.GetProperty("CostCenter"), Identity)
         End Get
@@ -474,7 +474,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property TimeApprover() As Identity
+    Public Property TimeApprover() As Identity Implements IResourceBase.TimeApprover
         Get
             Return CType(mCPVars.GetProperty("TimeApprover"), Identity)
         End Get
@@ -483,7 +483,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property DelegateTimeApprover() As Identity
+    Public Property DelegateTimeApprover() As Identity Implements IResourceBase.DelegateTimeApprover
         Get
             Return CType(mCPVars.GetProperty("DelegateTimeApprover"), Identity)
         End Get
@@ -491,7 +491,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property TimeApprovalDelegated() As Boolean
+    Public Property TimeApprovalDelegated() As Boolean Implements IResourceBase.TimeApprovalDelegated
         Get
             ' An unset value reads as False, so approval counts as not delegated until this flag
             ' is set.
@@ -502,7 +502,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property ExpenseApprover() As Identity
+    Public Property ExpenseApprover() As Identity Implements IResourceBase.ExpenseApprover
         Get
             Return CType(mCPVars.GetProperty("ExpenseApprover"), Identity)
         End Get
@@ -511,7 +511,7 @@ Imports Albezo.CommonServices.Crypto
         End Set
     End Property
 
-    Public Property DelegateExpenseApprover() As Identity
+    Public Property DelegateExpenseApprover() As Identity Implements IResourceBase.DelegateExpenseApprover
         Get
             Return CType(mCPVars.GetProperty("DelegateExpenseApprover"), Identity)
         End Get

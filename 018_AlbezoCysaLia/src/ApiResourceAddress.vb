@@ -372,7 +372,7 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
-	Public Property ShowCell() As Boolean
+	Public Property ShowCell() As Boolean Implements IResourceAddressBase.ShowCell
 		Get
 			Return CBool(IIf(mCPVars.GetProperty("ShowCell") Is Nothing, False, mCPVars.GetProperty("ShowCell")))
 		End Get
@@ -388,7 +388,7 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
-	Public Property ShowHome() As Boolean
+	Public Property ShowHome() As Boolean Implements IResourceAddressBase.ShowHome
 		Get
 			Return CBool(IIf(mCPVars.GetProperty("ShowHome") Is Nothing, False, mCPVars.GetProperty("ShowHome")))
 		End Get
@@ -404,7 +404,7 @@ Public Class ApiResourceAddress
 	''' <remarks>
 	''' </remarks>
 	''' -----------------------------------------------------------------------------
-	Public Property ShowPager() As Boolean
+	Public Property ShowPager() As Boolean Implements IResourceAddressBase.ShowPager
 		Get
 			Return CBool(IIf(mCPVars.GetProperty("ShowPager") Is Nothing, False, mCPVars.GetProperty("ShowPager")))
 		End Get
@@ -1126,12 +1126,12 @@ Public Class ApiResourceAddress
 					Dim lError As Integer
 					lError = CInt(ValidateEmail(ResourceId, Email))
 					If lError <> 0 Then
-						Me.ValidateMe = False
+						ValidateMe = False
 						oExTemp.SetError(lError, "Email format error")
 					End If
 				End If
 			Else
-				Me.ValidateMe = False
+				ValidateMe = False
 			End If
 
 			'Check metadata 
@@ -1153,7 +1153,7 @@ Public Class ApiResourceAddress
 						'then if error, set error so entry fails
 						oExTemp.SetError(-89, String.Empty) 'add the metadata error to stop the method
 						'set validate flag to false so saving stops
-						Me.ValidateMe = False
+						ValidateMe = False
 					End If
 
 				End If

@@ -503,7 +503,7 @@ Partial Public Class ApiResourcePayroll
             Cpex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Debug, sResourceId, "sResourceId:")
             mCPStk = Nothing
 
-            Dim oRet As BusinessServices.Resource.CheckIfPasswordEmptyReturn = BusinessServices.Resource.ResourceCommand.CheckIfPasswordEmpty(New Guid(sResourceId))
+            Dim oRet As BusinessServices.Resource.ResourceCommand = BusinessServices.Resource.ResourceCommand.CheckIfPasswordEmpty(New Guid(sResourceId))
             If Not oRet.Found Then
                 sPWD = "ZzZzZzZzZzZzZzZz"
             End If
@@ -1011,6 +1011,73 @@ Partial Public Class ApiResourcePayroll
 #End Region
 
 #Region " Public Methods "
+
+    ''' <summary>
+    ''' Loads a payroll element (the resource's payroll section, or the web service's XML) into
+    ''' this object, as the resource address does for its section: a resource id, when given, must
+    ''' be valid and loads the stored values first; bypassmetadatacheck sets the switch (CheckAll
+    ''' without it). With bNotInitialize False the object is reset first. Returns 0, or -9 when the
+    ''' XML cannot be read or the resource id is invalid (the error holds -7 then).
+    ''' </summary>
+    Public Function SetPropertiesByXML(ByVal sXML As String, Optional ByVal bNotInitialize As Boolean = True) As Integer
+        Dim oExTemp As ApiException = mCPEx.Clone
+        Dim xmlDoc As New Xml.XmlDocument
+        Dim sKeyValue As String = String.Empty
+
+        SetPropertiesByXML = 0
+
+        Try
+            oExTemp.SetSource(New StackFrame)
+
+            If sXML.LastIndexOf("/root") > 0 Then
+                sXML = sXML.Replace("<root>", "")
+                sXML = sXML.Replace("</root>", "")
+            End If
+
+            xmlDoc.LoadXml(CleanXMLString(sXML))
+            If Not bNotInitialize Then
+                initial()
+            End If
+
+            If Not xmlDoc.SelectSingleNode("//resourceid") Is Nothing Then
+                sKeyValue = xmlDoc.SelectSingleNode("//resourceid").InnerText
+            End If
+
+            If sKeyValue.Length > 0 Then
+                If Not COMUtility.IsValidId(sKeyValue) Then
+                    SetPropertiesByXML = -7
+                    oExTemp.SetError(-7, "Invalid or missing ResourceId in xml string sXML", True)
+                ElseIf Not _bCurrDataLoaded Then
+                    SetPropertiesByXML = Me.GetById(sKeyValue)
+                    If SetPropertiesByXML <> 0 Then
+                        oExTemp.SetError(SetPropertiesByXML, "Error Retrieving current data.")
+                        Exit Try
+                    End If
+                End If
+            End If
+
+            If Not xmlDoc.SelectSingleNode("//bypassmetadatacheck") Is Nothing Then
+                Dim sBypassMetadataCheck As String = xmlDoc.SelectSingleNode("//bypassmetadatacheck").InnerText
+                Me.BypassMetadataCheck = BypassMetadataCheckConvert(sBypassMetadataCheck, IsNumeric(sBypassMetadataCheck))
+                xmlDoc.DocumentElement.RemoveChild(xmlDoc.SelectSingleNode("//bypassmetadatacheck"))
+            Else
+                BypassMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.CheckAll
+            End If
+
+            xmlNodeToEntity(xmlDoc.SelectSingleNode("//payroll"), False)
+
+            SetPropertiesByXML = 0
+        Catch ex As Exception
+            SetPropertiesByXML = -9
+            oExTemp.CopyError(ex, False)
+        Finally
+            mCPEx.CopyError(oExTemp)
+            mCPEx.WriteLogs()
+            oExTemp.Dispose()
+            xmlDoc = Nothing
+        End Try
+
+    End Function
 
     ''' <summary>
     ''' Loads the payroll settings from the resource entity. Returns 0 on success, -103 when the

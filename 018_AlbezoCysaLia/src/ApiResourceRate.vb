@@ -530,7 +530,7 @@ Public Class ApiResourceRate
 			objException.SetLogs(LOG_LEVEL_DEBUG, sResourceId, "sResourceId:")
 			oFrame = Nothing
 
-			Dim oResCheck As CheckPasswordData
+			Dim oResCheck As ResourceCommand
 			oResCheck = ResourceCommand.CheckIfPasswordEmpty(New System.Guid(sResourceId))
 
 			If Not oResCheck.Found Then
@@ -598,7 +598,7 @@ Public Class ApiResourceRate
 			' Entity-level metadata checking is switched off here; metadata rules are applied
 			' through ValidateMe instead.
 			_oCPResource.ExternalClient = True
-			_oCPResource.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAllChecking)
+			_oCPResource.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassAllChecking)
 			_oCPResource.WebPassword = GetWebPassword(_oCPResource.ResourceId.ToString)
 		Catch ex As Exception
 			objException.CopyError(ex, True)

@@ -43,7 +43,7 @@ Public Class ApiTaskAssignment
     End Property
 
 
-    Public ReadOnly Property mVersion As String
+    Public ReadOnly Property mVersion As String Implements IBusinessBase.mVersion
         Get
             Return _mVersion
         End Get

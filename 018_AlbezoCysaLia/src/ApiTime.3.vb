@@ -116,7 +116,7 @@ Partial Public Class ApiTime
 
 		Dim mEx As ApiException = mCPEx.Clone
 		mEx.SetSource(New System.Diagnostics.StackFrame)
-		mEx.SetLogs(CPLogLevelType.Info, sId, "[sId]:")
+		mEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Info, sId, "[sId]:")
 
 		mAction = CPObjectAction.Add
 
@@ -180,7 +180,7 @@ Partial Public Class ApiTime
 						mEx.SetError(-9, "Invalid data. The record was not created.", True, "")
 					Else
 						iRet1 = 0
-						mCPEx.SetLogs(CPLogLevelType.Success, "Successfully saved new time.", "")
+						mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Success, "Successfully saved new time.", "")
 					End If
 
 				Catch ex As Exception
@@ -399,7 +399,7 @@ Partial Public Class ApiTime
 		Try
 			mCPEx.SetSource(source)
 			source = Nothing
-			mEx.SetLogs(CPLogLevelType.Info, TimeId, "TimeId:")
+			mEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Info, TimeId, "TimeId:")
 			InitializeGlobalContext()
 
 			' Assign input values
@@ -451,7 +451,7 @@ Partial Public Class ApiTime
 			If Len(sId) = 0 Then
 				sId = TimeId
 			End If
-			mEx.SetLogs(CPLogLevelType.Info, sId, "[sId]:")
+			mEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Info, sId, "[sId]:")
 
 			If Not IsValidId(sId, True) Then
 				mEx.SetError(-7, "[sId]", True, "")
@@ -470,7 +470,7 @@ Partial Public Class ApiTime
 			oLookup.CPConnection = mCPCon
 
 			Exists = oLookup.exists(sSql, oParam)
-			mEx.SetLogs(CPLogLevelType.Result, CStr(Exists), "")
+			mEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Result, CStr(Exists), "")
 			oParam = Nothing
 		Catch ex As Exception
 			Exists = False

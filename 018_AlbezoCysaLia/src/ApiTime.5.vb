@@ -39,11 +39,11 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
         Dim at As New Csla.Data.ObjectAdapter
         Dim ds As New DataSet
 
-        cpEx.SetLogs(CPLogLevelType.Trace, "Get work location group list.", "[GetWorkLocationGroups]")
+        cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Get work location group list.", "[GetWorkLocationGroups]")
 
         Try
-            cpEx.SetLogs(CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
 
             If Not IsValidId(sResourceId) Then
                 cpEx.SetError(-7, "The resource id is not valid.", True)
@@ -96,18 +96,18 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
         Dim at As New Csla.Data.ObjectAdapter
         Dim ds As New DataSet
 
-        cpEx.SetLogs(CPLogLevelType.Trace, "Get work location list.", "[GetWorkLocations]")
+        cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Get work location list.", "[GetWorkLocations]")
 
         Try
-            cpEx.SetLogs(CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sWorkLocationGroupId, "sWorkLocationGroupId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sWorkLocationGroupId, "sWorkLocationGroupId: ")
 
             If Not IsValidId(sResourceId) Then
                 cpEx.SetError(-7, "The resource id is not valid.", True)
             End If
 
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
 
             If Not IsValidId(sTaskId) Then
                 cpEx.SetError(-7, "The task id is not valid.", True)
@@ -154,17 +154,17 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
         Dim at As New Csla.Data.ObjectAdapter
         Dim ds As New DataSet
 
-        cpEx.SetLogs(CPLogLevelType.Trace, "Get work code category list.", "[GetWorkCodeCategories]")
+        cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Get work code category list.", "[GetWorkCodeCategories]")
 
         Try
-            cpEx.SetLogs(CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
 
             If Not IsValidId(sResourceId) Then
                 cpEx.SetError(-7, "The resource id is not valid.", True)
             End If
 
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
 
             If Not IsValidId(sTaskId) Then
                 cpEx.SetError(-7, "The task id is not valid.", True)
@@ -207,18 +207,18 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
         Dim at As New Csla.Data.ObjectAdapter
         Dim ds As New DataSet
 
-        cpEx.SetLogs(CPLogLevelType.Trace, "Get work code list.", "[GetWorkCodes]")
+        cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Get work code list.", "[GetWorkCodes]")
 
         Try
-            cpEx.SetLogs(CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sWorkCodeCategoryId, "sWorkCodeCategoryId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sWorkCodeCategoryId, "sWorkCodeCategoryId: ")
 
             If Not IsValidId(sResourceId) Then
                 cpEx.SetError(-7, "The resource id is not valid.", True)
             End If
 
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
 
             If Not IsValidId(sTaskId) Then
                 cpEx.SetError(-7, "The task id is not valid.", True)
@@ -273,10 +273,10 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
             sMethod = Nothing
             _Action = Albezo.Base.BusinessBase.CPObjectAction.Create
             ' Only the parameter name is logged, not the XML body.
-            cpEx.SetLogs(CPLogLevelType.Parameter, "sXML", "")
-            cpEx.SetLogs(CPLogLevelType.Trace, "Begin ApiTime.CreateByXML", "CreateByXML")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, "sXML", "")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Begin ApiTime.CreateByXML", "CreateByXML")
 
-            root = XElement.Parse(Albezo.CommonServices.COMUtility.CleanXMLString(sXML))
+            root = XElement.Parse(COMUtility.CleanXMLString(sXML))
             objTime.CPConnection = mCPCon
             objTime.CPClientCulture = mClientCulture
             If Not root Is Nothing And root.HasElements Then
@@ -292,7 +292,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
                 If lRet <> 0 Then
                     cpEx.SetError(lRet, "Error in CreateByXML", True)
                 Else
-                    cpEx.SetLogs(CPLogLevelType.Trace, "Successful creating time record: " & objTime.Description, "Create Time")
+                    cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Successful creating time record: " & objTime.Description, "Create Time")
                 End If
             End If
 
@@ -334,9 +334,9 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
             sMethod = Nothing
             _Action = Albezo.Base.BusinessBase.CPObjectAction.Edit
 
-            cpEx.SetLogs(CPLogLevelType.Parameter, sXML, "sXML:")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTimeId, "sId:")
-            cpEx.SetLogs(CPLogLevelType.Trace, "Begin ApiTime.UpdateByXML", "UpdateByXML")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sXML, "sXML:")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTimeId, "sId:")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Begin ApiTime.UpdateByXML", "UpdateByXML")
 
             ' The literal <root> and </root> tags are stripped so the inner record is what
             ' gets parsed. What remains must have a single top-level element, or Parse throws
@@ -399,7 +399,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
                     If lRet <> 0 Then
                         cpEx.SetError(lRet, "Error updating time: date " & objTime.TimeDate & " description " & objTime.Description, True)
                     Else
-                        cpEx.SetLogs(CPLogLevelType.Trace, "Successful updating time: date " & objTime.TimeDate & " description " & objTime.Description, "Update Time")
+                        cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Successful updating time: date " & objTime.TimeDate & " description " & objTime.Description, "Update Time")
                     End If
 
                 End If
@@ -440,10 +440,10 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
         Try
             iRet = -1 'default value
 
-            cpEx.SetLogs(CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, daStartDate, "daStartDate: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, daEndDate, "daEndDate: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, daStartDate, "daStartDate: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, daEndDate, "daEndDate: ")
 
             Me.InitializeGlobalContext()
 
@@ -507,7 +507,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
 
                         Case TimesheetEntity.SubmissionStatus.Success
                             iRet = 0
-                            cpEx.SetLogs(CPLogLevelType.Trace, "All time entries for the current period have been submitted.", "SubmitTimes")
+                            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "All time entries for the current period have been submitted.", "SubmitTimes")
 
                         Case TimesheetEntity.SubmissionStatus.TimeMissing
                             iRet = -520
@@ -602,12 +602,12 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
             ' approvable-times XML, a command that reports inClosePeriod, and any exception.
             ApproveRejectTimes = -1
 
-            cpEx.SetLogs(CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, daStartDate, "daStartDate: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, daEndDate, "daEndDate: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, bAction, "bAction: ")
-            cpEx.SetLogs(CPLogLevelType.Parameter, sReason, "sReason: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sResourceId, "sResourceId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sTaskId, "sTaskId: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, daStartDate, "daStartDate: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, daEndDate, "daEndDate: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, bAction, "bAction: ")
+            cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sReason, "sReason: ")
 
             Me.InitializeGlobalContext()
 

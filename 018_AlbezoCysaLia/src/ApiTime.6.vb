@@ -351,26 +351,26 @@ Partial Public Class ApiTime
        '          NOTE: Only because the output of this function is restricted to be a CPMetadataCheck,
        '          it is important that this function has a catchall that returns CPMetadataCheck = 0
 
-       Private Function BypassMetadataCheckConvert(ByVal oSwitchSetting As Object, ByVal bisInputNumeric As Boolean) As CPMetadataCheck
+       Private Function BypassMetadataCheckConvert(ByVal oSwitchSetting As Object, ByVal bisInputNumeric As Boolean) As Albezo.Base.UIBase.CPMetadataCheck
            If (bisInputNumeric) Then
                Select Case CType(oSwitchSetting, String)
                    'BypassMetadatasetting has to be an "accepted" value, otherwise a full metadatacheck is performed
                    Case "1"
-                       Return CPMetadataCheck.CPMetadataCheck_Bypass
+                       Return Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_Bypass
                    Case "2"
-                       Return CPMetadataCheck.CPMetadataCheck_BypassWorkDate
+                       Return Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_BypassWorkDate
                    Case Else
-                       Return CPMetadataCheck.CPMetadataCheck_None
+                       Return Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_None
                End Select
            Else
                Select Case oSwitchSetting.ToString
                    'BypassMetadatasetting has to be an "accepted" value, otherwise a full metadatacheck is performed
-                   Case CPMetadataCheck.CPMetadataCheck_Bypass.ToString
-                       Return CPMetadataCheck.CPMetadataCheck_Bypass
-                   Case CPMetadataCheck.CPMetadataCheck_BypassWorkDate.ToString
-                       Return CPMetadataCheck.CPMetadataCheck_BypassWorkDate
+                   Case Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_Bypass.ToString
+                       Return Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_Bypass
+                   Case Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_BypassWorkDate.ToString
+                       Return Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_BypassWorkDate
                    Case Else
-                       Return CPMetadataCheck.CPMetadataCheck_None
+                       Return Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_None
                End Select
            End If
        End Function
@@ -557,7 +557,7 @@ Partial Public Class ApiTime
                    xmlInputDocument.Element("bypassmetadatacheck").Remove()
                Else
                    ' Absent element means a full metadata check.
-                   BypassMetadataCheck = CPMetadataCheck.CPMetadataCheck_None
+                   BypassMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_None
                End If
                '================================================================
 

@@ -126,7 +126,7 @@ Partial Public Class ApiTime
     Private Function ValidateWorkLocAndCode() As Boolean
         Dim ex As ApiException = mCPEx.Clone
         ex.SetSource(New StackFrame)
-        ex.SetLogs(CPLogLevelType.Method, "Validate project", "[ValidateWorkLocAndCode]")
+        ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, "Validate project", "[ValidateWorkLocAndCode]")
 
         Try
 
@@ -306,7 +306,7 @@ Partial Public Class ApiTime
 
         Dim ex As ApiException = mCPEx.Clone
         ex.SetSource(New StackFrame)
-        ex.SetLogs(CPLogLevelType.Method, "Get work Defaults", "[GetWorkDefaults]")
+        ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, "Get work Defaults", "[GetWorkDefaults]")
 
         Dim paramArrayList As New ArrayList
         Dim listDefaultsApi As New ApiLookup
@@ -403,7 +403,7 @@ Partial Public Class ApiTime
     Private Function GetApprovableTimesXml(ByVal sResourceId As String, ByVal sTaskId As String, ByVal daStartDate As Date, ByVal daEndDate As Date, ByVal bPPP As Boolean) As String
         Dim ex As ApiException = mCPEx.Clone
         ex.SetSource(New StackFrame)
-        ex.SetLogs(CPLogLevelType.Method, "Get work Defaults", "[GetWorkDefaults]")
+        ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, "Get work Defaults", "[GetWorkDefaults]")
 
         Dim sRes As String = String.Empty
         Dim paramArrayList As New ArrayList
@@ -416,11 +416,11 @@ Partial Public Class ApiTime
         Dim xeeRoot As XElement = Nothing
 
         Try
-            ex.SetLogs(CPLogLevelType.Objects, sResourceId, "sResourceId: ")
-            ex.SetLogs(CPLogLevelType.Objects, sTaskId, "sTaskId: ")
-            ex.SetLogs(CPLogLevelType.Objects, daStartDate, "daStartDate: ")
-            ex.SetLogs(CPLogLevelType.Objects, daEndDate, "daEndDate: ")
-            ex.SetLogs(CPLogLevelType.Objects, bPPP, "bPPP: ")
+            ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Objects, sResourceId, "sResourceId: ")
+            ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Objects, sTaskId, "sTaskId: ")
+            ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Objects, daStartDate, "daStartDate: ")
+            ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Objects, daEndDate, "daEndDate: ")
+            ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Objects, bPPP, "bPPP: ")
 
             InitializeGlobalContext()
             validateConnection()
@@ -496,7 +496,7 @@ Partial Public Class ApiTime
                     ' False and drops the row. With bPPP set, no cutoff lookup runs and every
                     ' row is kept.
                     If (Not bPPP) AndAlso (Not ValidateCutoffDate(sDbResourceId, sTimeId, daDbtimeDate)) Then
-                        ex.SetLogs(CPLogLevelType.Warning, sTimeId, "RequTimeId within closed period: ")
+                        ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Warning, sTimeId, "RequTimeId within closed period: ")
                         ex.SetError(ErrorTypes.CutoffDateReached, "", False, "")
                         bIsValid = False
                     End If
@@ -553,16 +553,16 @@ Partial Public Class ApiTime
     Private Function ValidateCutoffDate(ByVal sResId As String, ByVal sTimeId As String, ByVal dtTimeDate As Date) As Boolean
         Dim ex As ApiException = mCPEx.Clone
         ex.SetSource(New StackFrame)
-        ex.SetLogs(CPLogLevelType.Method, "Validate project", "[ValidateWorkLocAndCode]")
+        ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, "Validate project", "[ValidateWorkLocAndCode]")
 
         Dim sCutOffDatesArray As String = String.Empty
         Dim sBillingOfficeId As String = String.Empty
         Dim bIsPeriodClosed As Boolean = False
 
         Try
-            ex.SetLogs(CPLogLevelType.Objects, sResId, "sResId: ")
-            ex.SetLogs(CPLogLevelType.Objects, sTimeId, "sTimeId: ")
-            ex.SetLogs(CPLogLevelType.Objects, dtTimeDate, "dtTimeDate: ")
+            ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Objects, sResId, "sResId: ")
+            ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Objects, sTimeId, "sTimeId: ")
+            ex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Objects, dtTimeDate, "dtTimeDate: ")
 
             'first: obtain billing office id from time parent task.
             sBillingOfficeId = TimesheetCommand.GetBillingOfficeId(New Guid(sTimeId)).OutputGuid.ToString
@@ -607,7 +607,7 @@ Partial Public Class ApiTime
         Dim objException As ApiException = mCPEx.Clone
 
         objException.SetSource(New StackFrame)
-        objException.SetLogs(CPLogLevelType.Method, "Check the federal audit status for time record", "[IsFedAudit]")
+        objException.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Method, "Check the federal audit status for time record", "[IsFedAudit]")
 
         Try
             validateConnection()

@@ -76,7 +76,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the date stamp for when the time was created.
   ''' </summary>
-  Public Property CreatedOn As Date Implements Base.BusinessBase.IBusinessPropertyBase.CreatedOn
+  Public Property CreatedOn As Date
     Get
       Return mCPVars.GetProperty("CreatedOn")
     End Get
@@ -107,7 +107,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the date stamp for the most recently updated time data.
   ''' </summary>
-  Public Property UpdatedOn As Date Implements Base.BusinessBase.IBusinessPropertyBase.UpdatedOn
+  Public Property UpdatedOn As Date
     Get
       Return mCPVars.GetProperty("UpdatedOn")
     End Get
@@ -119,7 +119,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the overtime hours for the time entity.
   ''' </summary>
-  Public Property AdjustedOvertimeHours As Decimal
+  Public Property AdjustedOvertimeHours As Decimal Implements ITimeBase.AdjustedOvertimeHours
     Get
       ' The stored value is returned as Decimal through an implicit conversion of the object
       ' mCPVars holds.
@@ -133,7 +133,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the Regular hours for the time entity.
   ''' </summary>
-  Public Property AdjustedRegularHours As Decimal
+  Public Property AdjustedRegularHours As Decimal Implements ITimeBase.AdjustedRegularHours
     Get
       Return mCPVars.GetProperty("AdjustedRegularHours")
     End Get
@@ -145,7 +145,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the Adjusted Time Parent for the time entity.
   ''' </summary>
-  Public Property AdjustmentTimeParent As String
+  Public Property AdjustmentTimeParent As String Implements ITimeBase.AdjustmentTimeParent
     Get
       Return mCPVars.GetProperty("AdjustmentTimeParent")
     End Get
@@ -157,7 +157,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the Time Status for the time entity.
   ''' </summary>
-  Public Property AdjustmentTimeStatus As String
+  Public Property AdjustmentTimeStatus As String Implements ITimeBase.AdjustmentTimeStatus
     Get
       Return mCPVars.GetProperty("AdjustmentTimeStatus")
     End Get
@@ -169,7 +169,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the Time status for the time entity.
   ''' </summary>
-  Public Property AdjustmentStatus As Boolean
+  Public Property AdjustmentStatus As Boolean Implements ITimeBase.AdjustmentStatus
     Get
       Return mCPVars.GetProperty("AdjustmentStatus")
     End Get
@@ -180,7 +180,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets whether the time data is billable or not.
   ''' </summary>
-  Public Property Billable As Boolean
+  Public Property Billable As Boolean Implements ITimeBase.Billable
     Get
       Return mCPVars.GetProperty("Billable")
     End Get
@@ -204,7 +204,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the boolean value of the bypassLagDayCheck.
   ''' </summary>
-  Public Property ByPassLagDayCheck As Boolean
+  Public Property ByPassLagDayCheck As Boolean Implements ITimeBase.ByPassLagDayCheck
     Get
       Return mCPVars.GetProperty("ByPassLagDayCheck")
     End Get
@@ -216,7 +216,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets String value of the Comments field.
   ''' </summary>
-  Public Property Comments As String
+  Public Property Comments As String Implements ITimeBase.Comments
     Get
       Return mCPVars.GetProperty("Comments")
     End Get
@@ -228,7 +228,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves the Customer identity for the time entity.
   ''' </summary>
-  Public Property Customer As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Customer
+  Public Property Customer As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Customer, ITimeBase.Customer
     Get
       ' The setter ignores its value; initial() writes the default directly into mCPVars.
       Return mCPVars.GetProperty("Customer")
@@ -252,7 +252,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' The setter ignores its value, so assigning Editable has no effect.
   ''' </summary>
-  Public Property Editable As Boolean
+  Public Property Editable As Boolean Implements ITimeBase.Editable
     Get
       Return mCPVars.GetProperty("Editable")
     End Get
@@ -264,7 +264,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' Returns the identity of the engagement.
   ''' </summary>
   ''' <remarks>The value of engagement updated on the resource spreadsheet can be retrieved using this property. A get only property</remarks>
-  Public Property Engagement As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Engagement
+  Public Property Engagement As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Engagement, ITimeBase.Engagement
     Get
       ' The setter ignores its value; initial() writes the default directly into mCPVars.
       Return mCPVars.GetProperty("Engagement")
@@ -276,7 +276,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Returns the history comments
   ''' </summary>
-  Public Property HistoryComments As String
+  Public Property HistoryComments As String Implements ITimeBase.HistoryComments
     Get
       Return mCPVars.GetProperty("HistoryComments")
     End Get
@@ -301,7 +301,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves the Project identity for the time
   ''' </summary>
-  Public Property Project As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Project
+  Public Property Project As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Project, ITimeBase.Project
     Get
       ' The setter ignores its value; initial() writes the default directly into mCPVars.
       Return mCPVars.GetProperty("Project")
@@ -338,7 +338,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the Start time. 
   ''' </summary>
-  Public Property StartTime As DateTime
+  Public Property StartTime As DateTime Implements ITimeBase.StartTime
     Get
       Return mCPVars.GetProperty("StartTime")
     End Get
@@ -350,7 +350,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets task identity for the time entity.
   ''' </summary>
-  Public Property Task As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Task
+  Public Property Task As Albezo.CommonServices.DataTypes.Identity Implements Base.BusinessBase.ITimeEngagementItem.Task, ITimeBase.Task
     Get
       Return mCPVars.GetProperty("Task")
     End Get
@@ -410,7 +410,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' Retrieves or sets the unqiue ID of the time entity.
   ''' </summary>
-  Public Property TimeId As String
+  Public Property TimeId As String Implements ITimeBase.TimeId
     Get
       Return mCPVars.GetProperty("TimeId")
     End Get
@@ -471,7 +471,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' <summary>
   ''' The setter ignores its value; the value read here comes from mCPVars, not from _bFedAudit.
   ''' </summary>
-  Public Property FedAudit() As Boolean
+  Public Property FedAudit() As Boolean Implements ITimeBase.FedAudit
     Get
       Return mCPVars.GetProperty("FedAudit")
     End Get

@@ -1905,6 +1905,13 @@ Partial Friend Class ApiUDF2
         clEx.Dispose()
     End Function
 
+    ''' <summary>
+    ''' ICPUDF.GetUDF: the interface's default return type differs from this class's own default.
+    ''' </summary>
+    Private Function ICPUDF_GetUDF(Optional retOption As CPUDFReturnType = CPUDFReturnType.ALL) As String Implements ICPUDF.GetUDF
+        Return GetUDF(retOption)
+    End Function
+
     Friend Function GetUDF(Optional retOption As CPUDFReturnType = CPUDFReturnType.RetValues) As String
         Dim clEx As ApiException
         clEx = mCPEx.Clone()
@@ -1957,7 +1964,7 @@ Partial Friend Class ApiUDF2
         Return _sxmlUDF
     End Function
 
-    Friend Function GetFilterFields(codeName As String) As String
+    Friend Function GetFilterFields(codeName As String) As String Implements ICPUDF.GetFilterFields
         Dim clEx As ApiException
         clEx = mCPEx.Clone()
         clEx.SetSource(New StackFrame())
@@ -2054,7 +2061,7 @@ Partial Friend Class ApiUDF2
     End Function
 
     Friend Function GetCodeOptions(codeName As String, Optional filterFieldsXML As String = "",
-                            Optional searchString As String = "", Optional udfXML As String = "") As String
+                            Optional searchString As String = "", Optional udfXML As String = "") As String Implements ICPUDF.GetCodeOptions
         Dim clEx As ApiException
         clEx = mCPEx.Clone()
         clEx.SetSource(New StackFrame())
@@ -2190,7 +2197,7 @@ Partial Friend Class ApiUDF2
         Return returnNo
     End Function
 
-    Friend Function Validate() As Integer
+    Friend Function Validate() As Integer Implements ICPUDF.Validate
         'Common validation implementation for  UDF class
         Dim clEx As ApiException
         clEx = mCPEx.Clone()
@@ -2215,7 +2222,7 @@ Partial Friend Class ApiUDF2
         Return returnNo
     End Function
 
-    Friend Function GetFromXML(xmlUDF As String) As Integer
+    Friend Function GetFromXML(xmlUDF As String) As Integer Implements ICPUDF.GetFromXML
         Dim clEx As ApiException
         clEx = mCPEx.Clone()
         clEx.SetSource(New StackFrame())

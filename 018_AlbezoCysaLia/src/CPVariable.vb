@@ -226,6 +226,27 @@ Public Class CPVariable
 	End Sub
 
 	''' <summary>
+	''' Sets the column and XML tag of an entry and keeps its data type, which the value's
+	''' SetProperty gives (the identity properties register themselves this way).
+	''' </summary>
+	Public Sub SetMetadata(ByVal propertyName As String, ByVal metadataColumn As String, ByVal xmlTag As String)
+		Dim buf As CPStructure
+		If Contains(propertyName) Then
+			buf = Item(propertyName)
+			buf.cpMetadataColumn = metadataColumn
+			buf.cpXMLTag = xmlTag
+			Item(propertyName) = buf
+		Else
+			buf = New CPStructure
+			buf.cpAlias = propertyName
+			buf.cpMetadataColumn = metadataColumn
+			buf.cpXMLTag = xmlTag
+			Add(propertyName, buf)
+		End If
+
+	End Sub
+
+	''' <summary>
 	''' Unlike the two-argument overload, this one also overwrites the XML tag and data type of
 	''' an existing entry.
 	''' </summary>

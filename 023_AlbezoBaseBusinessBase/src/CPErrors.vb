@@ -62,4 +62,7 @@ Public Enum CPErrors
 
     ' Metadata validation failed.
     CP_E_MetadataVal = -89
+
+    ' The object asked for does not exist (no caller shows its number).
+    eCPObjectDoesNotExist = -3991
 End Enum

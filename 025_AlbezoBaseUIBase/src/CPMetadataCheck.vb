@@ -88,4 +88,27 @@ Public Enum CPMetadataCheck
     WARN = 25
     Suppress = 26
     BypassAndSuppress = 27
+
+    ' Further settings the API objects name; no caller shows their numbers.
+    BypassMetadataCheck_Disabled = 28
+    BypassMetadataCheck_Enabled = 29
+    DefaultBypassMetadataCheck = 30
+    BypassRange = 31
+    Enabled = 32
+    ExcludeCustomFieldsAndMetaData = 33
+    Execute = 34
+    Field = 35
+    Full = 36
+    HybridCulture = 37
+    Ignore = 38
+    Mandatory = 39
+    Metadata = 40
+    Off = 41
+    PerformCheck = 42
+    Required = 43
+    SaveChanges = 44
+    Skip = 45
+    checkRequired = 46
+    cpMetadataCheck_Max_Length = 47
+    ignoreall = 48
 End Enum

@@ -13,3 +13,10 @@ Public Enum ErrorNumber
     ' Unexpected error.
     Unknown_Exception = -1
 End Enum
+
+''' <summary>
+''' Error numbers of the API objects' own argument checks.
+''' </summary>
+Public Enum APIExceptionCode
+    APIError_InvalidParameters = -3992
+End Enum

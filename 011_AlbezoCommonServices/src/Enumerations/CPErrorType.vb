@@ -53,6 +53,32 @@ Namespace Enumerations
 		''' </summary>
 		ValidationError = -14
 
+		' The result of a check that found nothing wrong: the API metadata checks compare it with 0.
+		cpSuccess = 0
+
+		' Further errors the API objects set; no caller shows their numbers.
+		RequiredArgument = -3901
+		InvalidParameter = -3902
+		InvalidValue = -3903
+		GeneralError = -3904
+		InvalidBillingOffice = -3905
+		cpGeneralError = -3906
+		cpInputInadequate = -3907
+		cpNoInit = -3908
+		cpNoData = -3909
+		cpDupRecord = -3910
+		cpMandatory = -3911
+		cpFieldTooShort = -3912
+		cpFieldTooLong = -3913
+		cpFieldNotEditable = -3914
+		cpFieldHidden = -3915
+		cpFieldLocked = -3916
+		OppServiceFiscalPeriodNoStartDate = -3917
+		OppServiceFiscalPeriodInvalidStartDate = -3918
+		OppServiceFiscalPeriodInvalidEffort = -3919
+		OppServiceFiscalPeriodInvalidCostRate = -3920
+		OppServiceFiscalPeriodInvalidBillingRate = -3921
+
 
 	End Enum
 End Namespace

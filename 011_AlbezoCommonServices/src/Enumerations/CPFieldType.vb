@@ -42,5 +42,15 @@ Namespace Enumerations
 		ffNumber = Numeric
 		ffDate = DateTime
 		ffCurrency = 6
+
+		' ADO parameter types (adDate, adVarChar, adNumeric, adBoolean): the API objects hand these to
+		' the legacy parameter arrays, which read that element as the ADO data type.
+		cpdate = 7
+		cpstring = 200
+		cpnumber = 131
+		cpboolean = 11
+
+		' A user-defined field (no caller shows its number).
+		cpfUserDefined = 8
 	End Enum
 End Namespace

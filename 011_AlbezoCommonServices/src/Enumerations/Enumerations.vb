@@ -30,6 +30,11 @@ Namespace Enumerations
 		WarnIfSimilar
 
 		None = NotCheck
+
+		''' <summary>
+		''' Reject on a duplicate value (the API metadata check's setting; no caller shows its number).
+		''' </summary>
+		cpsonError = 4
 	End Enum
 
 
@@ -137,5 +142,14 @@ Namespace Enumerations
 		OppExpense
 		OpportunityService
 		EngProductSplitBillOverride
+
+		' Further entities the API look-ups and metadata checks name; no caller shows their numbers.
+		cpToken
+		cpRequestHeader
+		Employee
+		CustomerContact
+		ProjectBudget
+		TimeSheet
+		Empty
 	End Enum
 End Namespace

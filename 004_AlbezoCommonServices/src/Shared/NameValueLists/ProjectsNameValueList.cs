@@ -28,6 +28,15 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             return DataPortal.Fetch<ProjectsNameValueList>(new CriteriaGetResourceRequestProjects(resourceId, customerId, engagementId, searchString, maxRecords));
         }
 
+        /// <summary>
+        /// The projects of an engagement that are not deleted, with their id, name and alternate name
+        /// only (the engagement product's project list).
+        /// </summary>
+        public static ProjectsNameValueList GetByEngagementBasic(Guid engagementId)
+        {
+            return DataPortal.Fetch<ProjectsNameValueList>(new CriteriaGetByEngagementBasic(engagementId));
+        }
+
         #endregion
 
         #region Data Access
@@ -79,9 +88,54 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             RaiseListChangedEvents = true;
         }
 
+        protected void DataPortal_Fetch(CriteriaGetByEngagementBasic criteria)
+        {
+            RaiseListChangedEvents = false;
+            IsReadOnly = false;
+
+            SqlDatabase cpdb = CPUtilities.CreateDatabase();
+
+            using (DbCommand dbCommand = CPUtilities.GetSqlStringCommand(cpdb, "SELECT ProjectId, Name, AlternateName FROM Project WITH (NOLOCK) WHERE EngagementId = @EngagementId AND Deleted = 0 ORDER BY Name"))
+            {
+                cpdb.AddInParameter(dbCommand, "@EngagementId", DbType.Guid, criteria.EngagementId);
+
+                using (CPSafeDataReader reader = new CPSafeDataReader(cpdb.ExecuteReader(dbCommand)))
+                {
+                    while (reader.Read())
+                    {
+                        ProjectResult result = new ProjectResult(reader.GetGuid("ProjectId"), reader.GetString("Name"), Guid.Empty, string.Empty,
+                          criteria.EngagementId, string.Empty, Guid.Empty, string.Empty, Guid.Empty, string.Empty, string.Empty);
+                        result.AlternateName = reader.GetString("AlternateName");
+                        Add(new NameValuePair(result.ProjectId, result));
+                    }
+                }
+            }
+
+            IsReadOnly = true;
+            RaiseListChangedEvents = true;
+        }
+
         #endregion
 
         #region Criteria
+
+        [Serializable]
+        protected internal class CriteriaGetByEngagementBasic : CPCriteriaBase<CriteriaGetByEngagementBasic>
+        {
+            internal static PropertyInfo<Guid> EngagementIdProperty = RegisterProperty<Guid>(c => c.EngagementId);
+            internal Guid EngagementId
+            {
+                get { return ReadProperty(EngagementIdProperty); }
+                set { LoadProperty(EngagementIdProperty, value); }
+            }
+
+            internal CriteriaGetByEngagementBasic() { }
+
+            internal CriteriaGetByEngagementBasic(Guid engagementId)
+            {
+                EngagementId = engagementId;
+            }
+        }
 
         [Serializable]
         protected internal class CriteriaGetResourceRequestProjects : CPCriteriaBase<CriteriaGetResourceRequestProjects>
@@ -143,6 +197,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             public Guid ProjectId { get; set; }
             public string Name { get; set; }
+            public string AlternateName { get; set; }
             public Guid CustomerId { get; set; }
             public string CustomerName { get; set; }
             public Guid EngagementId { get; set; }
