@@ -21,6 +21,7 @@ namespace cognosdotnet_10_2
     [XmlInclude(typeof(dashboard))]
     [XmlInclude(typeof(module))]
     [XmlInclude(typeof(folder))]
+    [XmlInclude(typeof(dataSet2))]
     public class contentManagerService1 : BiBusService
     {
         [SoapHeader("biBusHeaderValue", Direction = SoapHeaderDirection.InOut)]
@@ -53,8 +54,21 @@ namespace cognosdotnet_10_2
     [XmlInclude(typeof(simpleParmValueItem))]
     [XmlInclude(typeof(validateOptionValidateSeverity))]
     [XmlInclude(typeof(reportServiceReportSpecification))]
+    [XmlInclude(typeof(asynchDetailReportOutput))]
+    [XmlInclude(typeof(runOptionBoolean))]
+    [XmlInclude(typeof(runOptionStringArray))]
+    [XmlInclude(typeof(runOptionOutputEncapsulation))]
+    [XmlInclude(typeof(asynchOptionInt))]
     public class reportService1 : BiBusService
     {
+        [SoapHeader("biBusHeaderValue", Direction = SoapHeaderDirection.InOut)]
+        [SoapDocumentMethod("http://www.ibm.com/xmlns/prod/cognos/reportService/201703/runSpecification", RequestNamespace = Namespace, ResponseNamespace = Namespace, Use = System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle = SoapParameterStyle.Wrapped)]
+        [return: XmlElement("result")]
+        public asynchReply runSpecification(reportServiceSpecification specification, parameterValue[] parameterValues, option[] options)
+        {
+            return (asynchReply)Invoke("runSpecification", new object[] { specification, parameterValues, options })[0];
+        }
+
         [SoapHeader("biBusHeaderValue", Direction = SoapHeaderDirection.InOut)]
         [SoapDocumentMethod("http://www.ibm.com/xmlns/prod/cognos/reportService/201703/getParameters", RequestNamespace = Namespace, ResponseNamespace = Namespace, Use = System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle = SoapParameterStyle.Wrapped)]
         [return: XmlElement("result")]

@@ -47,6 +47,7 @@ namespace cognosdotnet_10_2
     [XmlType(Namespace = BiBusService.Namespace)]
     public enum propEnum
     {
+        ancestors,
         defaultName,
         searchPath,
         specification,
@@ -131,6 +132,34 @@ namespace cognosdotnet_10_2
     {
     }
 
+    /// <summary>An object above another in the content store: its store id, search path, title and class.</summary>
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public class ancestorInfo
+    {
+        public string objectClass { get; set; }
+
+        public string searchPath { get; set; }
+
+        public guid storeID { get; set; }
+
+        public string title { get; set; }
+    }
+
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public class ancestorInfoArrayProp
+    {
+        public ancestorInfo[] value { get; set; }
+    }
+
+    /// <summary>A saved data set: its report specification and the objects above it.</summary>
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public class dataSet2 : baseClass
+    {
+        public ancestorInfoArrayProp ancestors { get; set; }
+
+        public stringProp specification { get; set; }
+    }
+
     [XmlType(Namespace = BiBusService.Namespace)]
     public abstract class reportServiceSpecification
     {
@@ -197,6 +226,61 @@ namespace cognosdotnet_10_2
     }
 
     [XmlType(Namespace = BiBusService.Namespace)]
+    public enum runOptionEnum
+    {
+        acceptPage,
+        outputEncapsulation,
+        xlinkData,
+        xlinkReports
+    }
+
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public enum outputEncapsulationEnum
+    {
+        none,
+        outputPage
+    }
+
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public enum asynchOptionEnum
+    {
+        pollingInterval,
+        waitForCompletion
+    }
+
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public class runOptionBoolean : option
+    {
+        public runOptionEnum name { get; set; }
+
+        public bool value { get; set; }
+    }
+
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public class runOptionStringArray : option
+    {
+        public runOptionEnum name { get; set; }
+
+        public string[] value { get; set; }
+    }
+
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public class runOptionOutputEncapsulation : option
+    {
+        public runOptionEnum name { get; set; }
+
+        public outputEncapsulationEnum value { get; set; }
+    }
+
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public class asynchOptionInt : option
+    {
+        public asynchOptionEnum name { get; set; }
+
+        public int value { get; set; }
+    }
+
+    [XmlType(Namespace = BiBusService.Namespace)]
     public class validateOptionValidateSeverity : option
     {
         public validateOptionEnum name { get; set; }
@@ -238,6 +322,13 @@ namespace cognosdotnet_10_2
     public class asynchDetailParameters : asynchDetail
     {
         public baseParameter[] parameters { get; set; }
+    }
+
+    /// <summary>The output of a report run, one string a page.</summary>
+    [XmlType(Namespace = BiBusService.Namespace)]
+    public class asynchDetailReportOutput : asynchDetail
+    {
+        public string[] outputPages { get; set; }
     }
 
     [XmlType(Namespace = BiBusService.Namespace)]

@@ -30,7 +30,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
                 _workLocationAndWorkCodesCard,
                 _revenueRecognitionCard,
                 _productsCard,
-                GetConfigurableFieldsCard(Container.Sidebar, "ENGPCON"),
+                GetConfigurableFieldsCard(Container.Engagement, "ENGPCON"),
                 _recordHistoryInformationCard
             };
 
@@ -38,18 +38,18 @@ namespace Albezo.CommonServices.ProfileConfiguration
             // ProjectedResourcesCard always returns a new card, so that card is always present.
             var sidebarCard = new List<CardConfigModel>
             {
-                GetProfileRelatedProjectsCard(Container.Sidebar),
+                GetProfileRelatedProjectsCard(Container.Engagement),
                 _relatedProjectsUdf,
-                GetProfileRelatedInvoices(Container.Sidebar),
+                GetProfileRelatedInvoices(Container.Engagement),
                 _billingRolesAndRatesCard,
-                GetProfileRelatedBudgetRevisions(Container.Sidebar),
+                GetProfileRelatedBudgetRevisions(Container.Engagement),
                 ProjectedResourcesCard(),
                 _fixedFeesCard,
                 _requestProcessingRulesCard,
                 _requestSlaCard,
-                GetProfileRelatedKnowledgeCard(Container.Sidebar),
-                GetProfileTeamFoldersCard(Container.Sidebar),
-                GetProfileRelatedReports(Container.Sidebar)
+                GetProfileRelatedKnowledgeCard(Container.Engagement),
+                GetProfileTeamFoldersCard(Container.Engagement),
+                GetProfileRelatedReports(Container.Engagement)
             };
 
             // Cards is a jagged array with a fixed position for each column: index 0 is the main
@@ -94,7 +94,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             var card = new StandardCardConfigModel
             {
                 Name = "ProjectedResources",
-                Container = Container.Sidebar,
+                Container = Container.Engagement,
                 LabelConfig = new ContentModel {Pcid = 97419},
                 Minimized = false,
                 Rows = new[]

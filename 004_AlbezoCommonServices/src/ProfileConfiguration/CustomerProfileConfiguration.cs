@@ -15,9 +15,9 @@ namespace Albezo.CommonServices.ProfileConfiguration
     {
         /// <summary>
         /// Only the base-class helper calls in Get use this. Each card built in the constructor
-        /// sets Container.DetailsPage itself, so changing this constant does not move those cards.
+        /// sets Container.CompanyCode itself, so changing this constant does not move those cards.
         /// </summary>
-        private const Container ParentContainer = Container.DetailsPage;
+        private const Container ParentContainer = Container.CompanyCode;
 
         private readonly StandardCardConfigModel _accountInformationCard;
         private readonly StandardCardConfigModel _addressesCard;
@@ -100,7 +100,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _accountInformationCard = new StandardCardConfigModel()
             {
                 Name = "AccountInformation",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new ContentModel { Pcid = 64101 },
                 Minimized = false,
                 Rows = new StandardCardFieldConfigModel[]
@@ -264,7 +264,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _addressesCard = new StandardCardConfigModel()
             {
                 Name = "Addresses",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new ContentModel { Pcid = 73004 },
                 Minimized = false,
                 Rows = new StandardCardFieldConfigModel[]
@@ -424,7 +424,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _contactsCard = new StandardCardConfigModel()
             {
                 Name = "Contacts",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new ContentModel { Pcid = 66099 },
                 Minimized = false,
                 Children = Array.Empty<StandardCardConfigModel>(),
@@ -535,7 +535,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _generalCard = new StandardCardConfigModel()
             {
                 Name = "General",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new ContentModel { Pcid = 60160 },
                 Minimized = false,
                 Rows = new StandardCardFieldConfigModel[]
@@ -605,7 +605,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _phoneNumbersCard = new StandardCardConfigModel()
             {
                 Name = "PhoneNumbers",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new ContentModel { Pcid = 70617 },
                 Rows = new StandardCardFieldConfigModel[]
                 {
@@ -710,7 +710,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _productSlaCard = new ListCardConfigModel()
             {
                 Name = "ProductSLA",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new FormatModel
                 {
                     Pcid = 65145,
@@ -778,7 +778,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _recordHistoryInformationCard = new StandardCardConfigModel()
             {
                 Name = "RecordHistory",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new ContentModel { Pcid = 66075 },
                 Minimized = true,
                 Actions = new ActionConfigModel[]
@@ -852,7 +852,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _relatedContractsCardUdf = new StandardCardConfigModel()
             {
                 Name = "RelatedContractsUdf",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new ContentModel { Pcid = 66127 },
                 Minimized = false,
                 Rows = Array.Empty<StandardCardFieldConfigModel>(),
@@ -864,7 +864,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             _salesStatusHistoryCard = new StandardCardConfigModel()
             {
                 Name = "SalesStatusHistory",
-                Container = Container.DetailsPage,
+                Container = Container.CompanyCode,
                 LabelConfig = new ContentModel { Pcid = 70678 },
                 Minimized = true,
                 Children = Array.Empty<StandardCardConfigModel>(),

@@ -18,7 +18,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
         /// Every card on the page takes its Container from this one constant. Because it is const,
         /// it can be used inside the field initializers below, which cannot read instance state.
         /// </summary>
-        private const Container ParentContainer = Container.Hidden;
+        private const Container ParentContainer = Container.Project;
         private readonly IExecutionContext _executionContext;
         /// <summary>
         /// Top-level rows show a subset of the fields from the child sections below, placed in the

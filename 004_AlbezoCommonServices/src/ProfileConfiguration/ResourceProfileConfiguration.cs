@@ -11,7 +11,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
     /// </summary>
     public class ResourceProfileConfiguration : BaseProfileConfiguration, IProfileConfiguration
     {
-        private const Container ParentContainer = Container.RESOURCE;
+        private const Container ParentContainer = Container.Resource;
         /// <summary>
         /// Shown only when feature "VEM" is present, like the qualifications, general and project
         /// history cards. The record history card has no feature requirement.
@@ -19,7 +19,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
         private readonly StandardCardConfigModel _functionsCard = new StandardCardConfigModel
         {
             Name = "FunctionsInfo",
-            Container = Container.RESOURCE,
+            Container = Container.Resource,
             RequiredFeatures = "VEM",
             LabelConfig = new ContentModel
             {
@@ -75,7 +75,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
         private readonly StandardCardConfigModel _qualificationsCard = new StandardCardConfigModel
         {
             Name = "Qualifications",
-            Container = Container.RESOURCE,
+            Container = Container.Resource,
             RequiredFeatures = "VEM",
             LabelConfig = new ContentModel
             {
@@ -175,7 +175,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
         private readonly StandardCardConfigModel _recordHistoryInformationCard = new StandardCardConfigModel
         {
             Name = "RecordHistory",
-            Container = Container.RESOURCE,
+            Container = Container.Resource,
             LabelConfig = new ContentModel
             {
                 Pcid = 66075
@@ -415,7 +415,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             {
                 GeneralCard(),
                 _functionsCard,
-                GetConfigurableFieldsCard(Container.RESOURCE, "RESPCON"),
+                GetConfigurableFieldsCard(Container.Resource, "RESPCON"),
                 _recordHistoryInformationCard
             };
 
@@ -425,9 +425,9 @@ namespace Albezo.CommonServices.ProfileConfiguration
             {
                 _qualificationsCard,
                 GetProjectHistoryCard(),
-                GetProfileRelatedKnowledgeCard(Container.RESOURCE),
-                GetProfileTeamFoldersCard(Container.RESOURCE),
-                GetProfileRelatedReports(Container.RESOURCE)
+                GetProfileRelatedKnowledgeCard(Container.Resource),
+                GetProfileTeamFoldersCard(Container.Resource),
+                GetProfileRelatedReports(Container.Resource)
             };
 
             // Cards[0] is the left column and Cards[1] the right one. Null entries are dropped
@@ -468,7 +468,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             {
                 Name = "General",
                 RequiredFeatures = "VEM",
-                Container = Container.RESOURCE,
+                Container = Container.Resource,
                 LabelConfig = new ContentModel
                 {
                     Pcid = 67018
@@ -757,7 +757,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             {
                 Name = "ProjectHistory",
                 RequiredFeatures = "VEM",
-                Container = Container.RESOURCE,
+                Container = Container.Resource,
                 LabelConfig = new ContentModel
                 {
                     Pcid = 66391

@@ -3,12 +3,25 @@ using System.Collections.Generic;
 using System.Linq;
 using Albezo.CommonServices.ProfileConfiguration.Metadata;
 using Albezo.WebApi.Models.Shell;
+using static Albezo.CommonServices.CrossCutting.EnumHelpers<Albezo.WebApi.Models.Shell.CardColumnVisibilityEnum>;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.Request.RequestedResource;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.RecordHistory;
 using static Albezo.CommonServices.ProfileConfiguration.Metadata.ResourceRequest;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.Resource.ResourceManager;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.RsqpCon;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.Staffing.Assignment;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.Shared;
 using static Albezo.WebApi.Models.Shell.Container;
 using static Albezo.WebApi.Models.Shell.DataTableColumnAlignmentEnum;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.CustomerManager;
 using static Albezo.WebApi.Models.Shell.DataTableColumnDataTypeEnum;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.ResourceManager;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.Workgroup;
 using static Albezo.WebApi.Models.Shell.DateFormatEnum;
 using static Albezo.WebApi.Models.Shell.FieldTypeEnum;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.SkillCategory;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.CompetencyType;
+using static Albezo.CommonServices.ProfileConfiguration.Metadata.CompetencyMeasure;
 using static Albezo.WebApi.Models.Shell.ReloadConditionTypeEnum;
 
 namespace Albezo.CommonServices.ProfileConfiguration
@@ -127,14 +140,14 @@ namespace Albezo.CommonServices.ProfileConfiguration
                     {
                         MetadataField = "StartDate",
                         FieldName = "startDate",
-                        FieldType = Date,
+                        FieldType = FieldTypeEnum.Date,
                         LabelConfig = new ContentModel {Pcid = 96538}
                     },
                     new StandardCardFieldConfigModel
                     {
                         MetadataField = "EndDate",
                         FieldName = "endDate",
-                        FieldType = Date,
+                        FieldType = FieldTypeEnum.Date,
                         LabelConfig = new ContentModel {Pcid = 96539}
                     },
                     new StandardCardFieldConfigModel
@@ -316,7 +329,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
                     {
                         MetadataField = UpdatedOnUtc,
                         FieldName = "updatedOn",
-                        FieldType = Date,
+                        FieldType = FieldTypeEnum.Date,
                         DateFormat = DateTimeLong,
                         LabelConfig = new ContentModel {Pcid = UpdatedOnPcid}
                     },
@@ -331,7 +344,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
                     {
                         MetadataField = CreatedOnUtc,
                         FieldName = "createdOn",
-                        FieldType = Date,
+                        FieldType = FieldTypeEnum.Date,
                         DateFormat = DateTimeLong,
                         LabelConfig = new ContentModel {Pcid = CreatedOnPcid}
                     }
@@ -386,9 +399,9 @@ namespace Albezo.CommonServices.ProfileConfiguration
                             new SummaryCardItemModel
                             {
                                 FieldName = "createdOn",
-                                FieldType = Date,
+                                FieldType = FieldTypeEnum.Date,
                                 LabelConfig = new ContentModel {Pcid = SubmittedOnPcid},
-                                MetadataField = ResourceRequest.CreatedOn
+                                MetadataField = Metadata.ResourceRequest.CreatedOn
                             }
                         }
                     },
@@ -403,14 +416,14 @@ namespace Albezo.CommonServices.ProfileConfiguration
                                 // record-history card, and so shows the request's creation date.
                                 FieldName = "customer",
                                 FieldType = AssociatedRequest,
-                                MetadataField = Customer
+                                MetadataField = Metadata.ResourceRequest.Customer
                             },
                             new SummaryCardItemModel
                             {
                                 FieldName = "initiator",
                                 FieldType = AssociatedRequest,
                                 LabelConfig = new ContentModel {Pcid = RequestInitiatorPcid},
-                                MetadataField = Staffing.Assignment.InitiatorName
+                                MetadataField = Metadata.Staffing.Assignment.InitiatorName
                             }
                         }
                     }

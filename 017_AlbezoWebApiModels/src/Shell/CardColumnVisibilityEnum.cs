@@ -20,6 +20,8 @@ namespace Albezo.WebApi.Models.Shell
         ShowAlways,
         ShowSpan,
         WidthRestricted,
-        WidthUnrestricted
+        WidthUnrestricted,
+        // Named by the resource request profile, after WidthUnrestricted.
+        Details
     }
 }

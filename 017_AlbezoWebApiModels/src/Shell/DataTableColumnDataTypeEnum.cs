@@ -41,6 +41,8 @@ namespace Albezo.WebApi.Models.Shell
         Text,
         TextOrLink,
         UnlinedText,
-        button
+        button,
+        // Named by the resource request profile, after button.
+        TextType
     }
 }

@@ -17,6 +17,8 @@ namespace Albezo.WebApi.Models.Shell
         Short,
         ShortAndTime,
         Short_Date,
-        Short_Time
+        Short_Time,
+        // Named by the resource request profile, after Short_Time.
+        DateTimeLong
     }
 }

@@ -35,6 +35,10 @@ namespace Albezo.WebApi.Models.Shell
         String,
         SwitchCheckBox,
         Table,
-        TextArea
+        TextArea,
+        // Named by the resource request profile, after TextArea.
+        AssociatedRequest,
+        Bold,
+        WorkflowStatusDecoration
     }
 }

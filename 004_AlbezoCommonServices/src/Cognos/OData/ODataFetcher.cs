@@ -160,7 +160,7 @@ namespace Albezo.CommonServices.Cognos.OData
                 if (module != null)
                 {
                     // The data module already exists, update it's spec if it has changed
-                    var module_spec = await this.GetDataModule(sno, module.storeID.value.Value).ConfigureAwait(false);
+                    var module_spec = await GetDataModule(sno, module.storeID.value.Value).ConfigureAwait(false);
                     // The spec is only written back when the query subject items differ, so an
                     // unchanged dataset costs a read but no update.
                     if (module_spec.QuerySubjectItems() != newDataModule.QuerySubjectItems())

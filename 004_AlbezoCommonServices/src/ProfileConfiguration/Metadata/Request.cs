@@ -466,5 +466,13 @@ namespace Albezo.CommonServices.ProfileConfiguration.Metadata
               return "Workgroup";
           }
       }
+
+      /// <summary>
+      /// Keys of the requested resource of a request. The resource request profile imports it; it uses
+      /// none of its keys there.
+      /// </summary>
+      public static class RequestedResource
+      {
+      }
     }
 }

@@ -600,5 +600,13 @@ namespace Albezo.CommonServices.ProfileConfiguration.Metadata
               return "Workgroup";
           }
       }
+
+      /// <summary>
+      /// Keys of the resource manager of a resource. The resource request profile imports it; it uses
+      /// none of its keys there.
+      /// </summary>
+      public static class ResourceManager
+      {
+      }
     }
 }
