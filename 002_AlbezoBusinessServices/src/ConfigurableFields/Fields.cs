@@ -151,7 +151,7 @@ namespace Albezo.BusinessServices.ConfigurableFields
 
             switch ((FieldFormat)(byte)row[ColumnIndexes.FieldFormat])
             {
-                case FieldFormat.LookUp:
+                case FieldFormat.Code:
                     var codeValues = fieldValue.CodeValues;
                     var sharedCodeValues = fieldValue.SharedCodeValues;
                     // A lookup value is taken to carry at least one code; First throws if

@@ -459,7 +459,7 @@ WHERE  ta.Draft = 0x0
                                     new XAttribute("id", "isNew"),
                                     new XAttribute("value", (action.Equals("I", StringComparison.OrdinalIgnoreCase) ? "1" : "0")
                                     )),
-                                DataController.UDFDataAccess.ConvertFieldChangesToXml(string.IsNullOrEmpty(configurableFieldChanges) ? new List<FieldChangeModel>() : JsonConvert.DeserializeObject<ICollection<FieldChangeModel>>(configurableFieldChanges.Replace("''", "'"))));
+                                Albezo.BusinessServices.ConfigurableFields.DataController.UDFDataAccess.ConvertFieldChangesToXml(string.IsNullOrEmpty(configurableFieldChanges) ? new List<FieldChangeModel>() : JsonConvert.DeserializeObject<ICollection<FieldChangeModel>>(configurableFieldChanges.Replace("''", "'"))));
                             return udfDelta;
                         }
                     );
