@@ -35,7 +35,6 @@
         // 014 Tbl: a grid of the DataSet's rows, one column per field.
         var tbl = new Albezo.Controls.Tbl();
         tbl.ID = "tblHours";
-        tbl.ViewId = string.Empty;
         tbl.DataSourceBy = Albezo.Controls.Tbl.DataSourceByType.ByDataset;
         tbl.DataSource = Hours();
         tbl.AddColumn(new Albezo.Controls.TblColumn("Resource", "c0", Albezo.Controls.Tbl.ColumnDataType.colString, new Unit(150)));
@@ -48,7 +47,6 @@
         // 014 eTbl: the same rows, editable in place.
         var etbl = new Albezo.Controls.eTbl();
         etbl.ID = "etblHours";
-        etbl.ViewId = string.Empty;
         etbl.DataSourceBy = Albezo.Controls.Tbl.DataSourceByType.ByDataset;
         etbl.DataSource = Hours();
         etbl.AddColumn(new Albezo.Controls.eTblColumn("Resource", "c0", Albezo.Controls.Tbl.ColumnDataType.colString, new Unit(150)));

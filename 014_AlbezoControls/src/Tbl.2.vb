@@ -184,6 +184,7 @@ Partial Public Class Tbl
     Private _strOnBeforePaging As String = String.Empty
     Private _strOnPagingRowRender As String = String.Empty
     Private _strOnByPassSorting As String = String.Empty
+
     Private _intRowParamCount As Integer
     Private _intHeaderHeight As Integer
     Private _intHeaderWidth As Integer

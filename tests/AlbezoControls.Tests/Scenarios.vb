@@ -29,7 +29,7 @@ Public Class Scenarios
     End Function
 
     Private Shared Function HoursTbl(ByVal rows As Integer) As Tbl
-        Dim oTbl As New Tbl With {.ID = "tblHours", .ViewId = String.Empty}
+        Dim oTbl As New Tbl With {.ID = "tblHours"}
         oTbl.DataSourceBy = Tbl.DataSourceByType.ByDataset
         oTbl.DataSource = Hours(rows)
         oTbl.AddColumn(New TblColumn("Resource", "c0", Tbl.ColumnDataType.colString, New Unit(150)))
@@ -46,7 +46,7 @@ Public Class Scenarios
     End Sub
 
     Public Shared Sub TblBySql(ByVal page As ScenarioPage)
-        Dim oTbl As New Tbl With {.ID = "tblSql", .ViewId = String.Empty, .ConnectionString = CommonServices.Utility.ConnectionString}
+        Dim oTbl As New Tbl With {.ID = "tblSql", .ConnectionString = CommonServices.Utility.ConnectionString}
         oTbl.DataSourceBy = Tbl.DataSourceByType.BySQL
         oTbl.SQL = "SELECT Name, Hours FROM TimeEntry WHERE ResourceId = @ResourceId"
         oTbl.AddSqlParameter("@ResourceId", DbType.Guid, Guid.NewGuid())
@@ -93,7 +93,7 @@ Public Class Scenarios
     End Sub
 
     Public Shared Sub TblTreeIndent(ByVal page As ScenarioPage)
-        Dim oTbl As New Tbl With {.ID = "tblTree", .ViewId = String.Empty}
+        Dim oTbl As New Tbl With {.ID = "tblTree"}
         oTbl.TableUIMode = Tbl.TableUIStyle.Grid
         oTbl.IndentMode = Tbl.IndentStyle.Space
         oTbl.FixedColCount = 1
@@ -118,7 +118,7 @@ Public Class Scenarios
     End Sub
 
     Public Shared Sub ETblFromDataSet(ByVal page As ScenarioPage)
-        Dim oTbl As New eTbl With {.ID = "etblHours", .ViewId = String.Empty}
+        Dim oTbl As New eTbl With {.ID = "etblHours"}
         oTbl.DataSourceBy = Tbl.DataSourceByType.ByDataset
         oTbl.DataSource = Hours(2)
         oTbl.AddColumn(New eTblColumn("Resource", "c0", Tbl.ColumnDataType.colString, New Unit(150)))
