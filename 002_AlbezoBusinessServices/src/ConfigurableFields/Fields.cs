@@ -197,7 +197,7 @@ namespace Albezo.BusinessServices.ConfigurableFields
                             }
                             // Inserting at the incremented index keeps the added rows in choice
                             // order right after the original row.
-                            table.Rows.InsertAt(newRow, rowIndex++);
+                            table.Rows.InsertAt(newRow, ++rowIndex);
                             totalRows++;
                         }
                     }
