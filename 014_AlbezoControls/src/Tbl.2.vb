@@ -563,8 +563,8 @@ Partial Public Class Tbl
     ''' </summary>
     Public Property ScriptName() As String
         Get
-            ' .Length needs _strScriptName to be non-null before this getter runs. The
-            ' fallback also needs oReq to be set.
+            ' An empty name (the default) falls back to the request's script name, so oReq must
+            ' be set.
             If _strScriptName.Length > 0 Then
                 Return _strScriptName
             Else

@@ -386,8 +386,7 @@ Partial Public Class Tbl
         ' mouse-over colours, whatever the caller set.
         setDefaultProperties()
 
-        ' ViewId must not be Nothing when rendering, because Length is read directly; an empty
-        ' string turns the View & Filter section off.
+        ' An empty ViewId (the default) turns the View & Filter section off.
         If _strViewId.Length > 0 Then
             ' An Entity equal to 20 aborts rendering with an exception, so View & Filter needs
             ' Entity set to another value first.
@@ -579,8 +578,8 @@ Partial Public Class Tbl
                 .Append(_strViewANdFitlerHeader.ToString)
             End If
             .AppendFormat("<div id=""{0}_divTop"" style='{1}'>", m_strId, strStyleStrings)
-            ' AddDivClass must not be Nothing. For example, "wide" yields class="Tbl wide",
-            ' and an empty value yields class="Tbl".
+            ' For example, "wide" yields class="Tbl wide", and an empty value (the default)
+            ' yields class="Tbl".
             .AppendFormat("<div id=""{0}_divRoot"" class=""Tbl{1}""", m_strId, IIf(AddDivClass.Length > 0, " " & AddDivClass, String.Empty))
             .AppendFormat(" onclick='Tbl_OnClick(""{0}"", event)' ", m_strId)
             .AppendFormat(" ondblClick='Tbl_OnDblClick(""{0}"", event)' ", m_strId)

@@ -290,7 +290,7 @@ Partial Public Class Tbl
             If _strViewId.Length > 0 Then
                 ' The view and filter header is written only when _strViewId is set. The
                 ' closing tag at the end of this block depends on the same test, so the two
-                ' must stay paired. _strViewId must not be Nothing.
+                ' must stay paired.
                 .Append(_strViewANdFitlerHeader.ToString)
             End If
 
@@ -491,7 +491,7 @@ Partial Public Class Tbl
                 m_strId, CalPic)
             ' Add other edit controls
             .Append("<!-- Start - Edit Control List -->")
-            ' m_sbEditControlList must be filled or at least created before rendering.
+            ' The edit controls collected in m_sbEditControlList (none for a plain Tbl).
             .Append(m_sbEditControlList.ToString)
             .Append("<!-- End - Edit Control List -->")
             .Append("</div>")
@@ -531,7 +531,7 @@ Partial Public Class Tbl
             sbTbl.AppendFormat("<input id=""{0}_Tbl_TableCssPath"" type=""hidden"" NAME=""_Tbl_TableCssPath"" value=""{1}"">", m_strId, CssFile)
         End If
         ' The ampersand is escaped before the quote; in the other order each &quot; would turn
-        ' into &amp;quot;. _strSerializeXML must not be Nothing here.
+        ' into &amp;quot;. _strSerializeXML stays empty unless the table serialized itself.
         sbTbl.AppendFormat("<input type=""hidden"" id=""{0}_SerializeXML"" value=""{1}"">", m_strId, _
                             _strSerializeXML.Replace("&", "&amp;").Replace("""", "&quot;"))
 
