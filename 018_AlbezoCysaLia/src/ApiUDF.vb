@@ -684,7 +684,7 @@ Friend Class ApiUDF
                     With ds.Tables(0)
                         ' Rows for fields that are not in _Fields, such as fields flagged UnUsed,
                         ' are ignored.
-                        If _Fields.Contains(.Rows(i).Item("ItemName")) Then
+                        If _Fields.ContainsKey(.Rows(i).Item("ItemName")) Then
                             Select Case .Rows(i).Item("FieldFormat").ToString
                                 Case "1"
 
@@ -929,7 +929,7 @@ Friend Class ApiUDF
 
                 If Len(udfudfXML) = 0 Then err.SetError(ApiErrors.ConvertFailed, "Fail to convert UDFUDF string.", True, "")
 
-                Dim entry As DictionaryEntry
+                Dim entry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
                 Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
                 Dim aCode As Albezo.CommonServices.DataTypes.CPCode
 
@@ -975,7 +975,7 @@ Friend Class ApiUDF
             ' Field keys are the entity alias followed by the code name, so alias Task with Code2
             ' gives TaskCode2.
             Dim fieldName As String = _EntityAlias + codeName
-            If Not _Fields.Contains(fieldName) Then err.SetError(ApiErrors.FieldItemNotExist, "", True, "")
+            If Not _Fields.ContainsKey(fieldName) Then err.SetError(ApiErrors.FieldItemNotExist, "", True, "")
 
             ds = New DataSet
 
@@ -1063,7 +1063,7 @@ Friend Class ApiUDF
       fieldsListNode = xmlDoc.SelectSingleNode("//fields")
 
       If Not _Fields Is Nothing Then
-        Dim entry As DictionaryEntry
+        Dim entry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
         Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
         Dim i As Integer
 
@@ -1445,7 +1445,7 @@ Friend Class ApiUDF
                         ' it empty both leave the field as loaded.
                         If fieldNodes(i).HasChildNodes Then
                             fieldName = fieldNodes(i).Attributes("fieldname").Value
-                            If Not _Fields.Contains(fieldName) Then err.SetError(-12, "FieldItem [" & fieldName & "] does not exist.", True, "")
+                            If Not _Fields.ContainsKey(fieldName) Then err.SetError(-12, "FieldItem [" & fieldName & "] does not exist.", True, "")
 
                             If _Fields.Item(fieldName).FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Code Then
                                 aCode = _Fields.Item(fieldName).Item
@@ -1540,7 +1540,7 @@ Friend Class ApiUDF
         Dim fieldsNode As XmlNode
         Dim itemNode As XmlNode
         Dim attrNode As XmlAttribute
-        Dim item As DictionaryEntry
+        Dim item As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
         Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
         Dim aCode As Albezo.CommonServices.DataTypes.CPCode
         Dim aCodeItem As Albezo.CommonServices.DataTypes.CodeItem
@@ -2003,7 +2003,7 @@ Friend Class ApiUDF
     Private Sub validateFormat()
         Dim err As ApiException = mCPEx.Clone
         err.SetSource(New System.Diagnostics.StackFrame)
-        Dim item As DictionaryEntry
+        Dim item As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
         Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
         Dim aCode As Albezo.CommonServices.DataTypes.CPCode
         Dim aText As Albezo.CommonServices.DataTypes.CPText
@@ -2066,7 +2066,7 @@ Friend Class ApiUDF
 
         checkMandatoryFields = New Albezo.CommonServices.DataTypes.CPLogs
         Try
-            Dim item As DictionaryEntry
+            Dim item As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
             Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
 
             For Each item In _Fields
@@ -2105,7 +2105,7 @@ Friend Class ApiUDF
         Dim codeExists As Boolean = False
 
         Try
-            Dim item As DictionaryEntry
+            Dim item As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
             Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
             Dim aCode As Albezo.CommonServices.DataTypes.CPCode
             Dim aText As Albezo.CommonServices.DataTypes.CPText
@@ -2698,7 +2698,7 @@ Friend Class ApiUDF
                 If nRet <> 0 Then err.SetError(nRet, "Get UDF Structure failed.", True, "")
             End If
 
-            If Not _Fields.Contains(fieldName) Then err.SetError(ApiErrors.FieldItemNotExist, "", True, "")
+            If Not _Fields.ContainsKey(fieldName) Then err.SetError(ApiErrors.FieldItemNotExist, "", True, "")
 
             strXML = "<root/>"
 

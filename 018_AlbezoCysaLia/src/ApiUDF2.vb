@@ -563,7 +563,7 @@ Partial Friend Class ApiUDF2
                 ' the last, so the last one wins.
                 For Each element As XElement In items
                     'Get all returned values
-                    If _Fields.Contains(FieldName) Then
+                    If _Fields.ContainsKey(FieldName) Then
                         Select Case FieldFormat
                             Case "1"
                                 Dim ci As New CodeItem
@@ -799,10 +799,10 @@ Partial Friend Class ApiUDF2
                 If Len(strXML) = 0 Then
                     clEx.SetError(-77, "Fail to convert UDFUDF string.", True, "")
                 End If
-                Dim dicEntry As DictionaryEntry
+                Dim dicEntry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
                 Dim cpf As CPFieldItem
                 Dim cpc As CPCode
-                For Each dicEntry In CType(_Fields, System.Collections.Specialized.HybridDictionary)
+                For Each dicEntry In _Fields
                     'Stage 5: Get Available options for code field only.
                     cpf = CType(dicEntry.Value, CPFieldItem)
                     If cpf.FieldFormat = CPFieldType.Code Then
@@ -842,11 +842,11 @@ Partial Friend Class ApiUDF2
             xdocUDF.LoadXml(UDFTEMPLATE)
             nodFields = xdocUDF.SelectSingleNode("//fields")
             If Not _Fields Is Nothing Then
-                Dim dicEntry As DictionaryEntry
+                Dim dicEntry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
                 Dim cpf As CPFieldItem
                 Dim i As Integer
 
-                For Each dicEntry In CType(_Fields, System.Collections.Specialized.HybridDictionary)
+                For Each dicEntry In _Fields
                     cpf = CType(dicEntry.Value, CPFieldItem)
                     'Add field item node
                     nodFieldItem = xdocUDF.CreateElement("fielditem")
@@ -1212,7 +1212,7 @@ Partial Friend Class ApiUDF2
                             'Add only udf fields has values.
                             strFieldName = fieldItems(iI).Attributes("fieldname").Value
                             ' A field name that is not in the loaded structure records -12.
-                            If _Fields.Contains(strFieldName) = False Then clEx.SetError(-12, "FieldItem [" & strFieldName & "] does not exist.", True, "")
+                            If _Fields.ContainsKey(strFieldName) = False Then clEx.SetError(-12, "FieldItem [" & strFieldName & "] does not exist.", True, "")
                             ' Text, number and date values are copied as strings with no
                             ' format check; validateFormat checks them separately.
                             If _Fields(strFieldName).FieldFormat = CPFieldType.Code Then
@@ -1504,8 +1504,8 @@ Partial Friend Class ApiUDF2
         Try
             If Not _Fields Is Nothing AndAlso _Fields.Count > 0 Then
                 Dim cpf As CPFieldItem
-                Dim dicEntry As DictionaryEntry
-                For Each dicEntry In CType(_Fields, System.Collections.Specialized.HybridDictionary)
+                Dim dicEntry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
+                For Each dicEntry In _Fields
                     cpf = CType(dicEntry.Value, CPFieldItem)
                     If Not cpf.Item Is Nothing Then
                         Select Case cpf.FieldFormat
@@ -1569,9 +1569,9 @@ Partial Friend Class ApiUDF2
         clEx.SetSource(New StackFrame())
         Dim retCPLogs As New CPLogs()
         Try
-            Dim dicEntry As DictionaryEntry
+            Dim dicEntry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
             Dim cpf As CPFieldItem
-            For Each dicEntry In CType(_Fields, System.Collections.Specialized.HybridDictionary)
+            For Each dicEntry In _Fields
                 cpf = CType(dicEntry.Value, CPFieldItem)
                 Select Case cpf.FieldFormat
                     Case CPFieldType.UnKnown
@@ -1991,7 +1991,7 @@ Partial Friend Class ApiUDF2
                 If iRet <> 0 Then clEx.SetError(iRet, "Get UDF Structure failed.", True, "")
             End If
             'Load required field values
-            If _Fields.Contains(fieldName) = False Then
+            If _Fields.ContainsKey(fieldName) = False Then
                 clEx.SetError(-56, "", True, "")
             End If
             filterField = "<root/>"
