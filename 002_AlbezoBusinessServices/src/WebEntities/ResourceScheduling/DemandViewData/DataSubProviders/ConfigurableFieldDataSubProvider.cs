@@ -65,7 +65,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.
         /// </summary>
         public Task<IEnumerable<ResourceDemandModel>> GetAsync()
         {
-            return Task.Run(() => GetColumnsData());
+            return System.Threading.Tasks.Task.Run(() => GetColumnsData());
         }
 
         private IEnumerable<UDFDataAccessInitializer> CreateUdfDataAccessInitializers()
