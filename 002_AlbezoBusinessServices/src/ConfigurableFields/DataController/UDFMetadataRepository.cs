@@ -2,16 +2,17 @@ namespace Albezo.BusinessServices.ConfigurableFields.DataController
 {
     using System;
     using System.Linq;
+    using Albezo.CommonServices;
     using Albezo.CommonServices.CPCache;
     using Albezo.CommonServices.Framework;
     using Dapper;
 
     /// <summary>
     /// Reads the configurable field metadata of an entity from CPMetadata and TitleDefinition,
-    /// keeping only the fields in use that FT_IsUDFAvail grants the resource. A billing office,
-    /// where given, is checked in place of the title definition type, as billing office scoped
-    /// codes are. Results are cached in the UDFMetadataCache region, which the formula and
-    /// condition editors clear.
+    /// keeping only the fields in use that FT_IsUDFAvail grants the resource (for a request, of its
+    /// request type). A billing office, where given, is checked in place of the title definition
+    /// type, as billing office scoped codes are. Results are cached in the UDFMetadataCache region,
+    /// which the formula and condition editors clear.
     /// </summary>
     public class UDFMetadataRepository : IUDFMetadataRepository
     {
@@ -69,7 +70,8 @@ namespace Albezo.BusinessServices.ConfigurableFields.DataController
                             args.ResourceId,
                             Language = string.IsNullOrEmpty(args.Language) ? "E" : args.Language,
                             ITD = args.Itd,
-                            RequestType = args.RequestType ?? string.Empty,
+                            // Only a request's additional id is its request type.
+                            RequestType = args.Entity == UDFEntity.Request ? args.RequestType ?? string.Empty : string.Empty,
                             BillingOfficeId = args.BillingOfficeId == Guid.Empty ? (Guid?)null : args.BillingOfficeId
                         }).ToList()
                 };
