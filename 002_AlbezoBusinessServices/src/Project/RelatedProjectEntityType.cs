@@ -8,6 +8,7 @@ namespace Albezo.BusinessServices.Project
         Customer,
         Engagement,
         Opportunity,
-        Request
+        Request,
+        Contract
     }
 }

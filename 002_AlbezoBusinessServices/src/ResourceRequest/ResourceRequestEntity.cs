@@ -456,7 +456,7 @@ namespace Albezo.BusinessServices.ResourceRequest
             pageContentIds.Add("62334");
             pageContentIds.Add("96617");
 
-            var command = BusinessRulesLoaderCommand.Execute(pageContentIds, typeof(ResourceRequestEntity));
+            var command = BusinessRulesLoaderCommand.Execute(pageContentIds, typeof(ResourceRequestEntity).Name);
 
             AddRules(command.PageContent, command.MetaData);
         }
@@ -536,6 +536,38 @@ namespace Albezo.BusinessServices.ResourceRequest
         {
             // Self-delete forwards the current id to the criteria-based delete.
             DataPortal_Delete(new SingleCriteria<ResourceRequestEntity, Guid>(ReadProperty(ResourceRequestIdProperty)));
+        }
+
+        /// <summary>
+        /// Deletes the request's history rows and then the request row, in one transaction.
+        /// </summary>
+        protected void DataPortal_Delete(SingleCriteria<ResourceRequestEntity, Guid> criteria)
+        {
+            var db = CPUtilities.CreateDatabase();
+            using (var cn = (SqlConnection) db.CreateConnection())
+            {
+                cn.Open();
+                var tx = cn.BeginTransaction();
+
+                try
+                {
+                    using (var cmd = CPUtilities.GetSqlStringCommand(db,
+                               @"DELETE ProjectedResourcesHistory WHERE RequestId = @RequestId;
+DELETE ProjectedResourcesRequest WHERE RequestId = @RequestId;"))
+                    {
+                        cmd.Connection = cn;
+                        cmd.Transaction = tx;
+                        db.AddInParameter(cmd, "@RequestId", DbType.Guid, criteria.Value);
+                        cmd.ExecuteNonQuery();
+                    }
+                    tx.Commit();
+                }
+                catch (Exception)
+                {
+                    tx.Rollback();
+                    throw;
+                }
+            }
         }
 
         protected void DataPortal_Fetch(CriteriaGetResourceRequest criteria)

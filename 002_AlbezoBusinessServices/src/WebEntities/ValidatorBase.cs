@@ -36,7 +36,7 @@ namespace Albezo.BusinessServices.WebEntities
 
             // Each rule set runs as its own validation pass, so a rule listed in two sets can add
             // the same broken rule twice.
-            IEnumerable<BrokenRule> errors = from ruleSet in ruleSets let validationResult = _validator.Validate(entity, null, ruleSet) from error in validationResult.Errors select new BrokenRule(error.ErrorMessage, error.ErrorCode, error.PropertyName);
+            IEnumerable<BrokenRule> errors = from ruleSet in ruleSets let validationResult = _validator.Validate(entity, ruleSet: ruleSet) from error in validationResult.Errors select new BrokenRule(error.ErrorMessage, error.ErrorCode, error.PropertyName);
 
             foreach (BrokenRule error in errors)
             {

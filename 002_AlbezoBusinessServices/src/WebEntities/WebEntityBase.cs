@@ -39,6 +39,22 @@ namespace Albezo.BusinessServices.WebEntities
         /// </summary>
         public bool HasBrokenRules => _brokenRules.Count > 0;
 
+        /// <summary>
+        /// Runs the entity's rules of the given rule set; the rules it breaks replace those of an earlier call, and the
+        /// entity may be saved when it breaks none.
+        /// </summary>
+        public bool IsSavable(EnumValidationRuleSets ruleSet)
+        {
+            _brokenRules.Clear();
+
+            foreach (var error in ValidateEntity(ruleSet).Errors)
+            {
+                _brokenRules.Add(new BrokenRule(error.ErrorMessage, error.ErrorCode, error.PropertyName));
+            }
+
+            return !HasBrokenRules;
+        }
+
         #endregion
 
         protected abstract ValidationResult ValidateEntity(EnumValidationRuleSets ruleSet);

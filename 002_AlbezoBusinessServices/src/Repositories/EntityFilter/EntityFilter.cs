@@ -101,7 +101,7 @@ SELECT @AlternateNameSeparator = ISNULL(ss.AlternateNameSeparator, '') FROM Serv
         /// An SQL query which will fetch the entityIds for all the recent entities of the user if
         /// <see cref="IntersectRecent"/> is <c>true</c>; otherwise <see cref="string.Empty"/>.
         /// </returns>
-        public string GetRecentAccessFetch(string[] entityTypes)
+        public string GetRecentAccessFetch(params string[] entityTypes)
         {
             // Entity codes are quoted and placed straight into the SQL, so they must be fixed
             // literals. An empty list gives IN (''), which matches no rows.

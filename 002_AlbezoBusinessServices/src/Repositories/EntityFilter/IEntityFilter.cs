@@ -57,7 +57,7 @@ namespace Albezo.BusinessServices.Repositories.EntityFilter
         /// </summary>
         /// <param name="entityTypes">The entity types.</param>
         /// <returns>The sql string.</returns>
-        string GetRecentAccessFetch(string[] entityTypes);
+        string GetRecentAccessFetch(params string[] entityTypes);
 
         /// <summary>
         /// Gets the recent access left join with the join column name in ProjectServer databas.

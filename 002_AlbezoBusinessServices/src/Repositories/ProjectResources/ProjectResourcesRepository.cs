@@ -8,6 +8,7 @@ using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Dapper;
+using Microsoft.Practices.EnterpriseLibrary.Common.Utility;
 
 namespace Albezo.BusinessServices.Repositories.ProjectResources
 {

@@ -11,9 +11,9 @@ namespace Albezo.BusinessServices.Repositories.ResourceScheduling
     public interface IDemandChangeListenersRepository : IPublisherRepository
     {
         /// <summary>
-        /// Each tuple reports whether the message for a resource manager has already been
-        /// processed.
+        /// Each tuple holds a demand being listened to, the resource listening to it and whether
+        /// the demand is only a dependency of that resource's worksheet items.
         /// </summary>
-        IEnumerable<(Guid messageId, Guid resourceManagerId, bool messageProcessed)> Get(IEnumerable<Guid> entityId);
+        IEnumerable<(Guid DemandId, Guid ResourceId, bool IsDependency)> Get(IEnumerable<Guid> entityId);
     }
 }

@@ -188,7 +188,7 @@ namespace Albezo.BusinessServices.Repositories.WorkEntity
                             EngagementRetrievalQuery = EngagementTimeRetrievalQuery;
                             break;
                         }
-                    case CPEntity.Expenses:
+                    case CPEntity.Expense:
                         {
                             EngagementRetrievalQuery = EngagementExpenseRetrievalQuery;
                             break;
@@ -266,7 +266,7 @@ namespace Albezo.BusinessServices.Repositories.WorkEntity
                             ProjectRetrievalQuery = ProjectTimeRetrievalQuery;
                             break;
                         }
-                    case CPEntity.Expenses:
+                    case CPEntity.Expense:
                         {
                             ProjectRetrievalQuery = ProjectExpenseRetrievealQuery;
                             break;

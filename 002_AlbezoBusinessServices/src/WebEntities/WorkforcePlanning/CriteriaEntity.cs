@@ -183,10 +183,10 @@ namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
                 Name = pageContent.GetPageContentValue(SaveCriteriaPageContentId),
                 Shared = false,
                 DaysToDisplay = criteriaModel.DaysFromToday,
-                WorkgroupCriteria = new WorkgroupCriteriaModel
+                WorkgroupCriteria = new WebApi.Models.ResourceScheduling.WorkgroupCriteriaModel
                 {
                 },
-                ResourceCriteria = new ResourceCriteriaModel(resources),
+                ResourceCriteria = new WebApi.Models.ResourceScheduling.ResourceCriteriaModel(resources),
                 FunctionCriteria = new FunctionCriteriaModel(new List<IdentityModel<Guid>>())
                 {
                     IncludePrimaryFunctions = false,

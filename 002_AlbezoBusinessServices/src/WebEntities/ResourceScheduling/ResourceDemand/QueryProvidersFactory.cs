@@ -242,7 +242,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand
                 switch (demandType)
                 {
                     case DemandType.Calendar:
-                        demandQueries.Add(new Calendar());
+                        demandQueries.Add(new Queries.Calendar());
                         break;
                     case DemandType.ProjectedResource:
                         demandQueries.Add(new ProjectedResource());
