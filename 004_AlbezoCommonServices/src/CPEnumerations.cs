@@ -14,5 +14,13 @@ namespace Albezo.CommonServices.Enumerations
             /// <summary>Resources with the "users to plan" (TTP) feature.</summary>
             UsersToPlan = 1
         }
+
+        /// <summary>
+        /// API error codes the request rules report.
+        /// </summary>
+        public static class APIErrors
+        {
+            public const int RequestCategoryRequired = -4701;
+        }
     }
 }

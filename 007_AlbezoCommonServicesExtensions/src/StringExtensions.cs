@@ -103,6 +103,11 @@ namespace Albezo.CommonServices.Extensions
             return JsonConvert.DeserializeObject<T>(value, settings);
         }
 
+        public static bool IsNullOrEmpty(this string value)
+        {
+            return string.IsNullOrEmpty(value);
+        }
+
         public static bool IsNullOrEmptyOrEmptyGuid(this string value)
         {
             if (string.IsNullOrEmpty(value))

@@ -2552,6 +2552,10 @@ Public Class Utility
         TSR = 25
         Text = 26
         eTbl = 27
+        Manager = 28
+        PlanningInDays = 29
+        WebService = 30
+        WorkforcePlanning = 31
     End Enum
 
     Public Enum CPReturnType As Integer

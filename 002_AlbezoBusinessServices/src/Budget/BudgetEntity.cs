@@ -1141,132 +1141,132 @@ namespace Albezo.BusinessServices.Budget
                 // table added below is prepared.
                 if (!udfSupportOnly)
                 {
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFiscalRollup", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkContingency", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~RevisionItems", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetItemUDF", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetFiscalPeriods", TempDbObject.TempDbObjectType.Table));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFiscalRollup", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkContingency", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~RevisionItems", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetItemUDF", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
                     // Product Temp Tables
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkProductMilestone", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkProductRequest", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~IP_BudgetProductWrkSourceLink", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkProduct", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkPrdFiscalPeriods", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkPrdActualFiscalPeriods", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkProductMilestoneActual", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BGT_SaveFiscalPeriodFromProductMilestones", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_PopEngProducts", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_ReDistrubuteProductFiscalPeriods", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_RebalanceProductFP", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~FT_GetBudgetExchangeRate", TempDbObject.TempDbObjectType.TableFunc));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkProductMilestone", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkProductRequest", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~IP_BudgetProductWrkSourceLink", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkProduct", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkPrdFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkPrdActualFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkProductMilestoneActual", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BGT_SaveFiscalPeriodFromProductMilestones", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_PopEngProducts", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_ReDistrubuteProductFiscalPeriods", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_RebalanceProductFP", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~FT_GetBudgetExchangeRate", TempDbObject.TempDbObjectType.FUNC));
 
 
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeMilestone", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeSchedule", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeRequest", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~IP_BudgetFixedFeeWrkSourceLink", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFee", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFFFiscalPeriods", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkRevisedFF", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFFActualFiscalPeriods", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeMilestoneActual", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeScheduleActual", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BGT_SaveFiscalPeriodFromSchedules", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_ReDistrubuteFixedFeeFiscalPeriods", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_RebalanceFixedFeeFP", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_GetFixedFeesForSelect", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_GetFixedFeesFromEngagement", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_PopFixedFees", TempDbObject.TempDbObjectType.StoreProc));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeMilestone", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeSchedule", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeRequest", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~IP_BudgetFixedFeeWrkSourceLink", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFee", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFFFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkRevisedFF", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFFActualFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeMilestoneActual", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkFixedFeeScheduleActual", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BGT_SaveFiscalPeriodFromSchedules", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_ReDistrubuteFixedFeeFiscalPeriods", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_RebalanceFixedFeeFP", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetFixedFeesForSelect", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetFixedFeesFromEngagement", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_PopFixedFees", TempDbObject.TempDbObjectType.SP));
 
                     // Service Temp Tables
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkServices", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkSrvFiscalPeriods", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkServicesRequest", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~IP_BudgetServiceWrkSourceLink", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkSrvActualFiscalPeriods", TempDbObject.TempDbObjectType.Table));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkServices", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkSrvFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkServicesRequest", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~IP_BudgetServiceWrkSourceLink", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkSrvActualFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
 
                     // Expense Temp Tables
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkExpense", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkExpFiscalPeriods", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~IP_BudgetExpenseWrkSourceLink", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkExpenseRequest", TempDbObject.TempDbObjectType.Table));
-                    tempTables.Add(TempDbObject.Make("~BudgetWrkExpActualFiscalPeriods", TempDbObject.TempDbObjectType.Table));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkExpense", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkExpFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~IP_BudgetExpenseWrkSourceLink", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkExpenseRequest", TempDbObject.TempDbObjectType.TBL));
+                    tempTables.Add(TempDbObject.Make("~BudgetWrkExpActualFiscalPeriods", TempDbObject.TempDbObjectType.TBL));
 
                     // Temporary Functions
-                    tempTables.Add(TempDbObject.Make("~FT_BGT_GetFiscalPeriods", TempDbObject.TempDbObjectType.TableFunc));
-                    tempTables.Add(TempDbObject.Make("~FT_BGT_GetFiscalPeriodsForSummary", TempDbObject.TempDbObjectType.TableFunc));
+                    tempTables.Add(TempDbObject.Make("~FT_BGT_GetFiscalPeriods", TempDbObject.TempDbObjectType.FUNC));
+                    tempTables.Add(TempDbObject.Make("~FT_BGT_GetFiscalPeriodsForSummary", TempDbObject.TempDbObjectType.FUNC));
 
                     // Store Procedures
-                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetServices", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetProducts", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetFixedFees", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetExpenses", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkFiscalPeriods", TempDbObject.TempDbObjectType.StoreProc));  //CR40725
-                    tempTables.Add(TempDbObject.Make("~BGT_LoadServices", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_LoadServiceById", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_LoadBAWProductById", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_LoadBAWFixedFees", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_LoadExpenses", TempDbObject.TempDbObjectType.StoreProc));
+                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetServices", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetProducts", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetFixedFees", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetExpenses", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkFiscalPeriods", TempDbObject.TempDbObjectType.SP));  //CR40725
+                    tempTables.Add(TempDbObject.Make("~BGT_LoadServices", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_LoadServiceById", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_LoadBAWProductById", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_LoadBAWFixedFees", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_LoadExpenses", TempDbObject.TempDbObjectType.SP));
 
-                    tempTables.Add(TempDbObject.Make("~BGT_DeleteBudgetProduct", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_DeleteBudgetFixedFee", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_DeleteBudgetExpense", TempDbObject.TempDbObjectType.StoreProcNoDeps));
+                    tempTables.Add(TempDbObject.Make("~BGT_DeleteBudgetProduct", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_DeleteBudgetFixedFee", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_DeleteBudgetExpense", TempDbObject.TempDbObjectType.SP));
 
-                    tempTables.Add(TempDbObject.Make("~IP_CopyBudgetItemsAssociation", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_CopyBudgetProduct", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_CopyBudgetFixedFee", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_CopyBudgetExpense", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_CopyBudgetService", TempDbObject.TempDbObjectType.StoreProc));
+                    tempTables.Add(TempDbObject.Make("~IP_CopyBudgetItemsAssociation", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_CopyBudgetProduct", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_CopyBudgetFixedFee", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_CopyBudgetExpense", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_CopyBudgetService", TempDbObject.TempDbObjectType.SP));
 
-                    tempTables.Add(TempDbObject.Make("~BGT_SaveTempBudgetFiscal", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_SaveServicesFiscalPeriods", TempDbObject.TempDbObjectType.StoreProc));
+                    tempTables.Add(TempDbObject.Make("~BGT_SaveTempBudgetFiscal", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_SaveServicesFiscalPeriods", TempDbObject.TempDbObjectType.SP));
 
-                    tempTables.Add(TempDbObject.Make("~BGT_DeleteBudgetService", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~daBudgetService_Insert", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~daBudgetExpense_Insert", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetFixedFeeRow", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetProductRow", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~daMaterial_Create", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_UpdateWrkFiscalRollup", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_SaveProductFiscalPeriods", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_SaveExpensesFiscalPeriods", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_SaveFixedFeeFiscalPeriods", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_SaveBudgetRevisionItems", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_GetBudgetRequests", TempDbObject.TempDbObjectType.StoreProc));
+                    tempTables.Add(TempDbObject.Make("~BGT_DeleteBudgetService", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~daBudgetService_Insert", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~daBudgetExpense_Insert", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetFixedFeeRow", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_InsertWrkBudgetProductRow", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~daMaterial_Create", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_UpdateWrkFiscalRollup", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_SaveProductFiscalPeriods", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_SaveExpensesFiscalPeriods", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_SaveFixedFeeFiscalPeriods", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_SaveBudgetRevisionItems", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetBudgetRequests", TempDbObject.TempDbObjectType.SP));
                     // Tempdb table create/deps
-                    tempTables.Add(TempDbObject.Make("~BGT_GetSummaryWorksheet", TempDbObject.TempDbObjectType.StoreProc));  
-                    tempTables.Add(TempDbObject.Make("~daBudgetRevisionEdit_GetPK", TempDbObject.TempDbObjectType.StoreProc));  
+                    tempTables.Add(TempDbObject.Make("~BGT_GetSummaryWorksheet", TempDbObject.TempDbObjectType.SP));  
+                    tempTables.Add(TempDbObject.Make("~daBudgetRevisionEdit_GetPK", TempDbObject.TempDbObjectType.SP));  
 
-                    tempTables.Add(TempDbObject.Make("~BGT_DistibuteSRVFiscalPeriods", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_FPBillingOfficeChange", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_CreateAutoSchedule", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_CreateAutoMilestones", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_ReviseBudget", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_PopEngBillingRates", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_PopPrjTeam", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_PopPrjResources", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_RecalculateTotals", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_CheckIfFPCanBeChanged", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_ReDistrubuteExpenseFiscalPeriods", TempDbObject.TempDbObjectType.StoreProcNoDeps));   //CR40393
-                    tempTables.Add(TempDbObject.Make("~IP_SaveItemFundingAssociation", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_GetSummaryFiscalPeriods", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_RemoveUseRevRecRules", TempDbObject.TempDbObjectType.StoreProc));  //case 25895
-                    tempTables.Add(TempDbObject.Make("~BGT_CheckFixedFeeProdImpact", TempDbObject.TempDbObjectType.StoreProc));  //case 25895
-                    tempTables.Add(TempDbObject.Make("~BGT_GetTasksToCopyTA", TempDbObject.TempDbObjectType.StoreProc));  //case 5166
-                    tempTables.Add(TempDbObject.Make("~BGT_GetTaskAssignemntToWA", TempDbObject.TempDbObjectType.StoreProc));  //case 5166
-                    tempTables.Add(TempDbObject.Make("~BGT_GetProductsForSelect", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_GetProductsFromEngagement", TempDbObject.TempDbObjectType.StoreProc));
+                    tempTables.Add(TempDbObject.Make("~BGT_DistibuteSRVFiscalPeriods", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_FPBillingOfficeChange", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_CreateAutoSchedule", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_CreateAutoMilestones", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_ReviseBudget", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_PopEngBillingRates", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_PopPrjTeam", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_PopPrjResources", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_RecalculateTotals", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_CheckIfFPCanBeChanged", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_ReDistrubuteExpenseFiscalPeriods", TempDbObject.TempDbObjectType.SP));   //CR40393
+                    tempTables.Add(TempDbObject.Make("~IP_SaveItemFundingAssociation", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetSummaryFiscalPeriods", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_RemoveUseRevRecRules", TempDbObject.TempDbObjectType.SP));  //case 25895
+                    tempTables.Add(TempDbObject.Make("~BGT_CheckFixedFeeProdImpact", TempDbObject.TempDbObjectType.SP));  //case 25895
+                    tempTables.Add(TempDbObject.Make("~BGT_GetTasksToCopyTA", TempDbObject.TempDbObjectType.SP));  //case 5166
+                    tempTables.Add(TempDbObject.Make("~BGT_GetTaskAssignemntToWA", TempDbObject.TempDbObjectType.SP));  //case 5166
+                    tempTables.Add(TempDbObject.Make("~BGT_GetProductsForSelect", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetProductsFromEngagement", TempDbObject.TempDbObjectType.SP));
 
-                    tempTables.Add(TempDbObject.Make("~BGT_GetProjectedResourcesForCopy", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_GetProjectedResources", TempDbObject.TempDbObjectType.StoreProc));
-                    tempTables.Add(TempDbObject.Make("~BGT_GetProjectTeamForCopy", TempDbObject.TempDbObjectType.StoreProcNoDeps));
-                    tempTables.Add(TempDbObject.Make("~BGT_GetProjectTeam", TempDbObject.TempDbObjectType.StoreProc));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetProjectedResourcesForCopy", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetProjectedResources", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetProjectTeamForCopy", TempDbObject.TempDbObjectType.SP));
+                    tempTables.Add(TempDbObject.Make("~BGT_GetProjectTeam", TempDbObject.TempDbObjectType.SP));
 
-                    tempTables.Add(TempDbObject.Make("~daMaterial_GetPK", TempDbObject.TempDbObjectType.StoreProcNoDeps));
+                    tempTables.Add(TempDbObject.Make("~daMaterial_GetPK", TempDbObject.TempDbObjectType.SP));
 
-                    tempTables.Add(TempDbObject.Make("~BGT_InsertUpdateContingency", TempDbObject.TempDbObjectType.StoreProcNoDeps));	//CR41967
+                    tempTables.Add(TempDbObject.Make("~BGT_InsertUpdateContingency", TempDbObject.TempDbObjectType.SP));	//CR41967
 
-                    tempTables.Add(TempDbObject.Make("~BGT_ShiftFiscalPeriod", TempDbObject.TempDbObjectType.StoreProc));   
+                    tempTables.Add(TempDbObject.Make("~BGT_ShiftFiscalPeriod", TempDbObject.TempDbObjectType.SP));   
                 }
 
 
@@ -1274,7 +1274,7 @@ namespace Albezo.BusinessServices.Budget
                 #region UDF Temp Tables- Common for Portal
                 // This table is added in every mode, so UDF screens work even when the worksheet
                 // objects are skipped.
-                tempTables.Add(TempDbObject.Make("~UDFParentEntityData", TempDbObject.TempDbObjectType.Table));
+                tempTables.Add(TempDbObject.Make("~UDFParentEntityData", TempDbObject.TempDbObjectType.TBL));
                 #endregion
                 #region Portal
                 // Profile callers key the workspace by cpEntity instead of the budget id, and

@@ -29,6 +29,16 @@ namespace Albezo.BusinessServices.Budget
     [Serializable()]
     public class ProductFiscalPeriodEntity : CPBusinessBase<ProductFiscalPeriodEntity>
     {
+        /// <summary>
+        /// The logged-in user of the context, whose temp tables the fiscal period queries read.
+        /// </summary>
+        private Guid LoggedInUser => new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString());
+
+        /// <summary>
+        /// The user's culture name.
+        /// </summary>
+        private string UserCultureInfoName => System.Threading.Thread.CurrentThread.CurrentCulture.Name;
+
         #region Fields and type registration
 
         public static readonly PropertyInfo<System.Guid> BudgetIdProperty =

@@ -14,6 +14,11 @@ namespace Albezo.BusinessServices.Contact
     public class GuestAccessEntity : CPBusinessBase<GuestAccessEntity>, IChangeTracking, IPropertyTracking
     {
         /// <summary>
+        /// The context the data portal carries with the object (LoggedInUser, ServerSettingsInfo, ...).
+        /// </summary>
+        private ContextDictionary MobileContext => ApplicationContext.GlobalContext;
+
+        /// <summary>
         /// This is the licence code whose usage counts active guest accesses. It is shared by the
         /// insert, update and delete paths.
         /// </summary>

@@ -24,14 +24,14 @@ namespace Albezo.BusinessServices.Customer
   [Serializable()]
   public class CustomerBillingOfficeEntity : CPBusinessBase<CustomerBillingOfficeEntity>, IMetadata
   {
-    public static readonly PropertyInfo<Guid> CustomerIdProperty = RegisterProperty<Guid>(p => CustomerId);
+    public static readonly PropertyInfo<Guid> CustomerIdProperty = RegisterProperty<Guid>(p => p.CustomerId);
     public Guid CustomerId
     {
       get { return GetProperty(CustomerIdProperty); }
       set { SetProperty(CustomerIdProperty, value); }
     }
 
-    public static readonly PropertyInfo<IdentityField<Guid>> BillingOfficeIdProperty = RegisterProperty<IdentityField<Guid>>(p => BillingOfficeId);
+    public static readonly PropertyInfo<IdentityField<Guid>> BillingOfficeIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.BillingOfficeId);
     public IdentityField<Guid> BillingOfficeId
     {
       get { return GetProperty(BillingOfficeIdProperty); }

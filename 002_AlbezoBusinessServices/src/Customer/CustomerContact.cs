@@ -26,7 +26,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers Contact property.
         /// </summary>
-        public static readonly PropertyInfo<IdentityField<Guid>> ContactProperty = RegisterProperty<IdentityField<Guid>>(p => Contact);
+        public static readonly PropertyInfo<IdentityField<Guid>> ContactProperty = RegisterProperty<IdentityField<Guid>>(p => p.Contact);
         /// <summary>
         /// A readonly IdentityField of a unique identifier for the contact.
         /// </summary>
@@ -38,7 +38,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers Prefix property.
         /// </summary>
-        public static readonly PropertyInfo<string> PrefixProperty = RegisterProperty<string>(p => Prefix);
+        public static readonly PropertyInfo<string> PrefixProperty = RegisterProperty<string>(p => p.Prefix);
         /// <summary>
         /// A readonly field that indicates the prefix of the contact.
         /// </summary>
@@ -50,7 +50,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers Suffix property.
         /// </summary>
-        public static readonly PropertyInfo<string> SuffixProperty = RegisterProperty<string>(p => Suffix);
+        public static readonly PropertyInfo<string> SuffixProperty = RegisterProperty<string>(p => p.Suffix);
         /// <summary>
         /// A readonly field that indicates the suffix of the contact.
         /// </summary>
@@ -62,7 +62,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers Title property.
         /// </summary>
-        public static readonly PropertyInfo<string> TitleProperty = RegisterProperty<string>(p => Title);
+        public static readonly PropertyInfo<string> TitleProperty = RegisterProperty<string>(p => p.Title);
         /// <summary>
         /// A readonly field that indicates the title of the contact.
         /// </summary>
@@ -74,7 +74,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers Email1 property.
         /// </summary>
-        public static readonly PropertyInfo<string> Email1Property = RegisterProperty<string>(p => Email1);
+        public static readonly PropertyInfo<string> Email1Property = RegisterProperty<string>(p => p.Email1);
         /// <summary>
         /// A readonly field that indicates the contact's primary email address.
         /// </summary>
@@ -86,7 +86,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers BusinessPhone property.
         /// </summary>
-        public static readonly PropertyInfo<string> BusinessPhoneProperty = RegisterProperty<string>(p => BusinessPhone);
+        public static readonly PropertyInfo<string> BusinessPhoneProperty = RegisterProperty<string>(p => p.BusinessPhone);
         /// <summary>
         /// A readonly field that indicates the contact's business phone number.
         /// </summary>
@@ -98,7 +98,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers ContactType property.
         /// </summary>
-        public static readonly PropertyInfo<IdentityField<Guid>> ContactTypeProperty = RegisterProperty<IdentityField<Guid>>(p => ContactType);
+        public static readonly PropertyInfo<IdentityField<Guid>> ContactTypeProperty = RegisterProperty<IdentityField<Guid>>(p => p.ContactType);
         /// <summary>
         /// A readonly IdentityField of a unique identifier for the contact type.
         /// </summary>
@@ -110,7 +110,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers Customer property.
         /// </summary>
-        public static readonly PropertyInfo<IdentityField<Guid>> CustomerProperty = RegisterProperty<IdentityField<Guid>>(p => Customer);
+        public static readonly PropertyInfo<IdentityField<Guid>> CustomerProperty = RegisterProperty<IdentityField<Guid>>(p => p.Customer);
         /// <summary>
         /// A readonly IdentityField of a unique identifier for the customer of that the contact is associated to.
         /// </summary>
@@ -122,7 +122,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers Reference property.
         /// </summary>
-        public static readonly PropertyInfo<bool> ReferenceProperty = RegisterProperty<bool>(p => Reference);
+        public static readonly PropertyInfo<bool> ReferenceProperty = RegisterProperty<bool>(p => p.Reference);
         /// <summary>
         /// A readonly field that indicates whether the contact is a reference.
         /// </summary>
@@ -134,7 +134,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers AvailableToMe property.
         /// </summary>
-        public static readonly PropertyInfo<int> AvailableToMeProperty = RegisterProperty<int>(p => AvailableToMe);
+        public static readonly PropertyInfo<int> AvailableToMeProperty = RegisterProperty<int>(p => p.AvailableToMe);
         /// <summary>
         /// A readonly field that indicates whether the contact is available to the current user.
         /// </summary>
@@ -146,7 +146,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Registers LastAccess property.
         /// </summary>
-        public static readonly PropertyInfo<DateTime> LastAccessProperty = RegisterProperty<DateTime>(p => LastAccess);
+        public static readonly PropertyInfo<DateTime> LastAccessProperty = RegisterProperty<DateTime>(p => p.LastAccess);
         /// <summary>
         /// A readonly field that indicates the last time the contact was accessed.
         /// </summary>

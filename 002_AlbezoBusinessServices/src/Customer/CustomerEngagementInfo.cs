@@ -24,7 +24,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Register the Customer property.
         /// </summary>
-        public static readonly PropertyInfo<IdentityField<Guid>> CustomerProperty = RegisterProperty<IdentityField<Guid>>(p => Customer);
+        public static readonly PropertyInfo<IdentityField<Guid>> CustomerProperty = RegisterProperty<IdentityField<Guid>>(p => p.Customer);
         /// <summary>
         /// A read-only IdentityField of as unique identifier of type Guid for the Customer.
         /// </summary>
@@ -39,7 +39,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Register the Engagement property.
         /// </summary>
-        public static readonly PropertyInfo<IdentityField<Guid>> EngagementProperty = RegisterProperty<IdentityField<Guid>>(p => Engagement);
+        public static readonly PropertyInfo<IdentityField<Guid>> EngagementProperty = RegisterProperty<IdentityField<Guid>>(p => p.Engagement);
         /// <summary>
         /// A read-only IdentityField of as unique identifier of type Guid for the Engagement.
         /// </summary>
@@ -54,7 +54,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Register the Manager property.
         /// </summary>
-        public static readonly PropertyInfo<IdentityField<Guid>> ManagerProperty = RegisterProperty<IdentityField<Guid>>(p => Manager);
+        public static readonly PropertyInfo<IdentityField<Guid>> ManagerProperty = RegisterProperty<IdentityField<Guid>>(p => p.Manager);
         /// <summary>
         /// A read-only IdentityField of as unique identifier of type Guid for the Manager.
         /// </summary>
@@ -69,7 +69,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Register the HelpDesk property.
         /// </summary>
-        public static readonly PropertyInfo<IdentityField<Guid>> HelpDeskProperty = RegisterProperty<IdentityField<Guid>>(p => HelpDesk);
+        public static readonly PropertyInfo<IdentityField<Guid>> HelpDeskProperty = RegisterProperty<IdentityField<Guid>>(p => p.HelpDesk);
         /// <summary>
         /// A read-only IdentityField of as unique identifier of type Guid for the HelpDesk.
         /// </summary>
@@ -84,7 +84,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Register the EngagementStatus property.
         /// </summary>
-        public static readonly PropertyInfo<IdentityField<string>> EngagementStatusProperty = RegisterProperty<IdentityField<string>>(p => EngagementStatus);
+        public static readonly PropertyInfo<IdentityField<string>> EngagementStatusProperty = RegisterProperty<IdentityField<string>>(p => p.EngagementStatus);
         /// <summary>
         /// A read-only IdentityField of as unique identifier of type string for the EngagementStatus.
         /// </summary>
@@ -99,7 +99,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Register the availableToUser property.
         /// </summary>
-        public static readonly PropertyInfo<bool> AvailableToUserProperty = RegisterProperty<bool>(p => availableToUser);
+        public static readonly PropertyInfo<bool> AvailableToUserProperty = RegisterProperty<bool>(p => p.availableToUser);
         /// <summary>
         /// A read-only bool indicating whether or not the user has access or not.
         /// </summary>
@@ -114,7 +114,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Register the CreatedOn property.
         /// </summary>
-        public static readonly PropertyInfo<SmartDate> CreatedOnProperty = RegisterProperty<SmartDate>(p => CreatedOn);
+        public static readonly PropertyInfo<SmartDate> CreatedOnProperty = RegisterProperty<SmartDate>(p => p.CreatedOn);
         /// <summary>
         /// A read-only SmartDate indicating when the engagement was created.
         /// </summary>
@@ -129,7 +129,7 @@ namespace Albezo.BusinessServices.Customer
         /// <summary>
         /// Register the UpdatedOn property.
         /// </summary>
-        public static readonly PropertyInfo<SmartDate?> UpdatedOnProperty = RegisterProperty<SmartDate?>(p => UpdatedOn);
+        public static readonly PropertyInfo<SmartDate?> UpdatedOnProperty = RegisterProperty<SmartDate?>(p => p.UpdatedOn);
         /// <summary>
         /// A read-only SmartDate indicating when the engagement was last updated.
         /// </summary>

@@ -16,6 +16,7 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Shared;
+using CommandObjects = Albezo.CommonServices.Shared.CommandObjects;
 using System.Linq.Expressions;
 using System.Text;
 using Albezo.CommonServices.BO.DataTypes;

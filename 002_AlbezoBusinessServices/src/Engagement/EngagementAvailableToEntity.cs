@@ -69,6 +69,14 @@ namespace Albezo.BusinessServices.Engagement
             DisableIEditableObject = true;
         }
 
+        /// <summary>
+        /// A new entry of the engagement's list, keyed by the engagement only.
+        /// </summary>
+        internal static EngagementAvailableToEntity NewChild(Guid engagementId)
+        {
+            return DataPortal.CreateChild<EngagementAvailableToEntity>(new CriteriaGetResource(Guid.Empty, engagementId, false));
+        }
+
         internal static EngagementAvailableToEntity GetItem(CPSafeDataReader reader)
         {
             return DataPortal.FetchChild<EngagementAvailableToEntity>(reader);

@@ -114,7 +114,7 @@ namespace Albezo.BusinessServices.Engagement
                                     if (model.UseBODailyConversion && !model.BillingOfficeId.IsEmpty && (Guid)model.BillingOfficeId.DBValue != new Guid(NULLID))
                                     {
                                         //Check we have a record in the BO Daily Rates for our Billing Office.
-                                        if (Albezo.BusinessServices.Checks.CheckCommand.IsBOHasDailyRateSetup(new Guid(model.BillingOfficeId.Id.ToString())).Found == false)
+                                        if (Albezo.BusinessServices.Engagement.CheckCommand.IsBOHasDailyRateSetup(new Guid(model.BillingOfficeId.Id.ToString())).Found == false)
                                         {
                                             //Setup error.
                                             string errorMessage = PageContentNameValueList.GetStrings(new string[] { "62778" }).GetPageContentValue("62778", EngagementCaption);
@@ -250,7 +250,7 @@ namespace Albezo.BusinessServices.Engagement
                 // so an unloaded format still gets checked.
                 if (model.Invoiceformatid.AlternateName == string.Empty && model.Invoiceformatid.EmptyIdIsNull == false)
                 {
-                    strInvoiceFormatType = Albezo.BusinessServices.Checks.CheckCommand.GetInvoiceFormatType(new Guid(model.Invoiceformatid.ToString())).ReturnInt32.ToString();
+                    strInvoiceFormatType = Albezo.BusinessServices.Engagement.CheckCommand.GetInvoiceFormatType(new Guid(model.Invoiceformatid.ToString())).ReturnInt32.ToString();
                 }
                 
                 // Format type "1" requires TaxOnSum to be checked. Other types and a blank type

@@ -239,6 +239,11 @@ namespace Albezo.BusinessServices.Engagement
 		/// Children are fetched from a reader the parent already has open. The reader must be
 		/// positioned on the row for this milestone.
 		/// </summary>
+		internal static MilestoneEntity NewChild(CriteriaCreateByXML criteria)
+		{
+			return DataPortal.CreateChild<MilestoneEntity>(criteria);
+		}
+
 		internal static MilestoneEntity GetItem(CPSafeDataReader reader)
 		{
 			return DataPortal.FetchChild<MilestoneEntity>(reader);

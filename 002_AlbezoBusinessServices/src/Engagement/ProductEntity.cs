@@ -629,9 +629,9 @@ namespace Albezo.BusinessServices.Engagement
                 metaData.AddMetaDataRules(BusinessRules, FieldManager, Albezo.CommonServices.BO.CPMetadataMode.UI);
             }
 
-            Albezo.CommonServices.Shared.CommandObjects.GetDescriptionCommand cmd = Albezo.CommonServices.Shared.CommandObjects.GetDescriptionCommand.GetCaptionDescription(new string[] {
+            Albezo.CommonServices.Shared.CommandObjects.GetDescriptionCommand cmd = Albezo.CommonServices.Shared.CommandObjects.GetDescriptionCommand.GetCaptionDescription(
 					"SingularTitle",//Global	
-					"Product"});
+					"Product");
 
             // The caption is lowercased so it can be placed mid-sentence in messages, while the
             // required-product message at 630 uses the original case.

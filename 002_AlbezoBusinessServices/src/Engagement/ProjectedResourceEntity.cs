@@ -507,6 +507,11 @@ namespace Albezo.BusinessServices.Engagement
         /// Reads one row from a reader that is already positioned; the caller owns the reader and
         /// moves it forward.
         /// </summary>
+        internal static ProjectedResourceEntity NewProjectedResourceEntity(EngagementEntity parent)
+        {
+            return DataPortal.CreateChild<ProjectedResourceEntity>(new SingleCriteria<ProjectedResourceEntity, EngagementEntity>(parent));
+        }
+
         internal static ProjectedResourceEntity GetItem(CPSafeDataReader reader)
         {
             return DataPortal.FetchChild<ProjectedResourceEntity>(reader);

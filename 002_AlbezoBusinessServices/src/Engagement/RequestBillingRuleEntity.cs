@@ -392,6 +392,11 @@ namespace Albezo.BusinessServices.Engagement
         /// Fetches a child RequestBillingRuleEntity from the data reader
         /// </summary>
         /// <param name="reader"></param>
+        internal static RequestBillingRuleEntity NewRequestBillingRuleEntity(EngagementEntity parent)
+        {
+            return DataPortal.CreateChild<RequestBillingRuleEntity>(new SingleCriteria<RequestBillingRuleEntity, EngagementEntity>(parent));
+        }
+
         internal static RequestBillingRuleEntity GetItem(CPSafeDataReader reader)
         {
             return DataPortal.FetchChild<RequestBillingRuleEntity>(reader);

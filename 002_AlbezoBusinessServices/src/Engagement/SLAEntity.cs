@@ -191,6 +191,17 @@ namespace Albezo.BusinessServices.Engagement {
     /// Called while the parent is being fetched. The reader must already be positioned on an
     /// EngagementSLA row.
     /// </summary>
+    internal static SLAEntity NewSLAEntity(EngagementEntity parent) {
+      return DataPortal.CreateChild<SLAEntity>(new SingleCriteria<SLAEntity, EngagementEntity>(parent));
+    }
+
+    /// <summary>
+    /// The metadata entity of the rules loader: the class's name, as the other entities name theirs.
+    /// </summary>
+    private string GetEntityMetadataName() {
+      return nameof(SLAEntity);
+    }
+
     internal static SLAEntity GetItem(CPSafeDataReader reader) {
       return DataPortal.FetchChild<SLAEntity>(reader);
     }

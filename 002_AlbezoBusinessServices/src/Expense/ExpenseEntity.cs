@@ -29,553 +29,553 @@ namespace Albezo.BusinessServices.Expense
     {
         #region " Properties "
 
-        public static readonly PropertyInfo<long> CPRowIDProperty = RegisterProperty<long>(p => CPRowID);
+        public static readonly PropertyInfo<long> CPRowIDProperty = RegisterProperty<long>(p => p.CPRowID);
         public Int64 CPRowID
         {
             get { return GetProperty(CPRowIDProperty); }
             internal set { SetProperty(CPRowIDProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> CustomerIdProperty = RegisterProperty<IdentityField<Guid>>(p => CustomerId);
+        public static readonly PropertyInfo<IdentityField<Guid>> CustomerIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.CustomerId);
         public IdentityField<Guid> CustomerId
         {
             get { return GetProperty(CustomerIdProperty); }
             set { SetProperty(CustomerIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> EngagementIdProperty = RegisterProperty<IdentityField<Guid>>(p => EngagementId);
+        public static readonly PropertyInfo<IdentityField<Guid>> EngagementIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.EngagementId);
         public IdentityField<Guid> EngagementId
         {
             get { return GetProperty(EngagementIdProperty); }
             set { SetProperty(EngagementIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> ProjectIdProperty = RegisterProperty<IdentityField<Guid>>(p => ProjectId);
+        public static readonly PropertyInfo<IdentityField<Guid>> ProjectIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.ProjectId);
         public IdentityField<Guid> ProjectId
         {
             get { return GetProperty(ProjectIdProperty); }
             set { SetProperty(ProjectIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid?>> AssociatedTaskIdProperty = RegisterProperty<IdentityField<Guid?>>(p => AssociatedTaskId);
+        public static readonly PropertyInfo<IdentityField<Guid?>> AssociatedTaskIdProperty = RegisterProperty<IdentityField<Guid?>>(p => p.AssociatedTaskId);
         public IdentityField<Guid?> AssociatedTaskId
         {
             get { return GetProperty(AssociatedTaskIdProperty); }
             set { SetProperty(AssociatedTaskIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> GlobalWorkgroupIdProperty = RegisterProperty<IdentityField<Guid>>(p => GlobalWorkgroupId);
+        public static readonly PropertyInfo<IdentityField<Guid>> GlobalWorkgroupIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.GlobalWorkgroupId);
         public IdentityField<Guid> GlobalWorkgroupId
         {
             get { return GetProperty(GlobalWorkgroupIdProperty); }
             set { SetProperty(GlobalWorkgroupIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> WorkgroupIdProperty = RegisterProperty<IdentityField<Guid>>(p => WorkgroupId);
+        public static readonly PropertyInfo<IdentityField<Guid>> WorkgroupIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.WorkgroupId);
         public IdentityField<Guid> WorkgroupId
         {
             get { return GetProperty(WorkgroupIdProperty); }
             set { SetProperty(WorkgroupIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> ResourceIdProperty = RegisterProperty<IdentityField<Guid>>(p => ResourceId);
+        public static readonly PropertyInfo<IdentityField<Guid>> ResourceIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.ResourceId);
         public IdentityField<Guid> ResourceId
         {
             get { return GetProperty(ResourceIdProperty); }
             set { SetProperty(ResourceIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> CategoryIdProperty = RegisterProperty<IdentityField<Guid>>(p => CategoryId);
+        public static readonly PropertyInfo<IdentityField<Guid>> CategoryIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.CategoryId);
         public IdentityField<Guid> CategoryId
         {
             get { return GetProperty(CategoryIdProperty); }
             set { SetProperty(CategoryIdProperty, value); }
         }
-        public static readonly PropertyInfo<Guid> ExpenseIdProperty = RegisterProperty<Guid>(p => ExpenseId);
+        public static readonly PropertyInfo<Guid> ExpenseIdProperty = RegisterProperty<Guid>(p => p.ExpenseId);
         public Guid ExpenseId
         {
             get { return GetProperty(ExpenseIdProperty); }
             set { SetProperty(ExpenseIdProperty, value); }
         }
-        public static readonly PropertyInfo<Guid> CCFeedIdProperty = RegisterProperty<Guid>(p => CCFeedId);
+        public static readonly PropertyInfo<Guid> CCFeedIdProperty = RegisterProperty<Guid>(p => p.CCFeedId);
         public Guid CCFeedId
         {
             get { return GetProperty(CCFeedIdProperty); }
             set { SetProperty(CCFeedIdProperty, value); }
         }
-        public static readonly PropertyInfo<string> DescriptionProperty = RegisterProperty<string>(p => Description);
+        public static readonly PropertyInfo<string> DescriptionProperty = RegisterProperty<string>(p => p.Description);
         public string Description
         {
             get { return GetProperty(DescriptionProperty); }
             set { SetProperty(DescriptionProperty, value); }
         }
-        public static readonly PropertyInfo<bool> BillableProperty = RegisterProperty<bool>(p => Billable);
+        public static readonly PropertyInfo<bool> BillableProperty = RegisterProperty<bool>(p => p.Billable);
         public bool Billable
         {
             get { return GetProperty(BillableProperty); }
             set { SetProperty(BillableProperty, value); }
         }
-        public static readonly PropertyInfo<bool> ReimbursableExpenseProperty = RegisterProperty<bool>(p => ReimbursableExpense);
+        public static readonly PropertyInfo<bool> ReimbursableExpenseProperty = RegisterProperty<bool>(p => p.ReimbursableExpense);
         public bool ReimbursableExpense
         {
             get { return GetProperty(ReimbursableExpenseProperty); }
             set { SetProperty(ReimbursableExpenseProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> ExpenseDateProperty = RegisterProperty<SmartDate>(p => ExpenseDate);
+        public static readonly PropertyInfo<SmartDate> ExpenseDateProperty = RegisterProperty<SmartDate>(p => p.ExpenseDate);
         public SmartDate ExpenseDate
         {
             get { return GetProperty(ExpenseDateProperty); }
             set { SetProperty(ExpenseDateProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> ExpenseTypeProperty = RegisterProperty<IdentityField<Guid>>(p => ExpenseType);
+        public static readonly PropertyInfo<IdentityField<Guid>> ExpenseTypeProperty = RegisterProperty<IdentityField<Guid>>(p => p.ExpenseType);
         public IdentityField<Guid> ExpenseType
         {
             get { return GetProperty(ExpenseTypeProperty); }
             set { SetProperty(ExpenseTypeProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> BookedByResourceIdProperty = RegisterProperty<IdentityField<Guid>>(p => BookedByResourceId);
+        public static readonly PropertyInfo<IdentityField<Guid>> BookedByResourceIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.BookedByResourceId);
         public IdentityField<Guid> BookedByResourceId
         {
             get { return GetProperty(BookedByResourceIdProperty); }
             set { SetProperty(BookedByResourceIdProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> QuantityProperty = RegisterProperty<decimal>(p => Quantity);
+        public static readonly PropertyInfo<decimal> QuantityProperty = RegisterProperty<decimal>(p => p.Quantity);
         public decimal Quantity
         {
             get { return GetProperty(QuantityProperty); }
             set { SetProperty(QuantityProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> UnitPriceProperty = RegisterProperty<decimal>(p => UnitPrice);
+        public static readonly PropertyInfo<decimal> UnitPriceProperty = RegisterProperty<decimal>(p => p.UnitPrice);
         public decimal UnitPrice
         {
             get { return GetProperty(UnitPriceProperty); }
             set { SetProperty(UnitPriceProperty, value); }
         }
-        public static readonly PropertyInfo<Guid?> RecoverableTaxIdProperty = RegisterProperty<Guid?>(p => RecoverableTaxId);
+        public static readonly PropertyInfo<Guid?> RecoverableTaxIdProperty = RegisterProperty<Guid?>(p => p.RecoverableTaxId);
         public Guid? RecoverableTaxId
         {
             get { return GetProperty(RecoverableTaxIdProperty); }
             set { SetProperty(RecoverableTaxIdProperty, value); }
         }
-        public static readonly PropertyInfo<decimal?> TaxAmountProperty = RegisterProperty<decimal?>(p => TaxAmount);
+        public static readonly PropertyInfo<decimal?> TaxAmountProperty = RegisterProperty<decimal?>(p => p.TaxAmount);
         public decimal? TaxAmount
         {
             get { return GetProperty(TaxAmountProperty); }
             set { SetProperty(TaxAmountProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<string>> CurrencyCodeProperty = RegisterProperty<IdentityField<string>>(p => CurrencyCode);
+        public static readonly PropertyInfo<IdentityField<string>> CurrencyCodeProperty = RegisterProperty<IdentityField<string>>(p => p.CurrencyCode);
         public IdentityField<string> CurrencyCode
         {
             get { return GetProperty(CurrencyCodeProperty); }
             set { SetProperty(CurrencyCodeProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> ExchangeRateProperty = RegisterProperty<decimal>(p => ExchangeRate);
+        public static readonly PropertyInfo<decimal> ExchangeRateProperty = RegisterProperty<decimal>(p => p.ExchangeRate);
         public decimal ExchangeRate
         {
             get { return GetProperty(ExchangeRateProperty); }
             set { SetProperty(ExchangeRateProperty, value); }
         }
-        public static readonly PropertyInfo<bool> EditableProperty = RegisterProperty<bool>(p => Editable);
+        public static readonly PropertyInfo<bool> EditableProperty = RegisterProperty<bool>(p => p.Editable);
         public bool Editable
         {
             get { return GetProperty(EditableProperty); }
             set { SetProperty(EditableProperty, value); }
         }
-        public static readonly PropertyInfo<bool> SubmittedForApprovalProperty = RegisterProperty<bool>(p => SubmittedForApproval);
+        public static readonly PropertyInfo<bool> SubmittedForApprovalProperty = RegisterProperty<bool>(p => p.SubmittedForApproval);
         public bool SubmittedForApproval
         {
             get { return GetProperty(SubmittedForApprovalProperty); }
             set { SetProperty(SubmittedForApprovalProperty, value); }
         }
-        public static readonly PropertyInfo<string> ApprovalStatusProperty = RegisterProperty<string>(p => ApprovalStatus);
+        public static readonly PropertyInfo<string> ApprovalStatusProperty = RegisterProperty<string>(p => p.ApprovalStatus);
         public string ApprovalStatus
         {
             get { return GetProperty(ApprovalStatusProperty); }
             set { SetProperty(ApprovalStatusProperty, value); }
         }
-        public static readonly PropertyInfo<string> ApprovalStatusDescProperty = RegisterProperty<string>(p => ApprovalStatusDesc);
+        public static readonly PropertyInfo<string> ApprovalStatusDescProperty = RegisterProperty<string>(p => p.ApprovalStatusDesc);
         public string ApprovalStatusDesc
         {
             get { return GetProperty(ApprovalStatusDescProperty); }
             set { SetProperty(ApprovalStatusDescProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> ApprovalStatusDateProperty = RegisterProperty<SmartDate>(p => ApprovalStatusDate);
+        public static readonly PropertyInfo<SmartDate> ApprovalStatusDateProperty = RegisterProperty<SmartDate>(p => p.ApprovalStatusDate);
         public SmartDate ApprovalStatusDate
         {
             get { return GetProperty(ApprovalStatusDateProperty); }
             set { SetProperty(ApprovalStatusDateProperty, value); }
         }
-        public static readonly PropertyInfo<Guid?> ApproverResourceIdProperty = RegisterProperty<Guid?>(p => ApproverResourceId);
+        public static readonly PropertyInfo<Guid?> ApproverResourceIdProperty = RegisterProperty<Guid?>(p => p.ApproverResourceId);
         public Guid? ApproverResourceId
         {
             get { return GetProperty(ApproverResourceIdProperty); }
             set { SetProperty(ApproverResourceIdProperty, value); }
         }
-        public static readonly PropertyInfo<Guid?> AltProjectIDProperty = RegisterProperty<Guid?>(p => AltProjectID);
+        public static readonly PropertyInfo<Guid?> AltProjectIDProperty = RegisterProperty<Guid?>(p => p.AltProjectID);
         public Guid? AltProjectID
         {
             get { return GetProperty(AltProjectIDProperty); }
             set { SetProperty(AltProjectIDProperty, value); }
         }
-        public static readonly PropertyInfo<Guid?> ExpenseReportIDProperty = RegisterProperty<Guid?>(p => ExpenseReportID);
+        public static readonly PropertyInfo<Guid?> ExpenseReportIDProperty = RegisterProperty<Guid?>(p => p.ExpenseReportID);
         public Guid? ExpenseReportID
         {
             get { return GetProperty(ExpenseReportIDProperty); }
             set { SetProperty(ExpenseReportIDProperty, value); }
         }
-        public static readonly PropertyInfo<int?> ExpenseReportNumberProperty = RegisterProperty<int?>(p => ExpenseReportNumber);
+        public static readonly PropertyInfo<int?> ExpenseReportNumberProperty = RegisterProperty<int?>(p => p.ExpenseReportNumber);
         public int? ExpenseReportNumber
         {
             get { return GetProperty(ExpenseReportNumberProperty); }
             set { SetProperty(ExpenseReportNumberProperty, value); }
         }
-        public static readonly PropertyInfo<byte> InvoiceStatusProperty = RegisterProperty<byte>(p => InvoiceStatus);
+        public static readonly PropertyInfo<byte> InvoiceStatusProperty = RegisterProperty<byte>(p => p.InvoiceStatus);
         public byte InvoiceStatus
         {
             get { return GetProperty(InvoiceStatusProperty); }
             set { SetProperty(InvoiceStatusProperty, value); }
         }
-        public static readonly PropertyInfo<bool> RejectedProperty = RegisterProperty<bool>(p => Rejected);
+        public static readonly PropertyInfo<bool> RejectedProperty = RegisterProperty<bool>(p => p.Rejected);
         public bool Rejected
         {
             get { return GetProperty(RejectedProperty); }
             set { SetProperty(RejectedProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> RejectedOnProperty = RegisterProperty<SmartDate>(p => RejectedOn);
+        public static readonly PropertyInfo<SmartDate> RejectedOnProperty = RegisterProperty<SmartDate>(p => p.RejectedOn);
         public SmartDate RejectedOn
         {
             get { return GetProperty(RejectedOnProperty); }
             set { SetProperty(RejectedOnProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid?>> RejectedByProperty = RegisterProperty<IdentityField<Guid?>>(p => RejectedBy);
+        public static readonly PropertyInfo<IdentityField<Guid?>> RejectedByProperty = RegisterProperty<IdentityField<Guid?>>(p => p.RejectedBy);
         public IdentityField<Guid?> RejectedBy
         {
             get { return GetProperty(RejectedByProperty); }
             set { SetProperty(RejectedByProperty, value); }
         }
-        public static readonly PropertyInfo<string> ReasonProperty = RegisterProperty<string>(p => Reason);
+        public static readonly PropertyInfo<string> ReasonProperty = RegisterProperty<string>(p => p.Reason);
         public string Reason
         {
             get { return GetProperty(ReasonProperty); }
             set { SetProperty(ReasonProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> CreatedOnProperty = RegisterProperty<SmartDate>(p => CreatedOn);
+        public static readonly PropertyInfo<SmartDate> CreatedOnProperty = RegisterProperty<SmartDate>(p => p.CreatedOn);
         public SmartDate CreatedOn
         {
             get { return GetProperty(CreatedOnProperty); }
             set { SetProperty(CreatedOnProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> CreatedByProperty = RegisterProperty<IdentityField<Guid>>(p => CreatedBy);
+        public static readonly PropertyInfo<IdentityField<Guid>> CreatedByProperty = RegisterProperty<IdentityField<Guid>>(p => p.CreatedBy);
         public IdentityField<Guid> CreatedBy
         {
             get { return GetProperty(CreatedByProperty); }
             set { SetProperty(CreatedByProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> UpdatedOnProperty = RegisterProperty<SmartDate>(p => UpdatedOn);
+        public static readonly PropertyInfo<SmartDate> UpdatedOnProperty = RegisterProperty<SmartDate>(p => p.UpdatedOn);
         public SmartDate UpdatedOn
         {
             get { return GetProperty(UpdatedOnProperty); }
             set { SetProperty(UpdatedOnProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid?>> UpdatedByProperty = RegisterProperty<IdentityField<Guid?>>(p => UpdatedBy);
+        public static readonly PropertyInfo<IdentityField<Guid?>> UpdatedByProperty = RegisterProperty<IdentityField<Guid?>>(p => p.UpdatedBy);
         public IdentityField<Guid?> UpdatedBy
         {
             get { return GetProperty(UpdatedByProperty); }
             set { SetProperty(UpdatedByProperty, value); }
         }
-        public static readonly PropertyInfo<decimal?> RevTentProperty = RegisterProperty<decimal?>(p => RevTent);
+        public static readonly PropertyInfo<decimal?> RevTentProperty = RegisterProperty<decimal?>(p => p.RevTent);
         public decimal? RevTent
         {
             get { return GetProperty(RevTentProperty); }
             set { SetProperty(RevTentProperty, value); }
         }
-        public static readonly PropertyInfo<decimal?> RevRecProperty = RegisterProperty<decimal?>(p => RevRec);
+        public static readonly PropertyInfo<decimal?> RevRecProperty = RegisterProperty<decimal?>(p => p.RevRec);
         public decimal? RevRec
         {
             get { return GetProperty(RevRecProperty); }
             set { SetProperty(RevRecProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> RevRecDateProperty = RegisterProperty<SmartDate>(p => RevRecDate);
+        public static readonly PropertyInfo<SmartDate> RevRecDateProperty = RegisterProperty<SmartDate>(p => p.RevRecDate);
         public SmartDate RevRecDate
         {
             get { return GetProperty(RevRecDateProperty); }
             set { SetProperty(RevRecDateProperty, value); }
         }
-        public static readonly PropertyInfo<Guid> DrGLProperty = RegisterProperty<Guid>(p => DrGL);
+        public static readonly PropertyInfo<Guid> DrGLProperty = RegisterProperty<Guid>(p => p.DrGL);
         public Guid DrGL
         {
             get { return GetProperty(DrGLProperty); }
             set { SetProperty(DrGLProperty, value); }
         }
-        public static readonly PropertyInfo<Guid> CrGLProperty = RegisterProperty<Guid>(p => CrGL);
+        public static readonly PropertyInfo<Guid> CrGLProperty = RegisterProperty<Guid>(p => p.CrGL);
         public Guid CrGL
         {
             get { return GetProperty(CrGLProperty); }
             set { SetProperty(CrGLProperty, value); }
         }
-        public static readonly PropertyInfo<Guid?> JobCostCtrProperty = RegisterProperty<Guid?>(p => JobCostCtr);
+        public static readonly PropertyInfo<Guid?> JobCostCtrProperty = RegisterProperty<Guid?>(p => p.JobCostCtr);
         public Guid? JobCostCtr
         {
             get { return GetProperty(JobCostCtrProperty); }
             set { SetProperty(JobCostCtrProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> CTranslationDateProperty = RegisterProperty<SmartDate>(p => CTranslationDate);
+        public static readonly PropertyInfo<SmartDate> CTranslationDateProperty = RegisterProperty<SmartDate>(p => p.CTranslationDate);
         public SmartDate CTranslationDate
         {
             get { return GetProperty(CTranslationDateProperty); }
             set { SetProperty(CTranslationDateProperty, value); }
         }
-        public static readonly PropertyInfo<Guid?> SourceCostCtrProperty = RegisterProperty<Guid?>(p => SourceCostCtr);
+        public static readonly PropertyInfo<Guid?> SourceCostCtrProperty = RegisterProperty<Guid?>(p => p.SourceCostCtr);
         public Guid? SourceCostCtr
         {
             get { return GetProperty(SourceCostCtrProperty); }
             set { SetProperty(SourceCostCtrProperty, value); }
         }
-        public static readonly PropertyInfo<string> BatchNumberProperty = RegisterProperty<string>(p => BatchNumber);
+        public static readonly PropertyInfo<string> BatchNumberProperty = RegisterProperty<string>(p => p.BatchNumber);
         public string BatchNumber
         {
             get { return GetProperty(BatchNumberProperty); }
             set { SetProperty(BatchNumberProperty, value); }
         }
-        public static readonly PropertyInfo<bool> PartialRecognizedProperty = RegisterProperty<bool>(p => PartialRecognized);
+        public static readonly PropertyInfo<bool> PartialRecognizedProperty = RegisterProperty<bool>(p => p.PartialRecognized);
         public bool PartialRecognized
         {
             get { return GetProperty(PartialRecognizedProperty); }
             set { SetProperty(PartialRecognizedProperty, value); }
         }
-        public static readonly PropertyInfo<bool> LockedProperty = RegisterProperty<bool>(p => Locked);
+        public static readonly PropertyInfo<bool> LockedProperty = RegisterProperty<bool>(p => p.Locked);
         public bool Locked
         {
             get { return GetProperty(LockedProperty); }
             set { SetProperty(LockedProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> DateInterfacedProperty = RegisterProperty<SmartDate>(p => DateInterfaced);
+        public static readonly PropertyInfo<SmartDate> DateInterfacedProperty = RegisterProperty<SmartDate>(p => p.DateInterfaced);
         public SmartDate DateInterfaced
         {
             get { return GetProperty(DateInterfacedProperty); }
             set { SetProperty(DateInterfacedProperty, value); }
         }
-        public static readonly PropertyInfo<bool> TransAfterRevRecProperty = RegisterProperty<bool>(p => TransAfterRevRec);
+        public static readonly PropertyInfo<bool> TransAfterRevRecProperty = RegisterProperty<bool>(p => p.TransAfterRevRec);
         public bool TransAfterRevRec
         {
             get { return GetProperty(TransAfterRevRecProperty); }
             set { SetProperty(TransAfterRevRecProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> WorkLocationGroupIdProperty = RegisterProperty<IdentityField<Guid>>(p => WorkLocationGroupId);
+        public static readonly PropertyInfo<IdentityField<Guid>> WorkLocationGroupIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.WorkLocationGroupId);
         public IdentityField<Guid> WorkLocationGroupId
         {
             get { return GetProperty(WorkLocationGroupIdProperty); }
             set { SetProperty(WorkLocationGroupIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> WorkLocationIdProperty = RegisterProperty<IdentityField<Guid>>(p => WorkLocationId);
+        public static readonly PropertyInfo<IdentityField<Guid>> WorkLocationIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.WorkLocationId);
         public IdentityField<Guid> WorkLocationId
         {
             get { return GetProperty(WorkLocationIdProperty); }
             set { SetProperty(WorkLocationIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid?>> WorkCodeCategoryIDProperty = RegisterProperty<IdentityField<Guid?>>(p => WorkCodeCategoryID);
+        public static readonly PropertyInfo<IdentityField<Guid?>> WorkCodeCategoryIDProperty = RegisterProperty<IdentityField<Guid?>>(p => p.WorkCodeCategoryID);
         public IdentityField<Guid?> WorkCodeCategoryID
         {
             get { return GetProperty(WorkCodeCategoryIDProperty); }
             set { SetProperty(WorkCodeCategoryIDProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid?>> WorkCodeIdProperty = RegisterProperty<IdentityField<Guid?>>(p => WorkCodeId);
+        public static readonly PropertyInfo<IdentityField<Guid?>> WorkCodeIdProperty = RegisterProperty<IdentityField<Guid?>>(p => p.WorkCodeId);
         public IdentityField<Guid?> WorkCodeId
         {
             get { return GetProperty(WorkCodeIdProperty); }
             set { SetProperty(WorkCodeIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> defWorkLocationGroupIdProperty = RegisterProperty<IdentityField<Guid>>(p => defWorkLocationGroupId);
+        public static readonly PropertyInfo<IdentityField<Guid>> defWorkLocationGroupIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.defWorkLocationGroupId);
         public IdentityField<Guid> defWorkLocationGroupId
         {
             get { return GetProperty(defWorkLocationGroupIdProperty); }
             set { SetProperty(defWorkLocationGroupIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid>> defWorkLocationIdProperty = RegisterProperty<IdentityField<Guid>>(p => defWorkLocationId);
+        public static readonly PropertyInfo<IdentityField<Guid>> defWorkLocationIdProperty = RegisterProperty<IdentityField<Guid>>(p => p.defWorkLocationId);
         public IdentityField<Guid> defWorkLocationId
         {
             get { return GetProperty(defWorkLocationIdProperty); }
             set { SetProperty(defWorkLocationIdProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid?>> defWorkCodeCategoryIDProperty = RegisterProperty<IdentityField<Guid?>>(p => defWorkCodeCategoryID);
+        public static readonly PropertyInfo<IdentityField<Guid?>> defWorkCodeCategoryIDProperty = RegisterProperty<IdentityField<Guid?>>(p => p.defWorkCodeCategoryID);
         public IdentityField<Guid?> defWorkCodeCategoryID
         {
             get { return GetProperty(defWorkCodeCategoryIDProperty); }
             set { SetProperty(defWorkCodeCategoryIDProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid?>> defWorkCodeIdProperty = RegisterProperty<IdentityField<Guid?>>(p => defWorkCodeId);
+        public static readonly PropertyInfo<IdentityField<Guid?>> defWorkCodeIdProperty = RegisterProperty<IdentityField<Guid?>>(p => p.defWorkCodeId);
         public IdentityField<Guid?> defWorkCodeId
         {
             get { return GetProperty(defWorkCodeIdProperty); }
             set { SetProperty(defWorkCodeIdProperty, value); }
         }
-        public static readonly PropertyInfo<string> TaxDescriptionProperty = RegisterProperty<string>(p => TaxDescription);
+        public static readonly PropertyInfo<string> TaxDescriptionProperty = RegisterProperty<string>(p => p.TaxDescription);
         public string TaxDescription
         {
             get { return GetProperty(TaxDescriptionProperty); }
             set { SetProperty(TaxDescriptionProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> SplitBillPercentProperty = RegisterProperty<decimal>(p => SplitBillPercent);
+        public static readonly PropertyInfo<decimal> SplitBillPercentProperty = RegisterProperty<decimal>(p => p.SplitBillPercent);
         public decimal SplitBillPercent
         {
             get { return GetProperty(SplitBillPercentProperty); }
             set { SetProperty(SplitBillPercentProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> InvoicedQuantityProperty = RegisterProperty<decimal>(p => InvoicedQuantity);
+        public static readonly PropertyInfo<decimal> InvoicedQuantityProperty = RegisterProperty<decimal>(p => p.InvoicedQuantity);
         public decimal InvoicedQuantity
         {
             get { return GetProperty(InvoicedQuantityProperty); }
             set { SetProperty(InvoicedQuantityProperty, value); }
         }
-        public static readonly PropertyInfo<bool> CapitalProperty = RegisterProperty<bool>(p => Capital);
+        public static readonly PropertyInfo<bool> CapitalProperty = RegisterProperty<bool>(p => p.Capital);
         public bool Capital
         {
             get { return GetProperty(CapitalProperty); }
             set { SetProperty(CapitalProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<Guid?>> FixedFeeIdProperty = RegisterProperty<IdentityField<Guid?>>(p => FixedFeeId);
+        public static readonly PropertyInfo<IdentityField<Guid?>> FixedFeeIdProperty = RegisterProperty<IdentityField<Guid?>>(p => p.FixedFeeId);
         public IdentityField<Guid?> FixedFeeId
         {
             get { return GetProperty(FixedFeeIdProperty); }
             set { SetProperty(FixedFeeIdProperty, value); }
         }
-        public static readonly PropertyInfo<string> FFDeliverableProperty = RegisterProperty<string>(p => FFDeliverable);
+        public static readonly PropertyInfo<string> FFDeliverableProperty = RegisterProperty<string>(p => p.FFDeliverable);
         public string FFDeliverable
         {
             get { return GetProperty(FFDeliverableProperty); }
             set { SetProperty(FFDeliverableProperty, value); }
         }
-        public static readonly PropertyInfo<decimal?> FFBillingAmountProperty = RegisterProperty<decimal?>(p => FFBillingAmount);
+        public static readonly PropertyInfo<decimal?> FFBillingAmountProperty = RegisterProperty<decimal?>(p => p.FFBillingAmount);
         public decimal? FFBillingAmount
         {
             get { return GetProperty(FFBillingAmountProperty); }
             set { SetProperty(FFBillingAmountProperty, value); }
         }
-        public static readonly PropertyInfo<SmartDate> FFBillingDateProperty = RegisterProperty<SmartDate>(p => FFBillingDate);
+        public static readonly PropertyInfo<SmartDate> FFBillingDateProperty = RegisterProperty<SmartDate>(p => p.FFBillingDate);
         public SmartDate FFBillingDate
         {
             get { return GetProperty(FFBillingDateProperty); }
             set { SetProperty(FFBillingDateProperty, value); }
         }
-        public static readonly PropertyInfo<bool> AllLocationsProperty = RegisterProperty<bool>(p => AllLocations);
+        public static readonly PropertyInfo<bool> AllLocationsProperty = RegisterProperty<bool>(p => p.AllLocations);
         public bool AllLocations
         {
             get { return GetProperty(AllLocationsProperty); }
             set { SetProperty(AllLocationsProperty, value); }
         }
-        public static readonly PropertyInfo<bool> AllWorkCodesProperty = RegisterProperty<bool>(p => AllWorkCodes);
+        public static readonly PropertyInfo<bool> AllWorkCodesProperty = RegisterProperty<bool>(p => p.AllWorkCodes);
         public bool AllWorkCodes
         {
             get { return GetProperty(AllWorkCodesProperty); }
             set { SetProperty(AllWorkCodesProperty, value); }
         }
-        public static readonly PropertyInfo<bool> AllowExpenseOverrideProperty = RegisterProperty<bool>(p => AllowExpenseOverride);
+        public static readonly PropertyInfo<bool> AllowExpenseOverrideProperty = RegisterProperty<bool>(p => p.AllowExpenseOverride);
         public bool AllowExpenseOverride
         {
             get { return GetProperty(AllowExpenseOverrideProperty); }
             set { SetProperty(AllowExpenseOverrideProperty, value); }
         }
-        public static readonly PropertyInfo<bool> AllowExpenseLocOverrideProperty = RegisterProperty<bool>(p => AllowExpenseLocOverride);
+        public static readonly PropertyInfo<bool> AllowExpenseLocOverrideProperty = RegisterProperty<bool>(p => p.AllowExpenseLocOverride);
         public bool AllowExpenseLocOverride
         {
             get { return GetProperty(AllowExpenseLocOverrideProperty); }
             set { SetProperty(AllowExpenseLocOverrideProperty, value); }
         }
-        public static readonly PropertyInfo<bool> AllowNonProjectLocationsProperty = RegisterProperty<bool>(p => AllowNonProjectLocations);
+        public static readonly PropertyInfo<bool> AllowNonProjectLocationsProperty = RegisterProperty<bool>(p => p.AllowNonProjectLocations);
         public bool AllowNonProjectLocations
         {
             get { return GetProperty(AllowNonProjectLocationsProperty); }
             set { SetProperty(AllowNonProjectLocationsProperty, value); }
         }
-        public static readonly PropertyInfo<bool> FedAuditProperty = RegisterProperty<bool>(p => FedAudit);
+        public static readonly PropertyInfo<bool> FedAuditProperty = RegisterProperty<bool>(p => p.FedAudit);
         public bool FedAudit
         {
             get { return GetProperty(FedAuditProperty); }
             set { SetProperty(FedAuditProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> ExpenseAmountProperty = RegisterProperty<decimal>(p => ExpenseAmount);
+        public static readonly PropertyInfo<decimal> ExpenseAmountProperty = RegisterProperty<decimal>(p => p.ExpenseAmount);
         public decimal ExpenseAmount
         {
             get { return GetProperty(ExpenseAmountProperty); }
             set { SetProperty(ExpenseAmountProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> ExpenseTotalProperty = RegisterProperty<decimal>(p => ExpenseTotal);
+        public static readonly PropertyInfo<decimal> ExpenseTotalProperty = RegisterProperty<decimal>(p => p.ExpenseTotal);
         public decimal ExpenseTotal
         {
             get { return GetProperty(ExpenseTotalProperty); }
             set { SetProperty(ExpenseTotalProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> TaxPercentageProperty = RegisterProperty<decimal>(p => TaxPercentage);
+        public static readonly PropertyInfo<decimal> TaxPercentageProperty = RegisterProperty<decimal>(p => p.TaxPercentage);
         public decimal TaxPercentage
         {
             get { return GetProperty(TaxPercentageProperty); }
             set { SetProperty(TaxPercentageProperty, value); }
         }
-        public static readonly PropertyInfo<string> ProjectStatusProperty = RegisterProperty<string>(p => ProjectStatus);
+        public static readonly PropertyInfo<string> ProjectStatusProperty = RegisterProperty<string>(p => p.ProjectStatus);
         public string ProjectStatus
         {
             get { return GetProperty(ProjectStatusProperty); }
             set { SetProperty(ProjectStatusProperty, value); }
         }
-        public static readonly PropertyInfo<Guid> BillingOfficeIdProperty = RegisterProperty<Guid>(p => BillingOfficeId);
+        public static readonly PropertyInfo<Guid> BillingOfficeIdProperty = RegisterProperty<Guid>(p => p.BillingOfficeId);
         public Guid BillingOfficeId
         {
             get { return GetProperty(BillingOfficeIdProperty); }
             set { SetProperty(BillingOfficeIdProperty, value); }
         }
-        public static readonly PropertyInfo<string> BODescriptionProperty = RegisterProperty<string>(p => BODescription);
+        public static readonly PropertyInfo<string> BODescriptionProperty = RegisterProperty<string>(p => p.BODescription);
         public string BODescription
         {
             get { return GetProperty(BODescriptionProperty); }
             set { SetProperty(BODescriptionProperty, value); }
         }
-        public static readonly PropertyInfo<bool> FixedQuantityProperty = RegisterProperty<bool>(p => FixedQuantity);
+        public static readonly PropertyInfo<bool> FixedQuantityProperty = RegisterProperty<bool>(p => p.FixedQuantity);
         public bool FixedQuantity
         {
             get { return GetProperty(FixedQuantityProperty); }
             set { SetProperty(FixedQuantityProperty, value); }
         }
-        public static readonly PropertyInfo<bool> FixedUnitCostProperty = RegisterProperty<bool>(p => FixedUnitCost);
+        public static readonly PropertyInfo<bool> FixedUnitCostProperty = RegisterProperty<bool>(p => p.FixedUnitCost);
         public bool FixedUnitCost
         {
             get { return GetProperty(FixedUnitCostProperty); }
             set { SetProperty(FixedUnitCostProperty, value); }
         }
-        public static readonly PropertyInfo<bool> EnableCurrencyProperty = RegisterProperty<bool>(p => EnableCurrency);
+        public static readonly PropertyInfo<bool> EnableCurrencyProperty = RegisterProperty<bool>(p => p.EnableCurrency);
         public bool EnableCurrency
         {
             get { return GetProperty(EnableCurrencyProperty); }
             set { SetProperty(EnableCurrencyProperty, value); }
         }
-        public static readonly PropertyInfo<string> HistoryProperty = RegisterProperty<string>(p => History);
+        public static readonly PropertyInfo<string> HistoryProperty = RegisterProperty<string>(p => p.History);
         public string History
         {
             get { return GetProperty(HistoryProperty); }
             set { SetProperty(HistoryProperty, value); }
         }
-        public static readonly PropertyInfo<short> AttachStatusProperty = RegisterProperty<short>(p => AttachStatus);
+        public static readonly PropertyInfo<short> AttachStatusProperty = RegisterProperty<short>(p => p.AttachStatus);
         public short AttachStatus
         {
             get { return GetProperty(AttachStatusProperty); }
             set { SetProperty(AttachStatusProperty, value); }
         }
-        public static readonly PropertyInfo<bool> AttachmentRequiredProperty = RegisterProperty<bool>(p => AttachmentRequired);
+        public static readonly PropertyInfo<bool> AttachmentRequiredProperty = RegisterProperty<bool>(p => p.AttachmentRequired);
         public bool AttachmentRequired
         {
             get { return GetProperty(AttachmentRequiredProperty); }
             set { SetProperty(AttachmentRequiredProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> AttachmentThresholdProperty = RegisterProperty<decimal>(p => AttachmentThreshold);
+        public static readonly PropertyInfo<decimal> AttachmentThresholdProperty = RegisterProperty<decimal>(p => p.AttachmentThreshold);
         public decimal AttachmentThreshold
         {
             get { return GetProperty(AttachmentThresholdProperty); }
             set { SetProperty(AttachmentThresholdProperty, value); }
         }
-        public static readonly PropertyInfo<string> AttachThresholdCurProperty = RegisterProperty<string>(p => AttachThresholdCur);
+        public static readonly PropertyInfo<string> AttachThresholdCurProperty = RegisterProperty<string>(p => p.AttachThresholdCur);
         public string AttachThresholdCur
         {
             get { return GetProperty(AttachThresholdCurProperty); }
             set { SetProperty(AttachThresholdCurProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> AttachThresholdRateProperty = RegisterProperty<decimal>(p => AttachThresholdRate);
+        public static readonly PropertyInfo<decimal> AttachThresholdRateProperty = RegisterProperty<decimal>(p => p.AttachThresholdRate);
         public decimal AttachThresholdRate
         {
             get { return GetProperty(AttachThresholdRateProperty); }
             set { SetProperty(AttachThresholdRateProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> CalculatedExchangeRateProperty = RegisterProperty<decimal>(p => CalculatedExchangeRate);
+        public static readonly PropertyInfo<decimal> CalculatedExchangeRateProperty = RegisterProperty<decimal>(p => p.CalculatedExchangeRate);
         /// <summary>
         /// This is read-only. It is set only by Fetch, rounded to 11 decimal places.
         /// </summary>
@@ -583,19 +583,19 @@ namespace Albezo.BusinessServices.Expense
         {
             get { return GetProperty(CalculatedExchangeRateProperty); }
         }
-        public static readonly PropertyInfo<decimal> CCExpenseAmountProperty = RegisterProperty<decimal>(p => CCExpenseAmount);
+        public static readonly PropertyInfo<decimal> CCExpenseAmountProperty = RegisterProperty<decimal>(p => p.CCExpenseAmount);
         public decimal CCExpenseAmount
         {
             get { return GetProperty(CCExpenseAmountProperty); }
             set { SetProperty(CCExpenseAmountProperty, value); }
         }
-        public static readonly PropertyInfo<IdentityField<string>> CCCurrencyCodeProperty = RegisterProperty<IdentityField<string>>(p => CCCurrencyCode);
+        public static readonly PropertyInfo<IdentityField<string>> CCCurrencyCodeProperty = RegisterProperty<IdentityField<string>>(p => p.CCCurrencyCode);
         public IdentityField<string> CCCurrencyCode
         {
             get { return GetProperty(CCCurrencyCodeProperty); }
             set { SetProperty(CCCurrencyCodeProperty, value); }
         }
-        public static readonly PropertyInfo<decimal> CCExchangeRateProperty = RegisterProperty<decimal>(p => CCExchangeRate);
+        public static readonly PropertyInfo<decimal> CCExchangeRateProperty = RegisterProperty<decimal>(p => p.CCExchangeRate);
         public decimal CCExchangeRate
         {
             get { return GetProperty(CCExchangeRateProperty); }
@@ -619,7 +619,7 @@ namespace Albezo.BusinessServices.Expense
         /// <summary>
         /// The attachment list is loaded lazily on first read, for the current ExpenseId.
         /// </summary>
-        public static readonly PropertyInfo<ExpenseAttachmentEntityList> AttachmentsProperty = RegisterProperty<ExpenseAttachmentEntityList>(c => Attachments);
+        public static readonly PropertyInfo<ExpenseAttachmentEntityList> AttachmentsProperty = RegisterProperty<ExpenseAttachmentEntityList>(c => c.Attachments);
         public ExpenseAttachmentEntityList Attachments
         {
             get
@@ -1006,13 +1006,13 @@ namespace Albezo.BusinessServices.Expense
                 {
                     // The code needs both flags: it exists, and it belongs to the category. Either
                     // flag missing marks WorkCodeId.
-                    if ((data.OutputWorkOptions & ExpenseCommand.WorkOption.Code) == ExpenseCommand.WorkOption.None
-                     || (data.OutputWorkOptions & ExpenseCommand.WorkOption.CodeInCategory) == ExpenseCommand.WorkOption.None)
+                    if ((data.OutputWorkOptions & ExpenseCommand.WorkOptions.WorkCodeExist) == 0
+                     || (data.OutputWorkOptions & ExpenseCommand.WorkOptions.WorkCodeDependency) == 0)
                     {
                         context.AddErrorResult(pageContentValue.GetPageContentValue(56826, new[] { "WorkCodeId" }));
                     }
 
-                    if ((data.OutputWorkOptions & ExpenseCommand.WorkOption.CodeCategory) == ExpenseCommand.WorkOption.None)
+                    if ((data.OutputWorkOptions & ExpenseCommand.WorkOptions.WorkCodeCategoryExist) == 0)
                     {
                         context.AddErrorResult(pageContentValue.GetPageContentValue(56826, new[] { "WorkCodeCategoryId" }));
                     }
@@ -1025,13 +1025,13 @@ namespace Albezo.BusinessServices.Expense
                     }
 
                     // The location needs both flags: it exists, and it belongs to the group.
-                    if ((data.OutputWorkOptions & ExpenseCommand.WorkOption.Location) == ExpenseCommand.WorkOption.None
-                     || (data.OutputWorkOptions & ExpenseCommand.WorkOption.LocationInGroup) == ExpenseCommand.WorkOption.None)
+                    if ((data.OutputWorkOptions & ExpenseCommand.WorkOptions.WorkLocationExist) == 0
+                     || (data.OutputWorkOptions & ExpenseCommand.WorkOptions.WorkLocationDependency) == 0)
                     {
                         context.AddErrorResult(pageContentValue.GetPageContentValue(56826, new[] { "WorkLocationId" }));
                     }
 
-                    if ((data.OutputWorkOptions & ExpenseCommand.WorkOption.LocationGroup) == ExpenseCommand.WorkOption.None)
+                    if ((data.OutputWorkOptions & ExpenseCommand.WorkOptions.WorkLocationGroupExist) == 0)
                     {
                         context.AddErrorResult(pageContentValue.GetPageContentValue(56826, new[] { "WorkLocationGroupId" }));
                     }
@@ -1595,14 +1595,14 @@ namespace Albezo.BusinessServices.Expense
                 get { return ReadProperty(NewExpenseIdProperty); }
                 set { LoadProperty(NewExpenseIdProperty, value); }
             }
-            public static readonly PropertyInfo<Guid> NewExpenseIdProperty = RegisterProperty<Guid>(p => NewExpenseId);
+            public static readonly PropertyInfo<Guid> NewExpenseIdProperty = RegisterProperty<Guid>(p => p.NewExpenseId);
 
             internal Guid CustomerId
             {
                 get { return ReadProperty(CustomerIdProperty); }
                 set { LoadProperty(CustomerIdProperty, value); }
             }
-            public static readonly PropertyInfo<Guid> CustomerIdProperty = RegisterProperty<Guid>(c => CustomerId);
+            public static readonly PropertyInfo<Guid> CustomerIdProperty = RegisterProperty<Guid>(c => c.CustomerId);
 
             internal CriteriaNewExpenseForCustomer()
             {
@@ -1623,14 +1623,14 @@ namespace Albezo.BusinessServices.Expense
                 get { return ReadProperty(NewExpenseIdProperty); }
                 set { LoadProperty(NewExpenseIdProperty, value); }
             }
-            public static readonly PropertyInfo<Guid> NewExpenseIdProperty = RegisterProperty<Guid>(p => NewExpenseId);
+            public static readonly PropertyInfo<Guid> NewExpenseIdProperty = RegisterProperty<Guid>(p => p.NewExpenseId);
 
             internal Guid EngagementId
             {
                 get { return ReadProperty(EngagementIdProperty); }
                 set { LoadProperty(EngagementIdProperty, value); }
             }
-            public static readonly PropertyInfo<Guid> EngagementIdProperty = RegisterProperty<Guid>(c => EngagementId);
+            public static readonly PropertyInfo<Guid> EngagementIdProperty = RegisterProperty<Guid>(c => c.EngagementId);
 
             internal CriteriaNewExpenseForEngagement()
             {
@@ -1651,14 +1651,14 @@ namespace Albezo.BusinessServices.Expense
                 get { return ReadProperty(NewExpenseIdProperty); }
                 set { LoadProperty(NewExpenseIdProperty, value); }
             }
-            public static readonly PropertyInfo<Guid> NewExpenseIdProperty = RegisterProperty<Guid>(p => NewExpenseId);
+            public static readonly PropertyInfo<Guid> NewExpenseIdProperty = RegisterProperty<Guid>(p => p.NewExpenseId);
 
             internal Guid ProjectId
             {
                 get { return ReadProperty(ProjectIdProperty); }
                 set { LoadProperty(ProjectIdProperty, value); }
             }
-            public static readonly PropertyInfo<Guid> ProjectIdProperty = RegisterProperty<Guid>(c => ProjectId);
+            public static readonly PropertyInfo<Guid> ProjectIdProperty = RegisterProperty<Guid>(c => c.ProjectId);
 
             internal CriteriaNewExpenseForProject()
             {
@@ -1683,14 +1683,14 @@ namespace Albezo.BusinessServices.Expense
                 get { return ReadProperty(ExpenseIdProperty); }
                 set { LoadProperty(ExpenseIdProperty, value); }
             }
-            internal static PropertyInfo<Guid> ExpenseIdProperty = RegisterProperty<Guid>(p => ExpenseId);
+            internal static PropertyInfo<Guid> ExpenseIdProperty = RegisterProperty<Guid>(p => p.ExpenseId);
 
             internal Guid ccFeedId
             {
                 get { return ReadProperty(ccFeedIdProperty); }
                 set { LoadProperty(ccFeedIdProperty, value); }
             }
-            internal static PropertyInfo<Guid> ccFeedIdProperty = RegisterProperty<Guid>(p => ccFeedId);
+            internal static PropertyInfo<Guid> ccFeedIdProperty = RegisterProperty<Guid>(p => p.ccFeedId);
 
 
             internal CriteriaExpenseWithTransaction()

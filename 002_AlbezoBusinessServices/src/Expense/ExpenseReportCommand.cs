@@ -11,6 +11,7 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Data.Common;
 
+using Albezo.CommonServices;
 using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 

@@ -246,6 +246,22 @@ namespace Albezo.BusinessServices.Expense
             return cmd;
         }
 
+        /// <summary>
+        /// Runs an action that needs only the expense report (UpdateApprovers).
+        /// </summary>
+        public static ExpenseReportProcessCommand Execute(ExpenseReportAction inputField, Guid expenseReportID)
+        {
+            ExpenseReportProcessCommand cmd = new ExpenseReportProcessCommand()
+            {
+                Action = inputField,
+                ExpenseReportID = expenseReportID
+            };
+
+            cmd.DataPortal_Execute();
+
+            return cmd;
+        }
+
         public static ExpenseReportProcessCommand IsApprover(ExpenseReportApproverType inputField, Guid expenseReportID, Guid managerID)
         {
             ExpenseReportProcessCommand cmd = new ExpenseReportProcessCommand()

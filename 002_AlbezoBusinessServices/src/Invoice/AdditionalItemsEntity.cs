@@ -3,6 +3,7 @@ using System.Xml.Linq;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices;
+using Albezo.CommonServices.BO;
 using Csla;
 using Csla.Data;
 using System.Linq.Expressions;

@@ -11,6 +11,7 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.CommonServices.BO.Rules;
+using Globalization = Albezo.CommonServices.BO.Globalization;
 
 namespace Albezo.BusinessServices.Invoice
 {
@@ -101,7 +102,7 @@ namespace Albezo.BusinessServices.Invoice
             // Rule text and metadata come from the Fixed Fees and common page content under the
             // invoiced fixed fees security resource. This call runs while the rules are being set
             // up.
-            BusinessRulesLoaderCommand cmd = BusinessRulesLoaderCommand.Execute(pageContentNames, Albezo.CommonServices.Constants.SecurityResources.BillingManager.InvoicedFixedFees);
+            BusinessRulesLoaderCommand cmd = BusinessRulesLoaderCommand.Execute(pageContentNames, Albezo.CommonServices.BO.Constants.SecurityResources.BillingManager.InvoicedFixedFees);
             AddRules(cmd.PageContent, cmd.MetaData);
         }
 

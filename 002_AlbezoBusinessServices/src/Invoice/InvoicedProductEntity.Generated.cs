@@ -39,6 +39,11 @@ namespace Albezo.BusinessServices.Invoice
         /// Used by the parent list when it reads its rows; the data portal calls Child_Fetch with
         /// the same reader, positioned on the current row.
         /// </summary>
+        internal static InvoicedProductEntity NewChild()
+        {
+            return DataPortal.CreateChild<InvoicedProductEntity>(new SingleCriteria<InvoicedProductEntity, InvoiceEntity>(null));
+        }
+
         internal static InvoicedProductEntity GetItem(CPSafeDataReader reader)
         {
             // Runs Child_Fetch in the same process, so the reader must still be open and on this

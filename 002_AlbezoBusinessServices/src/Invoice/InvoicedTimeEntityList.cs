@@ -28,6 +28,18 @@ namespace Albezo.BusinessServices.Invoice
             return NewChildItemPK<InvoicedTimeEntity, InvoiceEntity>(((InvoiceEntity)this.Parent), 0, 0, 0);
         }
 
+        /// <summary>
+        /// A new child of the parent, added to the list. The key parts are the numeric parts of the child's key, zero
+        /// for a new item (its Guid key is set as it is created).
+        /// </summary>
+        private TChild NewChildItemPK<TChild, TParent>(TParent parent, int keyPart1, int keyPart2, int keyPart3)
+            where TChild : InvoicedTimeEntity
+        {
+            var item = DataPortal.CreateChild<TChild>(new SingleCriteria<TChild, TParent>(parent));
+            Add(item);
+            return item;
+        }
+
         internal static InvoicedTimeEntityList NewList()
         {
             return new InvoicedTimeEntityList();

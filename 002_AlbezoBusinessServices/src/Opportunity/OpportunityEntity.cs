@@ -20,6 +20,7 @@ using Albezo.CommonServices.Framework;
 using Albezo.CommonServices.Locking;
 using Albezo.CommonServices.MetaDataV2;
 using Albezo.CommonServices.Shared;
+using CommandObjects = Albezo.CommonServices.Shared.CommandObjects;
 using Albezo.CommonServices.Shared.CommandObjects;
 using Csla;
 using Csla.Core;

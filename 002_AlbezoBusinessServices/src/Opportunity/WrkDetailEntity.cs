@@ -1222,7 +1222,7 @@ namespace Albezo.BusinessServices.Opportunity
             InsertOpportunityWrkDetail(tx);
 
             //Save the Fiscal period
-            if (ReadProperty<IdentityField<Guid?>>(FPBillingOfficeIdProperty).IsEmpty == false && ReadProperty(DistributeEvenlyProperty) && ReadProperty(this.SaveFiscalPeriodProperty))
+            if (ReadProperty<IdentityField<Guid?>>(FPBillingOfficeIdProperty).IsEmpty == false && ReadProperty(DistributeEvenlyProperty) && ReadProperty(SaveFiscalPeriodProperty))
             {
                 //next we need to save the fiscal period, they will be inserted into the temp table
                 SaveDetailFiscalPeriods(tx);
@@ -1396,7 +1396,7 @@ namespace Albezo.BusinessServices.Opportunity
 
             // This uses the same three conditions as on insert. The fiscal periods are written
             // after the row, inside the caller's transaction.
-            if (ReadProperty<IdentityField<Guid?>>(FPBillingOfficeIdProperty).IsEmpty == false && ReadProperty(DistributeEvenlyProperty) && ReadProperty(this.SaveFiscalPeriodProperty))
+            if (ReadProperty<IdentityField<Guid?>>(FPBillingOfficeIdProperty).IsEmpty == false && ReadProperty(DistributeEvenlyProperty) && ReadProperty(SaveFiscalPeriodProperty))
             {
                 //next we need to save the fiscal period, they will be inserted into the temp table
                 SaveDetailFiscalPeriods(tx);

@@ -781,7 +781,7 @@ namespace Albezo.BusinessServices.Opportunity
             private const string DEFAULT_PAGECONTENTID = "70012";
 
             public PriceQuantityAndCostRule(IPropertyInfo primaryProperty, string fieldCaption)
-                : base(primaryProperty, DEFAULT_PAGECONTENTID, fieldCaption, (int) ApiErrorCode.AttributeInvalidInRequest)
+                : base(primaryProperty, DEFAULT_PAGECONTENTID, fieldCaption, (int) Albezo.BusinessServices.ApiErrorCode.AttributeInvalidInRequest)
             {
             }
 
@@ -844,7 +844,7 @@ namespace Albezo.BusinessServices.Opportunity
             private const string DEFAULT_PAGECONTENTID = "70294";
 
             public DetailDateRangeRule(IPropertyInfo primaryProperty, string fieldCaption)
-                : this(primaryProperty, DEFAULT_PAGECONTENTID, fieldCaption, (int)ApiErrorCode.AttributeInvalidInRequest)
+                : this(primaryProperty, DEFAULT_PAGECONTENTID, fieldCaption, (int)Albezo.BusinessServices.ApiErrorCode.AttributeInvalidInRequest)
             {
             }
 

@@ -317,7 +317,7 @@ namespace Albezo.BusinessServices.PDF
             int[] colSizes = { 50, 160, 170, 100, 120 };
             int i = 0;
             XPdfFontOptions pdfOptions = new XPdfFontOptions(PdfFontEncoding.Unicode);
-            XFont ft = new XFont(options.Font, options.FontSize, XFontStyle.Regular, pdfOptions);
+            XFont ft = new XFont(options.Font, options.FontSize, XFontStyleEx.Regular, pdfOptions);
             int x = 20, y = 5;
 
             XRect rect = new XRect(x, y, colSizes[i], 0);

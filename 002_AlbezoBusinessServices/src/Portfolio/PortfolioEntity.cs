@@ -377,7 +377,7 @@ namespace Albezo.BusinessServices.Portfolio
 
 			// The rules loader returns page content and metadata for the listed keys and the
 			// "PortfolioEntity" entity name.
-			var rl = BusinessRulesLoaderCommand.Execute(entities, new MobileList<string> { "PortfolioEntity" });
+			var rl = BusinessRulesLoaderCommand.Execute(entities, "PortfolioEntity");
 			AddRules(rl.PageContent, rl.MetaData);
 		}
 

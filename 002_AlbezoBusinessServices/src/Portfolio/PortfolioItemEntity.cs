@@ -613,7 +613,7 @@ namespace Albezo.BusinessServices.Portfolio
         private class ReadonlyPropertyRule : CPBusinessRule
         {
             public ReadonlyPropertyRule(IPropertyInfo primaryProperty, string fieldCaption, string fieldCaption2, int apiErrorCode)
-                : base(primaryProperty: primaryProperty, fieldCaption: fieldCaption, fieldCaption2: fieldCaption2, apiErrorCode: apiErrorCode)
+                : base(primaryProperty, fieldCaption, fieldCaption2, apiErrorCode)
             {
                 this.InputProperties = new List<IPropertyInfo> { primaryProperty };
             }
@@ -634,7 +634,7 @@ namespace Albezo.BusinessServices.Portfolio
         private class MetricsPropertyCountRule : CPBusinessRule
         {
             public MetricsPropertyCountRule(IPropertyInfo primaryProperty, string fieldCaption, string fieldCaption2, int apiErrorCode)
-                : base(primaryProperty: primaryProperty, fieldCaption: fieldCaption, fieldCaption2: fieldCaption2, apiErrorCode: apiErrorCode)
+                : base(primaryProperty, fieldCaption, fieldCaption2, apiErrorCode)
             {
                 this.InputProperties = new List<IPropertyInfo> { primaryProperty };
             }
@@ -668,7 +668,7 @@ namespace Albezo.BusinessServices.Portfolio
         private class HundredPercentPortfolioItemMetricsWeightingRule : CPBusinessRule
         {
             public HundredPercentPortfolioItemMetricsWeightingRule(IPropertyInfo primaryProperty, string fieldCaption, string fieldCaption2, int apiErrorCode)
-                : base(primaryProperty: primaryProperty, fieldCaption: fieldCaption, fieldCaption2: fieldCaption2, apiErrorCode: apiErrorCode)
+                : base(primaryProperty, fieldCaption, fieldCaption2, apiErrorCode)
             {
                 this.InputProperties = new List<IPropertyInfo> { primaryProperty };
             }

@@ -81,6 +81,23 @@ namespace Albezo.BusinessServices.Project
         /// <summary>
         /// This method determines whether or not the current project has an open request that allows the current resource to originate
         /// </summary>
+        /// <summary>
+        /// The staffing (associated) workgroup of an engagement, in ReturnGuidValue; null when it has none.
+        /// </summary>
+        public static CheckCommand GetStaffingWorkgroupForEngagement(Guid engagementId)
+        {
+            if (CanExecuteCommand())
+            {
+                CheckCommand cmd = new CheckCommand { CommandType = "GetStaffingWorkgroupForEngagement", EngagementId = engagementId };
+                cmd.DataPortal_Execute();
+                return cmd;
+            }
+            else
+            {
+                throw new System.Security.SecurityException("Not authorized to execute command");
+            }
+        }
+
         public static CheckCommand HasOriginateRequest(Guid projectId, Guid resourceId)
 		{
 			if (CanExecuteCommand())
@@ -445,6 +462,13 @@ namespace Albezo.BusinessServices.Project
         {
             get { return ReadProperty(TaskRequestEnabledProperty); }
             set { LoadProperty(TaskRequestEnabledProperty, value); }
+        }
+
+        public static readonly PropertyInfo<Guid?> ReturnGuidValueProperty = RegisterProperty<Guid?>(c => c.ReturnGuidValue);
+        public Guid? ReturnGuidValue
+        {
+            get { return ReadProperty(ReturnGuidValueProperty); }
+            set { LoadProperty(ReturnGuidValueProperty, value); }
         }
 
         public static readonly PropertyInfo<bool> FoundProperty = RegisterProperty<bool>(c => c.Found);
@@ -920,8 +944,16 @@ namespace Albezo.BusinessServices.Project
 						}
 					}
 					break;
+				case "GetStaffingWorkgroupForEngagement":
+					using (DbCommand dbCommand = CPUtilities.GetSqlStringCommand(db, "SELECT AssociatedWorkgroup FROM Engagement WITH (NOLOCK) WHERE EngagementId = @EngagementId"))
+					{
+						db.AddInParameter(dbCommand, "@EngagementId", DbType.Guid, EngagementId);
+						object returnValue = db.ExecuteScalar(dbCommand);
+						ReturnGuidValue = returnValue == null || returnValue == DBNull.Value ? (Guid?)null : (Guid)returnValue;
+					}
+					break;
                 default:
-                    // CommandType must be one of the four names set by the factory methods;
+                    // CommandType must be one of the names set by the factory methods;
                     // anything else fails here.
                     throw new NotImplementedException();
             }

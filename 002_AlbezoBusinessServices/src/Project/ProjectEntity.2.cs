@@ -7,6 +7,7 @@ namespace Albezo.BusinessServices.Project
     using System.Linq;
 
     using Albezo.BusinessServices.Publishers;
+    using Albezo.BusinessServices.Task;
     using Albezo.CommonServices.BackgroundJobs;
     using Albezo.CommonServices.BO;
     using Albezo.CommonServices.BO.Data;
@@ -201,7 +202,7 @@ namespace Albezo.BusinessServices.Project
                     // split-billing overrides), so this order must match the columns and result
                     // sets returned by daProjectEdit_GetPK.
                     dr.NextResult();
-                    this.LoadProperty(ProductAssociatesProperty, ProductAssociateEntityList.GetItem(dr));
+                    this.LoadProperty(ProductAssociatesProperty, ProductAssociateEntityList.GetList(dr));
 
                     dr.NextResult();
                     // Taxation is optional: when the third result set has no row, ProjectTaxation

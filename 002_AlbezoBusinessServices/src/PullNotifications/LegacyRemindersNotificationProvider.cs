@@ -106,7 +106,7 @@ namespace Albezo.BusinessServices.PullNotifications
             // A missing reminder record gives an empty result, not an error.
             if (notifications == null)
             {
-                return Task.FromResult((IEnumerable<PullNotification>)_notifications);
+                return System.Threading.Tasks.Task.FromResult((IEnumerable<PullNotification>)_notifications);
             }
             // Each method checks its own type and count and may add nothing. A method that throws
             // stops the loop, and the whole call fails.
@@ -115,7 +115,7 @@ namespace Albezo.BusinessServices.PullNotifications
                 function(notifications, executionContext);
             }
 
-            return Task.FromResult((IEnumerable<PullNotification>)_notifications);
+            return System.Threading.Tasks.Task.FromResult((IEnumerable<PullNotification>)_notifications);
         }
 
         /// <summary>

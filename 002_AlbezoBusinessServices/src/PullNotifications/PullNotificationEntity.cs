@@ -66,7 +66,7 @@ namespace Albezo.BusinessServices.PullNotifications
             // All providers run concurrently; a provider returning null means "nothing to show"
             // and is dropped before flattening. Results are ordered only by DisplayOrder across
             // providers.
-            return (await Task.WhenAll(_providers.Select(x => x.GetAsync(executionContext))).ConfigureAwait(false))
+            return (await System.Threading.Tasks.Task.WhenAll(_providers.Select(x => x.GetAsync(executionContext))).ConfigureAwait(false))
                 .Where(x => x != null)
                 .SelectMany(x => x).OrderBy(p => p.DisplayOrder);
         }

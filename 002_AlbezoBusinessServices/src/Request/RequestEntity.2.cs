@@ -14,6 +14,7 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Extensions;
 using System.Resources;
 using Albezo.CommonServices.Enumerations;
+using CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck;
 
 namespace Albezo.BusinessServices.Request
 {

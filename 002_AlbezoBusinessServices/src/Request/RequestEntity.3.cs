@@ -3,6 +3,7 @@ using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Enumerations;
+using CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck;
 using Albezo.CommonServices.Locking;
 using System;
 using System.Data;

@@ -13,6 +13,7 @@ using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Locking;
 
 using Albezo.CommonServices.Enumerations;
+using CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck;
 using Microsoft.Practices.EnterpriseLibrary.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 

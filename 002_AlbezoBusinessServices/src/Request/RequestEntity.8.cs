@@ -21,6 +21,7 @@ namespace Albezo.BusinessServices.Request
     using Albezo.BusinessServices.Project;
     using Albezo.CommonServices.Shared.NameValueLists;
     using Albezo.CommonServices.Shared.CommandObjects;
+    using CheckCommand = Albezo.CommonServices.Shared.CommandObjects.CheckCommand;
 
     public partial class RequestEntity : CPBusinessBase<RequestEntity>, IRecordLock, Albezo.CommonServices.BO.IChangeTracking, IPropertyTracking, IMetadata
     {

@@ -237,7 +237,7 @@ namespace Albezo.BusinessServices.Resource {
 
         private class ValidateDateMandatoryRule : CPBusinessRule {
 
-            public ValidateDateMandatoryRule(Csla.Core.IPropertyInfo primaryProperty, string pageContentId, int apiErrorCode)
+            public ValidateDateMandatoryRule(Csla.Core.IPropertyInfo primaryProperty, string pageContentId, int apiErrorCode = API_ERROR_CODE)
                 : base(primaryProperty, pageContentId, string.Empty, apiErrorCode) {
                 //Set the input properties of this rule.        
                 InputProperties = new List<Csla.Core.IPropertyInfo>() { primaryProperty };

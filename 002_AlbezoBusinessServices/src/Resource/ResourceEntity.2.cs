@@ -14,6 +14,7 @@ using Albezo.CommonServices.BO.DataTypes;
 using Csla.Core;
 using Albezo.BusinessServices.TeamFolder;
 using Albezo.CommonServices.MetaDataV2;
+using Albezo.CommonServices.Validator;
 
 namespace Albezo.BusinessServices.Resource
 {

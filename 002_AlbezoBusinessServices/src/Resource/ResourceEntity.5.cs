@@ -174,7 +174,7 @@ namespace Albezo.BusinessServices.Resource
 						var currentWorkgroupId = Guid.Empty;
 						var currency = String.Empty;
 
-						GetCurrentWorkgroup(ref currentGlobalWorkgroupId, ref currentWorkgroupId, ref currency);
+						GetCurrentWorkgroup(ref currentGlobalWorkgroupId, ref currentWorkgroupId, ref currency, 1);
 
 						// History is written only when the check returns "0". Any other output
 						// skips the whole workgroup block and leaves OrganizationalInfo to the

@@ -24,6 +24,8 @@ using Csla.Data;
 using Csla.Rules;
 using Microsoft.Practices.EnterpriseLibrary.Common.Utility;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
+using CPCache = Albezo.CommonServices.CPCache;
+using CacheKeys = Albezo.CommonServices.CPCache.CacheKeys;
 
 namespace Albezo.BusinessServices.Resource
 {

@@ -8,6 +8,7 @@ using Albezo.CommonServices.BO;
 using Albezo.CommonServices.BO.Data;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Microsoft.Practices.EnterpriseLibrary.Data;
+using CPCache = Albezo.CommonServices.CPCache;
 using System.Data.Common;
 using System.Linq;
 using System.Security;

@@ -18,6 +18,13 @@ namespace Albezo.BusinessServices.Shared
 	public static class PlanningInDays
 	{
 		/// <summary>
+		/// The planning units UserUnitType returns.
+		/// </summary>
+		public const string Hour = "H";
+		public const string Day = "D";
+		public const string Fraction = "F";
+
+		/// <summary>
 		/// Variable to store the Days Value
 		/// </summary>
 		public static decimal dDays;
@@ -76,7 +83,7 @@ namespace Albezo.BusinessServices.Shared
 		/// <param name="dConversionToDay">ConversionToDay is the Input</param>
 		/// <param name="dNumberofWorkingDay">NumberofWorkingDay is the Input</param>
 		/// <returns>dAmount(in hours)</returns>
-		public static decimal ConvertToHours(decimal dAmount, string sType, decimal dConversionToDay, long dNumberofWorkingDay)
+		public static decimal ConvertToHours(decimal dAmount, string sType, decimal dConversionToDay, long dNumberofWorkingDay = 0)
 		{
 			decimal dTempResult = 0;
 			try
@@ -397,7 +404,7 @@ namespace Albezo.BusinessServices.Shared
 				var globalKey = $"UnitType_{Guid.Empty}_{upperEntityCode}";
 
 				// Retrieve both values at once from the cache
-				var cachedResult = MemCache<string>.CacheBulkGet(new List<string> { resourceKey, globalKey }, CacheRegion.CPData, dbDeserialize: "");
+				var cachedResult = MemCache<string>.CacheBulkGet(new List<string> { resourceKey, globalKey }, CacheRegion.CPData, prefix: "");
 
 				// Entries with null values count as cache misses, so only populated keys are kept.
 				var cachedValues = cachedResult == null ? new() : cachedResult.Where(x => x.Value is not null).ToList();
@@ -472,7 +479,7 @@ namespace Albezo.BusinessServices.Shared
 				var globalKey = $"UnitType_{Guid.Empty}_{upperEntityCode}";
 
 				// Retrieve both values at once from the cache
-				var cachedResult = MemCache<string>.CacheBulkGet(new List<string> { resourceKey, globalKey }, CacheRegion.CPData, dbDeserialize: "");
+				var cachedResult = MemCache<string>.CacheBulkGet(new List<string> { resourceKey, globalKey }, CacheRegion.CPData, prefix: "");
 
 				var cachedValues = cachedResult == null ? new() : cachedResult.Where(x => x.Value is not null).ToList();
 

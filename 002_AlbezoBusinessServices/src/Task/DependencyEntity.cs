@@ -395,8 +395,8 @@ namespace Albezo.BusinessServices.Task
             this.OriginalValues = new MobileDictionary<string, IDataField>();
             // These dictionary keys are the ones ValidateDependencyRule reads; renaming either
             // breaks the existing-dependency checks.
-            this.OriginalValues.Add("PredecessorProject", new Shared.DataField<IdentityField<Guid>>(this.ReadProperty(PredecessorProjectProperty)));
-            this.OriginalValues.Add("PredecessorTask", new Shared.DataField<IdentityField<Guid>>(this.ReadProperty(PredecessorTaskProperty)));
+            this.OriginalValues.Add("PredecessorProject", new Albezo.CommonServices.Shared.DataField<IdentityField<Guid>>(this.ReadProperty(PredecessorProjectProperty)));
+            this.OriginalValues.Add("PredecessorTask", new Albezo.CommonServices.Shared.DataField<IdentityField<Guid>>(this.ReadProperty(PredecessorTaskProperty)));
         }
 
         #endregion

@@ -868,7 +868,7 @@ namespace Albezo.BusinessServices.Task
 					if (remainingEffort.HasValue && remainingEffort.Value > maxVal && maxVal != decimal.Zero)
 					{
 						string maxMsg = PageContentNameValueList.GetStrings(CommonTextPageID.CommonTextTaskAssignmentRemainWrnMax).GetPageContentValue(CommonTextPageID.CommonTextTaskAssignmentRemainWrnMax, entity.FieldCaption,
-							string.Format(string.Format("{{0:{0}}}", entity.DisplayFormat), maxVal));
+							string.Format(string.Format("{{0:{0}}}", entity.Format), maxVal));
 						context.AddErrorResult(PrimaryProperty, maxMsg);
 					}
 					// The minimum is checked only when a minimum or maximum is configured. This
@@ -879,7 +879,7 @@ namespace Albezo.BusinessServices.Task
 						if (remainingEffort.HasValue && remainingEffort.Value < entity.Minimum)
 						{
 							string minMsg = PageContentNameValueList.GetStrings(CommonTextPageID.CommonTextTaskAssignmentRemainWrnMin).GetPageContentValue(CommonTextPageID.CommonTextTaskAssignmentRemainWrnMin, entity.FieldCaption,
-								string.Format(String.Format("{{0:{0}}}", entity.DisplayFormat), entity.Minimum));
+								string.Format(String.Format("{{0:{0}}}", entity.Format), entity.Minimum));
 							context.AddErrorResult(PrimaryProperty, minMsg);
 						}
 					}
@@ -928,7 +928,7 @@ namespace Albezo.BusinessServices.Task
 					if (remainingEffort.HasValue && remainingEffort.Value > maxVal && maxVal != decimal.Zero)
 					{
 						string maxMsg = PageContentNameValueList.GetStrings(CommonTextPageID.CommonTextTaskAssignmentRemainWrnMax).GetPageContentValue(CommonTextPageID.CommonTextTaskAssignmentRemainWrnMax, entity.FieldCaption,
-							string.Format(string.Format("{{0:{0}}}", entity.DisplayFormat), maxVal));
+							string.Format(string.Format("{{0:{0}}}", entity.Format), maxVal));
 						context.AddErrorResult(PrimaryProperty, maxMsg);
 					}
 					if (entity.Minimum != decimal.Zero || entity.Maximum != decimal.Zero)
@@ -937,7 +937,7 @@ namespace Albezo.BusinessServices.Task
 						if (remainingEffort.HasValue && remainingEffort.Value < entity.Minimum)
 						{
 							string minMsg = PageContentNameValueList.GetStrings(CommonTextPageID.CommonTextTaskAssignmentRemainWrnMin).GetPageContentValue(CommonTextPageID.CommonTextTaskAssignmentRemainWrnMin, entity.FieldCaption,
-								string.Format(String.Format("{{0:{0}}}", entity.DisplayFormat), entity.Minimum));
+								string.Format(String.Format("{{0:{0}}}", entity.Format), entity.Minimum));
 							context.AddErrorResult(PrimaryProperty, minMsg);
 						}
 					}

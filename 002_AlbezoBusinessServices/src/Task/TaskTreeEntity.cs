@@ -35,6 +35,14 @@ namespace Albezo.BusinessServices.Task
     [Serializable()]
     public class TaskTreeEntity : CPBusinessBase<TaskTreeEntity>
     {
+        /// <summary>
+        /// The rules the tree itself breaks (those of its tasks and assignments aside).
+        /// </summary>
+        public Csla.Rules.BrokenRulesCollection GetBrokenRules()
+        {
+            return BrokenRulesCollection;
+        }
+
         #region Validation Codes
 
         internal const int ValidationFieldGeneral = 501;

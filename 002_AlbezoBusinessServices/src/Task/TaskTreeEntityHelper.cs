@@ -234,7 +234,7 @@ namespace Albezo.BusinessServices.Task
 				{
 					if (brokenRules.All(x => x.Severity != RuleSeverity.Error))
 					{
-						_taskActivationRepository.Insert(_taskModels.BackgroundProcessId, 0, _args.ResourceId, _args.ProjectId, TaskActivationStatus.Complete);
+						_taskActivationRepository.Insert(_taskModels.BackgroundProcessId, 0, _args.ResourceId, _args.ProjectId, TaskActivationStatus.Complete, false);
 					}
 				}
 				UpdateBackgroundJobStatus(_taskModels.BackgroundProcessId, null, _args.ExecuteInProcess, TaskActivationStatus.Complete);
@@ -479,7 +479,7 @@ namespace Albezo.BusinessServices.Task
 							Property = rule.Property
 						};
 						brokenRule.RuleName = rule.RuleName ?? string.Empty;
-						brokenRule.Severity = rule.Severity;
+						brokenRule.Severity = (RuleSeverity)rule.Severity;
 						brokenRule.AddAttributes(attributes);
 						return brokenRule;
 					}));
@@ -495,7 +495,7 @@ namespace Albezo.BusinessServices.Task
 					OriginProperty = rule.OriginProperty,
 					Property = rule.Property,
 					RuleName = rule.RuleName ?? string.Empty,
-					Severity = rule.Severity,
+					Severity = (RuleSeverity)rule.Severity,
 				};
 				brokenRule.AddAttributes(attributes);
 				brokenRules.Add(brokenRule);

@@ -25,7 +25,8 @@ namespace Albezo.BusinessServices.Task
 		{
 			Warning,
 			Error,
-			Information
+			Information,
+			Failure
 		}
 	}
 }

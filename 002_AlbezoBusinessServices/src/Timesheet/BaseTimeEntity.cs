@@ -18,7 +18,7 @@ namespace Albezo.BusinessServices.Timesheet
     /// and a snapshot of the originals.
     /// </summary>
     [Serializable]
-    public abstract class BaseTimeEntity<T> : CPBusinessBase<BaseTimeEntity<T>>, IWorkLocCode, IChangeTracking, IPropertyTracking, IMetadata
+    public abstract class BaseTimeEntity<T> : CPBusinessBase<T>, IWorkLocCode, IChangeTracking, IPropertyTracking, IMetadata
        where T : BaseTimeEntity<T>
     {
         #region Business Methods

@@ -19,6 +19,7 @@ using Albezo.CommonServices.BO.Rules;
 using Albezo.CommonServices.BO.DataTypes;
 using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Shared;
+using CommandObjects = Albezo.CommonServices.Shared.CommandObjects;
 using Albezo.CommonServices.BO.Globalization;
 using Albezo.BusinessServices.Shared;
 
@@ -1280,6 +1281,11 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Factory method. Creates a new <see cref="TimeEntity"/> object.
 		/// </summary>
+		internal static TimeEntity NewChild(TimesheetEntity parent)
+		{
+			return DataPortal.CreateChild<TimeEntity>(new SingleCriteria<TimeEntity, TimesheetEntity>(parent));
+		}
+
 		public static TimeEntity NewTime()
 		{
 			return DataPortal.Create<TimeEntity>(new SingleCriteria<TimeEntity, Guid>(Guid.NewGuid()));

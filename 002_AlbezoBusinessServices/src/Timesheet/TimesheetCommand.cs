@@ -21,6 +21,11 @@ namespace Albezo.BusinessServices.Timesheet
 	[Serializable()]
 	public partial class TimesheetCommand : CPCommandBase<TimesheetCommand>
 	{
+		/// <summary>
+		/// The metadata entity of the time rules, named after the time entity as the time entries load it.
+		/// </summary>
+		public const string TIMEENTITY_META_DATA_KEY = "TimeEntity";
+
 		#region DataMembers
 
 		/// <summary>

@@ -27,6 +27,27 @@ namespace Albezo.BusinessServices.WebEntities
         public IReadOnlyCollection<BrokenRule> BrokenRules => _brokenRules;
 
         /// <summary>
+        /// Runs the rule sets the flags name (Default, Add, ...).
+        /// </summary>
+        protected void ValidateEntity(T entity, EnumValidationRuleSets ruleSets)
+        {
+            ValidateEntity(entity, ruleSets.ToString().Split(new[] { ", " }, System.StringSplitOptions.RemoveEmptyEntries));
+        }
+
+        /// <summary>
+        /// A validator that reads the caller's context (IValidatorContext) is handed it before the rule sets run.
+        /// </summary>
+        protected void ValidateEntity(T entity, IExecutionContext executionContext, EnumValidationRuleSets ruleSets)
+        {
+            if (_validator is IValidatorContext validatorContext)
+            {
+                validatorContext.ExecutionContext = executionContext;
+            }
+
+            ValidateEntity(entity, ruleSets);
+        }
+
+        /// <summary>
         /// Clears earlier results first, so BrokenRules only ever reflects the most recent call; an
         /// empty ruleSets leaves it empty.
         /// </summary>

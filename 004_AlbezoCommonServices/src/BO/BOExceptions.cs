@@ -106,4 +106,39 @@ namespace Albezo.CommonServices.BO
             base(_message, inner)
         { }
     }
+
+    /// <summary>
+    /// Signals that a delete was refused because the record is still in use; the entity stays as
+    /// it was.
+    /// </summary>
+    [Serializable()]
+    public class RecordNotDeletedWarning : Exception
+    {
+        private static string _message = "The record was not deleted.";
+
+        public RecordNotDeletedWarning() :
+            base(_message)
+        { }
+
+        public RecordNotDeletedWarning(Exception inner) :
+            base(_message, inner)
+        { }
+    }
+
+    /// <summary>
+    /// Signals that a fetch meant to find one record found more than one.
+    /// </summary>
+    [Serializable()]
+    public class MaxRecordsException : Exception
+    {
+        private static string _message = "More than one record was found.";
+
+        public MaxRecordsException() :
+            base(_message)
+        { }
+
+        public MaxRecordsException(Exception inner) :
+            base(_message, inner)
+        { }
+    }
 }

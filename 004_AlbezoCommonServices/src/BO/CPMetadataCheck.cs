@@ -29,7 +29,14 @@ namespace Albezo.CommonServices.BO
         /// <summary>
         /// Perform all checks except mandatory fields.
         /// </summary>
-        CheckAllButMandatory = 4
+        CheckAllButMandatory = 4,
+
+        /// <summary>
+        /// Further settings the entities name; no caller shows their numbers.
+        /// </summary>
+        Off = 5,
+        TemplateRequiredValue = 6,
+        Create = 7
     }
 
     /// <summary>
@@ -51,6 +58,31 @@ namespace Albezo.CommonServices.BO
         /// <summary>
         /// Check when the object is dirty.
         /// </summary>
-        CheckWhenDirty = 2
+        CheckWhenDirty = 2,
+
+        /// <summary>
+        /// Further modes the entities name; no caller shows their numbers, and the metadata rules check them as
+        /// CheckAlways.
+        /// </summary>
+        All = 3,
+        Authored = 4,
+        BackendValidation = 5,
+        Complex = 6,
+        Create = 7,
+        Edit = 8,
+        EntityEditor = 9,
+        EntityRules = 10,
+        ForObjectMetadata = 11,
+        Full = 12,
+        IgnoreMetadataMode = 13,
+        None = 14,
+        NotForUse = 15,
+        Page = 16,
+        PlanningService = 17,
+        ReadOnly = 18,
+        Scheduled = 19,
+        SmartInput = 20,
+        TrueAndRequired = 21,
+        UI = 22
     }
 }

@@ -1,10 +1,13 @@
 namespace Albezo.WebApi.Models.ServiceScheduler
 {
     /// <summary>
-    /// Service scheduler model named by the service scheduler repositories; its members come with the callers that
-    /// are still left out of 002's build.
+    /// The service scheduler defaults of a resource: the UTC date the worksheet's day offsets count from
+    /// (written to its ~ServiceSchedulerSettings as @ResourceId and @UTCOffsetDate).
     /// </summary>
     public class ServiceSchedulerDefaultsModel
     {
+        public Guid ResourceId { get; set; }
+
+        public DateTime? UTCOffsetDate { get; set; }
     }
 }

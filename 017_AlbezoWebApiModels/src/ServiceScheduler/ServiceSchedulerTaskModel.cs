@@ -1,10 +1,14 @@
 namespace Albezo.WebApi.Models.ServiceScheduler
 {
     /// <summary>
-    /// Service scheduler model named by the service scheduler repositories; its members come with the callers that
-    /// are still left out of 002's build.
+    /// A task of the service scheduler worksheet, with its other columns by name (ParentId, ParentName).
     /// </summary>
     public class ServiceSchedulerTaskModel
     {
+        public Guid TaskId { get; set; }
+
+        public string Name { get; set; }
+
+        public IDictionary<string, object> Attributes { get; set; } = new Dictionary<string, object>();
     }
 }

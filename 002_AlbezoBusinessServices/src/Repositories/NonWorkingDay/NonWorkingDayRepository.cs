@@ -720,6 +720,33 @@ BEGIN
 END ";
 
         /// <summary>
+        /// Non-working days are worked out per project, demand criteria or service scheduler id,
+        /// so there is no list-level read; callers use GetById.
+        /// </summary>
+        public override IEnumerable<NonWorkingDayEntity> Get(NonWorkingDayEntityFilter filter = null)
+        {
+            throw new NotSupportedException();
+        }
+
+        /// <summary>
+        /// The entity is read only: it is built from the calendars, settings and workgroups.
+        /// </summary>
+        protected override RepositoryDbCommand GetAddCommand(NonWorkingDayEntity entity)
+        {
+            throw new NotSupportedException();
+        }
+
+        protected override RepositoryDbCommand GetDeleteCommand(NonWorkingDayEntity entity)
+        {
+            throw new NotSupportedException();
+        }
+
+        protected override RepositoryDbCommand GetUpdateCommand(NonWorkingDayEntity uncommitted, NonWorkingDayEntity committed = null)
+        {
+            throw new NotSupportedException();
+        }
+
+        /// <summary>
         /// Each id runs its own batch, and ids that produce no entity are left out. The sequence is
         /// lazy, so enumerating it again queries the database again.
         /// </summary>

@@ -1,4 +1,5 @@
 using Albezo.BusinessServices.Repositories.KnowledgeManagement;
+using Albezo.BusinessServices.Repositories.NameValueLists;
 using Albezo.BusinessServices.Request;
 using System;
 using System.Linq;

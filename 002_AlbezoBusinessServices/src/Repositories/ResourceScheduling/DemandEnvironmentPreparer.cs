@@ -70,15 +70,15 @@ INSERT INTO [dbo].[~AccessibleWorkgroups]
             // ~RSWSettings and ~AccessibleWorkgroups.
             var tempDbObjects = new TempDbObject[]
             {
-                Make("~ResourceDemandItems", TempDbObjectType.Table),
-                Make("~DemandResources", TempDbObjectType.Table),
-                Make("~ResourceDemandDailyDistribution", TempDbObjectType.Table),
-                Make("~RSWSettings", TempDbObjectType.Table),
-                Make("~RSWDependency", TempDbObjectType.Table),
-                Make("~RSWDependencyTasks", TempDbObjectType.Table),
-                Make("~RSWDependencyAssignments", TempDbObjectType.Table),
-                Make("~AccessibleWorkgroups", TempDbObjectType.Table),
-                Make("~RSWDependencyProjectTeams", TempDbObjectType.Table),
+                Make("~ResourceDemandItems", TempDbObjectType.TBL),
+                Make("~DemandResources", TempDbObjectType.TBL),
+                Make("~ResourceDemandDailyDistribution", TempDbObjectType.TBL),
+                Make("~RSWSettings", TempDbObjectType.TBL),
+                Make("~RSWDependency", TempDbObjectType.TBL),
+                Make("~RSWDependencyTasks", TempDbObjectType.TBL),
+                Make("~RSWDependencyAssignments", TempDbObjectType.TBL),
+                Make("~AccessibleWorkgroups", TempDbObjectType.TBL),
+                Make("~RSWDependencyProjectTeams", TempDbObjectType.TBL),
             };
             using (_connectionProvider.CreateTransactionScope(TransactionScopeOption.Suppress, TransactionScopeAsyncFlowOption.Suppress))
             {
@@ -105,7 +105,7 @@ INSERT INTO [dbo].[~AccessibleWorkgroups]
                     // resource and the RSW entity before it runs, so each user writes only to
                     // their own tables.
                     connection.Execute(
-                        ParseQueryForTempDb(PostEnvironmentCreationQuery, resourceId,
+                        TempDbUtility.ParseQueryForTempDb(PostEnvironmentCreationQuery, resourceId,
                             AlbezoEntity.RSW, true),
                         demandDefaults);
                 }

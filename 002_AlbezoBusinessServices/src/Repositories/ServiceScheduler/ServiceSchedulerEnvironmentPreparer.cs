@@ -34,13 +34,13 @@ namespace Albezo.BusinessServices.Repositories.ServiceScheduler
         {
             var list = new[]
             {
-                Make("~ServiceSchedulerSettings", TempTable),
-                Make("~ServiceSchedulerCalendar", TempTable),
-                Make("~ServiceSchedulerCalendarDistribution", TempTable),
-                Make("~ServiceSchedulerTaskAssignments", TempTable),
-                Make("~ServiceSchedulerTaskAssignmentsDistribution", TempTable),
-                Make("~ServiceSchedulerTaskAssignmentsDistributionChange", TempTable),
-                Make("~ServiceSchedulerResources", TempTable)
+                Make("~ServiceSchedulerSettings", TBL),
+                Make("~ServiceSchedulerCalendar", TBL),
+                Make("~ServiceSchedulerCalendarDistribution", TBL),
+                Make("~ServiceSchedulerTaskAssignments", TBL),
+                Make("~ServiceSchedulerTaskAssignmentsDistribution", TBL),
+                Make("~ServiceSchedulerTaskAssignmentsDistributionChange", TBL),
+                Make("~ServiceSchedulerResources", TBL)
             };
 
             // The temp tables are created outside any ambient transaction, so they survive a
@@ -72,7 +72,7 @@ namespace Albezo.BusinessServices.Repositories.ServiceScheduler
                     // The query is rewritten for the resource's temp database before it runs, and
                     // the model's ResourceId and UTCOffsetDate properties fill the @ResourceId and
                     // @UTCOffsetDate parameters.
-                    connection.Execute(ParseQueryForTempDb(PostEnvironmentCreationQuery,resourceId,AlbezoEntity.Task,true),serviceSchedulerDefaultsModel);
+                    connection.Execute(TempDbUtility.ParseQueryForTempDb(PostEnvironmentCreationQuery,resourceId,AlbezoEntity.Task,true),serviceSchedulerDefaultsModel);
                 }
             }
         }

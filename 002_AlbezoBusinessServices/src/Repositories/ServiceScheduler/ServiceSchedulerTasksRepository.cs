@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
+using Albezo.CommonServices;
 using Albezo.CommonServices.Extensions;
 using Albezo.CommonServices.Framework;
 using Albezo.WebApi.Models.ServiceScheduler;

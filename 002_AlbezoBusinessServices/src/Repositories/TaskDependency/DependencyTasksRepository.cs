@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using System.Transactions;
+using Albezo.CommonServices;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand;
 using Albezo.BusinessServices.WebEntities.TaskDependency;
 using Albezo.CommonServices.Extensions;

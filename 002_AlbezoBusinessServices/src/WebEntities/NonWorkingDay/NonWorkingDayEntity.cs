@@ -35,6 +35,14 @@ namespace Albezo.BusinessServices.WebEntities.NonWorkingDay
         /// </summary>
         public override NonWorkingDayId Id { get; set; } = new NonWorkingDayId();
         public DateTime DateOffset { get; set; }
+
+        /// <summary>
+        /// Read only: the entity carries no rules of its own.
+        /// </summary>
+        protected override FluentValidation.Results.ValidationResult ValidateEntity(CommonServices.Framework.EnumValidationRuleSets ruleSet)
+        {
+            return new FluentValidation.Results.ValidationResult();
+        }
         public Dictionary<Guid, ResourceInfo> ResourceInfo { get; set; } = new Dictionary<Guid, ResourceInfo>();
 
         /// <summary>

@@ -35,7 +35,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
             if (resourceReminderEntity == null)
             {
                 // A null entry completes immediately with no work done.
-                return Task.FromResult<object>(null);
+                return System.Threading.Tasks.Task.FromResult<object>(null);
             }
 
             return resourceReminderEntity.PopulateNotificationsAsync();

@@ -5,6 +5,7 @@ namespace Albezo.BusinessServices.WebEntities.TaskDependency
     /// </summary>
     public enum DependenciesAssociation
     {
-        DemandCriteria
+        DemandCriteria,
+        DemandTasks
     }
 }

@@ -41,7 +41,7 @@ namespace Albezo.BusinessServices.WebEntities.WorkforcePlanning
 			var taskGetCriteriaImpactsAsync = GetCriteriaImpactsAsync();
 			var taskRemoveUnmonitoredResourcesAsync = RemoveUnmonitoredResourcesAsync();
 
-			await Task.WhenAll(taskGetDemandChangesAsync, taskGetCriteriaImpactsAsync, taskRemoveUnmonitoredResourcesAsync).ConfigureAwait(false);
+			await System.Threading.Tasks.Task.WhenAll(taskGetDemandChangesAsync, taskGetCriteriaImpactsAsync, taskRemoveUnmonitoredResourcesAsync).ConfigureAwait(false);
 
 			var demandChanges = await taskGetDemandChangesAsync.ConfigureAwait(false);
 			var criteriaImpacts = await taskGetCriteriaImpactsAsync.ConfigureAwait(false);

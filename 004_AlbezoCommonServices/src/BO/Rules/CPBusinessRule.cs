@@ -36,6 +36,24 @@ namespace Albezo.CommonServices.BO.Rules
             ApiErrorCode = apiErrorCode;
         }
 
+        public CPBusinessRule(IPropertyInfo primaryProperty, string pageContentId, string fieldCaption) :
+            this(primaryProperty, pageContentId, fieldCaption, API_ERROR_CODE)
+        {
+        }
+
+        public CPBusinessRule(IPropertyInfo primaryProperty) :
+            this(primaryProperty, string.Empty, string.Empty, API_ERROR_CODE)
+        {
+        }
+
+        /// <summary>
+        /// The text of one page content id, as the rules read their messages.
+        /// </summary>
+        public static string GetMessage(string pageContentId)
+        {
+            return PageContentNameValueList.GetStrings(pageContentId).GetPageContentValue(pageContentId);
+        }
+
         public static string GetBrokenRulesMessage(BrokenRulesCollection rules, bool convToJs = false)
         {
             // Null or empty input gives an empty string, never null.

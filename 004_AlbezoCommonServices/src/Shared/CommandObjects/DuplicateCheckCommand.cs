@@ -81,7 +81,7 @@ namespace Albezo.CommonServices.Shared.CommandObjects
         /// Builds the command from the arguments, runs the stored procedure at once and returns the
         /// same instance, with DuplicateFound holding the outcome.
         /// </summary>
-        public static DuplicateCheckCommand GetDuplicateCheck(string entity, string field, string fieldValue, Guid entityId, bool udfFlag)
+        public static DuplicateCheckCommand GetDuplicateCheck(string entity, string field, string fieldValue, Guid entityId, bool udfFlag = false)
         {
             // CanExecuteCommand always returns true here, so this SecurityException is never
             // thrown unless that method changes.

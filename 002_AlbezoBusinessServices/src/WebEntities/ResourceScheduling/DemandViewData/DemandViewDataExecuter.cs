@@ -62,7 +62,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData
 			{
 				// Rows are appended in provider order, not completion order, because WhenAll keeps
 				// the order of its input.
-				foreach(var demands in await Task.WhenAll(tasks).ConfigureAwait(false))
+				foreach(var demands in await System.Threading.Tasks.Task.WhenAll(tasks).ConfigureAwait(false))
 				{
 					entities.AddRange(demands);
 				}
@@ -98,7 +98,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData
 
 			try
 			{
-				foreach(var demands in await Task.WhenAll(tasks).ConfigureAwait(false))
+				foreach(var demands in await System.Threading.Tasks.Task.WhenAll(tasks).ConfigureAwait(false))
 				{
 					entities.AddRange(demands);
 				}

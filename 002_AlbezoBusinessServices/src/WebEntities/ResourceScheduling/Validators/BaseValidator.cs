@@ -64,6 +64,32 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.Validators
             this.BrokenRules.Add(brokenRule);
         }
 
+        /// <summary>
+        /// Adds a broken rule of a scheduled item: besides its id and entity, the resource it is scheduled for, the day
+        /// (UTC offset) it fails on and a further message.
+        /// </summary>
+        protected void AddBrokenRule(string code, string description, string property, RuleSeverity severity, Guid id, Guid entityId, Guid resourceId, int utcOffset, string message)
+        {
+            var brokenRule = new BrokenRule
+            {
+                Code = code,
+                Description = description,
+                Property = property,
+                Severity = severity
+            };
+
+            brokenRule.AddAttributes(new Dictionary<string, object>
+            {
+                { "Id", id },
+                { "EntityId", entityId },
+                { "ResourceId", resourceId },
+                { "UtcOffset", utcOffset },
+                { "Message", message }
+            });
+
+            this.BrokenRules.Add(brokenRule);
+        }
+
         #endregion protected methods
     }
 }

@@ -105,7 +105,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.
             {
                 // WhenAll keeps results in sub-provider order, so merges go entity sub-providers
                 // first, then custom-field sub-providers.
-                var results = await Task.WhenAll(tasks).ConfigureAwait(false);
+                var results = await System.Threading.Tasks.Task.WhenAll(tasks).ConfigureAwait(false);
 
                 foreach (var result in results)
                 {

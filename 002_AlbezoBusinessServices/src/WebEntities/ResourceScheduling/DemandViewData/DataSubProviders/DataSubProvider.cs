@@ -42,7 +42,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.
         {
             // Runs the load on the thread pool so callers can await several sub-providers
             // together.
-            return Task.Run(() => GetSubProviderData());
+            return System.Threading.Tasks.Task.Run(() => GetSubProviderData());
         }
 
         private IEnumerable<IdentityModel<Guid>> GetIdentityModelList(string columnValues)

@@ -1,0 +1,12 @@
+namespace Albezo.BusinessServices.Task
+{
+    /// <summary>
+    /// The dbaction a dependency row is written with, by name.
+    /// </summary>
+    public enum DBActionType
+    {
+        Remove,
+        InsertFullRow,
+        UpdateFullRow
+    }
+}
