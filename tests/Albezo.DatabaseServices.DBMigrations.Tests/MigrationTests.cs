@@ -63,7 +63,7 @@ namespace Albezo.DatabaseServices.DBMigrations.Tests
             Assert.Equal(new long[] { 20161026153934350, 20220124235432353 }, Selected("CPArchiving").Keys.OrderBy(v => v));
             // A second tag on a migration does not keep it out of its main tag's run.
             Assert.Contains(20210615104357567, Selected("CPScript").Keys);
-            Assert.Equal(new[] { 96000L, 97000, 98000, 100000 },
+            Assert.Equal(new[] { 96000L, 97000, 97500, 98000, 100000 },
                 Selected("PostMigration").Keys.OrderBy(v => v).Select(v => v - new PostMigrationAttribute(0).Version));
         }
 
