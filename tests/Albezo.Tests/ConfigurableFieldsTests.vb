@@ -61,12 +61,12 @@ Public Class ConfigurableFieldsTests
         priority.CodeItems.Add(New CodeItem("High", "30000003-0000-0000-0000-0000000000c1", True))
         priority.CodeItems.Add(New CodeItem("Low", "30000003-0000-0000-0000-0000000000c2", False))
         udf.Fields = New CPFields From {
-            {"Code1", Field("Code1", CPFieldType.ffCode, priority)},
-            {"Code2", Field("Code2", CPFieldType.ffCode, New CPCode With {.ItemName = "Region"})},
-            {"Text1", Field("Text1", CPFieldType.ffText, New CPText With {.Value = "Blue & green"})},
-            {"Text2", Field("Text2", CPFieldType.ffText, New CPText With {.Value = ""})},
-            {"Number1", Field("Number1", CPFieldType.ffNumber, New CPText With {.Value = "1234.5"})},
-            {"Date1", Field("Date1", CPFieldType.ffDate, New CPText With {.Value = "2024-03-05"})}}
+            {"Code1", Field("Code1", CPFieldType.Code, priority)},
+            {"Code2", Field("Code2", CPFieldType.Code, New CPCode With {.ItemName = "Region"})},
+            {"Text1", Field("Text1", CPFieldType.Text, New CPText With {.Value = "Blue & green"})},
+            {"Text2", Field("Text2", CPFieldType.Text, New CPText With {.Value = ""})},
+            {"Number1", Field("Number1", CPFieldType.Numeric, New CPText With {.Value = "1234.5"})},
+            {"Date1", Field("Date1", CPFieldType.DateTime, New CPText With {.Value = "2024-03-05"})}}
 
         Dim save As New XmlDocument
         save.LoadXml(udf.InternalXmlSaveString)
@@ -91,10 +91,10 @@ Public Class ConfigurableFieldsTests
         singleSelect.CodeItems.Add(New CodeItem("High", "30000003-0000-0000-0000-0000000000c1", True))
         singleSelect.CodeItems.Add(New CodeItem("Low", "30000003-0000-0000-0000-0000000000c2", True))
         udf.Fields = New CPFields From {
-            {"Code1", Field("Code1", CPFieldType.ffCode, singleSelect)},
-            {"Number1", Field("Number1", CPFieldType.ffNumber, New CPText With {.Value = "12345678901234567890123456"})},
-            {"Text1", Field("Text1", CPFieldType.ffText, New CPText With {.Value = "Much too long", .Maximum = 5})},
-            {"Text2", Field("Text2", CPFieldType.ffText, New CPText With {.Value = "ab", .Minimum = 3})}}
+            {"Code1", Field("Code1", CPFieldType.Code, singleSelect)},
+            {"Number1", Field("Number1", CPFieldType.Numeric, New CPText With {.Value = "12345678901234567890123456"})},
+            {"Text1", Field("Text1", CPFieldType.Text, New CPText With {.Value = "Much too long", .Maximum = 5})},
+            {"Text2", Field("Text2", CPFieldType.Text, New CPText With {.Value = "ab", .Minimum = 3})}}
 
         Dim ex As CPException = Assert.Throws(Of CPException)(Function() udf.Save(True))
         Assert.Equal({"Code1 is not multi-selected field.", "Number1 exceeds the maximum length.", "Text1 exceeds the maximum length.", "Text2 must exceed the minimum length."},
@@ -102,12 +102,12 @@ Public Class ConfigurableFieldsTests
 
         ' A number that does not read as one fails the save.
         udf = TaskFields()
-        udf.Fields = New CPFields From {{"Number1", Field("Number1", CPFieldType.ffNumber, New CPText With {.Value = "twelve"})}}
+        udf.Fields = New CPFields From {{"Number1", Field("Number1", CPFieldType.Numeric, New CPText With {.Value = "twelve"})}}
         Assert.Contains("Number1 is not Numeric.", String.Join("|", Errors(Assert.Throws(Of CPException)(Function() udf.Save(True)))))
 
         ' A date that does not read as one stops the check at once.
         udf = TaskFields()
-        udf.Fields = New CPFields From {{"Date1", Field("Date1", CPFieldType.ffDate, New CPText With {.Value = "soon"})}}
+        udf.Fields = New CPFields From {{"Date1", Field("Date1", CPFieldType.DateTime, New CPText With {.Value = "soon"})}}
         Assert.Contains("Date1 is not Date.", Assert.Throws(Of CPException)(Function() udf.Save(True)).Message)
     End Sub
 

@@ -59,7 +59,7 @@ Namespace InvestmentPlanning
         Public Sub PrepareEnvironment(ByVal sRId As String, ByVal sId As String)
             TempDbUtility.PrepareEnvironment(
                 New List(Of TempDbUtility.TempDbObject) From {
-                    TempDbUtility.TempDbObject.Make("~IP_SaveItemFundingAssociation", TempDbUtility.TempDbObject.TempDbObjectType.StoredProcedure)
+                    TempDbUtility.TempDbObject.Make("~IP_SaveItemFundingAssociation", TempDbUtility.TempDbObject.TempDbObjectType.SP)
                 }, New Guid(sRId), New Guid(sId), False)
         End Sub
 

@@ -83,7 +83,7 @@ Public Class UDFService
 			If ui <> "G" AndAlso Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
 				Return HandleSessionExpired()
 			End If
-			myEx.SetLog(CPLogLevelType.DebugInfo, sxmlUDF, "[sxmlUDF]")
+			myEx.SetLog(CPLogLevelType.Checkpoint, sxmlUDF, "[sxmlUDF]")
 			If (Len(sxmlUDF) > 0) Then
 				Dim ConfigurableFields As New BusinessServices.ConfigurableFields.ConfigurableFields
 				With ConfigurableFields

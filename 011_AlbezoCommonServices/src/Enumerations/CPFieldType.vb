@@ -36,11 +36,7 @@ Namespace Enumerations
 		''' </summary>
 		LongText
 
-		' Names 003 gives the field types above, and the currency format.
-		ffCode = Code
-		ffText = Text
-		ffNumber = Numeric
-		ffDate = DateTime
+		' A currency field, checked as text with its length limits.
 		ffCurrency = 6
 
 		' ADO parameter types (adDate, adVarChar, adNumeric, adBoolean): the API objects hand these to

@@ -37,12 +37,5 @@ Namespace Enumerations
 		''' Represent Checkpoint
 		''' </summary>
 		Checkpoint = 8
-
-		' Names 003 gives the levels above.
-		Error_Lvl1 = ErrorMessage
-		Info_Lvl4 = InputParameters
-		Info_Lvl5 = Returns
-		Info_Lvl8 = Checkpoint
-		DebugInfo = Checkpoint
 	End Enum
 End Namespace

@@ -29,8 +29,6 @@ Namespace Enumerations
 		''' </summary>
 		WarnIfSimilar
 
-		None = NotCheck
-
 		''' <summary>
 		''' Reject on a duplicate value (the API metadata check's setting; no caller shows its number).
 		''' </summary>
@@ -125,12 +123,6 @@ Namespace Enumerations
 		''' OPPFROMPR is 38; new members belong after it. As a Byte enum, no value may exceed 255.
 		''' </summary>
 		OPPFROMPR
-		' Names 003 gives the entities above; the last one repeats OPPFROMPR, so members after it
-		' keep their numbers.
-		nullENTITY = UnKnown
-		EngagementRevenueRecognition = EngRevRec
-		StaffingRequest = Requisition
-		OpportunityFromPurchaseRequest = OPPFROMPR
 
 		''' <summary>
 		''' Entities of the API layer (CysaLia), numbered on from OPPFROMPR.

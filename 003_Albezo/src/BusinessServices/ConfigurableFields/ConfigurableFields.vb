@@ -439,7 +439,7 @@ Namespace BusinessServices.ConfigurableFields
         End If
 
         'Entity must be valid
-        If _Entity = CPEntity.nullENTITY Then
+        If _Entity = CPEntity.UnKnown Then
           myEx.SetError(-7, "[Entity]", False)
 
           'EntityId must be valid
@@ -491,10 +491,10 @@ Namespace BusinessServices.ConfigurableFields
 
       Dim ds As DataSet
       Try
-        myEx.SetLog(CPLogLevelType.Info_Lvl4, Field, "[Field]")
-        myEx.SetLog(CPLogLevelType.Info_Lvl4, uiFormat, "[uiFormat]")
-        myEx.SetLog(CPLogLevelType.Info_Lvl4, sectionRef, "[sectionRef]")
-        myEx.SetLog(CPLogLevelType.Info_Lvl4, CStr(OnlyMandatoryfields), "[OnlyMandatoryfields]")
+        myEx.SetLog(CPLogLevelType.InputParameters, Field, "[Field]")
+        myEx.SetLog(CPLogLevelType.InputParameters, uiFormat, "[uiFormat]")
+        myEx.SetLog(CPLogLevelType.InputParameters, sectionRef, "[sectionRef]")
+        myEx.SetLog(CPLogLevelType.InputParameters, CStr(OnlyMandatoryfields), "[OnlyMandatoryfields]")
 
         With parameterCollection
           ' OPPFROMPR records use the Opportunity field layout.
@@ -570,11 +570,11 @@ Namespace BusinessServices.ConfigurableFields
       Dim dsTmp As New DataSet
 
       Try
-        myEx.SetLog(CPLogLevelType.Info_Lvl4, "_Entity=" & _Entity, "")
+        myEx.SetLog(CPLogLevelType.InputParameters, "_Entity=" & _Entity, "")
         ' Entity must be set before a structure can be loaded. Otherwise -7 is returned and
         ' _Fields is left untouched.
         If _Entity <= 0 Then
-          myEx.SetLog(CPLogLevelType.Error_Lvl1, "[Entity] is not valid.", "")
+          myEx.SetLog(CPLogLevelType.ErrorMessage, "[Entity] is not valid.", "")
           iRet = -7
 
         Else
@@ -620,7 +620,7 @@ Namespace BusinessServices.ConfigurableFields
                   ' indexes 3 and 4.
                   FieldItemNode.Index = iFieldCounter
                   FieldItemNode.FieldName = Empty2DataTypeMini(.Rows(iFieldLoop)("Item"), DbType.String)
-                  FieldItemNode.FieldFormat = CPFieldType.ffCode
+                  FieldItemNode.FieldFormat = CPFieldType.Code
                   ' A failure while reading the section columns is only logged. The field is still
                   ' added, with an empty ContainerId.
                   Try
@@ -632,11 +632,11 @@ Namespace BusinessServices.ConfigurableFields
 
                   Catch ex As Exception
                     FieldItemNode.ContainerId = String.Empty
-                    myEx.SetLog(CPLogLevelType.Error_Lvl1, ex.Message, "Retrieve Code attributes")
+                    myEx.SetLog(CPLogLevelType.ErrorMessage, ex.Message, "Retrieve Code attributes")
                   End Try
                   CodeNode = New CPCode
                   CodeNode.FieldName = FieldItemNode.FieldName
-                  CodeNode.FieldFormat = CPFieldType.ffCode
+                  CodeNode.FieldFormat = CPFieldType.Code
                   CodeNode.ItemName = Empty2DataTypeMini(.Rows(iFieldLoop)("Field"), DbType.String)
                   CodeNode.Caption = Empty2DataTypeMini(.Rows(iFieldLoop)("Caption"), DbType.String)
                   CodeNode.EntityBased = Empty2DataTypeMini(.Rows(iFieldLoop)("EntityBased"), DbType.String)
@@ -691,9 +691,9 @@ Namespace BusinessServices.ConfigurableFields
                   ' FieldFormat "3" is a number and "4" is a date; any other value, including
                   ' empty, becomes plain text. assignValues reads the same codes back.
                   Select Case Empty2DataTypeMini(.Rows(iFieldLoop)("FieldFormat"), DbType.String)
-                    Case "3" : FieldItemNode.FieldFormat = CPFieldType.ffNumber
-                    Case "4" : FieldItemNode.FieldFormat = CPFieldType.ffDate
-                    Case Else : FieldItemNode.FieldFormat = CPFieldType.ffText
+                    Case "3" : FieldItemNode.FieldFormat = CPFieldType.Numeric
+                    Case "4" : FieldItemNode.FieldFormat = CPFieldType.DateTime
+                    Case Else : FieldItemNode.FieldFormat = CPFieldType.Text
                   End Select
                   Try
                     FieldItemNode.GroupName = Empty2DataTypeMini(.Rows(iFieldLoop)("SectionName"), DbType.String)
@@ -703,7 +703,7 @@ Namespace BusinessServices.ConfigurableFields
                     FieldItemNode.ContainerCtrlId = Empty2DataTypeMini(.Rows(iFieldLoop)("TabSectionId"), DbType.String)
                   Catch ex As Exception
                     FieldItemNode.ContainerId = String.Empty
-                    myEx.SetLog(CPLogLevelType.Error_Lvl1, ex.Message, "Retrieve Text attributes")
+                    myEx.SetLog(CPLogLevelType.ErrorMessage, ex.Message, "Retrieve Text attributes")
                   End Try
                   TextNode = New CPText
                   TextNode.FieldName = FieldItemNode.FieldName
@@ -841,7 +841,7 @@ Namespace BusinessServices.ConfigurableFields
             End With
             ds = oDB.ExecuteDataSet("GetSysDefUDFValues", parameterCollection, CommandType.StoredProcedure, MissingSchemaAction.Add, 0)
             parameterCollection.Clear()
-          Case CPEntity.OpportunityFromPurchaseRequest
+          Case CPEntity.OPPFROMPR
             With parameterCollection
               .Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@Entity", DbType.String, "Opportunity"))
               ' This path reads the stored values of the record in _EntityId through GetUDFValues.
@@ -946,13 +946,13 @@ Namespace BusinessServices.ConfigurableFields
         ' Purchase-request opportunities, and client-portal records that name a template while not
         ' editing a template, load defaults. DefaultValues is set only when the default query
         ' returns rows.
-        If Entity = CPEntity.OpportunityFromPurchaseRequest Or (IsClientPortal And (Not IsTemplate) And (TemplateId <> "{00000000-0000-0000-0000-000000000000}") And TemplateId <> "") Then
+        If Entity = CPEntity.OPPFROMPR Or (IsClientPortal And (Not IsTemplate) And (TemplateId <> "{00000000-0000-0000-0000-000000000000}") And TemplateId <> "") Then
           ds = getDefaultValues()
           If Not ds Is Nothing AndAlso ds.Tables(0).Rows.Count > 0 Then
             DefaultValues = True
           End If
         ElseIf Len(_EntityId) = 0 OrElse sIsNew = "1" Then
-          If Entity <> CPEntity.OpportunityFromPurchaseRequest Then
+          If Entity <> CPEntity.OPPFROMPR Then
             ' _EntityId is cleared for the default query and put back afterwards, so the caller
             ' still sees the id it set.
             Dim sKeepEntityId As String = _EntityId
@@ -1125,7 +1125,7 @@ Namespace BusinessServices.ConfigurableFields
             xAttr.Value = fItem.FieldName
             xNodeYYYs.Attributes.Append(xAttr)
 
-            If fItem.FieldFormat = CPFieldType.ffCode Then
+            If fItem.FieldFormat = CPFieldType.Code Then
               xNodeXXXs = xmlDoc.CreateElement("cpcode")
               xAttr = xmlDoc.CreateAttribute("name")
               xAttr.Value = CType(fItem.Item, CPCode).ItemName
@@ -1239,7 +1239,7 @@ Namespace BusinessServices.ConfigurableFields
                 xAttr = xmlDoc.CreateAttribute("duplicatecheck")
                 ' Any duplicate-check type other than None is written as 1, and saveduplicate
                 ' always starts at "0".
-                xAttr.Value = CStr(IIf(CType(fItem.Item, CPText).DuplicateCheck = CPDuplicateType.None, 0, 1))
+                xAttr.Value = CStr(IIf(CType(fItem.Item, CPText).DuplicateCheck = CPDuplicateType.NotCheck, 0, 1))
                 xNodeXXXs.Attributes.Append(xAttr)
                 xAttr = xmlDoc.CreateAttribute("saveduplicate")
                 xAttr.Value = "0"
@@ -1265,7 +1265,7 @@ Namespace BusinessServices.ConfigurableFields
         ' This is the inner XML of the udf node, so it also includes the header nodes from
         ' UDFTEMPLATE. xmlDoc itself is changed in place.
         fieldsToXML = xNodeFields.InnerXml
-        myEx.SetLog(CPLogLevelType.Info_Lvl8, "Total udf fields = " & iIndex, "")
+        myEx.SetLog(CPLogLevelType.Checkpoint, "Total udf fields = " & iIndex, "")
 
       Catch ex As Exception
         myEx.CopyError(ex, False)
@@ -1389,7 +1389,7 @@ Namespace BusinessServices.ConfigurableFields
       Dim iRet As Integer
 
       Try
-        myEx.SetLog(CPLogLevelType.Info_Lvl4, xmlUDF, "[xmlUDF]=")
+        myEx.SetLog(CPLogLevelType.InputParameters, xmlUDF, "[xmlUDF]=")
         If Len(xmlUDF) = 0 Then
           iRet = -7
         Else
@@ -1410,7 +1410,7 @@ Namespace BusinessServices.ConfigurableFields
                   ' An unknown field name is recorded and the loop continues. All unknown names
                   ' are then reported together when the Finally block throws.
                   myEx.SetError(-12, "FieldItem [" & sTmpFieldName & "] is not exist.", False)
-                ElseIf _Fields(sTmpFieldName).FieldFormat = CPFieldType.ffCode Then
+                ElseIf _Fields(sTmpFieldName).FieldFormat = CPFieldType.Code Then
                   cNode = CType(_Fields(sTmpFieldName).Item, CPCode)
 
                   ' The XML items are added to the freshly loaded field, which has no items yet.
@@ -1434,7 +1434,7 @@ Namespace BusinessServices.ConfigurableFields
                 Else
                   tNode = CType(_Fields(sTmpFieldName).Item, CPText)
                   Select Case tNode.FieldFormat
-                    Case CPFieldType.ffNumber
+                    Case CPFieldType.Numeric
                       ' Non-empty numbers and dates are parsed with the client culture, so text
                       ' shown to the user is read back as typed. For example, "1.234,5" under
                       ' de-DE becomes 1234.5.
@@ -1444,7 +1444,7 @@ Namespace BusinessServices.ConfigurableFields
                         tNode.Value = Empty2Nothing(fNodes(iNode1).FirstChild.Attributes("value").Value, DbType.Decimal, CPReturnType.ReturnNothing)
 
                       End If
-                    Case CPFieldType.ffDate
+                    Case CPFieldType.DateTime
                       If fNodes(iNode1).FirstChild.Attributes("value").Value.Length <> 0 Then
                         tNode.Value = Empty2Nothing(System.Convert.ToDateTime(fNodes(iNode1).FirstChild.Attributes("value").Value, Me.ciClientCulture), DbType.DateTime, CPReturnType.ReturnNothing)
                       Else
@@ -1507,7 +1507,7 @@ Namespace BusinessServices.ConfigurableFields
             fItem = kvp.Value
             Select Case fItem.FieldFormat
 
-              Case CPFieldType.ffCode
+              Case CPFieldType.Code
                 bTmp = False
                 xNode1 = xDoc.SelectSingleNode("//codes")
                 If Not fItem.Item Is Nothing Then
@@ -1537,7 +1537,7 @@ Namespace BusinessServices.ConfigurableFields
                   xNode2.Attributes.Append(xAttr)
                   xNode1.AppendChild(xNode2)
                 End If
-              Case CPFieldType.ffText
+              Case CPFieldType.Text
                 xNode1 = xDoc.SelectSingleNode("//texts")
                 If Not fItem.Item Is Nothing Then
                   With CType(fItem.Item, CPText)
@@ -1572,7 +1572,7 @@ Namespace BusinessServices.ConfigurableFields
                   xNode1.AppendChild(xNode2)
                 End If
 
-              Case CPFieldType.ffNumber
+              Case CPFieldType.Numeric
                 xNode1 = xDoc.SelectSingleNode("//numbers")
                 If Not fItem.Item Is Nothing Then
                   With CType(fItem.Item, CPText)
@@ -1609,7 +1609,7 @@ Namespace BusinessServices.ConfigurableFields
                   xNode1.AppendChild(xNode2)
                 End If
 
-              Case CPFieldType.ffDate
+              Case CPFieldType.DateTime
                 xNode1 = xDoc.SelectSingleNode("//dates")
                 If Not fItem.Item Is Nothing Then
                   With CType(fItem.Item, CPText)
@@ -1759,7 +1759,7 @@ Namespace BusinessServices.ConfigurableFields
       Dim iRet As Integer = -1
       Dim oDBAccess As New Albezo.CommonServices.DataAccess.DBAccess
       Try
-        myEx.SetLog(CPLogLevelType.Info_Lvl4, sXML, "")
+        myEx.SetLog(CPLogLevelType.InputParameters, sXML, "")
         ' Exit Function still runs the Finally block, which throws the -7 error recorded here.
         If Len(sXML) = 0 Then
           myEx.SetError(-7, "sXML", False)
@@ -1804,7 +1804,7 @@ Namespace BusinessServices.ConfigurableFields
             iRet = oDBAccess.ExecuteWithTran(sSQL, parameterCollection, CommandType.StoredProcedure, 0)
             parameterCollection.Clear()
 
-            myEx.SetLog(CPLogLevelType.Info_Lvl8, "SaveUDF return:" & iRet, "")
+            myEx.SetLog(CPLogLevelType.Checkpoint, "SaveUDF return:" & iRet, "")
 
 
             ' The save is committed before the formulas are recalculated. Saved values stay stored
@@ -1814,11 +1814,11 @@ Namespace BusinessServices.ConfigurableFields
             ' iRet now holds the recalculation result (0 on success), not what the save procedure
             ' returned. The save result is only logged above.
             iRet = updateCalculatedFields(oDBAccess)
-            myEx.SetLog(CPLogLevelType.Info_Lvl8, "Update calculatedfield return:" & iRet, "")
+            myEx.SetLog(CPLogLevelType.Checkpoint, "Update calculatedfield return:" & iRet, "")
           End If
           parameterCollection = Nothing
         End If
-        myEx.SetLog(CPLogLevelType.Info_Lvl5, "Without error: iRet=" & iRet, "")
+        myEx.SetLog(CPLogLevelType.Returns, "Without error: iRet=" & iRet, "")
 
       Catch ex As UDFCalcException
         Throw ex
@@ -1868,7 +1868,7 @@ Namespace BusinessServices.ConfigurableFields
 
 
             Select Case fItem.FieldFormat
-              Case CPFieldType.ffCode
+              Case CPFieldType.Code
                 cNode = CType(fItem.Item, CPCode)
                 ' A single-select code field may have at most one selected item, and each extra
                 ' selection records another error.
@@ -1889,7 +1889,7 @@ Namespace BusinessServices.ConfigurableFields
                 ' Empty values skip all format checks, and mandatory fields are not enforced here.
                 If Not tNode.Value Is Nothing AndAlso Len(tNode.Value.ToString) > 0 Then
                   Select Case fItem.FieldFormat
-                    Case CPFieldType.ffNumber
+                    Case CPFieldType.Numeric
                       If Not IsNumeric(tNode.Value) Then
                         myEx.SetError(-14, fItem.FieldName & " is not Numeric.", False)
                       End If
@@ -1898,12 +1898,12 @@ Namespace BusinessServices.ConfigurableFields
                       If Not CommonServices.Utility.ValidateNumeric(CommonServices.Utility.CPUsEnDecimalStringToDecimal(CStr(tNode.Value)), 1000000000000000000000000D) Then
                         myEx.SetError(-14, fItem.FieldName & " exceeds the maximum length.", False)
                       End If
-                    Case CPFieldType.ffDate
+                    Case CPFieldType.DateTime
                       If Not IsDate(tNode.Value) Then
                         ' Unlike the other checks, a bad date is recorded with the raise flag set.
                         myEx.SetError(-14, fItem.FieldName & " is not Date.", True)
                       End If
-                    Case CPFieldType.ffCurrency, CPFieldType.ffText
+                    Case CPFieldType.ffCurrency, CPFieldType.Text
                       ' Length limits apply only when Maximum or Minimum is positive, and Value is
                       ' measured as text. For example, Maximum 10 rejects an 11-character value.
                       If (tNode.Maximum > 0) Or (tNode.Minimum > 0) Then
@@ -1998,7 +1998,7 @@ Namespace BusinessServices.ConfigurableFields
           Return "Customer"
         Case CPEntity.Engagement
           Return "Engagement"
-        Case CPEntity.EngagementRevenueRecognition
+        Case CPEntity.EngRevRec
           Return "EngRevRec"
         Case CPEntity.Expense
           Return "Expense"
@@ -2058,11 +2058,11 @@ Namespace BusinessServices.ConfigurableFields
           Return "TaskAssignment"
         Case CPEntity.Time
           Return "Time"
-        Case CPEntity.StaffingRequest
+        Case CPEntity.Requisition
           Return "Requisition"
         Case CPEntity.FundingSource
           Return "FundingSource"
-        Case CPEntity.OpportunityFromPurchaseRequest
+        Case CPEntity.OPPFROMPR
           Return "OPPFROMPR"
         Case Else
           Return ""
@@ -2182,8 +2182,8 @@ Namespace BusinessServices.ConfigurableFields
     Friend Function SetPropertiesByXML(ByVal xmlUDF As String, Optional ByVal bIgnoreEmpty As Boolean = False) As Integer
       SetSource(New StackFrame())
 
-      myEx.SetLog(CPLogLevelType.Info_Lvl4, xmlUDF, "xmlUDF")
-      myEx.SetLog(CPLogLevelType.Info_Lvl4, CStr(bIgnoreEmpty), "bIgnoreEmpty")
+      myEx.SetLog(CPLogLevelType.InputParameters, xmlUDF, "xmlUDF")
+      myEx.SetLog(CPLogLevelType.InputParameters, CStr(bIgnoreEmpty), "bIgnoreEmpty")
       Dim iRet As Integer = 0
       Try
         Dim xDoc As New System.Xml.XmlDocument
@@ -2206,7 +2206,7 @@ Namespace BusinessServices.ConfigurableFields
             ' for a recognised entity.
             _Entity = CommonServices.Utility.EntityName2Byte(xNode.InnerText)
             'Entity
-            If _Entity <> CPEntity.nullENTITY Then
+            If _Entity <> CPEntity.UnKnown Then
               setAlias()
             End If
           End If
