@@ -3,8 +3,6 @@ Option Explicit On
 Imports System.Data.SqlClient
 Imports Albezo.PLV.BusinessBase
 Imports Albezo.Base.BusinessBase
-Imports Albezo.Common.Security
-Imports Albezo.Common.Base.Exceptions
 Imports Albezo.Base.BusinessBase.BusinessMessageIds
 
 Imports System.Xml.XPath

@@ -1,13 +1,10 @@
 Option Strict Off
 Option Explicit On
 
-Imports AlbezoSystem = Albezo.Common.Util.AlbezoSystem
 Imports Albezo.CommonServices
-Imports Albezo.Common.Validation
 Imports System.Xml
 Imports System.Xml.XPath
 Imports System.Xml.Xsl
-Imports Albezo.Common
 
 Partial Public Class ApiCustomer
     Inherits APIEntityBase

@@ -1402,8 +1402,8 @@ Exit_Function:
 
             .HistoryComments = CType(CommentHistory, String)
 
-            If BillingRate <> -1 Then
-                .NegotiatedRate = BillingRate
+            If Me.BillingRate <> -1 Then
+                .NegotiatedRate = Me.BillingRate
             End If
             ' MinValue means no effective date was given, so the entity keeps its own.
             If Not EffectiveDate = System.DateTime.MinValue Then

@@ -873,7 +873,7 @@ Public Class ApiEngFixedFee
                     .ExternalClient = True
                     ' The entity's own metadata check is turned off. Validation was already done
                     ' through validateMe before this call.
-                    .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.ByPass)
+                    .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
 
                     .Billed = Me.Billed
 

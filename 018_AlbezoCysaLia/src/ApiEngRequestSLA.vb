@@ -407,7 +407,7 @@ Public Class ApiEngRequestSLA
 
             ' Extract the required fields from the object and call the Check Duplicate method on 
             ' Correct CheckCommand object
-            Dim dto As Albezo.BusinessServices.DuplicateCheck.EngagementSLACheckDuplicate
+            Dim dto As Albezo.BusinessServices.Engagement.CheckCommand
             ' New Guid(Product.Id) throws on an empty or malformed product id. The catch then
             ' returns False, so no duplicate is reported in that case.
             dto = Albezo.BusinessServices.Engagement.CheckCommand.CheckDuplicateSLA(New System.Guid(sEngagementId), New System.Guid(Product.Id), New System.Guid(sPriority), sRequestType, New System.Guid(sEngagementSLAId))
@@ -438,7 +438,7 @@ Public Class ApiEngRequestSLA
 
             validateConnection()
 
-            Dim dto As Albezo.BusinessServices.Engagement.Dtos.SLAHasInvoicedDto
+            Dim dto As Albezo.BusinessServices.Engagement.CheckCommand
             dto = Albezo.BusinessServices.Engagement.CheckCommand.HasSLAInvoiced(New System.Guid(sEngagementSLAId))
             Return dto.Found
         Catch ex As Exception
@@ -466,7 +466,7 @@ Public Class ApiEngRequestSLA
 
             validateConnection()
 
-            Dim dto As Albezo.BusinessServices.Engagement.Dtos.EngagementHasInvoicedDto
+            Dim dto As Albezo.BusinessServices.Engagement.CheckCommand
             dto = Albezo.BusinessServices.Engagement.CheckCommand.HasEngagementInvoiced(New System.Guid(sEngagementId))
             Return dto.Found
         Catch ex As Exception
@@ -847,7 +847,7 @@ Public Class ApiEngRequestSLA
             If Len(sEngagementId) = 0 Then sEngagementId = System.Guid.Empty.ToString
             If Len(sProductId) = 0 Then sProductId = System.Guid.Empty.ToString
 
-            Dim dto As Albezo.BusinessServices.Engagement.Dtos.GetRequestSLAIdByEngIdNProdIdNPrioIdNRequestTypeId
+            Dim dto As Albezo.BusinessServices.Engagement.CheckCommand
             dto = Albezo.BusinessServices.Engagement.CheckCommand.GetRequestSLAId(New System.Guid(sEngagementId), _
                     New System.Guid(sProductId), _
                     New System.Guid(sPriorityId), _

@@ -946,7 +946,7 @@ Public Class ApiEngSplitBillingRule
     ''' </summary>
     Public Function getSplitEngagementId(ByVal sEngagementId As String, ByVal sCustomerId As String) As String
         Dim frame As StackFrame = New StackFrame()
-        Dim oApiCommand As ApiCommand
+        Dim oApiCommand As Albezo.BusinessServices.Engagement.CheckCommand
         Dim clonedEx As ApiException = mCPEx.Clone()
         Dim sSplitEngagementId As String = String.Empty
         Try

@@ -924,7 +924,7 @@ Imports Albezo.BusinessServices
 
             'CW75387
             tmpResults = New DataSet()
-            tmpResults = Albezo.BusinessServices.Engagement.EngagementEntity.GetEngagementTaxations(Engagement.Id)
+            tmpResults = Albezo.BusinessServices.Engagement.EngagementEntity.GetEngagementTaxations(Engagement.Id, "c")
             If Not tmpResults Is Nothing AndAlso tmpResults.Tables.Count > 0 AndAlso tmpResults.Tables(0).Rows.Count > 0 Then
                 ' Internal calls from PopulateWorkCode need the array form for comparison.
                 ' External callers get the XML form in sxmlWorkCodes.

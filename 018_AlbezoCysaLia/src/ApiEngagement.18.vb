@@ -405,10 +405,10 @@ Partial Public Class ApiEngagement
                     mSLAdelete = mEngagement.SLA(SLAListCount - 1)
 
                     mSLAList = (From c In mEngagement.SLA
-                               Where c.ProductId.Value = mSLAdelete.ProductId.Value And _
-                                     c.Priority = mSLAdelete.Priority And _
+                               Where c.ProductId.Id = mSLAdelete.ProductId.Id And _
+                                     c.Priority.Equals(mSLAdelete.Priority) And _
                                      c.EffectiveDate = mSLAdelete.EffectiveDate And _
-                                     c.RequestType.Value = mSLAdelete.RequestType.Value
+                                     c.RequestType.Id = mSLAdelete.RequestType.Id
                                Select c).ToList
 
                     If (mSLAList IsNot Nothing AndAlso mSLAList.Count > 1) Then

@@ -9,10 +9,6 @@ Imports Albezo.Base.BusinessServices
 Imports Albezo.Base.UIBase
 Imports Albezo.Base.UIBase.CPEnumerations
 Imports ADODB
-Imports Albezo.Common
-Imports Albezo.Common.Ado
-Imports Albezo.Common.COMUtility
-Imports Albezo.Common.Business.SecurityServices
 
 
 Partial Public Class ApiEngagement

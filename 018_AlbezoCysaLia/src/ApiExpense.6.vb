@@ -113,7 +113,7 @@ Partial Public Class ApiExpense
             ' Catch handles it and clears ExpenseId and sId.
             oExpense = Albezo.BusinessServices.Expense.ExpenseEntity.NewExpenseForProject(New Guid(ExpenseId), New Guid(Project.Id))
             With oExpense
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Check)
+                .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
                 .ExternalClient = True
 
                 .ProjectId = New IdentityField(Of Guid)(New Guid(Project.Id))
@@ -283,7 +283,7 @@ Partial Public Class ApiExpense
             oExpense = Albezo.BusinessServices.Expense.ExpenseEntity.GetExpense(New Guid(ExpenseId))
 
             With oExpense
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Check)
+                .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
                 .ExternalClient = True
 
                 .CategoryId = CType(COMUtility.Empty2IdentityField(CStr(IIf(Category.Id = "", _NULLGUID, Category.Id))), IdentityField(Of Guid))

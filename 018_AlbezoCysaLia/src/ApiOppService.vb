@@ -555,7 +555,8 @@ Public Class ApiOppService
                 Dim oppFixedFees As New OpportunityFixedFees(mCPCon.ServerSettings.ProviderString, _
                                                              mCPCon.ConnectionString, _
                                                              mCPCon.ServerSettings.CommandTimeOut)
-                If oppFixedFees.GetOpportunityFixedFee(New Guid(FixedFee.Id)) = False Then
+                Dim strFixedFeeError As String = String.Empty
+                If oppFixedFees.GetOpportunityFixedFee(New Guid(FixedFee.Id), strFixedFeeError) = False Then
                     ex.SetError(-982, String.Empty)
                 End If
 

@@ -238,7 +238,7 @@ Partial Public Class ApiOpportunity
                 sNotesStatus = "Status changed through API to: " & Me.GetStatusDesc
             End If
 
-            If _oOpportunityCSLA.RevisedClose <> oOpportunity.RevisedClose Then
+            If _oOpportunityCSLA.RevisedClose <> New Csla.SmartDate(oOpportunity.RevisedClose) Then
                 If Not _oOpportunityCSLA.RevisedClose.IsEmpty Then
                     ' If both the status and the revised close changed, this replaces the
                     ' status note rather than adding to it.

@@ -40,7 +40,7 @@ Partial Public Class ApiOpportunity
             ' grouping below then reports X as duplicated. An Update with X adds it only once.
             For Each ff As ApiOppFixedFee In NewList
                 dups.Add(ff)
-                If ff.Action = Base.BusinessBase.CPObjectAction.Add AndAlso Guid.TryParse(ff.OpportunityFixedFeeId, NewGUID) AndAlso mOpportunity.FixedFees.Where(Function(t) t.OppFixedFeeID = NewGUID).Any() Then
+                If ff.Action = Base.BusinessBase.CPObjectAction.Add AndAlso Guid.TryParse(ff.OpportunityFixedFeeId, NewGUID) AndAlso mOpportunity.FixedFees.Where(Function(t) t.OpportunityFixedFeeId = NewGUID).Any() Then
                     ' just in case there are less or different fixed fee ids on the caller's list
                     newFF = New ApiOppFixedFee
                     newFF.OpportunityFixedFeeId = COMUtility.ValidatedId(NewGUID.ToString(), False, False)
@@ -197,7 +197,7 @@ ADD:
                 dups.Add(p)
                 ' The bridging entry makes an Add that reuses an id already in
                 ' mOpportunity.Details count twice. That id is then reported as duplicated.
-                If p.Action = Base.BusinessBase.CPObjectAction.Add AndAlso Guid.TryParse(p.OpportunityDetailId, NewGUID) AndAlso mOpportunity.Details.Where(Function(t) t.OppDetailId = NewGUID).Any() Then
+                If p.Action = Base.BusinessBase.CPObjectAction.Add AndAlso Guid.TryParse(p.OpportunityDetailId, NewGUID) AndAlso mOpportunity.Details.Where(Function(t) t.OpportunityDetailId = NewGUID).Any() Then
                     ' just in case there are less or different detail ids on the caller's list
                     newP = New ApiOppProduct
                     newP.OpportunityDetailId = COMUtility.ValidatedId(NewGUID.ToString(), False, False)

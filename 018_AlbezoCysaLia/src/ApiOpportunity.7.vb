@@ -62,7 +62,7 @@ Partial Public Class ApiOpportunity
                 ' An Add whose ID already exists on the opportunity gets a second entry
                 ' carrying that ID. The grouping below can then count it as a repeat.
                 If item.Action = CPObjectAction.Add AndAlso Guid.TryParse(item.OpportunityExpenseId, oppExpenseID) Then
-                    If mOpportunity.Expenses.Where(Function(p) p.OpportunityExpenseId.Equals(oppExpenseID)).Any Then
+                    If mOpportunity.Expenses.Where(Function(p) p.OpportunityExpensesId.Equals(oppExpenseID)).Any Then
                         apiExpenseItem = New ApiOppExpense
                         apiExpenseItem.OpportunityExpenseId = COMUtility.ValidatedId(oppExpenseID.ToString, False, False)
                         apiExpenseList.Add(apiExpenseItem)

@@ -49,11 +49,12 @@ Partial Public Class ApiOpportunity
         ser1.Add(oServicesinloop)
         ' An added service whose id is already a parent of existing services gets an extra entry
         ' with that id, so the duplicate check below also catches an Add that reuses such a
-        ' parent id.
+        ' parent id. A stored service is the parent of its multiple services (they are saved
+        ' with its OpportunityServiceId as ParentServiceId).
         If oServicesinloop.Action = CPObjectAction.Add Then
           Dim parentId As Guid
           If Guid.TryParse(oServicesinloop.ServiceId, parentId) Then
-            If mOpportunity.Services.Where(Function(s) s.ParentId = parentId).Any Then
+            If mOpportunity.Services.Where(Function(s) s.OpportunityServiceId = parentId).Any Then
               oParentSvc = New ApiOppService
               oParentSvc.ServiceId = COMUtility.ValidatedId(parentId.ToString, False, False)
               ser1.Add(oParentSvc)

@@ -547,7 +547,7 @@ Partial Public Class ApiOpportunity
       .SetMetadata("AvailableToAll", "Available", "availabletoall", DbType.Boolean)
       ' The company profile decides which second name AwardedToCompetitor is registered under.
       ' ValidateMetadata repeats this choice.
-      If mCPCon.ServerSettings.CompanyProfile() = 1 Then
+      If mCPCon.ServerSettings.CompanyProfile = 1 Then
         .SetMetadata("AwardedToCompetitor", "PrimaryObjective", "awardedtocompetitor", DbType.Object)
       Else
         .SetMetadata("AwardedToCompetitor", "AwardedTo", "awardedtocompetitor", DbType.Object)
@@ -607,7 +607,7 @@ Partial Public Class ApiOpportunity
       ' This repeats the AwardedToCompetitor mapping from setMetadataFields, using the connection
       ' held at validation time. The name checked therefore follows the company profile of the
       ' current server settings.
-      If mCPCon.ServerSettings.CompanyProfile() = 1 Then
+      If mCPCon.ServerSettings.CompanyProfile = 1 Then
         mCPVars.SetMetadata("AwardedToCompetitor", "PrimaryObjective", "awardedtocompetitor", DbType.Object)
       Else
         mCPVars.SetMetadata("AwardedToCompetitor", "AwardedTo", "awardedtocompetitor", DbType.Object)

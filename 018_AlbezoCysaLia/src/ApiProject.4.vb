@@ -117,7 +117,7 @@ Partial Public Class ApiProject
                 End If
             Else
                 ' If auto numbering is off, set the number to entered number
-                If CheckCommand.GetAutoNumberingOption("PRJ").ReturnValue = 0 Then
+                If Albezo.CommonServices.Shared.CommandObjects.CheckCommand.GetAutoNumberingOption("PRJ").ReturnValue = 0 Then
                     Return UserDefinedProjectId
                 End If
 

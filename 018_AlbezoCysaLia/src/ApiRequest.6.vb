@@ -205,15 +205,17 @@ Partial Public Class ApiRequest
                    If mCPCon.Connected Then
                        ' With workflow bypassed, the request id is not passed on, so the states
                        ' offered are those for a new request.
+                       ' The workflow API's action for a state lookup (1 new, 2 editing, 3 delete, 5 state).
+                       Const ulWorkflowStateAction As Byte = 5
                        If Not oRequestConstruct.ByPassWorkflow Then
-                           availStates = oWFapi.GetAvailableStates(Workflow.COMAPI.WorkflowAPI.ulEntityTypes.REQUEST, _
+                           availStates = oWFapi.GetAvailableStates(ulWorkflowStateAction, _
                                                                        "Request", _
                                                                        sRequestId, _
                                                                        sActionResource, _
                                                                        oRequestConstruct)
                        Else
                            ' In this condition, create state would be returned for a new request
-                           availStates = oWFapi.GetAvailableStates(Workflow.COMAPI.WorkflowAPI.ulEntityTypes.REQUEST, _
+                           availStates = oWFapi.GetAvailableStates(ulWorkflowStateAction, _
                                                                       "Request", _
                                                                       String.Empty, _
                                                                       sActionResource, _

@@ -505,7 +505,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
                     ' to 0. Any other status is returned as its raw numeric enum value.
                     Select Case submitInfo.ReturnCode
 
-                        Case TimesheetEntity.SubmissionStatus.Success
+                        Case TimesheetEntity.SubmissionStatus.SubmitSuccess
                             iRet = 0
                             cpEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "All time entries for the current period have been submitted.", "SubmitTimes")
 

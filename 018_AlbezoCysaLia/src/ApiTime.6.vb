@@ -390,7 +390,7 @@ Partial Public Class ApiTime
 
                With _oTime
                    .ExternalClient = True
-                   .SetMetaDataCheck(BypassMetadataCheck)
+                   .SetMetaDataCheck(CType(BypassMetadataCheck, Albezo.CommonServices.BO.CPMetadataCheck))
                    .PNDUnitType = "H"
 
                    ' A blank id becomes a null IdentityField rather than an empty GUID. The same

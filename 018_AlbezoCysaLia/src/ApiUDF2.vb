@@ -1766,6 +1766,262 @@ Partial Friend Class ApiUDF2
             clLu = Nothing
         End Try
     End Function
+    ''' <summary>
+    ''' Rebuilds _Fields from the field attributes (codes first, then texts) and fills the values
+    ''' retOption asks for: none for a new empty record, the system defaults for RetDefault and
+    ''' RetNewDefValues, else the stored values of the entity id read through the data layer.
+    ''' Returns 0, or the number of the step that failed.
+    ''' </summary>
+    Private Function getStructure(retOption As CPUDFReturnType) As Integer
+        Dim clEx As ApiException
+        clEx = mCPEx.Clone()
+        clEx.SetSource(New StackFrame())
+        Dim iReturn As Integer = -77
+        Try
+            _Fields = New CPFields
+            Dim ds As DataSet, dsFlag As DataSet = Nothing
+            Dim cpf As CPFieldItem, cpc As CPCode, cpt As CPText
+            Dim i As Integer, index As Integer = 0
+            If _Entity <> 6 Then dsFlag = getConditionalFlag()
+            ds = getFieldAttributes("Code")
+            For i = 0 To ds.Tables(0).Rows.Count - 1
+                With ds.Tables(0).Rows(i)
+                    If CBool(.Item("UnUsed")) Then Continue For
+                    cpf = New CPFieldItem
+                    cpf.Index = index
+                    cpf.FieldName = CStr(.Item("Item"))
+                    cpf.FieldFormat = CPFieldType.Code
+                    cpc = New CPCode
+                    cpc.Caption = CStr(.Item("Caption"))
+                    cpc.EntityBased = CBool(.Item("EntityBased"))
+                    cpc.FieldFormat = CPFieldType.Code
+                    cpc.FieldName = cpf.FieldName
+                    cpc.ItemName = CStr(.Item("Field"))
+                    cpc.MultiSelect = CBool(.Item("Multiple"))
+                    cpc.LockedAfterEntry = CBool(.Item("LockedAfterEntry"))
+                    cpc.Mandatory = CBool(.Item("Mandatory")) Or CBool(.Item("SystemMandatory")) Or
+                        (_Entity = CPEntity.Engagement AndAlso CBool(.Item("EngagementMandatory")))
+                    cpc.NotEditable = CBool(.Item("NotEditable"))
+                    If dsFlag IsNot Nothing AndAlso dsFlag.Tables.Count > 0 Then
+                        cpc.Conditional = dsFlag.Tables(0).Select("Field = '" & cpc.ItemName.Replace("'", "''") & "'").Length > 0
+                    End If
+                    cpf.Item = cpc
+                    _Fields.Add(cpf.FieldName, cpf)
+                    index += 1
+                End With
+            Next
+            ds = getFieldAttributes("Text")
+            For i = 0 To ds.Tables(0).Rows.Count - 1
+                With ds.Tables(0).Rows(i)
+                    If CBool(.Item("UnUsed")) Then Continue For
+                    cpf = New CPFieldItem
+                    cpf.Index = index
+                    cpf.FieldName = CStr(.Item("Item"))
+                    Select Case .Item("FieldFormat").ToString
+                        Case "3"
+                            cpf.FieldFormat = CPFieldType.Numeric
+                        Case "4"
+                            cpf.FieldFormat = CPFieldType.DateTime
+                        Case Else
+                            cpf.FieldFormat = CPFieldType.Text
+                    End Select
+                    cpt = New CPText
+                    cpt.Caption = CStr(.Item("Caption"))
+                    cpt.FieldFormat = CByte(.Item("FieldFormat"))
+                    cpt.FieldName = cpf.FieldName
+                    cpt.ItemName = CStr(.Item("Field"))
+                    cpt.DuplicateCheck = CByte(CBool(.Item("DuplicateCheck")))
+                    cpt.LockedAfterEntry = CBool(.Item("LockedAfterEntry"))
+                    cpt.Mandatory = CBool(.Item("Mandatory")) Or CBool(.Item("SystemMandatory")) Or
+                        (_Entity = CPEntity.Engagement AndAlso CBool(.Item("EngagementMandatory")))
+                    cpt.Maximum = CDbl(.Item("Maximum"))
+                    cpt.Minimum = CDbl(.Item("Minimum"))
+                    cpt.notEditable = CBool(.Item("NotEditable"))
+                    cpt.Calculation = CBool(.Item("Calculation"))
+                    cpf.Item = cpt
+                    _Fields.Add(cpf.FieldName, cpf)
+                    index += 1
+                End With
+            Next
+            clEx.SetLogs(CPLogLevelType.DetailLogs, CStr(_Fields.Count), "UDF fields count=")
+            iReturn = 0
+            Select Case retOption
+                Case CPUDFReturnType.RetNewEmptyValues, CPUDFReturnType.URTmetaFields, CPUDFReturnType.URTmetaOptions
+                    'Structure only.
+                Case CPUDFReturnType.RetDefault, CPUDFReturnType.RetNewDefValues
+                    ' The system defaults are put into the udf document and read back from its
+                    ' selected code items and text values.
+                    Dim xdocUDF As New XmlDocument
+                    xdocUDF.LoadXml(toXML(retOption))
+                    If SetDefaultValues(xdocUDF) = 0 Then
+                        For Each nodItem As XmlNode In xdocUDF.SelectNodes("//fielditem")
+                            Dim xeValues As New XElement("values")
+                            For Each nodValue As XmlNode In nodItem.SelectNodes("cpcode/codeitem[@selected='1'] | cptext[@value!='']")
+                                If nodValue.Name = "codeitem" Then
+                                    xeValues.Add(New XElement("value", New XAttribute("key", nodValue.Attributes("value").Value), nodValue.Attributes("text").Value))
+                                Else
+                                    xeValues.Add(New XElement("value", nodValue.Attributes("value").Value))
+                                End If
+                            Next
+                            iReturn = assignValues(nodItem.Attributes("fieldname").Value, nodItem.Attributes("fieldformat").Value, New XElement("fielditem", xeValues))
+                            If iReturn <> 0 Then Exit For
+                        Next
+                    End If
+                Case Else
+                    ' Stored values come from the data layer: one field element per field, code
+                    ' values as value elements with a key, other values as the element's text.
+                    If COMUtility.IsValidId(_EntityId, False) Then
+                        Dim udf As New BusinessServices.ConfigurableFields.DataController.UDFDataTransport(newProcessXML("get"))
+                        For Each xeField As XElement In XElement.Parse(udf.ProcessXml()).Descendants("field")
+                            Dim xeValues As New XElement("values")
+                            If xeField.Attribute("format").Value = "1" Then
+                                xeValues.Add(xeField.Elements("value"))
+                            ElseIf xeField.Value <> "" Then
+                                xeValues.Add(New XElement("value", xeField.Value))
+                            End If
+                            iReturn = assignValues(xeField.Attribute("item").Value, xeField.Attribute("format").Value, New XElement("field", xeValues))
+                            If iReturn <> 0 Then Exit For
+                        Next
+                    End If
+            End Select
+            ds.Dispose()
+        Catch ex As Exception
+            iReturn = -1
+            clEx.CopyError(ex, True)
+        Finally
+            mCPEx.CopyError(clEx, False)
+            mCPEx.WriteLogs(False)
+            clEx.Dispose()
+        End Try
+        Return iReturn
+    End Function
+
+    ''' <summary>
+    ''' The data layer request for this record: PROCESSXMLTEMPLATE with the action param and the
+    ''' entity, record, resource, company-profile and culture properties set.
+    ''' </summary>
+    Private Function newProcessXML(action As String) As XElement
+        Dim xeProcess As XElement = XElement.Parse(PROCESSXMLTEMPLATE)
+        Dim culture As System.Globalization.CultureInfo
+        If mClientCulture = "" Then
+            culture = System.Threading.Thread.CurrentThread.CurrentCulture
+        Else
+            culture = New System.Globalization.CultureInfo(mClientCulture)
+        End If
+        setParamValue(xeProcess, "additional", "action", action)
+        setParamValue(xeProcess, "property", "rid", _ResourceId)
+        setParamValue(xeProcess, "property", "EntityName", _EntityAlias)
+        setParamValue(xeProcess, "property", "EntityId", _EntityId)
+        setParamValue(xeProcess, "property", "AdditionalId", _AdditionalId)
+        setParamValue(xeProcess, "property", "ITD", CStr(IIf(CBool(mCPCon.ServerSettings.CompanyProfile), 1, 0)))
+        setParamValue(xeProcess, "property", "isNew", CStr(IIf(COMUtility.IsValidId(_EntityId, False), 0, 1)))
+        setParamValue(xeProcess, "property", "LCID", CStr(culture.LCID))
+        setParamValue(xeProcess, "property", "LocaleName", culture.Name)
+        Return xeProcess
+    End Function
+
+    ''' <summary>
+    ''' The data layer request that validates or saves every field of _Fields: each selected code
+    ''' as a field with its key and text, a code field without a selection and an empty text as a
+    ''' field with an empty value (which empties it). With bValidate the formats are checked first.
+    ''' </summary>
+    Private Function fieldsToSaveXML(mode As String, bValidate As Boolean) As String
+        Dim clEx As ApiException
+        clEx = mCPEx.Clone()
+        clEx.SetSource(New StackFrame())
+        Dim strReturn As String = ""
+        Try
+            If bValidate Then validateFormat()
+            Dim xeProcess As XElement = newProcessXML(mode)
+            Dim xeFields As XElement = xeProcess.Element("delta").Element("data").Element("fields")
+            xeFields.RemoveNodes()
+            If Not _Fields Is Nothing Then
+                Dim dicEntry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
+                For Each dicEntry In _Fields
+                    Dim cpf As CPFieldItem = dicEntry.Value
+                    Dim bAssigned As Boolean = False
+                    If cpf.FieldFormat = CPFieldType.Code Then
+                        For Each ci As CodeItem In CType(cpf.Item, CPCode).CodeItems
+                            If ci.Selected Then
+                                xeFields.Add(New XElement("field", New XAttribute("id", cpf.FieldName),
+                                                          New XAttribute("key", COMUtility.FormatGuid(ci.Value, True)), New XAttribute("value", CStr(ci.Text))))
+                                bAssigned = True
+                            End If
+                        Next
+                        If Not bAssigned Then xeFields.Add(New XElement("field", New XAttribute("id", cpf.FieldName), New XAttribute("value", "")))
+                    Else
+                        Dim oValue As Object = CType(cpf.Item, CPText).Value
+                        xeFields.Add(New XElement("field", New XAttribute("id", cpf.FieldName), New XAttribute("value", If(oValue Is Nothing, "", CStr(oValue)))))
+                    End If
+                Next
+            End If
+            strReturn = xeProcess.ToString(SaveOptions.DisableFormatting)
+        Catch ex As Exception
+            clEx.CopyError(ex, True)
+        Finally
+            mCPEx.CopyError(clEx, False)
+            mCPEx.WriteLogs(False)
+            clEx.Dispose()
+        End Try
+        Return strReturn
+    End Function
+
+    ''' <summary>
+    ''' The options of one code field (SearchUDFCodesForRes for resources, SearchUDFCodes for
+    ''' the other entities), added to the field's code items and returned as cpcode XML.
+    ''' </summary>
+    Private Function interGetCodeOptions(codeName As String, Optional udfudfXML As String = "", Optional filterFieldsXML As String = "", Optional searchString As String = "") As String
+        Dim clEx As ApiException
+        clEx = mCPEx.Clone()
+        clEx.SetSource(New StackFrame())
+        Dim strReturn As String = ""
+        Try
+            Dim fieldName As String = _EntityAlias & codeName
+            If Not _Fields.ContainsKey(fieldName) Then clEx.SetError(-56, "", True, "")
+            Dim params As New ArrayList
+            Dim clLu As New ApiLookup()
+            clLu.CPConnection = mCPCon
+            Dim ds As DataSet
+            params.Add(New CPDBParameter("@ResourceId", DbType.Guid, COMUtility.String2Guid(_ResourceId, False)))
+            params.Add(New CPDBParameter("@CodeTypes", DbType.String, fieldName))
+            If _Entity = 6 Then
+                params.Add(New CPDBParameter("@Entity", DbType.String, "TaskAssignment"))
+            Else
+                params.Add(New CPDBParameter("@Entity", DbType.String, _EntityAlias))
+            End If
+            params.Add(New CPDBParameter("@EntityId", DbType.Guid, COMUtility.String2Guid(_EntityId, True)))
+            params.Add(New CPDBParameter("@SearchStr", DbType.String, COMUtility.Empty2Nothing(searchString, DbType.String, COMUtility.CPRetType.ReturnDBNull, "")))
+            If _Entity = CPEntity.Resource Then
+                If Len(_GlobalWorkgroupId) = 0 Then _GlobalWorkgroupId = setGlobalWorkgroupId()
+                params.Add(New CPDBParameter("@GlobalWorkgroupId", DbType.Guid, COMUtility.String2Guid(_GlobalWorkgroupId, False)))
+                params.Add(New CPDBParameter("@WorkgroupId", DbType.Guid, COMUtility.String2Guid(_AdditionalId, False)))
+            Else
+                params.Add(New CPDBParameter("@BillingOfficeId", DbType.Guid, COMUtility.String2Guid(IIf(_Entity = CPEntity.Engagement, _AdditionalId, ""), True)))
+            End If
+            params.Add(New CPDBParameter("@UDFConditionXML", DbType.String, COMUtility.Empty2Nothing(filterFieldsXML, DbType.String, COMUtility.CPRetType.ReturnDBNull, "")))
+            params.Add(New CPDBParameter("@UDFUDFConditionXML", DbType.String, COMUtility.Empty2Nothing(udfudfXML, DbType.String, COMUtility.CPRetType.ReturnDBNull, "")))
+            If _Entity <> CPEntity.Resource Then params.Add(New CPDBParameter("@Source", DbType.String, ""))
+            params.Add(New CPDBParameter("@EnforceResultCap", DbType.Boolean, False))
+            ds = clLu.executeDataSet(IIf(_Entity = CPEntity.Resource, "SearchUDFCodesForRes", "SearchUDFCodes"), params, CommandType.StoredProcedure)
+            If ds Is Nothing Then clEx.CopyError(clLu.CPException, True)
+            clLu.Dispose()
+            If ds.Tables.Count > 0 Then
+                ' The rows as DataSet XML: one Table element each, with CodeDetail and DESCRIPTION.
+                Dim strOptionsXml As String = ds.GetXml()
+                appendOptions(fieldName, strOptionsXml)
+                strReturn = dsCodes2XML(codeName, strOptionsXml)
+            End If
+            ds.Dispose()
+        Catch ex As Exception
+            clEx.CopyError(ex, True)
+        Finally
+            mCPEx.CopyError(clEx, False)
+            mCPEx.WriteLogs(False)
+            clEx.Dispose()
+        End Try
+        Return strReturn
+    End Function
+
 #Region "Public Functions"
 
     Public Sub New()

@@ -277,6 +277,18 @@ namespace Albezo.BusinessServices.Resource
         }
 
         /// <summary>
+        /// CanUnassignOutput by name: 4 a later transfer or activation (on UnassignDateOutput),
+        /// 6 a termination or other blocking history row, 10 a future status (no date).
+        /// </summary>
+        public enum CanUnassignResult : short
+        {
+            CanUnassign = 0,
+            UnassignError1 = 4,
+            UnassignError2 = 6,
+            UnassignError4 = 10
+        }
+
+        /// <summary>
         /// This is the date that goes with CanUnassignOutput. It is empty for result 10.
         /// </summary>
         public static readonly PropertyInfo<SmartDate> UnassignDateOutputProperty = RegisterProperty<SmartDate>(c => c.UnassignDateOutput);

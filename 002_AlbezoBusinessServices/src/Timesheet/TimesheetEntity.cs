@@ -39,6 +39,16 @@ namespace Albezo.BusinessServices.Timesheet
             TimeRecordsInClosePeriods = 8,
             FailedTimesheetRestrictionValidation = 9,
             TotalHrsNotMeetMonthEndCertHours = 10,
+            // Statuses the API's SubmitTimes maps to its own error codes.
+            TimeMissing = 11,
+            TimeRejected = 12,
+            NonTimeRejected = 13,
+            NonTimeMissing = 14,
+            NonTimeReservation = 15,
+            NonTimePaidTimeOff = 16,
+            InEditMustPostOrReset = 17,
+            TimeApprovedAndLocked = 18,
+            HardLockBoundaryExceeded = 19,
         }
 
         #endregion
