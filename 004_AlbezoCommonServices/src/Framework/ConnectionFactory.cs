@@ -9,6 +9,23 @@ namespace Albezo.CommonServices.Framework
         public static TransactionScope CreateTransactionScope(TransactionScopeOption transactionScopeOption = TransactionScopeOption.Required,
             TransactionScopeAsyncFlowOption transactionScopeAsyncFlowOption = TransactionScopeAsyncFlowOption.Suppress)
         {
+            // Mono has no constructor taking both transaction options and an async flow option. A
+            // suppressed scope carries no transaction, so its options do not matter; a suppressed
+            // async flow is what the other constructors give.
+            if (transactionScopeOption == TransactionScopeOption.Suppress)
+            {
+                return new TransactionScope(transactionScopeOption, transactionScopeAsyncFlowOption);
+            }
+
+            if (transactionScopeAsyncFlowOption == TransactionScopeAsyncFlowOption.Suppress)
+            {
+                return new TransactionScope(transactionScopeOption, new TransactionOptions
+                {
+                    IsolationLevel = IsolationLevel.ReadUncommitted,
+                    Timeout = TransactionManager.MaximumTimeout
+                });
+            }
+
             // Every scope reads uncommitted data and uses the maximum timeout. Required joins any
             // ambient scope. Async flow is suppressed unless requested.
             return new TransactionScope(transactionScopeOption, new TransactionOptions

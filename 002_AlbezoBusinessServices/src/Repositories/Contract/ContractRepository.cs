@@ -89,6 +89,7 @@ namespace Albezo.BusinessServices.Repositories.Contract
             var parameters = new
             {
                 ResourceId = executionContext.ResourceId,
+                LoggedInUserId = executionContext.ResourceId,
                 LineOfBusiness = filter.Filters.GetInClauseParameterValue<Guid>("LineOfBusiness"),
                 Status = filter.Filters.GetInClauseParameterValue<string>("Status"),
                 Contract = filter.Filters.GetLikeClauseParameterValue("Contract"),

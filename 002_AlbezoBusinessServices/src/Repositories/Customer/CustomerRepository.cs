@@ -83,6 +83,7 @@ public class CustomerRepository : ICustomerRepository
         var parameters = new
         {
             AdministratorRssId = executionContext.ResourceId,
+            LoggedInUserId = executionContext.ResourceId,
             SalesStatus = filter.Filters.GetInClauseParameterValue<string>("SalesStatus"),
             AccountType = filter.Filters.GetInClauseParameterValue<Guid>("AccountType"),
             AccountManager = filter.Filters.GetLikeClauseParameterValue("AccountManager"),

@@ -70,6 +70,7 @@ namespace Albezo.BusinessServices.Repositories.Opportunity
                     {
                         filter.EntityId,
                         executionContext.ResourceId,
+                        LoggedInUserId = executionContext.ResourceId,
                         StatusParameter = statusParamaterValue,
                         ExcludedStatusParameter = excludedStatusParamaterValue,
                         OpportunityParameter = opportunityParamaterValue,

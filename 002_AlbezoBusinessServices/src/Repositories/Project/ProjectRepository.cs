@@ -122,6 +122,7 @@ namespace Albezo.BusinessServices.Repositories.Project
             var parameters = new
             {
                 ViewerResourceId = executionContext.ResourceId,
+                LoggedInUserId = executionContext.ResourceId,
                 ProjectStatus = filter.Filters.GetInClauseParameterValue<string>("Status"),
                 Engagement = filter.Filters.GetLikeClauseParameterValue("Engagement"),
                 Customer = filter.Filters.GetLikeClauseParameterValue("Customer"),

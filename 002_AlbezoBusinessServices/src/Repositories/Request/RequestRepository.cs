@@ -122,6 +122,7 @@ namespace Albezo.BusinessServices.Repositories.Request
             var parameters = new
             {
                 executionContext.ResourceId,
+                LoggedInUserId = executionContext.ResourceId,
                 priorityIds = filter.Filters.GetInClauseParameterValue<Guid>("Priority"),
                 requestQueueId = filter.RequestQueueId,
                 types = filter.Filters.GetInClauseParameterValue<string>("Type"),

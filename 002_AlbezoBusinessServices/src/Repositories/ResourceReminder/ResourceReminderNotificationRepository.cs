@@ -142,7 +142,7 @@ namespace Albezo.BusinessServices.Repositories.ResourceReminder
 
         /// <summary>
         /// Bulk-reads cached entries for the given staff ids in one type's region, dropping ids
-        /// with no entry.
+        /// with no entry. They are read in the format AddOrUpdate's transaction writes them in.
         /// </summary>
         private IEnumerable<ResourceReminderNotificationDTO> Get(ResourceReminderNotificationTypes notificationType,
             IEnumerable<Guid> resources)
@@ -150,7 +150,8 @@ namespace Albezo.BusinessServices.Repositories.ResourceReminder
             var notificationList = MemCache<PullNotificationDTO>.CacheBulkGet
             (
                 resources.Select(r => r.ToString("D")).ToList(),
-                GetRegionName(notificationType)
+                GetRegionName(notificationType),
+                cacheSerializer: CacheSerializer.NewtonSoft
             ).Where(n => n.Value != null);
 
             return notificationList.Any()

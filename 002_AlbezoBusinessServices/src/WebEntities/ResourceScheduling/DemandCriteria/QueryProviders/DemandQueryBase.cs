@@ -113,6 +113,13 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria.
                 return string.Empty;
             }
 
+            // [~ResourceDemandItems].EntityType holds the kind's three-letter code (ENG, OPP, PRJ,
+            // PRT, CAL, REQ). The kind's number has other names too, so the code is looked up
+            // rather than taken from ToString(), which may return any of them.
+            var entityType = System.Enum.GetNames(typeof(DemandType))
+                .FirstOrDefault(name => name.Length == 3 && name == name.ToUpperInvariant() && (DemandType)System.Enum.Parse(typeof(DemandType), name) == demandType)
+                ?? demandType.ToString();
+
             // Rows with an empty status are kept. Single quotes in codes are doubled before they
             // are placed inside SQL string literals.
             return string.Format(
@@ -122,7 +129,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria.
                 "SELECT rr.Description\r\n    " +
                 "FROM ResourceRequestStatus rr WITH(NOLOCK)\r\n    " +
                 "WHERE rr.Code NOT IN ({1})\r\n);",
-                demandType,
+                entityType,
                 string.Join(",", criteria.Criterias.Select(x => "'" + (x.Id ?? string.Empty).Replace("'", "''") + "'")));
         }
 
