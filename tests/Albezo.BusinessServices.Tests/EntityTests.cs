@@ -1,0 +1,81 @@
+using System;
+using System.Linq;
+using Albezo.BusinessServices.Budget;
+using Albezo.BusinessServices.Calendar;
+using Albezo.BusinessServices.Contact;
+using Albezo.BusinessServices.Customer;
+using Albezo.BusinessServices.Engagement;
+using Albezo.BusinessServices.Expense;
+using Albezo.BusinessServices.Invoice;
+using Albezo.BusinessServices.Opportunity;
+using Albezo.BusinessServices.Project;
+using Albezo.BusinessServices.Request;
+using Albezo.BusinessServices.Resource;
+using Albezo.BusinessServices.Task;
+using Csla;
+using Xunit;
+
+namespace Albezo.BusinessServices.Tests
+{
+    /// <summary>
+    /// The CSLA entities: their rules run before the database, and their fetches and saves go to SQL Server through
+    /// CPUtilities.CreateDatabase (whose server does not answer here).
+    /// </summary>
+    public class EntityTests
+    {
+        public EntityTests()
+        {
+            TestContext.Set();
+        }
+
+        [Fact]
+        public void AvailabilityNeedsAResourceADescriptionAndAnEndNotBeforeItsStart()
+        {
+            var availability = AvailabilityEntity.NewAvailability();
+            Assert.False(availability.IsValid);
+
+            availability.ResourceId = TestContext.User;
+            availability.Description = "Conference";
+            availability.FullDay = true;
+            availability.ResourceAvailabilityDate = new SmartDate(new DateTime(2025, 6, 10));
+            availability.EndDate = new SmartDate(new DateTime(2025, 6, 9));
+            // The end before the start breaks the date range rule of both dates (page content 65021).
+            Assert.Equal(2, availability.BrokenRulesCollection.Count(x => x.Description == "X-65021"));
+
+            availability.EndDate = new SmartDate(new DateTime(2025, 6, 12));
+            Assert.DoesNotContain(availability.BrokenRulesCollection, x => x.Description == "X-65021");
+            Assert.True(availability.IsValid, string.Join(" | ", availability.BrokenRulesCollection.Select(x => x.Description)));
+
+            // The save first reads the resource's day conversion, which only the database holds: without it the
+            // entry is not written.
+            var ex = Record.Exception(() => availability.Save());
+            Assert.IsType<System.Collections.Generic.KeyNotFoundException>(ex?.InnerException?.InnerException);
+        }
+
+        [Fact]
+        public void FetchesOfEveryAreaGoToSqlServer()
+        {
+            var id = Guid.NewGuid();
+            Action[] fetches =
+            {
+                () => EngagementEntity.GetEngagement(id),
+                () => ProjectEntity.GetProject(id),
+                () => TaskTreeEntity.GetTasksByProjectId(id),
+                () => ResourceEntity.GetResource(id),
+                () => InvoiceEntity.GetInvoice(id, true),
+                () => OpportunityEntity.GetOpportunity(id),
+                () => CustomerEntity.GetCustomer(id),
+                () => ContactEntity.GetContact(id),
+                () => BudgetEntity.GetBudget(id, false),
+                () => RequestEntity.GetRequest(id),
+                () => ExpenseReportEntity.GetExpenseReport(id)
+            };
+
+            foreach (var fetch in fetches)
+            {
+                var ex = Record.Exception(fetch);
+                Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString() ?? "no exception");
+            }
+        }
+    }
+}
