@@ -23,24 +23,11 @@ namespace Albezo.BusinessServices.Tests
     {
         private static readonly Guid User = new Guid("2c1d9e4f-7a3b-4c5d-8e9f-0a1b2c3d4e5f");
 
-        /// <summary>The business objects' exception policy, as the sites configure it: tell and rethrow.</summary>
-        internal static void BusinessObjectPolicy()
-        {
-            Microsoft.Practices.EnterpriseLibrary.ExceptionHandling.ExceptionPolicy.SetExceptionManager(new Microsoft.Practices.EnterpriseLibrary.ExceptionHandling.ExceptionManager(new[]
-            {
-                new Microsoft.Practices.EnterpriseLibrary.ExceptionHandling.ExceptionPolicyDefinition("Business Object Policy", new[]
-                {
-                    new Microsoft.Practices.EnterpriseLibrary.ExceptionHandling.ExceptionPolicyEntry(typeof(Exception), Microsoft.Practices.EnterpriseLibrary.ExceptionHandling.PostHandlingAction.NotifyRethrow, new Microsoft.Practices.EnterpriseLibrary.ExceptionHandling.IExceptionHandler[0])
-                })
-            }), false);
-        }
-
         private static IExecutionContext Context() => new ExecutionContext { ResourceId = User, Language = "E", CompanyProfile = "PSO" };
 
         [Fact]
         public void WebEntityServiceSavesOnlyAnEntityThatKeepsItsRules()
         {
-            BusinessObjectPolicy();
             TestContext.Set();
             var service = new WebEntityService<PreferredResourcesEntity, Guid, PreferredResourcesEntityFilter>();
             var member = Guid.NewGuid();

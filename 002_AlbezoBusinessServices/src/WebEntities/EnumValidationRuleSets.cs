@@ -18,4 +18,20 @@ namespace Albezo.CommonServices.Framework
         ApiPost = 256,
         AnyValidation = 512
     }
+
+    public static class EnumValidationRuleSetsExtensions
+    {
+        private const EnumValidationRuleSets Saves = EnumValidationRuleSets.Create | EnumValidationRuleSets.Update | EnumValidationRuleSets.Add | EnumValidationRuleSets.Edit;
+
+        /// <summary>
+        /// The rule sets a validation runs: those asked for and, for a save (create, update, add or edit), the rule sets
+        /// the validators keep the rules of every save in (Save, Common, AnyValidation) and of the posted parts (ApiPost).
+        /// </summary>
+        public static EnumValidationRuleSets WithCommonRuleSets(this EnumValidationRuleSets ruleSets)
+        {
+            return (ruleSets & Saves) != 0
+                ? ruleSets | EnumValidationRuleSets.Save | EnumValidationRuleSets.Common | EnumValidationRuleSets.AnyValidation | EnumValidationRuleSets.ApiPost
+                : ruleSets;
+        }
+    }
 }

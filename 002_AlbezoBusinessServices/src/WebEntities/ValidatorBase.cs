@@ -27,11 +27,12 @@ namespace Albezo.BusinessServices.WebEntities
         public IReadOnlyCollection<BrokenRule> BrokenRules => _brokenRules;
 
         /// <summary>
-        /// Runs the rule sets the flags name (Default, Add, ...).
+        /// Runs the rule sets the flags name (Default, Add, ...) and, for a save, those common to every save, in one pass,
+        /// so a child validator of one of them runs its rules of the others too.
         /// </summary>
         protected void ValidateEntity(T entity, EnumValidationRuleSets ruleSets)
         {
-            ValidateEntity(entity, ruleSets.ToString().Split(new[] { ", " }, System.StringSplitOptions.RemoveEmptyEntries));
+            ValidateEntity(entity, new[] { ruleSets.WithCommonRuleSets().ToString() });
         }
 
         /// <summary>

@@ -40,19 +40,14 @@ namespace Albezo.BusinessServices.WebEntities
         public bool HasBrokenRules => _brokenRules.Count > 0;
 
         /// <summary>
-        /// Runs the entity's rules of the given rule set (a create or an update runs the Save rules too); the rules it
-        /// breaks replace those of an earlier call, and the entity may be saved when it breaks none.
+        /// Runs the entity's rules of the given rule set (with those common to every save, see WithCommonRuleSets); the
+        /// rules it breaks replace those of an earlier call, and the entity may be saved when it breaks none.
         /// </summary>
         public bool IsSavable(EnumValidationRuleSets ruleSet)
         {
             _brokenRules.Clear();
 
-            if (ruleSet == EnumValidationRuleSets.Create || ruleSet == EnumValidationRuleSets.Update)
-            {
-                ruleSet |= EnumValidationRuleSets.Save;
-            }
-
-            foreach (var error in ValidateEntity(ruleSet).Errors)
+            foreach (var error in ValidateEntity(ruleSet.WithCommonRuleSets()).Errors)
             {
                 _brokenRules.Add(new BrokenRule(error.ErrorMessage, error.ErrorCode, error.PropertyName));
             }

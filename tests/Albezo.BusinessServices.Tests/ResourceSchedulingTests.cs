@@ -1,0 +1,136 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Linq;
+using System.Security.Principal;
+using System.Threading;
+using Albezo.BusinessServices.Repositories.Functions;
+using Albezo.BusinessServices.Repositories.ResourceScheduling;
+using Albezo.BusinessServices.ResourceScheduling;
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria;
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria.QueryProviders;
+using Albezo.CommonServices;
+using Albezo.CommonServices.Framework;
+using Albezo.CommonServices.Shared;
+using Albezo.CommonServices.Shared.Workgroup;
+using Albezo.WebApi.Models;
+using Albezo.WebApi.Models.ResourceScheduling;
+using Xunit;
+
+namespace Albezo.BusinessServices.Tests
+{
+    /// <summary>
+    /// The resource scheduling worksheet's demand criteria: their rules, the queries that fill the worksheet's items
+    /// and the database they go to.
+    /// </summary>
+    public class ResourceSchedulingTests
+    {
+        private static readonly Guid Manager = new Guid("3d2e1f0a-8b4c-4d5e-9f0a-1b2c3d4e5f60");
+
+        [Fact]
+        public void DemandCriteriaAreCheckedSavedAndExecutedAgainstTheWorksheet()
+        {
+            var connection = new RecordingConnectionProvider();
+            // The validator reads the caller's features and role once.
+            DemandCriteriaEntity Entity(Resources resources) => new DemandCriteriaEntity(
+                new DemandCriteriaRepository(connection),
+                new DemandCriteriaExecuter(new DemandQueryProviderFactory(), new WorksheetSettings(), new ConnectionProvider()),
+                new DemandCriteriaValidator(new ErrorCodes(), resources, new FunctionsRepository(), new ResourceManagersRepository(connection), new DemandCriteriaRuntimeSettingsProvider()));
+            var criteria = new DemandCriteriaModel { Id = Guid.NewGuid(), CreatedBy = new IdentityModel<Guid> { Id = Manager }, DaysToDisplay = 1000 };
+
+            var principal = Thread.CurrentPrincipal;
+            Thread.CurrentPrincipal = new GenericPrincipal(new GenericIdentity(Manager.ToString()), new string[0]);
+            try
+            {
+                // Without the feature (and not a resource manager) only the access check fails.
+                var refused = Entity(new Resources());
+                refused.Add(criteria);
+                Assert.Equal(new[] { "-2501" }, refused.BrokenRules.Select(x => x.Code));
+
+                // With it, the rules common to every save run: a name, a demand kind, the days shown.
+                var entity = Entity(new Resources { Features = { "MRV" } });
+                Assert.Same(criteria, entity.Add(criteria));
+                Assert.Equal(new[] { "-2200", "-2200", "-2201", "-2600" }, entity.BrokenRules.Select(x => x.Code).OrderBy(x => x));
+                Assert.Empty(connection.Commands);
+
+                criteria.Name = "My team";
+                criteria.DaysToDisplay = 30;
+                criteria.DemandTypeCriteria.Add(new DemandTypeCriteriaModel { DemandType = DemandType.ProjectTeam, Committed = true });
+                var status = new IdentityModel<string> { Id = " " };
+                criteria.ResourceRequestStatusCriteria.Criterias.Add(status);
+
+                // The posted parts are checked with the save too.
+                entity.Add(criteria);
+                Assert.Equal(new[] { "-2206" }, entity.BrokenRules.Select(x => x.Code));
+
+                status.Id = "O";
+                entity.Add(criteria);
+                Assert.Empty(entity.BrokenRules);
+                Assert.Contains(connection.Commands, c => c.Text.Contains("INSERT INTO [dbo].[RMVFilterEntity]") && Equals(c.Values["FilterId"], criteria.Id));
+
+                // Executing the criteria fills the worksheet's items in the configured database.
+                var ex = Record.Exception(() => entity.ExecuteCriteria(new DemandCriteriaArgs { ResourceId = Manager, Criteria = criteria }));
+                Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString());
+            }
+            finally
+            {
+                Thread.CurrentPrincipal = principal;
+            }
+        }
+
+        [Fact]
+        public void DemandQueriesNameTheWorksheetItemsByTheirCode()
+        {
+            var criteria = new DemandCriteriaModel();
+            var projectTeam = new DemandTypeCriteriaModel { DemandType = DemandType.ProjectTeam };
+            criteria.DemandTypeCriteria.Add(projectTeam);
+            criteria.ResourceRequestStatusCriteria.Criterias.Add(new IdentityModel<string> { Id = "O'K" });
+            var factory = new DemandQueryProviderFactory();
+            var queries = factory.Create(new DemandQueriesArgs { Criteria = criteria, Features = new HashSet<string>() });
+            var provider = factory.Create(new DemandQueryProviderArgs { Criteria = criteria, Features = new HashSet<string>(), DemandQueries = queries, WorkgroupSettings = new WorkgroupSettingsModel() });
+
+            // The item table holds the kind's code, whichever of the kind's names ToString gives.
+            var sql = provider.GetResourceRequestStatusFilterQuery(projectTeam);
+            Assert.Contains("WHERE di.EntityType =  'PRT'", sql);
+            Assert.Contains("WHERE rr.Code NOT IN ('O''K')", sql);
+
+            // No status chosen: nothing is filtered out.
+            criteria.ResourceRequestStatusCriteria.Criterias.Clear();
+            Assert.Equal(string.Empty, provider.GetResourceRequestStatusFilterQuery(projectTeam));
+
+            // Without the access settings no access queries are added; a kind without a query is refused.
+            Assert.Equal(string.Empty, provider.GetViewAclQuery(projectTeam));
+            criteria.DemandTypeCriteria.Add(new DemandTypeCriteriaModel { DemandType = DemandType.ResourceLeveling });
+            Assert.Throws<InvalidEnumArgumentException>(() => factory.Create(new DemandQueriesArgs { Criteria = criteria, Features = new HashSet<string>() }));
+        }
+
+        /// <summary>The caller's features and role, in place of the resource tables.</summary>
+        private sealed class Resources : IResourceInformationRepository
+        {
+            public List<string> Features { get; } = new List<string>();
+
+            public bool IsResourceManager(Guid resourceId) => false;
+
+            public ResourceInformationDTO Get(Guid resourceId) => new ResourceInformationDTO { Features = Features };
+
+            public ResourceInformationDTO Get(Guid resourceId, bool getResourcePreferences = true) => Get(resourceId);
+
+            public ResourceInformationDTO Get(Guid resourceId, Guid projectId) => Get(resourceId);
+
+            public ResourceInformationDTO Get(string emailAddress) => throw new NotSupportedException();
+        }
+
+        private sealed class WorksheetSettings : IResourceSchedulingWorksheetSettingsRepository
+        {
+            public WorkgroupSettingsModel GetByResourceId(Guid id) => new WorkgroupSettingsModel();
+
+            public WorkgroupSettingsModel GetByWorkgroupId(Guid id) => new WorkgroupSettingsModel();
+        }
+    }
+
+    /// <summary>The API error messages without the database: the code and a place for the field.</summary>
+    internal sealed class ErrorCodes : IApiErrorCodes
+    {
+        public string GetMessage(int errorCode, string twoLetterISOLanguageName = null) => "error " + errorCode + " {0}";
+    }
+}
