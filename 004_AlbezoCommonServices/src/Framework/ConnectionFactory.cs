@@ -28,11 +28,24 @@ namespace Albezo.CommonServices.Framework
 
             // Every scope reads uncommitted data and uses the maximum timeout. Required joins any
             // ambient scope. Async flow is suppressed unless requested.
-            return new TransactionScope(transactionScopeOption, new TransactionOptions
+            try
             {
-                IsolationLevel = IsolationLevel.ReadUncommitted,
-                Timeout = TransactionManager.MaximumTimeout
-            }, transactionScopeAsyncFlowOption);
+                return new TransactionScope(transactionScopeOption, new TransactionOptions
+                {
+                    IsolationLevel = IsolationLevel.ReadUncommitted,
+                    Timeout = TransactionManager.MaximumTimeout
+                }, transactionScopeAsyncFlowOption);
+            }
+            catch (System.NotImplementedException)
+            {
+                // Mono: its scopes with an async flow cannot complete ("Commit has already been
+                // called"), so the scope keeps its options and leaves the flow suppressed.
+                return new TransactionScope(transactionScopeOption, new TransactionOptions
+                {
+                    IsolationLevel = IsolationLevel.ReadUncommitted,
+                    Timeout = TransactionManager.MaximumTimeout
+                });
+            }
         }
 
         public static System.Data.IDbConnection GetConnection()
