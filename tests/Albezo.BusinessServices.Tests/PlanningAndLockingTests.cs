@@ -185,6 +185,33 @@ namespace Albezo.BusinessServices.Tests
             Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString());
         }
 
+        [Fact]
+        public void ReminderNotificationsKeepWhenTheyWereFoundWhileTheirCountStands()
+        {
+            var repository = new Repositories.ResourceReminder.ResourceReminderNotificationRepository(new Albezo.CommonServices.CPCache.MemCacheTransaction(), new Albezo.CommonServices.CPCache.MemCacheBatch());
+            var unchanged = Guid.NewGuid();
+            var changed = Guid.NewGuid();
+            var nine = new DateTime(2025, 3, 5, 9, 0, 0, DateTimeKind.Utc);
+            var ten = nine.AddHours(1);
+            WebEntities.ResourceReminder.ResourceReminderNotificationDTO Found(Guid resource, int count, DateTime on) =>
+                new WebEntities.ResourceReminder.ResourceReminderNotificationDTO { ResourceId = resource, TotalRecords = count, DiscoveredOn = on, Data = true };
+
+            repository.AddOrUpdate(new[] { Found(unchanged, 3, nine), Found(changed, 3, nine) }, ResourceReminderNotificationTypes.LateTask);
+            repository.AddOrUpdate(new[] { Found(unchanged, 3, ten), Found(changed, 4, ten) }, ResourceReminderNotificationTypes.LateTask);
+
+            // An unchanged count keeps the time it was first found; a new count takes the new time.
+            var late = repository.Get(unchanged).Notifications.Single(x => x.NotificationType == ResourceReminderNotificationTypes.LateTask);
+            Assert.Equal(nine, late.DiscoveredOn.ToUniversalTime());
+            var count = repository.Get(changed).Notifications.Single(x => x.NotificationType == ResourceReminderNotificationTypes.LateTask);
+            Assert.Equal((4, ten), (count.TotalRecords, count.DiscoveredOn.ToUniversalTime()));
+
+            // A resource missing from the next run loses its reminder; an empty run clears the type.
+            repository.AddOrUpdate(new[] { Found(changed, 4, ten) }, ResourceReminderNotificationTypes.LateTask);
+            Assert.Empty(repository.Get(unchanged).Notifications);
+            repository.AddOrUpdate(new WebEntities.ResourceReminder.ResourceReminderNotificationDTO[0], ResourceReminderNotificationTypes.LateTask);
+            Assert.Empty(repository.Get(changed).Notifications);
+        }
+
         private sealed class Initializer : ICriteriaInitializer
         {
             public List<Guid> Managers { get; } = new List<Guid>();
