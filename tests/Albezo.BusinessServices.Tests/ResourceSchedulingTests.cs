@@ -9,6 +9,9 @@ using Albezo.BusinessServices.Repositories.ResourceScheduling;
 using Albezo.BusinessServices.ResourceScheduling;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria.QueryProviders;
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData;
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.DataProviders;
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.DataSubProviders;
 using Albezo.CommonServices;
 using Albezo.CommonServices.Framework;
 using Albezo.CommonServices.Shared;
@@ -102,6 +105,74 @@ namespace Albezo.BusinessServices.Tests
             Assert.Equal(string.Empty, provider.GetViewAclQuery(projectTeam));
             criteria.DemandTypeCriteria.Add(new DemandTypeCriteriaModel { DemandType = DemandType.ResourceLeveling });
             Assert.Throws<InvalidEnumArgumentException>(() => factory.Create(new DemandQueriesArgs { Criteria = criteria, Features = new HashSet<string>() }));
+        }
+
+        [Fact]
+        public void DemandViewDataGathersEachProvidersColumnsPerItem()
+        {
+            var first = Guid.NewGuid();
+            var second = Guid.NewGuid();
+            var subProviders = new SubProviders(first, second);
+            var executer = new DemandViewDataExecuter(
+                new DemandKinds(DemandType.CalendarEntry, DemandType.Opportunity),
+                new DemandViewDataController(new RecordingConnectionProvider(), subProviders, new IDemandViewDataProvider[] { new CalendarDataProvider(subProviders), new OpportunityDataProvider(subProviders) }));
+            var calendar = new[] { new DemandViewColumnProviderModel { Entity = AlbezoEntity.ResourceCalendarEntry } };
+            var view = new DemandViewModel(new[]
+            {
+                new DemandViewColumnModel { AliasName = "Location", EntityLevel = "Item", ColumnProviders = calendar },
+                new DemandViewColumnModel { AliasName = "Reason", EntityLevel = "Item", ColumnProviders = calendar },
+                new DemandViewColumnModel { AliasName = "Secret", EntityLevel = "Item", ColumnProviders = calendar, IsHidden = true }
+            });
+            var items = new[] { new ResourceDemandModel { EntityId = first }, new ResourceDemandModel { EntityId = second } };
+
+            var rows = executer.GetAsync(new Albezo.CommonServices.Framework.ExecutionContext { ResourceId = Manager }, view, items).GetAwaiter().GetResult().ToList();
+
+            // One calendar sub-provider for the visible columns; its values land on their items.
+            Assert.Equal(new[] { "Location,Reason" }, subProviders.Asked);
+            Assert.Equal(new[] { "Location=Paris;Reason=Leave", "Location=Oslo;Reason=Leave" },
+                rows.OrderBy(x => x.EntityId == second).Select(x => string.Join(";", x.Attributes.OrderBy(a => a.Key).Select(a => a.Key + "=" + a.Value))));
+
+            // Nothing to show for: no work done.
+            Assert.Empty(executer.GetAsync(new Albezo.CommonServices.Framework.ExecutionContext { ResourceId = Manager }, view, new ResourceDemandModel[0]).GetAwaiter().GetResult());
+            Assert.Single(subProviders.Asked);
+        }
+
+        private sealed class DemandKinds : IDemandViewDataExecuterRepository
+        {
+            private readonly DemandType[] _kinds;
+
+            public DemandKinds(params DemandType[] kinds) => _kinds = kinds;
+
+            public IEnumerable<DemandType> Get(IExecutionContext executionContext) => _kinds;
+        }
+
+        /// <summary>The provider columns' values of two calendar entries, in place of their queries.</summary>
+        private sealed class SubProviders : IDemandViewSubProviderFactory, IDemandViewDataSubProvider
+        {
+            private readonly Guid _first;
+            private readonly Guid _second;
+
+            public SubProviders(Guid first, Guid second)
+            {
+                _first = first;
+                _second = second;
+            }
+
+            public List<string> Asked { get; } = new List<string>();
+
+            public IDemandViewDataSubProvider Get(IExecutionContext executionContext, IEnumerable<DemandViewColumnModel> columns, AlbezoEntity entity, DemandProvider provider, DemandType demandType)
+            {
+                Asked.Add(string.Join(",", columns.Select(x => x.AliasName)));
+                return this;
+            }
+
+            public IDemandViewDataSubProvider Get(IExecutionContext executionContext, IEnumerable<DemandViewColumnModel> udfColumns, KeyValuePair<UDFEntity, Tuple<string, string>> udfEntity, IEnumerable<ResourceDemandModel> entities) => throw new NotSupportedException();
+
+            public System.Threading.Tasks.Task<IEnumerable<ResourceDemandModel>> GetAsync() => System.Threading.Tasks.Task.FromResult<IEnumerable<ResourceDemandModel>>(new[]
+            {
+                new ResourceDemandModel { EntityId = _first, Attributes = { { "Location", "Paris" }, { "Reason", "Leave" } } },
+                new ResourceDemandModel { EntityId = _second, Attributes = { { "Location", "Oslo" }, { "Reason", "Leave" } } }
+            });
         }
 
         /// <summary>The caller's features and role, in place of the resource tables.</summary>

@@ -107,6 +107,17 @@ namespace Albezo.BusinessServices.Tests
             Assert.Throws<ArgumentNullException>(() => repository.GetSummaryAsync(null, Guid.NewGuid()).GetAwaiter().GetResult());
         }
 
+        [Fact]
+        public void ResourceRequestsReadTheirRulesFromTheConfiguredDatabase()
+        {
+            TestContext.Set();
+
+            // A new request loads its metadata-driven rules and their texts first.
+            var created = Record.Exception(() => Albezo.BusinessServices.ResourceRequest.ResourceRequestEntity.NewResourceRequest());
+            Assert.True(TestContext.ReachedSqlServer(created), created?.ToString());
+            Assert.Contains("MetaDataRepository.Get", created.ToString());
+        }
+
         private sealed class Unlisted : WebEntityBase<Guid>
         {
             public override Guid Id { get; set; }
