@@ -15,7 +15,7 @@ Imports System.Xml.Serialization
 ''' </summary>
 <System.Web.Services.WebService(Namespace:="http://webservices.example/BrareLia/Engagement")> _
 Public Class Engagement
-    Inherits Albezo.Base.WebServices.WSBase
+    Inherits Albezo.BrareLia.WSBase
 
 #Region " Web Services Designer Generated Code "
 

@@ -7,7 +7,7 @@ Public Class Global_asax
     Sub Application_Start(ByVal sender As Object, ByVal e As EventArgs)
         ' Fires when the application is started
         CommonServices.EnterpriseLibrary.Initialize()
-        CommonServices.BO.CPUtilities.RefreshValidationSettings()
+        CommonServices.CPUtilities.RefreshValidationSettings()
     End Sub
 
     Sub Session_Start(ByVal sender As Object, ByVal e As EventArgs)

@@ -15,7 +15,7 @@ Public MustInherit Class WSBase
         InitializeComponent()
 
         'Add your own initialization code after the InitializeComponent() call
-        Me.mWSEx = New CysaLia.ApiException(rootCPAppType:=Base.UIBase.CPAppType.BrareLia)
+        Me.mWSEx = New CysaLia.ApiException(Base.UIBase.CPAppType.BrareLia)
     End Sub
 
     'Required by the Web Services Designer

@@ -114,7 +114,7 @@ Public Class WSConnection
     End Sub
 
     Private Function getWebUser() As ApiUser
-        mEx.SetSource(New Diagnostics.StackFrame)
+        mEx.SetSource(New System.Diagnostics.StackFrame)
         Dim apiUser1 As New ApiUser
         Try
             mEx.SetLogs(Base.UIBase.CPLogLevelType.Trace, "WSConnection.getWebUser Start", "")
@@ -194,7 +194,7 @@ Public Class WSConnection
     End Function
 
     Private Function getWebUserWCF() As ApiUser
-        mEx.SetSource(New Diagnostics.StackFrame)
+        mEx.SetSource(New System.Diagnostics.StackFrame)
         Dim apiUser1 As ApiUser = Nothing
         Try
             Dim sUid As String = String.Empty
@@ -274,7 +274,7 @@ Public Class WSConnection
         Dim defaultCacheUser As ApiUser
         Dim trackingId As String
 
-        Dim stack As New Diagnostics.StackFrame
+        Dim stack As New System.Diagnostics.StackFrame
         mEx.SetSource(stack)
         stack = Nothing
 
@@ -319,7 +319,7 @@ Public Class WSConnection
         Dim mApiCon As New ApiConnection(Base.UIBase.CPAppType.CollaborativeProjectingCmdCenter)
         Dim defaultCacheUser As ApiUser
 
-        Dim stack As New Diagnostics.StackFrame
+        Dim stack As New System.Diagnostics.StackFrame
         mEx.SetSource(stack)
         stack = Nothing
 
@@ -374,7 +374,7 @@ Public Class WSConnection
 
     Friend Function Connect() As ApiConnection
         Dim objUser As ApiUser
-        Dim stack As New Diagnostics.StackFrame
+        Dim stack As New System.Diagnostics.StackFrame
         mEx.SetSource(stack)
         stack = Nothing
         Connect = Nothing
@@ -411,7 +411,7 @@ Public Class WSConnection
 
     Friend Function getWebPassword(ByVal webLoginId As String) As String
         Dim apiCon As New ApiConnection(Base.UIBase.CPAppType.CollaborativeProjectingCmdCenter)
-        Dim stack As New Diagnostics.StackFrame
+        Dim stack As New System.Diagnostics.StackFrame
         mEx.SetSource(stack)
         stack = Nothing
         Dim dbParams As ArrayList
@@ -448,7 +448,7 @@ Public Class WSConnection
     End Function
 
     Friend Function getToken(ByVal resourceId As String) As String
-        Dim stack As New Diagnostics.StackFrame
+        Dim stack As New System.Diagnostics.StackFrame
         mEx.SetSource(stack)
         stack = Nothing
         getToken = ""

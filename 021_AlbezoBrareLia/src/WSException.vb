@@ -50,7 +50,7 @@ Public Class WSException
         End Set
     End Property
 
-    Public Property Message() As String
+    Public Property Message() As String Implements ICPException.Message
         Set(ByVal Value As String)
 
         End Set

@@ -9,11 +9,14 @@ Public Enum CPAppType
     ' The web services: ApiException reads LogLevel and LogFilePath from the application settings
     ' and log files are prefixed ws.
     WebService = 1
-    Web = 1
     BrareLia = 1
     cpAlbezo = 1
-    CollaborativeProjectingCmdCenter = 1
 
-    ' The production interface, which ApiConnection treats on its own.
+    ' The production interface, which ApiConnection treats on its own: it reads SQLSettings and
+    ' CompanyProfile, and ConnectFromWS accepts only it. The web services open their connections
+    ' as CollaborativeProjectingCmdCenter (WSConnection) and Web (WSLogin's TestConnection and
+    ' GetDBVersionInfo, which report the configured database), so those are this interface too.
     ProductionInterface = 2
+    CollaborativeProjectingCmdCenter = 2
+    Web = 2
 End Enum

@@ -78,6 +78,9 @@ Namespace Enumerations
 		OppServiceFiscalPeriodInvalidEffort = -3919
 		OppServiceFiscalPeriodInvalidCostRate = -3920
 		OppServiceFiscalPeriodInvalidBillingRate = -3921
+		' Set by the engagement product and fixed-fee item web services.
+		cpInvalidParam = -3922
+		cpFailure = -3923
 
 
 	End Enum

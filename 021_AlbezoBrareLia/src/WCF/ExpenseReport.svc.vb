@@ -12,7 +12,7 @@ Public Class ExpenseReport
 
     Private ReadOnly _expenseReport As New Albezo.BrareLia.ExpenseReport
 
-    Public Function GetExpenseReports(bBatched As Boolean) As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IExpenseReport.GetExpenseReports
+    Public Function GetExpenseReports(bBatched As Boolean) As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IExpenseReport.GetExpenseReports
         Return _expenseReport.GetExpenseReports(bBatched)
     End Function
     Public Function GetExpenseReport(expenseReportId As String) As Albezo.BrareLia.ExpenseReport.WSExpenseReport Implements Albezo.BrareLia.WCF.IExpenseReport.GetExpenseReport
@@ -21,7 +21,7 @@ Public Class ExpenseReport
     ''' <summary>
     ''' Unlike the two Get operations above, this writes to the expense report.
     ''' </summary>
-    Public Function MarkExpenseReportAsBatched(expenseReportId As String) As Albezo.BrareLia.WCF.WSInt32 Implements Albezo.BrareLia.WCF.IExpenseReport.MarkExpenseReportAsBatched
+    Public Function MarkExpenseReportAsBatched(expenseReportId As String) As Albezo.BrareLia.WSInt32 Implements Albezo.BrareLia.WCF.IExpenseReport.MarkExpenseReportAsBatched
         Return _expenseReport.MarkExpenseReportAsBatched(expenseReportId)
     End Function
 End Class

@@ -28,7 +28,7 @@ Namespace WCF
 
         <OperationContract()> Function Exists(ByVal sRequestId As String) As WSBoolean
 
-        <OperationContract()> Function GetById(ByVal sRequestId As String) As Request.WSRequest
+        <OperationContract()> Function GetById(ByVal sRequestId As String) As BrareLia.Request.WSRequest
 
         ''' <summary>
         ''' iRetRows is a Short, so no call can ask for more than 32767 rows.
@@ -121,7 +121,7 @@ Namespace WCF
 
         <OperationContract()> Function SaveUDF(ByVal sXML As String, ByVal bypassMetadata As Albezo.Base.UIBase.CPMetadataCheck) As WSInt32
 
-        <OperationContract()> Function SetPropertiesByXml(ByVal sXML As String, ByVal bNotInitialize As Boolean) As Request.WSRequest
+        <OperationContract()> Function SetPropertiesByXml(ByVal sXML As String, ByVal bNotInitialize As Boolean) As BrareLia.Request.WSRequest
 
         <OperationContract()> Function GetXMLStructure() As WSString
 

@@ -19,7 +19,7 @@ Namespace WCF
 
         <OperationContract()> Function Exists(ByVal sId As String) As WSBoolean
 
-        <OperationContract()> Function GetById(ByVal sId As String) As RequestTime.WSRequestTime
+        <OperationContract()> Function GetById(ByVal sId As String) As BrareLia.RequestTime.WSRequestTime
 
         ''' <summary>
         ''' Date is a value type, so both dates must always be sent; a caller cannot leave out

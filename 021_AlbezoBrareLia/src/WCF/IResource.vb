@@ -19,7 +19,7 @@ Namespace WCF
 
         <OperationContract()> Function Exists(ByVal sId As String) As WSBoolean
 
-        <OperationContract()> Function GetById(ByVal sId As String) As Resource.WSResource
+        <OperationContract()> Function GetById(ByVal sId As String) As BrareLia.Resource.WSResource
 
         <OperationContract()> Function GetList(ByVal iRetRows As Short) As WSDataSet
 
@@ -76,7 +76,7 @@ Namespace WCF
         ''' </summary>
         <OperationContract()> Function UpdateWebPassword(ByVal sResourceId As String, ByVal sPassword As String) As WSInt32
 
-        <OperationContract()> Function SetPropertiesByXml(ByVal sXML As String, ByVal bNotInitialize As Boolean) As Resource.WSResource
+        <OperationContract()> Function SetPropertiesByXml(ByVal sXML As String, ByVal bNotInitialize As Boolean) As BrareLia.Resource.WSResource
 
         ''' <summary>
         ''' sId is ByRef, so its value comes back in the reply.

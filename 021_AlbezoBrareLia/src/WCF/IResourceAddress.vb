@@ -8,11 +8,11 @@ Namespace WCF
     <ServiceContract([Namespace]:="http://albezo.com/albezo/BrareLia/ResourceAddress")>
     Public Interface IResourceAddress
 
-        <OperationContract()> Function GetById(ByVal sId As String) As ResourceAddress.WSResourceAddress
+        <OperationContract()> Function GetById(ByVal sId As String) As BrareLia.ResourceAddress.WSResourceAddress
 
         <OperationContract()> Function Update(ByVal oResourceAddress As CysaLia.ApiResourceAddress) As WSInt32
 
-        <OperationContract()> Function SetPropertiesByXML(ByVal sXML As String, ByVal bNotInitialize As Boolean) As ResourceAddress.WSResourceAddress
+        <OperationContract()> Function SetPropertiesByXML(ByVal sXML As String, ByVal bNotInitialize As Boolean) As BrareLia.ResourceAddress.WSResourceAddress
 
     End Interface
 

@@ -8,11 +8,11 @@ Namespace WCF
     <ServiceContract([Namespace]:="http://albezo.com/albezo/BrareLia/ResourcePayroll")>
     Public Interface IResourcePayroll
 
-        <OperationContract()> Function GetById(ByVal sId As String) As ResourcePayroll.WSResourcePayroll
+        <OperationContract()> Function GetById(ByVal sId As String) As BrareLia.ResourcePayroll.WSResourcePayroll
 
         <OperationContract()> Function Update(ByVal oResourcePayroll As CysaLia.ApiResourcePayroll) As WSInt32
 
-        <OperationContract()> Function SetPropertiesByXML(ByVal sXML As String, ByVal bNotInitialize As Boolean) As ResourcePayroll.WSResourcePayroll
+        <OperationContract()> Function SetPropertiesByXML(ByVal sXML As String, ByVal bNotInitialize As Boolean) As BrareLia.ResourcePayroll.WSResourcePayroll
 
     End Interface
 

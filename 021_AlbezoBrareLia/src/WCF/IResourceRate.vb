@@ -11,11 +11,11 @@ Namespace WCF
         ''' Unlike the other GetById operations, this one needs the resource id as well; sResourceId
         ''' has no ByVal but is still input only.
         ''' </summary>
-        <OperationContract()> Function GetById(ByVal sId As String, sResourceId As String) As ResourceRate.WSResourceRate
+        <OperationContract()> Function GetById(ByVal sId As String, sResourceId As String) As BrareLia.ResourceRate.WSResourceRate
 
         <OperationContract()> Function Update(ByVal oResourceRate As CysaLia.ApiResourceRate) As WSInt32
 
-        <OperationContract()> Function SetPropertiesByXML(ByVal sXML As String, ByVal bNotInitialize As Boolean) As ResourceRate.WSResourceRate
+        <OperationContract()> Function SetPropertiesByXML(ByVal sXML As String, ByVal bNotInitialize As Boolean) As BrareLia.ResourceRate.WSResourceRate
 
         <OperationContract()> Function GetXMLStructure() As WSString
 

@@ -15,7 +15,7 @@ Namespace WCF
 
         <OperationContract()> Function GetSkills(ByVal sSkillCategoryId As String) As WSDataSet
 
-        <OperationContract()> Function GetSkill(ByVal sSkillId As String) As Skill.WSSkill
+        <OperationContract()> Function GetSkill(ByVal sSkillId As String) As BrareLia.Skill.WSSkill
 
     End Interface
 

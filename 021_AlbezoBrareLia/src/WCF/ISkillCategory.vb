@@ -14,7 +14,7 @@ Namespace WCF
 
         <OperationContract()> Function GetSkillCategories() As WSDataSet
 
-        <OperationContract()> Function GetSkillCategory(ByVal sSkillCategoryId As String) As SkillCategory.WSSkillCategory
+        <OperationContract()> Function GetSkillCategory(ByVal sSkillCategoryId As String) As BrareLia.SkillCategory.WSSkillCategory
 
     End Interface
 

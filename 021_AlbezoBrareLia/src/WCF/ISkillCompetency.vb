@@ -14,7 +14,7 @@ Namespace WCF
 
         <OperationContract()> Function GetSkillCompetencies(ByVal sSkillId As String) As WSDataSet
 
-        <OperationContract()> Function GetSkillCompetency(ByVal sSkillCompetencyId As String) As SkillCompetency.WSSkillCompetency
+        <OperationContract()> Function GetSkillCompetency(ByVal sSkillCompetencyId As String) As BrareLia.SkillCompetency.WSSkillCompetency
 
     End Interface
 

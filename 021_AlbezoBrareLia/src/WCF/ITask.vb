@@ -7,7 +7,7 @@ Namespace WCF
 
 #Region " From ICPUI "
 
-        <OperationContract()> Function GetById(ByVal sId As String) As Task.WSTask
+        <OperationContract()> Function GetById(ByVal sId As String) As BrareLia.Task.WSTask
 
         <OperationContract()> Function Add(ByRef sId As String, ByVal oTask As CysaLia.ApiTask) As WSInt32
 

@@ -7,7 +7,7 @@ Namespace WCF
 
 #Region " From ICPUI "
 
-        <OperationContract()> Function GetById(ByVal sId As String) As TaskAssignment.WSTaskAssignment
+        <OperationContract()> Function GetById(ByVal sId As String) As BrareLia.TaskAssignment.WSTaskAssignment
 
         <OperationContract()> Function Add(ByRef sId As String, ByVal oTaskAssignment As CysaLia.ApiTaskAssignment) As WSInt32
 

@@ -11,7 +11,7 @@ Namespace WCF
         ''' TimeId starts with a capital letter, unlike the sId style elsewhere; the name is part of
         ''' the message, so leave it as it is.
         ''' </summary>
-        <OperationContract()> Function GetById(ByVal TimeId As String) As Time.WSTime
+        <OperationContract()> Function GetById(ByVal TimeId As String) As BrareLia.Time.WSTime
 
         <OperationContract()> Function GetByXML(ByVal sXML As String, ByVal TimeId As String) As WSString
 

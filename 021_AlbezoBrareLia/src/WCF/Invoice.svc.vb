@@ -13,7 +13,7 @@ Public Class Invoice
 
     Private ReadOnly _invoice As New Albezo.BrareLia.Invoice
 
-    Public Function GetInvoices(bBatched As Boolean, iStatus As Integer, sCustomerId As String, sEngagementId As String) As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IInvoice.GetInvoices
+    Public Function GetInvoices(bBatched As Boolean, iStatus As Integer, sCustomerId As String, sEngagementId As String) As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IInvoice.GetInvoices
         Return _invoice.GetInvoices(bBatched, iStatus, sCustomerId, sEngagementId)
     End Function
     ''' <summary>
@@ -59,17 +59,17 @@ Public Class Invoice
     Public Function GetTimeWriteOffs(sInvoiceId As String) As Albezo.BrareLia.Invoice.WSTimeWriteOffArray Implements Albezo.BrareLia.WCF.IInvoice.GetTimeWriteOffs
         Return _invoice.GetTimeWriteOffs(sInvoiceId)
     End Function
-    Public Function MarkInvoiceAsBatched(sInvoiceId As String) As Albezo.BrareLia.WCF.WSInt32 Implements Albezo.BrareLia.WCF.IInvoice.MarkInvoiceAsBatched
+    Public Function MarkInvoiceAsBatched(sInvoiceId As String) As Albezo.BrareLia.WSInt32 Implements Albezo.BrareLia.WCF.IInvoice.MarkInvoiceAsBatched
         Return _invoice.MarkInvoiceAsBatched(sInvoiceId)
     End Function
     ''' <summary>
     ''' dInvoiceTotal is a Decimal, so an amount such as 0.10 arrives exactly, without binary
     ''' floating-point rounding.
     ''' </summary>
-    Public Function CheckPaymentTotal(sInvoiceId As String, dInvoiceTotal As Decimal) As Albezo.BrareLia.WCF.WSInt32 Implements Albezo.BrareLia.WCF.IInvoice.CheckPaymentTotal
+    Public Function CheckPaymentTotal(sInvoiceId As String, dInvoiceTotal As Decimal) As Albezo.BrareLia.WSInt32 Implements Albezo.BrareLia.WCF.IInvoice.CheckPaymentTotal
         Return _invoice.CheckPaymentTotal(sInvoiceId, dInvoiceTotal)
     End Function
-    Public Function GetPaymentTotal(sInvoiceId As String) As Albezo.BrareLia.WCF.WSDecimal Implements Albezo.BrareLia.WCF.IInvoice.GetPaymentTotal
+    Public Function GetPaymentTotal(sInvoiceId As String) As Albezo.BrareLia.WSDecimal Implements Albezo.BrareLia.WCF.IInvoice.GetPaymentTotal
         Return _invoice.GetPaymentTotal(sInvoiceId)
     End Function
     ''' <summary>
@@ -77,7 +77,7 @@ Public Class Invoice
     ''' ApiInvPaymentInfo object, the other takes its fields as separate arguments. In both, sId is
     ''' ByRef and carries back what the wrapped call assigns.
     ''' </summary>
-    Public Function AddPaymentInfoByClass(ByRef sId As String, oPayment As ApiInvPaymentInfo) As Albezo.BrareLia.WCF.WSInt32 Implements Albezo.BrareLia.WCF.IInvoice.AddPaymentInfoByClass
+    Public Function AddPaymentInfoByClass(ByRef sId As String, oPayment As ApiInvPaymentInfo) As Albezo.BrareLia.WSInt32 Implements Albezo.BrareLia.WCF.IInvoice.AddPaymentInfoByClass
         Return _invoice.AddPaymentInfoByClass(sId, oPayment)
     End Function
     ''' <summary>
@@ -85,10 +85,10 @@ Public Class Invoice
     ''' dPaymentExRate. Both are forwarded, and which one is used is up to the wrapped
     ''' AddPaymentInfo.
     ''' </summary>
-    Public Function AddPaymentInfo(ByRef sId As String, sInvoiceId As String, sCustomerId As String, sBillingOfficeId As String, sEngagementId As String, sPaymentCurrencyCode As String, dPaymentAmount As Decimal, dtaPaymentDate As Date, sPaymentExRate As String, dPaymentExRate As Decimal) As Albezo.BrareLia.WCF.WSInt32 Implements Albezo.BrareLia.WCF.IInvoice.AddPaymentInfo
+    Public Function AddPaymentInfo(ByRef sId As String, sInvoiceId As String, sCustomerId As String, sBillingOfficeId As String, sEngagementId As String, sPaymentCurrencyCode As String, dPaymentAmount As Decimal, dtaPaymentDate As Date, sPaymentExRate As String, dPaymentExRate As Decimal) As Albezo.BrareLia.WSInt32 Implements Albezo.BrareLia.WCF.IInvoice.AddPaymentInfo
         Return _invoice.AddPaymentInfo(sId, sInvoiceId, sCustomerId, sBillingOfficeId, sEngagementId, sPaymentCurrencyCode, dPaymentAmount, dtaPaymentDate, sPaymentExRate, dPaymentExRate)
     End Function
-    Public Function GetBillingOfficeById(sBillingOfficeId As String) As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IInvoice.GetBillingOfficeById
+    Public Function GetBillingOfficeById(sBillingOfficeId As String) As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IInvoice.GetBillingOfficeById
         Return _invoice.GetBillingOfficeById(sBillingOfficeId)
     End Function
 End Class

@@ -14,19 +14,19 @@ Public Class KnowledgeManagement
 
     Private ReadOnly _knowledgeManagement As New Albezo.BrareLia.KnowledgeManagement
 
-    Public Function GetCPLinkList(sRefType As String) As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetCPLinkList
+    Public Function GetCPLinkList(sRefType As String) As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetCPLinkList
         Return _knowledgeManagement.GetCPLinkList(sRefType)
     End Function
-    Public Function GetKMs(searchString As String, kmCategory As String, kmSubCategory As String, kmCode1 As String, kmCode2 As String, kmCode3 As String) As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetKMs
+    Public Function GetKMs(searchString As String, kmCategory As String, kmSubCategory As String, kmCode1 As String, kmCode2 As String, kmCode3 As String) As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetKMs
         Return _knowledgeManagement.GetKMs(searchString, kmCategory, kmSubCategory, kmCode1, kmCode2, kmCode3)
     End Function
-    Public Function GetKMCategories() As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetKMCategories
+    Public Function GetKMCategories() As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetKMCategories
         Return _knowledgeManagement.GetKMCategories
     End Function
-    Public Function GetKMSubCategories(kmCategory As String) As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetKMSubCategories
+    Public Function GetKMSubCategories(kmCategory As String) As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetKMSubCategories
         Return _knowledgeManagement.GetKMSubCategories(kmCategory)
     End Function
-    Public Function GetKMCodeFields(resourceId As String) As Albezo.BrareLia.WCF.WSCodes2 Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetKMCodeFields
+    Public Function GetKMCodeFields(resourceId As String) As Albezo.BrareLia.WSCodes2 Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetKMCodeFields
         Dim ApiResV As ApiKnowledgeManagement
         Dim ArrCodes As Object
         Dim ArrTexts As Object
@@ -62,10 +62,10 @@ Public Class KnowledgeManagement
         ' failure, and the error is in WSException.
         Return CodeFieldsResponseMsg
     End Function
-    Public Function GetResourcesForKM(resourceId As String) As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetResourcesForKM
+    Public Function GetResourcesForKM(resourceId As String) As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetResourcesForKM
         Return _knowledgeManagement.GetResourcesForKM(resourceId)
     End Function
-    Public Function GetTextFields(resourceId As String) As Albezo.BrareLia.WCF.WSTexts2 Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetTextFields
+    Public Function GetTextFields(resourceId As String) As Albezo.BrareLia.WSTexts2 Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetTextFields
         Dim ApiRes As ApiKnowledgeManagement
         Dim ArrCodes As Object
         Dim ArrTexts As Array
@@ -96,13 +96,13 @@ Public Class KnowledgeManagement
         End Try
         Return TextFieldsResponsesMsg
     End Function
-    Public Function GetWorkgroupForKM(resourceId As String) As Albezo.BrareLia.WCF.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetWorkgroupForKM
+    Public Function GetWorkgroupForKM(resourceId As String) As Albezo.BrareLia.WSDataSet Implements Albezo.BrareLia.WCF.IKnowledgeManagement.GetWorkgroupForKM
         Return _knowledgeManagement.GetWorkgroupForKM(resourceId)
     End Function
-    Public Function DeleteKMByName(kmName As String) As Albezo.BrareLia.WCF.WSInt32 Implements Albezo.BrareLia.WCF.IKnowledgeManagement.DeleteKMByName
+    Public Function DeleteKMByName(kmName As String) As Albezo.BrareLia.WSInt32 Implements Albezo.BrareLia.WCF.IKnowledgeManagement.DeleteKMByName
         Return _knowledgeManagement.DeleteKMByName(kmName)
     End Function
-    Public Function DeleteKMById(kmId As String) As Albezo.BrareLia.WCF.WSInt32 Implements Albezo.BrareLia.WCF.IKnowledgeManagement.DeleteKMById
+    Public Function DeleteKMById(kmId As String) As Albezo.BrareLia.WSInt32 Implements Albezo.BrareLia.WCF.IKnowledgeManagement.DeleteKMById
         Return _knowledgeManagement.DeleteKMById(kmId)
     End Function
     ''' <summary>

@@ -11,7 +11,7 @@ Namespace WCF
 
         Public Function GetKMByName(requestMessage As GetKMByNameRequest) As GetKMByNameResponse Implements IKnowledgeManagementUploadDownload.GetKMByName
             Dim oKM As New Albezo.CysaLia.ApiKnowledgeManagement
-            Dim oWSKM As New KnowledgeManagement.WSKnowledgeManagement
+            Dim oWSKM As New BrareLia.KnowledgeManagement.WSKnowledgeManagement
             Dim tmpKM As Albezo.CysaLia.ApiKnowledgeManagement
             ' Starts as an empty stream so the response always carries a body, and a zero-length
             ' one when there is no attachment, no article or an error.
@@ -71,7 +71,7 @@ Namespace WCF
 
         Public Function GetKMById(requestMessage As GetKMByIdRequest) As GetKMByIdResponse Implements IKnowledgeManagementUploadDownload.GetKMById
             Dim oKM As New Albezo.CysaLia.ApiKnowledgeManagement
-            Dim oWSKM As New KnowledgeManagement.WSKnowledgeManagement
+            Dim oWSKM As New BrareLia.KnowledgeManagement.WSKnowledgeManagement
             Dim tmpKM As Albezo.CysaLia.ApiKnowledgeManagement
             Dim oMemoryStream As New System.IO.MemoryStream
             mWSEx.SetSource(New System.Diagnostics.StackFrame)
@@ -312,7 +312,7 @@ Namespace WCF
         ''' the other operations.
         ''' </summary>
         <MessageHeader(Name:="GetKMByNameResponse_ReturnMessage")>
-        Public ReturnMessage As KnowledgeManagement.WSKnowledgeManagement
+        Public ReturnMessage As BrareLia.KnowledgeManagement.WSKnowledgeManagement
 
         ''' <summary>
         ''' In WCF streaming a Stream must be the only body member, so every other field of this
@@ -328,7 +328,7 @@ Namespace WCF
 
         End Sub
 
-        Sub New(wsKnowledgeManagement As KnowledgeManagement.WSKnowledgeManagement, data As System.IO.Stream)
+        Sub New(wsKnowledgeManagement As BrareLia.KnowledgeManagement.WSKnowledgeManagement, data As System.IO.Stream)
             Me.ReturnMessage = wsKnowledgeManagement
             Me.Data = data
         End Sub
@@ -349,7 +349,7 @@ Namespace WCF
     Public Class GetKMByIdResponse
 
         <MessageHeader(Name:="GetKMByIdResponse_ReturnMessage")>
-        Public ReturnMessage As KnowledgeManagement.WSKnowledgeManagement
+        Public ReturnMessage As BrareLia.KnowledgeManagement.WSKnowledgeManagement
 
         ''' <summary>
         ''' This must stay the only body member, because it is a Stream.
@@ -361,7 +361,7 @@ Namespace WCF
 
         End Sub
 
-        Sub New(wsKnowledgeManagement As KnowledgeManagement.WSKnowledgeManagement, data As System.IO.Stream)
+        Sub New(wsKnowledgeManagement As BrareLia.KnowledgeManagement.WSKnowledgeManagement, data As System.IO.Stream)
             Me.ReturnMessage = wsKnowledgeManagement
             Me.Data = data
         End Sub
@@ -387,7 +387,7 @@ Namespace WCF
         ''' responses.
         ''' </summary>
         <MessageHeader()>
-        Public ReturnMessage As KMVersion.WSKMVersion
+        Public ReturnMessage As BrareLia.KMVersion.WSKMVersion
 
 
         <MessageBodyMember()>
@@ -397,7 +397,7 @@ Namespace WCF
 
         End Sub
 
-        Sub New(wsKMVersion As KMVersion.WSKMVersion, data As System.IO.Stream)
+        Sub New(wsKMVersion As BrareLia.KMVersion.WSKMVersion, data As System.IO.Stream)
             Me.ReturnMessage = wsKMVersion
             Me.Data = data
         End Sub

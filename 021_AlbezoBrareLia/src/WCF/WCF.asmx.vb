@@ -20,7 +20,7 @@ Namespace WCF
         ''' Parameter names are the element names in the request message. Renaming sBaseCurr or
         ''' sToCurr to match the other operations would break clients already calling this one.
         ''' </summary>
-        <OperationContract()> Function GetExRate(ByVal sBaseCurr As String, ByVal sToCurr As String, ByVal ActionDate As Date) As ExchangeRate.WSExchangeRate
+        <OperationContract()> Function GetExRate(ByVal sBaseCurr As String, ByVal sToCurr As String, ByVal ActionDate As Date) As BrareLia.ExchangeRate.WSExchangeRate
     End Interface
 
     ''' <summary>
@@ -47,7 +47,7 @@ Namespace WCF
 
         'New Api
 #Region "Properties"
-        <OperationContract()> Function GetById(ByVal sId As String) As Expense.WSExpense
+        <OperationContract()> Function GetById(ByVal sId As String) As BrareLia.Expense.WSExpense
         ''' <summary>
         ''' iRetRows is a Short, so a caller can ask for at most 32767 rows per call. A larger
         ''' number is rejected when the request is deserialized, before this operation runs.
@@ -114,7 +114,7 @@ Namespace WCF
         ''' for batched and unbatched reports together in one call.
         ''' </summary>
         <OperationContract()> Function GetExpenseReports(ByVal bBatched As Boolean) As WSDataSet
-        <OperationContract()> Function GetExpenseReport(ByVal expenseReportId As String) As ExpenseReport.WSExpenseReport
+        <OperationContract()> Function GetExpenseReport(ByVal expenseReportId As String) As BrareLia.ExpenseReport.WSExpenseReport
         <OperationContract()> Function MarkExpenseReportAsBatched(ByVal expenseReportId As String) As WSInt32
 #End Region
 
@@ -129,7 +129,7 @@ Namespace WCF
     Public Interface IFunctionSkill
         'New API
 #Region "Methods"
-        <OperationContract()> Function GetFunctionSkills(ByVal sFunctionId As String) As FunctionSkill.WSFunctionSkillArray
+        <OperationContract()> Function GetFunctionSkills(ByVal sFunctionId As String) As BrareLia.FunctionSkill.WSFunctionSkillArray
         ''' <summary>
         ''' myFunctionSkills is an array, and Nothing and an empty array serialize differently.
         ''' Nothing is sent as a nil element and arrives as Nothing, while an empty array arrives as
@@ -156,7 +156,7 @@ Namespace WCF
         'New Api
 #Region "Properties" ' Properties
         <OperationContract()> Function GetFunctions() As WSDataSet
-        <OperationContract()> Function GetFunction(ByVal sFunctionId As String) As Functions.WSFunction
+        <OperationContract()> Function GetFunction(ByVal sFunctionId As String) As BrareLia.Functions.WSFunction
         <OperationContract()> Function GetFunctionByBillingRole(ByVal sBillingRoleId As String) As WSString
         <OperationContract()> Function UptBillingRoleWithFunction(ByVal sBillingRoleId As String, ByVal sFunctionId As String) As WSInt32
 #End Region ' Properties
@@ -173,19 +173,19 @@ Namespace WCF
         'New Api
 #Region "Methods"
         <OperationContract()> Function GetInvoices(ByVal bBatched As Boolean, ByVal iStatus As Integer, ByVal sCustomerId As String, ByVal sEngagementId As String) As WSDataSet
-        <OperationContract()> Function GetInvoice(ByVal sInvoiceNumber As String) As Invoice.WSInvoice
-        <OperationContract()> Function GetInvoiceById(ByVal sInvoiceId As String) As Invoice.WSInvoice
-        <OperationContract()> Function GetPaymentInfo(ByVal sInvoiceId As String) As Invoice.WSPaymentsInfoArray
-        <OperationContract()> Function GetAdditionalItems(ByVal sInvoiceId As String) As Invoice.WSAdditionalItemArray
-        <OperationContract()> Function GetExpenseWriteOffs(ByVal sInvoiceId As String) As Invoice.WSExpenseWriteOffArray
-        <OperationContract()> Function GetInvoicedExpenses(ByVal sInvoiceId As String) As Invoice.WSInvoicedExpenseArray
-        <OperationContract()> Function GetInvoicedFixedFees(ByVal sInvoiceId As String) As Invoice.WSInvoicedFixedFeeArray
-        <OperationContract()> Function GetInvoicedProduct(ByVal sInvoiceId As String) As Invoice.WSInvoicedProductArray
-        <OperationContract()> Function GetInvoicedSupportTime(ByVal sInvoiceId As String) As Invoice.WSInvoicedSupportTimeArray
-        <OperationContract()> Function GetInvoicedTime(ByVal sInvoiceId As String) As Invoice.WSInvoicedTimeArray
-        <OperationContract()> Function GetProductWriteOffs(ByVal sInvoiceId As String) As Invoice.WSProductWriteOffArray
-        <OperationContract()> Function GetSupportWriteOffs(ByVal sInvoiceId As String) As Invoice.WSSupportTimeWriteOffArray
-        <OperationContract()> Function GetTimeWriteOffs(ByVal sInvoiceId As String) As Invoice.WSTimeWriteOffArray
+        <OperationContract()> Function GetInvoice(ByVal sInvoiceNumber As String) As BrareLia.Invoice.WSInvoice
+        <OperationContract()> Function GetInvoiceById(ByVal sInvoiceId As String) As BrareLia.Invoice.WSInvoice
+        <OperationContract()> Function GetPaymentInfo(ByVal sInvoiceId As String) As BrareLia.Invoice.WSPaymentsInfoArray
+        <OperationContract()> Function GetAdditionalItems(ByVal sInvoiceId As String) As BrareLia.Invoice.WSAdditionalItemArray
+        <OperationContract()> Function GetExpenseWriteOffs(ByVal sInvoiceId As String) As BrareLia.Invoice.WSExpenseWriteOffArray
+        <OperationContract()> Function GetInvoicedExpenses(ByVal sInvoiceId As String) As BrareLia.Invoice.WSInvoicedExpenseArray
+        <OperationContract()> Function GetInvoicedFixedFees(ByVal sInvoiceId As String) As BrareLia.Invoice.WSInvoicedFixedFeeArray
+        <OperationContract()> Function GetInvoicedProduct(ByVal sInvoiceId As String) As BrareLia.Invoice.WSInvoicedProductArray
+        <OperationContract()> Function GetInvoicedSupportTime(ByVal sInvoiceId As String) As BrareLia.Invoice.WSInvoicedSupportTimeArray
+        <OperationContract()> Function GetInvoicedTime(ByVal sInvoiceId As String) As BrareLia.Invoice.WSInvoicedTimeArray
+        <OperationContract()> Function GetProductWriteOffs(ByVal sInvoiceId As String) As BrareLia.Invoice.WSProductWriteOffArray
+        <OperationContract()> Function GetSupportWriteOffs(ByVal sInvoiceId As String) As BrareLia.Invoice.WSSupportTimeWriteOffArray
+        <OperationContract()> Function GetTimeWriteOffs(ByVal sInvoiceId As String) As BrareLia.Invoice.WSTimeWriteOffArray
         <OperationContract()> Function MarkInvoiceAsBatched(ByVal sInvoiceId As String) As WSInt32
 
         ''' <summary>
@@ -711,7 +711,7 @@ Namespace WCF
         'New Api
 #Region "Properties"
         <OperationContract()>
-        Function GetById(ByVal sOpportunityId As String) As Opportunity.WSOpportunity
+        Function GetById(ByVal sOpportunityId As String) As BrareLia.Opportunity.WSOpportunity
 
         <OperationContract()>
         Function GetList(ByVal iRetRows As Short) As WSDataSet
@@ -757,10 +757,10 @@ Namespace WCF
         'New Api
 #Region "Properties"
         <OperationContract()>
-        Function GetProductByName(ByVal sProductName As String) As Product.WSProduct
+        Function GetProductByName(ByVal sProductName As String) As BrareLia.Product.WSProduct
 
         <OperationContract()>
-        Function GetProductById(ByVal sProductId As String) As Product.WSProduct
+        Function GetProductById(ByVal sProductId As String) As BrareLia.Product.WSProduct
 
         <OperationContract()>
         Function GetProducts(ByVal sCatId As String, ByVal sStatus As String) As WSDataSet
@@ -850,7 +850,7 @@ Namespace WCF
         'New Api
 #Region "Properties"
         <OperationContract()>
-        Function GetById(ByVal sId As String) As Project.WSProject
+        Function GetById(ByVal sId As String) As BrareLia.Project.WSProject
 
 #End Region
 

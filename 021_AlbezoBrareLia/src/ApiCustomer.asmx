@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ApiCustomer.asmx.vb" Class="Albezo.BrareLia.Customer" %>

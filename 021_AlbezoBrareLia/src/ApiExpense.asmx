@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ApiExpense.asmx.vb" Class="Albezo.BrareLia.OppExpense" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ApiOppProduct.asmx.vb" Class="Albezo.BrareLia.OppProduct" %>

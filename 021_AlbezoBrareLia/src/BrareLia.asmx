@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="BrareLia.asmx.vb" Class="Albezo.BrareLia.RequestTime" %>

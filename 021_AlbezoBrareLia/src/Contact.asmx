@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Contact.asmx.vb" Class="Albezo.BrareLia.Contact" %>

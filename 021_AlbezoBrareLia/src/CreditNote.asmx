@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="CreditNote.asmx.vb" Class="Albezo.BrareLia.CreditNote" %>

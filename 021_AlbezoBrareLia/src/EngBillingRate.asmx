@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngBillingRate.asmx.vb" Class="Albezo.BrareLia.EngBillingRate" %>

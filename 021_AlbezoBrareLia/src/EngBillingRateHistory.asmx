@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngBillingRateHistory.asmx.vb" Class="Albezo.BrareLia.EngBillingRateHistory" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngFixedFee.asmx.vb" Class="Albezo.BrareLia.EngFixedFee" %>

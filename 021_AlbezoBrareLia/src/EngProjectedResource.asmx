@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngProjectedResource.asmx.vb" Class="Albezo.BrareLia.EngProjectedResource" %>

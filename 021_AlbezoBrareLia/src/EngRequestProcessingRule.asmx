@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngRequestProcessingRule.asmx.vb" Class="Albezo.BrareLia.EngRequestProcessingRule" %>

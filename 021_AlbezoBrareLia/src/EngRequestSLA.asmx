@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngRequestSLA.asmx.vb" Class="Albezo.BrareLia.EngRequestSLA" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngRevRec.asmx.vb" Class="Albezo.BrareLia.EngRevRec" %>

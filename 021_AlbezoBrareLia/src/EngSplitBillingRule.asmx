@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngSplitBillingRule.asmx.vb" Class="Albezo.BrareLia.EngSplitBillingRule" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="EngWorkCodeLocation.asmx.vb" Class="Albezo.BrareLia.EngWorkCodeLocation" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Engagement.asmx.vb" Class="Albezo.BrareLia.Engagement" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ExchangeRate.asmx.vb" Class="Albezo.BrareLia.ExchangeRate" %>

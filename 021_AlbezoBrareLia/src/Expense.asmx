@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Expense.asmx.vb" Class="Albezo.BrareLia.Expense" %>

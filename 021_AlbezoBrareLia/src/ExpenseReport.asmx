@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ExpenseReport.asmx.vb" Class="Albezo.BrareLia.ExpenseReport" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="FunctionSkill.vb" Class="Albezo.BrareLia.FunctionSkill" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Functions.asmx.vb" Class="Albezo.BrareLia.Functions" %>

@@ -1,0 +1,1 @@
+<%@ Application CodeBehind="Global_asax.vb" Inherits="Albezo.BrareLia.Global_asax" %>

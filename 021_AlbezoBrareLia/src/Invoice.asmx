@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Invoice.asmx.vb" Class="Albezo.BrareLia.Invoice" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="KMVersion.vb" Class="Albezo.BrareLia.KMVersion" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="KnowledgeManagement.asmx.vb" Class="Albezo.BrareLia.KnowledgeManagement" %>

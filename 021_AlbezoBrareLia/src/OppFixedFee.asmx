@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="OppFixedFee.asmx.vb" Class="Albezo.BrareLia.OppFixedFee" %>

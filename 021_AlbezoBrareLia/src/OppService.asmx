@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="OppService.asmx.vb" Class="Albezo.BrareLia.OppService" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Opportunity.asmx.vb" Class="Albezo.BrareLia.Opportunity" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Product.asmx.vb" Class="Albezo.BrareLia.Product" %>

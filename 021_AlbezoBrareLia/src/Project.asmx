@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Project.asmx.vb" Class="Albezo.BrareLia.Project" %>

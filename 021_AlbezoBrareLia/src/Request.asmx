@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Request.asmx.vb" Class="Albezo.BrareLia.Request" %>

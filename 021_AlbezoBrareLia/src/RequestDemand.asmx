@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="RequestDemand.asmx.vb" Class="Albezo.BrareLia.RequestDemand" %>

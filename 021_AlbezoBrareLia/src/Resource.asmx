@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Resource.asmx.vb" Class="Albezo.BrareLia.Resource" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ResourceAddress.asmx.vb" Class="Albezo.BrareLia.ResourceAddress" %>

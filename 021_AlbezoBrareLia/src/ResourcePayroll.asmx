@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ResourcePayroll.asmx.vb" Class="Albezo.BrareLia.ResourcePayroll" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ResourceRate.asmx.vb" Class="Albezo.BrareLia.ResourceRate" %>

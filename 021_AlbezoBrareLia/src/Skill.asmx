@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Skill.vb" Class="Albezo.BrareLia.Skill" %>

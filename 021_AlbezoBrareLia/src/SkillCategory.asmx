@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="SkillCategory.vb" Class="Albezo.BrareLia.SkillCategory" %>

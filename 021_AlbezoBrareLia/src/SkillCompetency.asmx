@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="SkillCompetency.vb" Class="Albezo.BrareLia.SkillCompetency" %>

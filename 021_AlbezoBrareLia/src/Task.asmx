@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Task.vb" Class="Albezo.BrareLia.Task" %>

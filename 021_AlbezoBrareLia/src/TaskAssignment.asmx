@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="TaskAssignment.asmx.vb" Class="Albezo.BrareLia.TaskAssignment" %>

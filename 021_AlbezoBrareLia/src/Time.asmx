@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Time.asmx.vb" Class="Albezo.BrareLia.Time" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="WSLogin.asmx.vb" Class="Albezo.BrareLia.WSLogin" %>

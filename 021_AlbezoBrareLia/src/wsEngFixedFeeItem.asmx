@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="wsEngFixedFeeItem.asmx.vb" Class="Albezo.BrareLia.EngFixedFeeItem" %>

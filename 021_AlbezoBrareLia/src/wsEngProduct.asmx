@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="wsEngProduct.asmx.vb" Class="Albezo.BrareLia.EngProduct" %>

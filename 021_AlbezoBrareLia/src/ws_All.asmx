@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ws_All.asmx.vb" Class="Albezo.BrareLia.LookupIds" %>

@@ -1,0 +1,227 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Web
+Imports System.Web.Hosting
+Imports System.Xml
+
+''' <summary>
+''' Test helper: the BrareLia site as shipped (Global.asax, the .asmx and WCF .svc files, web.config,
+''' the built assemblies in bin/), copied to a folder of its own and run in an ASP.NET application
+''' domain, as its web host runs it. Requests go through HttpRuntime in-process; status, content type
+''' and body come back. The few checks that need the site's own domain (its cache, its settings)
+''' run there too.
+''' </summary>
+Public NotInheritable Class SiteHost
+    Inherits MarshalByRefObject
+
+    Private Shared ReadOnly _lock As New Object
+    Private Shared _site As SiteHost
+    Private Shared _root As String
+
+    ''' <summary>The site's folder.</summary>
+    Public Shared ReadOnly Property Root As String
+        Get
+            Return If(Site IsNot Nothing, _root, Nothing)
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property Site As SiteHost
+        Get
+            SyncLock _lock
+                If _site Is Nothing Then _site = Start()
+                Return _site
+            End SyncLock
+        End Get
+    End Property
+
+    Private Shared Function Start() As SiteHost
+        Dim here As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim root As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "albezo-brarelia-" & Guid.NewGuid().ToString("N"))).FullName
+        Dim bin As String = Directory.CreateDirectory(Path.Combine(root, "bin")).FullName
+        For Each file As String In Directory.GetFiles(here, "*.dll")
+            IO.File.Copy(file, Path.Combine(bin, Path.GetFileName(file)))
+        Next
+        Directory.CreateDirectory(Path.Combine(root, "WCF"))
+        For Each file As String In Directory.GetFiles(Path.Combine(here, "Site"), "*", SearchOption.AllDirectories)
+            IO.File.Copy(file, Path.Combine(root, file.Substring(Path.Combine(here, "Site").Length + 1)))
+        Next
+        ' The site's logs go with it.
+        Dim config As New XmlDocument
+        config.Load(Path.Combine(root, "web.config"))
+        Dim trace As XmlElement = CType(config.SelectSingleNode("//listeners/add[@name='Flat File']"), XmlElement)
+        trace.SetAttribute("fileName", Path.Combine(root, "trace.log"))
+        ' SQLSettings as ApiConnection's own GenerateConnectionStr builds it (SQL Server on this machine):
+        ' ApiConnection.ConnectFromWS decrypts the setting under 018's key-seed placeholder, the data
+        ' access under 011's; with the placeholders as they are no one value opens both, and this one lets
+        ' WSConnection hand out connections, so each call goes on to its API object's data access.
+        Dim sql As XmlElement = CType(config.SelectSingleNode("//appSettings/add[@key='SQLSettings']"), XmlElement)
+        sql.SetAttribute("value", Albezo.CysaLia.ApiConnection.GenerateConnectionStr("127.0.0.1", "Albezo", "albezo", "albezo"))
+        config.Save(Path.Combine(root, "web.config"))
+        _root = root
+        Return CType(ApplicationHost.CreateApplicationHost(GetType(SiteHost), "/", root), SiteHost)
+    End Function
+
+    ''' <summary>Status, content type and body of one request.</summary>
+    Public Function Process(ByVal verb As String, ByVal path As String, ByVal query As String, ByVal headers As String()(), ByVal body As Byte()) As Object()
+        Dim request As New Request(verb, path, query, headers, body)
+        HttpRuntime.ProcessRequest(request)
+        request.Done.WaitOne()
+        Return {request.Status, request.ContentType, request.Output.ToArray()}
+    End Function
+
+    ''' <summary>
+    ''' Puts a logged-in user in the site's cache, as WSLogin.Login leaves it there (key: the user id in lower
+    ''' case): its access token is the PublicKey setting and the login time, encrypted under the user id.
+    ''' </summary>
+    Public Sub LogIn(ByVal userId As String, ByVal password As String, ByVal loginTime As Date)
+        Dim crypto As New Albezo.CommonServices.Crypto
+        crypto.GenerateKey(userId)
+        Dim user As New Albezo.CysaLia.ApiUser With {.UserId = userId, .LoginId = "tester@example.com",
+            .AccessToken = crypto.Encrypt(System.Configuration.ConfigurationManager.AppSettings("PublicKey") & loginTime.ToString())}
+        user.LoginPassword = password
+        HttpRuntime.Cache.Insert(userId.ToLower(), user)
+    End Sub
+
+    ''' <summary>Handles an exception with one of the site's Enterprise Library exception policies.</summary>
+    Public Function HandleWithPolicy(ByVal message As String, ByVal policy As String) As Boolean
+        Return Microsoft.Practices.EnterpriseLibrary.ExceptionHandling.ExceptionPolicy.HandleException(New ApplicationException(message), policy)
+    End Function
+
+    ''' <summary>A setting of the site's web.config.</summary>
+    Public Function Setting(ByVal key As String) As String
+        Return System.Configuration.ConfigurationManager.AppSettings(key)
+    End Function
+
+    ''' <summary>The signature Utility.GenerateSignature makes of the parts with the site's shared secret.</summary>
+    Public Function Signature(ByVal parts As String()) As String
+        Return Albezo.BrareLia.Utility.GenerateSignature(parts)
+    End Function
+
+    ''' <summary>
+    ''' Checks a user name and password with the WCF services' validator, as WCF calls it for a binding
+    ''' that carries them; returns the fault's message, or Nothing when they pass.
+    ''' </summary>
+    Public Function Validate(ByVal userName As String, ByVal password As String) As String
+        Try
+            Call New Albezo.BrareLia.CustomUserNameValidator().Validate(userName, password)
+            Return Nothing
+        Catch ex As System.ServiceModel.FaultException
+            Return ex.Message
+        End Try
+    End Function
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
+    Private NotInheritable Class Request
+        Inherits HttpWorkerRequest
+
+        Private ReadOnly _verb, _path, _query As String
+        Private ReadOnly _headers As String()()
+        Private ReadOnly _body As Byte()
+        Public ReadOnly Done As New ManualResetEvent(False)
+        Public ReadOnly Output As New MemoryStream()
+        Public Status As Integer = 200
+        Public ContentType As String = String.Empty
+
+        Public Sub New(ByVal verb As String, ByVal path As String, ByVal query As String, ByVal headers As String()(), ByVal body As Byte())
+            _verb = verb
+            _path = path
+            _query = query
+            _headers = headers
+            _body = body
+        End Sub
+
+        Public Overrides Function GetUriPath() As String
+            Return _path
+        End Function
+        Public Overrides Function GetQueryString() As String
+            Return _query
+        End Function
+        Public Overrides Function GetRawUrl() As String
+            Return If(_query.Length > 0, _path & "?" & _query, _path)
+        End Function
+        Public Overrides Function GetHttpVerbName() As String
+            Return _verb
+        End Function
+        Public Overrides Function GetHttpVersion() As String
+            Return "HTTP/1.1"
+        End Function
+        Public Overrides Function GetRemoteAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetRemotePort() As Integer
+            Return 40000
+        End Function
+        Public Overrides Function GetLocalAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetLocalPort() As Integer
+            Return 80
+        End Function
+        Public Overrides Function GetServerName() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetAppPath() As String
+            Return HttpRuntime.AppDomainAppVirtualPath
+        End Function
+        Public Overrides Function GetAppPathTranslated() As String
+            Return HttpRuntime.AppDomainAppPath
+        End Function
+        Public Overrides Function GetFilePath() As String
+            Return _path
+        End Function
+        Public Overrides Function GetFilePathTranslated() As String
+            Return MapPath(_path)
+        End Function
+        Public Overrides Function GetPathInfo() As String
+            Return String.Empty
+        End Function
+        Public Overrides Function MapPath(ByVal virtualPath As String) As String
+            Return Path.Combine(HttpRuntime.AppDomainAppPath, virtualPath.TrimStart("/"c).Replace("/"c, Path.DirectorySeparatorChar))
+        End Function
+        Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
+            Return GetUnknownRequestHeader(GetKnownRequestHeaderName(index))
+        End Function
+        Public Overrides Function GetUnknownRequestHeader(ByVal name As String) As String
+            If String.Equals(name, "Content-Length", StringComparison.OrdinalIgnoreCase) Then Return _body.Length.ToString()
+            If String.Equals(name, "Host", StringComparison.OrdinalIgnoreCase) Then Return "127.0.0.1"
+            Return _headers.Where(Function(h) String.Equals(h(0), name, StringComparison.OrdinalIgnoreCase)).Select(Function(h) h(1)).FirstOrDefault()
+        End Function
+        Public Overrides Function GetUnknownRequestHeaders() As String()()
+            Return _headers.Where(Function(h) GetKnownRequestHeaderIndex(h(0)) < 0).ToArray()
+        End Function
+        Public Overrides Function GetPreloadedEntityBody() As Byte()
+            Return _body
+        End Function
+        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
+            Return True
+        End Function
+        Public Overrides Sub SendStatus(ByVal statusCode As Integer, ByVal statusDescription As String)
+            Status = statusCode
+        End Sub
+        Public Overrides Sub SendKnownResponseHeader(ByVal index As Integer, ByVal value As String)
+            SendUnknownResponseHeader(GetKnownResponseHeaderName(index), value)
+        End Sub
+        Public Overrides Sub SendUnknownResponseHeader(ByVal name As String, ByVal value As String)
+            If String.Equals(name, "Content-Type", StringComparison.OrdinalIgnoreCase) Then ContentType = value
+        End Sub
+        Public Overrides Sub SendResponseFromMemory(ByVal data As Byte(), ByVal length As Integer)
+            Output.Write(data, 0, length)
+        End Sub
+        Public Overrides Sub SendResponseFromFile(ByVal filename As String, ByVal offset As Long, ByVal length As Long)
+            Dim data As Byte() = File.ReadAllBytes(filename)
+            Output.Write(data, CInt(offset), CInt(If(length < 0, data.Length - offset, length)))
+        End Sub
+        Public Overrides Sub SendResponseFromFile(ByVal handle As IntPtr, ByVal offset As Long, ByVal length As Long)
+            Throw New NotSupportedException()
+        End Sub
+        Public Overrides Sub FlushResponse(ByVal finalFlush As Boolean)
+        End Sub
+        Public Overrides Sub EndOfRequest()
+            Done.Set()
+        End Sub
+    End Class
+
+End Class
