@@ -167,7 +167,8 @@ Partial Public Class ApiCustomerAddress
         End Get
 
         Set(ByVal value As CPMetadataCheck)
-            mCPVars.SetProperty("BypassMetadataCheck", System.Data.DbType.String, value.ToString.ToLower, , "bypassmetadatacheck")
+            ' Stored under the common-services name of the value (checkall, bypassall, onlymandatory), which the getter reads.
+            mCPVars.SetProperty("BypassMetadataCheck", System.Data.DbType.String, CType(value, Albezo.CommonServices.BO.CPMetadataCheck).ToString.ToLower, , "bypassmetadatacheck")
         End Set
 
     End Property
@@ -242,10 +243,10 @@ Partial Public Class ApiCustomerAddress
 
             Select Case oSwitchSetting.ToString()
 
-                Case CPMetadataCheck.BYPASSALL.ToString
+                Case "BypassAll"
                     Return CPMetadataCheck.BYPASSALL
 
-                Case CPMetadataCheck.ONLYMANDATORY.ToString
+                Case "OnlyMandatory"
                     Return CPMetadataCheck.ONLYMANDATORY
 
                 Case Else

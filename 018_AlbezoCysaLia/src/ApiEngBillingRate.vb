@@ -925,9 +925,9 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
         Else
             'real text is used
             Select Case CStr(oSwitchSetting.ToString()).ToLower()
-                Case CPMetadataCheck.None_Bypass_Metadata_Check.ToString().ToLower()
+                Case "none_bypass_metadata_check"
                     BypassMetadataCheckConvert = CPMetadataCheck.None_Bypass_Metadata_Check
-                Case CPMetadataCheck.Required_Fields_Only.ToString().ToLower()
+                Case "required_fields_only"
                     BypassMetadataCheckConvert = CPMetadataCheck.Required_Fields_Only
                 Case Else
                     BypassMetadataCheckConvert = CPMetadataCheck.Default

@@ -1071,7 +1071,7 @@ Public Class ApiEngBillingRateHistory : Inherits APIBase : Implements Base.Busin
             End Select
         Else
             Select Case oSwitchSetting.ToString.ToLower
-                Case Base.UIBase.CPMetadataCheck.BypassAllCheck.ToString.ToLower
+                Case "bypassallcheck"
                     Return Base.UIBase.CPMetadataCheck.BypassAllCheck
                 Case Base.UIBase.CPMetadataCheck.BypassNegativeCheck.ToString.ToLower
                     Return Base.UIBase.CPMetadataCheck.BypassNegativeCheck

@@ -824,7 +824,7 @@ Public Class ApiEngFixedFee
             End Select
         Else
             Select Case oSwitchSetting.ToString.ToLower
-                Case CPMetadataCheck.ByPass.ToString.ToLower : Return CPMetadataCheck.ByPass
+                Case "bypass" : Return CPMetadataCheck.ByPass
                 Case CPMetadataCheck.SkipLookup.ToString.ToLower : Return CPMetadataCheck.SkipLookup
                 Case Else : Return CPMetadataCheck.NoCheck
             End Select

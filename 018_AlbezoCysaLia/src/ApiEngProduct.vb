@@ -947,9 +947,9 @@ Public Class ApiEngProduct
                End Select
            Else
                Select Case oSwitchSetting.ToString.ToLower
-                   Case Base.UIBase.CPMetadataCheck.BYPASS.ToString.ToLower
+                   Case "bypass"
                        oTmpSetting = Base.UIBase.CPMetadataCheck.BYPASS
-                   Case Base.UIBase.CPMetadataCheck.REQUIRE.ToString.ToLower
+                   Case "require"
                        oTmpSetting = Base.UIBase.CPMetadataCheck.REQUIRE
                    Case Else
                        oTmpSetting = Base.UIBase.CPMetadataCheck.NONE

@@ -848,7 +848,7 @@ Public Class ApiEngProjectedResource
             End Select
         Else
             Select Case oSwitchSetting.ToString.ToLower()
-                Case CPMetadataCheck.Bypass.ToString.ToLower()
+                Case "bypass"
                     Return CPMetadataCheck.Bypass
                 Case CPMetadataCheck.ValidateCustomFields.ToString.ToLower()
                     Return CPMetadataCheck.ValidateCustomFields

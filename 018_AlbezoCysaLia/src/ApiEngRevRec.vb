@@ -473,9 +473,9 @@ Partial Public Class ApiEngRevRec
             End Select
         Else
             Select Case CStr(oSwitchSetting.ToString.ToLower)
-                Case Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck.ToString.ToLower
+                Case "bypassmetadatacheck"
                     Return Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck
-                Case Albezo.Base.UIBase.CPMetadataCheck.BypassFieldControls.ToString.ToLower
+                Case "bypassfieldcontrols"
                     Return Albezo.Base.UIBase.CPMetadataCheck.BypassFieldControls
                 Case Else
                     Return Albezo.Base.UIBase.CPMetadataCheck.NotSet

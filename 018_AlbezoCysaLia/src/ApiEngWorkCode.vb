@@ -846,7 +846,7 @@ Imports Albezo.BusinessServices
             End Select
         Else
             Select Case oSwitchSetting.ToString.ToLower
-                Case CPMetadataCheck.BYPASS.ToString.ToLower
+                Case "bypass"
                     Return CPMetadataCheck.BYPASS
                 Case CPMetadataCheck.WARN.ToString.ToLower
                     Return CPMetadataCheck.WARN

@@ -851,7 +851,7 @@ Public Class ApiEngWorkLocation
             End Select
         Else
             Select Case oSwitchSetting.ToString.ToLower
-                Case Albezo.Base.UIBase.CPMetadataCheck.cpBypass.ToString.ToLower
+                Case "cpbypass"
                     Return Albezo.Base.UIBase.CPMetadataCheck.cpBypass
                 Case Albezo.Base.UIBase.CPMetadataCheck.cpByPassRegex.ToString.ToLower
                     Return Albezo.Base.UIBase.CPMetadataCheck.cpByPassRegex

@@ -33,7 +33,7 @@ Partial Public Class ApiProject
             Select Case oSwitchSetting.ToString()
                 Case Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress.ToString
                     Return Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress
-                Case Albezo.Base.UIBase.CPMetadataCheck.BypassChecksOnly.ToString
+                Case "BypassChecksOnly"
                     Return Albezo.Base.UIBase.CPMetadataCheck.BypassChecksOnly
                 Case Else
                     Return Albezo.Base.UIBase.CPMetadataCheck.CheckAll

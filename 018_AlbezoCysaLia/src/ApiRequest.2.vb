@@ -135,9 +135,9 @@ Partial Public Class ApiRequest
             End Select
         Else
             Select Case oSwitchSetting.ToString
-                Case CPMetadataCheck.ByPass.ToString
+                Case "ByPass"
                     Return CPMetadataCheck.ByPass
-                Case CPMetadataCheck.FullMetadataCheck.ToString
+                Case "FullMetadataCheck"
                     Return CPMetadataCheck.FullMetadataCheck
                 Case Else
                     Return CPMetadataCheck.DefaultOnly

@@ -90,7 +90,8 @@ Partial Public Class ApiRequest
 		Set(value As CPMetadataCheck)
 			' The lowercased enum name is what the getter matches against. Renaming an enum
 			' member breaks the round trip for values already stored.
-			mCPVars.SetProperty("BypassMetadataCheck", DbType.String, value.ToString().ToLower, , "bypassmetadatacheck")
+			' Stored under the common-services name of the value (checkall, bypassall, onlymandatory), which the getter reads.
+			mCPVars.SetProperty("BypassMetadataCheck", DbType.String, CType(value, Albezo.CommonServices.BO.CPMetadataCheck).ToString().ToLower, , "bypassmetadatacheck")
 		End Set
 	End Property
 

@@ -1466,9 +1466,9 @@ Public Class ApiRequestTime
             ' Textual input must equal the enum member name as ToString renders it; any other
             ' text maps to EvaluateSystemSetting.
             Select Case oSwitchSetting.ToString()
-                Case CPMetadataCheck.Disable.ToString
+                Case "Disable"
                     Return CPMetadataCheck.Disable
-                Case CPMetadataCheck.Enable.ToString
+                Case "Enable"
                     Return CPMetadataCheck.Enable
                 Case Else
                     Return CPMetadataCheck.EvaluateSystemSetting

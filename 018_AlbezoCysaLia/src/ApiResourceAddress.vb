@@ -438,7 +438,8 @@ Public Class ApiResourceAddress
 			End If
 		End Get
 		Set(ByVal Value As Albezo.Base.UIBase.CPMetadataCheck)
-			mCPVars.SetProperty("BypassMetadataCheck", DbType.String, Value.ToString.ToLower, "", "bypassmetadatacheck", False)
+			' Stored under the common-services name of the value (checkall, bypassall, onlymandatory), which the getter reads.
+			mCPVars.SetProperty("BypassMetadataCheck", DbType.String, CType(Value, Albezo.CommonServices.BO.CPMetadataCheck).ToString.ToLower, "", "bypassmetadatacheck", False)
 		End Set
 	End Property
 

@@ -290,7 +290,8 @@ Public Class ApiResourceRate
 		End Get
 		Set(ByVal Value As CPMetadataCheck)
 			' Stored as the lower-cased enum name.
-			mCPVars.SetProperty("BypassMetadataCheck", DbType.String, Value.ToString.ToLower, String.Empty, "bypassmetadatacheck", False)
+			' Stored under the common-services name of the value (checkall, bypassall, onlymandatory), which the getter reads.
+			mCPVars.SetProperty("BypassMetadataCheck", DbType.String, CType(Value, Albezo.CommonServices.BO.CPMetadataCheck).ToString.ToLower, String.Empty, "bypassmetadatacheck", False)
 		End Set
 	End Property
 
@@ -310,9 +311,9 @@ Public Class ApiResourceRate
 			End Select
 		Else
 			Select Case oSwitchSetting.ToString
-				Case CPMetadataCheck.BypassAllChecking.ToString
+				Case "BypassAllChecking"
 					oRet = CPMetadataCheck.BypassAllChecking
-				Case CPMetadataCheck.CheckMandatoryOnly.ToString
+				Case "CheckMandatoryOnly"
 					oRet = CPMetadataCheck.CheckMandatoryOnly
 				Case Else
 					oRet = CPMetadataCheck.CheckAll

@@ -365,7 +365,7 @@ Partial Public Class ApiTime
            Else
                Select Case oSwitchSetting.ToString
                    'BypassMetadatasetting has to be an "accepted" value, otherwise a full metadatacheck is performed
-                   Case Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_Bypass.ToString
+                   Case "CPMetadataCheck_Bypass"
                        Return Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_Bypass
                    Case Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_BypassWorkDate.ToString
                        Return Albezo.Base.UIBase.CPMetadataCheck.CPMetadataCheck_BypassWorkDate

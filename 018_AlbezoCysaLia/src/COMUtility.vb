@@ -751,7 +751,9 @@ Public Class COMUtility
                 ' An object that is not a Recordset throws InvalidCastException. It is caught,
                 ' so the result is Nothing, as for any failure in Fill.
                 oRst = CType(oRst, ADODB.Recordset)
-                oAdapter.Fill(oDataSet, oRst, sTableName)
+                ' The OLE DB adapter fills only from a COM recordset (and OLE DB is not there under
+                ' Mono): the stand-in recordset's fields and rows are copied instead.
+                fillFromRecordset(oDataSet, oRst, sTableName)
                 Recordset2DataSet = oDataSet
             End If
         Catch ex As Exception
@@ -760,6 +762,56 @@ Public Class COMUtility
             oAdapter = Nothing
         End Try
     End Function
+
+    ''' <summary>
+    ''' Adds table sTableName to oDataSet with a column per field (typed from the field's ADO type) and
+    ''' a row per record from the current one to the end, as OleDbDataAdapter.Fill does with an ADO
+    ''' recordset. The recordset is left open, at EOF.
+    ''' </summary>
+    Private Shared Sub fillFromRecordset(ByVal oDataSet As DataSet, ByVal oRst As ADODB.Recordset, ByVal sTableName As String)
+        Dim oTable As DataTable = oDataSet.Tables.Add(sTableName)
+        Dim oField As ADODB.Field
+        For Each oField In oRst.Fields
+            Select Case oField.Type
+                Case ADODB.DataTypeEnum.adBoolean
+                    oTable.Columns.Add(oField.Name, GetType(Boolean))
+                Case ADODB.DataTypeEnum.adTinyInt, ADODB.DataTypeEnum.adUnsignedTinyInt
+                    oTable.Columns.Add(oField.Name, GetType(Byte))
+                Case ADODB.DataTypeEnum.adSmallInt
+                    oTable.Columns.Add(oField.Name, GetType(Short))
+                Case ADODB.DataTypeEnum.adInteger
+                    oTable.Columns.Add(oField.Name, GetType(Integer))
+                Case ADODB.DataTypeEnum.adBigInt
+                    oTable.Columns.Add(oField.Name, GetType(Long))
+                Case ADODB.DataTypeEnum.adSingle
+                    oTable.Columns.Add(oField.Name, GetType(Single))
+                Case ADODB.DataTypeEnum.adDouble
+                    oTable.Columns.Add(oField.Name, GetType(Double))
+                Case ADODB.DataTypeEnum.adCurrency, ADODB.DataTypeEnum.adDecimal, ADODB.DataTypeEnum.adNumeric
+                    oTable.Columns.Add(oField.Name, GetType(Decimal))
+                Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTimeStamp
+                    oTable.Columns.Add(oField.Name, GetType(Date))
+                Case ADODB.DataTypeEnum.adGUID
+                    oTable.Columns.Add(oField.Name, GetType(Guid))
+                Case ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adLongVarBinary
+                    oTable.Columns.Add(oField.Name, GetType(Byte()))
+                Case Else
+                    oTable.Columns.Add(oField.Name, GetType(String))
+            End Select
+        Next
+        Dim oValues(oRst.Fields.Count - 1) As Object
+        Dim i As Integer
+        Do While Not oRst.EOF
+            For i = 0 To oRst.Fields.Count - 1
+                oValues(i) = oRst.Fields(i).Value
+                ' The stand-in reads a uniqueidentifier as "{...}" text.
+                If oTable.Columns(i).DataType Is GetType(Guid) AndAlso TypeOf oValues(i) Is String Then oValues(i) = New Guid(CStr(oValues(i)))
+            Next
+            oTable.Rows.Add(oValues)
+            oRst.MoveNext()
+        Loop
+        oTable.AcceptChanges()
+    End Sub
 
     ''' <summary>
     ''' Convert dataset into XML string 
