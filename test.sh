@@ -8,7 +8,7 @@ results=$(mktemp -d)
 
 # Tests of the cache part talk to a real redis-server on 127.0.0.1.
 if command -v redis-server >/dev/null && ! redis-cli -h 127.0.0.1 ping >/dev/null 2>&1; then
-  redis-server --bind 127.0.0.1 --port 6379 --daemonize yes >/dev/null
+  redis-server --bind 127.0.0.1 --port 6379 --save "" --dir /tmp --daemonize yes >/dev/null
 fi
 
 if ! dotnet build Albezo.sln -c Release -nologo -v q; then
