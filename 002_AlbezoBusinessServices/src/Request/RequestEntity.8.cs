@@ -183,9 +183,7 @@ namespace Albezo.BusinessServices.Request
             {
                 RequestEntity obj = (RequestEntity)context.Target;
 
-                // Suspend is compared with boolean true here, while ValidateRequestTypeRule
-                // compares it against 0.
-                if (obj.Suspend.Equals(true) && obj.RequestType.Id.Equals("PR"))
+                if (obj.Suspend != 0 && obj.RequestType.Id.Equals("PR"))
                 {
                     PageContentNameValueList pageContentNameValueList = PageContentNameValueList.GetStrings("60230");
 

@@ -467,7 +467,8 @@ namespace Albezo.BusinessServices.Request
                 PageContentIds.EngagementCaption,
                 PageContentIds.CustomerCaption,
                 PageContentIds.InvoiceCaption,
-                PageContentIds.ProductCaption
+                PageContentIds.ProductCaption,
+                "70441" // the request type caption AddRules reads by key
             };
 
             // One command returns captions, metadata and the extra captions used by the rules,

@@ -8,8 +8,7 @@ using Csla;
 namespace Albezo.CommonServices.BO.Rules
 {
     /// <summary>
-    /// Adds the maximum-value error message unconditionally on every run, so when it fires must be
-    /// decided by whoever registers it.
+    /// Adds the maximum-value error message when the property's value is above the maximum.
     /// </summary>
     public class MaxValueRule<T>: CPBusinessRule where T: IComparable
     {
@@ -69,6 +68,10 @@ namespace Albezo.CommonServices.BO.Rules
 
         protected override void Execute(IRuleContext context)
         {
+            // Only a value above the limit breaks the rule (no value counts as the type's default).
+            var value = context.InputPropertyValues[PrimaryProperty];
+            if ((value == null ? default(T) : (T)Convert.ChangeType(value, typeof(T))).CompareTo(MaxValue) <= 0)
+                return;
             if (!IsAsync)
             {
                 var values = PageContentNameValueList.GetStrings(PageContentId);

@@ -8,8 +8,7 @@ using Csla;
 namespace Albezo.CommonServices.BO.Rules
 {
     /// <summary>
-    /// Adds the minimum-value error message unconditionally on every run, so when it fires must be
-    /// decided by whoever registers it.
+    /// Adds the minimum-value error message when the property's value is below the minimum.
     /// </summary>
     public class MinValueRule<T> : CPBusinessRule where T : IComparable
     {
@@ -70,6 +69,10 @@ namespace Albezo.CommonServices.BO.Rules
 
         protected override void Execute(IRuleContext context)
         {
+            // Only a value below the limit breaks the rule (no value counts as the type's default).
+            var value = context.InputPropertyValues[PrimaryProperty];
+            if ((value == null ? default(T) : (T)Convert.ChangeType(value, typeof(T))).CompareTo(MinValue) >= 0)
+                return;
             if (!IsAsync)
             {
                 var values = PageContentNameValueList.GetStrings(PageContentId);
