@@ -14,7 +14,8 @@ Public Class ProgramTests
             Finally
                 If Not p.HasExited Then p.Kill()
             End Try
-            Assert.Equal("", p.StandardError.ReadToEnd())
+            ' Mono's X11 driver now and then warns "Could not set X locale modifiers" under Xvfb: not the program's.
+            Assert.Equal("", p.StandardError.ReadToEnd().Replace("Could not set X locale modifiers" & vbLf, ""))
         End Using
     End Sub
 
