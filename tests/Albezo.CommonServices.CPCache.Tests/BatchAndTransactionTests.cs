@@ -67,9 +67,10 @@ namespace Albezo.CommonServices.CPCache.Tests
             batch.CreateBatch();
             batch.AddDeleteToBatch(key, regions[0]);
             batch.Execute();
-            Assert.False(Redis.Db.HashExists(regions[0], key));
 
+            // Execute sends without waiting; the read after it, on the same connection, comes back after the delete.
             IDictionary<string, Note> second = Read();
+            Assert.False(Redis.Db.HashExists(regions[0], key));
             Assert.NotNull(second);
             Assert.Equal(new[] { regions[1] }, second.Keys);
         }
