@@ -19,9 +19,13 @@ namespace CPVersionChecker.Tests
             {
                 using (var form = new CheckForm())
                 {
-                    typeof(CheckForm).GetMethod("btnRead_Click", BindingFlags.Instance | BindingFlags.NonPublic)
-                        .Invoke(form, new object[] { form, EventArgs.Empty });
                     var grid = (DataGrid)typeof(CheckForm).GetField("dataGrid1", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form);
+                    var read = (Button)typeof(CheckForm).GetField("btnRead", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form);
+                    // As a mouse click on Read: the grid has the focus, the focus moves to the button, then the click.
+                    form.Show();
+                    grid.Select();
+                    read.Select();
+                    read.PerformClick();
                     var table = Assert.IsType<DataTable>(grid.DataSource);
                     Assert.Equal(5, table.Rows.Count);
                     Assert.Equal("CPUtility.Main", table.Rows[0]["ProgId"]);
