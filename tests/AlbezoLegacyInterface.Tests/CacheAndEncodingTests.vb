@@ -57,6 +57,21 @@ Public Class CacheAndEncodingTests
     End Sub
 
     ''' <summary>
+    ''' The user's words for day, month and year come in a caprock.dictionary (as GetStrings hands
+    ''' them back), walked with For Each, and stand in the date format the script shows.
+    ''' </summary>
+    <Fact>
+    Public Sub ValidationScriptShowsTheDateWordsOfTheStrings()
+        StartWebRuntime()
+        Dim oStrings As Object = CreateObject("caprock.dictionary")
+        oStrings.Add("91247", "TT")
+        oStrings.Add("91246", "MM")
+        oStrings.Add("91245", "JJJJ")
+        Dim us As String = CreateObject("CPUtility.Main").BuildCultrueInfoJsValidate(1033, oStrings)
+        Assert.Contains("var jvusrDateFormat = ""MM/TT/JJJJ"";", us)
+    End Sub
+
+    ''' <summary>
     ''' HTML encoding lets through the tags that the server settings allow, so it needs the
     ''' database first.
     ''' </summary>
