@@ -27,15 +27,16 @@ Public NotInheritable Class SiteHost
     Public Shared ReadOnly Property Site As SiteHost
         Get
             SyncLock _lock
-                If _site Is Nothing Then _site = Start()
+                If _site Is Nothing Then _site = Start(_root)
                 Return _site
             End SyncLock
         End Get
     End Property
 
-    Private Shared Function Start() As SiteHost
+    ''' <summary>A copy of the site (in root), with these appSettings of its web.config (key, value, ...) set or added.</summary>
+    Public Shared Function Start(ByRef root As String, ByVal ParamArray settings As String()) As SiteHost
         Dim here As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim root As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "albezo-brarelia-" & Guid.NewGuid().ToString("N"))).FullName
+        root = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "albezo-brarelia-" & Guid.NewGuid().ToString("N"))).FullName
         Dim bin As String = Directory.CreateDirectory(Path.Combine(root, "bin")).FullName
         For Each file As String In Directory.GetFiles(here, "*.dll")
             IO.File.Copy(file, Path.Combine(bin, Path.GetFileName(file)))
@@ -55,8 +56,15 @@ Public NotInheritable Class SiteHost
         ' WSConnection hand out connections, so each call goes on to its API object's data access.
         Dim sql As XmlElement = CType(config.SelectSingleNode("//appSettings/add[@key='SQLSettings']"), XmlElement)
         sql.SetAttribute("value", Albezo.CysaLia.ApiConnection.GenerateConnectionStr("127.0.0.1", "Albezo", "albezo", "albezo"))
+        For i As Integer = 0 To settings.Length - 1 Step 2
+            Dim setting As XmlElement = CType(config.SelectSingleNode("//appSettings/add[@key='" & settings(i) & "']"), XmlElement)
+            If setting Is Nothing Then
+                setting = CType(config.SelectSingleNode("//appSettings").AppendChild(config.CreateElement("add")), XmlElement)
+                setting.SetAttribute("key", settings(i))
+            End If
+            setting.SetAttribute("value", settings(i + 1))
+        Next
         config.Save(Path.Combine(root, "web.config"))
-        _root = root
         Return CType(ApplicationHost.CreateApplicationHost(GetType(SiteHost), "/", root), SiteHost)
     End Function
 

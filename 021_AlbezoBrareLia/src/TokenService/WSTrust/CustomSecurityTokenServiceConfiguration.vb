@@ -42,7 +42,7 @@ Namespace TokenService.WSTrust
             doc.AppendChild(entity)
 
             Dim role As XmlElement = doc.CreateElement("RoleDescriptor", MetadataNamespace)
-            role.SetAttribute("type", "http://www.w3.org/2001/XMLSchema-instance", "fed:SecurityTokenServiceType")
+            role.Attributes.Append(doc.CreateAttribute("xsi:type", "http://www.w3.org/2001/XMLSchema-instance")).Value = "fed:SecurityTokenServiceType"
             role.SetAttribute("xmlns:fed", Common.WSFederationNamespace)
             role.SetAttribute("protocolSupportEnumeration", Common.WSFederationNamespace)
             entity.AppendChild(role)
