@@ -34,7 +34,7 @@ Partial Public Class ApiEngagement
 
         With mEngagement
             .ExternalClient = True
-            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.[Default])
+            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
 
             ' The customer is only assigned on add. An edit keeps the engagement's existing
             ' customer whatever Customer.Id holds.

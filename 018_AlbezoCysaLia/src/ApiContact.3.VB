@@ -67,7 +67,7 @@ Partial Public Class ApiContact
             With mContact
                 .ContactId = COMUtility.Guid2String(System.Guid.NewGuid)
                 Dim cs As Cp.Contact.ContactEntity = Cp.Contact.ContactEntity.NewContact(New Guid(.ContactId))
-                cs.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoCheck)
+                cs.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
 
                 cs.CustomerId = COMUtility.Empty2IdentityField(.Customer.Id)
                 cs.Name = .Name
@@ -235,7 +235,7 @@ Partial Public Class ApiContact
 
             Dim updates As String = "Updated through API: " & COMUtility.Empty2Nothing(mContact.HistoryUpdates, DbType.String, COMUtility.CPRetType.ReturnDataTypeMini, "")
             With mContact
-                cs.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoCheck)
+                cs.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
 
                 cs.CustomerId = COMUtility.Empty2IdentityField(.Customer.Id)
                 cs.Name = .Name

@@ -344,7 +344,7 @@ Partial Public Class ApiCustomer
             ' for a caller id that passed IsValidId.
             Dim customer As CustomerEntity = CustomerEntity.NewCustomer(New Guid(Me.CustomerId))
             With customer
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.None)  ' for force it apply to table
+                .SetMetaDataCheck(CMD.CPMetadataCheck.CheckAll)  ' for force it apply to table
                 .HistoryComment = sComments
                 .Name = Me.Name
                 .AlternateName = COMUtility.Empty2Nothing(Me.AlternateName, DbType.String, COMUtility.CPRetType.ReturnNothing, "")

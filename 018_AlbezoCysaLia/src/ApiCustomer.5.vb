@@ -74,7 +74,7 @@ Partial Public Class ApiCustomer
             Dim thisCust As CustomerEntity = CustomerEntity.GetCustomer(New Guid(CustomerId), True)
 
             With thisCust
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Standard)
+                .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
                 .HistoryComment = sHistoryUpdates
                 .Name = Name      'name of account
                 .AlternateName = Empty2Nothing(AlternateName, DbType.String, COMUtility.CPRetType.ReturnNothing, "")

@@ -620,8 +620,8 @@ Partial Public Class ApiCustomer
     End Sub
     ''' <summary>
     ''' Maps a switch value to CPMetadataCheck. When bisInputNumeric is True, "1" gives
-    ''' checkall, "2" gives ignoreall, and anything else, such as "0" or "3", gives
-    ''' checkRequired.
+    ''' checkall, "2" gives BypassAll, and anything else, such as "0" or "3", gives
+    ''' OnlyMandatory.
     ''' </summary>
     Private Function BypassMetadataCheckConvert(ByVal oSwitchSetting As Object, ByVal bisInputNumeric As Boolean) As Albezo.CommonServices.BO.CPMetadataCheck
         Dim _CPMetadataCheck As Albezo.CommonServices.BO.CPMetadataCheck
@@ -636,13 +636,13 @@ Partial Public Class ApiCustomer
                 Case "1"
                     _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.checkall
                 Case "2"
-                    _CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.ignoreall
+                    _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.BypassAll
                 Case Else
-                    _CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.checkRequired
+                    _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.OnlyMandatory
             End Select
         Else
             ' This path compares text against the enum member names. "checkall" gives
-            ' checkall, "ignoreall" gives ignoreall, and any other text gives checkRequired.
+            ' checkall, "ignoreall" gives BypassAll, and any other text gives OnlyMandatory.
             ' oSwitchSetting must not be Nothing here, because ToString is called on it.
             Select Case oSwitchSetting.ToString()
                 Case Albezo.CommonServices.BO.CPMetadataCheck.checkall.ToString
@@ -652,10 +652,10 @@ Partial Public Class ApiCustomer
                 Case Albezo.Base.UIBase.CPMetadataCheck.ignoreall.ToString
 
 
-                    _CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.ignoreall
+                    _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.BypassAll
                 Case Else
 
-                    _CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck.checkRequired
+                    _CPMetadataCheck = Albezo.CommonServices.BO.CPMetadataCheck.OnlyMandatory
             End Select
         End If
 

@@ -1577,7 +1577,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
         With item
             .ExternalClient = _ExternalClient
             ' The entity skips its own metadata check; Add has already run validateMetadata.
-            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.None_Bypass_Metadata_Check)
+            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
             If String.IsNullOrEmpty(BillingOffice.Id) Then
                 .BillingOfficeId = New IdentityField(Of Guid?)(Nothing)
             Else

@@ -1373,7 +1373,7 @@ Exit_Function:
             .ExternalClient = True
             ' Range checking on the entity is turned off here. The rates are range-checked by
             ' validateMe, which Add runs before this.
-            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassRange)
+            .SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassAll)
 
             ' Add starts a new trail holding only this comment. Modify prepends to the
             ' existing one.

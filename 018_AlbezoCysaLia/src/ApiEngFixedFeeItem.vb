@@ -1681,7 +1681,7 @@ Public Class ApiEngFixedFeeItem
                                    'Set _ExternalClient for all ability control for DataPortal.
                                    .ExternalClient = True
                                    'Set MetaDataCheck
-                                   .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Yes)
+                                   .SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.CheckAll)
 
 
                                    'Billed 

@@ -1150,7 +1150,7 @@ Public Class ApiEngProduct
                        .ExternalClient = _ExternalClient   'always true
                        ' The business object is always told to require metadata, whatever
                        ' BypassMetadataCheck the caller set on this API object.
-                       .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.REQUIRE)
+                       .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.OnlyMandatory)
 
                        .Comments = Me.Description
                        .FixedCost = Me.FixedCost

@@ -750,7 +750,7 @@ Public Class ApiEngProjectedResource
                 .ExternalClient = True
                 ' The child's own metadata and custom-field check is reduced, because this API
                 ' runs its own metadata validation in validateMe.
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.ExcludeCustomFieldsAndMetaData)
+                .SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassAll)
 
                 ' BillingRoleId As Albezo.CommonServices.BO.DataTypes.IdentityField(Of Global.System.Nullable(Of System.Guid)),
                 If String.IsNullOrEmpty(Me.BillingRole.Id) Then

@@ -1120,7 +1120,7 @@ Public Class ApiEngRequestProcessingRule
 
         With ar
             .ExternalClient = _ExternalClient
-            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.SkipMetadataCheck) 'BypassNoMetadataCheck
+            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll) 'BypassNoMetadataCheck
 
             ' An empty id is written as NullId_Value, so the field always receives a Guid value.
             If String.IsNullOrEmpty(Me.BillingRole.Id) Then

@@ -1462,7 +1462,7 @@ Public Class ApiEngRequestSLA
             ' System metadata validation is switched off on the item. validateMe has already run
             ' validateMetadata unless it was bypassed.
             .ExternalClient = True
-            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoSysValidation)
+            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
 
             ' A blank product id leaves the item's product unchanged.
             If String.IsNullOrEmpty(Me.Product.Id) = False Then

@@ -777,7 +777,7 @@ Partial Public Class ApiEngRevRec
             .ExternalClient = True
             ' The entity's own metadata check is bypassed because validateMe has already applied
             ' this object's metadata rules, unless the caller chose to bypass them.
-            .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck)
+            .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
 
             .CostCenterType = Me.CostCenterType
             ' An empty GL id becomes Guid.Empty here, because New Guid would throw on an empty

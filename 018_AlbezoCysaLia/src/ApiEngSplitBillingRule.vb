@@ -1219,7 +1219,7 @@ Public Class ApiEngSplitBillingRule
             End If
 
             oMainEngagement.ExternalClient = True
-            oMainEngagement.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Enabled)
+            oMainEngagement.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
             ' Must come after validateAll, which fills the save list read here.
             PopulateSplitBillingRules(oMainEngagement)
 

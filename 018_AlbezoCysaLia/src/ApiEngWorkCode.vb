@@ -1134,7 +1134,7 @@ Imports Albezo.BusinessServices
                 .ExternalClient = ApiEngWorkCode._ExternalClient
                 ' Metadata rules were already applied in validateMe according to
                 ' BypassMetadataCheck, so the entity is told to skip them.
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BYPASS)
+                .SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassAll)
                 .AllCodeOver = AllowRTCodeOverride
                 ' An empty default id is saved as an empty IdentityField. Passing an empty string
                 ' to New Guid would throw.

@@ -956,7 +956,7 @@ Public Class ApiEngWorkLocation
 
             With mEngagementTaxation
                 .ExternalClient = True
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.cpBypass)
+                .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
                 .AllLocOver = AllowRTLocOverride
 
                 ' An empty id is sent as a null identity. Any other value must be a GUID

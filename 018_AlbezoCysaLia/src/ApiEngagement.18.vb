@@ -86,7 +86,7 @@ Partial Public Class ApiEngagement
                             If (Not mPRCreate Is Nothing) Then
 
                                 mPRCreate.ExternalClient = True
-                                mPRCreate.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Field)
+                                mPRCreate.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
                                 ' An empty id clears the field to null. Billing office and task
                                 ' are handled differently: an empty id there leaves the current
                                 ' value unchanged.
@@ -268,7 +268,7 @@ Partial Public Class ApiEngagement
                             If (Not mSLACreate Is Nothing) Then
 
                                 mSLACreate.ExternalClient = True
-                                mSLACreate.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Field)
+                                mSLACreate.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
 
                                 ' An empty product id leaves the current product unchanged.
                                 If Not String.IsNullOrEmpty(slaEntity.Product.Id) Then

@@ -75,7 +75,7 @@ Partial Public Class ApiEngagement
 
                         If Not crRule Is Nothing Then
                             crRule.ExternalClient = True
-                            crRule.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.SaveChanges)
+                            crRule.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
 
 #Region "Required common fields code to update entity object"
 
@@ -251,7 +251,7 @@ Partial Public Class ApiEngagement
 
                     If Not sbRule Is Nothing Then
                         sbRule.ExternalClient = True
-                        sbRule.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.SaveChanges)
+                        sbRule.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
 
                         ' Empty customer or contact ids and a Decimal.MinValue percentage leave
                         ' the stored values unchanged.

@@ -76,7 +76,7 @@ Partial Public Class ApiEngagement
 
                         If Not FixedFee Is Nothing Then
                             FixedFee.ExternalClient = True
-                            FixedFee.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Full)
+                            FixedFee.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
                             FixedFee.Billed = objFixedFee.Billed
                             ' MinValue means the caller sent no value, so the stored amount is
                             ' kept. The same rule applies to the date below.

@@ -99,7 +99,7 @@ Partial Public Class ApiEngagement
                                         'Set External client
                                         mFixedFeeScheduleAdapter.ExternalClient = True
                                         ' Defaulting the metadata bypass flag to execute the metadata checks.
-                                        mFixedFeeScheduleAdapter.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Execute)
+                                        mFixedFeeScheduleAdapter.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.CheckAll)
                                         mFixedFeeScheduleAdapter.Billed = item.Billed
                                         ' Decimal.MinValue marks an amount that was not
                                         ' supplied. The stored value is then left as it is,

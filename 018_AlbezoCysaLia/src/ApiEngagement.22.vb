@@ -101,7 +101,7 @@ Partial Public Class ApiEngagement
                                     ' Processing any override marks both the override and its
                                     ' parent fixed fee as external client.
                                     mFixedFee.ExternalClient = True
-                                    mSplitBill.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.cpMetadataCheck_Max_Length)
+                                    mSplitBill.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.CheckAll)
                                     If Not String.IsNullOrEmpty(sFFSplitBill.EngagementFixedFee.Id) Then
                                         mSplitBill.EngagementFixedFeeId = New Guid(sFFSplitBill.EngagementFixedFee.Id)
                                     End If
@@ -322,7 +322,7 @@ Partial Public Class ApiEngagement
                                     ' Processing any override marks both the override and its
                                     ' parent product as external client.
                                     mProduct.ExternalClient = True
-                                    mSplitBill.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.cpMetadataCheck_Max_Length)
+                                    mSplitBill.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.CheckAll)
                                     If Not String.IsNullOrEmpty(sProductSplitBill.EngagementProduct.Id) Then
                                         mSplitBill.EngagementProductID = New Guid(sProductSplitBill.EngagementProduct.Id)
                                     End If

@@ -119,7 +119,7 @@ Partial Public Class ApiEngagement
                                         oFixedFeeItem.ExternalClient = True
                                         oFixedFeeScheduleItem.ExternalClient = True
 
-                                        oFFSplitBilling.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Required)
+                                        oFFSplitBilling.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.OnlyMandatory)
 
                                         If Not String.IsNullOrEmpty(oSplitFFI.EngagementFixedFee.Id) Then
                                             oFFSplitBilling.EngagementFixedFeeId = New Guid(oSplitFFI.EngagementFixedFee.Id)
@@ -304,7 +304,7 @@ Partial Public Class ApiEngagement
                 oSplitBillRule = mList.NewItem(oFFSplitBilling.SplitEngagementId)
                 If oSplitBillRule IsNot Nothing Then
                     oSplitBillRule.ExternalClient = True
-                    oSplitBillRule.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Required)
+                    oSplitBillRule.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.OnlyMandatory)
                     If Not String.IsNullOrEmpty(oFFSplitBilling.CustomerId.Id.ToString()) Then
                         oSplitBillRule.CustomerId = New IdentityField(Of Guid)(oFFSplitBilling.CustomerId.Id)
                     End If
@@ -321,7 +321,7 @@ Partial Public Class ApiEngagement
                 oSplitBillRule = mList.NewItem(oProSplitBilling.SplitEngagementId)
                 If oSplitBillRule IsNot Nothing Then
                     oSplitBillRule.ExternalClient = True
-                    oSplitBillRule.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Required)
+                    oSplitBillRule.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.OnlyMandatory)
                     If Not String.IsNullOrEmpty(oProSplitBilling.CustomerId.Id.ToString()) Then
                         oSplitBillRule.CustomerId = New IdentityField(Of Guid)(oProSplitBilling.CustomerId.Id)
                     End If

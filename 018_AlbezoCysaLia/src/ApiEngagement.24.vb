@@ -87,7 +87,7 @@ Partial Public Class ApiEngagement
                         ' an item with a RateId is just recorded as kept.
                         If Not mBillingRate Is Nothing Then
                             mBillingRate.ExternalClient = True
-                            mBillingRate.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Skip)
+                            mBillingRate.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
                             If String.IsNullOrEmpty(eRate.BillingOffice.Id) Then
                                 mBillingRate.BillingOfficeId = New IdentityField(Of Guid?)()
                             Else
@@ -391,7 +391,7 @@ Partial Public Class ApiEngagement
                                         End If
                                         If Not mBillingRateHistory Is Nothing Then
                                             mBillingRateHistory.ExternalClient = True
-                                            mBillingRateHistory.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Skip)
+                                            mBillingRateHistory.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
                                             ' Runs before HistoryComments is copied below, so
                                             ' the copied text includes this update.
                                             eRateHistory.updateCommentHistory(bCreate)

@@ -88,7 +88,7 @@ Partial Public Class ApiEngagement
 
                         If Not mProductEntity Is Nothing Then
                             mProductEntity.ExternalClient = True
-                            mProductEntity.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Yes)
+                            mProductEntity.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
                             mProductEntity.Comments = mEngProduct.Description
                             mProductEntity.FixedCost = mEngProduct.FixedCost
                             mProductEntity.EngagementFixed = mEngProduct.FixedCostOverride

@@ -480,7 +480,7 @@ Partial Public Class ApiOpportunity
                 .ExternalClient = True
                 ' The entity's own metadata check is always suppressed. ValidateMe runs the
                 ' metadata check unless it is bypassed.
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Suppress)
+                .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
             End With
         Catch ex As Exception
             mCPExD.CopyError(ex)

@@ -78,7 +78,7 @@ Partial Public Class ApiOpportunity
 ADD:
                     aOppFixedFee = BusinessServices.Opportunity.WrkFixedFeesEntity.NewWrkFixedFees(COMUtility.GetGUID(OpportunityId), FFGUID)
                     aOppFixedFee.ExternalClient = True
-                    aOppFixedFee.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoCheck)
+                    aOppFixedFee.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassAll)
 
                     aOppFixedFee.EditPastFiscal = True
                     aOppFixedFee.OpportunityId = mOpportunity.OpportunityId
@@ -105,7 +105,7 @@ ADD:
 
                     If Not aOppFixedFee Is Nothing Then
                         aOppFixedFee.ExternalClient = True
-                        aOppFixedFee.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoCheck)
+                    aOppFixedFee.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassAll)
                         aOppFixedFee.EditPastFiscal = True
                         ' Updates are partial: each field is overwritten only when supplied.
                         ' Only a changed date or amount turns on even redistribution.
@@ -227,7 +227,7 @@ ADD:
 ADD:
                     aOppProd = BusinessServices.Opportunity.WrkDetailEntity.NewWrkDetail(COMUtility.GetGUID(OpportunityId), ProdGUID)
                     aOppProd.ExternalClient = True
-                    aOppProd.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoCheck)
+                    aOppProd.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassAll)
 
                     aOppProd.EditPastFiscal = True
                     aOppProd.OpportunityId = mOpportunity.OpportunityId
@@ -257,7 +257,7 @@ ADD:
                         ' force redistribution here.
                         bNeedRedistr = False
                         aOppProd.ExternalClient = True
-                        aOppProd.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.NoCheck)
+                    aOppProd.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassAll)
                         aOppProd.EditPastFiscal = True
                         ' Only a change in date, quantity, price, cost or discount triggers
                         ' redistribution. Values of zero or less, and Date.MinValue, mean not

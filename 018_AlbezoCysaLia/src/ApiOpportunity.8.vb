@@ -94,7 +94,7 @@ Partial Public Class ApiOpportunity
           oSvc.SetAdditionalParameters(Me.OpportunityId, Me.BillingType.Id, Me.CostCenter.Id, Me.BillingOffice.Id, Me.OpportunityCurrency.Id, Me.FPBillingOffice.Id)
           WrkService = BusinessServices.Opportunity.WrkServiceEntity.NewWrkService(COMUtility.GetGUID(OpportunityId), addServiceId)
           WrkService.ExternalClient = True
-          WrkService.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Off)
+          WrkService.SetMetaDataCheck(BO.CPMetadataCheck.BypassAll)
           WrkService.EditPastFiscal = True
           WrkService.OpportunityId = mOpportunity.OpportunityId
           WrkService.FixedFee = oSvc.IsFixedFee
@@ -148,7 +148,7 @@ Partial Public Class ApiOpportunity
           End If
           addServiceId = New Guid(oSvc.ServiceId)
           WrkService.ExternalClient = True
-          WrkService.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Off)
+          WrkService.SetMetaDataCheck(BO.CPMetadataCheck.BypassAll)
           WrkService.EditPastFiscal = True
           ' Update is a partial overwrite: most fields change only when the request carries a
           ' positive number or a non-empty id, so zero or blank means "keep the stored value"

@@ -1216,7 +1216,7 @@ Public Class ApiProduct
                 Dim oNewProduct As ProductEntity = ProductEntity.NewProduct(New Guid(.ProductId))
                 ' Metadata rules are checked earlier by ValidateMetadata inside
                 ' ValidateProductData. The entity's own metadata check is set to Ignore.
-                oNewProduct.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Ignore)
+                oNewProduct.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
                 ' Only the fields below are written. ProductDetailDescription,
                 ' ConvertOnCurrChg, the two RevRec GL codes, WorkgroupId and Deleted are
                 ' returned by the Get methods but keep the new entity's defaults here.
@@ -1373,7 +1373,7 @@ Public Class ApiProduct
                 oProduct = Albezo.BusinessServices.Product.ProductEntity.GetProduct(New System.Guid(.ProductId))
                 ' Metadata rules were checked in ValidateProductData. The entity's own
                 ' metadata check is set to Ignore.
-                oProduct.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Ignore)
+                oProduct.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
                 ' Only the fields below are written. ProductDetailDescription,
                 ' ConvertOnCurrChg, the two RevRec GL codes, WorkgroupId and Deleted keep
                 ' their stored values.

@@ -648,7 +648,7 @@ Partial Public Class ApiProject
 
 
                         ' Metadata checking is bypassed for each split-bill item written here.
-                        Call mSplitBill.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassCheck)
+                        Call mSplitBill.SetMetaDataCheck(CommonServices.BO.CPMetadataCheck.BypassAll)
 
                         If Not String.IsNullOrEmpty(oProjSplitBillOver.Project.Id) Then mSplitBill.ProjectId = New Guid(oProjSplitBillOver.Project.Id)
 

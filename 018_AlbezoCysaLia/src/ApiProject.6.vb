@@ -185,7 +185,7 @@ Partial Public Class ApiProject
             ' New Guid throws if ProjectId cannot be parsed. The outer Catch turns that into
             ' an error code.
             oProject = BusinessServices.Project.ProjectEntity.NewProject(New System.Guid(ProjectId))
-            oProject.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress)
+            oProject.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
             validateConnection()
 
             ' Exists checks the id just assigned against non-deleted projects, so reusing a
@@ -581,7 +581,7 @@ Partial Public Class ApiProject
 
             Dim oProject As BusinessServices.Project.ProjectEntity = BusinessServices.Project.ProjectEntity.GetProject(New System.Guid(ProjectId), True)
 
-            oProject.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassAndSuppress)
+            oProject.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
 
             assignValues(oProject, "OUT")
 

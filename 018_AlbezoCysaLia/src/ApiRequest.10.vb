@@ -48,7 +48,7 @@ Partial Public Class ApiRequest
                 Dim newId As Guid = Guid.NewGuid
                 Dim oReq As RequestEntity = RequestEntity.NewRequest(newId)
                 With oReq
-                    .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.PerformCheck)
+                    .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
                     .CustomerId = COMUtility.Empty2IdentityField(Customer.Id)
                     .EngagementId = COMUtility.Empty2IdentityField(Engagement.Id)
                     .Initiator = COMUtility.Empty2IdentityField(IIf(Initiator.Id = "", mCPCon.AlbezoUserId, Initiator.Id))

@@ -434,7 +434,7 @@ out:
 					End If
 
 					With oBudReq
-						.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.PerformCheck)
+						.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
 						.HelpDeskId = COMUtility.Empty2IdentityField(HelpDesk.Id)
 						.Product = COMUtility.Empty2IdentityField(Product.Id)
 						.RequestType = COMUtility.Empty2CodeField(RequestType.Id)

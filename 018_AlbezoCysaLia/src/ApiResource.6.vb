@@ -48,7 +48,7 @@ Partial Public Class ApiResource
 
             With _oResource
                 .ExternalClient = True
-                .SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.Metadata)
+                .SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
 
                 .FirstName = FirstName
                 .LastName = LastName

@@ -599,7 +599,7 @@ Public Class ApiResourceRate
 			' Entity-level metadata checking is switched off here; metadata rules are applied
 			' through ValidateMe instead.
 			_oCPResource.ExternalClient = True
-			_oCPResource.SetMetaDataCheck(Albezo.Base.UIBase.CPMetadataCheck.BypassAllChecking)
+			_oCPResource.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.BypassAll)
 			_oCPResource.WebPassword = GetWebPassword(_oCPResource.ResourceId.ToString)
 		Catch ex As Exception
 			objException.CopyError(ex, True)

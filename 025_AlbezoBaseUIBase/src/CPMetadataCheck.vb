@@ -1,7 +1,8 @@
 ''' <summary>
 ''' How much of the metadata validation an API object runs on save. 0 to 2 keep the numbers of the
-''' common-services CPMetadataCheck enums. Several names share one value, so Enum.ToString of a
-''' shared value gives any one of them.
+''' common-services CPMetadataCheck enums; an entity's own metadata check is set with the common-
+''' services BO enum's members. Several names share one value, so Enum.ToString of a shared value
+''' gives any one of them.
 ''' </summary>
 Public Enum CPMetadataCheck
 
@@ -16,7 +17,6 @@ Public Enum CPMetadataCheck
     ValidateAll = 0
     NoBypass = 0
     DontBypassCheck = 0
-    Standard = 0
     [Default] = 0
     UseDefault = 0
     Enable = 0
@@ -89,26 +89,11 @@ Public Enum CPMetadataCheck
     Suppress = 26
     BypassAndSuppress = 27
 
-    ' Further settings the API objects name; no caller shows their numbers.
+    ' Further settings the API objects compare by name; no caller shows their numbers.
     BypassMetadataCheck_Disabled = 28
     BypassMetadataCheck_Enabled = 29
     DefaultBypassMetadataCheck = 30
-    BypassRange = 31
-    Enabled = 32
-    ExcludeCustomFieldsAndMetaData = 33
-    Execute = 34
-    Field = 35
-    Full = 36
     HybridCulture = 37
-    Ignore = 38
     Mandatory = 39
-    Metadata = 40
-    Off = 41
-    PerformCheck = 42
-    Required = 43
-    SaveChanges = 44
-    Skip = 45
-    checkRequired = 46
-    cpMetadataCheck_Max_Length = 47
     ignoreall = 48
 End Enum

@@ -321,7 +321,7 @@ namespace Albezo.BusinessServices.Request
                             LoadProperty(IsQuantityDisabledProperty, false);
                             LoadProperty(HasNotCommittedInvoiceProperty, false);
                             LoadProperty(IsRequestTemplateProperty, false);
-                            LoadProperty(MetaDataCheckProperty, CPMetadataCheck.Off);
+                            LoadProperty(MetaDataCheckProperty, CPMetadataCheck.BypassAll);
                         }
                     }
                     // Output parameters of a stored procedure are filled only once its reader is

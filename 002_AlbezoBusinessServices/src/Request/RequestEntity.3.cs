@@ -236,7 +236,7 @@ namespace Albezo.BusinessServices.Request
             LoadProperty(IsRequestTemplateProperty, true);
             // Template requests use the metadata check for template-required values, not the one
             // for normal requests.
-            LoadProperty(MetaDataCheckProperty, CPMetadataCheck.TemplateRequiredValue);
+            LoadProperty(MetaDataCheckProperty, CPMetadataCheck.OnlyMandatory);
             SetupPropertyTracking();
             BusinessRules.CheckRules();
         }

@@ -276,7 +276,7 @@ namespace Albezo.BusinessServices.Request
 					LoadProperty(HasNotCommittedInvoiceProperty, false);
 					// This flag is set only in this method; the request fetch never loads it.
 					LoadProperty(IsRequestTemplateProperty, true);
-                    LoadProperty(MetaDataCheckProperty, CPMetadataCheck.Create);
+                    LoadProperty(MetaDataCheckProperty, CPMetadataCheck.CheckAll);
                 }
 			}
             // As with requests, the count is read after the reader's using block ends, because

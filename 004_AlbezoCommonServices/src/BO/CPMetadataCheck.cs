@@ -29,14 +29,7 @@ namespace Albezo.CommonServices.BO
         /// <summary>
         /// Perform all checks except mandatory fields.
         /// </summary>
-        CheckAllButMandatory = 4,
-
-        /// <summary>
-        /// Further settings the entities name; no caller shows their numbers.
-        /// </summary>
-        Off = 5,
-        TemplateRequiredValue = 6,
-        Create = 7
+        CheckAllButMandatory = 4
     }
 
     /// <summary>

@@ -1,0 +1,59 @@
+Imports Albezo.BusinessServices.Product
+Imports Albezo.CommonServices.CPCache
+Imports Albezo.CommonServices.MetaDataV2
+Imports Albezo.CommonServices.Shared
+Imports Xunit
+
+''' <summary>
+''' ApiProduct.CreateProduct as the web service's Product.CreateProduct calls it: the API object runs its
+''' own metadata validation, then hands the new product entity a bypass of the entity's metadata check.
+''' The configured metadata makes the product's detail description (which CreateProduct does not write)
+''' mandatory; it is put in the cache the business objects read before SQL Server, under the language,
+''' company profile and application type the API object fills the context with.
+''' </summary>
+Public Class ApiProductTests
+
+    Public Sub New()
+        StartWebRuntime()
+        Csla.ApplicationContext.GlobalContext.Clear()
+        Csla.ApplicationContext.GlobalContext("CompanyProfile") = "ITD"
+        Dim detail As New MetaDataEntityDTO With {
+            .Entity = "Product", .BOName = "ProductEntity", .BOPropertyName = "ProductDetailDescription",
+            .Field = "ProductDetailDescription", .FieldCaption = "Detail description", .Mandatory = "1",
+            .SystemMandatory = "0", .DuplicateCheck = "0", .NotEditable = "0", .LockedAfterEntry = "0",
+            .Hidden = "0", .Format = String.Empty}
+        MemCache(Of List(Of MetaDataEntityDTO)).CachePut("EITDE~ProductEntity~", New List(Of MetaDataEntityDTO) From {detail}, CacheRegion.Metadata, Nothing, False, True, CacheSerializer.Json)
+        MemCacheExtension.CachePut(New ServerSettingsInfoDTO With {.AlternateNameSeparator = ", ", .LoginServicesPath = "login", .SwaggerUIPath = "swagger/ui", .SwaggerPath = "swagger"},
+                                   CacheKeys.ServerSettingsInfo, CacheRegion.EternalWithEvictionHigh, Nothing, False, True, CacheSerializer.Xml)
+    End Sub
+
+    <Fact>
+    Public Sub CreateProduct_SavesTheEntityWithoutItsOwnMetadataCheck()
+        Dim product As New ApiProduct()
+        product.ProductCategoryId = "{6F9619FF-8B86-D011-B42D-00C04FC964FF}"
+        product.ProductStatus = "{11111111-2222-3333-4444-555555555555}"
+        product.ProductName = "Widget"
+        product.ProductCurrency = "USD"
+        Dim api As New ApiProduct()
+        api.CPConnection = ConnectedAsWebService()
+
+        ' No broken rule held the entity back: it was saved, and the save failed at the server SQLSettings
+        ' names (a broken rule would be listed, with -1 returned and nothing thrown).
+        Dim thrown As ApiException = Assert.Throws(Of ApiException)(Function() api.CreateProduct(product, ""))
+        Assert.Contains("DataPortal.Update failed", thrown.Message)
+        Assert.DoesNotContain("RuleName:", api.CPException.Message)
+    End Sub
+
+    <Fact>
+    Public Sub AFullMetadataCheckStillBreaksTheMandatoryRule()
+        Csla.ApplicationContext.GlobalContext("Language") = "E"
+        Csla.ApplicationContext.GlobalContext("CodeId") = "USA"
+        Csla.ApplicationContext.GlobalContext("ApplicationType") = "E"
+        Dim product As ProductEntity = ProductEntity.NewProduct()
+
+        product.SetMetaDataCheck(Albezo.CommonServices.BO.CPMetadataCheck.CheckAll)
+
+        Assert.Contains("ApiErrorCode=-80", product.GetAllBrokenRules().Single().RuleName)
+    End Sub
+
+End Class
