@@ -1,7 +1,5 @@
 Imports System.Configuration
 Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
 Imports System.Web
 Imports Albezo.Workflow
 Imports Xunit
@@ -18,11 +16,8 @@ Public Class WorkflowTests
     ''' appSettings: the client one, reading the tests' App.config, is put back.
     ''' </summary>
     Private Shared Sub PageRequest()
-        Dim field As FieldInfo = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic)
-        Dim clientSystem As Object = field?.GetValue(Nothing)
-        RuntimeHelpers.RunClassConstructor(GetType(HttpRuntime).TypeHandle)
+        StartWebRuntime()
         HttpContext.Current = New HttpContext(New Hosting.SimpleWorkerRequest("/", Path.GetTempPath(), "Workflow.aspx", "", New StringWriter()))
-        If clientSystem IsNot Nothing Then field.SetValue(Nothing, clientSystem)
     End Sub
 
     <Fact>

@@ -1,8 +1,5 @@
 Imports System.Configuration
 Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
-Imports System.Web
 Imports Albezo.Base.UIBase
 Imports Xunit
 
@@ -70,19 +67,6 @@ Friend Module TestSupport
         Directory.CreateDirectory(LogFolder)
         Albezo.CommonServices.EnterpriseLibrary.Initialize()
         _hostStarted = True
-    End Sub
-
-    ''' <summary>
-    ''' Starts System.Web's runtime, as a broken metadata rule does when it writes its codes into the rule's
-    ''' URI (HttpUtility). On Mono, the runtime puts its web configuration system in the place of the client
-    ''' one when it starts, and outside a web host that one has no appSettings: the client system, which
-    ''' reads this assembly's config, is put back.
-    ''' </summary>
-    Friend Sub StartWebRuntime()
-        Dim field As FieldInfo = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic)
-        Dim clientSystem As Object = field?.GetValue(Nothing)
-        RuntimeHelpers.RunClassConstructor(GetType(HttpRuntime).TypeHandle)
-        If clientSystem IsNot Nothing Then field.SetValue(Nothing, clientSystem)
     End Sub
 
     ''' <summary>Today's API log file (the web service writes "ws" + yyMMdd + ".log").</summary>

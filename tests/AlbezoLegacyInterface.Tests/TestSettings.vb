@@ -1,7 +1,3 @@
-Imports System.Configuration
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
-Imports System.Web
 Imports Xunit
 
 ' The tests change the thread culture and share the cache: one at a time.
@@ -27,18 +23,5 @@ Friend Module TestSettings
             Return oCrypto.Encrypt(plainText)
         End Using
     End Function
-
-    ''' <summary>
-    ''' Starts System.Web's runtime, as a call that reaches HttpRuntime.Cache does. On Mono, the
-    ''' runtime puts its web configuration system in the place of the client one when it starts, and
-    ''' outside a web host that one has no appSettings: the client system, which reads this
-    ''' assembly's config, is put back.
-    ''' </summary>
-    Friend Sub StartWebRuntime()
-        Dim field As FieldInfo = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic)
-        Dim clientSystem As Object = field?.GetValue(Nothing)
-        RuntimeHelpers.RunClassConstructor(GetType(HttpRuntime).TypeHandle)
-        If clientSystem IsNot Nothing Then field.SetValue(Nothing, clientSystem)
-    End Sub
 
 End Module
