@@ -600,6 +600,8 @@ namespace Albezo.BusinessServices.Budget
                 BusinessRules.AddRule(new ValidateDatesRule(UseRevRecRulesProperty, "", "", -1));
                 BusinessRules.AddRule(new ValidateDatesRule(EditPastFiscalProperty, "", "", -1));
                 BusinessRules.AddRule(new ValidateDatesRule(IncludedInTotalProperty, "", "", -1));
+                BusinessRules.AddRule(new ValidateRevenueMethodRule(RevenueMethodProperty, "", "", -1));
+                BusinessRules.AddRule(new ValidateRevenueMethodRule(UseRevRecRulesProperty, "", "", -1));
 
                 // The caption comes from page content "203044", and the message comes from page
                 // content "99909".
@@ -694,7 +696,7 @@ namespace Albezo.BusinessServices.Budget
 
                 if (obj.UseRevRecRules)
                 {
-                    if (obj.RevenueMethod == null)
+                    if (obj.RevenueMethod == null || obj.RevenueMethod.IsEmpty)
                     {
                         // "A revenue recognition rule must be used with a FP."
                         PageContentNameValueList pageContent = PageContentNameValueList.GetStrings("95498");
