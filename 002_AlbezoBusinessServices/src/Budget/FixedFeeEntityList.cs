@@ -224,8 +224,10 @@ namespace Albezo.BusinessServices.Budget
                             if (entity != null && entity.Schedules == null)
                                 entity.Schedules = FixedFeeScheduleEntityList.NewList();
                         }
-                        // When no fee line matches the id, entity is null here even though the
-                        // guard above skipped creating the list, so such a row fails.
+                        // When no fee line matches the id, entity is null here and the row is
+                        // skipped.
+                        if (entity == null)
+                            continue;
                         entity.Schedules.RaiseListChangedEvents = false;
                         entity.Schedules.Add(FixedFeeScheduleEntity.GetItem(dr));
                         entity.Schedules.RaiseListChangedEvents = true;
@@ -245,6 +247,8 @@ namespace Albezo.BusinessServices.Budget
                             if (entity != null && entity.Milestones == null)
                                 entity.Milestones = FixedFeeMilestoneEntityList.NewList();
                         }
+                        if (entity == null)
+                            continue;
                         entity.Milestones.RaiseListChangedEvents = false;
                         entity.Milestones.Add(MilestoneEntity.GetItem(dr));
                         entity.Milestones.RaiseListChangedEvents = true;
