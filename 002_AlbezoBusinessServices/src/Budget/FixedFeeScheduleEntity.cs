@@ -253,6 +253,7 @@ namespace Albezo.BusinessServices.Budget
                 database.AddInParameter(cmd, "@ExchangeRate", DbType.Decimal, ReadProperty(ExchangeRateProperty));
 
                 cmd.ExecuteNonQuery();
+                LoadProperty(StatusProperty, "I");
             }
 
             // update child objects

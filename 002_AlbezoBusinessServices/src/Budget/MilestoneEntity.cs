@@ -443,6 +443,7 @@ namespace Albezo.BusinessServices.Budget
           db.AddInParameter(dbCommand, "@Status", DbType.String, "I");
           db.AddInParameter(dbCommand, "@ExchangeRate", DbType.Decimal, ReadProperty(ExchangeRateProperty));
           dbCommand.ExecuteNonQuery();
+          LoadProperty(StatusProperty, "I");
         }
       }
      }
