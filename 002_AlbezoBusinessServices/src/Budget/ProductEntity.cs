@@ -353,7 +353,7 @@ namespace Albezo.BusinessServices.Budget
                                 // The original date was inside the open range. A new date must
                                 // also start on or after CurrentStartDate, so a row cannot be
                                 // moved back into a closed period.
-                                if (target.BudgetProductDate.Value < target.CurrentStartDate)
+                                if (target.BudgetProductDate.HasValue && target.BudgetProductDate.Value < target.CurrentStartDate)
                                 {
                                     string sMsg = PageContentNameValueList.GetStrings("99908").GetPageContentValue("99908");
                                     context.AddErrorResult(this.PrimaryProperty, sMsg);
@@ -765,7 +765,7 @@ namespace Albezo.BusinessServices.Budget
         {
             var db = CPUtilities.CreateDatabase();
             var query = TempDbUtility.ParseQueryForTempDb("[~BGT_InsertWrkBudgetProductRow]", new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()), ReadProperty(BudgetIdProperty));
-            using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, query))
+            using (DbCommand cmd = CPUtilities.GetStoredProcCommand(db, query))
             {
                 cmd.Connection = tx.Connection;
                 cmd.Transaction = tx;
@@ -926,10 +926,9 @@ namespace Albezo.BusinessServices.Budget
                 sb.Append(",NumOfFP = @NumOfFP ");
                 sb.Append("FROM [~BudgetWrkProduct] BP  ");
                 sb.Append("LEFT OUTER JOIN Product P WITH (NOLOCK) ON P.ProductId=@ProductId  ");
-                // This is an inner join on the product's category. When @ProductId names no
-                // Product, or a product without a matching category, the join yields no rows and
-                // the UPDATE changes nothing, without raising any error.
-                sb.Append("INNER JOIN ProductCategory PC  WITH (NOLOCK) ON P.ProductCategoryId = PC.ProductCategoryId  ");
+                // This is an outer join on the product's category, so a missing product or
+                // category does not remove the working row from the UPDATE.
+                sb.Append("LEFT OUTER JOIN ProductCategory PC  WITH (NOLOCK) ON P.ProductCategoryId = PC.ProductCategoryId  ");
                 sb.Append("LEFT OUTER JOIN Product EP WITH (NOLOCK) ON EP.ProductId = BP.EngagementProductId ");
                 sb.Append("LEFT OUTER JOIN CurrencyDescription cur WITH (NOLOCK) ON cur.Code = @CurrencyCode ");
                 sb.Append("LEFT OUTER JOIN BudgetItemType BI  WITH (NOLOCK) ON BI.code = @BudgetItemType ");
@@ -1009,7 +1008,7 @@ namespace Albezo.BusinessServices.Budget
             {
                 connection.Open();
                 var query = TempDbUtility.ParseQueryForTempDb("[~BGT_DeleteBudgetProduct]", new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()), ReadProperty(BudgetIdProperty));
-                using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, query))
+                using (DbCommand cmd = CPUtilities.GetStoredProcCommand(db, query))
                 {
                     cmd.Connection = connection;
                     db.AddInParameter(cmd, "@BudgetId", DbType.Guid, ReadProperty(BudgetIdProperty));
