@@ -162,6 +162,7 @@ namespace Albezo.BusinessServices.Budget
                                 prodRef.Milestones = ProductMilestoneEntityList.NewList();
                             }
                         }
+                        if (prodRef == null) continue;
                         prodRef.Milestones.RaiseListChangedEvents = false;
                         prodRef.Milestones.Add(MilestoneEntity.GetItem(reader));
                         prodRef.Milestones.RaiseListChangedEvents = true;
