@@ -962,7 +962,10 @@ namespace Albezo.BusinessServices.Budget
         {
             // This overload generates a new budget id for the revision, used only to key the
             // working tables.
-            return NewRevisionFromProject(Guid.NewGuid(), newRevisionId, projectId);
+            Guid newBudgetId = Guid.NewGuid();
+            RevisionEntity revision = NewRevisionFromProject(newBudgetId, newRevisionId, projectId);
+            revision.BudgetId = newBudgetId;
+            return revision;
         }
 
         /// <summary>
@@ -1150,7 +1153,7 @@ namespace Albezo.BusinessServices.Budget
             // OriginalCommited is read from the same Commited column on purpose. It is the
             // baseline that SetupPropertyTracking snapshots and that
             // CreateCommitedHistoryRecordForUpdate compares against. The UI may change Commited,
-            // but nothing in this class reloads OriginalCommited after a fetch.
+            // but only a successful save in this class reloads OriginalCommited after a fetch.
             LoadProperty(OriginalCommitedProperty, reader.GetBoolean("Commited"));
             LoadProperty(RevisionTypeIdProperty, reader.GetIdentityField("RevisionTypeId", "RevisionTypeDescription"));
             LoadProperty(TotalServiceExtBillingAmtProperty, reader.GetDecimal("TotalServiceExtBillingAmt"));
@@ -1284,6 +1287,8 @@ namespace Albezo.BusinessServices.Budget
                     CreateCommitedHistoryRecordForInsert();
                     FieldManager.UpdateChildren(tx);
                     tx.Commit();
+                    LoadProperty(OriginalCommitedProperty, ReadProperty(CommitedProperty));
+                    SetupPropertyTracking();
                 }
                 catch (Exception)
                 {
@@ -1386,6 +1391,8 @@ namespace Albezo.BusinessServices.Budget
                     FieldManager.UpdateChildren(tx);
 
                     tx.Commit();
+                    LoadProperty(OriginalCommitedProperty, ReadProperty(CommitedProperty));
+                    SetupPropertyTracking();
                 }
                 catch (Exception)
                 {
