@@ -117,7 +117,7 @@ namespace Albezo.BusinessServices.Calendar
             sql.Append("            FROM RecordLock rl WITH (NOLOCK), resources r WITH (NOLOCK) ");
             sql.Append("            WHERE rl.recordId = ra.AvailabilityId ");
             sql.Append("                AND rl.RecordType = 'CAL' ");
-            sql.Append("                AND rl.createdBy = @UserId  ");
+            sql.Append("                AND r.ResourceId = rl.CreatedBy  ");
             sql.Append("                AND (rl.CreatedBy <> @UserId ");
             sql.Append("                    OR (rl.CreatedBy = ra.ResourceId ");
             sql.Append("                        AND ISNULL(rl.LockedFrom,'') = 'RMV'");
