@@ -718,6 +718,10 @@ namespace Albezo.BusinessServices.Campaign
                     SqlDB.AddOutParameter(dbCommand, "Deleted", System.Data.DbType.Boolean, 1);
                     dbCommand.ExecuteNonQuery();
                     var result = Convert.ToBoolean(SqlDB.GetParameterValue(dbCommand, "Deleted"));
+                    if (!result)
+                    {
+                        throw new RecordNotDeletedWarning();
+                    }
                 }
                 connection.Close();
             }
