@@ -515,12 +515,13 @@ namespace Albezo.BusinessServices.Competitor
             deleteStmt.Append("       ,Deleted = @Deleted ");
             deleteStmt.Append("WHERE   CategoryId = @CategoryId ");
 
-            // The pre-check adds the number of categories whose ParentCategoryId points here to
-            // the number of link rows for this category. Any total above zero blocks deletion. For
-            // example, one subcategory and no links gives 1, and the delete is refused.
+            // The pre-check adds the number of non-deleted categories whose ParentCategoryId points
+            // here to the number of link rows for this category. Any total above zero blocks
+            // deletion. For example, one subcategory and no links gives 1, and the delete is
+            // refused.
             var preCheckStmt = new StringBuilder();
             preCheckStmt.Append("SELECT    ");
-            preCheckStmt.Append("  (SELECT COUNT(DISTINCT cc.CategoryId) FROM CompetitorCategory cc WHERE cc.ParentCategoryId = @CategoryId) ");
+            preCheckStmt.Append("  (SELECT COUNT(DISTINCT cc.CategoryId) FROM CompetitorCategory cc WHERE cc.ParentCategoryId = @CategoryId AND cc.Deleted = 0x0) ");
             preCheckStmt.Append("  + ");
             preCheckStmt.Append("  (Select Count(DISTINCT ccl.categoryid) from CompetitorCategoryLink ccl where ccl.CategoryId = @CategoryId)");
             preCheckStmt.Append("AS Occurs");
