@@ -107,7 +107,7 @@ namespace Albezo.BusinessServices.ConfigurableFields
         /// </summary>
         /// <param name="item">key value pair to remove.</param>
         /// <returns>True, when the item is removed. Otherwise false</returns>
-        public bool Remove(KeyValuePair<string, FieldValue> item) => this._fieldValueCollection.Remove(item.Key);
+        public bool Remove(KeyValuePair<string, FieldValue> item) => this.Contains(item) && this._fieldValueCollection.Remove(item.Key);
 
         /// <summary>
         /// Removes the entry found at key.
