@@ -39,9 +39,9 @@ namespace Albezo.BusinessServices.Contact
                 // Parent is cast to ContactEntity. The list must already be attached to a contact,
                 // or this throws before an item is created.
                 ContactAvailableToEntity newItem = DataPortal.CreateChild<ContactAvailableToEntity>(new SingleCriteria<ContactAvailableToEntity, ContactEntity>((ContactEntity)Parent)); 
-                // Adding through Items skips the AddNew path, so the item is in the list as new
+                // Adding through Add runs the list's insert logic, so the item is in the list as new
                 // and is inserted on the next save.
-                Items.Add(newItem);
+                Add(newItem);
                 
                 return newItem;
             }
