@@ -2044,7 +2044,7 @@ namespace Albezo.BusinessServices.Contact
                 {
                     cmd.Connection = con;
 
-                    db.AddInParameter(cmd, "@Entity", DbType.String, "PRJ");
+                    db.AddInParameter(cmd, "@Entity", DbType.String, "CON");
                     db.AddInParameter(cmd, "@EntityId", DbType.Guid, criteria.Value);
                     
                     cmd.ExecuteNonQuery();
