@@ -131,12 +131,13 @@ namespace Albezo.BusinessServices.Contact {
         /// Updates in the database all changes made to the BO.
         /// </summary>  
         protected void Child_Update(DbTransaction tx) {
-            // This statement has no SET clause; it runs with the same three key values as the
-            // delete.
+            // This statement only sets a key column to its current value; it runs with the same
+            // three key values as the delete.
             var db = CPUtilities.CreateDatabase() as SqlDatabase;
 
             StringBuilder sqlCommand = new StringBuilder(256);
             sqlCommand.Append("UPDATE   dbo.GuestAccessUsers ");
+            sqlCommand.Append("SET     ContactId = @ContactId ");
             sqlCommand.Append("WHERE   ContactId = @ContactId ");
             sqlCommand.Append("AND     CustomerId = @CustomerId ");
             sqlCommand.Append("AND     ResourceId = @ResourceId ");
