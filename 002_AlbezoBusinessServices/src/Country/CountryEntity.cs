@@ -330,11 +330,12 @@ namespace Albezo.BusinessServices.Country
 				{
                     updateText.Append(" UPDATE	Country ");
                     updateText.Append(" SET		[Description] = @Description ");
+                    updateText.Append(" 		, TwoDigitCode = @CountryCode2 ");
                     updateText.Append(" 		, Deleted = @Delete ");
                     updateText.Append(" 		, UpdatedOn = GetDate() ");
                     updateText.Append(" 		, UpdatedBy = @ResourceID ");
-                    // Only the description, the Deleted flag and the audit columns change. Code
-                    // and TwoDigitCode are never updated here, because Code is the row's key.
+                    // Only the description, the two-letter code, the Deleted flag and the audit
+                    // columns change. Code is never updated here, because it is the row's key.
                     updateText.Append(" FROM	Country c WITH (NOLOCK) ");
                     updateText.Append(" 		INNER JOIN [Version] v WITH (NOLOCK) on c.[Language] = v.dbLanguage ");
                     updateText.Append(" WHERE	c.Code = @CountryCode; ");
@@ -347,6 +348,7 @@ namespace Albezo.BusinessServices.Country
 						db.AddInParameter(dbCommand, "@CountryCode", DbType.String, ReadProperty(CodeProperty));
 						db.AddInParameter(dbCommand, "@Description", DbType.String, ReadProperty(DescriptionProperty));
 						db.AddInParameter(dbCommand, "@Delete", DbType.Boolean, ReadProperty(EnabledProperty));
+						db.AddInParameter(dbCommand, "@CountryCode2", DbType.String, ReadProperty(Code2DigitProperty));
 						db.AddInParameter(dbCommand, "@ResourceID", DbType.Guid, new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
 
 						dbCommand.ExecuteNonQuery();
