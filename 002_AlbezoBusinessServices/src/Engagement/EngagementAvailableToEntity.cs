@@ -230,10 +230,10 @@ namespace Albezo.BusinessServices.Engagement
         /// <summary>
         /// Self deletes the <see cref="EngagementAvailableToEntity"/> object from database.
         /// </summary>
-        protected void Child_DeleteSelf()
+        protected void Child_DeleteSelf(System.Data.Common.DbTransaction tx)
         {
-            // The delete uses its own new connection, not the save transaction, so it is committed
-            // at once even if the surrounding save later rolls back.
+            // The delete runs on the save's connection and transaction, so it commits or rolls
+            // back with the engagement save.
             var db = CPUtilities.CreateDatabase();
             var sbDelete = new System.Text.StringBuilder();
             if (!BEdit)
@@ -247,23 +247,15 @@ namespace Albezo.BusinessServices.Engagement
                 sbDelete.Append("DELETE EngagementAllowEditTo WHERE EngagementId=@EngagementId and ResourceId = @ResourceId ");
             }
 
-            using (var cn = (SqlConnection)db.CreateConnection())
+            using (var dbCommand = CPUtilities.GetSqlStringCommand(db, sbDelete.ToString()))
             {
-                cn.Open();
+                dbCommand.Connection = tx.Connection;
+                dbCommand.Transaction = tx;
 
-                using (var dbCommand = CPUtilities.GetSqlStringCommand(db, sbDelete.ToString()))
-                {
-                    dbCommand.Connection = cn;
+                db.AddInParameter(dbCommand, "@EngagementId", DbType.Guid, ReadProperty(EngagementIdProperty));
+                db.AddInParameter(dbCommand, "@ResourceId", DbType.Guid, ReadProperty(ResourceProperty).DBValue);
 
-                    db.AddInParameter(dbCommand, "@EngagementId", DbType.Guid, ReadProperty(EngagementIdProperty));
-                    db.AddInParameter(dbCommand, "@ResourceId", DbType.Guid, ReadProperty(ResourceProperty).DBValue);
-
-
-
-                    db.ExecuteNonQuery(dbCommand);
-                }
-
-                cn.Close();
+                dbCommand.ExecuteNonQuery();
             }
         }
 
