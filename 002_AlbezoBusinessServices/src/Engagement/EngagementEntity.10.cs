@@ -446,7 +446,7 @@ namespace Albezo.BusinessServices.Engagement
                 (decimal?)(this.OriginalValues["ContractAmount"].Value) == this.ContractAmount &&
 
                 //CONTRACT NUMBER
-                ((string)(this.OriginalValues["ContractNumber"].Value)).Equals(this.ContractNumber) &&
+                string.Equals((string)(this.OriginalValues["ContractNumber"].Value), this.ContractNumber) &&
 
                 //CONTRACT TYPE
                 ((this.ContractType.IsEmpty &&
