@@ -381,9 +381,10 @@ namespace Albezo.BusinessServices.Engagement
         #region On Delete
 
         /// <summary>
-        /// Deletes every engagementworkdefaults row for the parent engagement.
+        /// Deletes every engagementworkdefaults row for the parent engagement, on the parent's
+        /// connection and transaction.
         /// </summary>
-        protected void Child_DeleteSelf()
+        protected void Child_DeleteSelf(DbTransaction tx)
         {
             SqlDatabase db = CPUtilities.CreateDatabase();
 
@@ -391,21 +392,13 @@ namespace Albezo.BusinessServices.Engagement
             sb.Append("DELETE   dbo.engagementworkdefaults ");
             sb.Append("WHERE   EngagementId = @EngagementId ");
 
-            // Opens its own connection, so unlike the save path this delete is not part of the
-            // parent's transaction.
-            using (SqlConnection conn = (SqlConnection)db.CreateConnection())
+            using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, sb.ToString()))
             {
-                conn.Open();
+                cmd.Connection = tx.Connection;
+                cmd.Transaction = tx;
 
-                using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, sb.ToString()))
-                {
-                    cmd.Connection = conn;
-
-                    db.AddInParameter(cmd, "@EngagementId", DbType.Guid, ((EngagementEntity)Parent).EngagementId);
-                    cmd.ExecuteNonQuery();
-                }
-
-                conn.Close();
+                db.AddInParameter(cmd, "@EngagementId", DbType.Guid, ((EngagementEntity)Parent).EngagementId);
+                cmd.ExecuteNonQuery();
             }
         }
 
