@@ -90,10 +90,9 @@ namespace Albezo.BusinessServices.Engagement
 				if (FixedFeeEntity == null)
 				{
 					// try to get it from db
-					GetFixedFees(EngagementId);
-					// GetFixedFees returns a new list that is not kept, so this search still runs
-					// over the current list and finds only items it already holds.
-					FixedFeeEntity = FindFixedFeeItem(fixedFeeId);
+					FixedFeeEntityList dbList = GetFixedFees(EngagementId);
+					// GetFixedFees returns a new list, and this search runs over that list.
+					FixedFeeEntity = dbList.FindFixedFeeItem(fixedFeeId);
 					// using library to implement the multi thread to keep the form process quickly
 					ParallelOptions oOptions = new ParallelOptions();
 					oOptions.MaxDegreeOfParallelism = 2;
