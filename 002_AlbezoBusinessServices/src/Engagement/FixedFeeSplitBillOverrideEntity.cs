@@ -499,6 +499,9 @@ namespace Albezo.BusinessServices.Engagement
             // value and audit attributes are written only for inserts and updates.
             if (IsDeleted == false)
             {
+                attrib = xmlDoc.CreateAttribute("MainContactId");
+                attrib.Value = ReadProperty(MainContactIdProperty).DBValue.ToString();
+                node.Attributes.Append(attrib);
                 attrib = xmlDoc.CreateAttribute("Percentage");
                 // The invariant culture keeps the decimal point as "." whatever the server culture
                 // is. For example, 12.5 is written as "12.5" and not "12,5".
