@@ -341,6 +341,10 @@ namespace Albezo.BusinessServices.Engagement
             // for insert and update.
             if (!IsDeleted)
             {
+                attribElement = xmlDoc.CreateAttribute("MainContactId");
+                attribElement.Value = ReadProperty(MainContactIdProperty).DBValue.ToString();
+                xmlEnagementProduct.Attributes.Append(attribElement);
+
                 attribElement = xmlDoc.CreateAttribute("Percentage");
                 // Invariant culture keeps "." as the decimal separator. For example, 12.5 is
                 // written as "12.5" whatever the thread culture.
