@@ -361,7 +361,7 @@ namespace Albezo.BusinessServices.Engagement
                 {
                     if (item.RequestBillingType.Id.Equals((short)4))
                     {
-                        if (item.FixedFeeId.Id.Equals(Guid.Empty))
+                        if (item.FixedFeeId.Id.GetValueOrDefault().Equals(Guid.Empty))
                         {
                             PageContentNameValueList pc = PageContentNameValueList.GetStrings(new string[] { "99473" });
                             var errorMessage = pc.GetPageContentValue("99473");
