@@ -246,6 +246,8 @@ namespace Albezo.BusinessServices.ExchangeRate
 		
 		protected void Child_Insert(System.Data.Common.DbTransaction tx)
 		{
+			if (ReadProperty(StatusProperty) == "D")
+				return;
 			var db = CPUtilities.CreateDatabase();
 			// Base and target currencies are read from the owning entity, not stored on the item.
 			var er = (ExchangeRateEntity) ((ExchangeRateItemEntityList) Parent).Parent;
