@@ -2022,8 +2022,8 @@ namespace Albezo.BusinessServices.Expense
         #region " Child Fetch "
 
         /// <summary>
-        /// A child fetch does not call SetupPropertyTracking. Such objects have no OriginalValues
-        /// for the update history.
+        /// A child fetch calls SetupPropertyTracking after loading, so such objects have
+        /// OriginalValues for the update history.
         /// </summary>
         protected void Child_Fetch(CPSafeDataReader reader, bool suppressRuleCheck = false)
         {
@@ -2032,6 +2032,7 @@ namespace Albezo.BusinessServices.Expense
             InitializeLists();
 
             Fetch(reader);
+            SetupPropertyTracking();
 
             if (suppressRuleCheck)
             {
@@ -2636,8 +2637,8 @@ namespace Albezo.BusinessServices.Expense
         /// </summary>
         public void SetupPropertyTracking()
         {
-            // Takes a snapshot of the fields that CreateTraceHistory compares. It is called only
-            // at the end of DefineFetch. On objects created or child-fetched here, OriginalValues
+            // Takes a snapshot of the fields that CreateTraceHistory compares. It is called at the
+            // end of DefineFetch and in Child_Fetch. On objects created here, OriginalValues
             // stays null until this is called, and CreateTraceHistory would throw.
             OriginalValues = new MobileDictionary<string, IDataField>();
             // Null identity fields are stored as an empty-GUID identity, so the casts and .Id
