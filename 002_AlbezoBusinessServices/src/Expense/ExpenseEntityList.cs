@@ -279,7 +279,10 @@ namespace Albezo.BusinessServices.Expense
 
             // Rule checks are always suppressed for this query, whatever the other GetList
             // overload would do.
-            return DataPortal.FetchChild<ExpenseEntityList>(reader, true);
+            using (reader)
+            {
+                return DataPortal.FetchChild<ExpenseEntityList>(reader, true);
+            }
         }
 
         #endregion
