@@ -823,7 +823,7 @@ WHERE ResourceId = @ResourceId
 
                                 if (sTransactionId != string.Empty && sResourceId != string.Empty)
                                 {
-                                    var lItems = from item1 in oExpCCTransactions.Elements("ccexpense") where item1.Element("transactionid").Value.Equals(sTransactionId, StringComparison.OrdinalIgnoreCase) && item1.Element("resource").Element("id").Value.Equals(sResourceId, StringComparison.OrdinalIgnoreCase) select item1;
+                                    var lItems = from item1 in oExpCCTransactions.Elements("ccexpense") where item1.Element("resource") != null && string.Equals((string)item1.Element("transactionid"), sTransactionId, StringComparison.OrdinalIgnoreCase) && string.Equals((string)item1.Element("resource").Element("id"), sResourceId, StringComparison.OrdinalIgnoreCase) select item1;
                                     var bRemoveFlag = false;
                                     if (lItems.Count() > 1)
                                     {
