@@ -1462,12 +1462,19 @@ namespace Albezo.BusinessServices.Expense
 
         private void UpdateResourceAdvanceBalance(DbTransaction tx)
         {
-            // The balance is read through ResourceCommand and not on the transaction passed in, so
-            // it is the balance as that command sees it before this report's adjustment is
-            // written.
-            decimal balance = ResourceCommand.AdvanceBalance(ReadProperty(ResourceIdProperty).Id).OutputDecimal;
+            // The balance is read on the transaction passed in, with an update lock on the row, so
+            // another report for the same resource waits until this adjustment is committed.
+            decimal balance;
+            Database lockDb = CPUtilities.CreateDatabase();
+            using (DbCommand lockCmd = CPUtilities.GetSqlStringCommand(lockDb, "SELECT ISNULL(AdvanceBalance, 0) FROM ResourcePayroll WITH (UPDLOCK, ROWLOCK) WHERE ResourceId = @ResourceID"))
+            {
+                lockCmd.Connection = tx.Connection;
+                lockCmd.Transaction = tx;
+                lockDb.AddInParameter(lockCmd, "@ResourceID", DbType.Guid, ReadProperty(ResourceIdProperty).DBValue);
+                balance = Convert.ToDecimal(lockCmd.ExecuteScalar());
+            }
             // Subtracts the advance, the returned cash and the returned-currency amount from the
-            // balance the command reports; a null amount converts to 0. Example: a balance of 500
+            // balance read above; a null amount converts to 0. Example: a balance of 500
             // less an advance of 120 and returned cash of 30 leaves 350.
             balance = balance - Convert.ToDecimal(ReadProperty(AdvanceProperty)) - Convert.ToDecimal(ReadProperty(ReturnCashProperty)) - Convert.ToDecimal(ReadProperty(ReturnedCurrencyAmountProperty));
             IdentityField<Guid> resId = ReadProperty(ResourceIdProperty);
