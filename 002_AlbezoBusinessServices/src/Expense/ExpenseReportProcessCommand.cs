@@ -426,7 +426,7 @@ namespace Albezo.BusinessServices.Expense
                 case ExpenseReportAction.Modify:
                     ModifyExpenseReport();
                     DeleteExpenseReportTaxDetail();
-                    DeleteExpenseReport();
+                    DeleteExpenseReportCategoryTotal();
                     CalculateExpenseReportCategoryTotal();
                     RestoreAdvanceBalance();
                     CalculateExpenseReportTotal();
@@ -916,10 +916,10 @@ namespace Albezo.BusinessServices.Expense
 		                        , Reason = @Comments 
 		                        , UpdatedBy = @UpdatedBy 
 		                        , UpdatedOn = GetDate() 
-                        WHERE	ExpenseReportId = @ExpenseID"))
+                        WHERE	ExpenseId = @ExpenseID"))
                 {
                     dbCommon.AddInParameter(dbCMD, "@ManagerId", DbType.Guid, ManagerID);
-                    dbCommon.AddInParameter(dbCMD, "@Comments", DbType.String, Comments);
+                    dbCommon.AddInParameter(dbCMD, "@Comments", DbType.String, Comments[expenseItem.Key]);
                     dbCommon.AddInParameter(dbCMD, "@UpdatedBy", DbType.Guid, new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
                     dbCommon.AddInParameter(dbCMD, "@ExpenseID", DbType.Guid, expenseItem.Key);
                     dbCommon.ExecuteNonQuery(dbCMD);
