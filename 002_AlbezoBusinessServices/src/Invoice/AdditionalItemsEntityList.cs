@@ -105,7 +105,7 @@ namespace Albezo.BusinessServices.Invoice
         {
             // The whole invoice goes in as the criteria, and the fetch reads its ID, status, date
             // and tax flags from it.
-            return DataPortal.FetchChild<AdditionalItemsEntityList>(new SingleCriteria<AdditionalItemsEntityList,InvoiceEntity>(invoice));
+            return DataPortal.FetchChild<AdditionalItemsEntityList>(new SingleCriteria<AdditionalItemsEntity,InvoiceEntity>(invoice));
         }
 
         protected void Child_Fetch(SingleCriteria<AdditionalItemsEntity,InvoiceEntity> criteria)
