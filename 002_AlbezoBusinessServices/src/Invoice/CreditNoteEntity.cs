@@ -515,15 +515,14 @@ namespace Albezo.BusinessServices.Invoice
 
         /// <summary>
         /// Loads the note, marks it for deletion, then saves it. Save routes to
-        /// DataPortal_DeleteSelf only when the loaded row's Deleted flag is set. Otherwise nothing
-        /// is written.
+        /// DataPortal_DeleteSelf once the object is marked for deletion.
         /// </summary>
         public static void DeleteCreditNote(Guid creditNoteId)
         {
             var creditNote = GetCreditNote(creditNoteId);
             creditNote.Delete();
-            // This tests the stored Deleted column, not CSLA's IsDeleted.
-            if (creditNote.Deleted)
+            // This tests CSLA's IsDeleted, not the stored Deleted column.
+            if (creditNote.IsDeleted)
             {
                 creditNote.Save();
             }
