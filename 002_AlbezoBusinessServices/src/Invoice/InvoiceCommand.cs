@@ -1199,13 +1199,13 @@ namespace Albezo.BusinessServices.Invoice
             sql.Append("SELECT InvoiceDistribution ");
             sql.Append("FROM   BillingOfficeInvoiceDefaults WITH (NOLOCK) ");
             sql.Append("WHERE  BillingOfficeId = @BillingOfficeId ");
-            sql.Append("       AND InvoiceDistribution = 0x0 ");
+            sql.Append("       AND InvoiceDistribution = 0x1 ");
 
             using (var cmd = CPUtilities.GetSqlStringCommand(db, sql.ToString()))
             {
                 db.AddInParameter(cmd, "@BillingOfficeId", DbType.Guid, InputId);
 
-                // The filter keeps only rows with InvoiceDistribution = 0, so BResult is true
+                // The filter keeps only rows with InvoiceDistribution = 1, so BResult is true
                 // exactly when the office has such a row.
                 using (CPSafeDataReader sdr = new CPSafeDataReader(db.ExecuteReader(cmd)))
                 {
