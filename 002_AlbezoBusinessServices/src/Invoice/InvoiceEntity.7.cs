@@ -349,9 +349,8 @@ INSERT INTO  InvoiceAudit (
         /// </summary>
         public void ReadLock()
         {
-            // This reads by EngagementID.Id, not MainEngagementId, so for a non-main engagement it
-            // looks up a different key from the one AquireLock and ReleaseLock use.
-            LoadProperty(RecordLockProperty, RecordLockEntity.GetRecordLock("ENI", EngagementID.Id));
+            // This reads by MainEngagementId, the same key that AquireLock and ReleaseLock use.
+            LoadProperty(RecordLockProperty, RecordLockEntity.GetRecordLock("ENI", MainEngagementId));
         }
         /// <summary>
         /// ReleaseLock - Releases the lock, if it exists to the current logged in user.
