@@ -227,6 +227,7 @@ namespace Albezo.BusinessServices.Invoice
 			LoadProperty(TaxScheduleAmountProperty, reader.GetDecimal("TaxScheduleAmount"));
 			LoadProperty(TaxScheduleAmountAdjProperty, reader.GetDecimal("TaxScheduleAmountAdj"));
 			LoadProperty(NetTaxScheduleAmountProperty, reader.GetDecimal("NetTaxScheduleAmount"));
+			LoadProperty(TaxScheduleEffDateProperty, reader.GetSmartDate("TaxSchEffectiveDate"));
 			LoadProperty(TaxSchedulePercentProperty, reader.GetDecimal("TaxSchedulePercent"));
 			LoadProperty(TSchEffectiveValueProperty, reader.GetInt32("TSchEffectiveValue"));
 		}
