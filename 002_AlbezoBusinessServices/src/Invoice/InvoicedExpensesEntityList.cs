@@ -262,11 +262,11 @@ namespace Albezo.BusinessServices.Invoice
                 // invoice-based fetch. The same "LoggedInUser" entry must exist and parse as a
                 // Guid.
                 db.AddInParameter(cmd, "@LoggedInUserId", DbType.Guid, new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
-                // StartDate and EndDate are SmartDate values, so an empty date reaches the
-                // procedure as whatever SmartDate yields for an empty value. This is how an
+                // StartDate and EndDate are SmartDate values passed through DBValue, so an empty
+                // date reaches the procedure as a database null. This is how an
                 // open-ended range is expressed.
-                db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate);
-                db.AddInParameter(cmd, "@EndDate", DbType.DateTime, criteria.EndDate);
+                db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate.DBValue);
+                db.AddInParameter(cmd, "@EndDate", DbType.DateTime, criteria.EndDate.DBValue);
 
                 using (CPSafeDataReader reader = new CPSafeDataReader(db.ExecuteReader(cmd)))
                 {

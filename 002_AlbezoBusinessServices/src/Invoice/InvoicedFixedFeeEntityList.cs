@@ -204,8 +204,8 @@ namespace Albezo.BusinessServices.Invoice
                 db.AddInParameter(cmd, "@bSplit", DbType.Boolean, criteria.Split);
                 db.AddInParameter(cmd, "@BillingPercent", DbType.Decimal, criteria.BillingPercent);
                 db.AddInParameter(cmd, "@TaxOnItemDate", DbType.Boolean, criteria.TaxOnItemDate);
-                db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate);
-                db.AddInParameter(cmd, "@EndDate", DbType.DateTime, criteria.EndDate);
+                db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate.DBValue);
+                db.AddInParameter(cmd, "@EndDate", DbType.DateTime, criteria.EndDate.DBValue);
 
                 using (var reader = new CPSafeDataReader(db.ExecuteReader(cmd)))
                 {

@@ -463,8 +463,8 @@ namespace Albezo.BusinessServices.Invoice
                 // filter the rows itself.
                 db.AddInParameter(cmd, "@LoadEngagementProduct", DbType.Boolean, criteria.LoadEngagementProduct);
                 db.AddInParameter(cmd, "@LoggedInUserId", DbType.Guid, criteria.LoggedInUserId);
-                db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate);
-                db.AddInParameter(cmd, "@EndDate", DbType.DateTime, criteria.EndDate);
+                db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate.DBValue);
+                db.AddInParameter(cmd, "@EndDate", DbType.DateTime, criteria.EndDate.DBValue);
                 using (CPSafeDataReader dataReader = new CPSafeDataReader(db.ExecuteReader(cmd)))
                 {
                     this.RaiseListChangedEvents = false;
