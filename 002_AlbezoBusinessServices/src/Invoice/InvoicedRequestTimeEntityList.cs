@@ -214,8 +214,8 @@ namespace Albezo.BusinessServices.Invoice
                 db.AddInParameter(command, "@InvoiceDate",	        DbType.DateTime, criteria.InvoiceDate);
                 db.AddInParameter(command, "@TaxOnItemDate", 	    DbType.Boolean, criteria.TaxOnItemDate);  
                 db.AddInParameter(command, "@LoggedInUserId", DbType.Guid, criteria.LoggedInUserId);
-                db.AddInParameter(command, "@StartDate", DbType.DateTime, criteria.StartDate);
-                db.AddInParameter(command, "@EndDate", DbType.DateTime, criteria.EndDate);
+                db.AddInParameter(command, "@StartDate", DbType.DateTime, criteria.StartDate.DBValue);
+                db.AddInParameter(command, "@EndDate", DbType.DateTime, criteria.EndDate.DBValue);
 
                 using (CPSafeDataReader reader = new CPSafeDataReader(db.ExecuteReader(command)))
                 {

@@ -211,8 +211,8 @@ namespace Albezo.BusinessServices.Invoice
                 Db.AddInParameter(cmd, "@InvoiceDate", DbType.DateTime, criteria.InvoiceDate);
                 Db.AddInParameter(cmd, "@TaxOnItemDate", DbType.Boolean, criteria.TaxOnItemDate);
                 Db.AddInParameter(cmd, "@LoggedInUserId", DbType.Guid, criteria.LoggedInUserId);
-                Db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate);
-                Db.AddInParameter(cmd, "@EndDate", DbType.DateTime, criteria.EndDate);
+                Db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate.DBValue);
+                Db.AddInParameter(cmd, "@EndDate", DbType.DateTime, criteria.EndDate.DBValue);
                 using (CPSafeDataReader reader = new CPSafeDataReader(Db.ExecuteReader(cmd)))
                 {
                     this.RaiseListChangedEvents = false;
