@@ -511,10 +511,11 @@ namespace Albezo.BusinessServices.Invoice
                         //OutParams
                         db.AddOutParameter(cmd, "@InClosedPeriod", DbType.Boolean, 0);
                         db.ExecuteNonQuery(cmd);
-                        // Here bReturn is true only when InClosedPeriod comes back as null. A
-                        // database NULL read through ADO.NET is DBNull.Value rather than null, so
-                        // the outcome depends on what the provider returns.
-                        if (db.GetParameterValue(cmd, "InClosedPeriod") != null)
+                        // Here bReturn is false only when InClosedPeriod comes back true. A
+                        // database NULL read through ADO.NET is DBNull.Value rather than null, and
+                        // either counts as not in a closed period.
+                        var inClosedPeriod = db.GetParameterValue(cmd, "InClosedPeriod");
+                        if (inClosedPeriod != null && inClosedPeriod != DBNull.Value && Convert.ToBoolean(inClosedPeriod))
                             bReturn = false;
                         else
                             bReturn = true;
