@@ -24,7 +24,7 @@ namespace Albezo.BusinessServices.KnowledgeManagement
         }
 
         /// <summary>
-        /// A category is listed if it has a live subcategory that sits in no role-linked queue, or
+        /// A category is listed if it has a live subcategory that sits in no live role-linked queue, or
         /// if a live queue entry names it through one of this resource's roles. UNION also removes
         /// the duplicate rows the join to kmsubcategory produces, so each category appears once.
         /// </summary>
@@ -41,6 +41,7 @@ WHERE k.deleted = 0x0
     FROM kmqueue kmq WITH (nolock)
          INNER JOIN kmqueuerole kmr WITH (nolock) ON kmr.QueueId = kmq.QueueId
          INNER JOIN kmqueueentry kme WITH (nolock) ON kme.queueid = kmq.queueid
+    WHERE kmq.deleted = 0x0
 )
 UNION 
 -- The Categories in resource's subscription
