@@ -60,13 +60,18 @@ WHERE wm.ResourceId=@ResourceId AND wm.Historical = 0x0;
                 using var connection = _connectionProvider.GetConnection();
 
                 // Only the first current workgroup of the resource is used. A resource with none
-                // leaves workgroups null and the next call throws.
+                // gets no options.
                 var workgroups = connection.Query(FetchWgSql, new { context.ResourceId }).Select(
                             x => new
                             {
                                 GlobalWorkgroupId = (System.Guid)x.GlobalWorkgroupId,
                                 WorkgroupId = (System.Guid)x.WorkgroupId
                             }).FirstOrDefault();
+
+                if (workgroups == null)
+                {
+                    return Enumerable.Empty<KmCustomFieldOption>();
+                }
 
                 // Options come from the FindCodeDetail procedure, scoped to the resource's
                 // workgroups and the field id.
