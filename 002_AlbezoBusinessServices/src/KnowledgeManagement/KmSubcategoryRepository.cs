@@ -24,7 +24,7 @@ namespace Albezo.BusinessServices.KnowledgeManagement
         }
 
         /// <summary>
-        /// Subcategories of one category: those in no role-linked queue, plus those a live queue
+        /// Subcategories of one category: those in no live role-linked queue, plus those a live queue
         /// entry grants through one of this resource's roles. A subcategory in both halves is
         /// returned once because UNION removes duplicates.
         /// </summary>
@@ -42,6 +42,7 @@ WHERE ks.deleted = 0
     FROM kmqueue kmq WITH (nolock)
          INNER JOIN kmqueuerole kmr WITH (nolock) ON kmr.QueueId = kmq.QueueId
          INNER JOIN kmqueueentry kme WITH (nolock) ON kme.queueid = kmq.queueid
+    WHERE kmq.deleted = 0
 )
 UNION 
 -- The SubCategories in resource's subscription
@@ -81,6 +82,7 @@ WHERE ks.deleted = 0
     FROM kmqueue kmq WITH (nolock)
          INNER JOIN kmqueuerole kmr WITH (nolock) ON kmr.QueueId = kmq.QueueId
          INNER JOIN kmqueueentry kme WITH (nolock) ON kme.queueid = kmq.queueid
+    WHERE kmq.deleted = 0
 )
 UNION 
 -- The SubCategories in resource's subscription
