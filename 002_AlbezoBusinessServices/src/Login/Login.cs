@@ -66,8 +66,8 @@ namespace Albezo.BusinessServices.Login
                     case LoginType.Contact:
                         entityId = ContactInfo.GetContactByEmailAddress(emailAddress).ContactId;
                         applicationType = "G";
-                        maxSize = 4;
-                        chars = Digits.ToCharArray();
+                        maxSize = 8;
+                        chars = (Letters + Digits).ToCharArray();
                         resetPassword = (contactId, password, resetPasswordId) => ContactEntity.ResetPassword(contactId, password, resetPasswordId);
                         break;
                     default:
