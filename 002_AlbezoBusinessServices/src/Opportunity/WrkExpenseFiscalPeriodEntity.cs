@@ -712,10 +712,9 @@ namespace Albezo.BusinessServices.Opportunity
             LoadProperty(WrkExpenseFiscalPeriodEntity.OpportunityExpenseIdProperty, reader.GetGuid("OpportunityExpensesId"));
             LoadProperty(WrkExpenseFiscalPeriodEntity.TypeProperty, reader.GetInt32("Type"));
             LoadProperty(WrkExpenseFiscalPeriodEntity.QuantityProperty, reader.GetDecimal("Quantity"));
-            // The names cross over here. UnitCost is loaded from the ExpenseTypeUnitCost column,
-            // and NegotiatedUnitCost is loaded from the column named UnitCost. Child_Insert and
-            // Child_Update write the UnitCost property back into the UnitCost column.
-            LoadProperty(WrkExpenseFiscalPeriodEntity.UnitCostProperty, reader.GetDecimal("ExpenseTypeUnitCost"));
+            // UnitCost and NegotiatedUnitCost are both loaded from the column named UnitCost.
+            // Child_Insert and Child_Update write the UnitCost property back into the UnitCost column.
+            LoadProperty(WrkExpenseFiscalPeriodEntity.UnitCostProperty, reader.GetDecimal("UnitCost"));
             LoadProperty(WrkExpenseFiscalPeriodEntity.NegotiatedUnitCostProperty, reader.GetDecimal("UnitCost"));
             LoadProperty(WrkExpenseFiscalPeriodEntity.BillingAmountProperty, reader.GetDecimal("BillingAmount"));
             LoadProperty(WrkExpenseFiscalPeriodEntity.CostAmountProperty, reader.GetDecimal("CostAmount"));
