@@ -534,7 +534,7 @@ namespace Albezo.BusinessServices.Opportunity
             LoadProperty(TotalAmountProperty, reader.GetDecimal("TotalAmount"));
             LoadProperty(FiscalPeriodIdProperty, reader.GetGuid("FiscalPeriodId"));
             LoadProperty(FPStartDateProperty, reader.GetSmartDate("FPStartDate"));
-            LoadProperty(FPEndDateProperty, reader.GetSmartDate("FPStartDate"));
+            LoadProperty(FPEndDateProperty, reader.GetSmartDate("FPEndDate"));
             LoadProperty(DescriptionProperty, reader.GetString("Description"));
             LoadProperty(FixedFeeDateProperty, reader.GetSmartDate("FixedFeeDate"));
             // Capital, ManualRecord and IsLinkedToFundingSource arrive as integers. Any nonzero
