@@ -1082,13 +1082,16 @@ namespace Albezo.BusinessServices.Opportunity
         /// </summary>
         public override void Delete()
         {
-            // Switching the rule set means only the rules registered as "DeleteRule" run. The rule
-            // set is left set to "DeleteRule" afterwards.
+            // Switching the rule set means only the rules registered as "DeleteRule" run. The
+            // previous rule set is restored afterwards.
+            string previousRuleSet = BusinessRules.RuleSet;
             BusinessRules.RuleSet = "DeleteRule";
             BusinessRules.CheckRules();
+            bool canDelete = this.BrokenRulesCollection.Count == 0;
+            BusinessRules.RuleSet = previousRuleSet;
             // When the delete rule is broken, the object is not marked deleted and no exception is
             // thrown. Callers must read BrokenRulesCollection to find out why.
-            if (this.BrokenRulesCollection.Count == 0)
+            if (canDelete)
             {
                 base.Delete();
             }
