@@ -618,8 +618,8 @@ namespace Albezo.BusinessServices.Opportunity
 
             StringBuilder sb = new StringBuilder();
             sb.Append("UPDATE  [OpportunityWrkDetFiscalPeriods] ");
-            sb.Append("SET     FiscalYearId = @FiscalYearId ");
-            sb.Append("       ,OpportunityId = @OpportunityId ");
+            sb.Append("SET     FiscalYearId = ISNULL(NULLIF(@FiscalYearId, '00000000-0000-0000-0000-000000000000'), FiscalYearId) ");
+            sb.Append("       ,OpportunityId = ISNULL(NULLIF(@OpportunityId, '00000000-0000-0000-0000-000000000000'), OpportunityId) ");
             sb.Append("       ,Quantity = @Quantity ");
             sb.Append("       ,UnitPrice = @UnitPrice ");
             sb.Append("       ,UnitCost = @UnitCost ");

@@ -814,8 +814,8 @@ namespace Albezo.BusinessServices.Opportunity
 
             StringBuilder commandText = new StringBuilder();
             commandText.Append("UPDATE  [OpportunityWrkExpFiscalPeriods] ");
-            commandText.Append("SET     FiscalYearId = @FiscalYearId ");
-            commandText.Append("       ,OpportunityId = @OpportunityId ");
+            commandText.Append("SET     FiscalYearId = ISNULL(NULLIF(@FiscalYearId, '00000000-0000-0000-0000-000000000000'), FiscalYearId) ");
+            commandText.Append("       ,OpportunityId = ISNULL(NULLIF(@OpportunityId, '00000000-0000-0000-0000-000000000000'), OpportunityId) ");
             commandText.Append("       ,Quantity = @Quantity ");
             commandText.Append("       ,UnitCost = @UnitCost ");
             commandText.Append("       ,BillingAmount = @BillingAmount ");

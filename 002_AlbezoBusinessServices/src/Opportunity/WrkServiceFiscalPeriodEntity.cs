@@ -1050,8 +1050,8 @@ namespace Albezo.BusinessServices.Opportunity
             var db = CPUtilities.CreateDatabase();
             StringBuilder s = new StringBuilder();
                           s.Append("UPDATE  [OpportunityWrkSrvFiscalPeriods] ");
-                          s.Append("SET     FiscalYearId = @FiscalYearId ");
-                          s.Append("       ,OpportunityId = @OpportunityId ");
+                          s.Append("SET     FiscalYearId = ISNULL(NULLIF(@FiscalYearId, '00000000-0000-0000-0000-000000000000'), FiscalYearId) ");
+                          s.Append("       ,OpportunityId = ISNULL(NULLIF(@OpportunityId, '00000000-0000-0000-0000-000000000000'), OpportunityId) ");
                           s.Append("       ,EstimatedTime = @EstimatedTime ");
                           s.Append("       ,BillingRate = @BillingRate ");
                           s.Append("       ,CostRate = @CostRate ");
