@@ -45,10 +45,12 @@ namespace Albezo.BusinessServices.PDF
         };
 
         /// <summary>
-        /// Shared static state set by GetGlobalStrings and read by AddPageHeader, so concurrent
-        /// calls with different languages can overwrite each other's captions.
+        /// Per-thread state set by GetGlobalStrings and read by AddPageHeader, so concurrent
+        /// calls with different languages keep their own captions.
         /// </summary>
+        [ThreadStatic]
         private static string ResourceCaption;
+        [ThreadStatic]
         private static Hashtable HColStrings = new Hashtable();
         private const string DefaultFontName = "Calibri";
 
@@ -133,7 +135,7 @@ namespace Albezo.BusinessServices.PDF
 
                 html = html.Insert(indexToInsert, "<style>" + cssString + "</style>");
                 html = html.Insert(indexToInsert, "<meta http-equiv=\"Content-Type\" content=\"text/html; charset=UTF-8\" ></meta>");
-                // Only the first img tag is rewritten; see ReplaceImgWithBase64.
+                // Each img tag is rewritten; see ReplaceImgWithBase64.
                 html = ReplaceImgWithBase64(html);
 
                 var doc = new HtmlToPdfDocument
@@ -437,16 +439,15 @@ namespace Albezo.BusinessServices.PDF
 
         private static IEnumerable<string> GetCssFileNames(string html)
         {
-            // Collects every href value in the document, not only stylesheet links; each one is
-            // downloaded as CSS.
-            var str = "(href=)[\"']([^'\"]*)[\"']([^>]*>)";
+            // Collects the href values of stylesheet link tags; each one is downloaded as CSS.
+            var str = "(<link\\b[^>]*?href=)[\"']([^'\"]*)[\"']([^>]*>)";
             var regEx = new Regex(str, RegexOptions.IgnoreCase);
             var matches = regEx.Matches(html).Cast<Match>().ToList();
             var fileNames = new List<string>();
 
             if (matches.Any())
             {
-                matches.ForEach(f => fileNames.Add(f.Groups[2].ToString()));
+                matches.Where(f => f.Value.IndexOf("stylesheet", StringComparison.OrdinalIgnoreCase) >= 0).ToList().ForEach(f => fileNames.Add(f.Groups[2].ToString()));
             }
 
             return fileNames;
@@ -539,8 +540,8 @@ namespace Albezo.BusinessServices.PDF
         }
 
         /// <summary>
-        /// Only the first img tag is resolved, but the resulting tag replaces every img tag in the
-        /// document. When resolution fails, all img tags are removed.
+        /// Each img tag is resolved on its own and rewritten with its data URL. When resolution
+        /// fails, that img tag is removed.
         /// </summary>
         private static string ReplaceImgWithBase64(string htmlText)
         {
@@ -548,11 +549,13 @@ namespace Albezo.BusinessServices.PDF
 
             if (imgTag.Success)
             {
-                var curTag = imgTag.Value;
-                var newSource = GetDataUrl((Regex.Match(curTag, "src=[\"'](.+?)[\"']", RegexOptions.IgnoreCase)).Groups[1].Value);
+                return Regex.Replace(htmlText, @"<img\b[^>]*>", m =>
+                {
+                    var curTag = m.Value;
+                    var newSource = GetDataUrl((Regex.Match(curTag, "src=[\"'](.+?)[\"']", RegexOptions.IgnoreCase)).Groups[1].Value);
 
-                curTag = string.IsNullOrEmpty(newSource) ? string.Empty : Regex.Replace(curTag, "src=[\"'](.+?)[\"']", newSource, RegexOptions.IgnoreCase);
-                return Regex.Replace(htmlText, @"<img\b[^>]*>", curTag, RegexOptions.IgnoreCase);
+                    return string.IsNullOrEmpty(newSource) ? string.Empty : Regex.Replace(curTag, "src=[\"'](.+?)[\"']", newSource, RegexOptions.IgnoreCase);
+                }, RegexOptions.IgnoreCase);
             }
 
             return htmlText;
