@@ -516,7 +516,10 @@ namespace Albezo.BusinessServices.Portfolio
                     db.AddOutParameter(dbCommand, "@Deleted", DbType.Boolean, 1);
 
                     dbCommand.ExecuteNonQuery();
-                    Convert.ToBoolean(db.GetParameterValue(dbCommand, "@Deleted"));
+                    if (!Convert.ToBoolean(db.GetParameterValue(dbCommand, "@Deleted")))
+                    {
+                        throw new RecordNotDeletedWarning();
+                    }
                     // The cache is cleared after the procedure runs. No transaction is opened
                     // here, so whatever the procedure changes stands even if this call later
                     // fails.
