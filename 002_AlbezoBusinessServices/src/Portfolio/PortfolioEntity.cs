@@ -1137,10 +1137,9 @@ namespace Albezo.BusinessServices.Portfolio
 					cmd.Connection = cn;
 
 					db.AddInParameter(cmd, "@PortfolioId", DbType.Guid, criteria.Value);
-					// The deleting user passed is the object's UpdatedBy value; when called
-					// through the static factory no row has been loaded, so this is whatever the
-					// new object holds.
-					db.AddInParameter(cmd, "@ResourceId", DbType.Guid, ReadProperty(UpdatedByProperty).DBValue);
+					// The deleting user passed is the logged-in user from the global context,
+					// whether called through the static factory or on a loaded object.
+					db.AddInParameter(cmd, "@ResourceId", DbType.Guid, new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
 					// The procedure reports through @Deleted whether the row was removed.
 					db.AddOutParameter(cmd, "@Deleted", DbType.Boolean, 1);
 
