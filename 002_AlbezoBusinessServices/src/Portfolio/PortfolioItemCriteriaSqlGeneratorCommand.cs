@@ -337,6 +337,9 @@ namespace Albezo.BusinessServices.Portfolio
                         generateSqlCondition(sbAccumulator, " pfcode2 = ", xPortfolioCode2, "", ref iCount);
 
                         generateSqlCondition(sbAccumulator, " pfcode3 = ", xPortfolioCode3, "", ref iCount);
+
+                        if (iCount == 0)
+                            sbAccumulator.Append(" 1 = 1");
                     }
                     break;
                 case "Sql":
