@@ -396,10 +396,11 @@ namespace Albezo.BusinessServices.Portfolio
             using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, sb.ToString()))
             {
                 cmd.Connection = tx.Connection;
+                cmd.Transaction = tx;
                 db.AddInParameter(cmd, "@PortfolioItemId", DbType.Guid, ReadProperty(PortfolioItemIdProperty));
                 db.AddInParameter(cmd, "@PortfolioId", DbType.Guid, parentPortfolio.PortfolioId);
 
-                using (CPSafeDataReader reader = new CPSafeDataReader(db.ExecuteReader(cmd)))
+                using (CPSafeDataReader reader = new CPSafeDataReader(db.ExecuteReader(cmd, tx)))
                 {
                     // A single row is enough to decide. The query returns no columns that are
                     // read.
