@@ -96,6 +96,7 @@ namespace Albezo.BusinessServices.Portfolio
 		/// <param name="e">A <see cref="NotifyCollectionChangedEventArgs"/> object that contains the event data.</param>
 		protected override void OnCollectionChanged(NotifyCollectionChangedEventArgs e)
 		{
+			base.OnCollectionChanged(e);
 			//If Null or Busy, return
 			if (this.IsBusy || (base.Parent == null)) { return; }
 			//Discard collection events if no metrics are present
