@@ -133,13 +133,10 @@ namespace Albezo.BusinessServices.Portfolio
             {
                 weighting = decimal.Zero;
             }
-            if (PortfolioItemId != null)
-            {
-                // The edited item's stored weighting was excluded by the query, so its new
-                // weighting is added here instead. Example: others sum to 60 and the new weighting
-                // is 25, giving a total of 85.
-                weighting = weighting + PortfolioItemWeighting;
-            }
+            // The given weighting is added: a new item is not counted yet, and an edited item's
+            // stored weighting was excluded by the query. Example: others sum to 60 and the new
+            // weighting is 25, giving a total of 85.
+            weighting = weighting + PortfolioItemWeighting;
 
             // The fixed total applies only when no item is given; with an item, an empty result
             // still yields just that item's weighting.
