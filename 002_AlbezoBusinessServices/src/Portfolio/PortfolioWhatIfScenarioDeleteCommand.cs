@@ -154,9 +154,10 @@ namespace Albezo.BusinessServices.Portfolio
                  * */
                 txtBuilder = new StringBuilder(512);
                 // Members are deleted first, before their scenarios are flagged; this delete is
-                // not limited to the portfolio.
-                txtBuilder.AppendFormat("DELETE ScenarioMember WHERE Type = 'PRJ' AND ScenarioId IN ({0})", sbScenarioList.ToString());
+                // limited to scenarios owned by the portfolio.
+                txtBuilder.AppendFormat("DELETE ScenarioMember WHERE Type = 'PRJ' AND ScenarioId IN (SELECT ScenarioId FROM Scenario WHERE Type = 'PRJ' AND EntityId = @PortfolioId AND ScenarioId IN ({0}))", sbScenarioList.ToString());
                 command = CPUtilities.GetSqlStringCommand(database, txtBuilder.ToString());
+                database.AddInParameter(command, "@PortfolioId", DbType.Guid, this.PortfolioId);
                 AddScenarioParameters(database, command);
                 recordsAffected = database.ExecuteNonQuery(command);
                 command.Dispose();
