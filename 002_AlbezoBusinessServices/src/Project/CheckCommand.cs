@@ -540,7 +540,7 @@ namespace Albezo.BusinessServices.Project
 										FROM  Resources r WITH(NOLOCK)
 										INNER JOIN WorkgroupMember wm WITH(NOLOCK) ON r.Deleted =0x0 AND r.ResourceId = wm.ResourceId AND wm.Historical = 0x0
 										INNER JOIN  @AvaiableWorkGroups aw ON wm.WorkgroupId = aw.WorkgroupId
-										INNER JOIN ProjectTeam pt WITH(NOLOCK) ON pt.ResourceId = r.ResourceId AND pt.Deleted =0x0 AND pt.DemandHours > 0),0x0)										
+										INNER JOIN ProjectTeam pt WITH(NOLOCK) ON pt.ResourceId = r.ResourceId AND pt.ProjectId = @ProjectId AND pt.Deleted =0x0 AND pt.DemandHours > 0),0x0)										
 									END 
 									IF @ProjectedResourceRequest = 0x1 
 									BEGIN 
