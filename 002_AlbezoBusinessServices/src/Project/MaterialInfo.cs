@@ -149,7 +149,7 @@ namespace Albezo.BusinessServices.Project
 			this.LoadProperty(ProjectIdProperty, reader.GetGuid("ProjectId"));
 			this.LoadProperty(ProjectNameProperty, reader.GetString("ProjectName"));
 			this.LoadProperty(MaterialDateProperty, reader.GetSmartDate("MaterialDate"));
-			this.LoadProperty(AmountProperty, reader.GetDecimal("Amount"));
+			this.LoadProperty(AmountProperty, reader.GetNullableDecimal("Amount"));
 			this.LoadProperty(NegotiatedCurProperty, reader.GetString("NegotiatedCur"));
 			this.LoadProperty(ProductIdProperty, reader.GetGuid("ProductId"));
 			this.LoadProperty(ProductNameProperty, reader.GetString("ProductName"));
