@@ -212,6 +212,7 @@ namespace Albezo.BusinessServices.Contact
     	       
 
                      cmdText.Append("UPDATE   dbo.ContactAvailableTo ");
+                     cmdText.Append("SET     ResourceId = @ResourceId ");
                      // All three keys identify the row. A change to ResourceId after fetch means
                      // the old row is not matched.
                      cmdText.Append("WHERE   ContactId = @ContactId ");

@@ -143,6 +143,7 @@ namespace Albezo.BusinessServices.Project
             var sb = new StringBuilder();
 
             sb.Append("UPDATE   dbo.ProjectAvailableTo ");
+            sb.Append("SET     ResourceId = @ResourceId ");
             sb.Append("WHERE   ProjectId = @ProjectId ");
             sb.Append("AND     ResourceId = @ResourceId ");
 
