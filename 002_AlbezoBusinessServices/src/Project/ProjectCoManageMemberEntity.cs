@@ -143,8 +143,8 @@ namespace Albezo.BusinessServices.Project
         /// <param name="reader">An DataReader passed down from the List object</param>
         protected void Child_Fetch(CPSafeDataReader reader)
         {
-            // The identity fields are initialised first because Fetch loads only ResourceId;
-            // CreatedBy would otherwise stay unset.
+            // The identity fields are initialised first so that none of them is left unset
+            // before Fetch loads them.
             InitializeReferenceTypeProperties();
 
             Fetch(reader);
@@ -156,9 +156,8 @@ namespace Albezo.BusinessServices.Project
         /// <param name="reader">Reader containing all of the fields for this ProjectCoManageMemberEntity object.</param>
         void Fetch(CPSafeDataReader reader)
         {
-            // Only the key columns and the resource identity are read. CreatedOn, CreatedBy,
-            // AddBySystem, EditAccess and EmailAddress are left at their defaults, so an Update
-            // right after a fetch writes those defaults back to the row.
+            // The key columns, the resource identity and the columns written by Update are read.
+            // CreatedOn and EmailAddress are left at their defaults.
             LoadProperty(CustomerIdProperty, reader.GetGuid("CustomerId"));
             LoadProperty(EngagementIdProperty, reader.GetGuid("EngagementId"));
             LoadProperty(ProjectIdProperty, reader.GetGuid("ProjectId"));
@@ -167,6 +166,9 @@ namespace Albezo.BusinessServices.Project
             // The resource name columns come from the joined Resources table in the list query, so
             // a reader without Name, AlternateName and FullName cannot be used here.
             LoadProperty(ResourceIdProperty, reader.GetIdentityField("ResourceId", "Name", "AlternateName", "FullName"));
+            LoadProperty(CreatedByProperty, new IdentityField<Guid>(reader.GetGuid("CreatedBy")));
+            LoadProperty(AddBySystemProperty, reader.GetBoolean("AddBySystem"));
+            LoadProperty(EditAccessProperty, reader.GetBoolean("EditAccess"));
            
         }
 
