@@ -159,10 +159,9 @@ namespace Albezo.BusinessServices.Project
             sbQL.Append("         INNER JOIN dbo.FT_GetResourcesByFeatures('MTK') FT ");
             sbQL.Append("           ON FT.ResourceId = R.ResourceId ");
             sbQL.Append("              AND CM.ProjectId = @ProjectId ");
-            // The <> against a subquery needs at most one ManageMember row per project; more than
-            // one raises a SQL error. If there is none, the comparison is with NULL and no rows
-            // come back.
-            sbQL.Append("              AND CM.Resourceid <> (SELECT resourceId ");
+            // The NOT IN against a subquery leaves out every ManageMember resource of the project.
+            // If there is none, all co-managers of the project come back.
+            sbQL.Append("              AND CM.Resourceid NOT IN (SELECT resourceId ");
             sbQL.Append("                                    FROM   ManageMember WITH (NOLOCK) ");
             sbQL.Append("                                    WHERE  ProjectId = @ProjectId) ");
             // The rows are sorted by resource name. Resources with no ResourceAddress row are
