@@ -458,8 +458,8 @@ namespace Albezo.BusinessServices.Project
                     var lookupResults = PageContentNameValueList.GetStrings(new[] { "64466", "91968" });
 
                     // The user's name goes into the trace, and their ResourceId is used as
-                    // CreatedBy below. If resourceInfo is null, the name stays empty, but reading
-                    // ResourceId on the insert throws.
+                    // CreatedBy below. If resourceInfo is null, the name stays empty and the
+                    // logged-in user id is used as CreatedBy instead.
                     var resourceInfo = GetResourceInfo(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
                     if (resourceInfo != null)
                         loRes = resourceInfo.Name;
@@ -499,7 +499,7 @@ namespace Albezo.BusinessServices.Project
                         oCat.AddInParameter(command, "@CustomerHistoryType", DbType.String, "Project");
                         oCat.AddInParameter(command, "@Trace", DbType.String, loTrace.ToString());
                         oCat.AddInParameter(command, "@Comments", DbType.String, "");
-                        oCat.AddInParameter(command, "@CreatedBy", DbType.Guid, resourceInfo.ResourceId);
+                        oCat.AddInParameter(command, "@CreatedBy", DbType.Guid, resourceInfo != null ? (object)resourceInfo.ResourceId : new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
                         command.ExecuteNonQuery();
                     }
                 }
