@@ -285,9 +285,9 @@ namespace Albezo.BusinessServices.Project
                 db.AddInParameter(dc, "@ProjectId", DbType.Guid, ReadProperty(ProjectIdProperty));
                 db.AddInParameter(dc, "@InheritManagers", DbType.Boolean, ReadProperty(InheritProjectManagerProperty));
                 // @OldManagerId is only added when ManagerId is not empty. Otherwise the procedure
-                // is called without that parameter. The value sent is the UpdatedBy id.
+                // is called without that parameter. The value sent is the ManagerId id.
                 if (!ManagerId.Id.Equals(Guid.Empty))
-                    db.AddInParameter(dc, "@OldManagerId", DbType.Guid, ReadProperty(UpdatedByProperty).Id);
+                    db.AddInParameter(dc, "@OldManagerId", DbType.Guid, ManagerId.Id);
                 dc.ExecuteNonQuery();
             }
         }

@@ -188,7 +188,7 @@ Namespace Project
                 ' @OldManagerId is sent only when ManagerId is set; otherwise the procedure
                 ' receives no such parameter.
                 If Not ManagerId.Equals(Guid.Empty) Then
-                    sParam.Add(New CPDBParameter("@OldManagerId", DbType.Guid, sUpdatedBy))
+                    sParam.Add(New CPDBParameter("@OldManagerId", DbType.Guid, ManagerId))
                 End If
 
                 'Call Stored Procedure
