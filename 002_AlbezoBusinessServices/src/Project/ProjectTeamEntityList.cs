@@ -236,10 +236,11 @@ namespace Albezo.BusinessServices.Project
             sbQuery.Append("           ON PT.BillingOfficeId = BO.BillingOfficeId ");
             sbQuery.Append("         LEFT OUTER JOIN Resources res1 WITH (NOLOCK) ");
             sbQuery.Append("           ON RQ.Initiatorid = res1.ResourceId ");
-            // The projected resource name is joined on RQ.Initiatorid, the same key as
-            // InitiatorName, not on PT.ProjectedResourceId.
+            // The projected resource name is that of the resource on the PT.ProjectedResourceId slot.
+            sbQuery.Append("         LEFT OUTER JOIN ProjectedResources PR WITH (NOLOCK) ");
+            sbQuery.Append("           ON PT.ProjectedResourceId = PR.ProjectedResourceId ");
             sbQuery.Append("         LEFT OUTER JOIN Resources ProjectedResource WITH (NOLOCK) ");
-            sbQuery.Append("           ON RQ.Initiatorid = ProjectedResource.ResourceId ");
+            sbQuery.Append("           ON PR.ResourceId = ProjectedResource.ResourceId ");
             sbQuery.Append("         LEFT OUTER JOIN Resources createdBy WITH (NOLOCK) ");
             sbQuery.Append("           ON PT.createdBy = createdBy.ResourceId ");
             sbQuery.Append("         LEFT OUTER JOIN Resources updatedBy WITH (NOLOCK) ");
