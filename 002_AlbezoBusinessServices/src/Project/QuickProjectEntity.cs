@@ -533,6 +533,7 @@ namespace Albezo.BusinessServices.Project
 		/// <param name="criteria">The delete criteria.</param>
 		protected void DataPortal_Delete(SingleCriteria<QuickProjectEntity, Guid> criteria)
 		{
+		   LoadProperty(UpdatedByProperty, new IdentityField<Guid?>(new Guid?(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString()))));
 		   SqlDatabase db = CPUtilities.CreateDatabase();
 
 		   using (SqlConnection connection = (SqlConnection)db.CreateConnection())
@@ -542,8 +543,8 @@ namespace Albezo.BusinessServices.Project
 		        {
                     cmd.Connection = connection;
                     db.AddInParameter(cmd, "@QuickProjectId", DbType.Guid, criteria.Value);
-                    // The acting user comes from UpdatedBy, which is set only after an update in
-                    // this session; otherwise its DBValue is what goes to the procedure.
+                    // The acting user comes from UpdatedBy, which is stamped with the logged-in
+                    // user at the start of this delete.
                     db.AddInParameter(cmd, "@ResourceId", DbType.Guid, ReadProperty(UpdatedByProperty).DBValue);
                     db.AddOutParameter(cmd, "@Deleted", DbType.Boolean, 1);
 
