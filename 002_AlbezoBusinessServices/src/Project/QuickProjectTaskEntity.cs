@@ -454,9 +454,10 @@ namespace Albezo.BusinessServices.Project
                         // TaskId is the GUID generated in Fetch, not a value from the database.
                         database.AddInParameter(sqlCommand, "@TaskId", DbType.Guid, this.ReadProperty(QuickProjectTaskIdProperty));
                         database.AddInParameter(sqlCommand, "@TaskName", DbType.String, this.ReadProperty(TaskNameProperty));
-                        // SmartDate values are passed straight as DateTime parameters.
-                        database.AddInParameter(sqlCommand, "@PlannedStart", DbType.DateTime, this.ReadProperty(StartDateProperty));
-                        database.AddInParameter(sqlCommand, "@PlannedFinish", DbType.DateTime, this.ReadProperty(FinishDateProperty));
+                        // SmartDate values are passed through DBValue so that an empty date reaches
+                        // the procedure as a database null.
+                        database.AddInParameter(sqlCommand, "@PlannedStart", DbType.DateTime, this.ReadProperty(StartDateProperty).DBValue);
+                        database.AddInParameter(sqlCommand, "@PlannedFinish", DbType.DateTime, this.ReadProperty(FinishDateProperty).DBValue);
                         database.AddInParameter(sqlCommand, "@PlannedHours", DbType.Decimal, this.ReadProperty(EstimatedHoursProperty));
                         database.AddInParameter(sqlCommand, "@Billable", DbType.Boolean, quickProject.Billable);
                         // DBValue is used for the nullable identity fields so that an empty
@@ -558,8 +559,8 @@ namespace Albezo.BusinessServices.Project
                         database.AddInParameter(sqlCommand, "@ProjectId", DbType.Guid, quickProject.QuickProjectId);
                         database.AddInParameter(sqlCommand, "@TaskId", DbType.Guid, this.ReadProperty(QuickProjectTaskIdProperty));
                         database.AddInParameter(sqlCommand, "@TaskName", DbType.String, this.ReadProperty(TaskNameProperty));
-                        database.AddInParameter(sqlCommand, "@PlannedStart", DbType.DateTime, this.ReadProperty(StartDateProperty));
-                        database.AddInParameter(sqlCommand, "@PlannedFinish", DbType.DateTime, this.ReadProperty(FinishDateProperty));
+                        database.AddInParameter(sqlCommand, "@PlannedStart", DbType.DateTime, this.ReadProperty(StartDateProperty).DBValue);
+                        database.AddInParameter(sqlCommand, "@PlannedFinish", DbType.DateTime, this.ReadProperty(FinishDateProperty).DBValue);
                         database.AddInParameter(sqlCommand, "@PlannedHours", DbType.Decimal, this.ReadProperty(EstimatedHoursProperty));
                         database.AddInParameter(sqlCommand, "@Billable", DbType.Boolean, quickProject.Billable);
                         database.AddInParameter(sqlCommand, "@ResourceId", DbType.Guid, this.ReadProperty(ResourceIdProperty).DBValue);
