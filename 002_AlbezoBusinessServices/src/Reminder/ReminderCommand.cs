@@ -306,9 +306,9 @@ namespace Albezo.BusinessServices.Reminder
                     break;
                 case ReminderCommandType.GetSponsorReminder:
                     GuestNames = new Dictionary<string, DateTime>();
-                    // GuestNames is keyed by the contact name, so two guests with the same name
-                    // (or two blank names, since a null name reads as '') make Add throw and fail
-                    // the command.
+                    // GuestNames is keyed by the contact name, so for two guests with the same name
+                    // (or two blank names, since a null name reads as '') the later row's date is
+                    // kept.
                     s.Append("SELECT ga.ExpiryDate, isnull(c.Name,'') Name from GuestAccess ga  WITH (NOLOCK), Contact c  WITH (NOLOCK) where ga.ContactId = c.ContactId and ga.SponsorId = @ResId");
                     using (var cmd = CPUtilities.GetSqlStringCommand(database, s.ToString()))
                     {
@@ -319,7 +319,7 @@ namespace Albezo.BusinessServices.Reminder
                             {
                                 // Each guest's name maps to the expiry date of that guest's
                                 // access; the sponsor is the user given as @ResId.
-                                GuestNames.Add(dc.GetString("Name"), dc.GetDateTime("ExpiryDate"));
+                                GuestNames[dc.GetString("Name")] = dc.GetDateTime("ExpiryDate");
                             }
                         }
                     }
