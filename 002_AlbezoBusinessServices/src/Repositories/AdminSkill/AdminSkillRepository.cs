@@ -298,7 +298,7 @@ namespace Albezo.BusinessServices.Repositories.AdminSkill
             _getDeleted = true;
             catEntity = this.GetSkillCat(catId);
 
-            MemCache.CacheRemove(new[] { CacheKeys.Skills, CacheKeys.SkillCategoriesNameValueList }, CacheRegion, forceGlobalFlush: true);
+            MemCache.CacheRemove(new[] { CacheKeys.Skills, CacheKeys.SkillCategoriesNameValueList, CacheKeys.SkillNameValueList + catId, CacheKeys.FunctionSkillNameValueList }, CacheRegion, forceGlobalFlush: true);
             MemCache.CacheRemove(CacheKeys.Qualifications, CacheRegion.SkillOptionSettings, forceGlobalFlush: true);
 
             return catEntity;
