@@ -102,14 +102,16 @@ INSERT INTO @newUdfText
  Entity,
  UDFText,
  UpdatedOn,
- UpdatedBy
+ UpdatedBy,
+ AdditionalId
 )
        SELECT map.DestinationId,
               txt.ItemName,
               txt.Entity,
               txt.UDFText,
               txt.UpdatedOn,
-              txt.UpdatedBy
+              txt.UpdatedBy,
+              txt.AdditionalId
        FROM UDFText txt WITH (nolock)
             INNER JOIN @map map ON map.SourceId = txt.EntityId;
 INSERT INTO UDFText
