@@ -92,13 +92,13 @@ namespace Albezo.BusinessServices.Repositories.ErrorLog
             INNER JOIN TaskAssignment ta WITH (NOLOCK) ON ta.TaskId=er.ItemId AND ta.TaskAssignmentId = er.SubItemId AND ta.ResourceId=er.ResourceId
             INNER JOIN Tasks t WITH (NOLOCK) ON t.TaskId=er.ItemId 
             LEFT JOIN Resources r WITH (NOLOCK) ON r.ResourceId=er.ResourceId
-            WHERE er.ProcessId=@ProcessId AND er.ItemType='TA'
+            WHERE er.ItemType='TA'
             UNION
             SELECT t.TaskId TaskId, er.ErrorType ErrorType, er.ErrorCode ErrorCode, isNull(er.ErrorMessage,'') Description                        
             FROM  ErrorLog er WITH (NOLOCK)            
             INNER JOIN TaskActivation ac WITH (NOLOCK) ON ac.BackgroundProcessId=er.ProcessId AND ac.ProjectId=@ProjectId
             INNER JOIN Tasks t WITH (NOLOCK) ON t.TaskId=er.ItemId 
-            WHERE er.ProcessId=@ProcessId AND er.ItemType='T'
+            WHERE er.ItemType='T'
             ORDER BY TaskId, ErrorType
         ";
 
@@ -200,8 +200,8 @@ namespace Albezo.BusinessServices.Repositories.ErrorLog
 
                 if (!errorLogDTO.ProjectId.Equals(Guid.Empty))
                 {
-                    // No ProcessId is supplied on this path, yet RetrievalQueryByProjectId refers
-                    // to @ProcessId.
+                    // No ProcessId is supplied on this path; RetrievalQueryByProjectId filters by
+                    // @ProjectId only.
                     var parameter = new
                     {
                         Language = errorLogDTO.Language,
