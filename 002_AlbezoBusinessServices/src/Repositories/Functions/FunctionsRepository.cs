@@ -28,6 +28,7 @@ namespace Albezo.BusinessServices.Repositories.Functions
         private const string GetFunctionsQuery = @"
 SELECT fd.FunctionId,
        fd.Name,
+       fd.Description,
        fd.CreatedOn,
 	  fd.CreatedBy CreatedById,
 	  c.FullName CreatedByName, 
@@ -67,9 +68,8 @@ WHERE fd.Deleted = 0x00;";
                 using (ConnectionFactory.CreateTransactionScope(TransactionScopeOption.Suppress, TransactionScopeAsyncFlowOption.Suppress))
                 using (var connection = ConnectionFactory.GetConnection())
                 {
-                    // Query without a type gives dynamic rows. Description is read but not
-                    // selected by GetFunctionsQuery, so a rename or missing column only shows up
-                    // when this line runs.
+                    // Query without a type gives dynamic rows, so a rename or missing column
+                    // only shows up when this line runs.
                     cachedFunctions = connection.Query(GetFunctionsQuery)
                                 .Select(x => new FunctionModel()
                                 {
