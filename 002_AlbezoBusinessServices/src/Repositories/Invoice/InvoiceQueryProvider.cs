@@ -97,7 +97,7 @@ FROM #AccessibleInvoices cte
 SELECT cn.CreditNoteID 'EntityId',
     cn.InvoiceID 'InvoiceId', 
     cn.CreditNoteID 'CreditNoteId', 
-    i.DisplayInvoiceID 'InvoiceNumber', 
+    i.DisplayInvoiceID + ISNULL(@CreditNoteSuffix, '') 'InvoiceNumber', 
     cn.CreditNoteDate 'EntityDate',
     CAST(ISNULL(cn.StatusChangedDate, ISNULL(cn.UpdatedOn, cn.CreatedOn)) AS DATE) 'StatusChangeDate', 
     i.BillingOfficeId 'BillingOfficeId', 
