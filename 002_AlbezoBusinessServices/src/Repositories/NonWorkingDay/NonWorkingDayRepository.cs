@@ -43,8 +43,8 @@ FROM ServerSettings WITH (NOLOCK);
 SET @EarliestDate = DATEADD(dd, -@DaysInPast, @Today);
 IF @EarliestDate > @MinPlanStart
     SET @EarliestDate = @MinPlanStart;
-IF @EarliestDate < DATEADD(yy, -@DemandFutureYears, @Today)
-    SET @EarliestDate = DATEADD(yy, -@DemandFutureYears, @Today);
+IF @EarliestDate < DATEADD(yy, -@DemandPastYears, @Today)
+    SET @EarliestDate = DATEADD(yy, -@DemandPastYears, @Today);
 IF @ConversionToDay = 0
     SET @ConversionToDay = 8;
 UPDATE @Resources
