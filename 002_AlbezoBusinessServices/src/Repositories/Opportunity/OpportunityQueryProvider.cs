@@ -116,7 +116,7 @@ FROM #AccessibleOpportunities ac
     INNER JOIN Opportunity op WITH (NOLOCK) ON op.OpportunityId = ac.OpportunityId
     {3}
     INNER JOIN Customer c WITH (NOLOCK) ON (op.CustomerID = c.CustomerId)
-    INNER JOIN CurrencyDescription cd WITH (NOLOCK) ON op.OpportunityCurrency = cd.Code
+    LEFT OUTER JOIN CurrencyDescription cd WITH (NOLOCK) ON op.OpportunityCurrency = cd.Code
     INNER JOIN Resources sal WITH (NOLOCK) ON op.SalesRepId = sal.ResourceId
     INNER JOIN Workgroup w WITH (NOLOCK) ON op.StaffingWorkgroupId = w.WorkgroupId
     INNER JOIN Resources cb WITH (NOLOCK) ON op.CreatedBy = cb.ResourceId
