@@ -119,9 +119,9 @@ SET NOCOUNT OFF;";
 						})
 						.ToList();
 					// The query returns at most one row, and ISNULL already turns a null column
-					// into 3, so the fallback here only covers a null coming back through the
-					// dynamic value.
-					var result = serverSettings.FirstOrDefault().NumberDecimalPlaces;
+					// into 3, so the fallback here covers a missing row or a null coming back
+					// through the dynamic value.
+					var result = serverSettings.FirstOrDefault()?.NumberDecimalPlaces;
 
 					return result ?? defaultNumberDecimalPlaces;
 				}
