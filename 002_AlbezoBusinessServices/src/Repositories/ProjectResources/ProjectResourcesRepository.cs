@@ -435,13 +435,13 @@ FROM @Resources r ORDER BY r.FullName;";
                     // When AdditionalResourceIds are specified it overrides all other filtering behavior.
                     query = GetProjectAdditionalResourcesQuery(filter.AdditionalResourceIds);
                 }
-                else if (filter.Features != null) 
+                else if (filter.Features != null && filter.Features.Any()) 
                 {
                     // Each code is quoted as a SQL literal with embedded quotes doubled, so
                     // O'Brien becomes 'O''Brien'. A null code becomes the empty literal ''.
                     List<string> features = new List<string>();
-                    // An empty Features list joins to nothing and leaves IN () in the SQL, which
-                    // SQL Server rejects as a syntax error.
+                    // An empty Features list does not reach here, since it would leave IN () in
+                    // the SQL, which SQL Server rejects as a syntax error.
                     filter.Features.ForEach(s => { features.Add($"'{s?.Replace("'", "''")}'"); });
                     query = query.Replace("$$FEATUREFILTER$$", featureFilter.Replace("$$FEATURES$$", string.Join(",", features)));
                 }
