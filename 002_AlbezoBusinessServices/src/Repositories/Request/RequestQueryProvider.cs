@@ -159,8 +159,9 @@ WHILE EXISTS
         SELECT TOP 1 @tTaskId = tt.TaskId, 
                      @obs = t.OBS
         FROM @tTask1 tt
-             INNER JOIN Tasks t WITH(NOLOCK) ON t.TaskId = tt.TaskId
+             LEFT OUTER JOIN Tasks t WITH(NOLOCK) ON t.TaskId = tt.TaskId
                                                 AND t.Deleted = 0x0;
+        DELETE @tPIdFromOBS;
         INSERT INTO @tPIdFromOBS(ProjectId)
                SELECT ProjectId
                FROM F_GetProjectIdFromOBS(@obs);
