@@ -278,13 +278,13 @@ ORDER BY sc.SkillCategoryCode, sc.SkillCode, sc.[Name]";
 
         #region Function
         /// <summary>
-        /// Unlike the skill query, a NULL access-check result does not equal 0x0, so the batch
-        /// continues. The first set joins manager changes with the current primary function, and
+        /// As in the skill query, a NULL access-check result is treated as 0x0, so the batch
+        /// returns. The first set joins manager changes with the current primary function, and
         /// TOP 1 with a descending effective date keeps the latest one; when there is none, the
         /// hire date is used.
         /// </summary>
         private const string ResourceFunctionsQuery = @"
-IF ((SELECT dbo.F_ACCESSCHECKRESOURCE(@loggedInUserId,@ResourceId,0x0)) = 0x0)
+IF (ISNULL((SELECT dbo.F_ACCESSCHECKRESOURCE(@loggedInUserId,@ResourceId,0x0)), 0x0) = 0x0)
   BEGIN
     RETURN;
   END
