@@ -50,6 +50,7 @@ WITH cte(ResourceId)
                 INNER JOIN ResourceRole Rr WITH (NOLOCK)
                   ON Ear.ApproverId = Rr.RoleId
          WHERE  Ear.[Status] IN ('S','ST','PF')
+                AND Er.Deleted = 0x0
                 AND Ear.ResourceApproverId = '{00000000-0000-0000-0000-000000000000}'
                 AND Ear.ResourceId <> Rr.Resourceid
                 AND Rr.ResourceId IS NOT NULL)
