@@ -1246,6 +1246,7 @@ BEGIN
                     WHERE RSWID = 0;
                     WHILE @TempCount <= @Max
                         BEGIN
+                            SET @TaskIdentity = NULL;
                             SELECT @TaskIdentity = t.TaskIdentity
                             FROM [~RSWDependencyAssignments] dpa WITH(NOLOCK)
                                  INNER JOIN Tasks t WITH(NOLOCK) ON dpa.TaskId = t.Taskid

@@ -292,6 +292,7 @@ namespace Albezo.BusinessServices.Repositories.ResourceScheduling
             WHERE RSWID = 0;
             WHILE @TempCount <= @Max
                 BEGIN
+                    SET @TaskIdentity = NULL;
                     SELECT @TaskIdentity = t.TaskIdentity
                     FROM [~RSWDependencyAssignments] dpa WITH (NOLOCK)
                         INNER JOIN Tasks t WITH (NOLOCK) ON dpa.TaskId = t.Taskid
