@@ -135,6 +135,7 @@ namespace Albezo.BusinessServices.Repositories.ResourceScheduling
                         INNER JOIN ErrorCodes er WITH (NOLOCK) ON ErrorCode = @NewResourceRequestRequired
                         LEFT JOIN Resources r WITH (NOLOCK) ON r.ResourceId = rdi.Resource_Name_Id
                 WHERE rdi.UserAction = @Insert
+                        AND rdi.SystemAction <> @Delete
                         AND rdi.EntityType = @Engagement
                         AND ISNULL(r.ExemptFromResRequest, 0x0) = 0x0;
         END; 
