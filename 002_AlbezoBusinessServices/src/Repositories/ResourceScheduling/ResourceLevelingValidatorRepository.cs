@@ -435,6 +435,7 @@ namespace Albezo.BusinessServices.Repositories.ResourceScheduling
                                                                            AND o.Deleted = 0x0
                         INNER JOIN ScenarioCommittedStatus sc WITH (NOLOCK) ON CAST(o.Status AS VARCHAR(38)) = sc.StatusCode
                                                                                AND sc.[Type] = 'OPP'
+                                                                               AND sc.Committed = 0x1
                         INNER JOIN @Resources rr ON os.ResourceId = rr.ResourceId
                                                     AND rr.EndPeriod >= os.StartDate
                                                     AND rr.StartPeriod <= os.EndDate

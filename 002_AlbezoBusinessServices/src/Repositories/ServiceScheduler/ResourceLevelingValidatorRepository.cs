@@ -355,6 +355,7 @@ BEGIN
                                                                                   AND o.Deleted = 0x0
                                 INNER JOIN ScenarioCommittedStatus sc WITH(NOLOCK) ON CAST(o.STATUS AS VARCHAR(38)) = sc.StatusCode
                                                                                       AND sc.[Type] = 'OPP'
+                                                                                      AND sc.Committed = 0x1
                                 INNER JOIN @Resources rr ON os.ResourceId = rr.ResourceId
                                                             AND ((rr.MinDate BETWEEN os.StartDate AND os.EndDate)
                                                                  OR (rr.MaxDate BETWEEN os.StartDate AND os.EndDate)
