@@ -833,7 +833,7 @@ WHERE rr.Valid = 0x1;
 
 UPDATE #Resources
   SET 
-      AvailableEffort = rr.HoursPerDay * rr.NumberWorkDays * (rr.PercentAvailableWork / 100) - (ISNULL(tt.Effort, 0) + @Effort)
+      AvailableEffort = rr.HoursPerDay * rr.NumberWorkDays * (rr.PercentAvailableWork / 100) - (ISNULL(tt.Effort, 0) + ISNULL(rr.Effort, 0))
 FROM #Resources rr WITH(NOLOCK)
      OUTER APPLY
 (
