@@ -305,7 +305,7 @@ BEGIN
            (
                SELECT TOP 1 1
                FROM @Items i2
-               WHERE i.UserAction <> 'D'
+               WHERE i2.UserAction <> 'D'
                      AND i.ResourceId = i2.ResourceId
                      AND i.TaskId = i2.TaskId
                      AND i.DemandDate = i2.DemandDate
@@ -390,6 +390,7 @@ BEGIN
            e.utcOffset
     FROM @Items ta
          LEFT JOIN @Errors e ON ta.TaskAssignmentId = e.TaskAssignmentId
+                                AND e.utcOffset = DATEDIFF(dd, @UTCOffsetDate, ta.DemandDate)
     WHERE ta.Changed = 0x1;
     SET NOCOUNT OFF;
 END;
