@@ -213,6 +213,8 @@ SELECT dd.Id,
 FROM @ResourceDSTBreakdown r
      INNER JOIN [~ServiceSchedulerTaskAssignments] t WITH (NOLOCK) ON r.ResourceId = t.ResourceId
      INNER JOIN [~ServiceSchedulerTaskAssignmentsDistribution] dd WITH (NOLOCK) ON t.TaskAssignmentId = dd.TaskAssignmentId
+                                                                                  AND dd.StartTime >= r.StartTime
+                                                                                  AND dd.StartTime < r.EndTime
      INNER JOIN @Items i ON i.Id = dd.Id
      CROSS APPLY
 (
@@ -220,9 +222,9 @@ FROM @ResourceDSTBreakdown r
     FROM DemandItems di WITH (NOLOCK)
     WHERE di.EntityId = t.TaskAssignmentId
 ) tt
-     INNER JOIN DailyTimeDistribution dtd WITH (NOLOCK) ON tt.MAXID = dtd.ID
+     LEFT JOIN DailyTimeDistribution dtd WITH (NOLOCK) ON tt.MAXID = dtd.ID
                                                            AND dd.StartTime = dtd.UTCStartTime
-     INNER JOIN Resources res WITH (NOLOCK) ON res.ResourceId = dtd.CreatedBy ORDER BY StartTime;
+     LEFT JOIN Resources res WITH (NOLOCK) ON res.ResourceId = dtd.CreatedBy ORDER BY StartTime;
 SELECT TaskAssignmentId EntityId,
        ResourceId,
        t.TaskId ParentId,
