@@ -1089,8 +1089,8 @@ SELECT @VarLockResult;";
 
                 if (task.Attributes != null && task.Attributes.Any())
                 {
-                    // Unlike Insert, null values are not filtered out: nvarchar and grid columns
-                    // are set to NULL, but a null bit or int attribute throws on the cast.
+                    // Unlike Insert, null values are not filtered out: nvarchar, grid, bit and
+                    // int columns are set to NULL.
                     foreach (var property in ((IDictionary<string, object>)task.Attributes))
                     {
                         if (columnDefinitions.ContainsKey(property.Key))
@@ -1104,7 +1104,7 @@ SELECT @VarLockResult;";
                                         string.Format(
                                             "[{0}]={1}",
                                             property.Key,
-                                            (bool)property.Value ? "0x1" : "0x0"));
+                                            property.Value == null ? "NULL" : (bool)property.Value ? "0x1" : "0x0"));
 
                                     break;
 
@@ -1113,7 +1113,7 @@ SELECT @VarLockResult;";
                                         string.Format(
                                             "[{0}]={1}",
                                             property.Key,
-                                            ((property.Value as long?) ?? (int)property.Value)));
+                                            property.Value == null ? "NULL" : ((property.Value as long?) ?? (int)property.Value).ToString()));
                                     break;
 
                                 case "nvarchar":
