@@ -930,7 +930,7 @@ WHERE  ta.Draft = 0x0
                 if (attributes != null && attributes.Any())
                 {
                     // Unlike insert, null values are not filtered out here, so a null attribute
-                    // clears its column; a null bit or int attribute throws when it is cast.
+                    // clears its column.
                     foreach (var attrib in attributes)
                     {
                         var columnName = attrib.Key;
@@ -941,10 +941,10 @@ WHERE  ta.Draft = 0x0
                             switch (column1.ColumnType)
                             {
                                 case "bit":
-                                    column.Add(string.Format("[{0}]={1}", attrib.Key, (bool)attrib.Value ? "0x1" : "0x0"));
+                                    column.Add(string.Format("[{0}]={1}", attrib.Key, attrib.Value == null ? "NULL" : ((bool)attrib.Value ? "0x1" : "0x0")));
                                     break;
                                 case "int":
-                                    column.Add(string.Format("[{0}]={1}", attrib.Key, attrib.Value is long ? (long?)attrib.Value : (int)attrib.Value));
+                                    column.Add(string.Format("[{0}]={1}", attrib.Key, attrib.Value == null ? (object)"NULL" : (attrib.Value is long ? (long?)attrib.Value : (int)attrib.Value)));
                                     break;
                                 case "nvarchar":
                                     // Controlled or Master/Sub Controlled
