@@ -160,7 +160,7 @@ public class ViewInfoRepository : IViewInfoRepository
         LEFT OUTER JOIN TitleDefinitionDescription tdd WITH (NOLOCK) ON tdd.Item = cm.Entity + cm.Field
         WHERE td.Entity = CASE WHEN tv.Entity='TaskAssignment' THEN 'Task' ELSE tv.Entity END AND LEFT(td.ColumnName, 8) IN ('TaskCode', 'TaskText') AND vc.ViewId = @ViewId AND ft.TitleDefinitionType IN ('TaskCode', 'TaskText')
         ) tcf
-        LEFT OUTER JOIN @Tmp t ON t.ColumnName = CASE WHEN tcf.TableName IN ('UDFCode', 'UDFDate', 'UDFNumber', 'UDFText') THEN REPLACE(tcf.ColumnName, tcf.Entity, '') ELSE tcf.ColumnName END
+        LEFT OUTER JOIN @Tmp t ON t.ColumnName = CASE WHEN tcf.TableName IN ('UDFCode', 'UDFDate', 'UDFNumber', 'UDFText') THEN REPLACE(tcf.MetadataField, tcf.Entity, '') ELSE tcf.MetadataField END
         ORDER BY Frozen DESC, ColumnOrder ";
 
     public IUDFMetadataRepository UdfMetadataRepository { get; set; }
