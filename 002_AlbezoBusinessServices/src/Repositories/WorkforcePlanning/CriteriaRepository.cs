@@ -181,8 +181,6 @@ UPDATE [WorkforcePlanning].[Criteria]
       CommitDemandTaskAssignment = @CommitDemandTaskAssignment,
       OverbookedThreshold = @OverbookedThreshold,
       WorkgroupIncludeChildren = @WorkgroupIncludeChildren,
-      CreatedBy = @CreatedBy,
-      CreatedOn = @CreatedOn,
       UpdatedBy = @UpdatedBy,
       UpdatedOn = @UpdatedOn
   WHERE
