@@ -143,13 +143,12 @@ namespace Albezo.BusinessServices.Repositories.WorkforcePlanning
                                 NWDDetails = new List<string>()
                             });
 
-                        // This is also an inner join, so an exception with no non-working-day rows
-                        // is dropped as well. Only exceptions present in all three result sets
-                        // survive.
-                        utilizationExceptions = utilizationExceptions.Join(nwds,
+                        // This is a group join, so an exception with no non-working-day rows is
+                        // kept with an empty NWDDetails list.
+                        utilizationExceptions = utilizationExceptions.GroupJoin(nwds,
                             ue => new { ue.ResourceManagerId, ue.ResourceId, ue.Date },
                             ued => new { ued.ResourceManagerId, ued.ResourceId, ued.Date },
-                            (ue, ued) => new UtilizationException
+                            (ue, ueds) => new UtilizationException
                             {
                                 ResourceManagerId = ue.ResourceManagerId,
                                 ResourceId = ue.ResourceId,
@@ -159,7 +158,7 @@ namespace Albezo.BusinessServices.Repositories.WorkforcePlanning
                                 Utilization = ue.Utilization,
                                 AvailableHours = ue.AvailableHours,
                                 Details = ue.Details,
-                                NWDDetails = ued.NWDDetails
+                                NWDDetails = ueds.SelectMany(ued => ued.NWDDetails).ToList()
                             });
                     }
                     // With includeDetails the joins are deferred LINQ, so they run when the caller
