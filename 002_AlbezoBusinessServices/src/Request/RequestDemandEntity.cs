@@ -704,6 +704,9 @@ namespace Albezo.BusinessServices.Request
 					case "F":
 						db.AddInParameter(command, "@Effort", DbType.Decimal, this.ReadProperty<decimal>(PNDFEffortProperty));
 						break;
+					default:
+						db.AddInParameter(command, "@Effort", DbType.Decimal, this.ReadProperty<decimal>(EffortProperty));
+						break;
 				}
 				db.AddInParameter(command, "@CreatedBy", DbType.Guid, this.ReadProperty<IdentityField<Guid>>(CreatedByProperty).Id);
 				db.AddInParameter(command, "@UpdatedBy", DbType.Guid, this.ReadProperty<IdentityField<Guid?>>(UpdatedByProperty).DBValue);
