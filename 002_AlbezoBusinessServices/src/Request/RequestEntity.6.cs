@@ -346,7 +346,7 @@ namespace Albezo.BusinessServices.Request
             builder.AppendFormat("{0}|2||{1}|1||", pageContentMap.GetPageContentValue("64475"), initiatedTrace);
 
             // Keep track of changes to the Project (in case this is a Task)
-            if (!((IdentityField<Guid>)OriginalValues["ProjectId"].Value).Id.Equals(this.ProjectId.Id))
+            if (this.ProjectId != null && !((IdentityField<Guid>)OriginalValues["ProjectId"].Value).Id.Equals(this.ProjectId.Id))
             {
                 GetDescriptionCommand projectCommand = GetDescriptionCommand.GetProjectName(ProjectId.Id);
                 if (projectCommand.Found)
@@ -379,7 +379,7 @@ namespace Albezo.BusinessServices.Request
                 builder.AppendFormat("{0}|2||{1}|1||", pageContentMap.GetPageContentValue("64472"), priorityCommand.Description);
             }
 
-            if(!((IdentityField<Guid>)OriginalValues["HelpDeskId"].Value).Id.Equals(this.HelpDeskId.Id))
+            if(this.HelpDeskId != null && !((IdentityField<Guid>)OriginalValues["HelpDeskId"].Value).Id.Equals(this.HelpDeskId.Id))
             {
                 GetDescriptionCommand helpdeskCommand = GetDescriptionCommand.GetHelpdeskDescription(HelpDeskId.Id);
                 builder.AppendFormat("{0}|2||{1}|1||", pageContentMap.GetPageContentValue("92475"), helpdeskCommand.Description);
@@ -396,11 +396,11 @@ namespace Albezo.BusinessServices.Request
             // Precedence here (resource before queue) and the ToString formatting must match the
             // snapshot in SetupPropertyTracking so that an unchanged assignment compares equal.
             string assignmentValue;
-            if (!ResourceId.IsEmpty)
+            if (ResourceId != null && !ResourceId.IsEmpty)
             {
                 assignmentValue = (ResourceId.Id).ToString();
             }
-            else if (!QueueId.IsEmpty)
+            else if (QueueId != null && !QueueId.IsEmpty)
             {
                 assignmentValue = (QueueId.Id).ToString();
             }
