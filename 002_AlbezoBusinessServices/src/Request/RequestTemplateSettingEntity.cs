@@ -389,8 +389,10 @@ namespace Albezo.BusinessServices.Request
                     db.AddInParameter(cmd, "@SetCreatorAsInitiator", DbType.Boolean, ReadProperty(SetCreatorAsInitiatorProperty));
                     db.AddInParameter(cmd, "@DefaultForCreate", DbType.Boolean, ReadProperty(DefaultForCreateProperty));
                     db.AddInParameter(cmd, "@MandatoryForCreate", DbType.Boolean, ReadProperty(MandatoryForCreateProperty));
+                    db.AddInParameter(cmd, "@PriorityForCreate", DbType.Int32, ReadProperty(PriorityForCreateProperty));
                     db.AddInParameter(cmd, "@DefaultForEdit", DbType.Boolean, ReadProperty(DefaultForEditProperty));
                     db.AddInParameter(cmd, "@MandatoryForEdit", DbType.Boolean, ReadProperty(MandatoryForEditProperty));
+                    db.AddInParameter(cmd, "@PriorityForEdit", DbType.Int32, ReadProperty(PriorityForEditProperty));
                     db.AddInParameter(cmd, "@IncludeChildrenWorkgroups", DbType.Boolean, ReadProperty(IncludeChildrenWorkgroupsProperty));
                     db.AddInParameter(cmd, "@IsSystemLevelTemplate", DbType.Boolean, ReadProperty(IsSystemLevelTemplateProperty));
                     db.AddInParameter(cmd, "@RequestTemplateId", DbType.Guid, ReadProperty(RequestTemplateIdProperty));
