@@ -151,13 +151,12 @@ namespace Albezo.BusinessServices.Request
             SqlDatabase database = CPUtilities.CreateDatabase();
             StringBuilder commandText = new StringBuilder();
 
-            // The update path runs the same INSERT as Child_Insert, so saving an existing row adds
-            // one more row rather than changing the one already there.
-            commandText.Append("INSERT INTO RequestTemplateUDFSections ");
-            commandText.Append("           (SectionId, ");
-            commandText.Append("            RequestTemplateId, ");
-            commandText.Append("            HideSection) ");
-            commandText.Append("VALUES     (@SectionId, @RequestTemplateId, @HideSection)");
+            // The update path changes the hide flag of the row already stored for this section
+            // and template pair.
+            commandText.Append("UPDATE RequestTemplateUDFSections ");
+            commandText.Append("SET    HideSection = @HideSection ");
+            commandText.Append("WHERE  SectionId = @SectionId ");
+            commandText.Append("       AND RequestTemplateId = @RequestTemplateId ");
 
             using (SqlCommand command = (SqlCommand)CPUtilities.GetSqlStringCommand(database, commandText.ToString()))
             {
