@@ -515,6 +515,7 @@ namespace Albezo.BusinessServices.Resource
 
 
                 BusinessRules.AddRule(new ValidateEffectiveDateRule(EffectiveDateProperty));
+                BusinessRules.AddRule(new ValidateEffectiveDateMandatoryRule(EffectiveDateProperty));
                 BusinessRules.AddRule(new ValidateCommentsRule(NewCommentProperty));
                  // Each rate must lie between zero and 99999999.99. The same bounds apply to all
                  // nine rates, and each rate has its own message key.
