@@ -64,7 +64,7 @@ namespace Albezo.BusinessServices.Resource
                 if (!metadata["Resource|Currency"].IsDisabled(this.BaseCurrency.Length))
                 {
                     //Only if the resource doesn't have an unapproved expense report, and what if expense report has not been paid back by resource
-                    if (AdvanceBalance == null && !(AdvanceBalance > 0))
+                    if (AdvanceBalance == null || !(AdvanceBalance > 0))
                         if (!ResourceCommand.CheckHaveUnapprovedExpense(this.ResourceId).Found)
                             LoadProperty(baseCurrencyProperty, copyResource.BaseCurrency);
                 }
