@@ -293,7 +293,7 @@ namespace Albezo.BusinessServices.Resource
 		                            FROM Contact c WITH (NOLOCK)
 		                            INNER JOIN ForgotPassword fp WITH (NOLOCK) ON fp.Id = c.ContactId AND fp.TokenId = @TokenId
                             )
-                            SELECT TemporaryWebPassword, ExpiresOn, c.IsResource, c.Id FROM ForgotPassword fp WITH (NOLOCK) INNER JOIN CTE c ON fp.Id = c.Id;";
+                            SELECT TemporaryWebPassword, ExpiresOn, c.IsResource, c.Id FROM ForgotPassword fp WITH (NOLOCK) INNER JOIN CTE c ON fp.Id = c.Id AND fp.TokenId = @TokenId;";
 
             SqlDatabase database = CPUtilities.CreateDatabase();
             using (DbCommand command = CPUtilities.GetSqlStringCommand(database, SQL))
