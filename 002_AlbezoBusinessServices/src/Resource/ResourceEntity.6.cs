@@ -326,10 +326,9 @@ namespace Albezo.BusinessServices.Resource
                     }
                     else
                     {
-                        // When the history check does not return "0", the method returns without
-                        // committing. The soft delete is then discarded once the connection is
-                        // disposed.
-                        return;
+                        // When the history check does not return "0", an exception is raised
+                        // without committing, so the soft delete is rolled back and reported.
+                        throw new RecordNotDeletedWarning();
                     }
 
                     Convert.ToBoolean(1);
