@@ -155,8 +155,12 @@ namespace Albezo.BusinessServices.Resource
                         (
                             SELECT TOP 1 1
                             FROM ResourceManagerWorkgroupRestriction rmwr WITH (NOLOCK)
-                                 INNER JOIN WorkgroupRelation wr WITH (NOLOCK) ON rmwr.WorkgroupId = wr.ParentWorkgroupID
                             WHERE rmwr.WorkgroupId = wcm.MemberId
+                            UNION
+                            SELECT TOP 1 1
+                            FROM ResourceManagerWorkgroupRestriction rmwr WITH (NOLOCK)
+                                 INNER JOIN WorkgroupRelation wr WITH (NOLOCK) ON rmwr.WorkgroupId = wr.ParentWorkgroupID
+                            WHERE wr.ChildWorkgroupID = wcm.MemberId
                         )
                             AND wcm.ResourceManagerId = @RMResourceId
                             AND wcm.MemberType = 'w';
@@ -268,7 +272,7 @@ namespace Albezo.BusinessServices.Resource
             // Only a future effective date needs a lookup of scheduled manager changes.
             if (ReadProperty(OrganizationalInfoEffectiveDateProperty) <= DateTime.Today)
             {
-                ReportsTo = ((IdentityField<System.Nullable<System.Guid>>)this.OriginalValues["ReportsTo"].Value).Id.Value;
+                ReportsTo = ((IdentityField<System.Nullable<System.Guid>>)this.OriginalValues["ReportsTo"].Value).Id.GetValueOrDefault();
             }
             else
             {
