@@ -819,7 +819,7 @@ namespace Albezo.BusinessServices.Resource
                         {
                             CanUnassignOutput = 6;
                             UnassignDateOutput = tmpEffectiveDate;
-                            return;
+                            break;
                         }
                         // Future act, trf
                         sb.Clear();
@@ -839,7 +839,7 @@ namespace Albezo.BusinessServices.Resource
                         {
                             CanUnassignOutput = 4;
                             UnassignDateOutput = dr2.GetSmartDate("effectiveDate");
-                            return;
+                            break;
                         }
 
                         //Verify if current status is act or trf
@@ -854,7 +854,7 @@ namespace Albezo.BusinessServices.Resource
                             {
                                 CanUnassignOutput = 10;
                                 UnassignDateOutput = new SmartDate();
-                                return;
+                                break;
                             }
                         }
                     }
@@ -875,7 +875,7 @@ namespace Albezo.BusinessServices.Resource
                         {
                             CanUnassignOutput = 10;
                             UnassignDateOutput = new SmartDate();
-                            return;
+                            break;
                         }
                     }
                     break;
