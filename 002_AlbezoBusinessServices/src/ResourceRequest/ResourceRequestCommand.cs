@@ -494,18 +494,18 @@ RegisterProperty<Guid>(c => c.WorkgroupId);
             StringBuilder sql = null;
             var db = CPUtilities.CreateDatabase();
             bRet = true;
-            if (RequestLevel == "PRJ" && RequestLevel == "TSK")
+            if (RequestLevel == "PRJ" || RequestLevel == "TSK")
             {
                 sql = new StringBuilder(512);
                 if (RequestLevel == "PRJ")
                 {
-                    sql.Append(" SELECT SoftBooked  where Requestid=? ");
+                    sql.Append(" SELECT SoftBooked ");
                     sql.Append(" FROM ProjectTeam  WITH (NOLOCK) ");
                     sql.Append(" WHERE Requestid = @Requestid");
                 }
                 else if (RequestLevel == "TSK")
                 {
-                    sql.Append(" SELECT SoftBooked  where Requestid=? ");
+                    sql.Append(" SELECT SoftBooked ");
                     sql.Append(" FROM TaskAssignment  WITH (NOLOCK) ");
                     sql.Append(" WHERE Requestid = @Requestid");
                 }
