@@ -424,6 +424,8 @@ namespace Albezo.BusinessServices.ResourceRequest
             if (resourceId == _currentLoggedInResourceId && _hasEditRights.HasValue)
                 return _hasEditRights.Value;
 
+            if (resourceId != _currentLoggedInResourceId)
+                _hasInitiatorRights = null;
             _currentLoggedInResourceId = resourceId;
             _hasEditRights = ResourceRequestCommand.HasFullEditAccess(ResourceRequestId, resourceId).bRet;
 
@@ -1456,12 +1458,12 @@ WHERE Requestid = @RequestId;"))
 
             history.HistoryResourceId = CheckChanged(RoutingResourceIdProperty);
             history.HistoryRMResourceId = CheckChanged(RMResourceIdProperty);
+            history.HistoryRequestedResourceId = CheckChanged(RequestedResourceIdProperty);
             // When the manager workgroup is unchanged this falls back to Guid.Empty rather than a
             // null id.
-            history.HistoryRequestedResourceId = new IdentityField<Guid?>(OriginalValueMaps.ContainsKey(ManagerWorkgroupIdProperty.Name)
+            history.HistoryRMWorkgroupId = new IdentityField<Guid?>(OriginalValueMaps.ContainsKey(ManagerWorkgroupIdProperty.Name)
                                                                               ? ReadProperty(ManagerWorkgroupIdProperty).Id
                                                                               : Guid.Empty);
-            history.HistoryRMWorkgroupId = CheckChanged(RoutingResourceIdProperty);
 
             // History fields
             history.CreatedBy =
@@ -1815,6 +1817,8 @@ WHERE Requestid = @RequestId;"))
             if (resourceId == _currentLoggedInResourceId && _hasInitiatorRights.HasValue)
                 return _hasInitiatorRights.Value;
 
+            if (resourceId != _currentLoggedInResourceId)
+                _hasEditRights = null;
             _currentLoggedInResourceId = resourceId;
             // The cached identity is shared with UserHasFullEditAccess. A check for a different
             // resource here replaces the identity that both caches are keyed on.
