@@ -330,9 +330,8 @@ namespace Albezo.BusinessServices.ResourceRequest
 			Database db = CPUtilities.CreateDatabase();
 			StringBuilder sbSql = new StringBuilder(512);
 
-			// This deletes from dbo.ProjectedResourceHistory, while the insert writes to
-			// dbo.ProjectedResourcesHistory.
-			sbSql.Append("DELETE   dbo.ProjectedResourceHistory ");
+			// This deletes from dbo.ProjectedResourcesHistory, the same table the insert writes to.
+			sbSql.Append("DELETE   dbo.ProjectedResourcesHistory ");
 			sbSql.Append("WHERE   RequestHistoryId = @RequestHistoryId ");
 
 			using (DbCommand dbDeleteCommand = CPUtilities.GetSqlStringCommand(db, sbSql.ToString()))
