@@ -27,10 +27,12 @@ namespace Albezo.BusinessServices.Shared
 		/// <summary>
 		/// Variable to store the Days Value
 		/// </summary>
+		[ThreadStatic]
 		public static decimal dDays;
 		/// <summary>
 		/// Variable to store the FTE Value
 		/// </summary>
+		[ThreadStatic]
 		public static decimal dFTE;
 
 		/// <summary>
@@ -54,8 +56,8 @@ namespace Albezo.BusinessServices.Shared
                 {
                     dDays = 0;
                 }
-                // Results go to the shared static fields dDays and dFTE, so concurrent callers can
-                // overwrite each other between this call and the read.
+                // Results go to the per-thread static fields dDays and dFTE, so each caller reads
+                // back the values computed on its own thread.
                 if (dConversionToDay != 0 && dNumberofWorkingDay != 0)// Calculate FTE value
                 {
                     // FTE is hours over (hours per day times working days); for example 80 hours
