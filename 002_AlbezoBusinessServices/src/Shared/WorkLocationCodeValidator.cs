@@ -187,11 +187,10 @@ namespace Albezo.BusinessServices.Shared
                 }
 
 
-                if (returnEntity?.WorkLocationId?.Id != null && returnEntity.WorkLocationId.Id != Guid.Empty)
+                if (returnEntity?.WorkLocationId?.Id != null && returnEntity.WorkLocationId.Id != Guid.Empty && returnEntity.WorkLocationGroupId?.Id != null)
                 {
-                    // Reads WorkLocationGroupId.Id.Value without a null check; it relies on the
-                    // group being set, and a missing group after a rule was logged above would
-                    // throw here.
+                    // Reads WorkLocationGroupId.Id.Value as the parent; this is skipped when the
+                    // group is missing, since that rule was already logged above.
                     var exists = TimesheetCommand.ValidateWorkLocAndCodeForTime(_resourceId, _requestId, "WL", returnEntity.WorkLocationGroupId.Id.Value, returnEntity.WorkLocationId.Id.Value, true).OutputNumeric;
                     if (exists == 0)
                     {
@@ -214,7 +213,7 @@ namespace Albezo.BusinessServices.Shared
                         }
                     }
                 }
-                else
+                else if (returnEntity?.WorkLocationId?.Id == null || returnEntity.WorkLocationId.Id == Guid.Empty)
                 {
                     broken = LogBadRequest((int)ApiErrorCode.MissingWorkLocation);
                     if (broken != null) brokenRules.Add(broken);
@@ -253,7 +252,7 @@ namespace Albezo.BusinessServices.Shared
                     if (broken != null) brokenRules.Add(broken);
                 }
 
-                if (returnEntity?.WorkCodeId?.Id != null && returnEntity.WorkCodeId.Id != Guid.Empty)
+                if (returnEntity?.WorkCodeId?.Id != null && returnEntity.WorkCodeId.Id != Guid.Empty && returnEntity.WorkcodeCategoryId?.Id != null)
                 {
                     // The work code is validated against the category id on the entity, which may
                     // already have been replaced by the default category above.
@@ -279,7 +278,7 @@ namespace Albezo.BusinessServices.Shared
                         }
                     }
                 }
-                else
+                else if (returnEntity?.WorkCodeId?.Id == null || returnEntity.WorkCodeId.Id == Guid.Empty)
                 {
                     broken = LogBadRequest((int)ApiErrorCode.MissingWorkCode);
                     if (broken != null) brokenRules.Add(broken);
@@ -340,10 +339,10 @@ namespace Albezo.BusinessServices.Shared
                 }
 
 
-                if (returnEntity?.WorkLocationId?.Id != null && returnEntity.WorkLocationId.Id != Guid.Empty)
+                if (returnEntity?.WorkLocationId?.Id != null && returnEntity.WorkLocationId.Id != Guid.Empty && returnEntity.WorkLocationGroupId?.Id != null)
                 {
-                    // Depends on WorkLocationGroupId holding a value; a missing group after the
-                    // rule above would throw here.
+                    // Depends on WorkLocationGroupId holding a value; skipped when the group is
+                    // missing, since the rule above was already logged.
                     var exists = TimesheetCommand.ValidateWorkLocAndCodeForTime(_resourceId, _taskId, "WL", returnEntity.WorkLocationGroupId.Id.Value, returnEntity.WorkLocationId.Id.Value, false).OutputNumeric;
                     if (exists == 0)
                     {
@@ -366,7 +365,7 @@ namespace Albezo.BusinessServices.Shared
                         }
                     }
                 }
-                else
+                else if (returnEntity?.WorkLocationId?.Id == null || returnEntity.WorkLocationId.Id == Guid.Empty)
                 {
                     broken = LogBadRequest((int)ApiErrorCode.MissingWorkLocation);
                     if (broken != null) brokenRules.Add(broken);
@@ -403,7 +402,7 @@ namespace Albezo.BusinessServices.Shared
                     if (broken != null) brokenRules.Add(broken);
                 }
 
-                if (returnEntity?.WorkCodeId?.Id != null && returnEntity.WorkCodeId.Id != Guid.Empty)
+                if (returnEntity?.WorkCodeId?.Id != null && returnEntity.WorkCodeId.Id != Guid.Empty && returnEntity.WorkcodeCategoryId?.Id != null)
                 {
                     // Validated against the category currently on the entity, which may be the
                     // forced default.
@@ -429,7 +428,7 @@ namespace Albezo.BusinessServices.Shared
                         }
                     }
                 }
-                else
+                else if (returnEntity?.WorkCodeId?.Id == null || returnEntity.WorkCodeId.Id == Guid.Empty)
                 {
                     broken = LogBadRequest((int)ApiErrorCode.MissingWorkCode);
                     if (broken != null) brokenRules.Add(broken);
