@@ -1167,6 +1167,7 @@ namespace Albezo.BusinessServices.Task
             this.LoadProperty(WorkPercentageProperty, reader.GetDecimal("WorkPercentage"));
             this.LoadProperty(ForecastStartProperty, reader.GetSmartDate("ForecastStart"));
             this.LoadProperty(ForecastFinishProperty, reader.GetSmartDate("ForecastFinish"));
+            this.LoadProperty(PercentCompleteProperty, reader.GetDecimal("PercentComplete"));
             this.LoadProperty(RemainingHoursProperty, reader.GetDecimal("RemainingHours"));
             this.LoadProperty(RemainingDaysProperty, reader.GetDecimal("RemainingDays"));
             this.LoadProperty(RemainingFtEsProperty, reader.GetDecimal("RemainingFTE"));
