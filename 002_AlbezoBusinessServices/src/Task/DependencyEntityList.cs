@@ -83,8 +83,8 @@ namespace Albezo.BusinessServices.Task
             // If the UI is Change of Work then include Deleted and Draft tasks
             if (criteria.Value.UserInterface == UserInterface.ChangeOfWork)
             {
-                // Change of Work flips both flags, which shows only parent tasks that are both
-                // deleted and draft, because the join tests each column for equality.
+                // Change of Work flips both flags, which also admits parent tasks that are
+                // deleted, draft or both.
                 deleted = true;
                 draft = true;
             }
@@ -94,7 +94,7 @@ namespace Albezo.BusinessServices.Task
     ptd.AffectedTaskCanStartAnyTime, ptd.SendNotification, ptd.MoveAffectedTaskDate, UPPER(ptd.DependencyType) AS DependencyType
 FROM ProjectTaskDependencies ptd  WITH (NOLOCK)
 INNER JOIN Project p  WITH (NOLOCK) ON ptd.ParentProjectId = p.ProjectId AND p.Deleted = 0x0
-INNER JOIN Tasks t  WITH (NOLOCK) ON ptd.ParentTaskid = t.TaskId AND t.Deleted = @Deleted AND t.Draft = @Draft
+INNER JOIN Tasks t  WITH (NOLOCK) ON ptd.ParentTaskid = t.TaskId AND (t.Deleted = 0x0 OR t.Deleted = @Deleted) AND (t.Draft = 0x0 OR t.Draft = @Draft)
 WHERE ptd.Taskid = @TaskId "))
             {
                 // The deleted and draft flags filter the parent task row, not the dependency row
