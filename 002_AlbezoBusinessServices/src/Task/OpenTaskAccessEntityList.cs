@@ -121,8 +121,24 @@ SELECT 'WG', GlobalWorkgroupId, WorkgroupId, TaskId FROM OpenTaskWorkgroups with
         }
 
         /// <summary>
-        /// The task is passed to the data portal, but no Child_Fetch here takes both a reader and a
-        /// task.
+        /// Load the entities from an open data reader; items take the task's rule-check setting.
+        /// </summary>
+        /// <param name="reader">The data reader.</param>
+        /// <param name="task">The task that owns the list.</param>
+        private void Child_Fetch(CPSafeDataReader reader, TaskEntity task)
+        {
+            this.RaiseListChangedEvents = false;
+            while (reader.Read())
+            {
+                this.AddTaskAccessEntity(reader, task.SuppressRuleCheck);
+            }
+
+            this.RaiseListChangedEvents = true;
+        }
+
+        /// <summary>
+        /// The reader and the task are passed to the data portal, which calls the Child_Fetch that
+        /// takes both.
         /// </summary>
         internal static OpenTaskAccessEntityList GetItem(CPSafeDataReader reader, TaskEntity task)
         {
