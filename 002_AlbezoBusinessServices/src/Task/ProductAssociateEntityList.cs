@@ -116,8 +116,23 @@ WHERE pa.EntityCode='TSK' AND pa.EntityId=@TaskId"))
         }
 
         /// <summary>
-        /// The task is passed to the data portal, but no Child_Fetch here takes both a reader and a
-        /// task.
+        /// Load the entities from the data reader, applying the task's rule-check setting.
+        /// </summary>
+        /// <param name="reader">The data reader.</param>
+        /// <param name="task">The task that owns the entities.</param>
+        protected void Child_Fetch(CPSafeDataReader reader, TaskEntity task)
+        {
+            this.RaiseListChangedEvents = false;
+            while (reader.Read())
+            {
+                this.AddProductAssociateEntity(reader, task.SuppressRuleCheck);
+            }
+
+            this.RaiseListChangedEvents = true;
+        }
+
+        /// <summary>
+        /// The task is passed to the data portal together with the reader.
         /// </summary>
         internal static ProductAssociateEntityList GetItem(CPSafeDataReader reader, TaskEntity task)
         {
