@@ -116,6 +116,20 @@ namespace Albezo.BusinessServices.Task
         }
 
         /// <summary>
+        /// Loads the list from the given SafeDataReader for the given parent task
+        /// </summary>
+        private void Child_Fetch(CPSafeDataReader reader, TaskEntity task)
+        {
+            RaiseListChangedEvents = false;
+            while (reader.Read())
+            {
+                this.AddTaskEngagementProductEntity(reader, task.SuppressRuleCheck);
+            }
+
+            RaiseListChangedEvents = true;
+        }
+
+        /// <summary>
         /// Factory method. Loads a <see cref="TaskEngagementProductEntityList"/> collection.
         /// </summary>
         /// <param name="reader">The SafeDataReader to use.</param>
@@ -123,8 +137,8 @@ namespace Albezo.BusinessServices.Task
         /// <returns>A reference to the fetched <see cref="TaskEngagementProductEntityList"/> collection.</returns>
         internal static TaskEngagementProductEntityList GetItem(CPSafeDataReader reader, TaskEntity task)
         {
-            // The task is passed to FetchChild as a second argument, but the only shown
-            // Child_Fetch that takes a reader accepts just the reader.
+            // The task is passed to FetchChild as a second argument, so the Child_Fetch taking
+            // a reader and a task is used.
             return DataPortal.FetchChild<TaskEngagementProductEntityList>(reader, task);
         }
 
