@@ -320,10 +320,11 @@ namespace Albezo.BusinessServices.Task
                 }
                 else
                 {
-                    // Any record that is not new is written as dbaction 3 with no id attribute, so
-                    // the element does not name a row.
+                    // Any record that is not new is written as dbaction 3 with its id, so the
+                    // element names the row to remove.
                     historyXml = new XElement("history",
-                                  new XAttribute("dbaction", "3"));
+                                  new XAttribute("dbaction", "3"),
+                                  new XAttribute("taskhistoryid", ReadProperty(TaskHistoryIdProperty).ToString()));
                 }
 
                 if (historyXml != null)
