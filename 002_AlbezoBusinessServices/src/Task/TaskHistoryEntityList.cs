@@ -56,6 +56,16 @@ namespace Albezo.BusinessServices.Task
             RaiseListChangedEvents = true;
         }
 
+        protected void Child_Fetch(CPSafeDataReader reader, TaskEntity task)
+        {
+            RaiseListChangedEvents = false;
+            while (reader.Read())
+            {
+                AddHistoryEntity(reader, task.SuppressRuleCheck);
+            }
+            RaiseListChangedEvents = true;
+        }
+
         protected void Child_Fetch(SingleCriteria<TaskHistoryEntityList, TaskEntity> criteria)
         {
             SqlDatabase database = CPUtilities.CreateDatabase();
