@@ -568,11 +568,10 @@ namespace Albezo.BusinessServices.Timesheet
                 // current value of 1.5 is logged as a change.
                 if ((decimal?)OriginalValues["RegularDays"].Value != PNDDRegularTime)
                 {
-                    // The old value is rendered with ToString on the stored object. If the
-                    // original was null while the current value is set, Value is null and this
-                    // call throws NullReferenceException. A null current value just renders as an
-                    // empty string.
-                    strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("62067"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["RegularDays"].Value.ToString(), this.PNDDRegularTime.ToString() }));
+                    // The old value is rendered with Convert.ToString on the stored object, so a
+                    // null original renders as an empty string. A null current value also renders
+                    // as an empty string.
+                    strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("62067"), pageContentInfo.GetPageContentValue("97193", new string[] { Convert.ToString(OriginalValues["RegularDays"].Value), this.PNDDRegularTime.ToString() }));
                 }
                 // The adjusted lines show only the new value, through the "98897" text, and not
                 // the old one. This differs from the regular and overtime lines, which show both
@@ -583,7 +582,7 @@ namespace Albezo.BusinessServices.Timesheet
                 }
                 if ((decimal?)OriginalValues["OvertimeDays"].Value != PNDDOverTime)
                 {
-                    strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("62075"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["OvertimeDays"].Value.ToString(), this.PNDDOverTime.ToString() }));
+                    strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("62075"), pageContentInfo.GetPageContentValue("97193", new string[] { Convert.ToString(OriginalValues["OvertimeDays"].Value), this.PNDDOverTime.ToString() }));
                 }
                 if ((decimal?)OriginalValues["AdjustedOvertimeDays"].Value != AdjustOvertimeDays)
                 {
@@ -593,11 +592,10 @@ namespace Albezo.BusinessServices.Timesheet
             else if (unitType == "H")
             {
                 // The hours branch has the same rules as the days branch: a lifted nullable
-                // comparison, and a throw if the original value was null but the current value is
-                // not.
+                // comparison, and an empty string for a null original value.
                 if ((decimal?)OriginalValues["RegularHours"].Value != PNDHRegularTime)
                 {
-                    strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("64368"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["RegularHours"].Value.ToString(), this.PNDHRegularTime.ToString() }));
+                    strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("64368"), pageContentInfo.GetPageContentValue("97193", new string[] { Convert.ToString(OriginalValues["RegularHours"].Value), this.PNDHRegularTime.ToString() }));
                 }
                 // Compares against AdjustedRegularHours, which is the property snapshotted as
                 // "AdjustedRegularHours", and not AdjustRegularHours. The two are separate
@@ -608,7 +606,7 @@ namespace Albezo.BusinessServices.Timesheet
                 }
                 if ((decimal?)OriginalValues["OvertimeHours"].Value != PNDHOverTime)
                 {
-                    strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("64369"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["OvertimeHours"].Value.ToString(), this.PNDHOverTime.ToString() }));
+                    strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("64369"), pageContentInfo.GetPageContentValue("97193", new string[] { Convert.ToString(OriginalValues["OvertimeHours"].Value), this.PNDHOverTime.ToString() }));
                 }
                 if ((decimal?)OriginalValues["AdjustedOvertimeHours"].Value != AdjustedOvertimeHours)
                 {
@@ -617,11 +615,10 @@ namespace Albezo.BusinessServices.Timesheet
             }
 
             // String inequality is ordinal here, so a change in case alone is logged. An original
-            // null description with a current non-null one throws on ToString in the next
-            // statement.
+            // null description renders as an empty string in the next statement.
             if ((string)OriginalValues["Description"].Value != Description)
             {
-                strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("65135"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["Description"].Value.ToString(), Description }));
+                strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("65135"), pageContentInfo.GetPageContentValue("97193", new string[] { Convert.ToString(OriginalValues["Description"].Value), Description }));
             }
             // Location and work-code changes are detected by Id only. A change of name with the
             // same Id is not logged. The old name shown comes from the name snapshot, not from the
