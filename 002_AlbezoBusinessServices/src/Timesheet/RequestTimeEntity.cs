@@ -299,7 +299,7 @@ namespace Albezo.BusinessServices.Timesheet
                                 {
                                     // The task name goes into the message only when a request is
                                     // set; otherwise the message gets an empty string.
-                                    errorMessage = timeSheet.RequestId == null ? errorMessage : TimesheetCommand.GetTaskName(timeSheet.RequestId.Id.Value).OutputField;
+                                    errorMessage = timeSheet.RequestId?.Id == null ? errorMessage : TimesheetCommand.GetTaskName(timeSheet.RequestId.Id.Value).OutputField;
                                     context.AddErrorResult(pc.GetPageContentValue("62100", timeSheet.StartTime.Date.ToShortDateString(), errorMessage));
                                 }
                             }
@@ -308,7 +308,7 @@ namespace Albezo.BusinessServices.Timesheet
                             {
                                 if ((timeSheet.PNDHRegularTime ?? 0) == 0 && (timeSheet.PNDHOverTime ?? 0) == 0)
                                 {
-                                    errorMessage = timeSheet.RequestId == null ? errorMessage : TimesheetCommand.GetTaskName(timeSheet.RequestId.Id.Value).OutputField;
+                                    errorMessage = timeSheet.RequestId?.Id == null ? errorMessage : TimesheetCommand.GetTaskName(timeSheet.RequestId.Id.Value).OutputField;
                                     context.AddErrorResult(pc.GetPageContentValue("62095", timeSheet.StartTime.Date.ToShortDateString(), errorMessage));
                                 }
                             }
@@ -402,6 +402,7 @@ namespace Albezo.BusinessServices.Timesheet
                 // The cutoff check runs only when a resource is set and the logged-in user lacks
                 // the "PPP" feature, so holders of that feature are never stopped by the cutoff.
                 if (timeSheet.ResourceID != null && timeSheet.ResourceID != Guid.Empty &&
+                    timeSheet.RequestId != null && timeSheet.RequestId.Id.HasValue &&
                     !CPFeatures.CheckFeature(ApplicationContext.GlobalContext["LoggedInUser"].ToString()
                     , "PPP", false, true))
                 {
@@ -642,7 +643,7 @@ namespace Albezo.BusinessServices.Timesheet
 
                 PageContentNameValueList pc = PageContentNameValueList.GetStrings(56831, 56832);
 
-                if (requestTimeSheet.RequestId != null)
+                if (requestTimeSheet.RequestId?.Id != null)
                 {
                     if (!TimesheetCommand.ValidateReferentEntities(TimesheetCommand.TimeType.RequestTime, requestTimeSheet.RequestId.Id.Value, requestTimeSheet.ResourceID.Value).Found)
                         context.AddErrorResult(pc.GetPageContentValue(56831, "RequestId", "ResourceId"));
