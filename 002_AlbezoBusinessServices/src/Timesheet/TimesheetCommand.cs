@@ -769,9 +769,8 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <returns>CommandObject</returns>
 		public static TimesheetCommand AddOpenTaskWithoutAssignmentToTimesheet(Guid resourceid, Guid taskid, bool checkworkgroup)
 		{
-			// Only the resource and task IDs are passed on; checkworkgroup is not stored in any
-			// parameter slot.
-			var c = new TimesheetCommand { _commandType = "AddOpenTaskWithoutAssignmentToTimesheet", _param1Guid = resourceid, _param2Guid = taskid };
+			// The resource and task IDs are passed on, with checkworkgroup in _param1Boolean.
+			var c = new TimesheetCommand { _commandType = "AddOpenTaskWithoutAssignmentToTimesheet", _param1Guid = resourceid, _param2Guid = taskid, _param1Boolean = checkworkgroup };
 			c.DataPortal_Execute();
 			return c;
 		}
