@@ -852,13 +852,13 @@ namespace Albezo.BusinessServices.Timesheet
                         // the procedure returns DBNull here.
                         this.LoadProperty<DateTime>(OpenDateProperty, Convert.ToDateTime(cpdb.GetParameterValue(stp, "@OpenDate")));
 
-                        // Codes 1 and 7 both load NoTimeBookingForWeek, and any code not listed, 0
-                        // included, is treated as success.
+                        // Each listed code loads the status of the same number, and any code not
+                        // listed, 0 included, is treated as success.
                         switch (Convert.ToInt32(cpdb.GetParameterValue(stp, "@ReturnCode")))
                         {
                             //Just do a hard coded LoadProperty as we are insert and have no data anyway
                             case 1:
-                                this.LoadProperty<SubmissionStatus>(ReturnCodeProperty, SubmissionStatus.NoTimeBookingForWeek);
+                                this.LoadProperty<SubmissionStatus>(ReturnCodeProperty, SubmissionStatus.TimeAlreadySubmitBetweenStartEndDate);
                                 break;
                             case 2:
                                 this.LoadProperty<SubmissionStatus>(ReturnCodeProperty, SubmissionStatus.TimeBookingNotSubmittedBeforePeriod);
