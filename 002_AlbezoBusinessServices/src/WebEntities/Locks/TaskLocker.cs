@@ -38,7 +38,7 @@ WHERE NOT EXISTS
     --Where an assignment is not already locked.
     SELECT TOP 1 1
     FROM TaskAssignment ta WITH (NOLOCK)
-         INNER JOIN RecordLock rl WITH (NOLOCK) ON rl.RecordId = ta.TaskId
+         INNER JOIN RecordLock rl WITH (NOLOCK) ON rl.RecordId = ta.TaskAssignmentId
     WHERE ta.TaskId = i.LockRequestId
     UNION ALL
     --Where the project is not already locked.
