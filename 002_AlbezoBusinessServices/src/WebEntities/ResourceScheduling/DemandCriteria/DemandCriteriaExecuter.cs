@@ -244,15 +244,15 @@ IF LEN(@AvailabilityType) > 0
         FROM [~ResourceDemandDailyDistribution] rdd WITH(NOLOCK)
              INNER JOIN [~ResourceDemandItems] rdi WITH(NOLOCK) ON rdi.Item_Name_Id = rdd.EntityId
              INNER JOIN @Resources rr ON rr.ResourceId = rdi.Resource_Name_Id
-        WHERE rr.Filtered = 0x0;
+        WHERE rr.Filtered = 0x1;
         DELETE [~ResourceDemandItems]
         FROM [~ResourceDemandItems] rdi WITH(NOLOCK)
              INNER JOIN @Resources rr ON rr.ResourceId = rdi.Resource_Name_Id
-        WHERE rr.Filtered = 0x0;
+        WHERE rr.Filtered = 0x1;
         DELETE [~DemandResources]
         FROM [~DemandResources] dr WITH(NOLOCK)
              INNER JOIN @Resources rr ON rr.ResourceId = dr.ResourceId
-        WHERE rr.Filtered = 0x0;
+        WHERE rr.Filtered = 0x1;
 END;";
 
         /// <summary>
@@ -550,6 +550,7 @@ INNER JOIN Resources rr WITH (NOLOCK) ON rr.ResourceId = pr.ResourceId AND rr.Co
               INNER JOIN WorkgroupRelation wr WITH (NOLOCK) ON wc.Id = wr.ParentWorkgroupID
               INNER JOIN Workgroup w WITH (NOLOCK) ON wr.ChildWorkgroupId = w.WorkgroupId
                                                       AND w.Deleted = 0x00
+              INNER JOIN @AccessibleWorkgroups aw ON aw.WorkgroupId = w.WorkgroupId
 ";
 
         /// <summary>
@@ -748,7 +749,7 @@ IF @RestrictResources = 0x1
             }
             // Placeholders 0 to 4 become one INSERT per criterion id, and an empty criteria list
             // leaves its table variable empty. Placeholder 5 always appends the child-workgroup
-            // UNION, so direct children of each workgroup criterion are always included.
+            // UNION, so accessible direct children of each workgroup criterion are always included.
             // Placeholder 6 is the optional WHERE.
             return string.Format(AccessibleResourceTableExpressionQuery
                 , string.Join(string.Empty, criteria.WorkgroupCriteria.Criterias.Select(x => $"INSERT INTO @WorkgroupCriteria SELECT '{x.Id}';"))
@@ -1156,8 +1157,8 @@ SET NOCOUNT OFF;
             {
                 if (_criteria.AvailabilityLowerLimit.HasValue || _criteria.AvailabilityUpperLimit.HasValue)
                 {
-                    // This step deletes items, distribution rows and resources that are not
-                    // filtered. It runs after the distribution step because it sums that table's
+                    // This step deletes items, distribution rows and resources that are
+                    // filtered out. It runs after the distribution step because it sums that table's
                     // effort.
                     _queries.Add(AvailabilityFilter);
                 }
