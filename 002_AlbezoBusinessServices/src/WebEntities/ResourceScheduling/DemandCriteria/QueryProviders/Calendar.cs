@@ -167,23 +167,22 @@ WHERE ra.NonWorkingDay = 0
         public string ResourceRequestStatusFilterQuery => string.Empty;
 
         /// <summary>
-        /// Deletes calendar rows outside accessible workgroups. AND binds tighter than OR, so the
-        /// second group deletes another person's entries whenever MOC, VOC and DOC are all absent,
-        /// whatever the workgroup.
+        /// Deletes calendar rows outside accessible workgroups. Both rights groups sit inside one
+        /// parenthesised OR, so each stays bound by the entity type and workgroup filters.
         /// </summary>
         public string ViewAclQuery => $@"DELETE [~ResourceDemandItems]
 FROM [~ResourceDemandItems] di WITH (NOLOCK)     
      LEFT OUTER JOIN [~AccessibleWorkgroups] ac WITH (NOLOCK) ON ac.WorkgroupId = di.Resource_Workgroup_Id                                                             
 WHERE di.EntityType = 'CAL'
       AND ac.WorkgroupId IS NULL 
-      AND ({CheckFeature("MPC")} = 0x00
+      AND (({CheckFeature("MPC")} = 0x00
       AND {CheckFeature("VPC")} = 0x00
       AND {CheckFeature("DPC")} = 0x00
       AND di.Resource_Name_Id = @ResourceId)
      OR ({CheckFeature("MOC")} = 0x00
          AND {CheckFeature("VOC")} = 0x00
          AND {CheckFeature("DOC")} = 0x00
-         AND di.Resource_Name_Id <> @ResourceId);";
+         AND di.Resource_Name_Id <> @ResourceId));";
 
         #endregion
 
