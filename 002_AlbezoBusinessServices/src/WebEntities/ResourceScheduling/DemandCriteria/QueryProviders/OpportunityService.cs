@@ -141,9 +141,9 @@ WHERE di.EntityType = 'OPP';";
         /// <summary>
         /// Feature checks are baked in as literals when this property is read, so the text reflects
         /// the feature set given to the constructor. The first three WHEN branches deny edit before
-        /// any feature grant is tested, so their order matters. In the MDO and MOP branches AND
-        /// binds tighter than OR, so an accessible sales rep workgroup or being the sales rep
-        /// grants edit without that feature. The second UPDATE must follow the first because
+        /// any feature grant is tested, so their order matters. In the MDO and MOP branches the OR
+        /// conditions are grouped, so edit is granted only together with that feature.
+        /// The second UPDATE must follow the first because
         /// DeleteAccess reads the EditAccess just written.
         /// </summary>
         public string EditAclQuery => $@"DECLARE @OppServiceCurrentUserWorkgroupId UNIQUEIDENTIFIER;
@@ -188,8 +188,8 @@ UPDATE [~ResourceDemandItems]
                        THEN 0x01
                        --Current user has manage department opportunities  resides in the same workgroup as the sales rep or has access to the sales reps workgroup
                        WHEN {CheckFeature("MDO")} = 0x01
-                            AND salesrepwg.WorkgroupId = @OppServiceCurrentUserWorkgroupId
-                            OR acw.WorkgroupId IS NOT NULL
+                            AND (salesrepwg.WorkgroupId = @OppServiceCurrentUserWorkgroupId
+                            OR acw.WorkgroupId IS NOT NULL)
                        THEN 0x01
                        --Current user has create opportunity and they are the sales rep
                        WHEN {CheckFeature("COP")} = 0x01
@@ -197,8 +197,8 @@ UPDATE [~ResourceDemandItems]
                        THEN 0x01
                        --Current user has manage opportunity and opportunity is available to all or they are the sales rep
                        WHEN {CheckFeature("MOP")} = 0x01
-                            AND o.AvailableToAll = 0x01
-                            OR o.SalesRepId = @ResourceId
+                            AND (o.AvailableToAll = 0x01
+                            OR o.SalesRepId = @ResourceId)
                        THEN 0x01                       
                        --Current user has manage opportunity and are listed as an opportunity member
                        WHEN {CheckFeature("MOP")} = 0x01
