@@ -18,13 +18,13 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria.
             @"UPDATE [~ResourceDemandItems]
   SET
       EditAccess = CASE
-                       WHEN mm.ResourceId = @ResourceId
+                       WHEN EXISTS (SELECT TOP 1 1 FROM ManageMember m2 WITH (NOLOCK) WHERE m2.ProjectId = di.Entity_Name_Id AND m2.ResourceId = @ResourceId)
                             AND boid.RestrictTaskAssignments = 0x01
                        THEN 0x01
                        ELSE 0x00
                    END,
       DeleteAccess = CASE
-                         WHEN mm.ResourceId = @ResourceId
+                         WHEN EXISTS (SELECT TOP 1 1 FROM ManageMember m2 WITH (NOLOCK) WHERE m2.ProjectId = di.Entity_Name_Id AND m2.ResourceId = @ResourceId)
                               AND boid.RestrictTaskAssignments = 0x01
                          THEN 0x01
                          ELSE 0x00
