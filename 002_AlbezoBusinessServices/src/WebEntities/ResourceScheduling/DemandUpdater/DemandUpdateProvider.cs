@@ -28,8 +28,8 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandUpdater
         #region Fields
 
         /// <summary>
-        /// Kept at instance level, so it accumulates across calls on the same provider and later
-        /// publishes include earlier changes.
+        /// Kept at instance level and cleared at the start of each save, so a publish only
+        /// includes the changes of the current call.
         /// </summary>
         private readonly List<DemandChangePublisherArgs> _demandChanges = new List<DemandChangePublisherArgs>();
         private readonly IDemandChangeListenersRepository _demandChangeListenersRepository;
@@ -100,6 +100,8 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandUpdater
 
         private void SaveDemand(IExecutionContext executionContext, IEnumerable<DemandType> impactedDemandTypes)
         {
+            _demandChanges.Clear();
+
             var demandUpdaters = impactedDemandTypes.Select(x => _demandUpdaterFactory.Create(x)).ToList();
 
             // Returns before a unit of work is opened.
