@@ -725,6 +725,7 @@ SET
             // The order matters. Declarations come first. The affected periods are captured before
             // the old rows go. The services are written before their periods are rebuilt, and
             // per-service periods before the opportunity totals. The result query comes last.
+            this._sqlStatements.Clear();
             this.PrepareGeneralQuery();
             this.PrepareDataBeforeSave();
             this.InsertOpportunityService();

@@ -19,8 +19,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandUpdater
     {
         private readonly IConnectionProvider _connectionProvider;
         /// <summary>
-        /// Statements pile up on every Save call and are never cleared. Use one instance per save;
-        /// a second call would run every batch twice.
+        /// Statements of the current Save call; cleared before each Save builds its batch.
         /// </summary>
         private readonly IList<string> _sqlStatements = new List<string>();
 
@@ -53,6 +52,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandUpdater
             // Order matters. The declarations must come first. Copies must be inserted before
             // their skills are copied from the source row. Every data batch must run before the
             // closing SELECT, because Query<Guid> maps its rows to the result.
+            _sqlStatements.Clear();
             PrepareGeneralQuery();
             InsertProjectedResource();
             InsertQualifications();

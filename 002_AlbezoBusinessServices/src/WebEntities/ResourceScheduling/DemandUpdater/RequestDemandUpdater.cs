@@ -19,7 +19,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandUpdater
     {
         private readonly IConnectionProvider _connectionProvider;
         /// <summary>
-        /// Statements build up across Save calls, so use one instance per save.
+        /// Statements of the current Save call; cleared before each Save builds its batch.
         /// </summary>
         private readonly IList<string> _sqlStatements = new List<string>();
 
@@ -46,6 +46,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandUpdater
                 throw new ArgumentOutOfRangeException("ResourceId");
             }
 
+            _sqlStatements.Clear();
             PrepareGeneralQuery();
             InsertRequestDemand();
             UpdateRequestDemand();
