@@ -345,8 +345,7 @@ WHERE rdi.EntityType = @ProjectTeamDemandType
 
 		private readonly IConnectionProvider _connectionProvider;
 		/// <summary>
-		/// Never cleared. Calling Save twice on the same instance appends the whole batch again,
-		/// which redeclares the SQL variables.
+		/// Cleared at the start of each Save, so each call builds its own batch.
 		/// </summary>
 		private readonly IList<string> _sqlStatements = new List<string>();
 		private IExecutionContext _executionContext;
@@ -375,6 +374,7 @@ WHERE rdi.EntityType = @ProjectTeamDemandType
                 throw new ArgumentOutOfRangeException(nameof(executionContext.ResourceId));
             }
 
+			_sqlStatements.Clear();
 			_executionContext = executionContext;
 			// The order matches the order of the SQL statements: declarations first, inserts
 			// before copying qualifications, deletion before the daily distribution, and the
