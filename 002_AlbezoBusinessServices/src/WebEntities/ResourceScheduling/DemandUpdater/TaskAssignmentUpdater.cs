@@ -1661,6 +1661,7 @@ SET
             // The context is kept in a field because SaveTaskAssignment reads ResourceId from it
             // for the batch parameters and for the configurable field clone.
             _executionContext = executionContext;
+            _sqlStatements.Clear();
             // All work happens in one batch; the returned list holds only assignments the database
             // reported as modified.
             return SaveTaskAssignment();
