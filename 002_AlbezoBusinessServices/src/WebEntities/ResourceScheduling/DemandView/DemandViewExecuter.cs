@@ -383,13 +383,13 @@ Item_Committed, RequestType, BillingOfficeId,Entity_Billable,Task_Billable
                 if (!reader.IsDBNull(reader.GetOrdinal("CurrentFPDate")))
                     resourceDemandModel.Attributes.Add("CurrentFPDate", (DateTime)reader["CurrentFPDate"]);
 
-                if (!reader.IsDBNull(reader.GetOrdinal("Item_PastActualHours")))
+                if (!reader.IsDBNull(reader.GetOrdinal("Item_PastActualHours")) && !resourceDemandModel.Attributes.ContainsKey("Item_PastActualHours"))
                     resourceDemandModel.Attributes.Add("Item_PastActualHours", (decimal)reader["Item_PastActualHours"]);
 
-                if (!reader.IsDBNull(reader.GetOrdinal("Item_PastActualStart")))
+                if (!reader.IsDBNull(reader.GetOrdinal("Item_PastActualStart")) && !resourceDemandModel.Attributes.ContainsKey("Item_PastActualStart"))
                     resourceDemandModel.Attributes.Add("Item_PastActualStart", (DateTime)reader["Item_PastActualStart"]);
 
-                if (!reader.IsDBNull(reader.GetOrdinal("Item_PastActualFinish")))
+                if (!reader.IsDBNull(reader.GetOrdinal("Item_PastActualFinish")) && !resourceDemandModel.Attributes.ContainsKey("Item_PastActualFinish"))
                     resourceDemandModel.Attributes.Add("Item_PastActualFinish",(DateTime)reader["Item_PastActualFinish"]);
 
                 resourceDemandModel.Attributes.Add("Duration", (short)reader["Duration"]);
