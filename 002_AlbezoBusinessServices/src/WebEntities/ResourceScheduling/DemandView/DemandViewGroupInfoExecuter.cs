@@ -238,7 +238,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandView
         {
             var key = GetColumnName(column);
 
-            if (column.DataType.Equals(DateTimeType, StringComparison.Ordinal))
+            if (column.DataType.Equals(DateTimeType, StringComparison.OrdinalIgnoreCase))
             {
                 // Children without a parsable date fall back to DateTime.MinValue so they never
                 // win the maximum; if all are missing, MinValue is returned and AggregateChildren
@@ -259,7 +259,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandView
         {
             var key = GetColumnName(column);
 
-            if (column.DataType.Equals(DateTimeType, StringComparison.Ordinal))
+            if (column.DataType.Equals(DateTimeType, StringComparison.OrdinalIgnoreCase))
             {
                 // Unparsable or missing dates become DateTime.MaxValue so they never win the
                 // minimum; an all-missing set yields MaxValue, which the caller filters out.
