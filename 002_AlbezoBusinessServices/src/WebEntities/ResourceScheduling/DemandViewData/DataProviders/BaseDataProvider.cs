@@ -291,7 +291,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.
                                 return true;
                             }
 
-                            if (x.Attributes["ItemType"].ToString().Equals(this.ProviderDemandType.ToString(), StringComparison.OrdinalIgnoreCase))
+                            if (string.Equals(x.Attributes["ItemType"]?.ToString(), this.ProviderDemandType.ToString(), StringComparison.OrdinalIgnoreCase))
                             {
                                 // When the entry gives no parent key, items are queried only if
                                 // they have an EntityId. Otherwise the named attribute must be
