@@ -266,10 +266,10 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand
                 }
             }
 
-            // Splits the items into groups of 1000 by index, so that each INSERT ... VALUES
-            // statement stays within SQL Server's 1000-row limit. For example, 2500 items give
-            // groups 0, 1 and 2 holding 1000, 1000 and 500 rows.
-            var pivot = items.Select((item, index) => new { item, part = index / 1000 })
+            // Splits the items that have an EntityId into groups of 1000 by index, so that each
+            // INSERT ... VALUES statement stays within SQL Server's 1000-row limit. For example,
+            // 2500 such items give groups 0, 1 and 2 holding 1000, 1000 and 500 rows.
+            var pivot = items.Where(x => x.EntityId.HasValue).Select((item, index) => new { item, part = index / 1000 })
                          .ToLookup(e => e.part, e => e.item);
 
             // PreRefreshQuery declares @Temp, @NullId, @UnasResource and @UnasWorkgroup, and
