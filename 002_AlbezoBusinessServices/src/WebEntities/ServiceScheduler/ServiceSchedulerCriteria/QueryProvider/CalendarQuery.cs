@@ -43,8 +43,8 @@ INNER JOIN ScenarioCommittedStatus sc WITH (NOLOCK) ON sc.Type = 'CAL'
 		AND CAST(ra.Flexible AS VARCHAR(1)) = sc.StatusCode
 		AND sc.HistogramIncluded = 0x01
 WHERE   r.TimeZone != ''
-    AND (ra.ResourceAvailabilityDate BETWEEN td.MinDate AND td.MaxDate
-		 OR ra.EndDate BETWEEN td.MinDate AND td.MaxDate)
+    AND (ra.ResourceAvailabilityDate <= td.MaxDate
+		 AND ra.EndDate >= td.MinDate)
     AND ra.TaskId IS NULL
     AND (ra.ResourceId = @UserId
 		 OR
@@ -77,8 +77,8 @@ INNER JOIN WorkingDays wd WITH (NOLOCK) ON wd.WorkingDate BETWEEN ra.ResourceAva
                                     WHERE nwd.ResourceId = ra.ResourceId
                                             AND wd.WorkingDate = nwd.NonWorkingDate)
                     )
-WHERE   (ra.ResourceAvailabilityDate BETWEEN td.MinDate AND td.MaxDate
-		 OR ra.EndDate BETWEEN td.MinDate AND td.MaxDate)
+WHERE   (ra.ResourceAvailabilityDate <= td.MaxDate
+		 AND ra.EndDate >= td.MinDate)
 	AND wd.WorkingDate BETWEEN td.MinDate AND td.MaxDate
     AND ra.TaskId IS NULL;
 
