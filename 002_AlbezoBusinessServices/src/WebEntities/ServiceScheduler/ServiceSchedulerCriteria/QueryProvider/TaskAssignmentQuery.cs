@@ -6,8 +6,8 @@ namespace Albezo.BusinessServices.WebEntities.ServiceScheduler.ServiceSchedulerC
         /// <summary>
         /// An assignment is kept only when its project is enabled for the scheduler, its project,
         /// task and assignment are not deleted, and its status maps to a histogram-included
-        /// committed status. The EXISTS test is not correlated to the outer assignment, so it only
-        /// checks that some assignment anywhere has latest-demand rows in the window. Distribution
+        /// committed status. The EXISTS test keeps it only when its own latest-demand rows fall
+        /// in the window. Distribution
         /// rows come only from each assignment's highest DemandItems ID. Editable is set when the
         /// user manages or co-manages the project, directly or through a workgroup, or co-manages
         /// its engagement's billing office.
@@ -41,7 +41,8 @@ WHERE	p.ServiceSchedulerEnabled = 0x01
 							WHERE di.EntityId = ta1.TaskAssignmentId
 						) tt
 					INNER JOIN DailyTimeDistribution dtd WITH (NOLOCK) ON tt.MAXID = dtd.ID
-					WHERE dtd.UTCStartTime BETWEEN @DemandStartDate AND @DemandEndDate);
+					WHERE ta1.TaskAssignmentId = ta.TaskAssignmentId
+						AND dtd.UTCStartTime BETWEEN @DemandStartDate AND @DemandEndDate);
 
 INSERT INTO [~ServiceSchedulerTaskAssignmentsDistribution]
     (Id, TaskAssignmentId, DemandDate, StartTime, EndTime, Effort, TimeZone, Enforced, UserAction)
