@@ -17,8 +17,7 @@ namespace Albezo.BusinessServices.WebEntities.ServiceScheduler.ServiceSchedulerC
         private readonly IConnectionProvider _connectionProvider;
         private readonly IEnumerable<IServiceSchedulerQuery> _serviceSchedulerQueries;
         /// <summary>
-        /// Statements accumulate across calls and are never cleared, so a second ExecuteCriteria on
-        /// the same instance sends the earlier batch again along with the new one.
+        /// Statements for the current call; cleared before each ExecuteCriteria builds its batch.
         /// </summary>
         private readonly List<string> _queries = new List<string>();
         private Guid _resourceId;
@@ -102,6 +101,7 @@ namespace Albezo.BusinessServices.WebEntities.ServiceScheduler.ServiceSchedulerC
         {
             // The initial block must come first: it truncates the temp tables and declares @UserId
             // and the demand dates that every later statement in the same batch uses.
+            _queries.Clear();
             GenerateInitialQueries();
             GetServiceSchedulerQueries();
         }
