@@ -77,8 +77,9 @@ namespace Albezo.BusinessServices.WebEntities.ServiceScheduler.ServiceSchedulerU
 			var serviceSchedulerUpdater = new ServiceSchedulerUpdater();
 			using (var unitOfWork = _unitOfWorkFactory.Create(false))
 			{
-				// Changes accumulate in an instance field, so reusing this provider for a second
-				// save republishes the earlier changes as well.
+				// Changes are kept in an instance field until they are published; each save
+				// starts from an empty list.
+				_demandChanges.Clear();
 				_demandChanges.AddRange(serviceSchedulerUpdater.Save(executionContext, _connectionProvider).Select(x =>
 					new DemandChange
 					{
