@@ -406,7 +406,7 @@ WHERE   FilterId = @FilterId";
                     {
                         dbCommand.Connection = connection;
                         dbCommand.Transaction = tran;
-                        database.AddInParameter(dbCommand, "@FilterId", DbType.Guid, ReadProperty(FilterIdProperty));
+                        database.AddInParameter(dbCommand, "@FilterId", DbType.Guid, criteria.Value);
                         database.AddInParameter(dbCommand, "@LoggedInUserId", DbType.Guid, new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
                         dbCommand.ExecuteNonQuery();
                     }
@@ -438,7 +438,8 @@ WHERE   FilterId = @FilterId";
             SELECT 2, tdf.FilterId FROM tblDefaultFilter tdf WITH (NOLOCK)
             INNER JOIN tblFilter tf WITH (NOLOCK) on tdf.FilterId=tf.FilterId WHERE tdf.Entity=@Entity AND tdf.ResourceId=@ResourceId AND tf.Shared=1
             UNION 
-            SELECT 3, '00000000-0000-0000-0000-000000000000' ";
+            SELECT 3, '00000000-0000-0000-0000-000000000000'
+            ORDER BY 1";
             Database database = CPUtilities.CreateDatabase();
             using (DbCommand dbCommand = CPUtilities.GetSqlStringCommand(database, sSQL))
             {
