@@ -26,6 +26,7 @@ namespace Albezo.CommonServices.BO
             // A new instance gets its own empty map rather than sharing the default instance
             // passed to RegisterProperty.
             OriginalValueMaps = new MobileDictionary<string, IDataField>();
+            LoadProperty(BusinessRulesCheckPropertiesProperty, new MobileDictionary<string, string>());
         }
 
         #endregion
