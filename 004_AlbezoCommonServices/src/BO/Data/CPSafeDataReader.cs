@@ -24,8 +24,14 @@ namespace Albezo.CommonServices.BO.Data
         /// Creates a new instance of this <see cref="SafeDataReader"/> class which wraps the collection of <see cref="DataRow"/> objects.
         /// </summary>
         /// <param name="rows"><see cref="IEnumerable{DataRow}"/> which is being wrapped and is providing data.</param>
-        public CPSafeDataReader(IEnumerable<DataRow> rows) : base(rows.CopyToDataTable().CreateDataReader())
+        public CPSafeDataReader(IEnumerable<DataRow> rows) : base(ToDataTable(rows).CreateDataReader())
         {
+        }
+
+        private static DataTable ToDataTable(IEnumerable<DataRow> rows)
+        {
+            var list = new List<DataRow>(rows);
+            return list.Count == 0 ? new DataTable() : list.CopyToDataTable();
         }
 
         #region DataReader primitives
@@ -351,11 +357,11 @@ namespace Albezo.CommonServices.BO.Data
 
         internal IdentityField<Guid?> GetNullableIdentityField(int id)
         {
-            // On the text path IsDBNull is never checked, so a NULL text id throws instead of
-            // giving an empty field. On the Guid path the second argument passes the NULL flag
+            // A NULL text id takes the Guid path, so it gives the same empty field as a NULL Guid
+            // column. On the Guid path the second argument passes the NULL flag
             // into the constructor's bool emptyIdIsNull, and the base GetGuid gives Guid.Empty for
             // NULL. DBValue then turns that back into DBNull.
-            return DataReader.GetFieldType(id).Equals(typeof(string)) ? new IdentityField<Guid?>(new Guid(GetString(id))) : new IdentityField<Guid?>(GetGuid(id), DataReader.IsDBNull(id));
+            return DataReader.GetFieldType(id).Equals(typeof(string)) && !DataReader.IsDBNull(id) ? new IdentityField<Guid?>(new Guid(GetString(id))) : new IdentityField<Guid?>(GetGuid(id), DataReader.IsDBNull(id));
         }
 
         /// <summary>
@@ -371,9 +377,9 @@ namespace Albezo.CommonServices.BO.Data
 
         internal virtual IdentityField<Guid?> GetNullableIdentityField(int id, int name)
         {
-            // Same split as the single-column version: only native Guid columns carry the NULL
-            // flag through as emptyIdIsNull.
-            return DataReader.GetFieldType(id).Equals(typeof(string)) ? new IdentityField<Guid?>(new Guid(GetString(id)), GetString(name)) : new IdentityField<Guid?>(GetGuid(id), DataReader.IsDBNull(id), GetString(name));
+            // Same split as the single-column version: a NULL text id takes the Guid path, which
+            // carries the NULL flag through as emptyIdIsNull.
+            return DataReader.GetFieldType(id).Equals(typeof(string)) && !DataReader.IsDBNull(id) ? new IdentityField<Guid?>(new Guid(GetString(id)), GetString(name)) : new IdentityField<Guid?>(GetGuid(id), DataReader.IsDBNull(id), GetString(name));
         }
 
         /// <summary>
@@ -390,7 +396,7 @@ namespace Albezo.CommonServices.BO.Data
 
         internal virtual IdentityField<Guid?> GetNullableIdentityField(int id, int name, int alternateName)
         {
-            return DataReader.GetFieldType(id).Equals(typeof(string)) ? new IdentityField<Guid?>(new Guid(GetString(id)), GetString(name), GetString(alternateName)) : new IdentityField<Guid?>(GetGuid(id), DataReader.IsDBNull(id), GetString(name), GetString(alternateName));
+            return DataReader.GetFieldType(id).Equals(typeof(string)) && !DataReader.IsDBNull(id) ? new IdentityField<Guid?>(new Guid(GetString(id)), GetString(name), GetString(alternateName)) : new IdentityField<Guid?>(GetGuid(id), DataReader.IsDBNull(id), GetString(name), GetString(alternateName));
         }
 
         /// <summary>
@@ -408,7 +414,7 @@ namespace Albezo.CommonServices.BO.Data
 
         internal virtual IdentityField<Guid?> GetNullableIdentityField(int id, int name, int alternateName, int fullName)
         {
-            return DataReader.GetFieldType(id).Equals(typeof(string)) ? new IdentityField<Guid?>(new Guid(GetString(id)), GetString(name), GetString(alternateName), GetString(fullName)) : new IdentityField<Guid?>(GetGuid(id), DataReader.IsDBNull(id), GetString(name), GetString(alternateName), GetString(fullName));
+            return DataReader.GetFieldType(id).Equals(typeof(string)) && !DataReader.IsDBNull(id) ? new IdentityField<Guid?>(new Guid(GetString(id)), GetString(name), GetString(alternateName), GetString(fullName)) : new IdentityField<Guid?>(GetGuid(id), DataReader.IsDBNull(id), GetString(name), GetString(alternateName), GetString(fullName));
         }
 
         #endregion
