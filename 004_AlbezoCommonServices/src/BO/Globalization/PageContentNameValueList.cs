@@ -159,9 +159,10 @@ namespace Albezo.CommonServices.BO.Globalization
         public string GetPageContentValue(string pageContentId, params string[] fields)
         {
             // The first two fields replace ÿxÿ and ÿyÿ; the third and later fields replace ÿz1ÿ,
-            // ÿz2ÿ and so on, shifted down by two.
+            // ÿz2ÿ and so on, shifted down by two unless the text has neither ÿxÿ nor ÿyÿ.
             int token = 0;
             string rtnstring = GetPageContentValue(pageContentId);
+            int shift = rtnstring.IndexOf("ÿxÿ", StringComparison.Ordinal) == -1 && rtnstring.IndexOf("ÿyÿ", StringComparison.Ordinal) == -1 ? 0 : 2;
             foreach (string field in fields)
             {
                 token++;
@@ -175,13 +176,13 @@ namespace Albezo.CommonServices.BO.Globalization
                         tokenreplace = "ÿyÿ";
                         break;
                     default:
-                        tokenreplace = string.Format("ÿz{0}ÿ", token - 2);
+                        tokenreplace = string.Format("ÿz{0}ÿ", token - shift);
                         break;
                 }
 
                 // If the text has no ÿxÿ or ÿyÿ, the first two fields fall back to ÿz1ÿ and ÿz2ÿ.
                 // So in a text using only ÿzNÿ, fields 1 and 2 fill z1 and z2, and field 3 fills
-                // z1 again; by then z1 is already gone from the text.
+                // z3 and so on.
                 if (token < 3 && rtnstring.IndexOf(tokenreplace, StringComparison.Ordinal) == -1)
                     tokenreplace = string.Format("ÿz{0}ÿ", token);
                 // Every occurrence of the token is replaced, and a token that is not in the text
