@@ -329,7 +329,7 @@ namespace Albezo.CommonServices.Cognos
 								new CPDBParameter("@Name", DbType.String, string.Format(CultureInfo.InvariantCulture, "{0}", GetModelNameMappingItemName(entity))),
 								new CPDBParameter("@SearchPath", DbType.String, ConstructSearchPath(entity)),
 								new CPDBParameter("@UDF", DbType.Boolean, true),
-								new CPDBParameter("@PageContentId", DbType.Int32, int.Parse(entity.PCID)),
+								new CPDBParameter("@PageContentId", DbType.Int32, string.Equals(entity.PCID, string.Empty) ? 0 : int.Parse(entity.PCID)),
 								new CPDBParameter("@CustomCaption", DbType.Boolean, entity.bCustomCaption),
 								new CPDBParameter("@Caption", DbType.String, entity.Caption),
 								new CPDBParameter("@AddedInRevision", DbType.Int32, entity.AddedInRevision),
@@ -1326,6 +1326,7 @@ namespace Albezo.CommonServices.Cognos
             {
                 using (DBAccess dal = new DBAccess(CognosSettings.ConnectionString))
                 {
+                    List<string> entities = ScriptUtility.GetSupportedUDFEntities();
                     ArrayList inputs = new ArrayList
 										{
 											new CPDBParameter("@AddedInRevision", DbType.Int32, revisionId),
@@ -1333,14 +1334,15 @@ namespace Albezo.CommonServices.Cognos
 											new CPDBParameter("@ModifiedInRevision", DbType.Int32, revisionId),
                                             new CPDBParameter("@LangId", DbType.String, "E"),
                                             new CPDBParameter("@ITD", DbType.String, CognosSettings.CompanyProfile == "ITD" ? "0" : "1"),
-                                            new CPDBParameter("@Entities", DbType.String, GetEntities())
 										};
+                    for (int i = 0; i < entities.Count; i++)
+                        inputs.Add(new CPDBParameter("@Entity" + i, DbType.String, entities[i]));
 
                     StringBuilder sbSql = new StringBuilder(1024);
 
                     sbSql.Append(" INSERT INTO Cognos_MigratedUDF (BillingOfficeId, BillingOffice, Entity, ItemName,FieldFormat, Caption, Multiple,EntityBased, UnUsed, UDFProperties,bCustomCaption, PageContentId, AddedInRevision, Modified, ModifiedInRevision, CreatedOn, UpdatedOn, Deleted ) ");
                     sbSql.Append("  (SELECT BillingOfficeId, BillingOffice, Entity, ItemName,FieldFormat, Caption, Multiple,EntityBased, UnUsed, UDFProperties,bCustomCaption, PageContentId, ? , ?, ?, GetDate(), NULL, 0 FROM cognos_ft_getalludfsinUse(?, ?)  ");
-                    sbSql.Append("  WHERE entity in (?) ) ");
+                    sbSql.Append(string.Format(CultureInfo.InvariantCulture, "  WHERE entity in ({0}) ) ", entities.Count == 0 ? "NULL" : string.Join(",", entities.Select(e => "?"))));
                     
                     dal.ExecuteNonQuery(sbSql.ToString(), inputs, CommandType.Text);
                 }
@@ -1613,8 +1615,8 @@ namespace Albezo.CommonServices.Cognos
 
                 using (CognosUtils cognosUtils = new CognosUtils())
                 {
-                    cognosUtils.LockRecord(CognosGlobal.LockType, Guid.Empty, sUserId, "Albezo-Cognos Sync Utility");
-                    bReturn = true;
+                    if (bReturn)
+                        bReturn = cognosUtils.LockRecord(CognosGlobal.LockType, Guid.Empty, sUserId, "Albezo-Cognos Sync Utility");
                 }
             }
             catch (Exception exp)
@@ -2720,8 +2722,10 @@ namespace Albezo.CommonServices.Cognos
             byte[] model = null;
             using (DBAccess dal = new DBAccess(CognosSettings.ConnectionString))
             {
-                model = (byte[])dal.ExecuteScalar(sql, inputs, CommandType.Text);
+                model = dal.ExecuteScalar(sql, inputs, CommandType.Text) as byte[];
             }
+            if (model == null)
+                return false;
             return DecompressModel(model, EncryptionKey.Private);
         }
 
