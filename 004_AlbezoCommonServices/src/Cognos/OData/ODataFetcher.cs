@@ -239,15 +239,15 @@ namespace Albezo.CommonServices.Cognos.OData
                     string queryName,
                     module module)
         {
-            // Use a Dictionary to lookup DataSetDataItems by Name
-            Dictionary<string, DataSetDataItem> items = allDataItems.ToDictionary(item => item.Name);
+            // Use a Dictionary to lookup DataSetDataItems by their source node
+            Dictionary<XmlElement, DataSetDataItem> items = dataNodes.Zip(allDataItems, (n, i) => new { n, i }).ToDictionary(p => p.n, p => p.i);
 
-            // Each node name must be a key in items; the dictionary is built from the same nodes,
-            // but two nodes with the same raw name make ToDictionary throw.
+            // Each node must be a key in items; the dictionary is built from the same nodes in the
+            // same order, so nodes sharing a raw name still map to their own uniquified item.
             foreach (XmlElement node in dataNodes)
             {
                 // fixup the expression node
-                DataSetDataItem dataItem = items[node.GetAttribute("name")];
+                DataSetDataItem dataItem = items[node];
 
                 var expressionNode = node.SelectSingleNode("descendant::cns:expression", nsmgr);
 
