@@ -102,7 +102,7 @@ namespace Albezo.CommonServices
                 var newKeyValue = key + "=" + value;
                 if (!string.IsNullOrEmpty(uriBuilder.Query))
                 {
-                    uriBuilder.Query = uriBuilder.Query + "&" + newKeyValue;
+                    uriBuilder.Query = uriBuilder.Query.TrimStart('?') + "&" + newKeyValue;
                 }
                 else
                 {
