@@ -528,9 +528,9 @@ namespace Albezo.CommonServices.Locking
                 db.AddInParameter(cmd, "@RecordId", DbType.Guid, criteria.RecordId);
                 db.AddInParameter(cmd, "@CreatedBy", DbType.Guid, criteria.CreatedBy);
 
-                // @lockedFrom is bound only for engagements or a non-blank module. Branches that
-                // reference it in SQL rely on one of these holding.
-                if (criteria.RecordType == "ENI"
+                // @lockedFrom is bound only for engagements, worksheets or a non-blank module.
+                // Branches that reference it in SQL rely on one of these holding.
+                if (criteria.RecordType == "ENI" || criteria.RecordType == "PPW"
                         || !string.IsNullOrWhiteSpace(criteria.LockedFrom))
                     db.AddInParameter(cmd, "@lockedFrom", DbType.String, criteria.LockedFrom);
 
