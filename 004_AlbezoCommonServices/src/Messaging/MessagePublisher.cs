@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Configuration;
+using System.Threading.Tasks;
 using System.Web;
 using Microsoft.AspNet.SignalR.Client;
 using Albezo.CommonServices.Extensions;
@@ -68,6 +69,7 @@ namespace Albezo.CommonServices.Messaging
 
             connection.Start()
                 .ContinueWith(x => proxy.Invoke(method, groups, message))
+                .Unwrap()
                 .ContinueWith(i =>
                               {
                                   connection.Dispose();
@@ -98,6 +100,7 @@ namespace Albezo.CommonServices.Messaging
 
             connection.Start()
                 .ContinueWith(x => proxy.Invoke(method, message))
+                .Unwrap()
                 .ContinueWith(i =>
                               {
                                   connection.Dispose();
