@@ -655,7 +655,7 @@ namespace Albezo.CommonServices.MetaDataV2
                 case "DATETIME":
                     return ((DateTime)value == DateTime.MinValue);
                 case "SMARTDATE":
-                    return ((SmartDate)value).Equals(SmartDate.EmptyValue.MinDate) || ((SmartDate)value).Equals(SmartDate.EmptyValue.MaxDate);
+                    return ((SmartDate)value).IsEmpty;
                 case "GUID":
                     return (Guid)value == Guid.Empty;
                 case "BYTE":
@@ -697,6 +697,7 @@ namespace Albezo.CommonServices.MetaDataV2
                         retVal = true;
                         return retVal;
                     }
+                    return retVal;
                 }
             }
             GetId(originalValue, ref originalValue);
@@ -723,7 +724,7 @@ namespace Albezo.CommonServices.MetaDataV2
                 case "SINGLE":
                 case "DOUBLE":
                 case "BOOLEAN":
-                    retVal = string.Compare(currentValue.ToString(), originalValue.ToString(), true) == 0;
+                    retVal = originalValue != null && string.Compare(currentValue.ToString(), originalValue.ToString(), true) == 0;
                     break;
             }
             return retVal;
