@@ -125,17 +125,16 @@ namespace Albezo.CommonServices.Notifications
                 // Use distinct to limit to one Endpoint per platform. We don't want to multiple subscriptions because only one will receive a notification
                 var platforms = _platforms.Keys.Select(platformKey => _platforms[platformKey]);
                 // Endpoints are sorted by Albezo id descending and grouped by token. The Skip(1)
-                // applies to the flattened sequence of one platform, not to each group, so only
-                // the single highest-id endpoint of that platform is kept. For example, ids 9, 7
-                // and 5 under tokens A, A and B keep 9 and remove 7 and 5.
+                // applies to each group, so the highest-id endpoint of each token is kept. For
+                // example, ids 9, 7 and 5 under tokens A, A and B keep 9 and 5 and remove 7.
                 IEnumerable<Endpoint> endpoints = platforms.SelectMany(arnApplicationPlatform => GetEndpointsByResource(cleanupSubscriptionArgs.ResourceId, arnApplicationPlatform)
                     // Lets order backwards on albezo id so we know we're unsubscribing the latest of the pack
                     .OrderByDescending((endpoint) => GetEndpointAlbezoId(endpoint))
                     // Group the endpoints sharing the same token together
                     .GroupBy((endpoint) => endpoint.Attributes[AmazonAttrToken], (endpoint) => endpoint)
-                    .SelectMany((grouping) => grouping)
+                    .SelectMany((grouping) => grouping
                     // Have to skip the first item to leave at least one endpoint/subscription
-                    .Skip(1));
+                        .Skip(1)));
 
                 foreach (var endpoint in endpoints)
                 {
