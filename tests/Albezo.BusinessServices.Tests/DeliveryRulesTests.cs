@@ -13,14 +13,14 @@ namespace Albezo.BusinessServices.Tests
 {
     /// <summary>
     /// The delivery areas' own rules, run on entities made through their factory methods (no SQL Server):
-    /// engagements, task assignments, requests, resources and their passwords, budgets and portfolio metrics.
+    /// engagements, task assignments, requests, resources and their passwords, budgets, portfolio metrics and criteria.
     /// </summary>
     public class DeliveryRulesTests
     {
         public DeliveryRulesTests()
         {
             TestContext.Set();
-            CachedLookups.NoConfiguredMetadata("EngagementEntity", "TaskAssignmentEntity", "RequestEntity", "ResourceEntity", "BudgetEntity");
+            CachedLookups.NoConfiguredMetadata("EngagementEntity", "TaskAssignmentEntity", "RequestEntity", "ResourceEntity", "BudgetEntity", "BudgetFixedFeeEntity");
             CachedLookups.Titles("Engagement", "Invoice", "Resource", "Customer", "Product", "Workgroup");
             CachedLookups.Captions("Opportunity", "OpportunityType");
         }
@@ -120,6 +120,17 @@ namespace Albezo.BusinessServices.Tests
         }
 
         [Fact]
+        public void BudgetFixedFeeUsingRevenueRecognitionRulesNeedsARevenueMethod()
+        {
+            var fee = Budget.FixedFeeEntity.NewFixedFee(Guid.NewGuid(), Guid.NewGuid(), Guid.Empty);
+            fee.UseRevRecRules = true;
+            Assert.Contains("UseRevRecRules:X-95498", BrokenRules.WithPropertiesOf(fee));
+
+            fee.RevenueMethod = new IdentityField<int?>(1, "Milestone");
+            Assert.Empty(BrokenRules.PropertiesOf(fee));
+        }
+
+        [Fact]
         public void PortfolioMetricThresholdsMustDifferAndFollowTheSortOrder()
         {
             var metric = PortfolioMetricEntity.NewItem();
@@ -133,6 +144,13 @@ namespace Albezo.BusinessServices.Tests
 
             metric.PmRed = 50m;
             Assert.DoesNotContain("PmRed", BrokenRules.PropertiesOf(metric));
+        }
+
+        [Fact]
+        public void PortfolioCriteriaWithNothingChosenStillGiveAWhereCondition()
+        {
+            var sql = PortfolioItemCriteriaSqlGeneratorCommand.GenerateSqlCriteriaPortfolio(null, null, null, null, null, null).ExecuteResult.GeneratedSql;
+            Assert.DoesNotMatch(@"WHERE\s*$", sql);
         }
     }
 }

@@ -11,6 +11,7 @@ using Albezo.BusinessServices.Opportunity;
 using Albezo.BusinessServices.Project;
 using Albezo.BusinessServices.Request;
 using Albezo.BusinessServices.Resource;
+using Albezo.BusinessServices.ResourceRequest;
 using Albezo.BusinessServices.Task;
 using Csla;
 using Xunit;
@@ -68,7 +69,11 @@ namespace Albezo.BusinessServices.Tests
                 () => ContactEntity.GetContact(id),
                 () => BudgetEntity.GetBudget(id, false),
                 () => RequestEntity.GetRequest(id),
-                () => ExpenseReportEntity.GetExpenseReport(id)
+                () => ExpenseReportEntity.GetExpenseReport(id),
+                // An invoice's additional items, and whether a project's or a task's request is soft-booked.
+                () => AdditionalItemsEntityList.GetList(InvoiceEntity.NewInvoice(Guid.Empty)),
+                () => ResourceRequestCommand.IsSoftBooked(id, "PRJ"),
+                () => ResourceRequestCommand.IsSoftBooked(id, "TSK")
             };
 
             foreach (var fetch in fetches)

@@ -80,6 +80,10 @@ namespace Albezo.BusinessServices.Tests
             Assert.Contains(connection.Commands, c => Equals(c.Values["ResourceManagerId"], Manager) && Equals(c.Values["DaysFromToday"], 30));
             Assert.Equal(new[] { Manager }, initializer.Managers);
 
+            // An update keeps when the criteria were first created.
+            entity.UpdateAsync(criteria, Context()).GetAwaiter().GetResult();
+            Assert.DoesNotContain("CreatedOn = @CreatedOn", connection.Commands.Single(c => c.Text.Contains("UPDATE [WorkforcePlanning].[Criteria]")).Text);
+
             // Without the caller's context there is no telling who may save.
             Assert.Throws<ArgumentNullException>(() => entity.CreateAsync(criteria, null).GetAwaiter().GetResult());
         }
@@ -183,6 +187,13 @@ namespace Albezo.BusinessServices.Tests
 
             var ex = Record.Exception(() => new TaskActivationRepository().Insert(Guid.NewGuid(), 7, Manager, project, TaskActivationStatus.Pending, true));
             Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString());
+        }
+
+        [Fact]
+        public void ProjectPlanningDecimalPlacesDefaultToThreeWithoutServerSettings()
+        {
+            // A fresh database has no server settings row.
+            Assert.Equal(3, new ProjectPlanningRepository(new RecordingConnectionProvider()).GetNumberDecimalPlaces());
         }
 
         [Fact]

@@ -31,6 +31,18 @@ namespace Albezo.BusinessServices.Tests
         }
 
         [Fact]
+        public void EachThreadReadsTheDaysAndFteItConverted()
+        {
+            // A project saved on another request's thread in between does not change what this one reads back.
+            PlanningInDays.ConvertHoursToDaysFTE(80m, 8m, 20);
+            var other = new System.Threading.Thread(() => PlanningInDays.ConvertHoursToDaysFTE(16m, 8m, 10));
+            other.Start();
+            other.Join();
+            Assert.Equal(10m, PlanningInDays.dDays);
+            Assert.Equal(0.5m, PlanningInDays.dFTE);
+        }
+
+        [Fact]
         public void UnitTypeIsTheResourcesOwnElseTheSystemsAndTheFallbackIsKept()
         {
             var own = Guid.NewGuid();

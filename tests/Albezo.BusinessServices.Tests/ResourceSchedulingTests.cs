@@ -9,9 +9,12 @@ using Albezo.BusinessServices.Repositories.ResourceScheduling;
 using Albezo.BusinessServices.ResourceScheduling;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandCriteria.QueryProviders;
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandView;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.DataProviders;
 using Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandViewData.DataSubProviders;
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand;
+using Albezo.BusinessServices.WebEntities.ResourceScheduling.Settings;
 using Albezo.CommonServices;
 using Albezo.CommonServices.Framework;
 using Albezo.CommonServices.Shared;
@@ -135,6 +138,63 @@ namespace Albezo.BusinessServices.Tests
             // Nothing to show for: no work done.
             Assert.Empty(executer.GetAsync(new Albezo.CommonServices.Framework.ExecutionContext { ResourceId = Manager }, view, new ResourceDemandModel[0]).GetAwaiter().GetResult());
             Assert.Single(subProviders.Asked);
+        }
+
+        [Fact]
+        public void TheCalendarViewAccessDeletesOnlyCalendarRowsOutsideTheWorkgroups()
+        {
+            var criteria = new DemandCriteriaModel();
+            var calendar = new DemandTypeCriteriaModel { DemandType = DemandType.Calendar };
+            criteria.DemandTypeCriteria.Add(calendar);
+            var factory = new DemandQueryProviderFactory();
+            var queries = factory.Create(new DemandQueriesArgs { Criteria = criteria, Features = new HashSet<string>() });
+            var provider = factory.Create(new DemandQueryProviderArgs { Criteria = criteria, Features = new HashSet<string>(), DemandQueries = queries, WorkgroupSettings = new WorkgroupSettingsModel { ViewAccessRequired = true } });
+
+            // Without any calendar right, both the own and the other persons' branch stay under the type and workgroup filter.
+            var sql = System.Text.RegularExpressions.Regex.Replace(provider.GetViewAclQuery(calendar), @"\s+", " ");
+            Assert.Contains("WHERE di.EntityType = 'CAL' AND ac.WorkgroupId IS NULL AND ((0x00 = 0x00", sql);
+            Assert.EndsWith("di.Resource_Name_Id <> @ResourceId));", sql);
+        }
+
+        [Fact]
+        public void DemandViewsWithAHiddenColumnSaveAndColumnsWithoutALevelAreRefused()
+        {
+            var connection = new RecordingConnectionProvider();
+            var entity = new DemandViewEntity(new DemandViewRepository(connection),
+                new DemandViewExecuter(connection, new DemandViewDataExecuter(new DemandKinds(), new DemandViewDataController(connection, new SubProviders(Guid.Empty, Guid.Empty), new IDemandViewDataProvider[0])), new DemandViewGroupInfoExecuter(connection)),
+                new DemandViewValidator(new ErrorCodes(), new Resources { Features = { "MRV" } }, new ResourceSchedulingSettingsProvider()));
+            var hidden = new DemandViewColumnModel { AliasName = "Comments", EntityLevel = "Item", DataType = "nvarchar", IsHidden = true };
+            var view = new DemandViewModel(new[] { new DemandViewColumnModel { AliasName = "Name", EntityLevel = "Item", DataType = "nvarchar" }, hidden }) { Name = "Mine" };
+
+            var principal = Thread.CurrentPrincipal;
+            Thread.CurrentPrincipal = new GenericPrincipal(new GenericIdentity(Manager.ToString()), new string[0]);
+            try
+            {
+                // A hidden column beside a visible one: the view is saved.
+                entity.Add(new Albezo.CommonServices.Framework.ExecutionContext { ResourceId = Manager }, view);
+                Assert.Empty(entity.BrokenRules);
+                Assert.NotEmpty(connection.Commands);
+
+                // A column without a level is an invalid value, not an exception.
+                hidden.EntityLevel = null;
+                entity.Add(new Albezo.CommonServices.Framework.ExecutionContext { ResourceId = Manager }, view);
+                Assert.Contains("-3009", entity.BrokenRules.Select(x => x.Code));
+            }
+            finally
+            {
+                Thread.CurrentPrincipal = principal;
+            }
+        }
+
+        [Fact]
+        public void ItemsWithoutAnIdAreLeftOutOfTheWorksheetRefresh()
+        {
+            var item = new ResourceDemandModel { EntityId = Guid.NewGuid(), Attributes = { { "ItemType", "PRT" } } };
+            var unsaved = new ResourceDemandModel { Attributes = { { "ItemType", "PRT" } } };
+
+            var sql = new QueryProvidersFactory().Create(new[] { item, unsaved }, new Albezo.CommonServices.Framework.ExecutionContext { ResourceId = Manager }).PreRefreshQuery;
+
+            Assert.Contains($"VALUES ('{item.EntityId}','PRT') ", sql);
         }
 
         private sealed class DemandKinds : IDemandViewDataExecuterRepository

@@ -68,5 +68,17 @@ namespace Albezo.BusinessServices.Tests
             report.SetMetaDataCheck(CPMetadataCheck.CheckAll);
             Assert.DoesNotContain("X-96045", BrokenRules.Of(report));
         }
+
+        [Fact]
+        public void ACardFeedItemWithoutATransactionIdDoesNotHoldBackTheValidItems()
+        {
+            var feed = "<root><ccexpense><pid>1</pid><transactionid>T-100</transactionid><resource><id>" + TestContext.User + "</id></resource>"
+                + "<expensedate>2025-03-04</expensedate><amount>12.50</amount></ccexpense>"
+                + "<ccexpense><pid>2</pid><resource><id>" + TestContext.User + "</id></resource><expensedate>2025-03-04</expensedate><amount>3</amount></ccexpense></root>";
+
+            // The valid charge goes on to be stored; only the one without a transaction id is refused.
+            var ex = Record.Exception(() => ExpenseReportCommand.PopulateCreditCardTable(feed, TestContext.User.ToString()));
+            Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString() ?? "no exception");
+        }
     }
 }

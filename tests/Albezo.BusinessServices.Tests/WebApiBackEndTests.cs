@@ -97,6 +97,12 @@ namespace Albezo.BusinessServices.Tests
         }
 
         [Fact]
+        public void KnowledgeFieldOptionsOfAResourceInNoWorkgroupAreNone()
+        {
+            Assert.Empty(new KnowledgeManagement.KmCustomFieldRepository(new RecordingConnectionProvider()).GetOptions(Context(), "KMCode1"));
+        }
+
+        [Fact]
         public void ContractSummaryIsReadFromTheConfiguredDatabase()
         {
             var repository = new ContractRepository(new ConnectionProvider(), new ContractQueryProvider(), new NameValueListsRepository(new ConnectionProvider()));

@@ -92,6 +92,13 @@ namespace Albezo.CommonServices.Tests
         }
 
         [Fact]
+        public void EachObjectHasItsOwnRuleCheckProperties()
+        {
+            Assignment.NewAssignment().BusinessRulesCheckProperties.Add("Name", "Name");
+            Assert.Empty(Assignment.NewAssignment().BusinessRulesCheckProperties);
+        }
+
+        [Fact]
         public void SuppressedRulesReportNothingUntilCheckedAgain()
         {
             var assignment = Assignment.NewAssignment();

@@ -20,6 +20,12 @@ namespace Albezo.CommonServices.Tests
                     Entity = "Customer", BOName = "Customer", BOPropertyName = "Name", Field = "Name", FieldCaption = "Name",
                     Mandatory = "1", SystemMandatory = "0", Maximum = 10, DuplicateCheck = "0", NotEditable = "0",
                     LockedAfterEntry = "0", Hidden = "0", Format = string.Empty
+                },
+                new MetaDataEntityDTO
+                {
+                    Entity = "Customer", BOName = "Customer", BOPropertyName = "Rank", Field = "Rank", FieldCaption = "Rank",
+                    Mandatory = "0", SystemMandatory = "0", DuplicateCheck = "0", NotEditable = "1",
+                    LockedAfterEntry = "0", Hidden = "0", Format = string.Empty
                 }
             };
         }
@@ -29,11 +35,18 @@ namespace Albezo.CommonServices.Tests
     public class ConfiguredCustomer : CPBusinessBase<ConfiguredCustomer>, IMetadata
     {
         public static readonly PropertyInfo<string> NameProperty = RegisterProperty<string>(c => c.Name);
+        public static readonly PropertyInfo<int?> RankProperty = RegisterProperty<int?>(c => c.Rank);
 
         public string Name
         {
             get { return GetProperty(NameProperty); }
             set { SetProperty(NameProperty, value); }
+        }
+
+        public int? Rank
+        {
+            get { return GetProperty(RankProperty); }
+            set { SetProperty(RankProperty, value); }
         }
 
         public MetaDataEntityList MetaData => MetaDataEntityList.GetMetaDataByEntity("Customer", repository: new CustomerMetadata());
@@ -82,6 +95,17 @@ namespace Albezo.CommonServices.Tests
             Assert.True(customer.IsValid);
             customer.SetMetaDataCheck(CPMetadataCheck.CheckAll);
             Assert.False(customer.IsValid);
+        }
+
+        [Fact]
+        public void ExternalClientsCannotSetANotEditableFieldThatHadNoValue()
+        {
+            var customer = ConfiguredCustomer.NewCustomer();
+            customer.Name = "Northwind";
+            customer.ExternalClient = true;
+            customer.Rank = 3;
+            customer.SetMetaDataCheck(CPMetadataCheck.CheckAll);
+            Assert.Contains("43599", customer.BrokenRulesCollection.Single().Description);
         }
     }
 }

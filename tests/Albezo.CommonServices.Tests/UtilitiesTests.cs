@@ -1,5 +1,7 @@
 using System;
 using System.Configuration;
+using System.Data;
+using Albezo.CommonServices.BO.Data;
 using Albezo.CommonServices.Shared.NameValueLists;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Xunit;
@@ -29,6 +31,21 @@ namespace Albezo.CommonServices.Tests
             // Not cached: the list is fetched through CreateDatabase and SQL Server is opened.
             var ex = Record.Exception(() => TimeZoneNameValueList.GetTimeZonesWithOffsets(true));
             Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString());
+        }
+
+        [Fact]
+        public void RowReaderReadsNoRowsAndNullTextIds()
+        {
+            var table = new DataTable();
+            table.Columns.Add("Id", typeof(string));
+            table.Columns.Add("Name", typeof(string));
+            table.Rows.Add(DBNull.Value, "Unassigned");
+            Assert.False(new CPSafeDataReader(table.Select("Name = 'Other'")).Read());
+
+            var reader = new CPSafeDataReader(table.Select());
+            Assert.True(reader.Read());
+            Assert.Equal(DBNull.Value, reader.GetNullableIdentityField("Id").DBValue);
+            Assert.Equal("Unassigned", reader.GetNullableIdentityField("Id", "Name").Name);
         }
 
         [Fact]
