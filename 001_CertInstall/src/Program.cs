@@ -34,7 +34,7 @@ namespace CertInstall
             // success.
             if (!File.Exists(path))
             {
-                Console.WriteLine("PFX file could not be found. Path supplied (" + path.ToString() + ")");
+                Console.WriteLine("PFX file could not be found. Path supplied (" + path + ")");
 
                 return -1;
             }
