@@ -101,7 +101,7 @@ namespace Albezo.Controls
             // Only the fourth and later data columns become column definitions; the first three
             // are skipped. With three or fewer columns the result is "[]", and no row level
             // attributes are written either.
-            if (DropdownListData.Columns.Count > 3)
+            if (DropdownListData.Columns.Count > STATICCOLUMNS)
             {
 
                 //Attach the Row level attributes
@@ -115,13 +115,13 @@ namespace Albezo.Controls
 
                 // Every column name from index 3 onward is looked up in ColumnMappings for its
                 // sort type (Item1) and header text (Item2).
-                for (int i = 3; i < DropdownListData.Columns.Count; i++)
+                for (int i = STATICCOLUMNS; i < DropdownListData.Columns.Count; i++)
                 {
                     string fieldName = DropdownListData.Columns[i].ColumnName;
                     // Commas go only between column entries, since the first entry (index 3)
                     // already follows the row attribute commas. With five columns, for example,
                     // this yields entries for indexes 3 and 4 separated by one comma.
-                    if (i != 3)
+                    if (i != STATICCOLUMNS)
                         col.Append(",");
 
                     //The squote in JS/Byte code would not work well with single quote

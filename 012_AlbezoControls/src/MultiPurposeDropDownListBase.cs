@@ -821,7 +821,7 @@ namespace Albezo.Controls
                     int totalIndex = 0;
                     // User values start after the STATICCOLUMNS fixed columns, so value[0] lands
                     // in c0.
-                    int startingIndex = 3;
+                    int startingIndex = STATICCOLUMNS;
                     while (totalIndex < value.Length)
                     {
                         insertRow[startingIndex] = value[totalIndex];
