@@ -135,8 +135,7 @@ namespace Albezo.Core
             // fails before any connection is attempted.
             try
             {
-                var _withBlock = oDataProvider;
-                oConnection = _withBlock.CreateConnection(strConnectionString);
+                oConnection = oDataProvider.CreateConnection(strConnectionString);
                 oConnection.Open();
             }
             catch (Exception ex)
@@ -172,8 +171,7 @@ namespace Albezo.Core
             }
             try
             {
-                var _withBlock1 = oDataProvider;
-                oConnection = _withBlock1.CreateConnection(strConnectionString);
+                oConnection = oDataProvider.CreateConnection(strConnectionString);
                 oConnection.Open();
             }
             catch (Exception ex)

@@ -51,14 +51,13 @@ namespace Albezo.Core
             {
                 strBulider.Append("FindResourceFeature ");
                 oCMD = oDataProvider.CreateCommand(strBulider.ToString(), oConnection);
-                var _withBlock1 = oDataProvider;
                 oCMD.CommandType = CommandType.StoredProcedure;
                 oCMD.CommandTimeout = CommandTimeout;
                 // ResourceId must be a GUID string; a null or malformed value throws and surfaces
                 // as a wrapped exception.
-                _withBlock1.AddParameter(oCMD, "@ResourceId", DbType.Guid, new Guid(oToken.ResourceId)).Direction = ParameterDirection.Input;
-                _withBlock1.AddParameter(oCMD, "@FeatureCode", DbType.String, sFeature).Direction = ParameterDirection.Input;
-                oParm = _withBlock1.AddParameter(oCMD, "@Found", DbType.Decimal);
+                oDataProvider.AddParameter(oCMD, "@ResourceId", DbType.Guid, new Guid(oToken.ResourceId)).Direction = ParameterDirection.Input;
+                oDataProvider.AddParameter(oCMD, "@FeatureCode", DbType.String, sFeature).Direction = ParameterDirection.Input;
+                oParm = oDataProvider.AddParameter(oCMD, "@Found", DbType.Decimal);
                 oParm.Direction = ParameterDirection.Output;
                 try
                 {
@@ -110,10 +109,9 @@ namespace Albezo.Core
                 // Positional "?" marker; the parameter name below is ignored for matching, so
                 // parameter order must follow the markers.
                 strBulider.Append("Select ContactId from Contact where Deleted = 0 and ContactId = ?");
-                var _withBlock = oDataProvider;
-                oCMD = _withBlock.CreateCommand(strBulider.ToString(), oConnection);
+                oCMD = oDataProvider.CreateCommand(strBulider.ToString(), oConnection);
                 oCMD.CommandTimeout = CommandTimeout;
-                _withBlock.AddParameter(oCMD, "@LoginId", DbType.Guid, new Guid(oToken.ResourceId));
+                oDataProvider.AddParameter(oCMD, "@LoginId", DbType.Guid, new Guid(oToken.ResourceId));
                 try
                 {
                     // CloseConnection makes closing the reader also close the connection;
@@ -174,12 +172,11 @@ namespace Albezo.Core
             {
                 // Any parameter reorder here must also reorder the AddParameter calls below.
                 strBulider.Append("Select top 1 * from Sessions where LoginId = ? and SessionId = ? and Application= ?");
-                var _withBlock = oDataProvider;
-                oCMD = _withBlock.CreateCommand(strBulider.ToString(), oConnection);
+                oCMD = oDataProvider.CreateCommand(strBulider.ToString(), oConnection);
                 oCMD.CommandTimeout = CommandTimeout;
-                _withBlock.AddParameter(oCMD, "@LoginId", DbType.Guid, new Guid(oToken.ResourceId));
-                _withBlock.AddParameter(oCMD, "@SessionId", DbType.Guid, new Guid(oToken.TokenId));
-                _withBlock.AddParameter(oCMD, "@LoginType", DbType.String, oToken.Type);
+                oDataProvider.AddParameter(oCMD, "@LoginId", DbType.Guid, new Guid(oToken.ResourceId));
+                oDataProvider.AddParameter(oCMD, "@SessionId", DbType.Guid, new Guid(oToken.TokenId));
+                oDataProvider.AddParameter(oCMD, "@LoginType", DbType.String, oToken.Type);
                 try
                 {
                     oDR = oCMD.ExecuteReader(CommandBehavior.CloseConnection);
