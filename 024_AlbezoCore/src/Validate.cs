@@ -70,14 +70,12 @@ namespace Albezo.Core
                 }
                 catch (Exception ex)
                 {
-                    var newEx = new Exception(ex.Message, ex);
-                    throw newEx;
+                    throw new Exception(ex.Message, ex);
                 }
             }
             catch (Exception ex)
             {
-                var newEx = new Exception(ex.Message, ex);
-                throw newEx;
+                throw new Exception(ex.Message, ex);
             }
             finally
             {
@@ -134,14 +132,12 @@ namespace Albezo.Core
                 }
                 catch (Exception ex)
                 {
-                    Exception newEx = new Exception(ex.Message, ex);
-                    throw newEx;
+                    throw new Exception(ex.Message, ex);
                 }
             }
             catch (Exception ex)
             {
-                Exception newEx = new Exception(ex.Message, ex);
-                throw newEx;
+                throw new Exception(ex.Message, ex);
             }
             finally
             {
@@ -196,14 +192,12 @@ namespace Albezo.Core
                 }
                 catch (Exception ex)
                 {
-                    Exception newEx = new Exception(ex.Message, ex);
-                    throw newEx;
+                    throw new Exception(ex.Message, ex);
                 }
             }
             catch (Exception ex)
             {
-                Exception newEx = new Exception(ex.Message, ex);
-                throw newEx;
+                throw new Exception(ex.Message, ex);
             }
             finally
             {
