@@ -27,8 +27,7 @@ namespace Albezo.CommonServices.SSO
             if (now < validTo && now > validFrom.AddHours(1d))
             {
 
-                SessionSecurityToken newToken = this.CreateSessionSecurityToken(args.SessionToken.ClaimsPrincipal, args.SessionToken.Context, now, now.AddHours(2d), args.SessionToken.IsPersistent);
-                args.SessionToken = newToken;
+                args.SessionToken = this.CreateSessionSecurityToken(args.SessionToken.ClaimsPrincipal, args.SessionToken.Context, now, now.AddHours(2d), args.SessionToken.IsPersistent);
                 args.ReissueCookie = true;
             }
 
