@@ -541,9 +541,7 @@ namespace Albezo.CommonServices.Extensions
         {
 
             // Char.IsLetterOrDigit takes Unicode letters and digits, not just ASCII.
-            bool isLegal = (x == '-' || x == ',' || x == ' ' || x == '/' || x == '.' || Char.IsLetterOrDigit(x));
-
-            return isLegal;
+            return (x == '-' || x == ',' || x == ' ' || x == '/' || x == '.' || Char.IsLetterOrDigit(x));
         }
         #endregion
     }
