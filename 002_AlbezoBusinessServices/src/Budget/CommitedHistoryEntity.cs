@@ -85,7 +85,7 @@ namespace Albezo.BusinessServices.Budget
         /// </summary>
         internal static CommitedHistoryEntity GetItem(CPSafeDataReader reader)
         {
-            return (CommitedHistoryEntity)DataPortal.FetchChild<CommitedHistoryEntity>(reader);
+            return DataPortal.FetchChild<CommitedHistoryEntity>(reader);
         }
 
         #region Criteria

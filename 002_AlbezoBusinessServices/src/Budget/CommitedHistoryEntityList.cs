@@ -29,14 +29,14 @@ namespace Albezo.BusinessServices.Budget
         {
             // The parent is passed as criteria so a RevisionEntity parent supplies the budget,
             // revision and number; with no such parent the ids stay empty.
-            var newItem = (CommitedHistoryEntity)DataPortal.CreateChild<CommitedHistoryEntity>(new SingleCriteria<CommitedHistoryEntity, object>(this.Parent));
+            var newItem = DataPortal.CreateChild<CommitedHistoryEntity>(new SingleCriteria<CommitedHistoryEntity, object>(this.Parent));
             this.Add(newItem);
             return newItem;
         }
 
         public CommitedHistoryEntity NewItem(System.Guid budgetId, System.Guid revisionId, Int32? revisionNum)
         {
-            var newItem = (CommitedHistoryEntity)DataPortal.CreateChild<CommitedHistoryEntity>(new CommitedHistoryEntity.CriteriaCreateHistory(budgetId, revisionId, revisionNum));
+            var newItem = DataPortal.CreateChild<CommitedHistoryEntity>(new CommitedHistoryEntity.CriteriaCreateHistory(budgetId, revisionId, revisionNum));
             this.Add(newItem);
             return newItem;
         }
@@ -49,7 +49,7 @@ namespace Albezo.BusinessServices.Budget
 
         internal static CommitedHistoryEntityList GetList(CPSafeDataReader reader)
         {
-            return (CommitedHistoryEntityList)DataPortal.FetchChild<CommitedHistoryEntityList>(reader);
+            return DataPortal.FetchChild<CommitedHistoryEntityList>(reader);
         }
 
         #endregion Child Factory Methods
@@ -61,7 +61,7 @@ namespace Albezo.BusinessServices.Budget
         /// </summary>
         public static CommitedHistoryEntityList GetCommitedHistoryList(System.Guid revisionId)
         {
-            return (CommitedHistoryEntityList)DataPortal.Fetch<CommitedHistoryEntityList>(new CriteriaGetCommitedHistory(revisionId));
+            return DataPortal.Fetch<CommitedHistoryEntityList>(new CriteriaGetCommitedHistory(revisionId));
         }
 
         #endregion Root Factory Methods

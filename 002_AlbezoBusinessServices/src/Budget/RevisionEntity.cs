@@ -1576,10 +1576,10 @@ namespace Albezo.BusinessServices.Budget
             {
                 LoadProperty(CommitedHistoryProperty, CommitedHistoryEntityList.NewList());
             }
-            CommitedHistoryEntityList editList = (CommitedHistoryEntityList)CommitedHistory;
+            CommitedHistoryEntityList editList = CommitedHistory;
 
             CommitedHistoryEntity item = editList.NewItem();
-            item.Commited = (bool)Commited;
+            item.Commited = Commited;
             // Only the user id is set on the history item, with an empty display name.
             item.ChangedBy = new IdentityField<Guid>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()), "");
         }
@@ -1596,10 +1596,10 @@ namespace Albezo.BusinessServices.Budget
                 {
                     LoadProperty(CommitedHistoryProperty, CommitedHistoryEntityList.NewList());
                 }
-                CommitedHistoryEntityList editList = (CommitedHistoryEntityList)CommitedHistory;
+                CommitedHistoryEntityList editList = CommitedHistory;
 
                 CommitedHistoryEntity item = editList.NewItem();
-                item.Commited = (bool)Commited;
+                item.Commited = Commited;
                 item.ChangedBy = new IdentityField<Guid>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()), "");
             }
         }

@@ -1483,7 +1483,7 @@ namespace Albezo.BusinessServices.Contact
                 this.LoadProperty(WebPasswordProperty, password);
             }
             
-            var db = CPUtilities.CreateDatabase() as SqlDatabase;
+            var db = CPUtilities.CreateDatabase();
             var query = new StringBuilder(1024);
 
             query.Append("INSERT INTO   dbo.Contact (");
@@ -1784,7 +1784,7 @@ namespace Albezo.BusinessServices.Contact
                 this.LoadProperty(WebPasswordProperty, null);
             }
 
-			var db = CPUtilities.CreateDatabase() as SqlDatabase;
+			var db = CPUtilities.CreateDatabase();
 
             var query = new StringBuilder(1024);
             query.Append("UPDATE   dbo.Contact ");
@@ -2001,7 +2001,7 @@ namespace Albezo.BusinessServices.Contact
             //Update the user fields
             LoadProperty(UpdatedByProperty, new IdentityField<Guid?>(new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString()), true));
 
-			var db = CPUtilities.CreateDatabase() as SqlDatabase;
+			var db = CPUtilities.CreateDatabase();
 
             bool successDeleted = false;
             bool guestAccess = false;

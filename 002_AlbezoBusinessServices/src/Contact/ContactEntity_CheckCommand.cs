@@ -78,7 +78,7 @@ namespace Albezo.BusinessServices.Contact
             /// </summary>
             protected internal void DataPortal_Execute()
             {
-                var db = CPUtilities.CreateDatabase() as SqlDatabase;
+                var db = CPUtilities.CreateDatabase();
                 StringBuilder sb = new StringBuilder(128);
                 switch (this.Type)
                 {

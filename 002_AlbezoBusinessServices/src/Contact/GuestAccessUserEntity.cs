@@ -101,7 +101,7 @@ namespace Albezo.BusinessServices.Contact {
             // The database object is used only to build commands. Each command runs on the
             // caller's transaction connection, so these writes commit or roll back together with
             // the parent's save.
-            var db = CPUtilities.CreateDatabase() as SqlDatabase;
+            var db = CPUtilities.CreateDatabase();
 
             StringBuilder sqlCommand = new StringBuilder(256);
             sqlCommand.Append("INSERT INTO   dbo.GuestAccessUsers (");
@@ -133,7 +133,7 @@ namespace Albezo.BusinessServices.Contact {
         protected void Child_Update(DbTransaction tx) {
             // This statement only sets a key column to its current value; it runs with the same
             // three key values as the delete.
-            var db = CPUtilities.CreateDatabase() as SqlDatabase;
+            var db = CPUtilities.CreateDatabase();
 
             StringBuilder sqlCommand = new StringBuilder(256);
             sqlCommand.Append("UPDATE   dbo.GuestAccessUsers ");
@@ -156,7 +156,7 @@ namespace Albezo.BusinessServices.Contact {
         /// Self deletes the GuestAccessUserEntity object from database.
         /// </summary>
         protected void Child_DeleteSelf(DbTransaction tx) {
-            var db = CPUtilities.CreateDatabase() as SqlDatabase;
+            var db = CPUtilities.CreateDatabase();
             
             StringBuilder sqlCommand = new StringBuilder(256);
             sqlCommand.Append("DELETE   dbo.GuestAccessUsers ");

@@ -355,7 +355,7 @@ namespace Albezo.BusinessServices.Contact
                 cpsdb.AddInParameter(cmd, "@ContactId", DbType.Guid, contactId);
                 // ExecuteScalar returns the first column of the first matching row, or null when
                 // no row matches. Only the presence of a row matters, not the value itself.
-                obj = (object)cmd.ExecuteScalar();
+                obj = cmd.ExecuteScalar();
             }
             // The connection is opened for this single query. It is separate from any transaction
             // used by the insert, update or delete methods.

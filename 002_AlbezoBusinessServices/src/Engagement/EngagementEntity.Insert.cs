@@ -86,21 +86,21 @@ namespace Albezo.BusinessServices.Engagement
                             // when a date is set. The same pattern applies to every DateTime
                             // parameter in both branches. Passing the SmartDate itself, or a date
                             // value, for an empty date would send a real date instead of no date.
-                            database.AddInParameter(cmd, "@AuditEnabledDate", DbType.DateTime, ((SmartDate)base.ReadProperty(auditEnabledDateProperty)).IsEmpty ? null :
-                                ((SmartDate)base.ReadProperty(auditEnabledDateProperty)).DBValue);
+                            database.AddInParameter(cmd, "@AuditEnabledDate", DbType.DateTime, base.ReadProperty(auditEnabledDateProperty).IsEmpty ? null :
+                                base.ReadProperty(auditEnabledDateProperty).DBValue);
                             database.AddInParameter(cmd, "@ContractNumber", DbType.String, base.ReadProperty(contractNumberProperty));
-                            database.AddInParameter(cmd, "@EffectiveDate", DbType.DateTime, ((SmartDate)base.ReadProperty(effectiveDateProperty)).IsEmpty ? null :
-                                ((SmartDate)base.ReadProperty(effectiveDateProperty)).DBValue);
+                            database.AddInParameter(cmd, "@EffectiveDate", DbType.DateTime, base.ReadProperty(effectiveDateProperty).IsEmpty ? null :
+                                base.ReadProperty(effectiveDateProperty).DBValue);
                             database.AddInParameter(cmd, "@ContractAmount", DbType.Decimal, base.ReadProperty(contractAmountProperty));
-                            database.AddInParameter(cmd, "@ContractEndDate", DbType.DateTime, ((SmartDate)base.ReadProperty(contractEndDateProperty)).IsEmpty ? null :
-                                ((SmartDate)base.ReadProperty(contractEndDateProperty)).DBValue);
+                            database.AddInParameter(cmd, "@ContractEndDate", DbType.DateTime, base.ReadProperty(contractEndDateProperty).IsEmpty ? null :
+                                base.ReadProperty(contractEndDateProperty).DBValue);
                             database.AddInParameter(cmd, "@ContractType", DbType.Guid, base.ReadProperty<IdentityField<Guid?>>(contractTypeProperty).DBValue);
                             database.AddInParameter(cmd, "@BillingCurrency", DbType.String, base.ReadProperty<IdentityField<string>>(billingCurrencyProperty).DBValue);
                             database.AddInParameter(cmd, "@Billable", DbType.Boolean, base.ReadProperty(billableProperty));
                             database.AddInParameter(cmd, "@EnableBatchInvoice", DbType.Boolean, base.ReadProperty(enableBatchInvoiceProperty));
                             database.AddInParameter(cmd, "@SplitBilling", DbType.Boolean, base.ReadProperty(splitBillingProperty));
                             database.AddInParameter(cmd, "@SplitChangeDate", DbType.DateTime,
-                                ((SmartDate)base.ReadProperty(splitChangeDateProperty)).IsEmpty ? null : ((SmartDate)base.ReadProperty(splitChangeDateProperty)).DBValue);
+                                base.ReadProperty(splitChangeDateProperty).IsEmpty ? null : base.ReadProperty(splitChangeDateProperty).DBValue);
                             database.AddInParameter(cmd, "@MainEngagementId", DbType.Guid, base.ReadProperty<IdentityField<Guid>>(mainEngagementIdProperty).DBValue);
                             database.AddInParameter(cmd, "@AllowProjectOveride", DbType.Boolean, base.ReadProperty(allowProjectOverideProperty));
                             database.AddInParameter(cmd, "@AllowPrjMgrBillCont", DbType.Boolean, base.ReadProperty(allowPrjMgrBillContProperty));
@@ -159,10 +159,10 @@ namespace Albezo.BusinessServices.Engagement
                             database.AddInParameter(cmd, "@LockTEXfer", DbType.Boolean, base.ReadProperty(lockTEXferProperty));
                             database.AddInParameter(cmd, "@LockDeSubmitTime", DbType.Boolean, base.ReadProperty(lockDeSubmitTimeProperty));
                             database.AddInParameter(cmd, "@RevTentDate", DbType.DateTime,
-                                ((SmartDate)base.ReadProperty(revTentDateProperty)).IsEmpty ? null : ((SmartDate)base.ReadProperty(revTentDateProperty)).DBValue);
+                                base.ReadProperty(revTentDateProperty).IsEmpty ? null : base.ReadProperty(revTentDateProperty).DBValue);
                             database.AddInParameter(cmd, "@RROn", DbType.Boolean, base.ReadProperty(rROnProperty));
                             database.AddInParameter(cmd, "@RRAfterDate", DbType.DateTime,
-                                ((SmartDate)base.ReadProperty(rRAfterDateProperty)).IsEmpty ? null : ((SmartDate)base.ReadProperty(rRAfterDateProperty)).DBValue);
+                                base.ReadProperty(rRAfterDateProperty).IsEmpty ? null : base.ReadProperty(rRAfterDateProperty).DBValue);
                             database.AddInParameter(cmd, "@RRDel", DbType.Boolean, base.ReadProperty(rRDelProperty));
                             database.AddInParameter(cmd, "@RRChg", DbType.Boolean, base.ReadProperty(rRChgProperty));
                             database.AddInParameter(cmd, "@RRTimeChg", DbType.Boolean, base.ReadProperty(rRTimeChgProperty));
@@ -324,10 +324,10 @@ namespace Albezo.BusinessServices.Engagement
                             database.AddInParameter(cmd, "@EngagementStatus", DbType.String, base.ReadProperty<IdentityField<string>>(engagementStatusProperty).DBValue);
                             database.AddInParameter(cmd, "@BillingManagerId", DbType.Guid, base.ReadProperty<IdentityField<Guid?>>(billingManagerIdProperty).DBValue);
                             // Empty dates are passed as null here, as in the insert branch.
-                            database.AddInParameter(cmd, "@EffectiveDate", DbType.DateTime, ((SmartDate)base.ReadProperty(effectiveDateProperty)).IsEmpty ? null
-                                : ((SmartDate)base.ReadProperty(effectiveDateProperty)).DBValue);
-                            database.AddInParameter(cmd, "@ContractEndDate", DbType.DateTime, ((SmartDate)base.ReadProperty(contractEndDateProperty)).IsEmpty ? null
-                                : ((SmartDate)base.ReadProperty(contractEndDateProperty)).DBValue);
+                            database.AddInParameter(cmd, "@EffectiveDate", DbType.DateTime, base.ReadProperty(effectiveDateProperty).IsEmpty ? null
+                                : base.ReadProperty(effectiveDateProperty).DBValue);
+                            database.AddInParameter(cmd, "@ContractEndDate", DbType.DateTime, base.ReadProperty(contractEndDateProperty).IsEmpty ? null
+                                : base.ReadProperty(contractEndDateProperty).DBValue);
                             database.AddInParameter(cmd, "@TimeApproverID", DbType.Guid, base.ReadProperty<IdentityField<Guid>>(timeApproverIDProperty).DBValue);
                             database.AddInParameter(cmd, "@AltTimeApproverID", DbType.Guid, base.ReadProperty<IdentityField<Guid>>(altTimeApproverIDProperty).DBValue);
                             database.AddInParameter(cmd, "@ExpenseApproverId", DbType.Guid, base.ReadProperty<IdentityField<Guid>>(expenseApproverIdProperty).DBValue);
@@ -349,16 +349,16 @@ namespace Albezo.BusinessServices.Engagement
                             database.AddInParameter(cmd, "@bFixedFee", DbType.Boolean, base.ReadProperty(bFixedFeeProperty));
                             // FFStartDate, ExpStartDate and ResStartDate are sent only on the copy
                             // path. An empty value is passed as null.
-                            database.AddInParameter(cmd, "@FFStartDate", DbType.DateTime, ((SmartDate)base.ReadProperty(FFStartDateProperty)).IsEmpty ? null
-                                : ((SmartDate)base.ReadProperty(FFStartDateProperty)).DBValue);
+                            database.AddInParameter(cmd, "@FFStartDate", DbType.DateTime, base.ReadProperty(FFStartDateProperty).IsEmpty ? null
+                                : base.ReadProperty(FFStartDateProperty).DBValue);
                             database.AddInParameter(cmd, "@bScheduleItems", DbType.Boolean, base.ReadProperty(bScheduleItemsProperty));
                             database.AddInParameter(cmd, "@bReqBRule", DbType.Boolean, base.ReadProperty(bReqBRuleProperty));
                             database.AddInParameter(cmd, "@bProduct", DbType.Boolean, base.ReadProperty(bProductProperty));
-                            database.AddInParameter(cmd, "@ExpStartDate", DbType.DateTime, ((SmartDate)base.ReadProperty(ExpStartDateProperty)).IsEmpty ? null
-                                : ((SmartDate)base.ReadProperty(ExpStartDateProperty)).DBValue);
+                            database.AddInParameter(cmd, "@ExpStartDate", DbType.DateTime, base.ReadProperty(ExpStartDateProperty).IsEmpty ? null
+                                : base.ReadProperty(ExpStartDateProperty).DBValue);
                             database.AddInParameter(cmd, "@bResource", DbType.Boolean, base.ReadProperty(bResourceProperty));
-                            database.AddInParameter(cmd, "@ResStartDate", DbType.DateTime, ((SmartDate)base.ReadProperty(ResStartDateProperty)).IsEmpty ? null
-                                : ((SmartDate)base.ReadProperty(ResStartDateProperty)).DBValue);
+                            database.AddInParameter(cmd, "@ResStartDate", DbType.DateTime, base.ReadProperty(ResStartDateProperty).IsEmpty ? null
+                                : base.ReadProperty(ResStartDateProperty).DBValue);
                             database.AddInParameter(cmd, "@bSupport", DbType.Boolean, base.ReadProperty(bSupportProperty));
                             database.AddInParameter(cmd, "@bCustomerText", DbType.Boolean, base.ReadProperty(bCustomerTextProperty));
                             database.AddInParameter(cmd, "@CreatedBy", DbType.Guid, base.ReadProperty<IdentityField<Guid>>(createdByProperty).DBValue);

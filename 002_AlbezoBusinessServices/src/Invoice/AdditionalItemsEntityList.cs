@@ -205,13 +205,13 @@ namespace Albezo.BusinessServices.Invoice
             internal bool TaxOnItemDate
             {
                 // ReadProperty is already typed as bool, so the cast changes nothing.
-                get { return (bool)ReadProperty(TaxOnItemDateProperty); }
+                get { return ReadProperty(TaxOnItemDateProperty); }
                 set { LoadProperty(TaxOnItemDateProperty, value); }
             }
 
             internal bool TaxExempt
             {
-                get { return (bool)ReadProperty(TaxExemptProperty); }
+                get { return ReadProperty(TaxExemptProperty); }
                 set { LoadProperty(TaxExemptProperty, value); }
             }
 

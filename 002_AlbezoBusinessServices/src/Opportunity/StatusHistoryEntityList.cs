@@ -137,7 +137,7 @@ namespace Albezo.BusinessServices.Opportunity
         {
             // Here we start a connection and begin a transaction so that everything updates together. If the main record fails, the 
             // commit is not performed.
-            var db = CPUtilities.CreateDatabase() as SqlDatabase;
+            var db = CPUtilities.CreateDatabase();
             using (var conn = (SqlConnection)db.CreateConnection())
             {
                 conn.Open();

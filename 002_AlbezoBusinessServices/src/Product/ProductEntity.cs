@@ -492,7 +492,7 @@ public class ProductEntity : CPBusinessBase<ProductEntity>, IMetadata
             if (p.ProductUnitCost != 0)
             {
                 // Both null and empty currency ids count as missing.
-                if (string.IsNullOrEmpty((string)(p.ProductCurrency.Id)))
+                if (string.IsNullOrEmpty(p.ProductCurrency.Id))
                 {
                     string strLabel = PageContentNameValueList.GetStrings(new string[] { "97664" }).GetPageContentValue("97664");
                     context.AddErrorResult(strLabel);

@@ -406,7 +406,7 @@ namespace Albezo.BusinessServices.Request
 						// recorded in OriginalValues. The cast through object requires that the
 						// stored original for this property be an IdentityField<Guid>; any other
 						// type throws InvalidCastException here.
-						if (!((Albezo.CommonServices.BO.DataTypes.IdentityField<Guid>)(object)request.OriginalValues[this.PrimaryProperty.Name].Value).Id.Equals(request.CustomerId.Id))
+						if (!((Albezo.CommonServices.BO.DataTypes.IdentityField<Guid>)request.OriginalValues[this.PrimaryProperty.Name].Value).Id.Equals(request.CustomerId.Id))
 						{
 							// Each message is looked up by page content id, and the field caption
 							// fills the message's placeholder.
@@ -416,7 +416,7 @@ namespace Albezo.BusinessServices.Request
 					}
 					else if (this.PrimaryProperty.Name == "EngagementId")
 					{
-						if (!((Albezo.CommonServices.BO.DataTypes.IdentityField<Guid>)(object)request.OriginalValues[this.PrimaryProperty.Name].Value).Id.Equals(request.EngagementId.Id))
+						if (!((Albezo.CommonServices.BO.DataTypes.IdentityField<Guid>)request.OriginalValues[this.PrimaryProperty.Name].Value).Id.Equals(request.EngagementId.Id))
 						{
 							string errMessage = PageContentNameValueList.GetStrings(new string[] { this.PageContentId }).GetPageContentValue(this.PageContentId, new string[] { this.FieldCaption });
 							context.AddErrorResult(this.PrimaryProperty, errMessage);
@@ -424,7 +424,7 @@ namespace Albezo.BusinessServices.Request
 					}
 					else if (this.PrimaryProperty.Name == "Initiator")
 					{
-						if (!((Albezo.CommonServices.BO.DataTypes.IdentityField<Guid>)(object)request.OriginalValues[this.PrimaryProperty.Name].Value).Id.Equals(request.Initiator.Id))
+						if (!((Albezo.CommonServices.BO.DataTypes.IdentityField<Guid>)request.OriginalValues[this.PrimaryProperty.Name].Value).Id.Equals(request.Initiator.Id))
 						{
 							string errMessage = PageContentNameValueList.GetStrings(new string[] { this.PageContentId }).GetPageContentValue(this.PageContentId, new string[] { this.FieldCaption });
 							context.AddErrorResult(this.PrimaryProperty, errMessage);

@@ -421,7 +421,7 @@ namespace Albezo.BusinessServices.Request
             }
 
             // Keep track for changes in the ResourceId / QueueId
-            if (!((object)OriginalValues["AssignmentId"].Value).Equals(assignmentValue))
+            if (!OriginalValues["AssignmentId"].Value.Equals(assignmentValue))
             {
                 if (assignmentType == "RES")
                 {

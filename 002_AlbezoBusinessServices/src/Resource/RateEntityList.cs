@@ -34,7 +34,7 @@ namespace Albezo.BusinessServices.Resource
 		
 		internal static RateEntityList GetList(CPSafeDataReader reader)
 		{
-			return (RateEntityList) DataPortal.FetchChild<RateEntityList>(reader);
+			return DataPortal.FetchChild<RateEntityList>(reader);
 		}
 
 		/// <summary>

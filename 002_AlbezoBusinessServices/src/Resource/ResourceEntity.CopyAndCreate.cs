@@ -264,8 +264,8 @@ namespace Albezo.BusinessServices.Resource
                 // The workgroup is copied only when the logged-in user has full access or access
                 // to the source's workgroup. GlobalContext must hold a logged-in user value that
                 // parses as a Guid, otherwise this throws.
-                if (ResourceCommand.CheckUserFullAccess(new Guid((string)ApplicationContext.GlobalContext["LoggedInUser"].ToString())).Found ||
-                    ResourceCommand.CheckUserAccessWorkgroup(new Guid((string)ApplicationContext.GlobalContext["LoggedInUser"].ToString()), copyResource.Workgroup.Id).Found)
+                if (ResourceCommand.CheckUserFullAccess(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())).Found ||
+                    ResourceCommand.CheckUserAccessWorkgroup(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()), copyResource.Workgroup.Id).Found)
                 {
                     //Workgroup should be only updated if resource is not new or test resource  we don't need to call isnew rule as it is called in workgroup copy rule
                     if (!metadata["Resource|Workgroup"].IsDisabled(this.Workgroup.IsEmpty || IsNew ? 0 : 1))

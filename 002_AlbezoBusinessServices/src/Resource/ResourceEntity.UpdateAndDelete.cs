@@ -106,7 +106,7 @@ namespace Albezo.BusinessServices.Resource
                         db.AddInParameter(command, "@PayrollGroup", DbType.String, ReadProperty(payrollGroupProperty));
                         // An empty SmartDate is sent as DBNull so that the column is stored as
                         // NULL rather than as a sentinel date.
-                        db.AddInParameter(command, "@FirstPayroll", DbType.DateTime, ReadProperty(firstPayrollProperty).IsEmpty ? System.DBNull.Value : (object)ReadProperty(firstPayrollProperty).DBValue);
+                        db.AddInParameter(command, "@FirstPayroll", DbType.DateTime, ReadProperty(firstPayrollProperty).IsEmpty ? System.DBNull.Value : ReadProperty(firstPayrollProperty).DBValue);
                         db.AddInParameter(command, "@PayrollCycle", DbType.AnsiString, ReadProperty(payrollCycleProperty).DBValue);
                         db.AddInParameter(command, "@PayrollLagDays", DbType.Int16, ReadProperty(payrollLagDaysProperty));
                         db.AddInParameter(command, "@CertificationCycle", DbType.AnsiString, ReadProperty(certificationCycleProperty).DBValue);

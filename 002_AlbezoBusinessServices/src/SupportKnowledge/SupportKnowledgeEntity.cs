@@ -410,7 +410,7 @@ namespace Albezo.BusinessServices.SupportKnowledge
                     db.AddInParameter(command, "@RequestId", DbType.Guid, ReadProperty(RequestIdProperty).Id);
                     // An empty Reference is stored as NULL on insert; update writes the value as
                     // it is.
-                    db.AddInParameter(command, "@Reference", DbType.String, (string)ReadProperty(ReferenceProperty) == string.Empty ? null : ReadProperty(ReferenceProperty));
+                    db.AddInParameter(command, "@Reference", DbType.String, ReadProperty(ReferenceProperty) == string.Empty ? null : ReadProperty(ReferenceProperty));
                     db.AddInParameter(command, "@CreatedBy", DbType.Guid, ReadProperty(CreatedByProperty).Id);
                     db.AddInParameter(command, "@UpdatedBy", DbType.Guid, ReadProperty(UpdatedByProperty).Id);
                     db.AddInParameter(command, "@Deleted", DbType.Boolean, ReadProperty(DeletedProperty));

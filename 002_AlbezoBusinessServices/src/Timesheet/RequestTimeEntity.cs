@@ -595,9 +595,9 @@ namespace Albezo.BusinessServices.Timesheet
                     string InputPropertyValue = context.InputPropertyValues[PrimaryProperty].ToString();
                     // The fed audit lookup runs only when the request id is neither empty nor
                     // Guid.Empty, so unset requests never trigger the database call.
-                    if (((object)requestTime.RequestId.DBValue).ToString().Length > 0 && !Utility.IsEmptyGuid(((object)requestTime.RequestId.DBValue).ToString()))
+                    if (requestTime.RequestId.DBValue.ToString().Length > 0 && !Utility.IsEmptyGuid(requestTime.RequestId.DBValue.ToString()))
                     {
-                        bool isFedAuditRequestTime = TimesheetCommand.IsFedAuditRequestTime((Guid)(object)requestTime.RequestId.DBValue).OutputBoolean;
+                        bool isFedAuditRequestTime = TimesheetCommand.IsFedAuditRequestTime((Guid)requestTime.RequestId.DBValue).OutputBoolean;
                         if (isFedAuditRequestTime)
                         {
                             string overallAdjApprovalStatus;

@@ -1078,7 +1078,7 @@ namespace Albezo.BusinessServices.Timesheet
 				DateTime TimeDate = target.TimeDate.Date.Date;
 				// TaskId is dereferenced without a null check. The rule expects a task to be set
 				// once a resource is present.
-				var BillingOfficeID = TimesheetCommand.GetBillingOfficeIdByTask((Guid)new Guid((target.TaskId.Id).ToString())).OutputGuid;
+				var BillingOfficeID = TimesheetCommand.GetBillingOfficeIdByTask(new Guid((target.TaskId.Id).ToString())).OutputGuid;
 
 				// The cutoff result is split on "|1||" and the first two parts are used as start
 				// and end flags. Fewer than two parts makes the indexing throw.
