@@ -1580,7 +1580,7 @@ namespace Albezo.BusinessServices.Budget
 
                 using (DbCommand cmd = CPUtilities.GetSqlStringCommand(cpDb, "[~BGT_DeleteBudgetFixedFee]".ParseQueryForTempDb(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString()), ReadProperty(BudgetIdProperty), true)))
                 {
-                    cmd.Connection = (SqlConnection)conn;
+                    cmd.Connection = conn;
 
                     cpDb.AddInParameter(cmd, "@BudgetId", DbType.Guid, ReadProperty(BudgetIdProperty));
                     cpDb.AddInParameter(cmd, "@RevisionId", DbType.Guid, ReadProperty(RevisionIdProperty));

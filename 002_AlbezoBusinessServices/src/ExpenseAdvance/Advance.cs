@@ -317,7 +317,7 @@ namespace Albezo.BusinessServices.ExpenseAdvance
             {
                 // The stored value is turned into text and parsed again, so a SmartDate that reads
                 // as empty counts as invalid. Parsing follows the current culture.
-                var dateString = ((Dictionary<IPropertyInfo, object>)context.InputPropertyValues)[PrimaryProperty].ToString();
+                var dateString = context.InputPropertyValues[PrimaryProperty].ToString();
                 var validDate = false;
                 if (!String.IsNullOrEmpty(dateString))
                     validDate = DateTime.TryParse(dateString, out DateTime resultDate);
@@ -426,7 +426,7 @@ namespace Albezo.BusinessServices.ExpenseAdvance
             {
                 var target = (ExpenseAdvanceEntity)context.Target;
                 string baseCurrency;
-                var thisCurrency = ((Dictionary<IPropertyInfo, object>)context.InputPropertyValues)[this.PrimaryProperty].ToString();
+                var thisCurrency = context.InputPropertyValues[this.PrimaryProperty].ToString();
                 // Any AdvanceDate or ResourceId change can alter the outcome, but the rule lists
                 // only Currency as its input. The casts need ResourceId.DBValue to hold a Guid and
                 // AdvanceDate to convert to DateTime before this runs.

@@ -142,7 +142,7 @@ namespace Albezo.BusinessServices.Invoice
                     RaiseListChangedEvents = false;
                     while (dataReader.Read())
                     {
-                        Add(PaymentInfoEntity.GetItem((CPSafeDataReader)dataReader));
+                        Add(PaymentInfoEntity.GetItem(dataReader));
                     }
 
                     // If reading a row throws, this line is skipped and the list keeps

@@ -850,7 +850,7 @@ namespace Albezo.BusinessServices.Resource
                             // status starts after today and the requested date falls on or before
                             // that start. The status codes are compared in upper case here, while
                             // the history rows above use lower case.
-                            if ((((DateTime)outStatus.OutputDate).Date > DateTime.Now.Date) && (EffectiveDate.Date <= ((DateTime)outStatus.OutputDate).Date))
+                            if ((outStatus.OutputDate.Date > DateTime.Now.Date) && (EffectiveDate.Date <= outStatus.OutputDate.Date))
                             {
                                 CanUnassignOutput = 10;
                                 UnassignDateOutput = new SmartDate();

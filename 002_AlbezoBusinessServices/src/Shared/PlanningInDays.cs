@@ -62,7 +62,7 @@ namespace Albezo.BusinessServices.Shared
                 {
                     // FTE is hours over (hours per day times working days); for example 80 hours
                     // at 8 per day over 20 days gives 80 / 160 = 0.5.
-                    dFTE = decimal.Round(decimal.Divide(dAmount, decimal.Multiply((decimal)dConversionToDay, (decimal)dNumberofWorkingDay)), 3);
+                    dFTE = decimal.Round(decimal.Divide(dAmount, decimal.Multiply(dConversionToDay, (decimal)dNumberofWorkingDay)), 3);
                 }
                 else
                 {

@@ -189,7 +189,7 @@ namespace Albezo.BusinessServices.Task
         protected void Fetch(CPSafeDataReader reader)
         {
             this.LoadProperty(TaskIdProperty, reader.GetGuid("TaskId"));
-            this.LoadProperty(UserAccessIdProperty, (IdentityField<Guid>)reader.GetIdentityField("UserAccessId"));
+            this.LoadProperty(UserAccessIdProperty, reader.GetIdentityField("UserAccessId"));
             // Role rows carry the all-zero id in this column, because the list query fills it with
             // a constant.
             this.LoadProperty(GlobalWorkgroupIdProperty, reader.GetGuid("GlobalWorkgroupId"));

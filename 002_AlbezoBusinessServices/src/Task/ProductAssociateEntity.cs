@@ -277,7 +277,7 @@ namespace Albezo.BusinessServices.Task
 
             // ProductName is read with the id for display; the list query gets it by joining
             // Product.
-            this.LoadProperty(ProductIdProperty, (IdentityField<Guid>)reader.GetIdentityField("ProductId", "ProductName"));
+            this.LoadProperty(ProductIdProperty, reader.GetIdentityField("ProductId", "ProductName"));
             this.LoadProperty(PrimaryItemProperty, reader.GetBoolean("PrimaryItem"));
         }
         #endregion

@@ -166,7 +166,7 @@ namespace Albezo.BusinessServices.Task
                 {
                     // An unset SmartDate compares equal to a null DateTime?, so the database
                     // lookup is skipped until a date is entered.
-                    if ((SmartDate)current.AppliedDate != default(DateTime?))
+                    if (current.AppliedDate != default(DateTime?))
                     {
                         // This call reaches the database through TaskCommand every time the rule
                         // runs on a new record with a date.

@@ -623,19 +623,19 @@ namespace Albezo.BusinessServices.Timesheet
             // Location and work-code changes are detected by Id only. A change of name with the
             // same Id is not logged. The old name shown comes from the name snapshot, not from the
             // Id snapshot.
-            if (((IdentityField<Guid?>)OriginalValues["WorklocationGroupID"].Value).Id != ((IdentityField<Guid?>)WorkLocationGroupId).Id)
+            if (((IdentityField<Guid?>)OriginalValues["WorklocationGroupID"].Value).Id != WorkLocationGroupId.Id)
             {
                 strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("93427"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["WorkLocationGroupName"].Value.ToString(), WorkLocationGroupId.Name }));
             }
-            if (((IdentityField<Guid?>)OriginalValues["WorklocationID"].Value).Id != ((IdentityField<Guid?>)WorkLocationId).Id)
+            if (((IdentityField<Guid?>)OriginalValues["WorklocationID"].Value).Id != WorkLocationId.Id)
             {
                 strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("93428"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["WorkLocationName"].Value.ToString(), WorkLocationId.Name }));
             }
-            if (((IdentityField<Guid?>)OriginalValues["WorkCodeCategoryID"].Value).Id != ((IdentityField<Guid?>)WorkcodeCategoryId).Id)
+            if (((IdentityField<Guid?>)OriginalValues["WorkCodeCategoryID"].Value).Id != WorkcodeCategoryId.Id)
             {
                 strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("93429"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["WorkCodeCategoryName"].Value.ToString(), WorkcodeCategoryId.Name }));
             }
-            if (((IdentityField<Guid?>)OriginalValues["WorkCodeID"].Value).Id != ((IdentityField<Guid?>)WorkCodeId).Id)
+            if (((IdentityField<Guid?>)OriginalValues["WorkCodeID"].Value).Id != WorkCodeId.Id)
             {
                 strBuilder.AppendFormat("{0} {1} \n ", pageContentInfo.GetPageContentValue("93430"), pageContentInfo.GetPageContentValue("97193", new string[] { OriginalValues["WorkCodeName"].Value.ToString(), WorkCodeId.Name }));
             }
