@@ -2788,10 +2788,10 @@ namespace Albezo.BusinessServices.Expense
             // rounds to 20.00. Changing either intermediate rounding can move the result by a
             // cent. That would make ValidateTaxAmountEditable reject stored amounts that were
             // computed here.
-            var tempVar1 = (percentage / Math.Round((percentage + 100), 4, MidpointRounding.AwayFromZero));
-            var tempVar2 = Math.Round(tempVar1, 8, MidpointRounding.AwayFromZero);
-            var tempVar3 = (quantity * unitPrice * tempVar2);
-            var taxAmount = (Math.Round(tempVar3, 2, MidpointRounding.AwayFromZero));
+            var ratio = (percentage / Math.Round((percentage + 100), 4, MidpointRounding.AwayFromZero));
+            var roundedRatio = Math.Round(ratio, 8, MidpointRounding.AwayFromZero);
+            var unroundedTaxAmount = (quantity * unitPrice * roundedRatio);
+            var taxAmount = (Math.Round(unroundedTaxAmount, 2, MidpointRounding.AwayFromZero));
 
             return taxAmount;
         }
