@@ -39,8 +39,7 @@ namespace Albezo.BusinessServices.Competitor
         /// </summary>
         public static bool CanExecuteCommand()
         {
-            bool result = true;
-            return result;
+            return true;
         }
 
         public Guid CompetitorId

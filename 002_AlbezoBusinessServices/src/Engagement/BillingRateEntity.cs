@@ -1697,8 +1697,7 @@ namespace Albezo.BusinessServices.Engagement
                     if (Add_EffectiveDate_WC == true) db.AddInParameter(dmdCmd, "@EffectiveDate", DbType.DateTime, EffectiveDate);
                     // The reader is returned open and is not disposed here. The caller owns it and
                     // must close it.
-                    CPSafeDataReader retValue = new CPSafeDataReader(db.ExecuteReader(dmdCmd));
-                    return retValue;
+                    return new CPSafeDataReader(db.ExecuteReader(dmdCmd));
                 }
             }
             else
@@ -1739,8 +1738,7 @@ namespace Albezo.BusinessServices.Engagement
                 if (Add_Currency_WC == true) db.AddInParameter(dmdCmd, "@Currency", DbType.String, Currency);
                 if (Add_EffectiveDate_WC == true) db.AddInParameter(dmdCmd, "@EffectiveDate", DbType.DateTime, EffectiveDate);
                 // The caller owns the returned open reader and must close it.
-                CPSafeDataReader retValue = new CPSafeDataReader(db.ExecuteReader(dmdCmd));
-                return retValue;
+                return new CPSafeDataReader(db.ExecuteReader(dmdCmd));
             }
         }
 

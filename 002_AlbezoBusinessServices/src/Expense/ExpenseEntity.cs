@@ -2791,9 +2791,7 @@ namespace Albezo.BusinessServices.Expense
             var ratio = (percentage / Math.Round((percentage + 100), 4, MidpointRounding.AwayFromZero));
             var roundedRatio = Math.Round(ratio, 8, MidpointRounding.AwayFromZero);
             var unroundedTaxAmount = (quantity * unitPrice * roundedRatio);
-            var taxAmount = (Math.Round(unroundedTaxAmount, 2, MidpointRounding.AwayFromZero));
-
-            return taxAmount;
+            return Math.Round(unroundedTaxAmount, 2, MidpointRounding.AwayFromZero);
         }
 
         /// <summary>

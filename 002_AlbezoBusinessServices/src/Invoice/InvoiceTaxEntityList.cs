@@ -65,8 +65,7 @@ namespace Albezo.BusinessServices.Invoice
         /// </summary>
         internal static InvoiceTaxEntityList GetList(CPSafeDataReader reader)
         {
-            InvoiceTaxEntityList items = DataPortal.FetchChild<InvoiceTaxEntityList>(reader);
-            return items;
+            return DataPortal.FetchChild<InvoiceTaxEntityList>(reader);
         }
 
         /// <summary>
@@ -74,8 +73,7 @@ namespace Albezo.BusinessServices.Invoice
         /// </summary>
         public static InvoiceTaxEntityList GetList(Guid invoiceId)
         {
-            InvoiceTaxEntityList list = DataPortal.FetchChild<InvoiceTaxEntityList>(new SingleCriteria<InvoiceTaxEntityList, Guid>(invoiceId));
-            return list;
+            return DataPortal.FetchChild<InvoiceTaxEntityList>(new SingleCriteria<InvoiceTaxEntityList, Guid>(invoiceId));
         }  //GetList
 
         /// <summary>
@@ -87,8 +85,7 @@ namespace Albezo.BusinessServices.Invoice
         {
             // The XML goes to the database as a string and the procedure returns one row per tax;
             // these rows load as fetched, not new, items.
-            InvoiceTaxEntityList list = DataPortal.FetchChild<InvoiceTaxEntityList>(new SingleCriteria<InvoiceTaxEntityList, String>(taxScheduleXML));
-            return list;
+            return DataPortal.FetchChild<InvoiceTaxEntityList>(new SingleCriteria<InvoiceTaxEntityList, String>(taxScheduleXML));
         }  //BreakOutTaxSchedules
 
         /// <summary>

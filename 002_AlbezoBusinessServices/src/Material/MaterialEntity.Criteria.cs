@@ -212,8 +212,7 @@ namespace Albezo.BusinessServices.Material
 				{
 					if (reader.Read())
 					{
-						CutOffDatesResult dates = new CutOffDatesResult(reader.GetInt16("CreateRecord"), reader.GetInt16("EditRecord"), reader.GetInt16("SubmitRecord"), reader.GetInt16("ApproveRecord"), reader.GetInt16("CommitRecord"));
-						return dates;
+						return new CutOffDatesResult(reader.GetInt16("CreateRecord"), reader.GetInt16("EditRecord"), reader.GetInt16("SubmitRecord"), reader.GetInt16("ApproveRecord"), reader.GetInt16("CommitRecord"));
 					}
 				}
 			}

@@ -453,15 +453,13 @@ namespace Albezo.BusinessServices.Opportunity
 		public static WrkExpenseEntity NewWrkExpense(Guid opportunityId)
 		{
 			var criteria = new CriteriaCreateExpenseEntity(opportunityId, Guid.NewGuid());
-			var res = DataPortal.Create<WrkExpenseEntity>(criteria);
-			return res;
+			return DataPortal.Create<WrkExpenseEntity>(criteria);
 		}
 
 		public  static WrkExpenseEntity NewWrkExpense(Guid opportunityId, Guid newWrkExpenseId)
 		{
 			var criteria = new CriteriaCreateExpenseEntity(opportunityId, newWrkExpenseId);
-			var res = DataPortal.Create<WrkExpenseEntity>(criteria);
-			return res;
+			return DataPortal.Create<WrkExpenseEntity>(criteria);
 		}
 
 		/// <summary>

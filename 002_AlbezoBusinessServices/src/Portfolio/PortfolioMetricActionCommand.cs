@@ -50,8 +50,7 @@ namespace Albezo.BusinessServices.Portfolio
         /// <returns></returns>
         public static bool CanExecuteCommand()
         {
-            bool result = true;
-            return result;
+            return true;
         }
 
         /// <summary>

@@ -56,8 +56,7 @@ namespace Albezo.BusinessServices.Project
         /// </summary>
         internal static ProjectAndParentArchivedList GetItem(CPSafeDataReader reader)
         {
-            ProjectAndParentArchivedList child = DataPortal.FetchChild<ProjectAndParentArchivedList>(reader);
-            return child;
+            return DataPortal.FetchChild<ProjectAndParentArchivedList>(reader);
         }
 	#endregion
 

@@ -45,8 +45,7 @@ namespace Albezo.BusinessServices.Task
         /// <returns>A list of dependencies (zero or more).</returns>
         public static DependencyEntityList GetList(TaskEntity task)
         {
-            DependencyEntityList list = DataPortal.FetchChild<DependencyEntityList>(new SingleCriteria<DependencyEntityList, TaskEntity>(task));
-            return list;
+            return DataPortal.FetchChild<DependencyEntityList>(new SingleCriteria<DependencyEntityList, TaskEntity>(task));
         }
 
         #region Custom Methods

@@ -44,8 +44,7 @@ namespace Albezo.BusinessServices.Task
         /// <returns>A list of task access (zero or more).</returns>
         public static OpenTaskAccessEntityList GetList(TaskEntity task)
         {
-            OpenTaskAccessEntityList list = DataPortal.FetchChild<OpenTaskAccessEntityList>(new SingleCriteria<OpenTaskAccessEntityList, TaskEntity>(task));
-            return list;
+            return DataPortal.FetchChild<OpenTaskAccessEntityList>(new SingleCriteria<OpenTaskAccessEntityList, TaskEntity>(task));
         }
 
         #region Custom Methods

@@ -43,8 +43,7 @@ namespace Albezo.BusinessServices.Task
         /// <returns>A list of task product (zero or more).</returns>
         public static ProductAssociateEntityList GetList(TaskEntity task)
         {
-            ProductAssociateEntityList list = DataPortal.FetchChild<ProductAssociateEntityList>(new SingleCriteria<ProductAssociateEntityList, TaskEntity>(task));
-            return list;
+            return DataPortal.FetchChild<ProductAssociateEntityList>(new SingleCriteria<ProductAssociateEntityList, TaskEntity>(task));
         }
 
         #region Custom Methods

@@ -255,8 +255,7 @@ namespace Albezo.BusinessServices.tbl
         /// </summary>
         public static TblViewColumnEntity NewTblViewColumn(Guid ViewId, Guid ColumnKeyId)
         {
-            TblViewColumnEntity column = DataPortal.Create<TblViewColumnEntity>(new NewViewColumnCriteria(ViewId, ColumnKeyId));
-            return column;
+            return DataPortal.Create<TblViewColumnEntity>(new NewViewColumnCriteria(ViewId, ColumnKeyId));
         }
 
         /// <summary>

@@ -151,8 +151,7 @@ COMMIT;";
 
             // The only format placeholder in the insert template is {0}. Any literal brace added
             // to either SQL string must be doubled, or String.Format will throw.
-            string query = String.Format(InsertLocksQuery, sqlArgs);
-            return query;
+            return String.Format(InsertLocksQuery, sqlArgs);
         }
     }
 }
