@@ -616,9 +616,9 @@ Namespace Task
                     ' Five parameters in the order of the ? markers: two for the existence check,
                     ' two for the inserted values, then CreatedBy.
                     oArrayList.Add(New CPDBParameter("@TaskId1", DbType.String, sTaskId))
-                    oArrayList.Add(New CPDBParameter("@EngagementProductId1", DbType.Guid, CType(EngagementProducts(index).EngagementProductId, Guid)))
+                    oArrayList.Add(New CPDBParameter("@EngagementProductId1", DbType.Guid, EngagementProducts(index).EngagementProductId))
                     oArrayList.Add(New CPDBParameter("@TaskId2", DbType.String, sTaskId))
-                    oArrayList.Add(New CPDBParameter("@EngagementProductId2", DbType.Guid, CType(EngagementProducts(index).EngagementProductId, Guid)))
+                    oArrayList.Add(New CPDBParameter("@EngagementProductId2", DbType.Guid, EngagementProducts(index).EngagementProductId))
                     oArrayList.Add(New CPDBParameter("@CreatedBy", DbType.String, sCreatedBy))
 
                     oDbAccess.ExecuteWithTran(sSql.ToString, oArrayList, CommandType.Text, 0)

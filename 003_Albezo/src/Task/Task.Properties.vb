@@ -30,7 +30,7 @@ Namespace Task
                 ' Every keyed setter goes through SetTaskProperty with a DbType. Keep that DbType
                 ' in step with the property type and with the conversion in the getter (CBool,
                 ' CInt, CDbl, CDate, CDec) when changing either one.
-                SetTaskProperty(oHashTable, T_Capital, DbType.Boolean, CBool(Value))
+                SetTaskProperty(oHashTable, T_Capital, DbType.Boolean, Value)
             End Set
         End Property
 
@@ -41,7 +41,7 @@ Namespace Task
                 End If
             End Get
             Set(ByVal Value As Boolean)
-                SetTaskProperty(oHashTable, T_Milestone, DbType.Boolean, CBool(Value))
+                SetTaskProperty(oHashTable, T_Milestone, DbType.Boolean, Value)
             End Set
         End Property
 
@@ -52,7 +52,7 @@ Namespace Task
                 End If
             End Get
             Set(ByVal Value As Boolean)
-                SetTaskProperty(oHashTable, T_Completed, DbType.Boolean, CBool(Value))
+                SetTaskProperty(oHashTable, T_Completed, DbType.Boolean, Value)
             End Set
         End Property
 
@@ -63,7 +63,7 @@ Namespace Task
                 End If
             End Get
             Set(ByVal Value As Boolean)
-                SetTaskProperty(oHashTable, T_AllowTALocOverride, DbType.Boolean, CBool(Value))
+                SetTaskProperty(oHashTable, T_AllowTALocOverride, DbType.Boolean, Value)
             End Set
         End Property
 
@@ -74,7 +74,7 @@ Namespace Task
                 End If
             End Get
             Set(ByVal Value As Boolean)
-                SetTaskProperty(oHashTable, T_AllowTAWorkCodeOverride, DbType.Boolean, CBool(Value))
+                SetTaskProperty(oHashTable, T_AllowTAWorkCodeOverride, DbType.Boolean, Value)
             End Set
         End Property
 

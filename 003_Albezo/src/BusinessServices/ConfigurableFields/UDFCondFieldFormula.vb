@@ -192,7 +192,7 @@ Namespace BusinessServices.ConfigurableFields
                             If drCond("ConditionalType") = 0 Then
                                 sDisp = ""
                                 bHasDeletedValues = False
-                                arValidValueList = CType(drCond("FilterCodeValues").ToString(), String).Split("|"c)
+                                arValidValueList = drCond("FilterCodeValues").ToString().Split("|"c)
                                 For iInd = 0 To (arValidValueList.Length - 1)
                                     sValue = arValidValueList(iInd).Trim().ToUpper()
                                     If (sValue.Length > 0) Then

@@ -405,25 +405,25 @@ Public Class UDFDialogLayout
                                         Select Case strLang
                                             Case "E"
 
-                                                udfsectdiv = udfsectdiv.Replace("*;", CType(CType((nHeaderLines * 1.25), Double).ToString(NumberFormatInfo.InvariantInfo), String) + "em;")
+                                                udfsectdiv = udfsectdiv.Replace("*;", (nHeaderLines * 1.25).ToString(NumberFormatInfo.InvariantInfo) + "em;")
                                             Case "J"
 
-                                                udfsectdiv = udfsectdiv.Replace("*;", CType(CType((nHeaderLines * 1.25), Double).ToString(NumberFormatInfo.InvariantInfo), String) + "em;")
+                                                udfsectdiv = udfsectdiv.Replace("*;", (nHeaderLines * 1.25).ToString(NumberFormatInfo.InvariantInfo) + "em;")
                                             Case "K"
 
-                                                udfsectdiv = udfsectdiv.Replace("*;", CType(CType((nHeaderLines * 1.25), Double).ToString(NumberFormatInfo.InvariantInfo), String) + "em;")
+                                                udfsectdiv = udfsectdiv.Replace("*;", (nHeaderLines * 1.25).ToString(NumberFormatInfo.InvariantInfo) + "em;")
                                             Case Else
 
-                                                udfsectdiv = udfsectdiv.Replace("*;", CType(CType((nHeaderLines * 1.3), Double).ToString(NumberFormatInfo.InvariantInfo), String) + "em;")
+                                                udfsectdiv = udfsectdiv.Replace("*;", (nHeaderLines * 1.3).ToString(NumberFormatInfo.InvariantInfo) + "em;")
                                         End Select
                                     Else
                                         ' With two lines or fewer, Firefox gets n × 1.5em, so 2
                                         ' lines gives 3em. Other browsers get n + 0.3em, so 1 line
                                         ' gives 1.3em.
                                         If getBrowser.Browser.Equals("Firefox", StringComparison.OrdinalIgnoreCase) Then
-                                            udfsectdiv = udfsectdiv.Replace("*;", CType(CType((nHeaderLines * 1.5), Double).ToString(NumberFormatInfo.InvariantInfo), String) + "em;")
+                                            udfsectdiv = udfsectdiv.Replace("*;", (nHeaderLines * 1.5).ToString(NumberFormatInfo.InvariantInfo) + "em;")
                                         Else
-                                            udfsectdiv = udfsectdiv.Replace("*;", CType(CType((nHeaderLines + 0.3), Double).ToString(NumberFormatInfo.InvariantInfo), String) + "em;")
+                                            udfsectdiv = udfsectdiv.Replace("*;", (nHeaderLines + 0.3).ToString(NumberFormatInfo.InvariantInfo) + "em;")
                                         End If
                                     End If
                                     udfsectdiv = udfsectdiv.Replace("?", "block")
@@ -439,18 +439,18 @@ Public Class UDFDialogLayout
                                 If (nHeaderLines > 2) Then
                                     Select Case strLang
                                         Case "E"
-                                            HeaderImg = HeaderImg.Replace("#", CType((nHeaderLines * 1.25), Double).ToString(NumberFormatInfo.InvariantInfo))
+                                            HeaderImg = HeaderImg.Replace("#", (nHeaderLines * 1.25).ToString(NumberFormatInfo.InvariantInfo))
                                         Case "J"
-                                            HeaderImg = HeaderImg.Replace("#", CType((nHeaderLines * 1.25), Double).ToString(NumberFormatInfo.InvariantInfo))
+                                            HeaderImg = HeaderImg.Replace("#", (nHeaderLines * 1.25).ToString(NumberFormatInfo.InvariantInfo))
                                         Case "K"
-                                            HeaderImg = HeaderImg.Replace("#", CType((nHeaderLines * 1.25), Double).ToString(NumberFormatInfo.InvariantInfo))
+                                            HeaderImg = HeaderImg.Replace("#", (nHeaderLines * 1.25).ToString(NumberFormatInfo.InvariantInfo))
                                         Case Else
-                                            HeaderImg = HeaderImg.Replace("#", CType((nHeaderLines * 1.3), Double).ToString(NumberFormatInfo.InvariantInfo))
+                                            HeaderImg = HeaderImg.Replace("#", (nHeaderLines * 1.3).ToString(NumberFormatInfo.InvariantInfo))
                                     End Select
                                 Else
                                     ' With two lines or fewer, the value is n + 1.3, so 2 lines
                                     ' gives 3.3.
-                                    HeaderImg = HeaderImg.Replace("#", CType(nHeaderLines + 1.3, Double).ToString(NumberFormatInfo.InvariantInfo))
+                                    HeaderImg = HeaderImg.Replace("#", (nHeaderLines + 1.3).ToString(NumberFormatInfo.InvariantInfo))
                                 End If
 
                                 strUdfDiv.Append(HeaderImg)

@@ -1144,21 +1144,21 @@ Public Class UDFProfilePage
             If ShowHeader Then 'Check ShowHeader
                 If iHdrDispLines > 2 Then
                     If String.Compare(Me.UI, "G", True) = 0 Then
-                        sDivId = Replace(sDivId, "height: *", "height: " + CStr((iHdrDispLines * 1.35).ToString(System.Globalization.NumberFormatInfo.InvariantInfo)) + "em")
+                        sDivId = Replace(sDivId, "height: *", "height: " + (iHdrDispLines * 1.35).ToString(System.Globalization.NumberFormatInfo.InvariantInfo) + "em")
                     Else
                         Select Case Me._strLangId
                             Case "E"
-                                sDivId = Replace(sDivId, "height: *", "height: " + CStr((iHdrDispLines * 1.25).ToString(System.Globalization.NumberFormatInfo.InvariantInfo)) + "em")
+                                sDivId = Replace(sDivId, "height: *", "height: " + (iHdrDispLines * 1.25).ToString(System.Globalization.NumberFormatInfo.InvariantInfo) + "em")
                             Case "J"
-                                sDivId = Replace(sDivId, "height: *", "height: " + CStr((iHdrDispLines * 1.25).ToString(System.Globalization.NumberFormatInfo.InvariantInfo)) + "em")
+                                sDivId = Replace(sDivId, "height: *", "height: " + (iHdrDispLines * 1.25).ToString(System.Globalization.NumberFormatInfo.InvariantInfo) + "em")
                             Case "K"
-                                sDivId = Replace(sDivId, "height: *", "height: " + CStr((iHdrDispLines * 1.25).ToString(System.Globalization.NumberFormatInfo.InvariantInfo)) + "em")
+                                sDivId = Replace(sDivId, "height: *", "height: " + (iHdrDispLines * 1.25).ToString(System.Globalization.NumberFormatInfo.InvariantInfo) + "em")
                             Case Else
-                                sDivId = Replace(sDivId, "height: *", "height: " + CStr((iHdrDispLines * 1.3).ToString(System.Globalization.NumberFormatInfo.InvariantInfo)) + "em")
+                                sDivId = Replace(sDivId, "height: *", "height: " + (iHdrDispLines * 1.3).ToString(System.Globalization.NumberFormatInfo.InvariantInfo) + "em")
                         End Select
                     End If
                 Else
-                    sDivId = Replace(sDivId, "height: *", "height: " + CStr((iHdrDispLines * 1.3).ToString(System.Globalization.NumberFormatInfo.InvariantInfo)) + "em")
+                    sDivId = Replace(sDivId, "height: *", "height: " + (iHdrDispLines * 1.3).ToString(System.Globalization.NumberFormatInfo.InvariantInfo) + "em")
                 End If
 
                 sDivId = Replace(sDivId, "?", "block")

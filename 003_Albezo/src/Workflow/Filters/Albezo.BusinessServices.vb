@@ -180,7 +180,7 @@ Namespace Workflow.Filters
 
                 oWorkFlowFilterTable = MakeDataTableForFilters()
                 'Get Workflow Fields (Process Type,Work Flow State)
-                aWorkFlowFields = (CType(WorkflowFieldObjID(sEntity).Split(CChar(",")), String()))(0).Split(CChar(","))
+                aWorkFlowFields = (WorkflowFieldObjID(sEntity).Split(CChar(",")))(0).Split(CChar(","))
                 Dim sSQL As New System.Text.StringBuilder
                 sSQL.Append("SELECT FilterList.Field, FilterList.ColumnName FROM ")
                 sSQL.Append(" (SELECT field, ColumnName FROM cpmetadata  WITH (NOLOCK) WHERE FieldFormat = 1 AND Entity = ? AND hidden = 0 ")
@@ -215,7 +215,7 @@ Namespace Workflow.Filters
 
 
                 'READ IN ALL FIELDS FOR WORKFLOW ENABLED FIELD
-                oReader = (CType(oDB, DBAccess)).ExecuteReader(sQuery.ToString, alparams, CommandType.Text, CommandBehavior.CloseConnection, iCommandTimeOut)
+                oReader = oDB.ExecuteReader(sQuery.ToString, alparams, CommandType.Text, CommandBehavior.CloseConnection, iCommandTimeOut)
                 alparams.Clear()
                 Do While (oReader.Read)
 

@@ -1045,7 +1045,7 @@ Namespace Workflow.ProcessInstance
                                     objDBAccess1 = New DBAccess(Me.sConnString, Me.sProviderString)
                                 End If
 
-                                Dim strParticipantType1 As String = CStr(objReader("ParticipantCode").ToString())
+                                Dim strParticipantType1 As String = objReader("ParticipantCode").ToString()
                                 Dim strEntityID As String = objReader("EntityID").ToString()
                                 Dim strEntity As String = objReader("Entity").ToString()
 

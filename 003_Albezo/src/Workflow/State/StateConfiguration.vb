@@ -652,7 +652,7 @@ Namespace Workflow.State
 
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
           ' CompareType is matched case-sensitively against the exact text CompareChange, which
           ' stores 1. Any other text, including a missing attribute, stores CompareValue (2).
           ' GetAutomaticConfigurationHelper writes these same two words back.
@@ -673,8 +673,8 @@ Namespace Workflow.State
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
           oAlParams.Add(New CPDBParameter("@StateStepId", DbType.Guid, Utility.GetGUID(structStateConfiguration.StateStepid)))
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          If String.Compare(CStr(oNode("Transition").GetAttribute("CompareType")), "CompareChange") = 0 Then
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
           Else
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
@@ -705,20 +705,20 @@ Namespace Workflow.State
           oQuery.Append("ToTextValue=?, UpdatedOn=GetDate(), UpdatedBy=? WHERE AutoTransitionId=?")
 
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
-          oAlParams.Add(New CPDBParameter("@Field", DbType.String, CStr(oNode("Field").GetAttribute("FieldId"))))
+          oAlParams.Add(New CPDBParameter("@Field", DbType.String, oNode("Field").GetAttribute("FieldId")))
           ' FieldType stores the UDFType number as text. GetAutomaticConfigurationHelper reads it
           ' back with CInt.
-          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, CStr(oNode("Field").GetAttribute("UDFType"))))
+          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, oNode("Field").GetAttribute("UDFType")))
           If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
           Else
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
           End If
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          oAlParams.Add(New CPDBParameter("@ThresholdTextValue", DbType.String, CStr(oNode("Value").GetAttribute("Value"))))
-          oAlParams.Add(New CPDBParameter("@FromTextValue", DbType.String, CStr(oNode("FromValue").GetAttribute("Value"))))
-          oAlParams.Add(New CPDBParameter("@ToTextValue", DbType.String, CStr(oNode("ToValue").GetAttribute("Value"))))
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          oAlParams.Add(New CPDBParameter("@ThresholdTextValue", DbType.String, oNode("Value").GetAttribute("Value")))
+          oAlParams.Add(New CPDBParameter("@FromTextValue", DbType.String, oNode("FromValue").GetAttribute("Value")))
+          oAlParams.Add(New CPDBParameter("@ToTextValue", DbType.String, oNode("ToValue").GetAttribute("Value")))
           oAlParams.Add(New CPDBParameter("@UpdatedBy", DbType.Guid, Utility.GetGUID(structStateConfiguration.ResourceId)))
           oAlParams.Add(New CPDBParameter("@AutoTransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("AutoTransitionId"))))
         Else
@@ -727,18 +727,18 @@ Namespace Workflow.State
           oAlParams.Add(New CPDBParameter("@AutoTransitionId", DbType.Guid, Guid.NewGuid()))
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
           oAlParams.Add(New CPDBParameter("@StateStepId", DbType.Guid, Utility.GetGUID(structStateConfiguration.StateStepid)))
-          oAlParams.Add(New CPDBParameter("@Field", DbType.String, CStr(oNode("Field").GetAttribute("FieldId"))))
-          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, CStr(oNode("Field").GetAttribute("UDFType"))))
+          oAlParams.Add(New CPDBParameter("@Field", DbType.String, oNode("Field").GetAttribute("FieldId")))
+          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, oNode("Field").GetAttribute("UDFType")))
           If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
           Else
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
           End If
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          oAlParams.Add(New CPDBParameter("@ThresholdTextValue", DbType.String, CStr(oNode("Value").GetAttribute("Value"))))
-          oAlParams.Add(New CPDBParameter("@FromTextValue", DbType.String, CStr(oNode("FromValue").GetAttribute("Value"))))
-          oAlParams.Add(New CPDBParameter("@ToTextValue", DbType.String, CStr(oNode("ToValue").GetAttribute("Value"))))
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          oAlParams.Add(New CPDBParameter("@ThresholdTextValue", DbType.String, oNode("Value").GetAttribute("Value")))
+          oAlParams.Add(New CPDBParameter("@FromTextValue", DbType.String, oNode("FromValue").GetAttribute("Value")))
+          oAlParams.Add(New CPDBParameter("@ToTextValue", DbType.String, oNode("ToValue").GetAttribute("Value")))
           oAlParams.Add(New CPDBParameter("@UpdatedBy", DbType.Guid, Utility.GetGUID(structStateConfiguration.ResourceId)))
           oAlParams.Add(New CPDBParameter("@CreatedBy", DbType.Guid, Utility.GetGUID(structStateConfiguration.ResourceId)))
 
@@ -764,26 +764,26 @@ Namespace Workflow.State
           oQuery.Append("ToCodeValue=?, UpdatedOn=GetDate(), UpdatedBy=? WHERE AutoTransitionId=?")
 
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
-          oAlParams.Add(New CPDBParameter("@Field", DbType.String, CStr(oNode("Field").GetAttribute("FieldId"))))
-          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, CStr(oNode("Field").GetAttribute("UDFType"))))
+          oAlParams.Add(New CPDBParameter("@Field", DbType.String, oNode("Field").GetAttribute("FieldId")))
+          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, oNode("Field").GetAttribute("UDFType")))
           If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
           Else
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
           End If
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          If CStr(oNode("Value").GetAttribute("Value")).Trim.Length > 0 Then
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          If oNode("Value").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ThresholdCodeValue", DbType.Guid, Utility.GetGUID(oNode("Value").GetAttribute("Value"))))
           Else
             oAlParams.Add(New CPDBParameter("@ThresholdCodeValue", DbType.Guid, DBNull.Value))
           End If
-          If CStr(oNode("FromValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("FromValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@FromCodeValue", DbType.Guid, Utility.GetGUID(oNode("FromValue").GetAttribute("Value"))))
           Else
             oAlParams.Add(New CPDBParameter("@FromCodeValue", DbType.Guid, DBNull.Value))
           End If
-          If CStr(oNode("ToValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("ToValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ToCodeValue", DbType.Guid, Utility.GetGUID(oNode("ToValue").GetAttribute("Value"))))
           Else
             oAlParams.Add(New CPDBParameter("@ToCodeValue", DbType.Guid, DBNull.Value))
@@ -797,26 +797,26 @@ Namespace Workflow.State
           oAlParams.Add(New CPDBParameter("@AutoTransitionId", DbType.Guid, Guid.NewGuid()))
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
           oAlParams.Add(New CPDBParameter("@StateStepId", DbType.Guid, Utility.GetGUID(structStateConfiguration.StateStepid)))
-          oAlParams.Add(New CPDBParameter("@Field", DbType.String, CStr(oNode("Field").GetAttribute("FieldId"))))
-          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, CStr(oNode("Field").GetAttribute("UDFType"))))
+          oAlParams.Add(New CPDBParameter("@Field", DbType.String, oNode("Field").GetAttribute("FieldId")))
+          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, oNode("Field").GetAttribute("UDFType")))
           If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
           Else
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
           End If
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          If CStr(oNode("Value").GetAttribute("Value")).Trim.Length > 0 Then
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          If oNode("Value").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ThresholdCodeValue", DbType.Guid, Utility.GetGUID(oNode("Value").GetAttribute("Value"))))
           Else
             oAlParams.Add(New CPDBParameter("@ThresholdCodeValue", DbType.Guid, DBNull.Value))
           End If
-          If CStr(oNode("FromValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("FromValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@FromCodeValue", DbType.Guid, Utility.GetGUID(oNode("FromValue").GetAttribute("Value"))))
           Else
             oAlParams.Add(New CPDBParameter("@FromCodeValue", DbType.Guid, DBNull.Value))
           End If
-          If CStr(oNode("ToValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("ToValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ToCodeValue", DbType.Guid, Utility.GetGUID(oNode("ToValue").GetAttribute("Value"))))
 
           Else
@@ -849,8 +849,8 @@ Namespace Workflow.State
           oQuery.Append("ToDateValue=?, UpdatedOn=GetDate(), UpdatedBy=? WHERE AutoTransitionId=?")
 
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
-          oAlParams.Add(New CPDBParameter("@Field", DbType.String, CStr(oNode("Field").GetAttribute("FieldId"))))
-          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, CStr(oNode("Field").GetAttribute("UDFType"))))
+          oAlParams.Add(New CPDBParameter("@Field", DbType.String, oNode("Field").GetAttribute("FieldId")))
+          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, oNode("Field").GetAttribute("UDFType")))
 
           If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
@@ -858,18 +858,18 @@ Namespace Workflow.State
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
           End If
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          If CStr(oNode("Value").GetAttribute("Value")).Trim.Length > 0 Then
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          If oNode("Value").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ThresholdDateValue", DbType.DateTime, CType(oNode("Value").GetAttribute("Value"), Date)))
           Else
             oAlParams.Add(New CPDBParameter("@ThresholdDateValue", DbType.DateTime, DBNull.Value))
           End If
-          If CStr(oNode("FromValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("FromValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@FromDateValue", DbType.DateTime, CType(oNode("FromValue").GetAttribute("Value"), Date)))
           Else
             oAlParams.Add(New CPDBParameter("@FromDateValue", DbType.DateTime, DBNull.Value))
           End If
-          If CStr(oNode("ToValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("ToValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ToDateValue", DbType.DateTime, CType(oNode("ToValue").GetAttribute("Value"), Date)))
           Else
             oAlParams.Add(New CPDBParameter("@ToDateValue", DbType.DateTime, DBNull.Value))
@@ -882,26 +882,26 @@ Namespace Workflow.State
           oAlParams.Add(New CPDBParameter("@AutoTransitionId", DbType.Guid, Guid.NewGuid()))
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
           oAlParams.Add(New CPDBParameter("@StateStepId", DbType.Guid, Utility.GetGUID(structStateConfiguration.StateStepid)))
-          oAlParams.Add(New CPDBParameter("@Field", DbType.String, CStr(oNode("Field").GetAttribute("FieldId"))))
-          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, CStr(oNode("Field").GetAttribute("UDFType"))))
+          oAlParams.Add(New CPDBParameter("@Field", DbType.String, oNode("Field").GetAttribute("FieldId")))
+          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, oNode("Field").GetAttribute("UDFType")))
           If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
           Else
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
           End If
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          If CStr(oNode("Value").GetAttribute("Value")).Trim.Length > 0 Then
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          If oNode("Value").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ThresholdDateValue", DbType.DateTime, CType(oNode("Value").GetAttribute("Value"), Date)))
           Else
             oAlParams.Add(New CPDBParameter("@ThresholdDateValue", DbType.DateTime, DBNull.Value))
           End If
-          If CStr(oNode("FromValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("FromValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@FromDateValue", DbType.DateTime, CType(oNode("FromValue").GetAttribute("Value"), Date)))
           Else
             oAlParams.Add(New CPDBParameter("@FromDateValue", DbType.DateTime, DBNull.Value))
           End If
-          If CStr(oNode("ToValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("ToValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ToDateValue", DbType.DateTime, CType(oNode("ToValue").GetAttribute("Value"), Date)))
           Else
             oAlParams.Add(New CPDBParameter("@ToDateValue", DbType.DateTime, DBNull.Value))
@@ -931,26 +931,26 @@ Namespace Workflow.State
           oQuery.Append("UPDATE WorkflowAutoTransitionConfig SET TransitionId=?, Field=?, FieldType=?, CompareType=?, Sequence=?, Condition=?, ThresholdNumericValue=?, FromNumericValue=?,")
           oQuery.Append("ToNumericValue=?, UpdatedOn=GetDate(), UpdatedBy=? WHERE AutoTransitionId=?")
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
-          oAlParams.Add(New CPDBParameter("@Field", DbType.String, CStr(oNode("Field").GetAttribute("FieldId"))))
-          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, CStr(oNode("Field").GetAttribute("UDFType"))))
+          oAlParams.Add(New CPDBParameter("@Field", DbType.String, oNode("Field").GetAttribute("FieldId")))
+          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, oNode("Field").GetAttribute("UDFType")))
           If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
           Else
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
           End If
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          If CStr(oNode("Value").GetAttribute("Value")).Trim.Length > 0 Then
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          If oNode("Value").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ThresholdNumericValue", DbType.Decimal, CType(oNode("Value").GetAttribute("Value"), Decimal)))
           Else
             oAlParams.Add(New CPDBParameter("@ThresholdNumericValue", DbType.Decimal, DBNull.Value))
           End If
-          If CStr(oNode("FromValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("FromValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@FromNumericValue", DbType.Decimal, CType(oNode("FromValue").GetAttribute("Value"), Decimal)))
           Else
             oAlParams.Add(New CPDBParameter("@FromNumericValue", DbType.Decimal, DBNull.Value))
           End If
-          If CStr(oNode("ToValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("ToValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ToNumericValue", DbType.Decimal, CType(oNode("ToValue").GetAttribute("Value"), Decimal)))
           Else
             oAlParams.Add(New CPDBParameter("@ToNumericValue", DbType.Decimal, DBNull.Value))
@@ -963,26 +963,26 @@ Namespace Workflow.State
           oAlParams.Add(New CPDBParameter("@AutoTransitionId", DbType.Guid, Guid.NewGuid()))
           oAlParams.Add(New CPDBParameter("@TransitionId", DbType.Guid, Utility.GetGUID(oNode("Transition").GetAttribute("TransitionId"))))
           oAlParams.Add(New CPDBParameter("@StateStepId", DbType.Guid, Utility.GetGUID(structStateConfiguration.StateStepid)))
-          oAlParams.Add(New CPDBParameter("@Field", DbType.String, CStr(oNode("Field").GetAttribute("FieldId"))))
-          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, CStr(oNode("Field").GetAttribute("UDFType"))))
+          oAlParams.Add(New CPDBParameter("@Field", DbType.String, oNode("Field").GetAttribute("FieldId")))
+          oAlParams.Add(New CPDBParameter("@FieldType", DbType.String, oNode("Field").GetAttribute("UDFType")))
           If String.Compare(oNode("Transition").GetAttribute("CompareType"), "CompareChange") = 0 Then
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareChange))
           Else
             oAlParams.Add(New CPDBParameter("@CompareType", DbType.Int32, StateConfiguration.CompareType.CompareValue))
           End If
           oAlParams.Add(New CPDBParameter("@Sequence", DbType.Int32, iSequence))
-          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, CStr(oNode("Condition").GetAttribute("ConditionCode"))))
-          If CStr(oNode("Value").GetAttribute("Value")).Trim.Length > 0 Then
+          oAlParams.Add(New CPDBParameter("@Condition", DbType.String, oNode("Condition").GetAttribute("ConditionCode")))
+          If oNode("Value").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ThresholdNumericValue", DbType.Decimal, CType(oNode("Value").GetAttribute("Value"), Decimal)))
           Else
             oAlParams.Add(New CPDBParameter("@ThresholdNumericValue", DbType.Decimal, DBNull.Value))
           End If
-          If CStr(oNode("FromValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("FromValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@FromNumericValue", DbType.Decimal, CType(oNode("FromValue").GetAttribute("Value"), Decimal)))
           Else
             oAlParams.Add(New CPDBParameter("@FromNumericValue", DbType.Decimal, DBNull.Value))
           End If
-          If CStr(oNode("ToValue").GetAttribute("Value")).Trim.Length > 0 Then
+          If oNode("ToValue").GetAttribute("Value").Trim.Length > 0 Then
             oAlParams.Add(New CPDBParameter("@ToNumericValue", DbType.Decimal, CType(oNode("ToValue").GetAttribute("Value"), Decimal)))
           Else
             oAlParams.Add(New CPDBParameter("@ToNumericValue", DbType.Decimal, DBNull.Value))
@@ -2170,7 +2170,7 @@ Namespace Workflow.State
           ' doubled: a'b becomes a''b.
           strLookupQuery = strLookupQuery & "CodeType='" & (Entity & Field).Replace("'", "''") & "' order by Name"
         End If
-        Return CStr(strLookupQuery)
+        Return strLookupQuery
       Catch ex As Exception
         Throw New Exception(ex.Message, ex.InnerException)
       Finally

@@ -583,7 +583,7 @@ Namespace Workflow.State
 
 				If dataReader.Read Then
 					sLine = dataReader.GetString(0) & "|" & dataReader.GetString(1) & "|"
-					CType(arrPath, ArrayList).Add(sLine.Split("|"c))
+					arrPath.Add(sLine.Split("|"c))
 					' sPath stays empty for code-detail fields, so LastIndexOf gives -1 and no
 					' ancestors are looked up.
 					sPath = dataReader.GetString(0)
@@ -591,7 +591,7 @@ Namespace Workflow.State
 					'i.e. this is a codetail
 					sLine = sEntity + sField & "|select CodeDetail, Description as Name from CodeDetail  WITH (NOLOCK) where Deleted=0 and CodeType='" & sEntity + sField & "'|"
 					sLine = sLine & "CodeType|String||" & sField & "|"
-					CType(arrPath, ArrayList).Add(sLine.Split("|"c))
+					arrPath.Add(sLine.Split("|"c))
 				End If
 				If Not dataReader Is Nothing Then
 					dataReader.Close()
@@ -644,7 +644,7 @@ Namespace Workflow.State
 						' item is empty except on the entry where the walk stopped.
 						sLine = dataReader.GetString(0) & "|" & dataReader.GetString(1) & "|" & oFields
 
-						CType(arrPath, ArrayList).Add(sLine.Split("|"c))
+						arrPath.Add(sLine.Split("|"c))
 						dataReader.Close()
 						dataReader.Dispose()
 					End If
@@ -652,7 +652,7 @@ Namespace Workflow.State
 
 				' The list is reversed so it runs from the outermost ancestor down to the
 				' requested field.
-				CType(arrPath, ArrayList).Reverse()
+				arrPath.Reverse()
 
 				Return bFound
 			Catch objException As Exception

@@ -525,7 +525,7 @@ Namespace Workflow.State
 						oRow.Item("TransitionId") = GetGUID(sNewId)
 						If oSourceTable.Columns.Contains("UpdatedBy") And oSourceTable.Columns.Contains("UpdatedOn") Then
 							oRow.Item("UpdatedBy") = GetGUID(structStateDefinition.ResourceId)
-							oRow.Item("UpdatedOn") = CDate(Date.Now)
+							oRow.Item("UpdatedOn") = Date.Now
 						End If
 					Next
 				End If
@@ -585,13 +585,13 @@ Namespace Workflow.State
 						oRow.Item("ProcessStatusFlag") = 1
 						oRow.Item("ProcessStepId") = GetGUID(sNewId)
 						oRow.Item("CreatedBy") = GetGUID(structStateDefinition.ResourceId)
-						oRow.Item("CreatedOn") = CDate(Date.Now)
+						oRow.Item("CreatedOn") = Date.Now
 
 						' UpdatedBy and UpdatedOn are set only when both columns exist in the
 						' table.
 						If oSourceTable.Columns.Contains("UpdatedBy") And oSourceTable.Columns.Contains("UpdatedOn") Then
 							oRow.Item("UpdatedBy") = GetGUID(structStateDefinition.ResourceId)
-							oRow.Item("UpdatedOn") = CDate(Date.Now)
+							oRow.Item("UpdatedOn") = Date.Now
 						End If
 					Next
 				End If
@@ -632,11 +632,11 @@ Namespace Workflow.State
 						oRow.Item("ProcessStatusFlag") = 1
 						oRow.Item("WorkflowProcessDefinitionId") = GetGUID(sNewId)
 						oRow.Item("CreatedBy") = GetGUID(structStateDefinition.ResourceId)
-						oRow.Item("CreatedOn") = CDate(Date.Now)
+						oRow.Item("CreatedOn") = Date.Now
 
 						If oSourceTable.Columns.Contains("UpdatedBy") And oSourceTable.Columns.Contains("UpdatedOn") Then
 							oRow.Item("UpdatedBy") = GetGUID(structStateDefinition.ResourceId)
-							oRow.Item("UpdatedOn") = CDate(Date.Now)
+							oRow.Item("UpdatedOn") = Date.Now
 						End If
 					Next
 
@@ -670,10 +670,10 @@ Namespace Workflow.State
 						oRow.Item("AutoTransitionId") = GetGUID(sNewId)
 						If oSourceTable.Columns.Contains("UpdatedBy") And oSourceTable.Columns.Contains("UpdatedOn") Then
 							oRow.Item("UpdatedBy") = GetGUID(structStateDefinition.ResourceId)
-							oRow.Item("UpdatedOn") = CDate(Date.Now)
+							oRow.Item("UpdatedOn") = Date.Now
 						End If
 						oRow.Item("CreatedBy") = GetGUID(structStateDefinition.ResourceId)
-						oRow.Item("CreatedOn") = CDate(Date.Now)
+						oRow.Item("CreatedOn") = Date.Now
 					Next
 				End If
 			Catch ex As Exception
@@ -716,7 +716,7 @@ Namespace Workflow.State
 						oRow.Item("TransitionId") = GetGUID(sNewId)
 						If oSourceTable.Columns.Contains("UpdatedBy") And oSourceTable.Columns.Contains("UpdatedOn") Then
 							oRow.Item("UpdatedBy") = GetGUID(structStateDefinition.ResourceId)
-							oRow.Item("UpdatedOn") = CDate(Date.Now)
+							oRow.Item("UpdatedOn") = Date.Now
 						End If
 					Next
 				End If
