@@ -11,7 +11,7 @@ Namespace Workflow.State
     Partial Public Class StateDefinition
         Inherits Albezo.Core.BusinessBase
 
-        Public Structure h
+        Public Structure StateDefinition_struct
             Public GroupId As String
             Public StateDefinitionId As String
             Public Entity As String

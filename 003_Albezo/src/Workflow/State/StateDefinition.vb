@@ -12,7 +12,7 @@ Namespace Workflow.State
 
 #Region " Global Member Variables "
 		Public structDropDownList As New CommonUIComponents.DropDownList
-		Public structStateDefinition As h
+		Public structStateDefinition As StateDefinition_struct
 		Public strFieldValueQuery As String
 #End Region
 
