@@ -663,8 +663,7 @@ Public Class UDFDialogLayout
 
             sqlAdoParameters = Nothing
             ' A copy is returned because the Finally block disposes the fetched set.
-            Dim dsTemp As DataSet = dsSectionHeader.Copy()
-            Return dsTemp
+            Return dsSectionHeader.Copy()
         Catch ex As Exception
             If dsSectionHeader IsNot Nothing Then
                 dsSectionHeader.Dispose()

@@ -755,9 +755,7 @@ Namespace BusinessServices.KnowledgeManagement
             End Try
         End Sub
         Private Function _GetLinkedEntityName(ByVal sAttachmentId As String) As String
-            Dim returnValue As String = String.Empty
-
-            Return returnValue
+            Return String.Empty
         End Function
         Private Sub _DeleteKMArticle(ByVal sKnowledgeItemId As String, ByVal sVersionId As String)
             Dim dbaccess As New DBAccess

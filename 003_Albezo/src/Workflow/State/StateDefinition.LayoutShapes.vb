@@ -125,9 +125,7 @@ Namespace Workflow.State
             Try
 
                 Me.GetFilterPath(sEntity, sFilterFieldId, sFilterFieldList, alParameters)
-                Dim sSQLStatement As String = Me.GetFieldSql(alParameters)
-
-                strFieldValueQuery = sSQLStatement
+                strFieldValueQuery = Me.GetFieldSql(alParameters)
 
             Catch exp As Exception
                 Throw New Exception(exp.Message, exp.InnerException)
