@@ -564,38 +564,38 @@ SkipToNext:
                 ' once, and differing values move to the next pair. For example text "A" to "B"
                 ' with both codes null and an identical date pair returns False. True is returned
                 ' only when no pair returns early.
-                If oReader.IsDBNull(6) = True And oReader.IsDBNull(COL_TOTEXTVALUE) = True Then
+                If oReader.IsDBNull(COL_FROMTEXTVALUE) = True And oReader.IsDBNull(COL_TOTEXTVALUE) = True Then
                 Else
-                    If oReader.IsDBNull(6) = True Or oReader.IsDBNull(COL_TOTEXTVALUE) = True Then
+                    If oReader.IsDBNull(COL_FROMTEXTVALUE) = True Or oReader.IsDBNull(COL_TOTEXTVALUE) = True Then
                         Return True
-                    ElseIf oReader.GetString(6) = oReader.GetString(COL_TOTEXTVALUE) Then
+                    ElseIf oReader.GetString(COL_FROMTEXTVALUE) = oReader.GetString(COL_TOTEXTVALUE) Then
                         Return False
                     End If
                 End If
 
-                If oReader.IsDBNull(5) = True And oReader.IsDBNull(9) = True Then
+                If oReader.IsDBNull(COL_FROMCODEVALUE) = True And oReader.IsDBNull(COL_TOCODEVALUE) = True Then
                 Else
-                    If oReader.IsDBNull(5) = True Or oReader.IsDBNull(9) = True Then
+                    If oReader.IsDBNull(COL_FROMCODEVALUE) = True Or oReader.IsDBNull(COL_TOCODEVALUE) = True Then
                         Return True
-                    ElseIf oReader.GetGuid(5) = oReader.GetGuid(9) Then
+                    ElseIf oReader.GetGuid(COL_FROMCODEVALUE) = oReader.GetGuid(COL_TOCODEVALUE) Then
                         Return False
                     End If
                 End If
 
-                If oReader.IsDBNull(7) = True And oReader.IsDBNull(COL_TODATEVALUE) = True Then
+                If oReader.IsDBNull(COL_FROMDATEVALUE) = True And oReader.IsDBNull(COL_TODATEVALUE) = True Then
                 Else
-                    If oReader.IsDBNull(7) = True Or oReader.IsDBNull(COL_TODATEVALUE) = True Then
+                    If oReader.IsDBNull(COL_FROMDATEVALUE) = True Or oReader.IsDBNull(COL_TODATEVALUE) = True Then
                         Return True
-                    ElseIf oReader.GetDateTime(7) = oReader.GetDateTime(COL_TODATEVALUE) Then
+                    ElseIf oReader.GetDateTime(COL_FROMDATEVALUE) = oReader.GetDateTime(COL_TODATEVALUE) Then
                         Return False
                     End If
                 End If
 
-                If oReader.IsDBNull(8) = True And oReader.IsDBNull(COL_TONUMERICVALUE) = True Then
+                If oReader.IsDBNull(COL_FROMNUMERICVALUE) = True And oReader.IsDBNull(COL_TONUMERICVALUE) = True Then
                 Else
-                    If oReader.IsDBNull(8) = True Or oReader.IsDBNull(COL_TONUMERICVALUE) = True Then
+                    If oReader.IsDBNull(COL_FROMNUMERICVALUE) = True Or oReader.IsDBNull(COL_TONUMERICVALUE) = True Then
                         Return True
-                    ElseIf oReader.GetValue(8) = oReader.GetValue(COL_TONUMERICVALUE) Then
+                    ElseIf oReader.GetValue(COL_FROMNUMERICVALUE) = oReader.GetValue(COL_TONUMERICVALUE) Then
                         Return False
                     End If
                 End If

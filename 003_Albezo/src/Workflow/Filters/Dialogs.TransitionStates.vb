@@ -346,14 +346,14 @@ Namespace Workflow.Filters
                 ' The @Threshold* parameters hold the record's new values (reader columns 9 to
                 ' 12), not configured thresholds. The configured values are the Threshold*, From*
                 ' and To* columns of WorkflowAutoTransitionConfig.
-                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@ThresholdCodeValue", DbType.Guid, oReader.GetValue(9)))
+                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@ThresholdCodeValue", DbType.Guid, oReader.GetValue(COL_TOCODEVALUE)))
                 oParams.Add(New CommonServices.DataAccess.CPDBParameter("@ThresholdTextValue", DbType.String, oReader.GetValue(COL_TOTEXTVALUE)))
                 oParams.Add(New CommonServices.DataAccess.CPDBParameter("@ThresholdDateValue", DbType.Date, oReader.GetValue(COL_TODATEVALUE)))
                 oParams.Add(New CommonServices.DataAccess.CPDBParameter("@ThresholdNumericValue", DbType.Decimal, oReader.GetValue(COL_TONUMERICVALUE)))
-                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@FromNumericValue", DbType.Decimal, oReader.GetValue(8)))
-                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@FromDateValue", DbType.Date, oReader.GetValue(7)))
-                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@FromCodeValue", DbType.Guid, oReader.GetValue(5)))
-                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@FromTextValue", DbType.String, oReader.GetValue(6)))
+                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@FromNumericValue", DbType.Decimal, oReader.GetValue(COL_FROMNUMERICVALUE)))
+                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@FromDateValue", DbType.Date, oReader.GetValue(COL_FROMDATEVALUE)))
+                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@FromCodeValue", DbType.Guid, oReader.GetValue(COL_FROMCODEVALUE)))
+                oParams.Add(New CommonServices.DataAccess.CPDBParameter("@FromTextValue", DbType.String, oReader.GetValue(COL_FROMTEXTVALUE)))
 
                 oRet = oDB.ExecuteScalar(oSQL.ToString(), oParams, CommandType.Text, iCommandTimeOut)
                 oParams.Clear()
