@@ -213,7 +213,7 @@ Partial Public Class Validate
                 ' names for the message.
                 sDStrings = GetDStrings("42749", GetStateStepName(rdrProcesses.GetValue(1).ToString), GetStateStepName(rdrProcesses.GetValue(2).ToString), "")
                 ' Each duplicate pair adds one row at level 1, keyed by the state definition.
-                AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), sDStrings, 1, sWorkflowStateDefinitionId)
+                AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), sDStrings, STATE_DEFINITION, sWorkflowStateDefinitionId)
 
             End While
 
@@ -364,7 +364,7 @@ Partial Public Class Validate
                     ' same for every entry.
                     strQuery.Append(GetDStrings("42675", GetTypeName(GetFilterValue(sWorkflowStateDefinitionId, "Type")), sArgA.ToString, sArgB.ToString))
 
-                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), strQuery.ToString, 1, sWorkflowStateDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), strQuery.ToString, STATE_DEFINITION, sWorkflowStateDefinitionId)
 
                     ' The three builders are emptied at the end of each pass so the next error
                     ' holds only its own values.
@@ -407,7 +407,7 @@ Partial Public Class Validate
                 ' non-empty result is passed into the message and reported at level 2, keyed by
                 ' the process definition rather than the state definition.
                 If sSplitConfigured.Length > 0 Then
-                    AddToDataSet(oErrorDetailsDs, GetProcessName(sStepWithSplit, Validate.IdType.ProcessStepId), sDStrings, 2, GetProcessDefinitionId(sStepWithSplit))
+                    AddToDataSet(oErrorDetailsDs, GetProcessName(sStepWithSplit, Validate.IdType.ProcessStepId), sDStrings, PROCESS_DEFINITION, GetProcessDefinitionId(sStepWithSplit))
                 End If
             Next
         Catch ex As Exception
@@ -463,7 +463,7 @@ Partial Public Class Validate
                             arrOut = OutCome.Split("|"c)
                             If String.Compare(arrOut(0), "1") = 0 Then
                                 sCyclicError = GetDStrings("42674", arrOut(1), "", "")
-                                AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowDefinitionId), sCyclicError, 1, sWorkflowDefinitionId)
+                                AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowDefinitionId), sCyclicError, STATE_DEFINITION, sWorkflowDefinitionId)
                             End If
                         End If
                     End If

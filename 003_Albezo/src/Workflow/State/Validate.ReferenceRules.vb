@@ -163,14 +163,14 @@ Namespace Workflow.State
                     ' is a state transition. Column 2 holds the state or process definition id
                     ' that the error is filed under.
                     If oReader.GetValue(1) = 1 Then
-                        AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42530", oReader.GetValue(0).ToString, "", ""), 1, oReader.GetValue(2).ToString())
+                        AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42530", oReader.GetValue(0).ToString, "", ""), STATE_DEFINITION, oReader.GetValue(2).ToString())
                     ElseIf oReader.GetValue(1) = 2 Then
-                        AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42539", oReader.GetValue(0).ToString, "", ""), 2, oReader.GetValue(2).ToString())
+                        AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42539", oReader.GetValue(0).ToString, "", ""), PROCESS_DEFINITION, oReader.GetValue(2).ToString())
                     ElseIf oReader.GetValue(1) = 3 Then
                         ' Transition rows report under the transition's own name, not the state
                         ' name. They pass kind 1 because their column 2 is a
                         ' WorkflowStateDefinitionId.
-                        AddToDataSet(oErrorDetailsDs, oReader.GetString(0), GetDStrings("43047", oReader.GetValue(0).ToString, "", ""), 1, oReader.GetValue(2).ToString())
+                        AddToDataSet(oErrorDetailsDs, oReader.GetString(0), GetDStrings("43047", oReader.GetValue(0).ToString, "", ""), STATE_DEFINITION, oReader.GetValue(2).ToString())
                     End If
 
                 End While
@@ -224,7 +224,7 @@ Namespace Workflow.State
                 While oReader.Read
                     ' Kind 2 goes with the process definition id, matching the process-step rows
                     ' in _ValidateParticipantID.
-                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42532", oReader.GetValue(0).ToString, "", ""), 2, oReader.GetValue(1).ToString())
+                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42532", oReader.GetValue(0).ToString, "", ""), PROCESS_DEFINITION, oReader.GetValue(1).ToString())
                 End While
 
             Catch ex As Exception
@@ -275,7 +275,7 @@ Namespace Workflow.State
 
                 'Survey is invalid
                 While oReader.Read
-                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42531", oReader.GetValue(0).ToString, "", ""), 2, oReader.GetValue(1).ToString())
+                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42531", oReader.GetValue(0).ToString, "", ""), PROCESS_DEFINITION, oReader.GetValue(1).ToString())
                 End While
 
             Catch ex As Exception
@@ -320,7 +320,7 @@ Namespace Workflow.State
 
                 'Project Phase is invalid
                 While oReader.Read
-                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42757", oReader.GetValue(0).ToString, "", ""), 1, sWorkflowStateDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42757", oReader.GetValue(0).ToString, "", ""), STATE_DEFINITION, sWorkflowStateDefinitionId)
                 End While
 
             Catch ex As Exception
@@ -360,7 +360,7 @@ Namespace Workflow.State
 
                 'Opportunity status is invalid
                 While oReader.Read
-                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42757", oReader.GetValue(0).ToString, "", ""), 1, sWorkflowStateDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42757", oReader.GetValue(0).ToString, "", ""), STATE_DEFINITION, sWorkflowStateDefinitionId)
                 End While
 
             Catch ex As Exception
@@ -409,7 +409,7 @@ Namespace Workflow.State
                 While oReader.Read
                     ' The caption fills the first message argument and the transition name the
                     ' second. The caption is looked up again for every returned row.
-                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42544", CommandObjects.GetDescriptionCommand.GetCaptionDescription("SingularTitle", "GlobalWorkgroup").Description, oReader.GetValue(0).ToString, ""), 1, sWorkflowStateDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42544", CommandObjects.GetDescriptionCommand.GetCaptionDescription("SingularTitle", "GlobalWorkgroup").Description, oReader.GetValue(0).ToString, ""), STATE_DEFINITION, sWorkflowStateDefinitionId)
                 End While
 
             Catch ex As Exception
@@ -456,7 +456,7 @@ Namespace Workflow.State
 
                 'WorkGroup is invalid
                 While oReader.Read
-                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42544", CommandObjects.GetDescriptionCommand.GetCaptionDescription("SingularTitle", "Workgroup").Description, oReader.GetValue(0).ToString, ""), 1, sWorkflowStateDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), GetDStrings("42544", CommandObjects.GetDescriptionCommand.GetCaptionDescription("SingularTitle", "Workgroup").Description, oReader.GetValue(0).ToString, ""), STATE_DEFINITION, sWorkflowStateDefinitionId)
                 End While
 
             Catch ex As Exception
@@ -494,9 +494,9 @@ Namespace Workflow.State
                 ' An exactly-one count, or a null scalar, adds no error row.
                 If Not oCount Is Nothing Then
                     If CInt(oCount) > 1 Then
-                        AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), hColStrings.Item("42353").ToString, 1, sWorkflowStateDefinitionId)
+                        AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), hColStrings.Item("42353").ToString, STATE_DEFINITION, sWorkflowStateDefinitionId)
                     ElseIf CInt(oCount) = 0 Then
-                        AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), hColStrings.Item("42339").ToString, 1, sWorkflowStateDefinitionId)
+                        AddToDataSet(oErrorDetailsDs, GetStateName(sWorkflowStateDefinitionId), hColStrings.Item("42339").ToString, STATE_DEFINITION, sWorkflowStateDefinitionId)
                     End If
                 End If
             Catch ex As Exception

@@ -213,7 +213,7 @@ Partial Public Class Validate
                 ' the step name. The step name goes into the message text, and the entry is filed
                 ' under the process definition name and id.
                 sValue = GetDStrings("42811", dr.GetValue(2).ToString(), "", "")
-                AddToDataSet(oErrorDetailsDs, dr.GetValue(1).ToString(), sValue, 2, dr.GetValue(0).ToString())
+                AddToDataSet(oErrorDetailsDs, dr.GetValue(1).ToString(), sValue, PROCESS_DEFINITION, dr.GetValue(0).ToString())
             End While
         Catch ex As Exception
             Throw New Exception(ex.Message, ex.InnerException)
@@ -257,7 +257,7 @@ Partial Public Class Validate
                 ' GetDStrings builds the message from this code and the step name in column 2. The
                 ' entry is filed under the process definition name and id from columns 1 and 0.
                 sValue = GetDStrings("42809", dr.GetValue(2).ToString(), "", "")
-                AddToDataSet(oErrorDetailsDs, dr.GetValue(1).ToString(), sValue, 2, dr.GetValue(0).ToString())
+                AddToDataSet(oErrorDetailsDs, dr.GetValue(1).ToString(), sValue, PROCESS_DEFINITION, dr.GetValue(0).ToString())
             End While
             ' The first reader is closed before the second one is opened. It was opened with
             ' CloseConnection, so closing it also closes its connection. Finally closes only the
@@ -287,7 +287,7 @@ Partial Public Class Validate
             dr = DBAccess.ExecuteReader(sSql.ToString(), alParaList, CommandType.Text, CommandBehavior.CloseConnection, 0)
             While dr.Read()
                 sValue = GetDStrings("42810", dr.GetValue(2).ToString(), "", "")
-                AddToDataSet(oErrorDetailsDs, dr.GetValue(1).ToString(), sValue, 2, dr.GetValue(0).ToString())
+                AddToDataSet(oErrorDetailsDs, dr.GetValue(1).ToString(), sValue, PROCESS_DEFINITION, dr.GetValue(0).ToString())
             End While
 
         Catch ex As Exception
@@ -339,7 +339,7 @@ Partial Public Class Validate
                 ' The entry is filed under the process definition name and id, with the step name
                 ' placed in the message text.
                 sValue = GetDStrings("42808", dr.GetValue(2).ToString(), "", "")
-                AddToDataSet(oErrorDetailsDs, dr.GetValue(1).ToString(), sValue, 2, dr.GetValue(0).ToString())
+                AddToDataSet(oErrorDetailsDs, dr.GetValue(1).ToString(), sValue, PROCESS_DEFINITION, dr.GetValue(0).ToString())
             End While
         Catch ex As Exception
             Throw New Exception(ex.Message, ex.InnerException)
@@ -396,14 +396,14 @@ Partial Public Class Validate
                     ' already hold this code. Otherwise ToString throws a NullReferenceException,
                     ' which the Catch rethrows as a plain Exception.
                     sValue = hColStrings.Item("42489").ToString()
-                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, 2, processDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, PROCESS_DEFINITION, processDefinitionId)
                 End If
                 ' Both checks can fire for the same row, and then the same message is added twice
                 ' for that process definition. HasInvalidUDFAssignment runs once for each row
                 ' read, while this reader is still open.
                 If HasInvalidUDFAssignment(sWorkflowStateDefinitionId, processParticipantUDFEntity) Then
                     sValue = hColStrings.Item("42489").ToString()
-                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, 2, processDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, PROCESS_DEFINITION, processDefinitionId)
                 End If
             End While
 
@@ -458,11 +458,11 @@ Partial Public Class Validate
                 If Not processParticipantAssociatedEntity = "RES" And Not processParticipantAssociatedEntity = "ROL" And Not processParticipantAssociatedEntity = "CON" Then
                     ' hColStrings must hold this code, or ToString on the missing entry throws.
                     sValue = hColStrings.Item("42490").ToString()
-                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, 2, processDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, PROCESS_DEFINITION, processDefinitionId)
                 End If
                 If HasInvalidUDFEscalation(sWorkflowStateDefinitionId, processParticipantUDFEntity) Then
                     sValue = hColStrings.Item("42490").ToString()
-                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, 2, processDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, PROCESS_DEFINITION, processDefinitionId)
                 End If
             End While
 
@@ -518,11 +518,11 @@ Partial Public Class Validate
                 If Not processParticipantAssociatedEntity = "RES" And Not processParticipantAssociatedEntity = "ROL" And Not processParticipantAssociatedEntity = "CON" Then
                     ' hColStrings must hold this code, or ToString on the missing entry throws.
                     sValue = hColStrings.Item("42491").ToString()
-                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, 2, processDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, PROCESS_DEFINITION, processDefinitionId)
                 End If
                 If HasInvalidUDFNotification(sWorkflowStateDefinitionId, processParticipantUDFEntity) Then
                     sValue = hColStrings.Item("42491").ToString()
-                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, 2, processDefinitionId)
+                    AddToDataSet(oErrorDetailsDs, GetProcessName(processDefinitionId, Validate.IdType.ProcessDefinitionId), sValue, PROCESS_DEFINITION, processDefinitionId)
                 End If
             End While
 

@@ -70,7 +70,7 @@ Namespace Workflow.State
                         If bErrAdded = True Then
                             'Add Error
                             sAltId = GetDStrings("42374", GetProcessStepName(oDReader.GetValue(0).ToString), GetProcessStepName(oDReader.GetValue(1).ToString), "")
-                            AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sAltId, 2, sProcessDefinitionId)
+                            AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sAltId, PROCESS_DEFINITION, sProcessDefinitionId)
                             bErrAdded = False
                         End If
                     End If
@@ -148,7 +148,7 @@ Namespace Workflow.State
                             strAltId.Append(GetDStrings("42379", GetProcessStepName(oDReader.GetValue(0).ToString), GetProcessStepName(oDReader.GetValue(1).ToString), GetParticipantDescription(oDReader.GetString(2))))
                         End If
 
-                        AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), strAltId.ToString, 2, sProcessDefinitionId)
+                        AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), strAltId.ToString, PROCESS_DEFINITION, sProcessDefinitionId)
                     End If
 
                 End While

@@ -14,8 +14,7 @@ Namespace Workflow.State
 #Region "Class level variable"
 
         ''' <summary>
-        ''' Values for the DefinitionType column of the error table; the process-level checks below
-        ''' pass the literal 2, which matches PROCESS_DEFINITION.
+        ''' Values for the DefinitionType column of the error table.
         ''' </summary>
         Private Const PROCESS_DEFINITION As Integer = 2
         Private Const STATE_DEFINITION As Integer = 1
@@ -471,7 +470,7 @@ Namespace Workflow.State
                         ' taken to mean the join decision is missing.
                         If oDBAccess.ExecuteScalar(sbSql.ToString(), alParams, CommandType.Text, 0) Is Nothing Then
                             sDetails = GetDStrings("42341", GetProcessStepName(StepTransitions(i).ToStepId), "", "")
-                            AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, 2, sProcessDefinitionId)
+                            AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, PROCESS_DEFINITION, sProcessDefinitionId)
                         End If
                     End If
                 Next
@@ -506,7 +505,7 @@ Namespace Workflow.State
                             alParams.Add(New CPDBParameter("@NextStepId", DbType.Guid, CommonServices.Utility.GetGUID(StepTransitions(i).ToStepId(j))))
                             If oDBAccess.ExecuteScalar(sbSql.ToString(), alParams, CommandType.Text, 0) Is Nothing Then
                                 sDetails = GetDStrings("42340", GetProcessStepName(StepTransitions(i).FromStepId), GetProcessStepName(StepTransitions(i).ToStepId(j)), "")
-                                AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, 2, sProcessDefinitionId)
+                                AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, PROCESS_DEFINITION, sProcessDefinitionId)
                             End If
                         Next
                     End If
@@ -539,11 +538,11 @@ Namespace Workflow.State
                         ' And here, and Or below, evaluate both connection counts every time.
                         If GetNumberOfConnections(oReader.GetValue(0).ToString(), StepConnections.FromStepId) = 0 And GetNumberOfConnections(oReader.GetValue(0).ToString(), StepConnections.ToStepId) = 0 Then
                             sDetails = GetDStrings("42354", GetProcessStepName(oReader.GetValue(0).ToString()), "", "")
-                            AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, 2, sProcessDefinitionId)
+                            AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, PROCESS_DEFINITION, sProcessDefinitionId)
                         End If
                     ElseIf GetNumberOfConnections(oReader.GetValue(0).ToString(), StepConnections.FromStepId) = 0 Or GetNumberOfConnections(oReader.GetValue(0).ToString(), StepConnections.ToStepId) = 0 Then
                         sDetails = GetDStrings("42354", GetProcessStepName(oReader.GetValue(0).ToString()), "", "")
-                        AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, 2, sProcessDefinitionId)
+                        AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, PROCESS_DEFINITION, sProcessDefinitionId)
                     End If
                 Loop
             Catch ex As Exception
@@ -581,10 +580,10 @@ Namespace Workflow.State
                     ' the same message.
                     If IsMultipleTransitions(oReader.GetValue(0).ToString()) Then
                         sDetails = GetDStrings("42355", GetProcessStepName(oReader.GetValue(0).ToString()), "", "")
-                        AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, 2, sProcessDefinitionId)
+                        AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, PROCESS_DEFINITION, sProcessDefinitionId)
                     ElseIf Not IsPreviousStepRequireStatus(oReader.GetValue(0).ToString()) Then
                         sDetails = GetDStrings("42355", GetProcessStepName(oReader.GetValue(0).ToString()), "", "")
-                        AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, 2, sProcessDefinitionId)
+                        AddToDataSet(oErrorDetailsDs, GetProcessName(sProcessDefinitionId, IdType.ProcessDefinitionId), sDetails, PROCESS_DEFINITION, sProcessDefinitionId)
                     End If
                 Loop
             Catch ex As Exception
