@@ -72,7 +72,7 @@ namespace Albezo.CommonServices.BO.Rules
         /// </summary>
         protected override void Execute(IRuleContext context)
         {
-            Object value = ((Dictionary<IPropertyInfo, Object>)context.InputPropertyValues)[this.PrimaryProperty];
+            Object value = context.InputPropertyValues[this.PrimaryProperty];
 
             bool result;
 

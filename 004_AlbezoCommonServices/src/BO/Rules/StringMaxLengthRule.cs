@@ -65,7 +65,7 @@ namespace Albezo.CommonServices.BO.Rules
 
         protected override void Execute(IRuleContext context)
         {
-            Object value = ((Dictionary<IPropertyInfo, Object>)context.InputPropertyValues)[this.PrimaryProperty];
+            Object value = context.InputPropertyValues[this.PrimaryProperty];
 
             // Uses ToString on whatever value is present, so a non-string property is measured by
             // its text form, e.g. 12345 counts as 5 characters.

@@ -66,7 +66,7 @@ namespace Albezo.CommonServices.BO.Rules
 
         protected override void Execute(IRuleContext context)
         {
-            Object value = ((Dictionary<IPropertyInfo, Object>)context.InputPropertyValues)[this.PrimaryProperty];
+            Object value = context.InputPropertyValues[this.PrimaryProperty];
 
             // An empty string is checked, so "" fails for any MinLength above zero, while null
             // does not.

@@ -38,7 +38,7 @@ namespace Albezo.CommonServices.BO.Rules
 
         protected override void Execute(IRuleContext context)
         {
-            Object value = ((Dictionary<IPropertyInfo, Object>)context.InputPropertyValues)[this.PrimaryProperty];
+            Object value = context.InputPropertyValues[this.PrimaryProperty];
 
             // The null test must come first so that ToString is never called on null.
             if (value == null || string.IsNullOrWhiteSpace(value.ToString()))

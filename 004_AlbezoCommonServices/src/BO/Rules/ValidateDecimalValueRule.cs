@@ -43,7 +43,7 @@ namespace Albezo.CommonServices.BO.Rules
         {
             // The cast needs the property to hold a decimal or null; a boxed value of any other
             // type throws InvalidCastException.
-            Decimal? value = (Decimal?)((Dictionary<IPropertyInfo, Object>)context.InputPropertyValues)[this.PrimaryProperty];
+            Decimal? value = (Decimal?)context.InputPropertyValues[this.PrimaryProperty];
 
             if (value != null && (value < MinValue || value > MaxValue))
             {

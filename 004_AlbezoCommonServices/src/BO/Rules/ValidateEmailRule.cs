@@ -31,7 +31,7 @@ namespace Albezo.CommonServices.BO.Rules
         {
             string message = string.Empty;
             // Convert.ToString turns null into "", so a missing value takes the pass branch.
-            string email = Convert.ToString(((Dictionary<IPropertyInfo, Object>)context.InputPropertyValues)[this.PrimaryProperty]);
+            string email = Convert.ToString(context.InputPropertyValues[this.PrimaryProperty]);
 
             if (!string.IsNullOrEmpty(email))
             {

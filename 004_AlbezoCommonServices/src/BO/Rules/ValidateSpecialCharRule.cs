@@ -30,7 +30,7 @@ namespace Albezo.CommonServices.BO.Rules
 
         protected override void Execute(IRuleContext context)
         {
-            Object value = ((Dictionary<IPropertyInfo, Object>)context.InputPropertyValues)[this.PrimaryProperty];
+            Object value = context.InputPropertyValues[this.PrimaryProperty];
 
             // Convert.ToString turns null into "", which IsValidString accepts.
             if (!IsValidString(Convert.ToString(value), "|"))
