@@ -80,7 +80,7 @@ namespace Albezo.CommonServices.Shared
             sqlSelect.Append("FROM   WorkgroupMember w WITH (NOLOCK) ");
             sqlSelect.Append("	   INNER JOIN GuestAccess ga WITH (NOLOCK) ON w.resourceid = ga.sponsorid ");
             sqlSelect.Append("WHERE  ga.contactid = @ResourceId ");
-            using (var cmd = (DbCommand)CPUtilities.GetSqlStringCommand(db, sqlSelect.ToString()))
+            using (var cmd = CPUtilities.GetSqlStringCommand(db, sqlSelect.ToString()))
             {
                 db.AddInParameter(cmd, "@ResourceId", DbType.Guid, criteria.Value);
                 using (var drMain = new CPSafeDataReader(db.ExecuteReader(cmd)))

@@ -79,7 +79,7 @@ namespace Albezo.CommonServices.Shared
             sqlSelect.Append("	    , WorkgroupID ");
             sqlSelect.Append("FROM   WorkgroupMember WITH (NOLOCK) ");
             sqlSelect.Append("WHERE  ResourceID = @ResourceId ");
-            using (var cmd = (DbCommand)CPUtilities.GetSqlStringCommand(db, sqlSelect.ToString()))
+            using (var cmd = CPUtilities.GetSqlStringCommand(db, sqlSelect.ToString()))
             {
                 db.AddInParameter(cmd, "@ResourceId", DbType.Guid, criteria.Value);
                 using (var drMain = new CPSafeDataReader(db.ExecuteReader(cmd)))

@@ -169,7 +169,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             public static readonly PropertyInfo<Guid> BillingOfficeIdProperty = RegisterProperty<Guid>(c => c.BillingOfficeId);
             internal Guid BillingOfficeId
             {
-                get { return (Guid)ReadProperty(BillingOfficeIdProperty); }
+                get { return ReadProperty(BillingOfficeIdProperty); }
                 set { LoadProperty(BillingOfficeIdProperty, value); }
             }
             #endregion
@@ -197,14 +197,14 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             public static readonly PropertyInfo<Guid> BillingOfficeIdProperty = RegisterProperty<Guid>(c => c.BillingOfficeId);
             internal Guid BillingOfficeId
             {
-                get { return (Guid)ReadProperty(BillingOfficeIdProperty); }
+                get { return ReadProperty(BillingOfficeIdProperty); }
                 set { LoadProperty(BillingOfficeIdProperty, value); }
             }
 
             public static readonly PropertyInfo<string> SearchStringProperty = RegisterProperty<string>(c => c.SearchString);
             internal string SearchString
             {
-                get { return (string)ReadProperty(SearchStringProperty); }
+                get { return ReadProperty(SearchStringProperty); }
                 set { LoadProperty(SearchStringProperty, value); }
             }
 

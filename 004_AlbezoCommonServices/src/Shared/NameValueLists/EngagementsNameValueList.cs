@@ -211,21 +211,21 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             public static readonly PropertyInfo<Guid> ResourceIdProperty = RegisterProperty<Guid>(c => c.ResourceId);
             internal Guid ResourceId
             {
-                get { return (Guid)ReadProperty(ResourceIdProperty); }
+                get { return ReadProperty(ResourceIdProperty); }
                 set { LoadProperty(ResourceIdProperty, value); }
             }
             
             public static readonly PropertyInfo<Guid> EngagementIdProperty = RegisterProperty<Guid>(c => c.EngagementId);
             public Guid EngagementId
             {
-                get { return (Guid)ReadProperty(EngagementIdProperty); }
+                get { return ReadProperty(EngagementIdProperty); }
                 set { LoadProperty(EngagementIdProperty, value); }
             }
 
             public static readonly PropertyInfo<string> SearchStringProperty = RegisterProperty<string>(c => c.SearchString);
             internal string SearchString
             {
-                get { return (string)ReadProperty(SearchStringProperty); }
+                get { return ReadProperty(SearchStringProperty); }
                 set { LoadProperty(SearchStringProperty, value); }
             }
 
@@ -263,28 +263,28 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 			internal static PropertyInfo<System.Guid> CustomerIdProperty = RegisterProperty<System.Guid>(c => c.CustomerId);
             internal System.Guid CustomerId
             {
-                get { return (System.Guid)ReadProperty(CustomerIdProperty); }
+                get { return ReadProperty(CustomerIdProperty); }
                 set { LoadProperty(CustomerIdProperty, value); }
             }
 
 			internal static PropertyInfo<System.Guid> ResourceIdProperty = RegisterProperty<System.Guid>(c => c.ResourceId);
             internal System.Guid ResourceId
             {
-                get { return (System.Guid)ReadProperty(ResourceIdProperty); }
+                get { return ReadProperty(ResourceIdProperty); }
                 set { LoadProperty(ResourceIdProperty, value); }
             }
 
 			internal static PropertyInfo<string> SourceEngagementIdProperty = RegisterProperty<string>(c => c.SourceEngagementId);
             internal string SourceEngagementId
             {
-                get { return (string)ReadProperty(SourceEngagementIdProperty); }
+                get { return ReadProperty(SourceEngagementIdProperty); }
                 set { LoadProperty(SourceEngagementIdProperty, value); }
             }
 
 			internal static PropertyInfo<string> SearchStringProperty = RegisterProperty<string>(c => c.SearchString);
             internal string SearchString
             {
-                get { return (string)ReadProperty(SearchStringProperty); }
+                get { return ReadProperty(SearchStringProperty); }
                 set { LoadProperty(SearchStringProperty, value); }
             }
 

@@ -24,7 +24,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         public static ExpenseGLANameValueList GetList()
         {
             // The parameterless fetch loads every GLA center, with no filter or criteria.
-            return (ExpenseGLANameValueList)DataPortal.Fetch<ExpenseGLANameValueList>();
+            return DataPortal.Fetch<ExpenseGLANameValueList>();
         }
 
         #endregion

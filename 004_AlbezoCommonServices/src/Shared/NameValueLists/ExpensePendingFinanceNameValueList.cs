@@ -124,7 +124,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
 
         public static ExpensePendingFinanceNameValueList GetList(Guid resourceId)
         {
-            return (ExpensePendingFinanceNameValueList)DataPortal.Fetch<ExpensePendingFinanceNameValueList>(new GetPendingFinance(resourceId));
+            return DataPortal.Fetch<ExpensePendingFinanceNameValueList>(new GetPendingFinance(resourceId));
         }
 
         #endregion Factory Methods 

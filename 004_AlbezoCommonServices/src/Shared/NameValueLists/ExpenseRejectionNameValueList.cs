@@ -275,7 +275,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             {
                 get
                 {
-                    return (decimal)this.ReadProperty<decimal>(ExpenseTotalProperty);
+                    return this.ReadProperty<decimal>(ExpenseTotalProperty);
                 }
                 set
                 {

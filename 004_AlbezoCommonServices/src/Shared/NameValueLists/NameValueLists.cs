@@ -57,7 +57,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             RaiseListChangedEvents = false;
             IsReadOnly = false;
-            SqlDatabase sqlDatabase = (SqlDatabase)CPUtilities.CreateDatabase();
+            SqlDatabase sqlDatabase = CPUtilities.CreateDatabase();
             // The query text is rewritten by TempDbUtility using the logged-in user id taken from
             // the CSLA global context, so this fetch expects "LoggedInUser" to be set there and to
             // hold text that parses as a Guid; otherwise the Guid constructor throws before any
@@ -90,7 +90,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             RaiseListChangedEvents = false;
             IsReadOnly = false;
-            SqlDatabase sqlDatabase = (SqlDatabase)CPUtilities.CreateDatabase();
+            SqlDatabase sqlDatabase = CPUtilities.CreateDatabase();
             // NOLOCK reads without waiting for writers, so rows from uncommitted transactions can
             // appear in this list.
             using (DbCommand selectCommand = CPUtilities.GetSqlStringCommand(sqlDatabase, "SELECT FiscalPeriodId,Period 'FYName',StartDate 'SDate',EndDate 'ENDate',FiscalYearId FROM FiscalPeriod WITH (NOLOCK)"))
@@ -243,7 +243,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             RaiseListChangedEvents = false;
             IsReadOnly = false;
 
-            SqlDatabase sqlDatabase = (SqlDatabase)CPUtilities.CreateDatabase();
+            SqlDatabase sqlDatabase = CPUtilities.CreateDatabase();
             StringBuilder selectStatement = new StringBuilder();
 
             // A null nullable Guid converts to an empty string, which selects the unfiltered
@@ -303,7 +303,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             RaiseListChangedEvents = false;
             IsReadOnly = false;
 
-            SqlDatabase sqlDatabase = (SqlDatabase)CPUtilities.CreateDatabase();
+            SqlDatabase sqlDatabase = CPUtilities.CreateDatabase();
             StringBuilder selectStatement = new StringBuilder();
             selectStatement.Append("SELECT cr.ChildCompetitorCategoryId CategoryId, ");
             selectStatement.Append("    cc.Name, ");
@@ -460,7 +460,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             RaiseListChangedEvents = false;
             IsReadOnly = false;
 
-            SqlDatabase sqlDatabase = (SqlDatabase)CPUtilities.CreateDatabase();
+            SqlDatabase sqlDatabase = CPUtilities.CreateDatabase();
 
             using (DbCommand selectCommand = CPUtilities.GetStoredProcCommand(sqlDatabase, "GetAttachmentsForProfile"))
             {

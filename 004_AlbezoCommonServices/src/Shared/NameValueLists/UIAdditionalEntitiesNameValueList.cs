@@ -36,13 +36,13 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             public static readonly PropertyInfo<string> EntityProperty = RegisterProperty<string>(c => c.Entity);
             internal string Entity
             {
-                get { return (string)ReadProperty<string>(EntityProperty); }
+                get { return ReadProperty<string>(EntityProperty); }
                 set { LoadProperty<string>(EntityProperty, value); }
             }
             public static readonly PropertyInfo<string> RequestTypeProperty = RegisterProperty<string>(c => c.RequestType);
             internal string RequestType
             {
-                get { return (string)ReadProperty<string>(RequestTypeProperty); }
+                get { return ReadProperty<string>(RequestTypeProperty); }
                 set { LoadProperty<string>(RequestTypeProperty, value); }
             }
 
@@ -85,7 +85,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 // The ITD flag is 1 only when the profile equals "ITD" ignoring case, and 0
                 // otherwise.
                 db.AddInParameter(obj, "@ITD", DbType.Byte, (Csla.ApplicationContext.GlobalContext["CompanyProfile"].ToString().ToUpper() == "ITD" ? 1 : 0));
-                db.AddInParameter(obj, "@LoggedInUserId", DbType.Guid, (Guid)new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
+                db.AddInParameter(obj, "@LoggedInUserId", DbType.Guid, new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
 
                 using (CommonServices.BO.Data.CPSafeDataReader dr = new CommonServices.BO.Data.CPSafeDataReader(db.ExecuteReader(obj)))
                 {

@@ -35,31 +35,31 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             public static readonly PropertyInfo<string> EntityProperty = RegisterProperty<string>(c => c.Entity);
             internal string Entity
             {
-                get { return (string)ReadProperty<string>(EntityProperty); }
+                get { return ReadProperty<string>(EntityProperty); }
                 set { LoadProperty<string>(EntityProperty, value); }
             }
             public static readonly PropertyInfo<string> AdditionalEntityProperty = RegisterProperty<string>(c => c.AdditionalEntity);
             internal string AdditionalEntity
             {
-                get { return (string)ReadProperty<string>(AdditionalEntityProperty); }
+                get { return ReadProperty<string>(AdditionalEntityProperty); }
                 set { LoadProperty<string>(AdditionalEntityProperty, value); }
             }
             public static readonly PropertyInfo<Guid> AdditionalEntityIdProperty = RegisterProperty<Guid>(c => c.AdditionalEntityId);
             internal Guid AdditionalEntityId
             {
-                get { return (Guid)ReadProperty<Guid>(AdditionalEntityIdProperty); }
+                get { return ReadProperty<Guid>(AdditionalEntityIdProperty); }
                 set { LoadProperty<Guid>(AdditionalEntityIdProperty, value); }
             }
             public static readonly PropertyInfo<string> RequestTypeProperty = RegisterProperty<string>(c => c.RequestType);
             internal string RequestType
             {
-                get { return (string)ReadProperty<string>(RequestTypeProperty); }
+                get { return ReadProperty<string>(RequestTypeProperty); }
                 set { LoadProperty<string>(RequestTypeProperty, value); }
             }
             public static readonly PropertyInfo<bool> LoadForSubTableProperty = RegisterProperty<bool>(c => c.LoadForSubTable);
             internal bool LoadForSubTable
             {
-                get { return (bool)ReadProperty<bool>(LoadForSubTableProperty); }
+                get { return ReadProperty<bool>(LoadForSubTableProperty); }
                 set { LoadProperty<bool>(LoadForSubTableProperty, value); }
             }
 
@@ -116,7 +116,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             // GlobalDebug must be present in GlobalContext, or this line throws. Only "TRUE",
             // compared ignoring case, gives 1.
             db.AddInParameter(obj, "@GlobalDebug", DbType.Byte, (Csla.ApplicationContext.GlobalContext["GlobalDebug"].ToString().ToUpper() == "TRUE" ? 1 : 0));
-            db.AddInParameter(obj, "@LoggedInUserId", DbType.Guid, (Guid)new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
+            db.AddInParameter(obj, "@LoggedInUserId", DbType.Guid, new Guid(Csla.ApplicationContext.GlobalContext["LoggedInUser"].ToString()));
 
             using (CommonServices.BO.Data.CPSafeDataReader dr = new CommonServices.BO.Data.CPSafeDataReader(db.ExecuteReader(obj)))
             {

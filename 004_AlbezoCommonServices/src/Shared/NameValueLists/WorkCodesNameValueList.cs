@@ -336,7 +336,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
                 {
                     if (dr.Read())
                     {
-                        blnIsAllWorkCodes = (Boolean)dr.GetBoolean("AllWorkCodes");
+                        blnIsAllWorkCodes = dr.GetBoolean("AllWorkCodes");
                     }
                 }
             }

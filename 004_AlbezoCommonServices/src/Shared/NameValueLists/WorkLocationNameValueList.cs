@@ -518,7 +518,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             SqlDatabase db = CPUtilities.CreateDatabase();
             Globalization cp = new Globalization();
             // HttpContext.Current is read directly, so this fetch only works inside a web request.
-            HttpRequest request = System.Web.HttpContext.Current.Request as HttpRequest;
+            HttpRequest request = System.Web.HttpContext.Current.Request;
             // Sets the locale from the browser's language header. That locale supplies the LangId
             // used to look up the first row's localized label.
             cp.CP_SetLocale(request.ServerVariables["HTTP_ACCEPT_LANGUAGE"]);
