@@ -52,15 +52,15 @@ namespace Albezo.CommonServices.Notifications
                         {
                             // The locale is set for each row so that text entry 47406 comes back
                             // in that recipient's language.
-                            globalization.CP_SetLocale((string)((dynamic)x).Locale);
+                            globalization.CP_SetLocale((string)x.Locale);
                             var payload = globalization.GetString(globalization.LangId, globalization.CodeId, "47406");
 
                             return new PushNotification
                                    {
-                                       Recipient = ((dynamic)x).Recipient, 
+                                       Recipient = x.Recipient, 
                                        Payload = payload,
-                                       Locale = (string)((dynamic)x).Locale, 
-                                       NotificationPlatform = (NotificationPlatform)((dynamic)x).NotificationPlatform
+                                       Locale = (string)x.Locale, 
+                                       NotificationPlatform = (NotificationPlatform)x.NotificationPlatform
                                    };
                         });
             }
