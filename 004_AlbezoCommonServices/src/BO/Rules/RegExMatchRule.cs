@@ -15,7 +15,7 @@ namespace Albezo.CommonServices.BO.Rules
     {
         private const string DefaultPagecontentid = "60060";
 
-        public RegExMatchRule(IPropertyInfo primaryProperty, string fieldCaption, string expression) : this(primaryProperty, fieldCaption, DefaultPagecontentid , expression, -9)
+        public RegExMatchRule(IPropertyInfo primaryProperty, string fieldCaption, string expression) : this(primaryProperty, fieldCaption, DefaultPagecontentid , expression, API_ERROR_CODE)
         {
 
         }
@@ -36,7 +36,7 @@ namespace Albezo.CommonServices.BO.Rules
         /// Every other constructor ends here or in the RegExPatterns overload; both register the
         /// expression in RuleUri so that rules with different patterns get different identities.
         /// </summary>
-        public RegExMatchRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, string expression, int apiErrorCode = -9) 
+        public RegExMatchRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, string expression, int apiErrorCode = API_ERROR_CODE) 
             : base(primaryProperty, pageContentId, fieldCaption, apiErrorCode)
         {
             this.Expression = expression;
@@ -44,7 +44,7 @@ namespace Albezo.CommonServices.BO.Rules
             this.InputProperties = new List<IPropertyInfo> { primaryProperty };
         }
 
-        public RegExMatchRule(IPropertyInfo primaryProperty, string fieldCaption, RegExPatterns pattern) : this(primaryProperty, fieldCaption, DefaultPagecontentid, pattern, -9)
+        public RegExMatchRule(IPropertyInfo primaryProperty, string fieldCaption, RegExPatterns pattern) : this(primaryProperty, fieldCaption, DefaultPagecontentid, pattern, API_ERROR_CODE)
         {
 
         }
@@ -58,7 +58,7 @@ namespace Albezo.CommonServices.BO.Rules
         /// An unrecognised pattern gives an empty expression, which matches every string, so the
         /// rule then fails only on null values.
         /// </summary>
-        public RegExMatchRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, RegExPatterns pattern, int apiErrorCode = -9) 
+        public RegExMatchRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, RegExPatterns pattern, int apiErrorCode = API_ERROR_CODE) 
             : base(primaryProperty, pageContentId, fieldCaption, apiErrorCode)
         {
             this.Expression = GetPattern(pattern);

@@ -13,17 +13,17 @@ namespace Albezo.CommonServices.BO.Rules
         private const string DefaultPagecontentid = "60056";
 
         public StringMaxLengthRule(IPropertyInfo primaryProperty, string fieldCaption, int maxLength) 
-            : this(primaryProperty, fieldCaption, DefaultPagecontentid, maxLength, string.Empty, -9)
+            : this(primaryProperty, fieldCaption, DefaultPagecontentid, maxLength, string.Empty, API_ERROR_CODE)
         {
 
         }
         public StringMaxLengthRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, int maxLength) 
-            : this(primaryProperty, fieldCaption, pageContentId, maxLength, string.Empty, -9)
+            : this(primaryProperty, fieldCaption, pageContentId, maxLength, string.Empty, API_ERROR_CODE)
         {
 
         }
         public StringMaxLengthRule(IPropertyInfo primaryProperty, string fieldCaption, int maxLength, string format) 
-            : this(primaryProperty, fieldCaption, DefaultPagecontentid, maxLength, format, -9)
+            : this(primaryProperty, fieldCaption, DefaultPagecontentid, maxLength, format, API_ERROR_CODE)
         {
 
         }
@@ -50,7 +50,7 @@ namespace Albezo.CommonServices.BO.Rules
         /// Every other constructor ends here. MaxLength and Format are registered in RuleUri so
         /// that rules with different limits stay distinct.
         /// </summary>
-        public StringMaxLengthRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, int maxLength, string format, int apiErrorCode = -9) 
+        public StringMaxLengthRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, int maxLength, string format, int apiErrorCode = API_ERROR_CODE) 
             : base(primaryProperty, pageContentId, fieldCaption, apiErrorCode)
         {
             this.MaxLength = maxLength;

@@ -14,17 +14,17 @@ namespace Albezo.CommonServices.BO.Rules
         private const string DefaultPagecontentid = "60057";
 
         public StringMinLengthRule(IPropertyInfo primaryProperty, string fieldCaption, int minLength) 
-            : this(primaryProperty, fieldCaption, DefaultPagecontentid, minLength, string.Empty, -9)
+            : this(primaryProperty, fieldCaption, DefaultPagecontentid, minLength, string.Empty, API_ERROR_CODE)
         {
 
         }
         public StringMinLengthRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, int minLength) 
-            : this(primaryProperty, fieldCaption, pageContentId, minLength, string.Empty, -9)
+            : this(primaryProperty, fieldCaption, pageContentId, minLength, string.Empty, API_ERROR_CODE)
         {
 
         }
         public StringMinLengthRule(IPropertyInfo primaryProperty, string fieldCaption, int minLength, string format) 
-            : this(primaryProperty, fieldCaption, DefaultPagecontentid, minLength, format, -9)
+            : this(primaryProperty, fieldCaption, DefaultPagecontentid, minLength, format, API_ERROR_CODE)
         {
 
         }
@@ -51,7 +51,7 @@ namespace Albezo.CommonServices.BO.Rules
         /// Every other constructor ends here. MinLength and Format are registered in RuleUri so
         /// that rules with different limits stay distinct.
         /// </summary>
-        public StringMinLengthRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, int minLength, string format, int apiErrorCode = -9) 
+        public StringMinLengthRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, int minLength, string format, int apiErrorCode = API_ERROR_CODE) 
             : base(primaryProperty, pageContentId, fieldCaption, apiErrorCode)
         {
             this.MinLength = minLength;

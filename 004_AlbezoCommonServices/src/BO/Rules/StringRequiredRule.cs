@@ -12,12 +12,12 @@ namespace Albezo.CommonServices.BO.Rules
     {
         private const string DEFAULT_PAGECONTENTID = "60055";
 
-        public StringRequiredRule(IPropertyInfo primaryProperty, string fieldCaption) : this(primaryProperty, DEFAULT_PAGECONTENTID, fieldCaption, -9)
+        public StringRequiredRule(IPropertyInfo primaryProperty, string fieldCaption) : this(primaryProperty, DEFAULT_PAGECONTENTID, fieldCaption, API_ERROR_CODE)
         {
 
         }
 
-        public StringRequiredRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId) : this(primaryProperty, pageContentId, fieldCaption, -9)
+        public StringRequiredRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId) : this(primaryProperty, pageContentId, fieldCaption, API_ERROR_CODE)
         {
 
         }

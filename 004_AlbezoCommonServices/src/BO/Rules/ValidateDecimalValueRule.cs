@@ -21,12 +21,12 @@ namespace Albezo.CommonServices.BO.Rules
 
         }
         public ValidateDecimalValueRule(IPropertyInfo primaryProperty, string pageContentId, decimal minValue, decimal maxValue) 
-            : this(primaryProperty, string.Empty, pageContentId, minValue, maxValue, -9)
+            : this(primaryProperty, string.Empty, pageContentId, minValue, maxValue, API_ERROR_CODE)
         {
 
         }
 
-        public ValidateDecimalValueRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, decimal minValue, decimal maxValue, int apiErrorCode = -9) 
+        public ValidateDecimalValueRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId, decimal minValue, decimal maxValue, int apiErrorCode = API_ERROR_CODE) 
             : base(primaryProperty, pageContentId, fieldCaption, apiErrorCode)
         {
             this.MinValue = minValue;

@@ -16,7 +16,7 @@ namespace Albezo.CommonServices.BO.Rules
         /// Execute.
         /// </summary>
         public ValidateEmailRule(IPropertyInfo primaryProperty)
-            : base(primaryProperty, string.Empty, string.Empty, -9)
+            : base(primaryProperty, string.Empty, string.Empty, API_ERROR_CODE)
         {
             this.InputProperties = new List<IPropertyInfo> { primaryProperty };
         }

@@ -22,7 +22,7 @@ namespace Albezo.CommonServices.BO.Rules
         /// The optional arguments make this the constructor for the (property, caption) and
         /// (property, caption, id) forms.
         /// </summary>
-        public ValidateSpecialCharRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId = DefaultPagecontentid, int apiErrorCode = -9)
+        public ValidateSpecialCharRule(IPropertyInfo primaryProperty, string fieldCaption, string pageContentId = DefaultPagecontentid, int apiErrorCode = API_ERROR_CODE)
             : base(primaryProperty, pageContentId, fieldCaption, apiErrorCode)
         {
             this.InputProperties = new List<IPropertyInfo> { primaryProperty };
