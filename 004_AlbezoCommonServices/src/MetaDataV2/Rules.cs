@@ -288,17 +288,17 @@ namespace Albezo.CommonServices.MetaDataV2
                     return string.Empty;
 
                 PageContentNameValueList strings = PageContentNameValueList.GetStrings(new[] { pageContentId });
-                string str1 = string.Empty;
+                string errorMessage = string.Empty;
                 switch (errorID.ToString())
                 {
                     case "1":
-                        str1 = strings.GetPageContentValue(pageContentId, new[] { metaDataItem.FieldCaption, fieldValue.ToString() });
+                        errorMessage = strings.GetPageContentValue(pageContentId, new[] { metaDataItem.FieldCaption, fieldValue.ToString() });
                         break;
                     case "2":
-                        str1 = strings.GetPageContentValue(pageContentId, new[] { metaDataItem.FieldCaption, "NULL" });
+                        errorMessage = strings.GetPageContentValue(pageContentId, new[] { metaDataItem.FieldCaption, "NULL" });
                         break;
                 }
-                return str1;
+                return errorMessage;
             }
             /// <summary>
             /// Maximum is the configured Maximum, or SystemMaximum when Maximum is 0. For example,
@@ -335,17 +335,17 @@ namespace Albezo.CommonServices.MetaDataV2
                     return string.Empty;
 
                 PageContentNameValueList strings = PageContentNameValueList.GetStrings(new[] { pageContentId });
-                string str1 = string.Empty;
+                string errorMessage = string.Empty;
                 switch (errorID.ToString())
                 {
                     case "1":
                         // The inner Format builds "{0:}", so the limit is printed with default
                         // formatting.
-                        string str2 = string.Format(string.Format("{{0:{0}}}", "".ToString()), (object)maximumValue);
-                        str1 = strings.GetPageContentValue(pageContentId, new[] { metaDataItem.FieldCaption, str2 });
+                        string formattedMaximum = string.Format(string.Format("{{0:{0}}}", "".ToString()), (object)maximumValue);
+                        errorMessage = strings.GetPageContentValue(pageContentId, new[] { metaDataItem.FieldCaption, formattedMaximum });
                         break;
                 }
-                return str1;
+                return errorMessage;
             }
             /// <summary>
             /// Skipped only when both Minimum and Maximum are 0, so a set maximum with a 0 minimum
@@ -380,16 +380,16 @@ namespace Albezo.CommonServices.MetaDataV2
                     return string.Empty;
 
                 PageContentNameValueList strings = PageContentNameValueList.GetStrings(new[] { pageContentId });
-                string str1 = string.Empty;
+                string errorMessage = string.Empty;
 
                 switch (errorID.ToString())
                 {
                     case "1":
-                        string str2 = string.Format(string.Format("{{0:{0}}}", "".ToString()), (object)minimum);
-                        str1 = strings.GetPageContentValue(pageContentId, new[] { metaDataItem.FieldCaption, str2 });
+                        string formattedMinimum = string.Format(string.Format("{{0:{0}}}", "".ToString()), (object)minimum);
+                        errorMessage = strings.GetPageContentValue(pageContentId, new[] { metaDataItem.FieldCaption, formattedMinimum });
                         break;
                 }
-                return str1;
+                return errorMessage;
             }
 
             /// <summary>
