@@ -297,8 +297,7 @@ namespace Albezo.CommonServices.MetaDataV2
         {
             // Runs Child_Fetch through the CSLA child data portal, so the object is built in the
             // child context of the list fetch.
-            MetaDataEntity result = DataPortal.FetchChild<MetaDataEntity>(item, itdflag, language, template); 
-            return result;
+            return DataPortal.FetchChild<MetaDataEntity>(item, itdflag, language, template); 
         }
 
         #region Data Access

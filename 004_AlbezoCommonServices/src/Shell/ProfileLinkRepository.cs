@@ -31,8 +31,7 @@ namespace Albezo.CommonServices.Shell
         {
             using (var connection = _connectionProvider.GetConnection())
             {
-                var results = await connection.QueryAsync<ProfileLinkModel>(GetProfileLinkQuery);
-                return results;
+                return await connection.QueryAsync<ProfileLinkModel>(GetProfileLinkQuery);
             }
         }
     }

@@ -267,8 +267,7 @@ VALUES
                             // Dapper binds @TokenId from the TokenId member of the model; no other
                             // member is used, and the new access time comes from the database
                             // clock as UTC, not from the caller.
-                            var result = await connection.ExecuteAsync(UpdateQuery, token).ConfigureAwait(false);
-                            return result;
+                            return await connection.ExecuteAsync(UpdateQuery, token).ConfigureAwait(false);
                         }
                     });
         }

@@ -322,8 +322,7 @@ namespace Albezo.CommonServices.Cognos.OData
         {
             var cognosRestApiConnection = new CognosRestApiConnection();
             await cognosRestApiConnection.Connect(sessionId).ConfigureAwait(false);
-            var dataModuleSpec = await cognosRestApiConnection.GetModule(dataModuleId).ConfigureAwait(false);
-            return dataModuleSpec;
+            return await cognosRestApiConnection.GetModule(dataModuleId).ConfigureAwait(false);
         }
 
         /// <summary>

@@ -44,8 +44,7 @@ namespace Albezo.CommonServices.Shared.CommandObjects
 			/// </returns>
 			public static bool CanExecuteCommand()
 			{
-				bool result = true;
-				return result;
+				return true;
 			}
 			public static readonly PropertyInfo<System.Guid> ResourceIdProperty = RegisterProperty<System.Guid>(c => c.ResourceId);
 			public System.Guid ResourceId

@@ -31,8 +31,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         /// </summary>
         public static MetricTemplateNameValueList GetList(Guid portfolioId)
         {
-            var result = DataPortal.Fetch<MetricTemplateNameValueList>(new SingleCriteria<Guid>(portfolioId));
-            return result;
+            return DataPortal.Fetch<MetricTemplateNameValueList>(new SingleCriteria<Guid>(portfolioId));
         }
 
         /// <summary>

@@ -31,8 +31,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         /// </summary>
         public static OpportunityNameValueList GetOpportunities(Guid ResourceId, Guid CustomerId)
         {
-            var sl = DataPortal.Fetch<OpportunityNameValueList>(new CriteriaGetOpportunities(ResourceId, CustomerId));
-            return sl;
+            return DataPortal.Fetch<OpportunityNameValueList>(new CriteriaGetOpportunities(ResourceId, CustomerId));
         }
 
         /// <summary>

@@ -52,8 +52,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             // Returns up to maxRecords + 1 categories whose names contain searchString, plus one
             // "not found" entry.
-            ProductCategoryNameValueList list = DataPortal.Fetch<ProductCategoryNameValueList>(new CriteriaGetProductCategoriesByInputLetter(searchString, maxRecords));
-            return list;
+            return DataPortal.Fetch<ProductCategoryNameValueList>(new CriteriaGetProductCategoriesByInputLetter(searchString, maxRecords));
         }
 
         // (XD-38555 / 12179) And return all product categories from the Product category not empty the database
@@ -61,8 +60,7 @@ namespace Albezo.CommonServices.Shared.NameValueLists
         {
             // Like the plain search, but only categories that have at least one non-deleted
             // product are returned.
-            ProductCategoryNameValueList list = DataPortal.Fetch<ProductCategoryNameValueList>(new CriteriaGetProductCategoriesNotEmptyByInputLetter(searchString, maxRecords));
-            return list;
+            return DataPortal.Fetch<ProductCategoryNameValueList>(new CriteriaGetProductCategoriesNotEmptyByInputLetter(searchString, maxRecords));
         }
 
         #endregion

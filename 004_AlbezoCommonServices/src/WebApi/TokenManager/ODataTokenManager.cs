@@ -77,8 +77,7 @@ namespace Albezo.CommonServices.WebApi.TokenManager
 
         public async Task<System.Collections.Generic.IEnumerable<AuthToken>> GetAuthTokensAsync(IExecutionContext executionContext)
         {
-            var tokens = await _repository.GetAsync(executionContext).ConfigureAwait(false);
-            return tokens;
+            return await _repository.GetAsync(executionContext).ConfigureAwait(false);
         }
 
         public async Task<bool> IsValidAsync(TokenModel token)
