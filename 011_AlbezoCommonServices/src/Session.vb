@@ -1144,7 +1144,7 @@ Public Class Session
             Using dba As New DataAccess.DBAccess
                 Using oReader As IDataReader = dba.ExecuteReader(sql, Nothing, CommandType.Text, CommandBehavior.CloseConnection)
                     If oReader.Read Then
-                        sWarnMsg = CStr(oReader.GetString(0))
+                        sWarnMsg = oReader.GetString(0)
                     End If
                 End Using
             End Using
