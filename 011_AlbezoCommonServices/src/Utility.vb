@@ -753,8 +753,7 @@ Public Class Utility
                 ' The reader was created before writing but reads nothing until here. Rewinding is
                 ' needed because Serialize leaves the position at the end.
                 stream.Position = 0
-                Dim soapHashtable As String = sr.ReadToEnd()
-                Return soapHashtable
+                Return sr.ReadToEnd()
             End Using
         End Using
     End Function
@@ -2432,8 +2431,7 @@ Public Class Utility
                 s = String.Join("", s.Select(Function(myChar) If(permittedChars.Contains(myChar), "".ToString(), myChar.ToString())).ToArray())
             End If
             Dim rgx As New Regex("^([a-zA-Z0-9])+$") ''This regex will allow no symbols
-            Dim isValid As Boolean = rgx.Match(s).Success()
-            Return isValid
+            Return rgx.Match(s).Success()
         End If
 
         Return True
