@@ -74,7 +74,7 @@ Public Class Expense
             Return Me.strCulture
         End Get
         Set(ByVal Value As String)
-            Me.strCulture = CStr(Value)
+            Me.strCulture = Value
         End Set
     End Property
 

@@ -160,7 +160,7 @@ Public Class WSConnection
                     apiUser1 = CType(RetrieveCache(sUid), ApiUser)
                 Else
                     mEx.SetLogs(Base.UIBase.CPLogLevelType.Trace, "WSConnection.getWebUser requestContext not _UseCache", "")
-                    apiUser1 = CType(mApiCon.getAPIUserById(sUid), ApiUser)
+                    apiUser1 = mApiCon.getAPIUserById(sUid)
                     If apiUser1 IsNot Nothing AndAlso Len(apiUser1.UserId) > 0 Then
                         apiUser1.AccessToken = sPwd
                     End If
@@ -512,7 +512,7 @@ Public Class WSConnection
         If wsCache.Item(key) Is Nothing Then
             Return Nothing
         Else
-            Return CType(wsCache.Item(key), Object)
+            Return wsCache.Item(key)
         End If
     End Function
 

@@ -40,10 +40,10 @@ Public Class KnowledgeManagement
 
             ApiResV = New Albezo.CysaLia.ApiKnowledgeManagement()
             ApiResV.CPConnection = getConnection()
-            ' The result is cast to a 2-D Object array, which is the shape AssignKMCTF indexes.
+            ' The result is a 2-D Object array, which is the shape AssignKMCTF indexes.
             ' Each column is one field: row 0 holds the name, row 1 the caption, row 2 the code
             ' options and row 3 the mandatory flag.
-            ArrCodes = CType(ApiResV.GetKMCodeFields(resourceId), Object(,))
+            ArrCodes = ApiResV.GetKMCodeFields(resourceId)
             ' With texts set to Nothing, AssignKMCTF's IsArray check skips the text loop. Only
             ' codes are filled, and the Nothing text list is never touched.
             ArrTexts = Nothing
@@ -79,7 +79,7 @@ Public Class KnowledgeManagement
 
             ApiRes = New Albezo.CysaLia.ApiKnowledgeManagement()
             ApiRes.CPConnection = getConnection()
-            ArrTexts = CType(ApiRes.GetKMTextFields(resourceId), Object(,))
+            ArrTexts = ApiRes.GetKMTextFields(resourceId)
             ArrCodes = Nothing
             ' Mirror of GetKMCodeFields: codes are Nothing, so only the text loop runs and the
             ' Nothing code list is never used.
