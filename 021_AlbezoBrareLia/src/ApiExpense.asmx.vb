@@ -60,7 +60,7 @@ Public Class OppExpense
             ' An invalid id is recorded as error -7 on mWSEx. It reaches the caller through
             ' the Finally block.
             If Not CysaLia.COMUtility.IsValidId(sOpportunityId, False) Then
-                mWSEx.SetError(-7, "[sOpportunityId]", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sOpportunityId]", True, "")
             End If
 
             apiObj = New CysaLia.ApiOppExpense
@@ -120,7 +120,7 @@ Public Class OppExpense
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Info, sCategoryId, "sCategoryId:")
 
             If Not CysaLia.COMUtility.IsValidId(sCategoryId, False) Then
-                mWSEx.SetError(-7, "[sCategoryId]", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sCategoryId]", True, "")
             End If
 
             apiObj = New CysaLia.ApiOppExpense

@@ -58,7 +58,7 @@ Public Class OppProduct
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Info, sOpportunityId, "sOpportunityId:")
 
             If Not CysaLia.COMUtility.IsValidId(sOpportunityId, False) Then
-                mWSEx.SetError(-7, "[sOpportunityId]", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sOpportunityId]", True, "")
             End If
 
             apiObj = New CysaLia.ApiOppProduct

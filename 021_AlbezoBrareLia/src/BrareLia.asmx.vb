@@ -137,7 +137,7 @@ Public Class RequestTime
             ' -7 is the code used for a missing or invalid parameter, as CreateByXML's message
             ' shows.
             If Not Albezo.CysaLia.COMUtility.IsValidId(sId, False) Then _
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
 
             apiObj = New Albezo.CysaLia.ApiRequestTime
             apiObj.CPConnection = getConnection()
@@ -167,7 +167,7 @@ Public Class RequestTime
             wsOut.value = False
             mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sId, "sId:")
             If Not Albezo.CysaLia.COMUtility.IsValidId(sId, False) Then _
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
 
             apiObj = New Albezo.CysaLia.ApiRequestTime
             apiObj.CPConnection = getConnection()
@@ -206,7 +206,7 @@ Public Class RequestTime
         Try
             mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, sId, "sId:")
             If Not Albezo.CysaLia.COMUtility.IsValidId(sId, False) Then _
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
 
             apiObj = New Albezo.CysaLia.ApiRequestTime
             apiObj.CPConnection = getConnection()
@@ -249,7 +249,7 @@ Public Class RequestTime
             ' An empty request id skips validation and is passed on unchanged. A Nothing id throws
             ' on Length and ends in the Catch block with value still Nothing.
             If (sRequestId.Length > 0) AndAlso Not Albezo.CysaLia.COMUtility.IsValidId(sRequestId, False) Then _
-                mWSEx.SetError(-7, "[sRequestId]", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sRequestId]", True, "")
 
             apiObj = New Albezo.CysaLia.ApiRequestTime
             apiObj.CPConnection = getConnection()
@@ -285,7 +285,7 @@ Public Class RequestTime
             ' This follows the same rule as GetByRequest: an empty resource id is passed on
             ' unvalidated, and Nothing throws on Length.
             If (sResourceId.Length > 0) AndAlso Not Albezo.CysaLia.COMUtility.IsValidId(sResourceId, False) Then _
-                    mWSEx.SetError(-7, "[sResourceId]", True, "")
+                    mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sResourceId]", True, "")
 
             apiObj = New Albezo.CysaLia.ApiRequestTime
             apiObj.CPConnection = getConnection()
@@ -382,7 +382,7 @@ Public Class RequestTime
             ' An empty resource id is passed to Submit without validation, and Nothing throws on
             ' Length. In both cases the result stays -1 unless Submit returns.
             If (sResourceId.Length > 0) AndAlso Not Albezo.CysaLia.COMUtility.IsValidId(sResourceId, False) Then _
-                    mWSEx.SetError(-7, "[sResourceId]", True, "")
+                    mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sResourceId]", True, "")
 
             apiObj = New Albezo.CysaLia.ApiRequestTime
             apiObj.CPConnection = getConnection()
@@ -498,7 +498,7 @@ Public Class RequestTime
             ' Only a placeholder is logged, so the XML body never reaches the log.
             mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Parameter, "sXML String", "sXML:")
             If sXML.Length = 0 Then
-                mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             End If
 
             apiObj = New Albezo.CysaLia.ApiRequestTime
@@ -545,7 +545,7 @@ Public Class RequestTime
                 (Trim(sRequestTimeId).Length > 0 And _
                     Not Albezo.CysaLia.COMUtility.IsValidId(sRequestTimeId, False)) _
             Then
-                mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             End If
 
             apiObj = New Albezo.CysaLia.ApiRequestTime

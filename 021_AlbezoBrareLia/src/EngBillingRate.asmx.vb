@@ -73,7 +73,7 @@ Public Class EngBillingRate
                 ' A missing object reports -7 in both the value and the error. The id checks
                 ' elsewhere set only the error and leave the value at -1.
                 wsRet.value = -7
-                mWSEx.SetError(-7, "[oEngBillingRate]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngBillingRate]", True, "")
                 ' Exit Try still runs Finally, so the error reaches wsRet and the logs are
                 ' written.
                 Exit Try
@@ -113,7 +113,7 @@ Public Class EngBillingRate
             ' An invalid id is rejected before getConnection is called. The value stays -1 and
             ' the error is -7.
             If Not CysaLia.COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRate
@@ -143,7 +143,7 @@ Public Class EngBillingRate
             wsRet.value = False
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sId, "sId:")
             If Not CysaLia.COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRate
@@ -172,7 +172,7 @@ Public Class EngBillingRate
             wsRet.value = Nothing
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sId, "sId:")
             If Not CysaLia.COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRate
@@ -218,7 +218,7 @@ Public Class EngBillingRate
             ' The value stays Nothing when the office id is invalid. Callers must check
             ' WSException rather than expect an empty DataSet.
             If Not CysaLia.COMUtility.IsValidId(sBillingOfficeId, False) Then
-                mWSEx.SetError(-7, "[sBillingOfficeId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sBillingOfficeId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRate
@@ -246,7 +246,7 @@ Public Class EngBillingRate
             wsRet.value = Nothing
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sEngagementId, "sEngagementId:")
             If Not CysaLia.COMUtility.IsValidId(sEngagementId, False) Then
-                mWSEx.SetError(-7, "[sEngagementId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRate
@@ -274,7 +274,7 @@ Public Class EngBillingRate
             wsRet.value = Nothing
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sEngagementId, "sEngagementId:")
             If Not CysaLia.COMUtility.IsValidId(sEngagementId, False) Then
-                mWSEx.SetError(-7, "[sEngagementId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRate

@@ -68,7 +68,7 @@ Public Class EngBillingRateHistory
                 ' A missing object reports -7 in both the value and the error. Exit Try still
                 ' runs Finally, so both reach the caller and the logs.
                 wsRet.value = -7
-                mWSEx.SetError(-7, "[oEngBillingRateHistory]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngBillingRateHistory]", True, "")
                 Exit Try
             End If
             apiObj = oEngBillingRateHistory
@@ -100,7 +100,7 @@ Public Class EngBillingRateHistory
             wsRet.value = False
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sId, "sId:")
             If Not CysaLia.COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRateHistory
@@ -129,7 +129,7 @@ Public Class EngBillingRateHistory
             wsRet.value = Nothing
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sId, "sId:")
             If Not CysaLia.COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRateHistory
@@ -171,7 +171,7 @@ Public Class EngBillingRateHistory
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sBillingRateId, "sBillingRateId:")
             ' The value stays Nothing when the rate id is invalid, with error -7.
             If Not CysaLia.COMUtility.IsValidId(sBillingRateId, False) Then
-                mWSEx.SetError(-7, "[sBillingRateId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sBillingRateId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngBillingRateHistory

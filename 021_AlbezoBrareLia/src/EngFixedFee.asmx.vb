@@ -67,7 +67,7 @@ Public Class EngFixedFee
             ' null case reports -7 as both the value and the error.
             If oEngFixedFee Is Nothing Then
                 wsRet.value = -7
-                mWSEx.SetError(-7, "[oEngFixedFee]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngFixedFee]", True, "")
                 Exit Try
             End If
             apiObj = oEngFixedFee
@@ -124,7 +124,7 @@ Public Class EngFixedFee
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sId, "sId:")
             ' An invalid id skips getConnection. The value stays -1 and the error is -7.
             If Not CysaLia.COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngFixedFee
@@ -154,7 +154,7 @@ Public Class EngFixedFee
             wsRet.value = False
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sId, "sId:")
             If Not CysaLia.COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngFixedFee
@@ -183,7 +183,7 @@ Public Class EngFixedFee
             wsRet.value = Nothing
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sId, "sId:")
             If Not CysaLia.COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngFixedFee
@@ -252,7 +252,7 @@ Public Class EngFixedFee
             mWSEx.SetLogs(CPLogLevelType.DEBUG, sEngagementId, "sEngagementId:")
             ' The value stays Nothing when the engagement id is invalid, with error -7.
             If Not CysaLia.COMUtility.IsValidId(sEngagementId, False) Then
-                mWSEx.SetError(-7, "[sEngagementId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True, "")
                 Exit Try
             End If
             apiObj = New CysaLia.ApiEngFixedFee

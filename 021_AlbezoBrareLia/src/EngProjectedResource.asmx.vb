@@ -81,7 +81,7 @@ Public Class EngProjectedResource
                 '* Set error and logs for given error condition
                 '* Send fatal error email
                 '***********************************************************************/
-                mWSEx.SetError(-7, "[oEngProjectedResource]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngProjectedResource]", True, "")
             Else
 
                 apiObj = oEngProjectedResource
@@ -146,7 +146,7 @@ Public Class EngProjectedResource
             '* Validate param format
             '***********************************************************************/
             If COMUtility.IsValidId(sId) = False Then
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
                 Return RetVal
             End If
 
@@ -216,7 +216,7 @@ Public Class EngProjectedResource
             '* Validate param format
             '***********************************************************************/
             If COMUtility.IsValidId(sId) = False Then
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
             End If
 
             '************************************************************************/
@@ -285,7 +285,7 @@ Public Class EngProjectedResource
             '* Check if the parameters are not set or are set to nothing
             '***********************************************************************/
             If COMUtility.IsValidId(sEngagementId) = False Then
-                mWSEx.SetError(-7, "[sEngagementId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True)
 
             End If
 
@@ -356,7 +356,7 @@ Public Class EngProjectedResource
             '***********************************************************************/
             If COMUtility.IsValidId(sId) = False Then
 
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
 
             End If
 

@@ -82,7 +82,7 @@ Public Class EngRequestProcessingRule
                 '* Set error and logs for given error condition
                 '* Send fatal error email
                 '***********************************************************************/
-                mWSEx.SetError(-7, "[oEngRPRule]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngRPRule]", True, "")
             Else
 
                 oEngRPRule.CPConnection = getConnection()
@@ -147,7 +147,7 @@ Public Class EngRequestProcessingRule
             '***********************************************************************/
             If COMUtility.IsValidId(sId) = False Then
                 RetVal.value = -7
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
                 Return RetVal
             End If
 
@@ -217,7 +217,7 @@ Public Class EngRequestProcessingRule
             '* Validate param format
             '***********************************************************************/
             If COMUtility.IsValidId(sId) = False Then
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
             End If
 
             '************************************************************************/
@@ -286,7 +286,7 @@ Public Class EngRequestProcessingRule
             '***********************************************************************/
             If COMUtility.IsValidId(sId) = False Then
 
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
 
             End If
 
@@ -425,7 +425,7 @@ Public Class EngRequestProcessingRule
                 '* Set error and logs for given error condition
                 '* Send fatal error email
                 '***********************************************************************/
-                mWSEx.SetError(-7, "[oEngRPRule]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngRPRule]", True, "")
             Else
                 oEngRPRule.CPConnection = getConnection()
 
@@ -490,7 +490,7 @@ Public Class EngRequestProcessingRule
             '* Check if the parameters are not set or are set to nothing
             '***********************************************************************/
             If COMUtility.IsValidId(sEngagementId) = False Then
-                mWSEx.SetError(-7, "[sEngagementId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True)
 
             End If
 
@@ -593,7 +593,7 @@ Public Class EngRequestProcessingRule
                 '/***********************************************************************
                 '* Set error and logs for given error condition
                 '***********************************************************************/
-                mWSEx.SetError(-7, "[sEngagementId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True)
 
 
             End If
@@ -681,12 +681,12 @@ Public Class EngRequestProcessingRule
 
             If COMUtility.IsValidId(sEngagementId) = False Then
                 RetVal.value = -7
-                mWSEx.SetError(-7, "[sEngagementId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True)
                 Return RetVal
             End If
             If sXmlRPRules.Trim.Length = 0 Then
                 RetVal.value = -7
-                mWSEx.SetError(-7, "[sXmlRPRules]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sXmlRPRules]", True)
                 Return RetVal
             End If
 

@@ -92,7 +92,7 @@ Public Class EngRequestSLA
             ' Add call, but Finally still copies the error and writes the log.
             If oEngRequestSLA Is Nothing Then
                 ret.value = -7
-                mWSEx.SetError(-7, "[oEngRequestSLA]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngRequestSLA]", True, "")
                 Exit Try
             End If
             oEngRequestSLA.CPConnection = getConnection()
@@ -125,7 +125,7 @@ Public Class EngRequestSLA
             mWSEx.SetLogs(CPLogLevelType.Debug, sId, "sId:")
             'check parameters
             If Not COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
             apiObj = New ApiEngRequestSLA
             apiObj.CPConnection = getConnection()
@@ -158,7 +158,7 @@ Public Class EngRequestSLA
             mWSEx.SetLogs(CPLogLevelType.Debug, sId, "sId:")
             'check parameters
             If Not COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
 
             apiObj = New ApiEngRequestSLA
@@ -192,7 +192,7 @@ Public Class EngRequestSLA
             mWSEx.SetLogs(CPLogLevelType.Debug, sEngagementId, "sEngagementId:")
             'check parameters
             If Not COMUtility.IsValidId(sEngagementId, False) Then
-                mWSEx.SetError(-7, "[sEngagementId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True, "")
             End If
 
             apiObj = New ApiEngRequestSLA
@@ -223,7 +223,7 @@ Public Class EngRequestSLA
             ret.value = Nothing
             mWSEx.SetLogs(CPLogLevelType.Debug, sId, "sId:")
             If Not COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
             apiObj = New Albezo.CysaLia.ApiEngRequestSLA
             apiObj.CPConnection = getConnection()
@@ -327,7 +327,7 @@ Public Class EngRequestSLA
             ' but still runs Finally.
             If oEngRequestSLA Is Nothing Then
                 ret.value = -7
-                mWSEx.SetError(-7, "[oEngRequestSLA]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngRequestSLA]", True, "")
                 Exit Try
             End If
             oEngRequestSLA.CPConnection = getConnection()

@@ -97,7 +97,7 @@ Public Class EngRevRec
             mWSEx.SetLogs(CPLogLevelType.Debug, sId, "sId:")
             'check parameters
             If Not COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
             apiObj = New ApiEngRevRec
             apiObj.CPConnection = getConnection()
@@ -138,7 +138,7 @@ Public Class EngRevRec
             mWSEx.SetLogs(CPLogLevelType.Debug, sEngagementId, "sEngagementId:")
             'check parameters
             If Not COMUtility.IsValidId(sEngagementId, False) Then
-                mWSEx.SetError(-7, "[EngagementId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[EngagementId]", True, "")
             End If
             apiObj = New ApiEngRevRec
             apiObj.CPConnection = getConnection()

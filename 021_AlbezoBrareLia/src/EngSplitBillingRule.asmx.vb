@@ -85,7 +85,7 @@ Public Class EngSplitBillingRule
             ret.value = Nothing
             mWSEx.SetLogs(CPLogLevelType.Debug, sId, "sId:")
             If Not COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
             apiObj = New Albezo.CysaLia.ApiEngSplitBillingRule
             apiObj.CPConnection = getConnection()
@@ -131,7 +131,7 @@ Public Class EngSplitBillingRule
             mWSEx.SetLogs(CPLogLevelType.Debug, sEngagementId, "sEngagementId:")
             'check parameters
             If Not COMUtility.IsValidId(sEngagementId, False) Then
-                mWSEx.SetError(-7, "[sEngagementId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True, "")
             End If
 
             apiObj = New ApiEngSplitBillingRule
@@ -164,10 +164,10 @@ Public Class EngSplitBillingRule
             mWSEx.SetLogs(CPLogLevelType.Debug, sCustomerId, "sCustomerId:")
             'check parameters
             If Not COMUtility.IsValidId(sEngagementId, False) Then
-                mWSEx.SetError(-7, "[sEngagementId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True, "")
             End If
             If Not COMUtility.IsValidId(sCustomerId, False) Then
-                mWSEx.SetError(-7, "[sCustomerId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sCustomerId]", True, "")
             End If
 
             apiObj = New ApiEngSplitBillingRule
@@ -230,13 +230,13 @@ Public Class EngSplitBillingRule
             mWSEx.SetLogs(CPLogLevelType.Debug, sXmlEngSplitBillingRules, "sXmlEngSplitBillingRules:")
             'check parameters
             If Not COMUtility.IsValidId(sMainEngagementId, False) Then
-                mWSEx.SetError(-7, "[sMainEngagementId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sMainEngagementId]", True, "")
             End If
 
             ' A string of only whitespace counts as empty. A null string throws
             ' NullReferenceException on Trim, which the Catch reports.
             If sXmlEngSplitBillingRules.Trim.Length = 0 Then
-                mWSEx.SetError(-7, "[sXmlEngSplitBillingRules]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sXmlEngSplitBillingRules]", True, "")
             End If
 
             apiObj = New ApiEngSplitBillingRule

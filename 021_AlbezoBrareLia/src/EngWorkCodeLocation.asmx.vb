@@ -67,7 +67,7 @@ Public Class EngWorkCodeLocation
             ' An invalid id is recorded as error -7 in mWSEx, and the Finally block copies it onto
             ' the response.
             If Not COMUtility.IsValidId(sEngagementId) Then
-                mWSEx.SetError(-7, "[sEngagementId]", True)
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True)
             End If
 
             apiObj_EngWorkCode = New ApiEngWorkCode
@@ -193,7 +193,7 @@ Public Class EngWorkCodeLocation
             mWSEx.SetLogs(UIBase.CPLogLevelType.Debug, sEngagementId, "sEngagementId:")
             ' An invalid id is recorded as error -7 and copied onto the response in Finally.
             If Not COMUtility.IsValidId(sEngagementId) Then
-                mWSEx.SetError(-7, "[sEngagementId]", True)
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True)
             End If
 
             apiObj_EngWorkLocation = New ApiEngWorkLocation

@@ -127,7 +127,7 @@ Public Class Engagement
             ' An invalid id records error -7 in mWSEx. That error reaches the caller through
             ' the copy into Ret in Finally.
             If Not COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
 
             apiObj = New ApiEngagement()
@@ -155,7 +155,7 @@ Public Class Engagement
 
             mWSEx.SetLogs(CPLogLevelType.Info3, sId, "sId:")
             If Not COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
 
             apiObj = New ApiEngagement()
@@ -181,7 +181,7 @@ Public Class Engagement
 
             mWSEx.SetLogs(CPLogLevelType.Info3, sId, "sId:")
             If Not COMUtility.IsValidId(sId, False) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
 
             apiObj = New ApiEngagement()
@@ -693,7 +693,7 @@ Public Class Engagement
             mWSEx.SetLogs(CPLogLevelType.Info3, sXML, "sXML String:")
             ' A Nothing sXML throws on Length and ends in the Catch with Ret.value = -1.
             If sXML.Length = 0 Then
-                mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             End If
 
             apiObj = New ApiEngagement()
@@ -731,7 +731,7 @@ Public Class Engagement
             ' Nothing id counts as blank, but a Nothing sXML throws on Length and is reported
             ' through the Catch.
             If sXML.Length = 0 Or (Trim(sEngagementId).Length > 0 And Not COMUtility.IsValidId(sEngagementId, False)) Then
-                mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             End If
             apiObj = New ApiEngagement()
             apiObj.CPConnection = getConnection()

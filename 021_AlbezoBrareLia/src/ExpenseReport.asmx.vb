@@ -97,7 +97,7 @@ Public Class ExpenseReport
             If Not COMUtility.IsValidId(ExpenseReportId, True) Then
                 ' Code -7 with this message is the same invalid-id error that
                 ' MarkExpenseReportAsBatched reports.
-                mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             End If
             apiObj = New ApiExpenseReport
             apiObj.CPConnection = getConnection()
@@ -126,7 +126,7 @@ Public Class ExpenseReport
             'Check for appropriate parameters
             If Not COMUtility.IsValidId(ExpenseReportId, True) Then
                 wsOut.value = -7
-                mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             End If
             apiObj = New ApiExpenseReport
             apiObj.CPConnection = getConnection()

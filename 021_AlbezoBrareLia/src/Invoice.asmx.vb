@@ -300,7 +300,7 @@ Public Class Invoice
             ' be 0 to 7.
             If iStatus <> -1000000 Then
                 If iStatus < 0 Or iStatus > 7 Then
-                    mWSEx.SetError(-7, "iStatus", True, "")
+                    mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "iStatus", True, "")
                 End If
             End If
 
@@ -369,7 +369,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
                 ' Exit Try skips the lookup; Finally still copies the -7 error into the response
                 ' and writes the log.
                 Exit Try
@@ -401,7 +401,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -446,7 +446,7 @@ Public Class Invoice
 
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -489,7 +489,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -530,7 +530,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -571,7 +571,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -612,7 +612,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -653,7 +653,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -694,7 +694,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -735,7 +735,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -776,7 +776,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -817,7 +817,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -860,7 +860,7 @@ Public Class Invoice
                 ' This -7 stays in the response only if the call below is not reached. Once
                 ' MarkInvoiceAsBatched returns, its result replaces it.
                 oRet.value = -7
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -891,7 +891,7 @@ Public Class Invoice
             mWSEx.SetLogs(CPLogLevelType.mDebugging, CStr(dInvoiceTotal), "dInvoiceTotal:")
 
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -919,7 +919,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sInvoiceId, "sInvoiceId")
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiInvoice
@@ -953,7 +953,7 @@ Public Class Invoice
             ' throws at the first member access inside With and ends in the Catch.
             If IsNothing(oPayment) Then
                 oRet.value = -7
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             With oPayment
@@ -1078,7 +1078,7 @@ Public Class Invoice
         Try
             mWSEx.SetLogs(CPLogLevelType.mDebugging, sBillingOfficeId, "sBillingOfficeId")
             If Not COMUtility.IsValidId(sBillingOfficeId, True) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             oLookup = New ApiLookup

@@ -56,7 +56,7 @@ Public Class KMVersion
         Try
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, sAttachmentId, "sAttachmentId")
             If Not COMUtility.IsValidId(sAttachmentId) Then
-                mWSEx.SetError(-7, "Missing or invalid parameter value")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter value")
             End If
             apiObj = New ApiKMVersion
             CType(apiObj, APIBase).CPConnection = getConnection()
@@ -80,8 +80,8 @@ Public Class KMVersion
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, sAttachmentId, "sAttachmentId")
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, sCategory, "sCategory")
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, CStr(bDeleteAllFlag), "bDeleteAllFlag")
-            If Not COMUtility.IsValidId(sAttachmentId) Then mWSEx.SetError(-7, "Missing or invalid parameter value")
-            If Not COMUtility.IsValidId(sCategory) Then mWSEx.SetError(-7, "Missing or invalid parameter value")
+            If Not COMUtility.IsValidId(sAttachmentId) Then mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter value")
+            If Not COMUtility.IsValidId(sCategory) Then mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter value")
 
             apiObj = New ApiKMVersion
             CType(apiObj, APIBase).CPConnection = getConnection()
@@ -105,8 +105,8 @@ Public Class KMVersion
         Try
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, sAttachmentId, "sAttachmentId")
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, sVersionid, "sVersionid")
-            If Not COMUtility.IsValidId(sAttachmentId) Then mWSEx.SetError(-7, "Missing or invalid parameter value")
-            If Not COMUtility.IsValidId(sVersionid, True) Then mWSEx.SetError(-7, "Missing or invalid parameter value")
+            If Not COMUtility.IsValidId(sAttachmentId) Then mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter value")
+            If Not COMUtility.IsValidId(sVersionid, True) Then mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter value")
 
             apiObj = New ApiKMVersion
             CType(apiObj, APIBase).CPConnection = getConnection()
@@ -128,7 +128,7 @@ Public Class KMVersion
         mWSEx.SetSource(mySF)
         Try
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, sAttachmentId, "sAttachmentId")
-            If Not COMUtility.IsValidId(sAttachmentId, True) Then mWSEx.SetError(-7)
+            If Not COMUtility.IsValidId(sAttachmentId, True) Then mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter)
 
             apiObj = New ApiKMVersion
             CType(apiObj, APIBase).CPConnection = getConnection()

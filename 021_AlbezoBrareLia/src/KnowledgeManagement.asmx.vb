@@ -105,7 +105,7 @@ Public Class KnowledgeManagement
             ' The Visual Basic Trim returns "" for Nothing, so a missing name is caught here
             ' as well as a blank one.
             If Trim(KMName).Length = 0 Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiKnowledgeManagement
@@ -153,7 +153,7 @@ Public Class KnowledgeManagement
             ' is not queried.
             KMId = COMUtility.ValidatedId(KMId, False, False)
             If Len(KMId) = 0 Then
-                wsReturn.WSException.SetError(-7, "", False)
+                wsReturn.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "", False)
                 ' Returning inside Try still runs the Finally block, so logs are written and
                 ' mWSEx errors are copied onto wsReturn on this path too.
                 Return wsReturn
@@ -250,7 +250,7 @@ Public Class KnowledgeManagement
 
         Try
             mWSEx.SetLogs(CPLogLevelType.High, KMCategory, "KMCategory")
-            If Not COMUtility.IsValidId(KMCategory, True) Then mWSEx.SetError(-7, "", True, "")
+            If Not COMUtility.IsValidId(KMCategory, True) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
 
             apiObj = New ApiKnowledgeManagement
             apiObj.CPConnection = getConnection()
@@ -276,7 +276,7 @@ Public Class KnowledgeManagement
 
         Try
             mWSEx.SetLogs(CPLogLevelType.High, ResourceId, "ResourceId")
-            If Not COMUtility.IsValidId(ResourceId, True) Then mWSEx.SetError(-7, "", True, "")
+            If Not COMUtility.IsValidId(ResourceId, True) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
 
             apiObj = New ApiKnowledgeManagement
             apiObj.CPConnection = getConnection()
@@ -306,7 +306,7 @@ Public Class KnowledgeManagement
 
         Try
             mWSEx.SetLogs(CPLogLevelType.High, ResourceId, "ResourceId")
-            If Not COMUtility.IsValidId(ResourceId, True) Then mWSEx.SetError(-7, "", True, "")
+            If Not COMUtility.IsValidId(ResourceId, True) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
 
             apiObj = New ApiKnowledgeManagement
             apiObj.CPConnection = getConnection()
@@ -332,7 +332,7 @@ Public Class KnowledgeManagement
 
         Try
             mWSEx.SetLogs(CPLogLevelType.High, ResourceId, "ResourceId")
-            If Not COMUtility.IsValidId(ResourceId, True) Then mWSEx.SetError(-7, "", True, "")
+            If Not COMUtility.IsValidId(ResourceId, True) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
 
             apiObj = New ApiKnowledgeManagement
             apiObj.CPConnection = getConnection()
@@ -362,7 +362,7 @@ Public Class KnowledgeManagement
 
         Try
             mWSEx.SetLogs(CPLogLevelType.High, ResourceId, "ResourceId")
-            If Not COMUtility.IsValidId(ResourceId, True) Then mWSEx.SetError(-7, "", True, "")
+            If Not COMUtility.IsValidId(ResourceId, True) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
 
             apiObj = New ApiKnowledgeManagement
             apiObj.CPConnection = getConnection()
@@ -547,7 +547,7 @@ Public Class KnowledgeManagement
 
         Try
             mWSEx.SetLogs(CPLogLevelType.High, KMId, "KMId")
-            If Not COMUtility.IsValidId(KMId, False) Then mWSEx.SetError(-7, "", True, "")
+            If Not COMUtility.IsValidId(KMId, False) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
 
             apiObj = New ApiKnowledgeManagement
             apiObj.CPConnection = getConnection()

@@ -67,7 +67,7 @@ Public Function GetList(ByVal sOpportunityId As String, ByVal iRetRows As Short)
         mWSEx.SetLogs(Base.UIBase.CPLogLevelType.FullError, CStr(iRetRows), "[iRetRows]:")
         mWSEx.SetLogs(Base.UIBase.CPLogLevelType.FullError, sOpportunityId, "sOpportunityId:")
         If Not CysaLia.COMUtility.IsValidId(sOpportunityId, False) Then
-            mWSEx.SetError(-7, "[sOpportunityId]", True, "")
+            mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sOpportunityId]", True, "")
         End If
         apiObj = New ApiOppFixedFee
         apiObj.CPConnection = getConnection()

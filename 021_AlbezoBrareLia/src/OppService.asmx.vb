@@ -62,7 +62,7 @@ Public Function GetList(ByVal sOpportunityId As String, ByVal iRetRows As Short)
         mWSEx.SetLogs(Base.UIBase.CPLogLevelType.FullError, CStr(iRetRows), "[iRetRows]:")
         mWSEx.SetLogs(Base.UIBase.CPLogLevelType.FullError, sOpportunityId, "sOpportunityId:")
         If Not CysaLia.COMUtility.IsValidId(sOpportunityId, False) Then
-            mWSEx.SetError(-7, "[sOpportunityId]", True, "")
+            mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sOpportunityId]", True, "")
         End If
         apiObj = New ApiOppService
         apiObj.CPConnection = getConnection()
@@ -98,7 +98,7 @@ Public Function GetFixedFeeList(ByVal sOpportunityId As String) As WSDataSet
         If Not CysaLia.COMUtility.IsValidId(sOpportunityId, False) Then
             ' Unlike the other checks here, the error text is a generic message rather than
             ' the parameter name.
-            mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+            mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
         End If
         apiObj = New ApiOppService
         apiObj.CPConnection = getConnection()
@@ -186,7 +186,7 @@ Public Function GetBillingRoleList(ByVal billingOfficeId As String) As WSDataSet
         ' Length, and the Catch turns that into an error with no data.
         If billingOfficeId.Length > 0 Then
             If Not CysaLia.COMUtility.IsValidId(billingOfficeId, False) Then
-                mWSEx.SetError(-7, "[billingOfficeId]", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[billingOfficeId]", True, "")
             End If
         End If
         apiObj = New ApiOppService
@@ -215,7 +215,7 @@ Public Function GetCurrencyByBillingRoleList(ByVal billingRoleId As String, ByVa
     Try
         mWSEx.SetLogs(Base.UIBase.CPLogLevelType.FullError, billingRoleId, "billingRoleId:")
         If Not CysaLia.COMUtility.IsValidId(billingRoleId, False) Then
-            mWSEx.SetError(-7, "[billingRoleId]", True, "")
+            mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[billingRoleId]", True, "")
         End If
         apiObj = New ApiOppService
         apiObj.CPConnection = getConnection()

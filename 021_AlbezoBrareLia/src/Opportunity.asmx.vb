@@ -67,7 +67,7 @@ Imports Albezo.Base.UIBase
                 "[oOpportunity]:")
             ' An empty sId skips the id check; only a non-empty value has to pass IsValidId.
             If (sId.Length > 0 And Not COMUtility.IsValidId(sId, False)) Then
-                mWSEx.SetError(-7, "[sId]", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             End If
             ' CPConnection is assigned before the API call here and in every other method of
             ' this class.
@@ -108,7 +108,7 @@ Imports Albezo.Base.UIBase
             ' Only the literal text "XML String" is logged, not the payload itself.
             mWSEx.SetLogs(CPLogLevelType.Information, "XML String", "sXML:")
             ' Empty XML is flagged as -7 before any API object is created.
-            If sXML.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+            If sXML.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             apiObj = New ApiOpportunity()
             apiObj.CPConnection = Me.getConnection()
             ws.value = apiObj.CreateByXML(sXML, sId)
@@ -143,7 +143,7 @@ Imports Albezo.Base.UIBase
         ws.WSException.SetSource(frame)
         Try
             mWSEx.SetLogs(CPLogLevelType.Information, sId, "sId:")
-            If Not COMUtility.IsValidId(sId, False) Then mWSEx.SetError(-7, "[sId]", True, "")
+            If Not COMUtility.IsValidId(sId, False) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True, "")
             apiObj = New ApiOpportunity()
             apiObj.CPConnection = Me.getConnection()
             ws.value = apiObj.Delete(sId)
@@ -760,7 +760,7 @@ Imports Albezo.Base.UIBase
         Try
             ' Whether or not SetError ends the call, a Nothing argument reaches the Catch
             ' block, because the next assignment to CPConnection dereferences it.
-            If oOpportunity Is Nothing Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+            If oOpportunity Is Nothing Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             apiObj = oOpportunity
             apiObj.CPConnection = Me.getConnection()
             ws.value = apiObj.Update()
@@ -789,7 +789,7 @@ Imports Albezo.Base.UIBase
             mWSEx.SetLogs(CPLogLevelType.Information, "Value: " & sOpportunityId, "sOpportunityId:")
             ' Or and And evaluate both operands, so every part of this condition runs.
             If (sXML.Length = 0 Or (Trim(sOpportunityId).Length > 0 And Not COMUtility.IsValidId(sOpportunityId, False))) _
-            Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+            Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             apiObj = New ApiOpportunity()
             apiObj.CPConnection = Me.getConnection()
             ws.value = apiObj.UpdateByXML(sXML, sOpportunityId)
@@ -850,7 +850,7 @@ Imports Albezo.Base.UIBase
         mWSEx.SetSource(New System.Diagnostics.StackFrame())
         Try
             mWSEx.SetLogs(CPLogLevelType.Information, sOpportunityId, "sOpportunityId:")
-            If Not COMUtility.IsValidId(sOpportunityId, False) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+            If Not COMUtility.IsValidId(sOpportunityId, False) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             apiObj = New ApiOpportunity()
             apiObj.CPConnection = Me.getConnection()
             ws.value = apiObj.Exists(sOpportunityId)
@@ -877,7 +877,7 @@ Imports Albezo.Base.UIBase
         Try
             mWSEx.SetLogs(CPLogLevelType.Information, sOpportunityId, "sOpportunityId:")
             If (sOpportunityId.Length > 0 AndAlso Not COMUtility.IsValidId(sOpportunityId, False)) Then _
-                mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             apiObj = New ApiOpportunity()
             apiObj.CPConnection = Me.getConnection()
             ' Any nonzero result from GetById counts as a failure and is reported as -9, with

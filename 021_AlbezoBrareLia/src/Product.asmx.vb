@@ -140,7 +140,7 @@ Public Class Product
         sProdCatId = COMUtility.ValidatedId(sProdCatId)
 
         If Len(sProductId) = 0 Or Len(sProdCatId) = 0 Then
-            ret.WSException.SetError(-7)
+            ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter)
             Return ret
         End If
 
@@ -207,7 +207,7 @@ Public Class Product
 
         ' sLang must be non-empty but is not validated as an id. It is passed to the API as given.
         If Len(sProductId) = 0 Or Len(sProdCatId) = 0 Or Len(sLang) = 0 Then
-            ret.WSException.SetError(-7)
+            ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter)
             Return ret
         End If
 
@@ -347,7 +347,7 @@ Public Class Product
         If Len(sProductId) = 0 Then
             ' The second argument names the failing parameter, so the caller can tell which input
             ' was rejected.
-            ret.WSException.SetError(-7, "ProductId")
+            ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "ProductId")
             Return ret
         End If
 
@@ -680,7 +680,7 @@ Public Class Product
             ' A missing or invalid id gives -7 in both the value and the error code, so a caller
             ' checking either one sees the failure.
             ret.value = -7
-            ret.WSException.SetError(-7)
+            ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter)
             Return ret
         End If
 
@@ -727,7 +727,7 @@ Public Class Product
 
         sResourceId = COMUtility.ValidatedId(sResourceId)
         If Len(sResourceId) = 0 Then
-            ret.WSException.SetError(-7, "ResourceId")
+            ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "ResourceId")
             Return ret
         End If
 
@@ -791,7 +791,7 @@ Public Class Product
             sProdCatId = COMUtility.ValidatedId(sProdCatId)
 
             If Len(sProdCatId) = 0 Then
-                ret.WSException.SetError(-7, "ProductCategoryId")
+                ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "ProductCategoryId")
                 ' Returning inside the Try still runs the Finally block, which copies mWSEx into
                 ' ret, writes the logs and sets the function result.
                 Return ret
@@ -799,14 +799,14 @@ Public Class Product
 
             sProductId = COMUtility.ValidatedId(sProductId)
             If Len(sProductId) = 0 Then
-                ret.WSException.SetError(-7, "ProductId")
+                ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "ProductId")
                 Return ret
             End If
 
             ' The resource id is optional. An empty value is passed through, and a non-empty one
             ' must pass IsValidId, but it is not normalised by ValidatedId like the other two ids.
             If Len(sResourceId) > 0 And Not COMUtility.IsValidId(sResourceId) Then
-                ret.WSException.SetError(-7, "ResourceId")
+                ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "ResourceId")
                 Return ret
             End If
 
@@ -856,7 +856,7 @@ Public Class Product
             ' as the same currency.
             sCurCode = Trim(sCurCode)
             If Len(sCurCode) = 0 Then
-                ret.WSException.SetError(-7, "sCurCode is required.")
+                ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "sCurCode is required.")
                 Return ret
             End If
             sCurCode = sCurCode.ToUpper
@@ -866,7 +866,7 @@ Public Class Product
                 For i = 0 To ubnd
                     'Check if this fd already exists:
                     If Len(sProdCurId) > 0 And oCPProd.DicPrice(i).ProdCurId = sProdCurId Then
-                        ret.WSException.SetError(-7, "This sProdCurId already exists.")
+                        ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "This sProdCurId already exists.")
                         ret.value = False
                         Return ret
                     End If
@@ -875,13 +875,13 @@ Public Class Product
                     If oCPProd.DicPrice(i).CurCode.Length = 0 Then
                         ' VB applies + before &, so the row number is one-based: a failure at i =
                         ' 0 reports "row 1", at i = 2 reports "row 3".
-                        ret.WSException.SetError(-7, "CurCode is required for the DicPrice row " & i + 1)
+                        ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "CurCode is required for the DicPrice row " & i + 1)
                         ret.value = False
                         Return ret
                     End If
                     oCPProd.DicPrice(i).CurCode = oCPProd.DicPrice(i).CurCode.ToUpper
                     If oCPProd.DicPrice(i).CurCode = sCurCode Then
-                        ret.WSException.SetError(-7, "Product price has already been specified for this sCurCode.")
+                        ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "Product price has already been specified for this sCurCode.")
                         ret.value = False
                         Return ret
                     End If
@@ -939,7 +939,7 @@ Public Class Product
             sProdCurId = COMUtility.ValidatedId(sProdCurId)
 
             If Len(sProdCurId) = 0 Or Len(sCurCode) = 0 Then
-                ret.WSException.SetError(-7)
+                ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter)
                 Return ret
             End If
 
@@ -979,7 +979,7 @@ Public Class Product
             sProductId = COMUtility.ValidatedId(sProductId)
 
             If Len(sProductId) = 0 Then
-                ret.WSException.SetError(-7)
+                ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter)
                 Return ret
             End If
 
@@ -1015,7 +1015,7 @@ Public Class Product
             ' A missing product is rejected with -7 and an empty message, before any connection is
             ' opened.
             If oCPProd Is Nothing Then
-                ret.WSException.SetError(-7, "")
+                ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "")
                 Return ret
             End If
 

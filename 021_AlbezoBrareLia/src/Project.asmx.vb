@@ -57,7 +57,7 @@ Public Class Project
 
         Try
             mWSEx.SetLogs(CPLogLevelType.Verbose, sId, "sId:")
-            If Not COMUtility.IsValidId(sId) Then mWSEx.SetError(-7, "[sId]", , "")
+            If Not COMUtility.IsValidId(sId) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", , "")
 
             'Call APIs
             apiObj = New ApiProject()
@@ -110,7 +110,7 @@ Public Class Project
             mWSEx.SetLogs(CPLogLevelType.Verbose, ApiException.SerializeToXML(oProject), "oProject:")
 
             'Input prameter check
-            If sId.Length > 0 And Not COMUtility.IsValidId(sId) Then mWSEx.SetError(-7, "[sId]", , "")
+            If sId.Length > 0 And Not COMUtility.IsValidId(sId) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", , "")
 
             'Call APIs
             apiObj = oProject
@@ -152,7 +152,7 @@ Public Class Project
             mWSEx.SetLogs(CPLogLevelType.Verbose, sId, "sId:")
 
             'Input prameter check
-            If Not COMUtility.IsValidId(sId) Then mWSEx.SetError(-7, "[sId]", , "")
+            If Not COMUtility.IsValidId(sId) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", , "")
 
             'Call APIs
             apiObj = New ApiProject()
@@ -190,7 +190,7 @@ Public Class Project
             mWSEx.SetLogs(CPLogLevelType.Verbose, sId, "sId:")
 
             ''Input parameter check
-            If Not COMUtility.IsValidId(sId) Then mWSEx.SetError(-7, "[sId]", , "")
+            If Not COMUtility.IsValidId(sId) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", , "")
 
             ''Call APIs
             apiObj = New ApiProject()
@@ -671,7 +671,7 @@ Public Class Project
             ' and only a non-blank projectId must be a valid id.
             If (String.IsNullOrEmpty(xml) OrElse
               (Not String.IsNullOrWhiteSpace(projectId) AndAlso Not COMUtility.IsValidId(projectId))) Then
-                mWSEx.SetError(-7, "Missing or invalid parameter", , "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", , "")
             End If
 
             ' If getConnection throws inside this initializer, apiObj is never assigned and

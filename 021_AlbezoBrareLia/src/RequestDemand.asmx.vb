@@ -81,7 +81,7 @@ Public Class RequestDemand
             ' An empty id skips the check and goes on to the API call; a Nothing id throws here
             ' and is reported through the Catch.
             If sRequestId.Length > 0 AndAlso Not COMUtility.IsValidId(sRequestId) Then
-                mWSEx.SetError(-7, "[sRequestId]", True)
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "[sRequestId]", True)
                 ' Exit Function still runs the Finally block, so the error is logged, but the
                 ' function returns the Nothing assigned to GetByRequestId above, not stgWS.
                 Exit Function

@@ -105,7 +105,7 @@ Public Class Resource
 
     Try
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, sId, "sId:")
-      If oResource Is Nothing Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If oResource Is Nothing Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       ' The object deserialized from the request becomes the working object. The connection is
       ' attached to it, and Add runs on the data the client sent.
@@ -150,7 +150,7 @@ Public Class Resource
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, sId, "sId:")
 
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If sId.Length = 0 Or Not COMUtility.IsValidId(sId) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sId.Length = 0 Or Not COMUtility.IsValidId(sId) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -182,7 +182,7 @@ Public Class Resource
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, sId, "sId:")
 
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If sId.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sId.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       ' The existence test needs a connection even though no resource is loaded into the object.
       apiObj = New ApiResource
@@ -214,7 +214,7 @@ Public Class Resource
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, sId, "sId:")
 
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If sId.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sId.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -324,7 +324,7 @@ Public Class Resource
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, CStr(dEffDate), "dEffDate:")
 
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If sResourceId.Length = 0 And Not IsDate(dEffDate) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sResourceId.Length = 0 And Not IsDate(dEffDate) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -481,7 +481,7 @@ Public Class Resource
       ' the same time, a non-empty rate id is invalid. An empty rate id never triggers it.
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, sResourceRateId, "sResourceRateId")
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If (sResourceId.Length = 0 Or Not COMUtility.IsValidId(sResourceId)) And ((sResourceRateId.Length > 0) AndAlso Not COMUtility.IsValidId(sResourceRateId)) Then mWSEx.SetError(-7, "Missing or invalid parameters", True, "")
+      If (sResourceId.Length = 0 Or Not COMUtility.IsValidId(sResourceId)) And ((sResourceRateId.Length > 0) AndAlso Not COMUtility.IsValidId(sResourceRateId)) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameters", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -516,7 +516,7 @@ Public Class Resource
 
       '''''''''''''''''' Parameters ''''''''''''''''''
 
-      If sResourceName.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sResourceName.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       ' An empty name format is replaced with "111" before it reaches the API, so the API always
       ' gets a non-empty format.
       If sNameFormat.Length = 0 Then sNameFormat = "111"
@@ -552,7 +552,7 @@ Public Class Resource
 
       '''''''''''''''''' Parameters ''''''''''''''''''
 
-      If sUserDefinedId.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sUserDefinedId.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
 
@@ -607,7 +607,7 @@ Public Class Resource
       ' date and time.
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, "Value: " & sWorkgroupId, "sWorkgroupId")
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If (retOption <> CPUDFReturnType.CPUDFReturnType_GETDATETIME) And (sWorkgroupId.Length = 0) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If (retOption <> CPUDFReturnType.CPUDFReturnType_GETDATETIME) And (sWorkgroupId.Length = 0) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
       ' retOption arrives as a Byte and is cast to CPUDFReturnType. Clients send the numeric
@@ -639,7 +639,7 @@ Public Class Resource
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, "Value: " & sSearchString, "sSearchString")
 
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If (Not COMUtility.IsValidId(sResourceId)) Or sCodeName.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameters", True, "")
+      If (Not COMUtility.IsValidId(sResourceId)) Or sCodeName.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameters", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -676,7 +676,7 @@ Public Class Resource
 
       '''''''''''''''''' Parameters ''''''''''''''''''
 
-      If ResId.Length = 0 Or Not COMUtility.IsValidId(ResId, True) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If ResId.Length = 0 Or Not COMUtility.IsValidId(ResId, True) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -731,7 +731,7 @@ Public Class Resource
 
       '''''''''''''''''' Parameters ''''''''''''''''''
 
-      If (sResourceId.Length = 0 Or Not IsDate(dEffectiveDate)) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If (sResourceId.Length = 0 Or Not IsDate(dEffectiveDate)) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -767,7 +767,7 @@ Public Class Resource
 
       '''''''''''''''''' Parameters ''''''''''''''''''
 
-      If (sXML.Length = 0 Or (Trim(sResourceId).Length > 0 And Not COMUtility.IsValidId(sResourceId))) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If (sXML.Length = 0 Or (Trim(sResourceId).Length > 0 And Not COMUtility.IsValidId(sResourceId))) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -828,7 +828,7 @@ Public Class Resource
 
       '''''''''''''''''' Parameters ''''''''''''''''''
 
-      If sRateXML.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sRateXML.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -862,7 +862,7 @@ Public Class Resource
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, sFeatures, "sFeatures:")
 
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If Not COMUtility.IsValidId(sResourceId) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If Not COMUtility.IsValidId(sResourceId) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       '''''''''''''''''''''''''''''''''''''''''''''''''
 
       apiObj = New ApiResource
@@ -896,7 +896,7 @@ Public Class Resource
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, "********", "sPassword:")
 
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If Not COMUtility.IsValidId(sResourceId) Or (sPassword.Length = 0) Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If Not COMUtility.IsValidId(sResourceId) Or (sPassword.Length = 0) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       '''''''''''''''''''''''''''''''''''''''''''''''''
 
       apiObj = New ApiResource
@@ -934,7 +934,7 @@ Public Class Resource
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, CStr(bNotInitialize), "bNotInitialize")
 
       '''''''''''''''''' Parameters ''''''''''''''''''
-      If sXML.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sXML.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
 
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
@@ -971,7 +971,7 @@ Public Class Resource
     Try
       ' The whole XML is written to the parameter log.
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, sXML, "sXML String:")
-      If sXML.Length = 0 Then mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+      If sXML.Length = 0 Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       apiObj = New ApiResource
       apiObj.CPConnection = getConnection()
       ' sId is ByRef and passed straight through, so the id set by CreateByXML goes back to the
@@ -1008,7 +1008,7 @@ Public Class Resource
     Try
       '''''''''''''''''' Parameters ''''''''''''''''''
       mWSEx.SetLogs(CPLogLevelType.FunctionParams, sResourceId, "sResourceId:")
-      If Not COMUtility.IsValidId(sResourceId) Then mWSEx.SetError(-7, "[sResourceId]", True, "")
+      If Not COMUtility.IsValidId(sResourceId) Then mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sResourceId]", True, "")
 
 
       apiObj = New ApiResource
@@ -1089,7 +1089,7 @@ Public Class Resource
       If sXML.Length = 0 Then
         ' The parameter error code is stored in the result as well as in the error.
         oReturn.value = -7
-        mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+        mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       End If
 
 

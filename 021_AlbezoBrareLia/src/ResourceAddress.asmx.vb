@@ -160,7 +160,7 @@ Public Class ResourceAddress
 
             ' A Nothing sXML raises here and is reported through the Catch.
             If (sXML.Length = 0) Then
-                mWSEx.SetError(-7, "Misssing or invalid parameters", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Misssing or invalid parameters", True, "")
             End If
 
             apiObj = New ApiResourceAddress

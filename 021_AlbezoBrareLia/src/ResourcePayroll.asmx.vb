@@ -157,7 +157,7 @@ Public Class ResourcePayroll
             ' An empty string is flagged with -7. A Nothing sXML raises here instead and is
             ' reported through the Catch.
             If (sXML.Length = 0) Then
-                mWSEx.SetError(-7, "Misssing or invalid parameters", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Misssing or invalid parameters", True, "")
             End If
 
             apiObj = New ApiResourcePayroll

@@ -74,7 +74,7 @@ Public Class ResourceRate
             ' A Nothing rate is flagged with -7. Setting CPConnection on it below then raises, and
             ' the Catch turns that into the returned error number.
             If (oResourceRate Is Nothing) Then
-                mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             End If
 
             apiObj = oResourceRate
@@ -195,7 +195,7 @@ Public Class ResourceRate
             ' An empty string is flagged with -7. A Nothing sXML raises here and goes to the
             ' Catch.
             If (sXML.Length = 0) Then
-                mWSEx.SetError(-7, "Misssing or invalid parameters", True, "")
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Misssing or invalid parameters", True, "")
             End If
 
             apiObj = New ApiResourceRate

@@ -52,7 +52,7 @@ Public Class Skill
             If mWSEx.LogLevel > Albezo.Base.UIBase.CPLogLevelType.crtFlow Then mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.crtFramework, "mySkill=" & vbNewLine & ApiException.SerializeToXML(mySkill), "mySkill")
 
             If IsNothing(mySkill) Then
-                mWSEx.SetError(-7, "Invalid Skill object.", False, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid Skill object.", False, "")
             End If
 
             apiObj = New ApiSkill
@@ -94,7 +94,7 @@ Public Class Skill
                 ' -7 stays the result only if SetError leaves the Try. Otherwise apiObj.Update
                 ' overwrites it.
                 nReturnValue.value = -7
-                mWSEx.SetError(-7, "Invalid Skill object.", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid Skill object.", True, "")
             End If
 
             apiObj = New ApiSkill
@@ -128,7 +128,7 @@ Public Class Skill
             mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.crtFramework, sSkillCategoryId, "sSkillCategoryId")
 
             If Not COMUtility.IsValidId(sSkillCategoryId, True) Then
-                mWSEx.SetError(-7, "SkillCategoryId", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "SkillCategoryId", True, "")
             End If
 
             apiObj = New ApiSkill
@@ -157,7 +157,7 @@ Public Class Skill
             mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.crtFramework, sSkillId, "sSkillId")
 
             If Not COMUtility.IsValidId(sSkillId, True) Then
-                mWSEx.SetError(-7, "sSkillId", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "sSkillId", True, "")
             End If
 
             apiObj = New ApiSkill

@@ -52,7 +52,7 @@ Public Class SkillCategory
             If mWSEx.LogLevel > Albezo.Base.UIBase.CPLogLevelType.crtFlow Then mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.crtFramework, "mySkillCategory = " & vbNewLine & ApiException.SerializeToXML(mySkillCategory), "mySkillCategory")
 
             If IsNothing(mySkillCategory) Then
-                mWSEx.SetError(-7, "Invalid SkillCategory object.", False, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid SkillCategory object.", False, "")
             End If
 
             apiObj = New ApiSkillCategory
@@ -90,7 +90,7 @@ Public Class SkillCategory
                 ' -7 survives only if SetError leaves the Try. Otherwise the Update result
                 ' replaces it.
                 nReturnValue.value = -7
-                mWSEx.SetError(-7, "Invalid SkillCategory object.", False, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid SkillCategory object.", False, "")
             End If
 
             apiObj = New ApiSkillCategory
@@ -148,7 +148,7 @@ Public Class SkillCategory
             ' The second IsValidId argument is False here, while every other id check in these
             ' services passes True.
             If Not COMUtility.IsValidId(sSkillCategoryId, False) Then
-                mWSEx.SetError(-7, "", True, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
             apiObj = New ApiSkillCategory

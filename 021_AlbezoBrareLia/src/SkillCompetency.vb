@@ -52,7 +52,7 @@ Public Class SkillCompetency
             If mWSEx.LogLevel > Albezo.Base.UIBase.CPLogLevelType.crtFlow Then mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.crtFramework, "P1=" & vbNewLine & ApiException.SerializeToXML(mySkillCompetency), "")
 
             If IsNothing(mySkillCompetency) Then
-                mWSEx.SetError(-7, "Invalid SkillCompetency object.", False, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid SkillCompetency object.", False, "")
             End If
 
             apiObj = New ApiSkillCompetency
@@ -93,7 +93,7 @@ Public Class SkillCompetency
                 nReturnValue.value = -7
                 ' -7 stays the result only if SetError leaves the Try. Otherwise the Update result
                 ' replaces it.
-                mWSEx.SetError(-7, "Invalid SkillCompetency object.", False, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid SkillCompetency object.", False, "")
             End If
 
             apiObj = New ApiSkillCompetency
@@ -129,7 +129,7 @@ Public Class SkillCompetency
             If Not COMUtility.IsValidId(sSkillId, True) Then
                 ' SetError is called with False as its third argument here, and in every other
                 ' check in this class.
-                mWSEx.SetError(-7, "SkillId", False, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "SkillId", False, "")
             End If
 
             apiObj = New ApiSkillCompetency
@@ -157,7 +157,7 @@ Public Class SkillCompetency
         Try
             mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.crtFramework, sSkillCompetencyId, "sSkillCompetencyId")
             If Not COMUtility.IsValidId(sSkillCompetencyId, True) Then
-                mWSEx.SetError(-7, "sSkillCompetencyId", False, "")
+                mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "sSkillCompetencyId", False, "")
             End If
 
             apiObj = New ApiSkillCompetency

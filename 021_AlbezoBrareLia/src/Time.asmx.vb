@@ -84,7 +84,7 @@ Public Class Time
 
             'Check Inputs
             If Not Albezo.CysaLia.COMUtility.IsValidId(TimeId) Then
-                mWSEx.SetError(-7, "[TimeId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[TimeId]", True)
             End If
 
             'GetById.
@@ -249,7 +249,7 @@ Public Class Time
 
             'Check inputs
             If sId.Length > 0 And Not Albezo.CysaLia.COMUtility.IsValidId(sId) Then
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
             End If
 
             ' The caller's deserialized ApiTime is used directly as the API object, so Add
@@ -540,7 +540,7 @@ Public Class Time
 
             'Check Inputs
             If sXML.Length = 0 Then
-                mWSEx.SetError(-7, "Missing or invalid parameter", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True)
             End If
 
             'Add.
@@ -584,7 +584,7 @@ Public Class Time
 
             'Check Inputs
             If sXML.Length = 0 Or Trim(sTimeId).Length > 0 And Not Albezo.CysaLia.COMUtility.IsValidId(sTimeId) Then
-                mWSEx.SetError(-7, "Missing or invalid parameter", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True)
             End If
 
             'Update
@@ -654,7 +654,7 @@ Public Class Time
 
             'Check Id.
             If Not Albezo.CysaLia.COMUtility.IsValidId(sId) Then
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
             End If
 
             'Delete the Time.
@@ -884,7 +884,7 @@ Public Class Time
 
             'Check Id.
             If Not Albezo.CysaLia.COMUtility.IsValidId(sId) Then
-                mWSEx.SetError(-7, "[sId]", True)
+                mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
             End If
 
             'Exists.

@@ -24,7 +24,7 @@ Namespace WCF
                 ' VB Trim turns Nothing into an empty string, so a missing name and a blank name
                 ' both raise -7.
                 If Trim(requestMessage.KMName).Length = 0 Then
-                    mWSEx.SetError(-7, "", True, "")
+                    mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "", True, "")
                 End If
 
                 tmpKM = New Albezo.CysaLia.ApiKnowledgeManagement()
@@ -83,7 +83,7 @@ Namespace WCF
                 If Len(requestMessage.KMId) = 0 Then
                     ' This error is set on the response object directly, not on mWSEx like the
                     ' other checks.
-                    oWSKM.WSException.SetError(-7, "", False)
+                    oWSKM.WSException.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "", False)
                 End If
 
                 ' Load KM Object

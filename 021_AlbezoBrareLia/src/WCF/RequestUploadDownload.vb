@@ -27,7 +27,7 @@ Public Class RequestUploadDownload
       ' the catch.
       If messageRequest.sAttachmentId.Length > 0 AndAlso Not CysaLia.COMUtility.IsValidId(messageRequest.sAttachmentId, False) Then
         wsBool.value = -7
-        mWSEx.SetError(-7, "Missing or invalid parameter", True, "")
+        mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       End If
       Dim myRequest As New CysaLia.ApiRequest
       myRequest.CPConnection = getConnection()
@@ -70,7 +70,7 @@ Public Class RequestUploadDownload
 
     Try
       If Not CysaLia.COMUtility.IsValidId(requestMessage.sRequestId, False) Or requestMessage.sName.Length = 0 Or requestMessage.sFileName.Length = 0 Then
-        mWSEx.SetError(-7, "Missing or invalid parameters", True, "")
+        mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameters", True, "")
       End If
       oAppRequest = New CysaLia.ApiRequest
       oAppRequest.CPConnection = getConnection()
