@@ -27,8 +27,7 @@ Public Class Expense
             ' OperationContext.Current is Nothing when no WCF operation is running, and GetHeader
             ' throws when no header named "Identity" in namespace "lang" is present. Either
             ' failure lands in the Catch below.
-            Dim hi1 As System.ServiceModel.Channels.MessageHeaders = OperationContext.Current().IncomingMessageHeaders
-            Me.Culture = hi1.GetHeader(Of String)("Identity", "lang")
+            Me.Culture = OperationContext.Current().IncomingMessageHeaders.GetHeader(Of String)("Identity", "lang")
 
         Catch ex As Exception
             ' Every API object that is handed Culture gets this empty value when the header could
