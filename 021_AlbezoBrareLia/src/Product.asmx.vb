@@ -85,7 +85,7 @@ Public Class Product
             oProd.CPConnection = Me.getConnection
             ret.value = oProd.GetProductIdByName(sName)
             ' A name with no match comes back as the all-zero GUID text, never as an empty string.
-            If ret.value = "" Then ret.value = "{00000000-0000-0000-0000-000000000000}"
+            If ret.value = "" Then ret.value = CPValues.EMPTY_GUID
             ' Errors the API records on its own CPException without throwing are carried over
             ' here.
             mWSEx.CopyError(oProd.CPException)
