@@ -767,7 +767,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
             End Select
         Else
             'real text is used
-            Select Case CStr(oSwitchSetting.ToString()).ToLower()
+            Select Case oSwitchSetting.ToString().ToLower()
                 Case CPObjectAction.Add.ToString().ToLower()
                     ConvertAction = CPObjectAction.Add
                 Case CPObjectAction.Edit.ToString().ToLower()
@@ -924,7 +924,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
             End Select
         Else
             'real text is used
-            Select Case CStr(oSwitchSetting.ToString()).ToLower()
+            Select Case oSwitchSetting.ToString().ToLower()
                 Case "none_bypass_metadata_check"
                     BypassMetadataCheckConvert = CPMetadataCheck.None_Bypass_Metadata_Check
                 Case "required_fields_only"

@@ -330,7 +330,7 @@ Partial Public Class ApiEngRevRec
                     Return Nothing
             End Select
         Else
-            Select Case CStr(oSwitchSetting.ToString.ToLower)
+            Select Case oSwitchSetting.ToString.ToLower
                 Case Albezo.Base.BusinessBase.CPRevRecMethod.Account_Level_T_E_Only.ToString.ToLower
                     Return Albezo.Base.BusinessBase.CPRevRecMethod.Account_Level_T_E_Only
                 Case Albezo.Base.BusinessBase.CPRevRecMethod.Vendor_Deliverable.ToString.ToLower
@@ -472,7 +472,7 @@ Partial Public Class ApiEngRevRec
                     Return Albezo.Base.UIBase.CPMetadataCheck.NotSet
             End Select
         Else
-            Select Case CStr(oSwitchSetting.ToString.ToLower)
+            Select Case oSwitchSetting.ToString.ToLower
                 Case "bypassmetadatacheck"
                     Return Albezo.Base.UIBase.CPMetadataCheck.BypassMetadataCheck
                 Case "bypassfieldcontrols"

@@ -706,7 +706,7 @@ Partial Public Class ApiEngagement
                         If COMUtility.DBNull2Nothing(engBrt.EngagementId) IsNot Nothing Then
                             .Engagement = New Albezo.CommonServices.DataTypes.Identity(engBrt.EngagementId.ToString, engBrt.EngagementName, engBrt.EngagementAltName)
                         End If
-                        .RateId = ValidatedId(CStr(engBrt.BillingRateId.ToString))
+                        .RateId = ValidatedId(engBrt.BillingRateId.ToString)
                         ' The rate id, billing role and resource are kept in locals because the
                         ' history loop below runs after this With block has closed. If the rate
                         ' has no resource or billing role, these stay empty strings, and the
@@ -717,7 +717,7 @@ Partial Public Class ApiEngagement
                         End If
                         ' BillingOfficeRateId is set only when the rate has a billing office.
                         If COMUtility.DBNull2Nothing(engBrt.BillingOfficeId) IsNot Nothing Then
-                            .mCPVars.SetProperty("BillingOfficeRateId", DbType.String, ValidatedId(CStr(engBrt.BillingOfficeRateId.ToString)))
+                            .mCPVars.SetProperty("BillingOfficeRateId", DbType.String, ValidatedId(engBrt.BillingOfficeRateId.ToString))
                         End If
                         If COMUtility.DBNull2Nothing(engBrt.BillingRoleId) IsNot Nothing Then
                             .BillingRole = New Albezo.CommonServices.DataTypes.Identity(engBrt.BillingRoleId.ToString, engBrt.BillingRoleId.Name)
@@ -815,7 +815,7 @@ Partial Public Class ApiEngagement
                                 ' was found under.
                                 engBrtH.BillingRateId = New System.Guid(sRateId)
                                 .BillingRateId = ValidatedId(engBrtH.BillingRateId.ToString)
-                                .BillingRatesEffectiveDatesID = ValidatedId(CStr(engBrtH.BillingRatesEffectiveDatesID.ToString))
+                                .BillingRatesEffectiveDatesID = ValidatedId(engBrtH.BillingRatesEffectiveDatesID.ToString)
                                 ' The history entry's own BillingOfficeId is stored under the same
                                 ' BillingOfficeRateId key that the parent rate uses.
                                 .mCPVars.SetProperty("BillingOfficeRateId", DbType.String, ValidatedId(engBrtH.BillingOfficeId.ToString))
@@ -870,7 +870,7 @@ Partial Public Class ApiEngagement
                     Dim EngProduct As New ApiEngProduct
                     With EngProduct
 
-                        .EngProductId = ValidatedId(CStr(engPrd.EngagementProductId.ToString))
+                        .EngProductId = ValidatedId(engPrd.EngagementProductId.ToString)
                         ' The product id is kept in a local so its split bill overrides can be
                         ' looked up after this With block.
                         strEngProductId = .EngProductId
@@ -972,10 +972,10 @@ Partial Public Class ApiEngagement
                         .IsLinkedToTask = COMUtility.DBNull2Nothing(engPrd.IsLinkedToTask)
 
                         If COMUtility.DBNull2Nothing(engPrd.BillableStatus) IsNot Nothing Then
-                            .BillableStatus = New Albezo.CommonServices.DataTypes.Identity(CStr(engPrd.BillableStatus.Id.ToString), CStr(engPrd.BillableStatus.Name))
+                            .BillableStatus = New Albezo.CommonServices.DataTypes.Identity(engPrd.BillableStatus.Id.ToString, engPrd.BillableStatus.Name)
                         End If
                         If COMUtility.DBNull2Nothing(engPrd.InvoiceGLAId) IsNot Nothing Then
-                            .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(CStr(engPrd.InvoiceGLAId.Id.ToString), CStr(engPrd.InvoiceGLAId.Name))
+                            .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(engPrd.InvoiceGLAId.Id.ToString, engPrd.InvoiceGLAId.Name)
                         End If
                         .DoNotInvoice = COMUtility.DBNull2Nothing(engPrd.DoNotInvoice)
 
@@ -1110,7 +1110,7 @@ Partial Public Class ApiEngagement
 
                         .InvoiceWhenTaskCompleted = COMUtility.DBNull2Nothing(efe.InvoiceWhenTaskCompleted)
                         If COMUtility.DBNull2Nothing(efe.InvoiceGLAId) IsNot Nothing Then
-                            .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(CStr(efe.InvoiceGLAId.Id.ToString), CStr(efe.InvoiceGLAId.Name))
+                            .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(efe.InvoiceGLAId.Id.ToString, efe.InvoiceGLAId.Name)
                         End If
                         .DoNotInvoice = COMUtility.DBNull2Nothing(efe.DoNotInvoice)
 
@@ -1170,9 +1170,9 @@ Partial Public Class ApiEngagement
 
                             With EngFixedFeeItem
                                 .Engagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
-                                .FixedFeeId = ValidatedId(CStr(engFFI.FixedFeeID.ToString))
+                                .FixedFeeId = ValidatedId(engFFI.FixedFeeID.ToString)
                                 strEngFixedFeeItemId = .FixedFeeId
-                                .ParentFixedFeeId = ValidatedId(CStr(engFFI.ParentFixedFeeId.Id.ToString))
+                                .ParentFixedFeeId = ValidatedId(engFFI.ParentFixedFeeId.Id.ToString)
                                 ' The parent id is captured here for the override lookup after
                                 ' this block.
                                 strEngParentFFIId = .ParentFixedFeeId
@@ -1209,7 +1209,7 @@ Partial Public Class ApiEngagement
 
                                 .InvoiceWhenTaskCompleted = COMUtility.DBNull2Nothing(engFFI.InvoiceWhenTaskCompleted)
                                 If COMUtility.DBNull2Nothing(engFFI.InvoiceGLAId) IsNot Nothing Then
-                                    .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(CStr(engFFI.InvoiceGLAId.Id.ToString), CStr(engFFI.InvoiceGLAId.Name))
+                                    .InvoiceGLAId = New Albezo.CommonServices.DataTypes.Identity(engFFI.InvoiceGLAId.Id.ToString, engFFI.InvoiceGLAId.Name)
                                 End If
                                 .DoNotInvoice = COMUtility.DBNull2Nothing(engFFI.DoNotInvoice)
 

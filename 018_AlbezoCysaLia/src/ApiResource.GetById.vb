@@ -93,7 +93,7 @@ Partial Public Class ApiResource
                     ' The type and the employee type are stored as the id text only; the names are
                     ' not kept.
                     If DBNull2Nothing(_oResource.ResourceType) IsNot Nothing Then
-                        ResourceType = CStr(_oResource.ResourceType.Id.ToString)
+                        ResourceType = _oResource.ResourceType.Id.ToString
                     End If
 
                     '-- Left pane
@@ -106,7 +106,7 @@ Partial Public Class ApiResource
                     End If
 
                     If DBNull2Nothing(_oResource.EmployeeType) IsNot Nothing Then
-                        EmployeeType = CStr(_oResource.EmployeeType.Id.ToString)
+                        EmployeeType = _oResource.EmployeeType.Id.ToString
                     End If
 
                     License = DBNull2Nothing(_oResource.License)
@@ -313,7 +313,7 @@ Partial Public Class ApiResource
                         End If
 
                         If DBNull2Nothing(_oResource.ResourcePayrollUpdatedBy) IsNot Nothing Then
-                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(CStr(_oResource.ResourcePayrollUpdatedBy.Id.ToString), _oResource.ResourcePayrollUpdatedBy.Name, _oResource.ResourcePayrollUpdatedBy.AlternateName, DBNull2Nothing(_oResource.ResourcePayrollUpdatedOn.Date))
+                            .UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(_oResource.ResourcePayrollUpdatedBy.Id.ToString, _oResource.ResourcePayrollUpdatedBy.Name, _oResource.ResourcePayrollUpdatedBy.AlternateName, DBNull2Nothing(_oResource.ResourcePayrollUpdatedOn.Date))
                         End If
 
                         .BypassMetadataCheck = CPMetadataCheck.NoBypass
