@@ -1434,7 +1434,7 @@ Imports CPMetadataCheck = Albezo.Base.UIBase.CPMetadataCheck
                 End If
             Else
                 'fetching engagement info from the engagement
-                vInfo = GetEngagementInfo(CStr(Engagement.Id))
+                vInfo = GetEngagementInfo(Engagement.Id)
                 If vInfo Is Nothing Then
                     lRetVal = -9
                     exCatch.SetError(lRetVal, "GetEngagementInfo failed", False, "")

@@ -1030,7 +1030,7 @@ Public Class ApiEngFixedFee
 
             ' The whole fixed fee list of the engagement is loaded. The new item is added to it,
             ' and saving the list writes the new item.
-            oFixedFeeEntityList = CType(Albezo.BusinessServices.Engagement.FixedFeeEntityList.GetFixedFees(New Guid(Me.Engagement.Id)), Albezo.BusinessServices.Engagement.FixedFeeEntityList)
+            oFixedFeeEntityList = Albezo.BusinessServices.Engagement.FixedFeeEntityList.GetFixedFees(New Guid(Me.Engagement.Id))
 
             ' New Fixed Fee Id
             sNewFixedFeeId = System.Guid.NewGuid.ToString()
@@ -1160,7 +1160,7 @@ Public Class ApiEngFixedFee
             End If
 
             'Get Engagement Id From Fixed Fee
-            oFixedFeeList = CType(Albezo.BusinessServices.Engagement.FixedFeeEntityList.GetFixedFees(New Guid(sEngagementId)), Albezo.BusinessServices.Engagement.FixedFeeEntityList)
+            oFixedFeeList = Albezo.BusinessServices.Engagement.FixedFeeEntityList.GetFixedFees(New Guid(sEngagementId))
             If oFixedFeeList Is Nothing Or oFixedFeeList.Count < 1 Then 'if 0 then of corse not found
                 iRet = -10
                 oEx.SetError(iRet, "This Fixed Fee Id does not exist.")  'The fixed fee cannot be found
@@ -1431,7 +1431,7 @@ Public Class ApiEngFixedFee
                 oEx.SetError(iRet, "[" & sLock & "]")
             End If
 
-            oFixedFeeList = CType(Albezo.BusinessServices.Engagement.FixedFeeEntityList.GetFixedFees(New Guid(Me.Engagement.Id)), Albezo.BusinessServices.Engagement.FixedFeeEntityList)
+            oFixedFeeList = Albezo.BusinessServices.Engagement.FixedFeeEntityList.GetFixedFees(New Guid(Me.Engagement.Id))
             If oFixedFeeList Is Nothing Or oFixedFeeList.Count < 1 Then
                 iRet = -10 'Object does not exist
                 oEx.SetError(iRet, "This Fixed Fee Id does not exist.")

@@ -745,7 +745,7 @@ Public Class ApiEngFixedFeeItem
                                If String.Compare(.Item("invoiceglaid").innertext, String.Empty, True) = 0 Then
                                    oFixedFeeItem.InvoiceGLAId = New Identity(System.Guid.Empty.ToString)
                                Else
-                                   oFixedFeeItem.InvoiceGLAId = New Identity(CType(.Item("invoiceglaid").innertext.ToString, String))
+                                   oFixedFeeItem.InvoiceGLAId = New Identity(.Item("invoiceglaid").innertext.ToString)
                                End If
 
                                ' Deleted comes from the request. Only the edit path of
@@ -1750,7 +1750,7 @@ Public Class ApiEngFixedFeeItem
                                    Else
                                        .InvoiceWhenTaskCompleted = arrApiEngFixedFeeItemForSave(i).InvoiceWhenTaskCompleted
                                        If Not String.IsNullOrEmpty(arrApiEngFixedFeeItemForSave(i).InvoiceGLAId.Id) Then
-                                           .InvoiceGLAId = New CommonServices.BO.DataTypes.IdentityField(Of System.Nullable(Of System.Guid))(New System.Nullable(Of System.Guid)(CType(New System.Guid(arrApiEngFixedFeeItemForSave(i).InvoiceGLAId.Id), System.Guid)))
+                                           .InvoiceGLAId = New CommonServices.BO.DataTypes.IdentityField(Of System.Nullable(Of System.Guid))(New System.Nullable(Of System.Guid)(New System.Guid(arrApiEngFixedFeeItemForSave(i).InvoiceGLAId.Id)))
                                        End If
                                    End If
 

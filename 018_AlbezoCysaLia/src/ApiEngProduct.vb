@@ -1161,11 +1161,11 @@ Public Class ApiEngProduct
                        ' are not copied, so the business object keeps its own value. A real price
                        ' or quantity equal to Decimal.MinValue could not be stored through this
                        ' path.
-                       If CDate(Me.ProductDate) <> DateTime.MinValue Then .ProductDate = Me.ProductDate
-                       If CDec(Me.NegotiatedPrice) <> Decimal.MinValue Then .NegotiatedPrice = Me.NegotiatedPrice
-                       If CDec(Me.StandardCost) <> Decimal.MinValue Then .StandardPrice = Me.StandardCost
-                       If CDec(Me.Quantity) <> Decimal.MinValue Then .Quantity = Me.Quantity
-                       If CDec(Me.ProductNegotiatedCost) <> Decimal.MinValue Then .ProductNegotiatedCost = Me.ProductNegotiatedCost
+                       If Me.ProductDate <> DateTime.MinValue Then .ProductDate = Me.ProductDate
+                       If Me.NegotiatedPrice <> Decimal.MinValue Then .NegotiatedPrice = Me.NegotiatedPrice
+                       If Me.StandardCost <> Decimal.MinValue Then .StandardPrice = Me.StandardCost
+                       If Me.Quantity <> Decimal.MinValue Then .Quantity = Me.Quantity
+                       If Me.ProductNegotiatedCost <> Decimal.MinValue Then .ProductNegotiatedCost = Me.ProductNegotiatedCost
                        If Not String.IsNullOrEmpty(Project.Id) Then .ProjectId = New CommonServices.BO.DataTypes.IdentityField(Of Guid?)(New Guid(Project.Id))
                        If Not String.IsNullOrEmpty(Resource.Id) Then .ResourceId = New CommonServices.BO.DataTypes.IdentityField(Of Guid)(New Guid(Resource.Id))
                        If Not String.IsNullOrEmpty(WorkLocationGroup.Id) Then .ShipToWorkLocationGroupId = New CommonServices.BO.DataTypes.IdentityField(Of Guid)(New Guid(WorkLocationGroup.Id))
@@ -1432,10 +1432,10 @@ Public Class ApiEngProduct
                    ProductDate = DBNull2Nothing(engProdList(0).Value.ProductDate.Date)
                    ' Numeric fields are assigned only when not null. On a reused instance a null
                    ' column leaves the earlier value in place instead of clearing it.
-                   If DBNull2Nothing(engProdList(0).Value.NegotiatedCost) IsNot Nothing Then NegotiatedPrice = CDec(engProdList(0).Value.NegotiatedCost)
-                   If DBNull2Nothing(engProdList(0).Value.StandardCost) IsNot Nothing Then StandardCost = CDec(engProdList(0).Value.StandardCost)
-                   If DBNull2Nothing(engProdList(0).Value.Quantity) IsNot Nothing Then Quantity = CDec(engProdList(0).Value.Quantity)
-                   If DBNull2Nothing(engProdList(0).Value.ProductNegotiatedCost) IsNot Nothing Then ProductNegotiatedCost = CDec(engProdList(0).Value.ProductNegotiatedCost)
+                   If DBNull2Nothing(engProdList(0).Value.NegotiatedCost) IsNot Nothing Then NegotiatedPrice = engProdList(0).Value.NegotiatedCost
+                   If DBNull2Nothing(engProdList(0).Value.StandardCost) IsNot Nothing Then StandardCost = engProdList(0).Value.StandardCost
+                   If DBNull2Nothing(engProdList(0).Value.Quantity) IsNot Nothing Then Quantity = engProdList(0).Value.Quantity
+                   If DBNull2Nothing(engProdList(0).Value.ProductNegotiatedCost) IsNot Nothing Then ProductNegotiatedCost = engProdList(0).Value.ProductNegotiatedCost
 
                    If DBNull2Nothing(engProdList(0).Value.ProjectId) IsNot Nothing Then Project.Id = engProdList(0).Value.ProjectId.ToString
                    Project.Name = DBNull2Nothing(engProdList(0).Value.ProjectName)

@@ -1045,7 +1045,7 @@ Public Class ApiEngSplitBillingRule
                 MainEngagement = New Albezo.CommonServices.DataTypes.Identity(parmsList(0).Value.MainEngagementId.ToString, parmsList(0).Value.MainEngagementName, parmsList(0).Value.MainEngagementAltName)
 
                 If COMUtility.DBNull2Nothing(parmsList(0).Value.Percentage) IsNot Nothing Then
-                    Percentage = CType(parmsList(0).Value.Percentage, Decimal)
+                    Percentage = parmsList(0).Value.Percentage
                 End If
 
                 ' Stored rules always load as not deleted.

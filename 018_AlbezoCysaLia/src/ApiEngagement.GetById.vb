@@ -489,7 +489,7 @@ Partial Public Class ApiEngagement
                         .Invoiced = .hasSLAInvoiced(.EngagementSLAId)
                         ' CBool of Nothing gives False, so an SLA with no value here is treated as
                         ' not around the clock.
-                        .By24x7 = CBool(COMUtility.DBNull2Nothing(sla.By24x7))
+                        .By24x7 = COMUtility.DBNull2Nothing(sla.By24x7)
                         .EffectiveDate = COMUtility.DBNull2Nothing(sla.EffectiveDate.Date)
                         If COMUtility.DBNull2Nothing(sla.EndDay) IsNot Nothing Then
                             ' CShort throws OverflowException outside -32768 to 32767. The outer
@@ -524,7 +524,7 @@ Partial Public Class ApiEngagement
                         If COMUtility.DBNull2Nothing(sla.StartDay) IsNot Nothing Then
                             .StartDay = CShort(sla.StartDay.Value)
                         End If
-                        .StartTime = CStr(sla.StartTime)                               'already stored as string in db.
+                        .StartTime = sla.StartTime                               'already stored as string in db.
                         .TimeZone = sla.TimeZone.Id.ToString
                         .TimeZoneName = sla.TimeZone.Name
                         If COMUtility.DBNull2Nothing(sla.CreatedBy) IsNot Nothing Then
@@ -558,7 +558,7 @@ Partial Public Class ApiEngagement
                         ' CShort of Nothing gives 0 when the billing type id is missing.
                         .RequestBillingType = CShort(COMUtility.DBNull2Nothing(SLn.RequestBillingType.Id))
                         .RequestBillingTypeDescription = COMUtility.DBNull2Nothing(SLn.RequestBillingType.Name)
-                        .RequestType = CStr(COMUtility.DBNull2Nothing(SLn.RequestType.Id.ToString))
+                        .RequestType = COMUtility.DBNull2Nothing(SLn.RequestType.Id.ToString)
                         .RequestTypeDescription = COMUtility.DBNull2Nothing(SLn.RequestType.Name)
                         If COMUtility.DBNull2Nothing(SLn.BillingRoleId) IsNot Nothing Then
                             .BillingRole = New Albezo.CommonServices.DataTypes.Identity(SLn.BillingRoleId.ToString, SLn.BillingRoleId.Name)
@@ -661,7 +661,7 @@ Partial Public Class ApiEngagement
                         .Customer = New Albezo.CommonServices.DataTypes.Identity(SplRule.CustomerId.ToString, SplRule.CustomerId.Name, SplRule.CustomerId.AlternateName)
                         .MainContact = New Albezo.CommonServices.DataTypes.Identity(SplRule.MainContactId.ToString, SplRule.MainContactId.Name)
                         .MainEngagement = New Albezo.CommonServices.DataTypes.Identity(Me._oEngagement.EngagementId.ToString, Me._oEngagement.Name, Me._oEngagement.AlternateName)
-                        .Percentage = CType(SplRule.Percentage, Decimal)
+                        .Percentage = SplRule.Percentage
 
                         ' Split billing rule signatures come from the engagement's created and
                         ' updated values, not from the rule itself.
@@ -781,7 +781,7 @@ Partial Public Class ApiEngagement
                             ._OvertimePercentage = CType(COMUtility.DBNull2Nothing(_oEngagement.OvertimePercentage), Decimal)
                         End If
 
-                        ._EngCustomerId = CStr(COMUtility.FormatGuid(_oEngagement.CustomerId.Id.ToString, False))
+                        ._EngCustomerId = COMUtility.FormatGuid(_oEngagement.CustomerId.Id.ToString, False)
                         If COMUtility.DBNull2Nothing(_oEngagement.BillingCurrency) IsNot Nothing Then
                             ._EngBillingCurrency = _oEngagement.BillingCurrency.Id.ToString
                         End If
@@ -939,7 +939,7 @@ Partial Public Class ApiEngagement
                         End If
                         If COMUtility.DBNull2Nothing(engPrd.RevenueMethod) IsNot Nothing Then
                             .RevMethod = CInt(COMUtility.DBNull2Nothing(engPrd.RevenueMethod.Id))
-                            .RevMethDescription = CStr(engPrd.RevenueMethod.Name)
+                            .RevMethDescription = engPrd.RevenueMethod.Name
                         End If
                         ' _TmpRevRec is written only when RevRec is present, and the next step
                         ' sets _RevenueRecognized from it. When RevRec is absent, the flag keeps

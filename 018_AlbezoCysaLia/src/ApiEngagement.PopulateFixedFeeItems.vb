@@ -329,7 +329,7 @@ Partial Public Class ApiEngagement
         ' Walking backwards means RemoveAt only shifts items that have already been visited.
         While i >= 1
             If EntityList.Count > 0 Then
-                If Not EntityList.Contains(CType(mList(i - 1).FixedFeeID, Guid)) Then
+                If Not EntityList.Contains(mList(i - 1).FixedFeeID) Then
                     If ValidateFixedFeeItemForDelete(mList(i - 1)) Then
                         mList.RemoveAt(i - 1)
                     End If

@@ -38,7 +38,7 @@ Partial Public Class ApiEngagement
         ' logs are written when the method finishes.
         Dim oStackFrame As New StackFrame()
         Dim mCPExClone As ApiException = Nothing
-        mCPExClone = CType(mCPEx.Clone(), ApiException)
+        mCPExClone = mCPEx.Clone()
         mCPExClone.SetSource(oStackFrame)
         oStackFrame = Nothing
 
@@ -265,7 +265,7 @@ Partial Public Class ApiEngagement
         ' end of the method.
         Dim oStackFrame As New StackFrame()
         Dim mCPExClone As ApiException = Nothing
-        mCPExClone = CType(mCPEx.Clone(), ApiException)
+        mCPExClone = mCPEx.Clone()
         mCPExClone.SetSource(oStackFrame)
         oStackFrame = Nothing
 

@@ -108,7 +108,7 @@ Public Class ApiException
 
     Public Overrides ReadOnly Property Message() As String Implements ICPException.Message
         Get
-            Return CStr(Me._Message)
+            Return Me._Message
         End Get
     End Property
 
@@ -182,13 +182,13 @@ Public Class ApiException
         If _AppType = CPAppType.WebService Then
             Try
 
-                If CStr(ConfigurationManager.AppSettings("LogLevel")) <> String.Empty Then _
+                If ConfigurationManager.AppSettings("LogLevel") <> String.Empty Then _
                  _LogLevel = CByte(ConfigurationManager.AppSettings("LogLevel"))
             Catch ex As Exception
                 _LogLevel = 0
             End Try
             Try
-                If CStr(ConfigurationManager.AppSettings("LogFilePath")) <> String.Empty Then LogPath = CStr(ConfigurationManager.AppSettings("LogFilePath"))
+                If ConfigurationManager.AppSettings("LogFilePath") <> String.Empty Then LogPath = ConfigurationManager.AppSettings("LogFilePath")
             Catch ex As Exception
 
             End Try
@@ -679,7 +679,7 @@ Public Class ApiException
                             If Not _Logs Is Nothing Then
                                 With _Logs
                                     For I = 0 To _Logs.Count - 1
-                                        With CType(_Logs.Item(I), CPLog)
+                                        With _Logs.Item(I)
                                             ' Entries above the writer's level or above
                                             ' _MAXLEVEL (8) are skipped.
                                             If .Level <= _Level And .Level <= _MAXLEVEL Then

@@ -504,9 +504,9 @@ Partial Public Class ApiExpense
                         For iCounter = 0 To CType(dsIds.Tables(0).Rows.Count - 1, Int16)
                             ' Tag names are lowercased so that they match the lowercase cases
                             ' below.
-                            sTagName = CStr(dsIds.Tables(0).Rows(iCounter).Item("tagname").ToString).ToLower
-                            sTagName = CStr(sTagName.Split(New Char() {"."c})(0))    ' to handle multiple subitemid like resource.subitem.subitem
-                            sId = CStr(dsIds.Tables(0).Rows(iCounter).Item("id").ToString)
+                            sTagName = dsIds.Tables(0).Rows(iCounter).Item("tagname").ToString.ToLower
+                            sTagName = sTagName.Split(New Char() {"."c})(0)    ' to handle multiple subitemid like resource.subitem.subitem
+                            sId = dsIds.Tables(0).Rows(iCounter).Item("id").ToString
                             ' "multirow" and "norow" are marker values, not ids. They only
                             ' raise warnings and leave the matching property unchanged.
                             If sId = "multirow" Then

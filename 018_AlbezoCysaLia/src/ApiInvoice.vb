@@ -1070,11 +1070,11 @@ L0:
                     .AppliedPercentage = CDec(orsTemp.Fields("AppliedPercentage").Value)
                     .RecoverableTaxAmount = CDec(COMUtility.DBNull2Empty(orsTemp.Fields("amountofrecoverabletax").Value, DbType.Decimal))
                     .ExpenseAmount = CDec(orsTemp.Fields("ExpenseAmount").Value)
-                    .CategoryId = CStr(orsTemp.Fields("CategoryId").Value.ToString)
-                    .ProjectId = CStr(orsTemp.Fields("ProjectId").Value.ToString)
-                    .ResourceId = CStr(orsTemp.Fields("ResourceId").Value.ToString)
-                    .WorkgroupId = CStr(orsTemp.Fields("WorkgroupId").Value.ToString)
-                    .GlobalWorkgroupId = CStr(orsTemp.Fields("GlobalWorkgroupId").Value.ToString)
+                    .CategoryId = orsTemp.Fields("CategoryId").Value.ToString
+                    .ProjectId = orsTemp.Fields("ProjectId").Value.ToString
+                    .ResourceId = orsTemp.Fields("ResourceId").Value.ToString
+                    .WorkgroupId = orsTemp.Fields("WorkgroupId").Value.ToString
+                    .GlobalWorkgroupId = orsTemp.Fields("GlobalWorkgroupId").Value.ToString
 
                     ' Every join here is inner. One missing related row, such as a removed
                     ' workgroup, leaves this lookup empty, and all names fall back to the ids
@@ -1088,15 +1088,15 @@ L0:
                         Exit Function
                     Else
                         If Not orsTemp2.EOF Then
-                            .EngagementName = CStr(orsTemp2.Fields("Ename").Value.ToString)
-                            .ProjectName = CStr(orsTemp2.Fields("pName").Value.ToString)
-                            .ResourceName = CStr(orsTemp2.Fields("RName").Value.ToString)
-                            .WorkgroupName = CStr(orsTemp2.Fields("WName").Value.ToString)
-                            .GlobalWorkGroupName = CStr(orsTemp2.Fields("GWName").Value.ToString)
+                            .EngagementName = orsTemp2.Fields("Ename").Value.ToString
+                            .ProjectName = orsTemp2.Fields("pName").Value.ToString
+                            .ResourceName = orsTemp2.Fields("RName").Value.ToString
+                            .WorkgroupName = orsTemp2.Fields("WName").Value.ToString
+                            .GlobalWorkGroupName = orsTemp2.Fields("GWName").Value.ToString
                             .ExpenseDate = CDate(COMUtility.DBNull2Empty(orsTemp2.Fields("ExpenseDate").Value, DbType.Date))
-                            .CategoryName = CStr(orsTemp2.Fields("ECName").Value.ToString)
-                            .ExpenseTypeId = CStr(orsTemp2.Fields("ExpenseType").Value.ToString)
-                            .ExpenseTypeName = CStr(orsTemp2.Fields("ETName").Value.ToString)
+                            .CategoryName = orsTemp2.Fields("ECName").Value.ToString
+                            .ExpenseTypeId = orsTemp2.Fields("ExpenseType").Value.ToString
+                            .ExpenseTypeName = orsTemp2.Fields("ETName").Value.ToString
                         Else
                             .EngagementName = .EngagementId
                             .ProjectName = .ProjectId
@@ -1202,7 +1202,7 @@ L0:
                         Exit Function
                     Else
                         If Not orsTemp2.EOF Then
-                            .EngagementName = CStr(orsTemp2.Fields("Ename").Value.ToString)
+                            .EngagementName = orsTemp2.Fields("Ename").Value.ToString
                             ' BillingDate is converted without a null guard. A NULL value throws,
                             ' and the Catch records it.
                             .FixedFeeDate = CDate(orsTemp2.Fields("BillingDate").Value)
@@ -1885,7 +1885,7 @@ L0:
                         .ResourceName = .ResourceId
                         .WorkgroupName = .WorkgroupId
                         .GlobalWorkGroupName = .GlobalWorkgroupId
-                        .ExpenseDate = CDate(Today)
+                        .ExpenseDate = Today
                         .CategoryName = .CategoryId
                     End If
                 End With

@@ -1774,17 +1774,17 @@ Public Class ApiKMVersion
 						sTmp = rsCodecaption.Fields("caption").Value & vbNullString
 						Select Case rsCodecaption.Fields("Item").Value & Nothing
 							Case sType & "Code1"
-								sCode1Caption = CStr(sTmp)
+								sCode1Caption = sTmp
 							Case sType & "Code2"
-								sCode2Caption = CStr(sTmp)
+								sCode2Caption = sTmp
 							Case sType & "Code3"
-								sCode3Caption = CStr(sTmp)
+								sCode3Caption = sTmp
 							Case sType & "Text1"
-								sText1Caption = CStr(sTmp)
+								sText1Caption = sTmp
 							Case sType & "Text2"
-								sText2Caption = CStr(sTmp)
+								sText2Caption = sTmp
 							Case sType & "Text3"
-								sText3Caption = CStr(sTmp)
+								sText3Caption = sTmp
 						End Select
 
 						rsCodecaption.MoveNext()

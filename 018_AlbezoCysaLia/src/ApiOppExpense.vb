@@ -594,7 +594,7 @@ Public Class ApiOppExpense
             Else
                 Dim tmpAction As String = String.Empty
                 Dim bContinue As Boolean = True
-                tmpAction = CStr(doc.SelectSingleNode("//opportunityexpense/action").InnerText)
+                tmpAction = doc.SelectSingleNode("//opportunityexpense/action").InnerText
                 ' Non-numeric text switches ConvertAction to matching action names.
                 If Not IsNumeric(tmpAction) Then bContinue = False
                 Me.Action = ConvertAction(tmpAction, bContinue)

@@ -638,7 +638,7 @@ Public Class ApiOppProduct
                 mCPE.SetError(-7, "[sId]", True, "")
             End If
 
-            Exists = CBool(Albezo.BusinessServices.Opportunity.OpportunityCommand.IsProductExists(New Guid(sId)).bReturn)
+            Exists = Albezo.BusinessServices.Opportunity.OpportunityCommand.IsProductExists(New Guid(sId)).bReturn
             mCPE.SetLogs(CPLogLevelType.Debug, Exists, "")
         Catch ex As Exception
             Exists = False

@@ -131,8 +131,8 @@ Partial Public Class ApiOpportunity
           End If
           ' RateToUse is set only when neither negotiated rate was entered by the user and the
           ' FP billing office is non-blank and differs from _NULLGUID.
-          If Not oSvc._UserEnteredNegotiatedCostRate AndAlso Not oSvc._UserEnteredNegotiatedBillingRate AndAlso Trim(CStr(Me.FPBillingOffice.Id)).Length > 0 _
-                    AndAlso Trim(CStr(Me.FPBillingOffice.Id)) <> _NULLGUID Then
+          If Not oSvc._UserEnteredNegotiatedCostRate AndAlso Not oSvc._UserEnteredNegotiatedBillingRate AndAlso Trim(Me.FPBillingOffice.Id).Length > 0 _
+                    AndAlso Trim(Me.FPBillingOffice.Id) <> _NULLGUID Then
             WrkService.RateToUse = True
           End If
           WrkService.StaffingWorkgroupId = mOpportunity.StaffingWorkgroupId.DBValue
@@ -208,8 +208,8 @@ Partial Public Class ApiOpportunity
           If Not String.IsNullOrEmpty(Me.FPBillingOffice.Id) Then
             WrkService.FPBillingOfficeId = COMUtility.Empty2IdentityFieldNullable(Me.FPBillingOffice.Id)
           End If
-          If Not oSvc._UserEnteredNegotiatedCostRate AndAlso Not oSvc._UserEnteredNegotiatedBillingRate AndAlso Trim(CStr(Me.FPBillingOffice.Id)).Length > 0 _
-                   AndAlso Trim(CStr(Me.FPBillingOffice.Id)) <> _NULLGUID Then
+          If Not oSvc._UserEnteredNegotiatedCostRate AndAlso Not oSvc._UserEnteredNegotiatedBillingRate AndAlso Trim(Me.FPBillingOffice.Id).Length > 0 _
+                   AndAlso Trim(Me.FPBillingOffice.Id) <> _NULLGUID Then
             WrkService.RateToUse = True
           End If
           WrkService.StaffingWorkgroupId = mOpportunity.StaffingWorkgroupId.DBValue

@@ -101,7 +101,7 @@ Partial Public Class ApiProject
                 ' This requires Me.ProjectId to be non-empty, and sProjectId and Me.ProjectId
                 ' to be both valid ids or both invalid. And evaluates both sides.
                 If Me.ProjectId <> String.Empty _
-                        And CBool(COMUtility.IsValidId(sProjectId, False)) = CBool(COMUtility.IsValidId(Me.ProjectId, False)) Then
+                        And COMUtility.IsValidId(sProjectId, False) = COMUtility.IsValidId(Me.ProjectId, False) Then
 
                     If Not oXmlNode.Element("customer") Is Nothing _
                             AndAlso Not oXmlNode.Element("customer").Element("id") Is Nothing Then

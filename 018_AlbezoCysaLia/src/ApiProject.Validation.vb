@@ -548,7 +548,7 @@ Partial Public Class ApiProject
             o.sxmlUDFFields = sUDF
             ' bValidate is passed through to Save, so the UDFs are validated again only on
             ' request. An exception returns -1.
-            interSaveUDF = o.Save(CBool(bValidate))
+            interSaveUDF = o.Save(bValidate)
 
             o.Dispose()
 

@@ -276,7 +276,7 @@ Public Class ApiRequestDemand
                             ' by the outer Catch, which ends validation of every row with
                             ' False instead of a per-field error. The same holds for the three
                             ' 0/1 flag columns below.
-                            If oRows(iCol).InnerText.Length = 0 OrElse (CDbl(oRows(iCol).InnerText) <= 0 Or CDbl(oRows(iCol).InnerText) > CDbl(999999999.99)) Then
+                            If oRows(iCol).InnerText.Length = 0 OrElse (CDbl(oRows(iCol).InnerText) <= 0 Or CDbl(oRows(iCol).InnerText) > 999999999.99) Then
                                 oException.SetError(CPErrors.CP_E_InvalidNumber, "hrs:Efforts")
                                 Continue For
                             Else

@@ -2061,8 +2061,8 @@ Public Class ApiRequestTime
                         Me.UpdatedBy = New Signature(COMUtility.ValidatedId(objbt.UpdatedBy.ToString(), True, False), objbt.UpdatedByName, objbt.UpdatedByAltName, COMUtility.DBNull2Nothing(objbt.UpdatedOn.Date))
                     End If
 
-                    Me.CreatedOn = CType(objbt.CreatedOn.Date, Date)
-                    Me.UpdatedOn = CType(objbt.UpdatedOn.Date, Date)
+                    Me.CreatedOn = objbt.CreatedOn.Date
+                    Me.UpdatedOn = objbt.UpdatedOn.Date
                 End If
 
             Else ' end of checking UUID

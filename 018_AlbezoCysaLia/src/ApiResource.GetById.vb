@@ -351,7 +351,7 @@ Partial Public Class ApiResource
                         End If
 
                         If DBNull2Nothing(oRateElem.UpdatedBy) IsNot Nothing Then
-                            _oApiResourceRate.UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(CStr(DBNull2Nothing(oRateElem.UpdatedBy.Id.ToString)), oRateElem.UpdatedBy.Name, oRateElem.UpdatedBy.AlternateName, DBNull2Nothing(oRateElem.UpdatedOn.Date))
+                            _oApiResourceRate.UpdatedBy = New Albezo.CommonServices.DataTypes.Signature(DBNull2Nothing(oRateElem.UpdatedBy.Id.ToString), oRateElem.UpdatedBy.Name, oRateElem.UpdatedBy.AlternateName, DBNull2Nothing(oRateElem.UpdatedOn.Date))
                         End If
 
                         _oApiResourceRate.ResourceRateId = DBNull2Nothing(oRateElem.ResourceRateId)

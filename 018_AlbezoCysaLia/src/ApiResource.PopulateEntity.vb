@@ -42,7 +42,7 @@ Partial Public Class ApiResource
         Dim UpdateEntityPFGUID As String
         ' Errors are gathered on a clone and copied back onto mCPEx in Finally. The Catch swallows
         ' every exception, so callers must check mCPEx to learn whether the copy failed.
-        Dim ApiExceptionObj As ApiException = CType(mCPEx.Clone(), ApiException)
+        Dim ApiExceptionObj As ApiException = mCPEx.Clone()
         Try
             ApiExceptionObj.SetSource(New StackFrame)
 

@@ -155,7 +155,7 @@ Partial Public Class ApiResource
             ' Gives an upper bound of Count - 1, so an empty table yields a zero-length array
             ' rather than Nothing. Items follow Hashtable enumeration order, not the order they
             ' were added, so callers must not rely on position.
-            Dim oApiResourceRatesArr As ApiResourceRate() = CType(New ApiResourceRate(_ApiResourceRates.Count - 1) {}, ApiResourceRate())
+            Dim oApiResourceRatesArr As ApiResourceRate() = New ApiResourceRate(_ApiResourceRates.Count - 1) {}
 
             If _ApiResourceRates.Count > 0 Then
                 Dim orates As IEnumerator = _ApiResourceRates.Values.GetEnumerator
@@ -165,7 +165,7 @@ Partial Public Class ApiResource
                     iCount += 1
                 End While
             End If
-            Return CType(oApiResourceRatesArr, ApiResourceRate())
+            Return oApiResourceRatesArr
         End Get
         Set(ByVal value As ApiResourceRate())
             ' The setter merges into the stored rates and never clears them. Rates left out of the

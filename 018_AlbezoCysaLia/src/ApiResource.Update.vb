@@ -902,7 +902,7 @@ Partial Public Class ApiResource
                         lReturnVal = 0
 
                         ' If given future date then give a warning 
-                        If dEffectiveDt > CDate(System.DateTime.Today) Then
+                        If dEffectiveDt > System.DateTime.Today Then
                             oeException.SetWarnings("The resource will be unassigned on " & CStr(dEffectiveDt) & ".")
                         End If
 

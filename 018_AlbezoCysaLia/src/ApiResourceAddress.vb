@@ -100,7 +100,7 @@ Public Class ApiResourceAddress
 				Return New Albezo.CommonServices.DataTypes.Signature(CStr(mCPVars.GetProperty("UpdatedById")), _
 					CStr(IIf(mCPVars.GetProperty("UpdatedByName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByName"))),
 					CStr(IIf(mCPVars.GetProperty("UpdatedByAlternateName") Is Nothing, String.Empty, mCPVars.GetProperty("UpdatedByAlternateName"))),
-					CDate(IIf(mCPVars.GetProperty("UpdatedOn") Is Nothing, CDate(Date.MinValue), mCPVars.GetProperty("UpdatedOn"))))
+					CDate(IIf(mCPVars.GetProperty("UpdatedOn") Is Nothing, Date.MinValue, mCPVars.GetProperty("UpdatedOn"))))
 			Else
 				Return New Albezo.CommonServices.DataTypes.Signature(_NULLGUID)
 			End If
@@ -1436,7 +1436,7 @@ Public Class ApiResourceAddress
 				' is not reloaded. The values below then come from that entity whatever sId
 				' is.
 				If _oResource Is Nothing Then
-					_oResource = CType(BusinessServices.Resource.ResourceEntity.GetResource(New Guid(sId), False), BusinessServices.Resource.ResourceEntity)
+					_oResource = BusinessServices.Resource.ResourceEntity.GetResource(New Guid(sId), False)
 				End If
 			Catch cspdex As Csla.DataPortalException When TypeOf (cspdex.BusinessException) Is CommonServices.BO.RecordNotFoundException
 				GetById = -10
@@ -1586,7 +1586,7 @@ Public Class ApiResourceAddress
 				Try
 					' CSLA Save returns a new object instance, so _oResource must be replaced
 					' by the result or later reads would see the old one.
-					_oResource = CType(_oResource.Save, BusinessServices.Resource.ResourceEntity)
+					_oResource = _oResource.Save
 					Update = 0
 				Catch ex As Exception
 					Update = -1

@@ -934,7 +934,7 @@ Friend Class ApiUDF
                 Dim aCode As Albezo.CommonServices.DataTypes.CPCode
 
                 For Each entry In _Fields
-                    aItem = CType(entry.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
+                    aItem = entry.Value
                     If aItem.FieldFormat = Albezo.CommonServices.Enumerations.CPFieldType.Code Then
                         aCode = aItem.Item
                         ' Entity-based and conditional codes are skipped. Their options are not
@@ -1068,7 +1068,7 @@ Friend Class ApiUDF
         Dim i As Integer
 
         For Each entry In _Fields
-          aItem = CType(entry.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
+          aItem = entry.Value
           itemNode = xmlDoc.CreateElement("fielditem")
 
           attrNode = xmlDoc.CreateAttribute("index")
@@ -1562,7 +1562,7 @@ Friend Class ApiUDF
 
             If Not _Fields Is Nothing AndAlso _Fields.Count > 0 Then
                 For Each item In _Fields
-                    aItem = CType(item.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
+                    aItem = item.Value
                     Select Case aItem.FieldFormat
                         Case Albezo.CommonServices.Enumerations.CPFieldType.Code
                             assignedItem = False
@@ -2013,7 +2013,7 @@ Friend Class ApiUDF
             If Not _Fields Is Nothing AndAlso _Fields.Count > 0 Then
 
                 For Each item In _Fields
-                    aItem = CType(item.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
+                    aItem = item.Value
                     If Not aItem.Item Is Nothing Then
 
                         Select Case aItem.FieldFormat
@@ -2070,7 +2070,7 @@ Friend Class ApiUDF
             Dim aItem As Albezo.CommonServices.DataTypes.CPFieldItem
 
             For Each item In _Fields
-                aItem = CType(item.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
+                aItem = item.Value
 
                 If aItem.FieldFormat <> 0 Then
                     ' Values are not looked at here: every field flagged Mandatory gives an
@@ -2131,7 +2131,7 @@ Friend Class ApiUDF
                 Dim sItem As String
                 Dim noChanged As Boolean = False
                 For Each item In _Fields
-                    aItem = CType(item.Value, Albezo.CommonServices.DataTypes.CPFieldItem)
+                    aItem = item.Value
                     Select Case aItem.FieldFormat
                         Case Albezo.CommonServices.Enumerations.CPFieldType.Code
                             bIsDate = False

@@ -804,7 +804,7 @@ Partial Friend Class ApiUDF2
                 Dim cpc As CPCode
                 For Each dicEntry In _Fields
                     'Stage 5: Get Available options for code field only.
-                    cpf = CType(dicEntry.Value, CPFieldItem)
+                    cpf = dicEntry.Value
                     If cpf.FieldFormat = CPFieldType.Code Then
                         cpc = CType(cpf.Item, CPCode)
                         ' Entity-based and conditional code fields are not filled here.
@@ -847,7 +847,7 @@ Partial Friend Class ApiUDF2
                 Dim i As Integer
 
                 For Each dicEntry In _Fields
-                    cpf = CType(dicEntry.Value, CPFieldItem)
+                    cpf = dicEntry.Value
                     'Add field item node
                     nodFieldItem = xdocUDF.CreateElement("fielditem")
                     xmlAtt = xdocUDF.CreateAttribute("index")
@@ -1506,7 +1506,7 @@ Partial Friend Class ApiUDF2
                 Dim cpf As CPFieldItem
                 Dim dicEntry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
                 For Each dicEntry In _Fields
-                    cpf = CType(dicEntry.Value, CPFieldItem)
+                    cpf = dicEntry.Value
                     If Not cpf.Item Is Nothing Then
                         Select Case cpf.FieldFormat
                             Case CPFieldType.Code
@@ -1572,7 +1572,7 @@ Partial Friend Class ApiUDF2
             Dim dicEntry As KeyValuePair(Of String, Albezo.CommonServices.DataTypes.CPFieldItem)
             Dim cpf As CPFieldItem
             For Each dicEntry In _Fields
-                cpf = CType(dicEntry.Value, CPFieldItem)
+                cpf = dicEntry.Value
                 Select Case cpf.FieldFormat
                     Case CPFieldType.UnKnown
                         'Do nothing
@@ -1944,7 +1944,7 @@ Partial Friend Class ApiUDF2
                         For Each ci As CodeItem In CType(cpf.Item, CPCode).CodeItems
                             If ci.Selected Then
                                 xeFields.Add(New XElement("field", New XAttribute("id", cpf.FieldName),
-                                                          New XAttribute("key", COMUtility.FormatGuid(ci.Value, True)), New XAttribute("value", CStr(ci.Text))))
+                                                          New XAttribute("key", COMUtility.FormatGuid(ci.Value, True)), New XAttribute("value", ci.Text)))
                                 bAssigned = True
                             End If
                         Next

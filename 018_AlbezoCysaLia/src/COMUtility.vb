@@ -943,7 +943,7 @@ Public Class COMUtility
 
                 Case "id"
                     If IdentityField.GetType Is GetType(Guid) Then
-                        Dim isId As Boolean = COMUtility.IsValidId(CType(IdentityField, Identity).Id)
+                        Dim isId As Boolean = COMUtility.IsValidId(IdentityField.Id)
                         If isId Then mIdentityNode.InnerText = IdentityField.Id
                     Else
                         mIdentityNode.InnerText = IdentityField.Id
