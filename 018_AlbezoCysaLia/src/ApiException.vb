@@ -281,18 +281,18 @@ Public Class ApiException
 
     Private Sub readMessages()
         Try
-            Dim line As String = My.Resources.Resources.cpExceptions
+            Dim sCatalog As String = My.Resources.Resources.cpExceptions
             Dim strData As String
 
-            If Len(line) > 0 Then
-                Dim temp0 As New StringReader(line)
-                strData = temp0.ReadLine()
+            If Len(sCatalog) > 0 Then
+                Dim oReader As New StringReader(sCatalog)
+                strData = oReader.ReadLine()
 
                 While Not strData Is Nothing
                     breakoutMessages(strData)
-                    strData = temp0.ReadLine()
+                    strData = oReader.ReadLine()
                 End While
-                temp0.Close()
+                oReader.Close()
 
             End If
 
