@@ -664,7 +664,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
 
             ' The flag is passed to GetApprovableTimesXml. It is False only for an approval by
             ' a user who lacks the "PPP" feature. A rejection always passes True.
-            Dim th As Boolean = True
+            Dim bPPP As Boolean = True
             If CInt(bAction) = 0 Then
                 sAction = "r"
             Else
@@ -672,10 +672,10 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
             End If
 
             If sAction.Equals("a") And Not CPFeatures.CheckFeature(mCPCon.AlbezoUserId, "PPP") Then
-                th = False
+                bPPP = False
             End If
 
-            sXml = GetApprovableTimesXml(sResourceId, sTaskId, daStartDate, daEndDate, th)
+            sXml = GetApprovableTimesXml(sResourceId, sTaskId, daStartDate, daEndDate, bPPP)
 
             If Not sXml = String.Empty Then
 
