@@ -137,7 +137,7 @@ Partial Public Class ApiTime
         Dim oAdapter As New ObjectAdapter
         Dim oList As TimeEntityList
 
-        Dim oO As Object = Nothing
+        Dim oRows As Object = Nothing
 
         GetTimeByRes = Nothing
 
@@ -154,14 +154,14 @@ Partial Public Class ApiTime
             oList = TimesheetEntity.GetTimesheet(New Guid(sResourceId), daStartDate, daEndDate, Guid.Empty, True, True).Times
             ' The projected property names become the column names of the DataSet, so renaming
             ' them changes what callers receive.
-            oO = (From item In oList Select _
+            oRows = (From item In oList Select _
                  TimeId = item.TimeId, TaskId = item.TaskId.Id, _
                  ResourceId = item.ResourceID, Description = item.Description, _
                  TimeDate = item.TimeDate, StartTime = item.StartTime.DBValue, BookedByResourceId = item.BookedByID, _
                  RegularHours = item.PNDHRegularTime, OvertimeHours = item.PNDHOverTime, _
                  TimeCode1 = item.TimeCode1Id.Id, TimeCode2 = item.TimeCode2Id.Id, TimeCode3 = item.TimeCode3Id.Id).ToList()
 
-            oAdapter.Fill(oDS, oO)
+            oAdapter.Fill(oDS, oRows)
 
 
             Return oDS
@@ -322,7 +322,7 @@ Partial Public Class ApiTime
         Dim oAdapter As New ObjectAdapter
         Dim oList As TaskNameValueList
 
-        Dim oO As Object = Nothing
+        Dim oRows As Object = Nothing
 
         GetTasksWithinPeriod = Nothing
 
@@ -337,10 +337,10 @@ Partial Public Class ApiTime
             oList = TaskNameValueList.GetTasksWithinPeriod(daStartDate, daEndDate)
             ' Each key/value pair of the name-value list becomes one row with the columns
             ' TaskId and TaskName.
-            oO = (From item In oList Select _
+            oRows = (From item In oList Select _
                  TaskId = item.Key, TaskName = item.Value).ToList()
 
-            oAdapter.Fill(oDS, oO)
+            oAdapter.Fill(oDS, oRows)
             Return oDS
         Catch oEx As Exception
             GetTasksWithinPeriod = Nothing
