@@ -68,9 +68,7 @@ Partial Public Class ApiEngagement
 
             ' The id is taken from the loaded entity rather than the caller's input, so every
             ' later lookup by EngagementId uses the entity's own string form.
-            Dim sEngId = Me._oEngagement.EngagementId.ToString
-
-            Me.EngagementId = sEngId
+            Me.EngagementId = Me._oEngagement.EngagementId.ToString
             Me.Name = COMUtility.DBNull2Nothing(Me._oEngagement.Name)
             Me.AlternateName = COMUtility.DBNull2Nothing(_oEngagement.AlternateName)
             Me.Description = COMUtility.DBNull2Nothing(_oEngagement.Description)

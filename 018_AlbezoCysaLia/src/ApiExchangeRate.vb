@@ -167,8 +167,7 @@ Public Class ApiExchangeRate
 
             ' The id is made before the insert. It is returned only if the insert does not
             ' throw; the Catch resets it to "".
-            Dim oGuid As System.Guid = System.Guid.NewGuid()
-            Add = oGuid.ToString()
+            Add = System.Guid.NewGuid().ToString()
 
             sSQLStmt = "INSERT INTO ExchangeRates (BaseCurr, ToCurr, ExchangeRateID, Rate, StartDate, EndDate, CurrentRate, UpdatedOn, UpdatedBy) " _
                 & "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?)"

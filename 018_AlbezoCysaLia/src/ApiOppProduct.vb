@@ -695,8 +695,7 @@ Public Class ApiOppProduct
     ''' </summary>
     Public Function GetList(ByVal sOpportunityId As String, Optional ByVal iRetRows As Short = -1) As DataSet
         Dim mCPE As ApiException = mCPEx.Clone()
-        Dim oStackFrame As StackFrame = New StackFrame
-        mCPE.SetSource(oStackFrame)
+        mCPE.SetSource(New StackFrame)
         mCPE.SetLogs(CPLogLevelType.Trace, iRetRows, "iRetRows:")
         Dim ds As New DataSet
         Dim objAdapter As New Csla.Data.ObjectAdapter
@@ -736,8 +735,7 @@ Public Class ApiOppProduct
 
     Public Function GetProducts(Optional ByVal sSearchString As String = "") As DataSet
         Dim mCPE As ApiException = mCPEx.Clone()
-        Dim oStackFrame As StackFrame = New StackFrame
-        mCPE.SetSource(oStackFrame)
+        mCPE.SetSource(New StackFrame)
         Dim ds As New DataSet
         Dim objAdapter As New Csla.Data.ObjectAdapter
         Dim objList As Object = Nothing

@@ -1216,9 +1216,7 @@ Public Class ApiOppService
                 roles = BillingRolesNameValueList.GetBillingRolesByBillingOffice(COMUtility.String2Guid(billingOfficeId, False))
             End If
 
-            Dim rolesList As BillingRolesNameValueList = roles
-
-            oResult = (From item In rolesList
+            oResult = (From item In roles
                Select BillingRoleId = item.Key, Description = item.Value).ToList
 
             oObject.Fill(oDataSet, oResult)

@@ -2833,8 +2833,7 @@ Friend Class ApiUDF
             ' Values can be saved only against an existing entity. An empty or invalid EntityId
             ' returns InvalidParameter without touching the database.
             If COMUtility.IsValidId(_EntityId, False) Then
-                Dim xmlStr As String = fieldsToSaveXML()
-                ret = saveByXML(xmlStr)
+                ret = saveByXML(fieldsToSaveXML())
             Else
                 err.SetError(ApiErrors.InvalidParameter, "EntityId is not valid.", False, "")
                 ret = ApiErrors.InvalidParameter
