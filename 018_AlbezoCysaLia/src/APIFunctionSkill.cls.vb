@@ -106,7 +106,7 @@ Public Class ApiFunctionSkill
             End If
 
             'validate connection
-            If (mCPCon.ValidateConnection <> 0) Then
+            If (mCPCon.ValidateConnection <> CPERR_SUCCESS) Then
                 oAPIEx.SetError(-103, "", True)
             End If
 
@@ -221,7 +221,7 @@ Public Class ApiFunctionSkill
             oStackFrame = Nothing
 
             'validate connection
-            If mCPCon.ValidateConnection <> 0 Then
+            If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
                 oAPIEx.SetError(-103, "", True)
             End If
 
@@ -428,7 +428,7 @@ Public Class ApiFunctionSkill
 
             'validate connection
 
-            If mCPCon.ValidateConnection <> 0 Then
+            If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
                 ' Returns -103 without deleting when the connection check fails. Returns 0 after
                 ' both deletes and -1 on an exception.
                 deleteAllFunctionSkills = -103

@@ -249,7 +249,7 @@ Public Class ApiCreditNote
             sf = Nothing
 
             'Connect to the database.
-            If Me.mCPCon.ValidateConnection() <> 0 Then
+            If Me.mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 lRet = -103
                 mCPEx.SetError(lRet, , True)
                 Exit Try
@@ -330,7 +330,7 @@ Public Class ApiCreditNote
             sf = Nothing
 
             'Connect to the database.
-            If Me.mCPCon.ValidateConnection() <> 0 Then
+            If Me.mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 mCPEx.SetError(-103, , True)
                 Exit Try
             End If

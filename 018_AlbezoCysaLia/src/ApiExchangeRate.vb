@@ -153,7 +153,7 @@ Public Class ApiExchangeRate
             objCPEx.SetSource(oFrame)
             oFrame = Nothing
 
-            If mCPCon.ValidateConnection <> 0 Then
+            If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
                 objCPEx.SetError(-103, "", True, "")
                 Exit Try
             End If
@@ -226,7 +226,7 @@ Public Class ApiExchangeRate
             mCPEx.SetSource(oFrame)
             oFrame = Nothing
 
-            If mCPCon.ValidateConnection <> 0 Then
+            If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
                 Update = -103
                 objCPEx.SetError(-103, "", True, "")
                 Exit Try
@@ -288,7 +288,7 @@ Public Class ApiExchangeRate
             mCPEx.SetSource(oFrame)
             oFrame = Nothing
 
-            If mCPCon.ValidateConnection <> 0 Then
+            If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
                 objCPEx.SetError(-103, "", True, "")
                 Exit Try
             End If
@@ -402,7 +402,7 @@ Public Class ApiExchangeRate
             mCPEx.SetSource(oFrame)
             oFrame = Nothing
 
-            If mCPCon.ValidateConnection <> 0 Then
+            If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
                 objCPEx.SetError(-103, "", True, "")
                 Exit Try
             End If
@@ -463,7 +463,7 @@ Public Class ApiExchangeRate
             mCPEx.SetSource(oFrame)
             oFrame = Nothing
 
-            If mCPCon.ValidateConnection <> 0 Then
+            If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
                 objCPEx.SetError(-103, "", True, "")
                 Exit Try
             End If

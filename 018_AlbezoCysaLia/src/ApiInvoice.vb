@@ -630,7 +630,7 @@ L0:
 
             ' Each public method stops here with -103, before any SQL runs, when
             ' ValidateConnection reports a non-zero result.
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -688,7 +688,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -733,7 +733,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -817,7 +817,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 iRetCode = -103
                 thisException.SetError(iRetCode, "", True, "")
                 Exit Function
@@ -893,7 +893,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 iRetCode = -103
                 thisException.SetError(iRetCode, "", True, "")
                 Exit Function
@@ -1028,7 +1028,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 Dim iErr As Integer = -103
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
@@ -1141,7 +1141,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 Dim iErr As Integer = -103
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
@@ -1240,7 +1240,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 Dim iErr As Integer = -103
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
@@ -1342,7 +1342,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 Dim iErr As Integer = -103
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
@@ -1443,7 +1443,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 Dim iErr As Integer = -103
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
@@ -1562,7 +1562,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -1645,7 +1645,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 lRetVal = -103
                 thisException.SetError(lRetVal, "", True, "")
                 Exit Function
@@ -1822,7 +1822,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -1913,7 +1913,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -1993,7 +1993,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -2082,7 +2082,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -2170,7 +2170,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 thisException.SetError(-103, "", True, "")
                 Exit Function
             End If
@@ -2258,7 +2258,7 @@ L0:
             mCPEx.SetSource(thisMethod)
             thisMethod = Nothing
 
-            If mCPCon.ValidateConnection() <> 0 Then
+            If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
                 MarkInvoiceAsBatched = -103
                 thisException.SetError(MarkInvoiceAsBatched, "", True, "")
                 Exit Function

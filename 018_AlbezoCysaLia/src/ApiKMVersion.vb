@@ -506,7 +506,7 @@ Public Class ApiKMVersion
 
 				' The connection is checked first so the legacy component is never called with
 				' a connection string that is not valid.
-				If mCPCon.ValidateConnection <> 0 Then
+				If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 					.SetError(CPERR_CONNECTION_NOT_VALID)
 					Exit Try
 				End If
@@ -639,7 +639,7 @@ Public Class ApiKMVersion
 
 			With ex
 				'check validation
-				If mCPCon.ValidateConnection <> 0 Then
+				If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 					.SetError(CPERR_CONNECTION_NOT_VALID)
 					Exit Try
 				End If
@@ -730,7 +730,7 @@ Public Class ApiKMVersion
 
 			With ex
 
-				If mCPCon.ValidateConnection <> 0 Then
+				If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 					ret = CPERR_CONNECTION_NOT_VALID
 					.SetError(ret)
 					Exit Try
@@ -890,7 +890,7 @@ Public Class ApiKMVersion
 
 			With ex
 
-				If mCPCon.ValidateConnection <> 0 Then
+				If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 					ret = CPERR_CONNECTION_NOT_VALID
 					.SetError(ret)
 					Exit Try
@@ -984,7 +984,7 @@ Public Class ApiKMVersion
 			oStack = Nothing
 
 			With ex
-				If mCPCon.ValidateConnection <> 0 Then
+				If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 					ret = CPERR_CONNECTION_NOT_VALID
 					.SetError(ret)
 					Exit Try
@@ -1071,7 +1071,7 @@ Public Class ApiKMVersion
 			oStack = Nothing
 
 			With ex
-				If mCPCon.ValidateConnection <> 0 Then
+				If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 					ret = CPERR_CONNECTION_NOT_VALID
 					.SetError(ret)
 					Exit Try
@@ -1189,7 +1189,7 @@ Public Class ApiKMVersion
 			mCPEx.SetSource(oStack)
 			oStack = Nothing
 
-			If mCPCon.ValidateConnection <> 0 Then
+			If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 				ret = CPERR_CONNECTION_NOT_VALID
 				ex.SetError(ret)
 				Exit Try
@@ -1426,7 +1426,7 @@ Public Class ApiKMVersion
 			mCPEx.SetSource(oStack)
 			oStack = Nothing
 
-			If mCPCon.ValidateConnection <> 0 Then
+			If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 				ex.SetError(CPERR_CONNECTION_NOT_VALID)
 				Exit Try
 			End If
@@ -1695,7 +1695,7 @@ Public Class ApiKMVersion
 			mCPEx.SetSource(oStack)
 			oStack = Nothing
 
-			If mCPCon.ValidateConnection <> 0 Then
+			If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 				ex.SetError(CPERR_CONNECTION_NOT_VALID)
 				Exit Try
 
@@ -1747,7 +1747,7 @@ Public Class ApiKMVersion
 			oStack = Nothing
 
 			With ex
-				If mCPCon.ValidateConnection <> 0 Then
+				If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
 					ret = CPERR_CONNECTION_NOT_VALID
 					.SetError(ret)
 					Exit Try
