@@ -107,7 +107,7 @@ Public Class ApiFunctionSkill
 
             'validate connection
             If (mCPCon.ValidateConnection <> CPERR_SUCCESS) Then
-                oAPIEx.SetError(-103, "", True)
+                oAPIEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True)
             End If
 
             ' Empty, whitespace-only or Nothing XML means clear. All rows for the function are
@@ -222,7 +222,7 @@ Public Class ApiFunctionSkill
 
             'validate connection
             If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
-                oAPIEx.SetError(-103, "", True)
+                oAPIEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True)
             End If
 
             If Not COMUtility.IsValidId(sFunctionId) Then
@@ -431,7 +431,7 @@ Public Class ApiFunctionSkill
             If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
                 ' Returns -103 without deleting when the connection check fails. Returns 0 after
                 ' both deletes and -1 on an exception.
-                deleteAllFunctionSkills = -103
+                deleteAllFunctionSkills = CPERR_CONNECTION_NOT_VALID
                 oAPIEx.SetError(-deleteAllFunctionSkills, "", False)
                 Exit Try
             End If

@@ -250,7 +250,7 @@ Public Class ApiCreditNote
 
             'Connect to the database.
             If Me.mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                lRet = -103
+                lRet = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(lRet, , True)
                 Exit Try
             End If
@@ -331,7 +331,7 @@ Public Class ApiCreditNote
 
             'Connect to the database.
             If Me.mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                mCPEx.SetError(-103, , True)
+                mCPEx.SetError(CPERR_CONNECTION_NOT_VALID, , True)
                 Exit Try
             End If
 

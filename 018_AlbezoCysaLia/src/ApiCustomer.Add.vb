@@ -285,7 +285,7 @@ Partial Public Class ApiCustomer
             Me.InitializeGlobalContext()
 
             If Not validateConnection() Then
-                lResult = -103
+                lResult = CPERR_CONNECTION_NOT_VALID
                 oEx.SetError(lResult, "", True, "")
             End If
 

@@ -1194,7 +1194,7 @@ Public Class ApiEngProjectedResource
 
             InitializeGlobalContext()
             If Not validateConnection() Then
-                iRet = -103
+                iRet = CPERR_CONNECTION_NOT_VALID
                 Me.mCPEx.SetError(iRet)
             End If
 

@@ -154,7 +154,7 @@ Public Class ApiExchangeRate
             oFrame = Nothing
 
             If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
-                objCPEx.SetError(-103, "", True, "")
+                objCPEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Try
             End If
 
@@ -227,8 +227,8 @@ Public Class ApiExchangeRate
             oFrame = Nothing
 
             If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
-                Update = -103
-                objCPEx.SetError(-103, "", True, "")
+                Update = CPERR_CONNECTION_NOT_VALID
+                objCPEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Try
             End If
 
@@ -289,7 +289,7 @@ Public Class ApiExchangeRate
             oFrame = Nothing
 
             If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
-                objCPEx.SetError(-103, "", True, "")
+                objCPEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Try
             End If
 
@@ -403,7 +403,7 @@ Public Class ApiExchangeRate
             oFrame = Nothing
 
             If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
-                objCPEx.SetError(-103, "", True, "")
+                objCPEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Try
             End If
 
@@ -464,7 +464,7 @@ Public Class ApiExchangeRate
             oFrame = Nothing
 
             If mCPCon.ValidateConnection <> CPERR_SUCCESS Then
-                objCPEx.SetError(-103, "", True, "")
+                objCPEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Try
             End If
 

@@ -66,7 +66,7 @@ Partial Public Class ApiExpense
             'Initialize variables
             InitializeGlobalContext()
 
-            If validateConnection() = False Then lRetVal = -103 : cx.SetError(lRetVal, "", True, "")
+            If validateConnection() = False Then lRetVal = CPERR_CONNECTION_NOT_VALID : cx.SetError(lRetVal, "", True, "")
 
             ' validate input
             If Len(sId) > 0 Then

@@ -720,7 +720,7 @@ ExpenseAmount_Err:
 			objStack = Nothing
 
 			If mCPCon.ValidateConnection() Then
-				MarkExpenseReportAsBatched = -103
+				MarkExpenseReportAsBatched = CPERR_CONNECTION_NOT_VALID
 				cpEx.SetError(MarkExpenseReportAsBatched, "", True, "")
 				Exit Try
 			End If
@@ -797,7 +797,7 @@ ExpenseAmount_Err:
 			objStack = Nothing
 
 			If mCPCon.ValidateConnection() Then
-				cpEx.SetError(-103, "", True, "")
+				cpEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				Exit Try
 			End If
 
@@ -854,7 +854,7 @@ ExpenseAmount_Err:
 			objStack = Nothing
 
 			If mCPCon.ValidateConnection() Then
-				cpEx.SetError(-103, "", True, "")
+				cpEx.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				Exit Try
 			End If
 

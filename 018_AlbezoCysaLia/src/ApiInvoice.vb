@@ -631,7 +631,7 @@ L0:
             ' Each public method stops here with -103, before any SQL runs, when
             ' ValidateConnection reports a non-zero result.
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -689,7 +689,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -734,7 +734,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -818,7 +818,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                iRetCode = -103
+                iRetCode = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(iRetCode, "", True, "")
                 Exit Function
             End If
@@ -894,7 +894,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                iRetCode = -103
+                iRetCode = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(iRetCode, "", True, "")
                 Exit Function
             End If
@@ -1029,7 +1029,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                Dim iErr As Integer = -103
+                Dim iErr As Integer = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
             End If
@@ -1142,7 +1142,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                Dim iErr As Integer = -103
+                Dim iErr As Integer = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
             End If
@@ -1241,7 +1241,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                Dim iErr As Integer = -103
+                Dim iErr As Integer = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
             End If
@@ -1343,7 +1343,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                Dim iErr As Integer = -103
+                Dim iErr As Integer = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
             End If
@@ -1444,7 +1444,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                Dim iErr As Integer = -103
+                Dim iErr As Integer = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(iErr, "", True, "")
                 Exit Function
             End If
@@ -1563,7 +1563,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -1646,7 +1646,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                lRetVal = -103
+                lRetVal = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(lRetVal, "", True, "")
                 Exit Function
             End If
@@ -1823,7 +1823,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -1914,7 +1914,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -1994,7 +1994,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -2083,7 +2083,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -2171,7 +2171,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                thisException.SetError(-103, "", True, "")
+                thisException.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
                 Exit Function
             End If
 
@@ -2259,7 +2259,7 @@ L0:
             thisMethod = Nothing
 
             If mCPCon.ValidateConnection() <> CPERR_SUCCESS Then
-                MarkInvoiceAsBatched = -103
+                MarkInvoiceAsBatched = CPERR_CONNECTION_NOT_VALID
                 thisException.SetError(MarkInvoiceAsBatched, "", True, "")
                 Exit Function
             End If

@@ -689,7 +689,7 @@ ErrorHandler:
 			blnDuplicateRecord = False
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", False, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", False, "")
 				Exit Try
 			End If
 
@@ -756,7 +756,7 @@ ErrorHandler:
 
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", False, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", False, "")
 				GoTo TransEndGetKMById
 			End If
 			If sKMId.Length = 0 OrElse Not COMUtility.IsValidId(sKMId, True) Then
@@ -946,7 +946,7 @@ TransEndGetKMById:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", False, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", False, "")
 				Exit Try
 			End If
 
@@ -1014,7 +1014,7 @@ TransEndGetKMById:
 
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", False, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", False, "")
 				Exit Try
 			End If
 
@@ -1051,7 +1051,7 @@ TransEndGetKMById:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", False, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", False, "")
 				Exit Try
 			End If
 
@@ -1098,7 +1098,7 @@ TransEndGetKMById:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", False, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", False, "")
 				GoTo myExit
 			End If
 
@@ -1134,7 +1134,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", False, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", False, "")
 				GoTo myExit
 			End If
 
@@ -1172,7 +1172,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				nResult = -103
+				nResult = CPERR_CONNECTION_NOT_VALID
 				myCPE.SetError(nResult, "", False, "")
 				Return nResult
 			End If
@@ -1313,7 +1313,7 @@ myExit:
 
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				nResult = -103
+				nResult = CPERR_CONNECTION_NOT_VALID
 				myCPE.SetError(nResult, "", False, "")
 				Return nResult
 			End If
@@ -1377,7 +1377,7 @@ myExit:
 
 
 			If mCPCon.ValidateConnection() <> CPErrors.SUCCESS Then
-				nResult = -103
+				nResult = CPERR_CONNECTION_NOT_VALID
 				myCPE.SetError(nResult, "", False, "")
 				Return nResult
 			End If
@@ -1513,7 +1513,7 @@ myExit:
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
 
-				nResult = -103
+				nResult = CPERR_CONNECTION_NOT_VALID
 				myCPE.SetError(nResult, "", True, "")
 				GoTo myExit
 
@@ -1581,7 +1581,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				nResult = -103
+				nResult = CPERR_CONNECTION_NOT_VALID
 				myCPE.SetError(nResult, "", True, "")
 				GoTo myExit
 			End If
@@ -1648,7 +1648,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", True, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				GoTo myExit
 			End If
 
@@ -1883,7 +1883,7 @@ myExit:
 			End If
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", True, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				Return ds
 			End If
 
@@ -1943,7 +1943,7 @@ myExit:
 			End If
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", True, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				Return ds
 			End If
 
@@ -2069,7 +2069,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", True, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				GoTo myExit
 			End If
 
@@ -2372,7 +2372,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", True, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				GoTo myExit
 			End If
 
@@ -2419,7 +2419,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", True, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				GoTo myExit
 			End If
 
@@ -2501,7 +2501,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", False, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", False, "")
 				GoTo myExit
 			End If
 
@@ -2739,7 +2739,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				myCPE.SetError(-103, "", True, "")
+				myCPE.SetError(CPERR_CONNECTION_NOT_VALID, "", True, "")
 				GoTo myExit
 			End If
 
@@ -2829,7 +2829,7 @@ myExit:
 			sf = Nothing
 
 			If (mCPCon.ValidateConnection() <> CPErrors.SUCCESS) Then
-				nResult = -103
+				nResult = CPERR_CONNECTION_NOT_VALID
 				myCPE.SetError(nResult, "", True, "")
 				GoTo myExit
 			End If

@@ -36,7 +36,7 @@ Partial Public Class ApiOpportunity
 		' Finally, unless a later error code replaces it.
 		If Not bSuccess Then
 			'return the error in msgID
-			iErr = -103
+			iErr = CPERR_CONNECTION_NOT_VALID
 			mCPEx.SetError(iErr, "", True, "")
 		End If
 

@@ -56,7 +56,7 @@ Partial Public Class ApiOpportunity
             InitializeGlobalContext()
 
             If validateConnection() = False Then
-                iTempRet = -103
+                iTempRet = CPERR_CONNECTION_NOT_VALID
                 oCPE.SetError(iTempRet, "", True, "")
             End If
 

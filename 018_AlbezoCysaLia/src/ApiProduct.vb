@@ -1183,7 +1183,7 @@ Public Class ApiProduct
             'validate connection
             InitializeGlobalContext()
             If validateConnection() = False Then
-                ret = -103
+                ret = CPERR_CONNECTION_NOT_VALID
                 mErrEx.SetError(ret, "", True, "")
             End If
 
@@ -1350,7 +1350,7 @@ Public Class ApiProduct
                 End If
             End With
             If validateConnection() = False Then
-                ret = -103
+                ret = CPERR_CONNECTION_NOT_VALID
                 mErrEx.SetError(ret, "", False, "")
             End If
 
@@ -1538,7 +1538,7 @@ Public Class ApiProduct
 
             'validate connection
             If validateConnection() = False Then
-                ret = -103
+                ret = CPERR_CONNECTION_NOT_VALID
                 mErrEx.SetError(ret, "", True, "")
             End If
 
@@ -1653,7 +1653,7 @@ Public Class ApiProduct
             'validate connection
             InitializeGlobalContext()
             If validateConnection() = False Then
-                ret = -103
+                ret = CPERR_CONNECTION_NOT_VALID
                 mErrEx.SetError(ret, "", True, "")
             End If
 
@@ -1814,7 +1814,7 @@ Public Class ApiProduct
             InitializeGlobalContext()
             Dim ret As Integer
             If validateConnection() = False Then
-                ret = -103
+                ret = CPERR_CONNECTION_NOT_VALID
                 mErrEx.SetError(ret, "", True, "")
             End If
 

@@ -184,7 +184,7 @@ Partial Public Class ApiResource
 
             'check connection
             If Not validateConnection() Then
-                resultOfAdd = -103
+                resultOfAdd = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(resultOfAdd)
             End If
             ' A signature without a valid person id falls back to the user of the current

@@ -39,7 +39,7 @@ Partial Public Class ApiResource
             InitializeGlobalContext()
 
             If Not validateConnection() Then
-                iErr = -103
+                iErr = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(iErr, "", True, "")
             End If
 

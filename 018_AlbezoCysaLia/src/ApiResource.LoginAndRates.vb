@@ -117,7 +117,7 @@ Partial Public Class ApiResource
             InitializeGlobalContext()
 
             If Not validateConnection() Then
-                iReturn = -103
+                iReturn = CPERR_CONNECTION_NOT_VALID
                 oExc.SetError(iReturn, "", True, "")
             End If
 
@@ -327,7 +327,7 @@ Partial Public Class ApiResource
             InitializeGlobalContext()
 
             If Not validateConnection() Then
-                iReturn = -103
+                iReturn = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(iReturn, "", True, "")
             End If
             '* Changes to ResourceID, PWD, Login

@@ -25,7 +25,7 @@ Partial Public Class ApiResource
             Dim valid As Boolean = False
             valid = validateConnection()
             If (Not valid) Then
-                r = -103
+                r = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(r, "")
                 Exit Try
             End If

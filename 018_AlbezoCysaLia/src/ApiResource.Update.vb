@@ -48,7 +48,7 @@ Partial Public Class ApiResource
             Call InitializeGlobalContext()
             If validateConnection() <> True Then
 
-                lRetVal = -103
+                lRetVal = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(lRetVal, "", True, "")
 
             End If
@@ -838,7 +838,7 @@ Partial Public Class ApiResource
             Call InitializeGlobalContext()
             If validateConnection() <> True Then
 
-                lReturnVal = -103
+                lReturnVal = CPERR_CONNECTION_NOT_VALID
                 oeException.SetError(lReturnVal, "", True, "")
 
             End If
@@ -971,7 +971,7 @@ Partial Public Class ApiResource
             Call InitializeGlobalContext()
             If validateConnection() <> True Then
 
-                lRetVal = -103
+                lRetVal = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(lRetVal, "", False, "")
                 Exit Try
             End If

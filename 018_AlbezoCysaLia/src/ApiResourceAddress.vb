@@ -1420,8 +1420,8 @@ Public Class ApiResourceAddress
 			InitializeGlobalContext()
 
 			If Not validateConnection() Then
-				GetById = -103
-				mCPEx.SetError(-103, "")
+				GetById = CPERR_CONNECTION_NOT_VALID
+				mCPEx.SetError(CPERR_CONNECTION_NOT_VALID, "")
 				Exit Try
 			End If
 
@@ -1533,8 +1533,8 @@ Public Class ApiResourceAddress
 			InitializeGlobalContext()
 
 			If Not validateConnection() Then
-				Update = -103
-				mCPEx.SetError(-103, "")
+				Update = CPERR_CONNECTION_NOT_VALID
+				mCPEx.SetError(CPERR_CONNECTION_NOT_VALID, "")
 				Exit Try
 			End If
 

@@ -1101,7 +1101,7 @@ Partial Public Class ApiResourcePayroll
             InitializeGlobalContext()
 
             If Not validateConnection() Then
-                iRetValue = -103
+                iRetValue = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(iRetValue, "", False, "")
                 Exit Try
             End If
@@ -1211,7 +1211,7 @@ ContinueProc:
 
             InitializeGlobalContext()
             If Not validateConnection() Then
-                iRetValue = -103
+                iRetValue = CPERR_CONNECTION_NOT_VALID
                 mCPEx.SetError(iRetValue, "", False, "")
                 Exit Try
             End If

@@ -1209,7 +1209,7 @@ Public Class ApiResourceRate
 			InitializeGlobalContext()
 
 			If Not validateConnection() Then
-				GetById = -103 'return no connection available
+				GetById = CPERR_CONNECTION_NOT_VALID 'return no connection available
 				mCPEx.SetError(GetById, String.Empty, True, String.Empty)
 			End If
 
@@ -1306,7 +1306,7 @@ Public Class ApiResourceRate
 			InitializeGlobalContext()
 
 			If Not validateConnection() Then
-				Add = -103 'return no connection available
+				Add = CPERR_CONNECTION_NOT_VALID 'return no connection available
 				mCPEx.SetError(Add, String.Empty, False, String.Empty)
 				' Exit Function inside Try still runs the Finally block, so the error is
 				' written to the logs.
@@ -1424,7 +1424,7 @@ Public Class ApiResourceRate
 			InitializeGlobalContext()
 
 			If Not validateConnection() Then
-				Update = -103 'return no connection available
+				Update = CPERR_CONNECTION_NOT_VALID 'return no connection available
 				mCPEx.SetError(Update, String.Empty, False, String.Empty)
 				Exit Function
 			End If
