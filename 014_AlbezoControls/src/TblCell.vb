@@ -42,7 +42,7 @@ Public Class TblCell
         CheckBox = 4
         MonthForInteger = 5
         Hyperlink = 6
-        ' Unset: Tbl.7 tests an unset display mode as 0.
+        ' Unset: FormatTable tests an unset display mode as 0.
         NotSet = 0
     End Enum
 

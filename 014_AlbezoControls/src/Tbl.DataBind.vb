@@ -443,7 +443,7 @@ Partial Public Class Tbl
         colInteger = 2
         colNumber = 3
         colDate = 4
-        ' TblCell's name for colString: the cells made colString (Tbl.7) are the ones it sanitizes.
+        ' TblCell's name for colString: the cells made colString (FormatTable) are the ones it sanitizes.
         colText = 0
     End Enum
 
@@ -512,7 +512,7 @@ Partial Public Class Tbl
         Normal = 0
         Crosstab = 1
         Group = 2
-        ' Tbl.8 compares m_intType with it: "Calendar mode (1)".
+        ' FormatCellByCell compares m_intType with it: "Calendar mode (1)".
         Calendar = 1
     End Enum
 
