@@ -121,11 +121,11 @@ L0:
                 If Not TypeOf oDBConnection Is TransactionHelper Then
                     If oDBConnection Is Nothing OrElse oDBConnection = String.Empty Then
                         COMUtils.GetDatabaseType(sConnection)
-                        oConnection = CreateConnection(CStr(COMUtils.DecryptString(sConnection)))
+                        oConnection = CreateConnection(COMUtils.DecryptString(sConnection))
                         .ActiveConnection = oConnection
                     Else
                         COMUtils.GetDatabaseType(oDBConnection)
-                        oConnection = CreateConnection(CStr(COMUtils.DecryptString(oDBConnection)))
+                        oConnection = CreateConnection(COMUtils.DecryptString(oDBConnection))
                         .ActiveConnection = oConnection
                     End If
                 Else

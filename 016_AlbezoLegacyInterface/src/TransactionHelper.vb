@@ -17,7 +17,7 @@ Class TransactionHelper
 
     Public ReadOnly Property Connection() As ADODB.Connection
         Get
-            Return CType(Me.mDBConnection, ADODB.Connection)
+            Return Me.mDBConnection
         End Get
     End Property 
 

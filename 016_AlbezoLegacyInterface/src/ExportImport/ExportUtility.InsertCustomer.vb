@@ -177,7 +177,7 @@ Namespace ExportImport
                             End Select
 
                             iParamCount = iParamCount + 1
-                            sFields = sFields & CStr(sLibField) & ", "
+                            sFields = sFields & sLibField & ", "
                             sValues = sValues & "?, "
                     End Select
                 Next

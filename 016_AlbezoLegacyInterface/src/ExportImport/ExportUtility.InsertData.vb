@@ -152,18 +152,18 @@ Partial Friend Module ExportUtility
                             valuetype = LCase(arrValues(2))
                             Select Case valuetype
                                 Case "id", "idlookup"
-                                    curval(maxrows) = CType(New Object() {hCollection.Keys(o), DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                    curval(maxrows) = New Object() {hCollection.Keys(o), DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(arrValues(0))}
                                 Case "nvarchar"
-                                    curval(maxrows) = CType(New Object() {hCollection.Keys(o), DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                    curval(maxrows) = New Object() {hCollection.Keys(o), DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}
                                 Case "ntext"
-                                    curval(maxrows) = CType(New Object() {hCollection.Keys(o), DataTypeEnum.adLongVarWChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                    curval(maxrows) = New Object() {hCollection.Keys(o), DataTypeEnum.adLongVarWChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}
                                 Case "lookup/country", "lookup"
-                                    curval(maxrows) = CType(New Object() {hCollection.Keys(o), DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                    curval(maxrows) = New Object() {hCollection.Keys(o), DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}
                                 Case "boolean"
                                     ' A non-numeric flag becomes 0, e.g. "Yes" gives 0 and "1"
                                     ' gives 1.
                                     If IsNumeric(arrValues(0)) Then iBoolVal = CShort(arrValues(0)) Else iBoolVal = 0
-                                    curval(maxrows) = CType(New Object() {hCollection.Keys(o), DataTypeEnum.adBoolean, ParameterDirectionEnum.adParamInput, 1, iBoolVal}, Object())
+                                    curval(maxrows) = New Object() {hCollection.Keys(o), DataTypeEnum.adBoolean, ParameterDirectionEnum.adParamInput, 1, iBoolVal}
                             End Select
                             maxrows = maxrows + 1
 
@@ -180,9 +180,9 @@ Partial Friend Module ExportUtility
                     o = UBound(curval)
                     ReDim Preserve curval(o + 3)
 
-                    curval((o + 1)) = CType(New Object() {"CustomerId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}, Object())
-                    curval((o + 2)) = CType(New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}, Object())
-                    curval((o + 3)) = CType(New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}, Object())
+                    curval((o + 1)) = New Object() {"CustomerId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}
+                    curval((o + 2)) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}
+                    curval((o + 3)) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}
                     COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sCustinsertsql, New Object() {curval})
 
                     ' Second pass, run only after the Customer row is inserted. The billing
@@ -198,8 +198,8 @@ Partial Friend Module ExportUtility
                                 ' ReDim Preserve resizes the shared parameter array to this
                                 ' statement's count. Every slot kept is overwritten below.
                                 ReDim Preserve curval(1)
-                                curval(0) = CType(New Object() {"CustomerID", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}, Object())
-                                curval(1) = CType(New Object() {"BillingOfficeID", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                curval(0) = New Object() {"CustomerID", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}
+                                curval(1) = New Object() {"BillingOfficeID", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(arrValues(0))}
                                 COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sCustinsertsql, New Object() {curval})
                             End If
 
@@ -208,14 +208,14 @@ Partial Friend Module ExportUtility
                             If Len(Trim(arrValues(0))) > 0 Then
                                 sCustinsertsql = "insert into UDFCode(EntityId, ItemName, Entity, UDFCode, UpdatedOn, UpdatedBy) values (?, ?, 'CUS', ?, GetDate(), ?)"
                                 ReDim Preserve curval(3)
-                                curval(0) = CType(New Object() {"EntityId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}, Object())
+                                curval(0) = New Object() {"EntityId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}
                                 ' ItemName is the key lowercased with its prefix recapitalised,
                                 ' e.g. "CUSTOMERCODE2" becomes "CustomerCode2". The length does
                                 ' not change, so Len of the key is its exact size.
-                                curval(1) = CType(New Object() {"ItemName", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(hCollection.Keys(iArr)), COMUtils.VB2SQLString(Replace(LCase(hCollection.Keys(iArr)), "customercode", "CustomerCode"))}, Object())
+                                curval(1) = New Object() {"ItemName", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(hCollection.Keys(iArr)), COMUtils.VB2SQLString(Replace(LCase(hCollection.Keys(iArr)), "customercode", "CustomerCode"))}
                                 ' The code value is bound as a GUID, so it must be a GUID string.
-                                curval(2) = CType(New Object() {"UDFCode", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(arrValues(0))}, Object())
-                                curval(3) = CType(New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}, Object())
+                                curval(2) = New Object() {"UDFCode", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(arrValues(0))}
+                                curval(3) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}
                                 COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sCustinsertsql, New Object() {curval})
                             End If
 
@@ -230,10 +230,10 @@ Partial Friend Module ExportUtility
                                     If Len(Trim(arrValues(0))) > 0 Then
                                         sCustinsertsql = "insert into UDFText(EntityId, ItemName, Entity, UDFText, UpdatedOn, UpdatedBy) values (?, ?, 'CUS', ?, GetDate(), ?)"
                                         ReDim Preserve curval(3)
-                                        curval(0) = CType(New Object() {"EntityId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}, Object())
-                                        curval(1) = CType(New Object() {"ItemName", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(hCollection.Keys(iArr)), COMUtils.VB2SQLString(Replace(LCase(hCollection.Keys(iArr)), "customertext", "CustomerText"))}, Object())
-                                        curval(2) = CType(New Object() {"UDFText", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Len(COMUtils.VB2SQLString(arrValues(0))), COMUtils.VB2SQLString(arrValues(0))}, Object())
-                                        curval(3) = CType(New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}, Object())
+                                        curval(0) = New Object() {"EntityId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}
+                                        curval(1) = New Object() {"ItemName", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(hCollection.Keys(iArr)), COMUtils.VB2SQLString(Replace(LCase(hCollection.Keys(iArr)), "customertext", "CustomerText"))}
+                                        curval(2) = New Object() {"UDFText", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Len(COMUtils.VB2SQLString(arrValues(0))), COMUtils.VB2SQLString(arrValues(0))}
+                                        curval(3) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}
                                         COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sCustinsertsql, New Object() {curval})
                                     End If
 
@@ -243,12 +243,12 @@ Partial Friend Module ExportUtility
                                     If IsNumeric(Trim(arrValues(0))) Then
                                         sCustinsertsql = "insert into UDFNumber(EntityId, ItemName, Entity, UDFNumber, UpdatedOn, UpdatedBy) values (?, ?, 'CUS', ?, GetDate(), ?)"
                                         ReDim Preserve curval(3)
-                                        curval(0) = CType(New Object() {"EntityId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}, Object())
+                                        curval(0) = New Object() {"EntityId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}
                                         ' Numeric and date rows also use the CustomerText name,
                                         ' e.g. "customertext3" becomes "CustomerText3".
-                                        curval(1) = CType(New Object() {"ItemName", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(hCollection.Keys(iArr)), COMUtils.VB2SQLString(Replace(LCase(hCollection.Keys(iArr)), "customertext", "CustomerText"))}, Object())
-                                        curval(2) = CType(New Object() {"UDFNumber", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 28, arrValues(0), 28, 4}, Object())
-                                        curval(3) = CType(New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}, Object())
+                                        curval(1) = New Object() {"ItemName", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(hCollection.Keys(iArr)), COMUtils.VB2SQLString(Replace(LCase(hCollection.Keys(iArr)), "customertext", "CustomerText"))}
+                                        curval(2) = New Object() {"UDFNumber", DataTypeEnum.adNumeric, ParameterDirectionEnum.adParamInput, 28, arrValues(0), 28, 4}
+                                        curval(3) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}
                                         COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sCustinsertsql, New Object() {curval})
                                     End If
 
@@ -256,10 +256,10 @@ Partial Friend Module ExportUtility
                                     If IsDate(arrValues(0)) Then
                                         sCustinsertsql = "insert into UDFDate(EntityId, ItemName, Entity, UDFDate, UpdatedOn, UpdatedBy) values (?, ?, 'CUS', ?, GetDate(), ?)"
                                         ReDim Preserve curval(3)
-                                        curval(0) = CType(New Object() {"EntityId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}, Object())
-                                        curval(1) = CType(New Object() {"ItemName", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(hCollection.Keys(iArr)), COMUtils.VB2SQLString(Replace(LCase(hCollection.Keys(iArr)), "customertext", "CustomerText"))}, Object())
-                                        curval(2) = CType(New Object() {"UDFDate", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0, CDate(arrValues(0))}, Object())
-                                        curval(3) = CType(New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}, Object())
+                                        curval(0) = New Object() {"EntityId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}
+                                        curval(1) = New Object() {"ItemName", DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, Len(hCollection.Keys(iArr)), COMUtils.VB2SQLString(Replace(LCase(hCollection.Keys(iArr)), "customertext", "CustomerText"))}
+                                        curval(2) = New Object() {"UDFDate", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, 0, CDate(arrValues(0))}
+                                        curval(3) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}
                                         COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sCustinsertsql, New Object() {curval})
                                     End If
 
@@ -334,18 +334,18 @@ Partial Friend Module ExportUtility
 
                                     Select Case valuetype
                                         Case "id", "idlookup"
-                                            curval(iArr) = CType(New Object() {hCollection.Keys(iArr), DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                            curval(iArr) = New Object() {hCollection.Keys(iArr), DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(arrValues(0))}
                                         Case "nvarchar"
-                                            curval(iArr) = CType(New Object() {hCollection.Keys(iArr), DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                            curval(iArr) = New Object() {hCollection.Keys(iArr), DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}
                                         Case "ntext"
-                                            curval(iArr) = CType(New Object() {hCollection.Keys(iArr), DataTypeEnum.adLongVarWChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                            curval(iArr) = New Object() {hCollection.Keys(iArr), DataTypeEnum.adLongVarWChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}
                                         Case "lookup/country", "lookup"
-                                            curval(iArr) = CType(New Object() {hCollection.Keys(iArr), DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                            curval(iArr) = New Object() {hCollection.Keys(iArr), DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}
                                         Case "boolean"
                                             If IsNumeric(arrValues(0)) Then iBoolVal = CShort(arrValues(0)) Else iBoolVal = 0
-                                            curval(iArr) = CType(New Object() {hCollection.Keys(iArr), DataTypeEnum.adBoolean, ParameterDirectionEnum.adParamInput, 1, iBoolVal}, Object())
+                                            curval(iArr) = New Object() {hCollection.Keys(iArr), DataTypeEnum.adBoolean, ParameterDirectionEnum.adParamInput, 1, iBoolVal}
                                         Case "varchar"
-                                            curval(iArr) = CType(New Object() {hCollection.Keys(iArr), DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}, Object())
+                                            curval(iArr) = New Object() {hCollection.Keys(iArr), DataTypeEnum.adVarChar, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), COMUtils.VB2SQLString(arrValues(0))}
                                         Case "date"
                                             If IsDate(arrValues(0)) Then
                                                 ' An unparsable contact date is stored as NULL
@@ -354,7 +354,7 @@ Partial Friend Module ExportUtility
                                             Else
                                                 dtTmp = DBNull.Value
                                             End If
-                                            curval(iArr) = CType(New Object() {hCollection.Keys(iArr), DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), dtTmp}, Object())
+                                            curval(iArr) = New Object() {hCollection.Keys(iArr), DataTypeEnum.adDBTimeStamp, ParameterDirectionEnum.adParamInput, CShort(arrValues(1)), dtTmp}
 
                                     End Select
                                 Next iArr
@@ -371,14 +371,14 @@ Partial Friend Module ExportUtility
                                 ' in the order is what matters.
                                 ReDim Preserve curval(z + 5)
 
-                                curval((z + 1)) = CType(New Object() {"CustomerId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}, Object())
-                                curval((z + 2)) = CType(New Object() {"CustomerId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sCont_ID)}, Object())
-                                curval((z + 3)) = CType(New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}, Object())
+                                curval((z + 1)) = New Object() {"CustomerId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sComp_ID)}
+                                curval((z + 2)) = New Object() {"CustomerId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sCont_ID)}
+                                curval((z + 3)) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}
 
-                                curval((z + 4)) = CType(New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}, Object())
+                                curval((z + 4)) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(msResourceId)}
                                 ' Name holds the full name built by GetFullName above, the same
                                 ' text used in the report.
-                                curval((z + 5)) = CType(New Object() {"Name", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 255, COMUtils.VB2SQLString(sCont_Name)}, Object())
+                                curval((z + 5)) = New Object() {"Name", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 255, COMUtils.VB2SQLString(sCont_Name)}
                                 COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sCustinsertsql, New Object() {curval})
 
                                 udtNew(iCount).stContacts(i).sAction = esAction.cpAdded

@@ -158,7 +158,7 @@ ErrHandler:
 
     instruct = oXMLDoc.CreateProcessingInstruction("xml", " version=""1.0""")
     ' The document is still empty, so the declaration becomes its first node.
-    oXMLDoc.InsertBefore(CType(instruct, XmlNode), CType(oXMLDoc.ChildNodes.Item(0), XmlNode))
+    oXMLDoc.InsertBefore(CType(instruct, XmlNode), oXMLDoc.ChildNodes.Item(0))
 
     oImportNode = oXMLDoc.CreateElement("import")
     oXMLDoc.AppendChild(oImportNode)

@@ -159,8 +159,8 @@ Namespace Project
                                 .FieldFormat = CShort(rstResults.Fields("FieldFormat").Value)
                                 .LockedAfterEntry = CType(rstResults.Fields("LockedAfterEntry").Value, Boolean)
                                 .Mandatory = CType(rstResults.Fields("Mandatory").Value, Boolean)
-                                .Maximum = CType(rstResults.Fields("Maximum").Value, Object)
-                                .Minimum = CType(rstResults.Fields("Minimum").Value, Object)
+                                .Maximum = rstResults.Fields("Maximum").Value
+                                .Minimum = rstResults.Fields("Minimum").Value
                                 .NotEditable = CType(rstResults.Fields("NotEditable").Value, Boolean)
                                 .SystemMandatory = CType(rstResults.Fields("SystemMandatory").Value, Boolean)
                                 .UnUsed = False
