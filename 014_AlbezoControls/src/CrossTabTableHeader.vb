@@ -864,12 +864,12 @@ Public Class CrossTabTableHeader
                             oTemplate.ID = oReader.GetValue(m_iHeaderLookupColumnIndex).ToString
                             oTemplate.Text = oReader.GetValue(m_iHeaderLookUpColumnTitleIndex).ToString
                         Else
-                            oTemplate.ID = CType(oReader.GetValue(m_iHeaderGroupColumnIndex).ToString + oReader.GetValue(m_iHeaderLookupColumnIndex).ToString, String)
+                            oTemplate.ID = oReader.GetValue(m_iHeaderGroupColumnIndex).ToString + oReader.GetValue(m_iHeaderLookupColumnIndex).ToString
                             If m_oColumnGroupTemplate Is Nothing Then
-                                oTemplate.Text = CType(oReader.GetValue(m_iHeaderGroupColumnTitleIndex).ToString + oReader.GetValue(m_iHeaderLookUpColumnTitleIndex).ToString, String)
+                                oTemplate.Text = oReader.GetValue(m_iHeaderGroupColumnTitleIndex).ToString + oReader.GetValue(m_iHeaderLookUpColumnTitleIndex).ToString
                             Else
                                 oTemplate.Text = oReader.GetValue(m_iHeaderLookUpColumnTitleIndex).ToString
-                                AddColumnGroup(CStr(oReader.GetValue(m_iHeaderGroupColumnIndex).ToString), CStr(oReader.GetValue(m_iHeaderGroupColumnTitleIndex).ToString))
+                                AddColumnGroup(oReader.GetValue(m_iHeaderGroupColumnIndex).ToString, oReader.GetValue(m_iHeaderGroupColumnTitleIndex).ToString)
                             End If
                         End If
                         oTemplate.CrossTabColumnId = oTemplate.ID & "-" & iIndex.ToString(NumberFormatInfo.InvariantInfo)
@@ -893,7 +893,7 @@ Public Class CrossTabTableHeader
 
                         Me.m_oConvertedColumns.Add(CType(iCount, Object), oTemplate)
                         iCount += 1
-                        AddColumnGroup(CStr(oTemplate.ID), CStr(oReader.GetValue(m_iHeaderLookUpColumnTitleIndex).ToString))
+                        AddColumnGroup(oTemplate.ID, oReader.GetValue(m_iHeaderLookUpColumnTitleIndex).ToString)
                     Next
                 Else
                     RaiseMessageToEventLog(Albezo.CommonServices.Utility.CPEventSource.Controls, EventLogEntryType.Error, "Please check the value of HeaderGroupColumnIndex and DataColumnTotal properties.")
@@ -1021,12 +1021,12 @@ Public Class CrossTabTableHeader
                         oTemplate.ID = odr(Me.m_iHeaderLookupColumnIndex).ToString
                         oTemplate.Text = odr(Me.m_iHeaderLookUpColumnTitleIndex).ToString
                     Else
-                        oTemplate.ID = CType(odr(m_iHeaderGroupColumnIndex).ToString + odr(m_iHeaderLookupColumnIndex).ToString, String)
+                        oTemplate.ID = odr(m_iHeaderGroupColumnIndex).ToString + odr(m_iHeaderLookupColumnIndex).ToString
                         If m_oColumnGroupTemplate Is Nothing Then
-                            oTemplate.Text = CType(odr(m_iHeaderGroupColumnTitleIndex).ToString + odr(m_iHeaderLookUpColumnTitleIndex).ToString, String)
+                            oTemplate.Text = odr(m_iHeaderGroupColumnTitleIndex).ToString + odr(m_iHeaderLookUpColumnTitleIndex).ToString
                         Else
                             oTemplate.Text = odr(m_iHeaderLookUpColumnTitleIndex).ToString
-                            AddColumnGroup(CStr(odr(m_iHeaderGroupColumnIndex).ToString), CStr(odr(m_iHeaderGroupColumnTitleIndex).ToString))
+                            AddColumnGroup(odr(m_iHeaderGroupColumnIndex).ToString, odr(m_iHeaderGroupColumnTitleIndex).ToString)
                         End If
                     End If
                     oTemplate.CrossTabColumnId = oTemplate.ID & "-" & iIndex.ToString(NumberFormatInfo.InvariantInfo)
@@ -1046,7 +1046,7 @@ Public Class CrossTabTableHeader
                     oTemplate.ID = odr(Me.m_iHeaderLookupColumnIndex).ToString
                     oTemplate.CrossTabColumnId = oTemplate.ID & "-" & iIndex.ToString(NumberFormatInfo.InvariantInfo)
                     Me.m_oConvertedColumns.Add(CType(datacount * (Me.m_oColumns.Count) + iIndex, Object), oTemplate)
-                    AddColumnGroup(CStr(oTemplate.ID), CStr(odr(Me.m_iHeaderLookUpColumnTitleIndex).ToString))
+                    AddColumnGroup(oTemplate.ID, odr(Me.m_iHeaderLookUpColumnTitleIndex).ToString)
                 Next iIndex
             Else
                 RaiseMessageToEventLog(Albezo.CommonServices.Utility.CPEventSource.Controls, EventLogEntryType.Error, "Please check the value of HeaderGroupColumnIndex and DataColumnTotal properties.")
@@ -1266,7 +1266,7 @@ Public Class CrossTabTableHeader
                 Next iIndex
                 For index = 0 To Me.m_iDataColumnTotal - 1
                     If Me.m_iDataGroupColumnIndex.Equals(-1) Then
-                        sColName = CStr(odr(Me.m_iDataLookupColumnIndex).ToString) + "-" + index.ToString()
+                        sColName = odr(Me.m_iDataLookupColumnIndex).ToString + "-" + index.ToString()
                         drNew(sColName) = odr((Me.m_iDataValueStartIndex + index))
                     Else
                         sColName = odr(Me.m_iDataGroupColumnIndex).ToString + odr(Me.m_iDataLookupColumnIndex) + "-" + index.ToString
@@ -1334,10 +1334,10 @@ Public Class CrossTabTableHeader
                 iGroupIndex = 0
                 iColumnAddIndex = 0
                 For iLoop = 0 To Me.m_oColumnGroups.Count - 1
-                    oParent1 = CType(Me.m_oColumnGroups(iLoop), Object)
+                    oParent1 = Me.m_oColumnGroups(iLoop)
 
                     iColumnIndexAdd = iColumnAddIndex
-                    iColumnAddIndex += CType(Me.m_oColumnGroups(iLoop), Object).Columns
+                    iColumnAddIndex += Me.m_oColumnGroups(iLoop).Columns
                     iExcludeGroupTemp = False
                     bLocalLoop = True
                     For iColumnIndex = iColumnIndexAdd To iColumnAddIndex - 1
@@ -1489,10 +1489,10 @@ Public Class CrossTabTableHeader
                         Case ICrossTabTableHeader.RowLevelTotalCalculationType.Sum
                             oDr("TotalColumn" & datacount.ToString) = dDecimal
                         Case ICrossTabTableHeader.RowLevelTotalCalculationType.Average
-                            oDr("TotalColumn" & datacount.ToString) = CType(dDecimal / CDec(iColumnAmount), Decimal)
+                            oDr("TotalColumn" & datacount.ToString) = dDecimal / CDec(iColumnAmount)
                         Case ICrossTabTableHeader.RowLevelTotalCalculationType.Both
                             oDr("TotalColumn" & datacount.ToString & "t") = dDecimal
-                            oDr("TotalColumn" & datacount.ToString & "a") = CType(dDecimal / CDec(iColumnAmount), Decimal)
+                            oDr("TotalColumn" & datacount.ToString & "a") = dDecimal / CDec(iColumnAmount)
                         Case Else
                     End Select
                 Next iIndex
@@ -1511,7 +1511,7 @@ Public Class CrossTabTableHeader
     Private Sub SetZeroForADataRow(ByRef odr As DataRow, ByVal iCount As Integer)
         Dim i As Integer
 
-        For i = m_iRowColumnLength To CType(iCount - 1, Integer)
+        For i = m_iRowColumnLength To iCount - 1
             odr(i) = 0
         Next
     End Sub
@@ -1556,7 +1556,7 @@ Public Class CrossTabTableHeader
                 If (datacount Mod columnCount = 0) Then
                     For index = 0 To m_iDataColumnTotal - 1
                         sCol = oHt(datacount).Id + "-" + index.ToString(NumberFormatInfo.InvariantInfo)
-                        dcNew = New DataColumn(sCol, oReader.GetFieldType(CType(Me.m_iDataValueStartIndex + index, Integer)))
+                        dcNew = New DataColumn(sCol, oReader.GetFieldType(Me.m_iDataValueStartIndex + index))
                         m_oColumnNameList.Add(sCol)
                         m_oColumnHasData.Add(sCol, False)
                         dtColumn.Columns.Add(dcNew)

@@ -1192,18 +1192,18 @@ Public Class LayoutPanel
 
         For Each oNode In xmlNodeList
             objShape = New LayoutShape
-            objShape.ID = CType(oNode.Attributes("id").Value, String)
-            objShape.Name = CType(oNode.Attributes("name").Value, String)
-            objShape.Type = CType(oNode.Attributes("type").Value, String)
-            objShape.PosX = CType(oNode.Attributes("posX").Value, String)
-            objShape.PosY = CType(oNode.Attributes("posY").Value, String)
-            objShape.Img = CType(oNode.Attributes("img").Value, String)
-            objShape.DialogURL = CType(oNode.Attributes("dialogURL").Value, String)
+            objShape.ID = oNode.Attributes("id").Value
+            objShape.Name = oNode.Attributes("name").Value
+            objShape.Type = oNode.Attributes("type").Value
+            objShape.PosX = oNode.Attributes("posX").Value
+            objShape.PosY = oNode.Attributes("posY").Value
+            objShape.Img = oNode.Attributes("img").Value
+            objShape.DialogURL = oNode.Attributes("dialogURL").Value
             If Not IsNothing(oNode.Attributes("overImg")) Then
-                objShape.OverLayImg = CType(oNode.Attributes("overImg").Value, String)
+                objShape.OverLayImg = oNode.Attributes("overImg").Value
             End If
             If Not IsNothing(oNode.Attributes("borderColor")) Then
-                objShape.BorderColor = CType(oNode.Attributes("borderColor").Value, String)
+                objShape.BorderColor = oNode.Attributes("borderColor").Value
             End If
 
             If Not IsNothing(oNode.Attributes("borderWidth")) Then
@@ -1235,15 +1235,15 @@ Public Class LayoutPanel
 
         For Each oNode In xmlNodeList
             objConnection = New LayoutConnection
-            objConnection.ID = CType(oNode.Attributes("ID").Value, String)
-            objConnection.FromID = CType(oNode.Attributes("fromID").Value, String)
-            objConnection.ToID = CType(oNode.Attributes("toID").Value, String)
-            objConnection.Type = CType(oNode.Attributes("type").Value, String)
-            objConnection.Name = CType(oNode.Attributes("name").Value, String)
-            objConnection.Img = CType(oNode.Attributes("img").Value, String)
-            objConnection.DialogURL = CType(oNode.Attributes("dialogURL").Value, String)
+            objConnection.ID = oNode.Attributes("ID").Value
+            objConnection.FromID = oNode.Attributes("fromID").Value
+            objConnection.ToID = oNode.Attributes("toID").Value
+            objConnection.Type = oNode.Attributes("type").Value
+            objConnection.Name = oNode.Attributes("name").Value
+            objConnection.Img = oNode.Attributes("img").Value
+            objConnection.DialogURL = oNode.Attributes("dialogURL").Value
             If Not IsNothing(oNode.Attributes("borderColor")) Then
-                objConnection.BorderColor = CType(oNode.Attributes("borderColor").Value, String)
+                objConnection.BorderColor = oNode.Attributes("borderColor").Value
             End If
 
             If Not IsNothing(oNode.Attributes("borderWidth")) Then

@@ -383,7 +383,7 @@ Partial Public Class Tbl
                         oRow = .CreateHeaderRow
                         oNodeListTblParam = oNodeList(r).SelectNodes("cell")
                         For c = 0 To oNodeListTblParam.Count - 1
-                            oCell = CType(oRow.AddHeaderCell(New TblCell), TblCell)
+                            oCell = oRow.AddHeaderCell(New TblCell)
                             oCell.DeSerialize(oNodeListTblParam.Item(c))
                         Next
                     Next

@@ -71,7 +71,7 @@ Partial Public Class Tbl
 
       dt.Columns.Add(New DataColumn(strColKey))
       ' From here on arr holds the column index of each sort key instead of its text.
-      arr(i) = CType(_htRowColumns(strColKey), Object).intIdx
+      arr(i) = _htRowColumns(strColKey).intIdx
     Next i
     dt.Columns.Add(New DataColumn("rowIdx"))
 
@@ -201,7 +201,7 @@ Partial Public Class Tbl
       strColKey = arrTmp(j)
 
       If _htRowColumns.ContainsKey(strColKey) Then
-        intHeaderColIdx = CType(_htRowColumns(strColKey), Object).intIdx
+        intHeaderColIdx = _htRowColumns(strColKey).intIdx
 
         tcRow.Cells.Add(oTblRow.Cells(intHeaderColIdx))
         tcRowTmp = New TableCell

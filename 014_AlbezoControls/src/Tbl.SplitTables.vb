@@ -278,7 +278,7 @@ Partial Public Class Tbl
                     End Select
                     'Flat
                     'add Header to table
-                    .Rows.Add(CType(Me.Rows(0), System.Web.UI.WebControls.TableRow))
+                    .Rows.Add(Me.Rows(0))
                     'Check the Height
                     If Me.Header.Rows(intR).Cells(0).Height.IsEmpty = True Then
                         _intHeaderHeight = CInt(_intHeaderHeight + Me.Header.Rows(intR).Height.Value)

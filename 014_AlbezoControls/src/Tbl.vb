@@ -493,7 +493,7 @@ Public Class CPTSqlParameter
                     ParamValue = CType(oNode.SelectSingleNode("value").InnerText, Long)
 
                 Case DbType.String
-                    ParamValue = CType(oNode.SelectSingleNode("value").InnerText, String)
+                    ParamValue = oNode.SelectSingleNode("value").InnerText
 
                 Case DbType.Decimal, DbType.Currency
                     ParamValue = CType(oNode.SelectSingleNode("value").InnerText, Decimal)

@@ -1012,7 +1012,7 @@ Utility.AddANode(oDoc, oNode, "Width", Me.Width.Value.ToString)
 ' Width.ToString keeps the unit, for example "120px" or "50%". The Width node above
 ' holds only the number, 120 or 50. DeSerialize rebuilds Width from the Width node
 ' alone.
-Utility.AddANode(oDoc, oNode, "Unit", CType(Me.Width.ToString, String))
+Utility.AddANode(oDoc, oNode, "Unit", Me.Width.ToString)
 
 Utility.AddANode(oDoc, oNode, "AllowColSort", Me.AllowColSort)
 Utility.AddANode(oDoc, oNode, "FilterType", CType(Me.FilterType, Integer))

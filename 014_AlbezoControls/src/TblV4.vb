@@ -66,7 +66,7 @@ Partial Public Class Tbl
 
                         ' The indent is 18px per level less 9, so level 1 gives 9px and level 3
                         ' gives 45px.
-                        oTable.Rows(iRowIdx).Cells(iCellIdx).Controls.Add(New LiteralControl("<span style=""padding-left:" & CInt((arrIndentLevel(iRowIdx) * 18) - 9).ToString & "px; Height:100%;"">&nbsp;</span>"))
+                        oTable.Rows(iRowIdx).Cells(iCellIdx).Controls.Add(New LiteralControl("<span style=""padding-left:" & ((arrIndentLevel(iRowIdx) * 18) - 9).ToString & "px; Height:100%;"">&nbsp;</span>"))
                         For iLoopIdx = 0 To oIndentCell.Controls.Count - 1
                             oTable.Rows(iRowIdx).Cells(iCellIdx).Controls.Add(oIndentCell.Controls(0))
                         Next iLoopIdx
@@ -294,7 +294,7 @@ Partial Public Class Tbl
                             If Rows.Count > 0 Then
                                 ' The average is over this table's Rows.Count: a sum of 30 over 4
                                 ' rows gives 7.5. With no rows it stays 0.
-                                decAvg = CDec(arrSummary.Item(iCtr) / Rows.Count)
+                                decAvg = arrSummary.Item(iCtr) / Rows.Count
                             End If
                             If oHold.DisplayFormat.Length = 0 Then
                                 tmpCell.Text = FormatNumber(decAvg, oHold.DecimalPlace,,,)
@@ -384,21 +384,21 @@ Partial Public Class Tbl
                 oCurColHeader = CType(oTmpRow.Cells(iColIdx), TblColumn)
                 ' Only TblColumn templates supply a tooltip; with TblCell templates sTitle stays
                 ' empty.
-                sTitle = CType(oCurColHeader, Object).FixedToolTip
+                sTitle = oCurColHeader.FixedToolTip
             Else
                 oCurColHeader = CType(oTmpRow.Cells(iColIdx), TblCell)
             End If
 
-            oTblCell.DataType = CType(oCurColHeader, Object).DataType
-            oTblCell.Name = CType(oCurColHeader, Object).Name
-            oTblCell.DisplayMode = CType(oCurColHeader, Object).DisplayMode
-            oTblCell.DisplayColumn = CType(oCurColHeader, Object).DisplayColumn
-            oTblCell.DecimalPlace = CType(oCurColHeader, Object).DecimalPlace
-            oTblCell.bUseOriginalValueAsCellValue = CType(oCurColHeader, Object).bUseOriginalValueAsCellValue
-            oTblCell.AllowHTML = CType(oCurColHeader, Object).AllowHTML
+            oTblCell.DataType = oCurColHeader.DataType
+            oTblCell.Name = oCurColHeader.Name
+            oTblCell.DisplayMode = oCurColHeader.DisplayMode
+            oTblCell.DisplayColumn = oCurColHeader.DisplayColumn
+            oTblCell.DecimalPlace = oCurColHeader.DecimalPlace
+            oTblCell.bUseOriginalValueAsCellValue = oCurColHeader.bUseOriginalValueAsCellValue
+            oTblCell.AllowHTML = oCurColHeader.AllowHTML
             Select Case ColumnMapBy
                 Case ColumnMapByStyle.BySequence
-                    Select Case CType(oCurColHeader, Object).ValueFrom
+                    Select Case oCurColHeader.ValueFrom
                         ' SameField: one field gives both the value and the text.
                         Case TblCell.ValuePosition.SameField
                             If Not Tbl_IsDbNull(dRow, bFromDataset, iRowIdx) Then
@@ -438,9 +438,9 @@ Partial Public Class Tbl
                     iRowIdx = iRowIdx + 1
                 Case ColumnMapByStyle.BySqlIndex
                     ' TextSqlIndex -1 reads no data, and the cell is still added with empty text.
-                    If CType(oCurColHeader, Object).TextSqlIndex <> -1 Then
-                        iTextIdx = CType(oCurColHeader, Object).TextSqlIndex
-                        iValueIdx = CType(oCurColHeader, Object).ValueSqlIndex
+                    If oCurColHeader.TextSqlIndex <> -1 Then
+                        iTextIdx = oCurColHeader.TextSqlIndex
+                        iValueIdx = oCurColHeader.ValueSqlIndex
                         ' A missing value index falls back to the text field.
                         If iValueIdx = -1 Then iValueIdx = iTextIdx
                         If Tbl_IsDbNull(dRow, bFromDataset, iTextIdx) Then

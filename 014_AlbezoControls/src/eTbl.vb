@@ -553,7 +553,7 @@ Public Class eTbl
                     If DataSource.Tables.Count > 0 Then
                         oTable = DataSource.Tables(0)
                         For intCtr = 0 To oTable.Rows.Count - 1
-                            oDRow = CType(oTable.Rows(intCtr), DataRow)
+                            oDRow = oTable.Rows(intCtr)
                             BuildTblRow(oRow, oDRow, True)
                         Next intCtr
                     End If

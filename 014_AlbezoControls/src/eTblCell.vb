@@ -86,15 +86,15 @@ Public Class eTblCell
         End If
 
         If String.Compare(Me.OnCellClick, String.Empty) <> 0 Then
-            Me.Attributes.Item("CC") = CStr(Me.OnCellClick)
+            Me.Attributes.Item("CC") = Me.OnCellClick
         End If
 
         If String.Compare(Me.OnCellBlur, String.Empty) <> 0 Then
-            Me.Attributes.Item("CB") = CStr(Me.OnCellBlur)
+            Me.Attributes.Item("CB") = Me.OnCellBlur
         End If
 
         If String.Compare(Me.OnCellHide, String.Empty) <> 0 Then
-            Me.Attributes.Item("CHD") = CStr(Me.OnCellHide)
+            Me.Attributes.Item("CHD") = Me.OnCellHide
         End If
 
         ' Runs before the base render so the joined Text and CellValue it sets are what gets

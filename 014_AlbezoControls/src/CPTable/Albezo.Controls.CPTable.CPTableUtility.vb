@@ -165,7 +165,7 @@ Namespace CPTable
 				Return ColumnGroups
 			End If
 			hsColumnGroups = New Hashtable
-			ColumnGroup = CType(System.Activator.CreateInstance(ColumnGroupType.GetType), Object)
+			ColumnGroup = System.Activator.CreateInstance(ColumnGroupType.GetType)
 			ColumnGroup.BorderBottom = False
 			ColumnGroup.Columns = 0
 			ColumnGroup.Order = i
@@ -173,7 +173,7 @@ Namespace CPTable
 			' elsewhere.
 			hsColumnGroups.Add(CType(i, Object), ColumnGroup)
 			For i = 0 To ColumnGroups.Count - 1
-				ColumnGroup = CType(ColumnGroups(i), Object)
+				ColumnGroup = ColumnGroups(i)
 				ColumnGroup.Order = CShort(i + 1)
 				hsColumnGroups.Add(CShort(i + 1), ColumnGroup)
 			Next
@@ -207,7 +207,7 @@ Namespace CPTable
 			End If
 			'画出其他的列
 			For i = 0 To Columns.Count - 1
-				oColumn = CType(Columns(i), Object)
+				oColumn = Columns(i)
 				sHtml.Append("<td class='TotalRow' align='")
 				sHtml.Append(oColumn.BodyAlign.ToString)
 				sHtml.Append("'>")
@@ -257,7 +257,7 @@ Namespace CPTable
 			Else
 				Dim iTotoalWidth As Integer = 0
 				For i = 0 To Columns.Count - 1
-					oColumn = CType(Columns(i), Object)
+					oColumn = Columns(i)
 					iTotoalWidth += CInt(oColumn.Width)
 				Next
 				sTotalWidth = iTotoalWidth.ToString(System.Globalization.CultureInfo.InvariantCulture)
@@ -415,7 +415,7 @@ Namespace CPTable
 			End If
 			'画出其他的列
 			For i = 0 To Columns.Count - 1
-				oColumn = CType(Columns(i), Object)
+				oColumn = Columns(i)
 				With oColumn
 					sHtml.Append("<td")
 					' Plug-in columns and columns with an empty ReportColumnId get no report-link
@@ -616,7 +616,7 @@ Namespace CPTable
 		''' 把table row中的column convert to row中的attribute
 		''' </summary>
 		Public Shared Function ConvertParamDataToAttibute(ByVal Order As Int16, ByVal oData As Object, ByRef pid As String, ByVal bFromDataset As Boolean, ByRef RowParams As Hashtable) As String
-			Dim _oRowParam As Object = CType(RowParams(Order), Object)
+			Dim _oRowParam As Object = RowParams(Order)
 			Dim sb As New System.Text.StringBuilder
 			Dim sValue As String = String.Empty
 			Dim oValue As Object
@@ -636,7 +636,7 @@ Namespace CPTable
 
 			bIsDbNull = IsDbNull(oData, bFromDataset, Order)
 			If Not bIsDbNull Then
-				oValue = CType(GetDataValue(oData, bFromDataset, Order), Object)
+				oValue = GetDataValue(oData, bFromDataset, Order)
 				Select Case CType(_oRowParam.Type, Table.ColumnDataType)
 					Case Table.ColumnDataType.ColumnTypeBoolean
 						If CType(oValue, Boolean) Then
@@ -704,7 +704,7 @@ Namespace CPTable
 			If _bAllowSumLine Then
 				Dim bFound As Boolean = False
 				For i = 0 To Columns.Count - 1
-					oColumn = CType(Columns(i), Object)
+					oColumn = Columns(i)
 					Select Case CType(oColumn.SummaryLineType, Table.SummaryLineType)
 						Case Table.SummaryLineType.Avg, Table.SummaryLineType.Sum
 							bFound = True
@@ -777,7 +777,7 @@ Namespace CPTable
 			' Returns the first match in Hashtable order, which is undefined when several columns
 			' share the id. Returns Nothing when none match.
 			For Each key As Object In Columns.Keys
-				Dim o As Object = CType(Columns(key), Object)
+				Dim o As Object = Columns(key)
 				If o.ReportObjectDataFieldId = ObjectDataFieldId Then
 					Return o
 				End If

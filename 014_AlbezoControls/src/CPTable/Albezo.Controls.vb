@@ -75,7 +75,7 @@ Partial Public Class Table
             ' missing key yields Nothing and then a NullReferenceException on Serialize. Output
             ' order follows the key, not insertion order. With a count of 0 the loop is skipped
             ' and an empty rowParams element is still written.
-            For iCount = 0 To CInt(_iRowParamOrder - 1)
+            For iCount = 0 To _iRowParamOrder - 1
                 Dim oRowParam As RowParam = DirectCast(RowParams(iCount), RowParam)
                 oChildNode.InnerXml = oChildNode.InnerXml & oRowParam.Serialize.OuterXml
             Next
@@ -84,7 +84,7 @@ Partial Public Class Table
             Dim oColumn As Column
             ' The same keying rule as rowParams applies here. The bound is _iColumnParamOrder, not
             ' Columns.Count, so entries keyed at or above that count are not written.
-            For iCount = 0 To CInt(_iColumnParamOrder - 1)
+            For iCount = 0 To _iColumnParamOrder - 1
                 oColumn = DirectCast(Columns(iCount), Column)
                 oChildNode.InnerXml = oChildNode.InnerXml & oColumn.Serialize.OuterXml
             Next
@@ -93,7 +93,7 @@ Partial Public Class Table
             ' An empty sqlParameters element is still written when the count is 0.
             If _iSqlParameter > 0 Then
                 Dim oSqlParameter As CPTSqlParameter
-                For iCount = 0 To CInt(_iSqlParameter - 1)
+                For iCount = 0 To _iSqlParameter - 1
                     oSqlParameter = DirectCast(_oSqlParameter(iCount), CPTSqlParameter)
                     oChildNode.InnerXml = oChildNode.InnerXml & oSqlParameter.Serialize.OuterXml
                 Next
@@ -136,7 +136,7 @@ Partial Public Class Table
                 ' one. The result is a flat, depth-first list: this table, then the first child,
                 ' then that child's children, then the next child. _oSubTable must hold every key
                 ' from 0 to _iSubTable - 1.
-                For iCount = 0 To CInt(_iSubTable - 1)
+                For iCount = 0 To _iSubTable - 1
                     Dim oSubTable As subTable = DirectCast(_oSubTable(iCount), subTable)
                     ' Setting InnerXml on the root re-parses the whole document, so every earlier
                     ' node, oNode and oChildNode included, is replaced by a new copy. This loop

@@ -617,7 +617,7 @@ Public Class CrossTabTableHeader
                             End If
                         End If
                         ' CrossTabColumnId appends the template index to the Id.
-                        oCurrentObject.CrossTabColumnId = oCurrentObject.Id + CStr(i.ToString(NumberFormatInfo.InvariantInfo))
+                        oCurrentObject.CrossTabColumnId = oCurrentObject.Id + i.ToString(NumberFormatInfo.InvariantInfo)
 
                         m_oConvertedColumns.Add(iConvertedIndex, oCurrentObject)
                         iConvertedIndex += 1
@@ -635,7 +635,7 @@ Public Class CrossTabTableHeader
                         End If
 
                         oCurrentObject.Id = oDataReader.GetValue(m_iHeaderLookupColumnIndex).ToString()
-                        oCurrentObject.CrossTabColumnId = oCurrentObject.Id + CStr(i.ToString(NumberFormatInfo.InvariantInfo))
+                        oCurrentObject.CrossTabColumnId = oCurrentObject.Id + i.ToString(NumberFormatInfo.InvariantInfo)
 
                         m_oConvertedColumns.Add(iConvertedIndex, oCurrentObject)
                         iConvertedIndex += 1
@@ -788,7 +788,7 @@ Public Class CrossTabTableHeader
                             AddColumnGroup(oDr.Item(m_iHeaderGroupColumnIndex).ToString(), oDr.Item(m_iHeaderGroupColumnTitleIndex).ToString())
                         End If
                     End If
-                    oCurrentObject.CrossTabColumnId = oCurrentObject.Id + CStr(j.ToString(NumberFormatInfo.InvariantInfo))
+                    oCurrentObject.CrossTabColumnId = oCurrentObject.Id + j.ToString(NumberFormatInfo.InvariantInfo)
 
                     ' Keys run row by row. Example: header row 2 with three templates and template
                     ' j = 1 gives key 7.
@@ -808,7 +808,7 @@ Public Class CrossTabTableHeader
                     End If
 
                     oCurrentObject.Id = oDr.Item(m_iHeaderLookupColumnIndex).ToString()
-                    oCurrentObject.CrossTabColumnId = oCurrentObject.Id + CStr(j.ToString(NumberFormatInfo.InvariantInfo))
+                    oCurrentObject.CrossTabColumnId = oCurrentObject.Id + j.ToString(NumberFormatInfo.InvariantInfo)
                     m_oConvertedColumns.Add((i * m_oColumns.Count) + j, oCurrentObject)
                     AddColumnGroup(oCurrentObject.Id, oDr.Item(m_iHeaderLookUpColumnTitleIndex).ToString)
                 Next
