@@ -117,7 +117,7 @@ Module COMUtils
         Result = TempNum
         Locale = GetUserDefaultLCID()
         If Locale = 1033 Then ' US numbers don't have thousand separators
-            USNumStringToLocalNumStr = CStr(Num)
+            USNumStringToLocalNumStr = Num
             Exit Function
         End If
 
@@ -140,13 +140,13 @@ Module COMUtils
             End If
         End If
 
-        USNumStringToLocalNumStr = CStr(Result)
+        USNumStringToLocalNumStr = Result
         Exit Function
 
 ' The handler sets the original text and resumes after the failing statement, so later statements
 ' can still overwrite the result.
 bye:
-        USNumStringToLocalNumStr = CStr(Num)
+        USNumStringToLocalNumStr = Num
         Resume Next
 
     End Function
@@ -1636,7 +1636,7 @@ ErrCode:
             ' the timeout text is "60", and Left$(…, 15 - 10) keeps "DSN=Q".
             iptr1 = CShort(Microsoft.VisualBasic.InStr(1, Microsoft.VisualBasic.UCase((strConnStr)), Microsoft.VisualBasic.UCase(Convert.ToString(";TIMEOUT=")), Microsoft.VisualBasic.CompareMethod.Text) + 9)
 
-            strtimeout = Microsoft.VisualBasic.Mid$(CStr(strConnStr), iptr1)
+            strtimeout = Microsoft.VisualBasic.Mid$(strConnStr, iptr1)
 
             ' Everything after "TIMEOUT=" goes to CShort, so the timeout has to be the last entry
             ' and no more than 32767. If anything follows it, the conversion fails, the handler
@@ -1646,7 +1646,7 @@ ErrCode:
             ' pConnStr is ByRef, so the caller's variable is replaced by the shortened string. If
             ' the caller passed an ADODB.Connection, that variable now holds this String instead
             ' of the object.
-            pConnStr = Microsoft.VisualBasic.Left$(CStr(strConnStr), iptr1 - 10)
+            pConnStr = Microsoft.VisualBasic.Left$(strConnStr, iptr1 - 10)
 
             ' lTimeout only grows here. It keeps the largest timeout seen until an execute routine
             ' applies it and sets it back to 0.
@@ -1750,7 +1750,7 @@ cleanup:
             Next
         End If
 
-        StripBracket = CType(avTempParam.Clone, Object)
+        StripBracket = avTempParam.Clone
 
     End Function
 
