@@ -209,11 +209,9 @@ Namespace CPTable.PlugInColumns
         End Sub
 
         Public Overrides Function ToHTML(ByRef oReader As System.Data.IDataReader, Optional ByVal WidthUnit As Integer = -1) As String
-            Dim strHTML As String
             Dim CellValue As Decimal = oReader.GetDecimal(GetSQLIndex(0))
 
-            strHTML = CreateCell(CellValue, WidthUnit)
-            Return strHTML
+            Return CreateCell(CellValue, WidthUnit)
         End Function
 
         Public Overrides Function ToHTML(ByRef oRow As System.Data.DataRow, Optional ByVal WidthUnit As Integer = -1) As String
@@ -435,18 +433,14 @@ Namespace CPTable.PlugInColumns
         End Sub
 
         Public Overrides Function ToHTML(ByRef oReader As System.Data.IDataReader, Optional ByVal WidthUnit As Integer = -1) As String
-            Dim strHTML As String
             ' CDec throws on a DBNull field, so column 0 must never be null for this column.
             Dim CellValue As Decimal = CDec(oReader.GetValue(Me.GetSQLIndex(0)))
-            strHTML = CreateCell(CellValue, WidthUnit)
-            Return strHTML
+            Return CreateCell(CellValue, WidthUnit)
         End Function
 
         Public Overrides Function ToHTML(ByRef oRow As System.Data.DataRow, Optional ByVal WidthUnit As Integer = -1) As String
-            Dim strHTML As String
             Dim CellValue As Decimal = CDec(oRow.Item(GetSQLIndex(0)))
-            strHTML = CreateCell(CellValue, WidthUnit)
-            Return strHTML
+            Return CreateCell(CellValue, WidthUnit)
         End Function
 
         Private Function CreateCell(ByVal CellValue As Decimal, ByVal WidthUnit As Integer) As String
@@ -617,24 +611,20 @@ Namespace CPTable.PlugInColumns
 #Region "ToHTML Method"
 
         Public Overrides Function ToHTML(ByRef oReader As System.Data.IDataReader, Optional ByVal WidthUnit As Integer = -1) As String
-            Dim strHTML As String
             ' The reader path passes the value through Decimal, so the text compared is the
             ' Decimal's current-culture string. For example, 2.50 under de-DE becomes "2,50". The
             ' row path compares the raw column text, so configured values must match the form each
             ' path produces. CDec throws on a DBNull field.
             Dim CellValue As Decimal = CDec(oReader.GetValue(Me.GetSQLIndex(0)))
-            strHTML = CreateCell(CStr(CellValue), WidthUnit)
-            Return strHTML
+            Return CreateCell(CStr(CellValue), WidthUnit)
         End Function
 
         Public Overrides Function ToHTML(ByRef oRow As System.Data.DataRow, Optional ByVal WidthUnit As Integer = -1) As String
-            Dim strHTML As String
             Dim CellValue As String = String.Empty
             If Not oRow.IsNull(GetSQLIndex(0)) Then
                 CellValue = CStr(oRow.Item(Me.GetSQLIndex(0)))
             End If
-            strHTML = CreateCell(CellValue, WidthUnit)
-            Return strHTML
+            Return CreateCell(CellValue, WidthUnit)
         End Function
 
 #End Region
@@ -771,7 +761,6 @@ Namespace CPTable.PlugInColumns
         End Function
 
         Public Overrides Function ToHTML(ByRef oRow As System.Data.DataRow, Optional ByVal WidthUnit As Integer = -1) As String
-            Dim strHTML As String
             Dim CellValue As String = String.Empty
             Dim ImgCellValue As String = String.Empty
 
@@ -789,8 +778,7 @@ Namespace CPTable.PlugInColumns
 
             ' Same column-to-parameter mapping as the reader path: column 0 becomes ImgSrc, column
             ' 1 TextValue.
-            strHTML = CreateCell(CellValue, ImgCellValue, WidthUnit)
-            Return strHTML
+            Return CreateCell(CellValue, ImgCellValue, WidthUnit)
         End Function
 
         Private Function CreateCell(ByVal ImgSrc As String, ByVal TextValue As String, ByVal WidthUnit As Integer) As String
