@@ -23,7 +23,6 @@ Module TimeShared
     Public Function GetChanges(ByVal aValues As Object) As String
 
         Dim strChanges As String = String.Empty
-        Dim res As String = ""
         strChanges = ""
         'target to approved
         If aValues(0, 0) <> aValues(0, 1) Then
@@ -69,8 +68,7 @@ Module TimeShared
             strChanges = strChanges & mdicStrings.Item("93430") & " " & GlobDString("97193", aValues(6, 2), aValues(6, 3)) & vbLf
         End If
 
-        res = strChanges
-        Return res
+        Return strChanges
     End Function
     Public Function GlobDString(ByRef pageContentId As Object, ByRef parm1 As Object, ByRef parm2 As Object) As Object
         Dim parmID1 As String = "ÿxÿ"

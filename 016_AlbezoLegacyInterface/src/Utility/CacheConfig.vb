@@ -13,10 +13,8 @@ Public Class CacheConfig
 
     Public Function GetUIDefLanguageCache() As String
         Try
-            Dim myDefaultLanguage As String
             ' Returns whatever SetUIDefLanguageCache stored under "UIDefaultLanguage".
-            myDefaultLanguage = CPCache.MemCacheExtension.CacheGet(Of String)(String.Empty, "UIDefaultLanguage", CPCache.CacheRegion.PageContent, False, CPCache.CacheSerializer.NetDataContractSerializer)
-            Return myDefaultLanguage
+            Return CPCache.MemCacheExtension.CacheGet(Of String)(String.Empty, "UIDefaultLanguage", CPCache.CacheRegion.PageContent, False, CPCache.CacheSerializer.NetDataContractSerializer)
         Catch ex As Exception
             Throw ex
         End Try
@@ -41,9 +39,7 @@ Public Class CacheConfig
     End Function
     Public Function GetUIFontSizeAndUnilingualCache() As Hashtable
         Try
-            Dim mySizeAndUnilingual As Hashtable
-            mySizeAndUnilingual = CPCache.MemCache(Of Hashtable).CacheGet("UIFontSizeAndUnilingual", CPCache.CacheRegion.PageContent, False, CPCache.CacheSerializer.NewtonSoft)
-            Return mySizeAndUnilingual
+            Return CPCache.MemCache(Of Hashtable).CacheGet("UIFontSizeAndUnilingual", CPCache.CacheRegion.PageContent, False, CPCache.CacheSerializer.NewtonSoft)
         Catch ex As Exception
             Throw ex
         End Try
@@ -91,9 +87,7 @@ Public Class CacheConfig
     End Function
     Public Function GetUILanguagesCache() As Hashtable
         Try
-            Dim myLanguages As Hashtable
-            myLanguages = CPCache.MemCache(Of Hashtable).CacheGet("UILanguages", CPCache.CacheRegion.PageContent, False, CPCache.CacheSerializer.NewtonSoft)
-            Return myLanguages
+            Return CPCache.MemCache(Of Hashtable).CacheGet("UILanguages", CPCache.CacheRegion.PageContent, False, CPCache.CacheSerializer.NewtonSoft)
         Catch ex As Exception
             Throw ex
         End Try
@@ -133,9 +127,7 @@ Public Class CacheConfig
     End Function
     Public Function GetUnilingualUICache() As String
         Try
-            Dim myUnilingual As String
-            myUnilingual = CPCache.MemCacheExtension.CacheGet(Of String)(String.Empty, "Unilingual", CPCache.CacheRegion.PageContent, False, CPCache.CacheSerializer.NetDataContractSerializer)
-            Return myUnilingual
+            Return CPCache.MemCacheExtension.CacheGet(Of String)(String.Empty, "Unilingual", CPCache.CacheRegion.PageContent, False, CPCache.CacheSerializer.NetDataContractSerializer)
         Catch ex As Exception
             Throw ex
         End Try
