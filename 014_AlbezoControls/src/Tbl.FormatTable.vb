@@ -95,7 +95,7 @@ Partial Public Class Tbl
                             ' counts as unset and gets the type default.
                             oCell.Attributes("BHA") = Convert.ToInt32([Enum].Parse(GetType(System.Web.UI.WebControls.HorizontalAlign), CStr(HorizontalAlign.Center))).ToString
                         End If
-                        If oCell.DisplayMode = 0 Then
+                        If oCell.DisplayMode = TblCell.DisplayStyle.NotSet Then
                             oCell.DisplayMode = TblCell.DisplayStyle.CheckOrNot
                         End If
                     Case ColumnDataType.colDate
@@ -207,7 +207,7 @@ Partial Public Class Tbl
                                 WorkTbl.Rows(intRow).Cells(iColIdx).HorizontalAlign = WorkCol.Cells(iLdx).HorizontalAlign
                                 iLdx = iLdx + 1
                             Else
-                                If WorkTbl.Rows(intRow).Cells(iColIdx).HorizontalAlign = 0 Then
+                                If WorkTbl.Rows(intRow).Cells(iColIdx).HorizontalAlign = HorizontalAlign.NotSet Then
                                     WorkTbl.Rows(intRow).Cells(iColIdx).HorizontalAlign = System.Web.UI.WebControls.HorizontalAlign.Center
                                 End If
                                 iLdx = iLdx + WorkTbl.Rows(intRow).Cells(iColIdx).ColumnSpan
