@@ -618,7 +618,7 @@ NotArray:
                         If MainExecute.BOF() = False Then
                             For Each oField In MainExecute.Fields
 
-                                If oField.Type <> 136 Then
+                                If oField.Type <> ADODB.DataTypeEnum.adChapter Then
                                     OutputTraceString("CP:" & msObjectName & ":" & msSessionId & ":" & msRemoteUser & ":" & vbTab & "OUTPUT  RecordSet(" & CStr(iLoop3) & ").Field(" & CStr(iLoop2) & ") Type: " & CStr(oField.Type) & " Value: " & oField.Name & " = [" & oField.Value & "]" & vbNewLine)
                                 End If
                                 iLoop2 = iLoop2 + 1
@@ -890,7 +890,7 @@ ErrCode:
                         iLoop2 = 0
                         If MainExecuteSP.BOF() = False Then
                             For Each oField In MainExecuteSP.Fields
-                                If oField.Type <> 136 Then
+                                If oField.Type <> ADODB.DataTypeEnum.adChapter Then
                                     OutputTraceString("CP:" & msObjectName & ":" & msSessionId & ":" & msRemoteUser & ":" & vbTab & "OUTPUT  RecordSet(" & CStr(iLoop3) & ").Field(" & CStr(iLoop2) & "): " & oField.Name & " = [" & oField.Value & "]" & vbNewLine)
                                 End If
                                 iLoop2 = iLoop2 + 1
@@ -1212,7 +1212,7 @@ ErrCode:
                         iLoop2 = 0
                         If MainExecuteSPParams.BOF() = False Then
                             For Each oField In MainExecuteSPParams.Fields
-                                If oField.Type <> 136 Then
+                                If oField.Type <> ADODB.DataTypeEnum.adChapter Then
                                     OutputTraceString("CP:" & msObjectName & ":" & msSessionId & ":" & msRemoteUser & ":" & vbTab & "OUTPUT  RecordSet(" & CStr(iLoop3) & ").Field(" & CStr(iLoop2) & ") Type: " & CStr(oField.Type) & " Value: " & oField.Name & " = [" & oField.Value & "]" & vbNewLine)
                                 End If
                                 iLoop2 = iLoop2 + 1

@@ -14,7 +14,7 @@ Module modMain
         ' An empty registration key or a failed connection stops the run before any change is
         ' applied.
         If ConnectToServer() = False Then
-            RaiseErrorToEventLog("AldaNo", "Could Not Connect to Server", 1)
+            RaiseErrorToEventLog("AldaNo", "Could Not Connect to Server", EventLogEntryType.Error)
         Else
             GregKey = SQL2VBString(GetRegistrationKey())
             If Len(GregKey) = 0 Then
@@ -63,7 +63,7 @@ Module modMain
                 Return True
             End If
         Catch ex As Exception
-            RaiseErrorToEventLog(Err.Source, Err.Description, 1)
+            RaiseErrorToEventLog(Err.Source, Err.Description, EventLogEntryType.Error)
             Return False
         End Try
 
@@ -123,7 +123,7 @@ Module modMain
         Exit Function
 
 ErrorHandler:
-        RaiseErrorToEventLog(Err.Source, Err.Description, 1)
+        RaiseErrorToEventLog(Err.Source, Err.Description, EventLogEntryType.Error)
         ConnectToServer = False
 
     End Function
@@ -149,7 +149,7 @@ ErrorHandler:
         ' An error on any row ends the loop, so the remaining rows wait for the next run.
         Exit Sub
 ErrorHandler:
-        RaiseErrorToEventLog(Err.Source, Err.Description, 1)
+        RaiseErrorToEventLog(Err.Source, Err.Description, EventLogEntryType.Error)
     End Sub
 
     Private Sub GetWorGroupHistoryMember()
@@ -396,7 +396,7 @@ LogFailure:
             gConnection.RollbackTrans()
             bLogStarted = False
         End If
-        RaiseErrorToEventLog(Err.Source, Err.Description, 1)
+        RaiseErrorToEventLog(Err.Source, Err.Description, EventLogEntryType.Error)
 
     End Sub
 
@@ -488,7 +488,7 @@ LogFailure:
         Exit Sub
 
 ErrorHandler:
-        RaiseErrorToEventLog(Err.Source, Err.Description, 1)
+        RaiseErrorToEventLog(Err.Source, Err.Description, EventLogEntryType.Error)
 
     End Sub
 
@@ -519,7 +519,7 @@ NormalExit:
 
 ErrorHandler:
 
-        RaiseErrorToEventLog(Err.Source, Err.Description, 1)
+        RaiseErrorToEventLog(Err.Source, Err.Description, EventLogEntryType.Error)
         InsertTerminationDate = -1
 
     End Function
@@ -540,7 +540,7 @@ NormalExit:
 
 ErrorHandler:
 
-        RaiseErrorToEventLog(Err.Source, Err.Description, 1)
+        RaiseErrorToEventLog(Err.Source, Err.Description, EventLogEntryType.Error)
         RemoveApprovers = -1
 
     End Function
