@@ -292,8 +292,7 @@ DoneConvertUCS2ToUTF8:
 
         If Not IsDBNull(sConvert) Then
             If Not TypeOf (sConvert) Is String Then
-                Dim tmpstr2 As String = Convert.ToString(sConvert)
-                TempStr = Trim(tmpstr2)
+                TempStr = Trim(Convert.ToString(sConvert))
             Else
                 TempStr = Trim(CStr(sConvert))
             End If
