@@ -914,7 +914,7 @@ NoGood:
     End Function
 
     Public Function ASPParmTOADOParm(ParamArray vASPParm() As Object) As Object
-        Dim TempConstructive As New List(Of Array)
+        Dim convertedParams As New List(Of Array)
         Dim TempCommander As New CommandClass
         Dim parameters As Object()
 
@@ -964,12 +964,12 @@ NoGood:
                         theParameter.Add(Param(5))
                     End If
 
-                    TempConstructive.Add(theParameter.ToArray)
+                    convertedParams.Add(theParameter.ToArray)
                 End If
             End If
         Next
 
-        Return TempConstructive.ToArray
+        Return convertedParams.ToArray
     End Function
 
     ''' <summary>
