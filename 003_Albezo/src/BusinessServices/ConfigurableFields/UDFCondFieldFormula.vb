@@ -372,7 +372,7 @@ Namespace BusinessServices.ConfigurableFields
             Try
 
                 If Me.ConditonFieldFormulaId.Length = 0 Then
-                    Me.ConditonFieldFormulaId = System.Guid.NewGuid().ToString()
+                    Dim sNewId As String = System.Guid.NewGuid().ToString()
                     With sSql
                         .Append("INSERT INTO UDFConditionFieldFormula ")
                         .Append("(ConditionFieldFormulaId ")
@@ -392,7 +392,7 @@ Namespace BusinessServices.ConfigurableFields
                         .Append(" VALUES(@ConditionFieldFormulaId,@Entity,@Field,@CodeSummayType,@ConditionFormulaId,@FilterCodeValues,@FormulaOrder,@BillingOfficeId, getdate(),@CreatedBy, NULL, NULL,@ConditionalType)")
                     End With
 
-                    args.Add(New CPDBParameter("@ConditionFieldFormulaId", DbType.Guid, Utility.GetGUID(Me.ConditonFieldFormulaId)))
+                    args.Add(New CPDBParameter("@ConditionFieldFormulaId", DbType.Guid, Utility.GetGUID(sNewId)))
                     args.Add(New CPDBParameter("@Entity", DbType.String, Me.Entity))
                     args.Add(New CPDBParameter("@Field", DbType.String, Me.Field))
                     ' An empty code type summary or billing office is stored as NULL.
@@ -415,6 +415,7 @@ Namespace BusinessServices.ConfigurableFields
                     args.Add(New CPDBParameter("@ConditionalType", DbType.Int32, Me.CondType))
 
                     dba.ExecuteNonQuery(sSql.ToString, args, CommandType.Text, 0)
+                    Me.ConditonFieldFormulaId = sNewId
 
                 Else ' Case of update
 
@@ -797,7 +798,7 @@ Namespace BusinessServices.ConfigurableFields
                             .Append("AND SL.GlobalWorkGroupId =? ")
                             .Append("WHERE CTS.CodeType =?")
                         End With
-                        args.Add(New CPDBParameter("@WID", DbType.Guid, Utility.GetGUID(sWorkgroupLevelId)))
+                        args.Add(New CPDBParameter("@WID", DbType.Guid, Utility.GetGUID(sGlobalWorkgroupLevelId)))
                         args.Add(New CPDBParameter("@Item", DbType.String, CodeItem))
                     Case "SYSTEMLOOKUP"
                         With sSql
