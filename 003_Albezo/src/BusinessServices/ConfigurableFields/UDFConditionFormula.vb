@@ -133,8 +133,8 @@ Namespace BusinessServices.ConfigurableFields
                 If FormulaName.Length = 0 And FormulaId.Length > 0 Then
                     UpdateCondFormulaName()
                 End If
-                ' The ByRef output receives the converted id-based formula text.
-                sFormulaName = Formula
+                ' The ByRef output receives the formula name.
+                sFormulaName = FormulaName
                 ' The cached formula lists, resource filters and associations are dropped so that
                 ' readers see the new row.
                 CPCache.MemCache.CacheRemove(CPCache.CacheKeys.UDFConditionalFormulas, CPCache.CacheRegion.UDFMetadataCache, True)
@@ -648,6 +648,7 @@ Namespace BusinessServices.ConfigurableFields
                 End If
                 ' For example, AliasNum 12 gives "Exp12", and a non-numeric result gives "Exp0".
                 sName = "Exp" & iExpressionId.ToString
+                FormulaName = sName
                 objParams.Clear()
                 sSql = "UPDATE UDFConditionFormula SET FormulaName=? WHERE ConditionFormulaId=? "
                 objParams.Add(New CPDBParameter("@Name", DbType.String, sName))
