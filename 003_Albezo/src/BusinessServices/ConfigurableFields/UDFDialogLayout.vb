@@ -254,6 +254,7 @@ Public Class UDFDialogLayout
             Call CreateLayoutPanel(lstHiddenSection, True, String.Empty, strLang)
         End If
 
+        Return True
     End Function
 #End Region
 
