@@ -835,11 +835,7 @@ Public Class UDFProfilePage
             Select Case strEntity
                 Case "CON" '{SharedEntity("Entity.Contact")}
                     strOut = "<a href=""/core/contact/frContactInfo.aspx" + UI + "&sContactId=" + strEntityID + """>" + strDesc + "</a>"
-                Case "CUS" '{SharedEntity("Entity.Client")}
-                Case "OPP" '{SharedEntity("Entity.Opportunity")}
-                Case "PRJ" '{SharedEntity("Entity.Project")}
-                Case "RES" '{SharedEntity("Entity.Resource")}
-                Case "REQ" '{SharedEntity("Entity.Request")}
+                Case "CUS", "OPP", "PRJ", "RES", "REQ" '{SharedEntity("Entity.Client")}, {SharedEntity("Entity.Opportunity")}, {SharedEntity("Entity.Project")}, {SharedEntity("Entity.Resource")}, {SharedEntity("Entity.Request")}
                     strOut = String.Format("<a href=""javascript:navigateToProfile('{0}', '{1}'); "">" + _
                                             " {2} </a>", strEntity, strEntityID, strDesc)
                 Case "ENG" '{SharedEntity("Entity.Engagement")}
