@@ -385,7 +385,7 @@ Namespace BusinessServices.KnowledgeManagement
         End Function
 
         Public Function GetResourceWorkgroup(ByVal sResourceID As String) As DataSet
-            sResourceId = sResourceID
+            Me.sResourceId = sResourceID
             Return _GetResourceWorkgroup()
         End Function
 
@@ -1114,13 +1114,13 @@ Namespace BusinessServices.KnowledgeManagement
             Dim sTraceValue As String = String.Empty
 
             Try
-                ' The ? markers bind by position: 24 columns, 24 markers and 24 parameters in the
+                ' The ? markers bind by position: 25 columns, 25 markers and 25 parameters in the
                 ' same order. FileName and Version are not written here. Version stays NULL until
                 ' _CheckKMVersions copies the item and sets it to 1.
                 sb.Append("INSERT INTO KMAttachment(AttachmentId, Shared, Title, Description, Keywords, Category, SubCategory,WebLink, ")
                 sb.Append("ReferenceTable, ReferenceId, KMCode1, KMCode2, KMCode3, KMText1, KMText2, KMText3, ")
                 sb.Append("ExpiryDate, RestrictAttachment, Confidential, ProjectId, WFStepId, AvailToGuest, CreatedOn, CreatedBy, FileDescription ) ")
-                sb.Append("VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)")
+                sb.Append("VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)")
 
                 With paramlist
                     .Add(New CPDBParameter("@AttachmentId", DbType.Guid, Utility.GetGUID(KnowledgeItem.Attachmentid)))
