@@ -690,6 +690,8 @@ Public Class KnowledgeManagementEntity
                     If sEntityType.Length > 0 AndAlso Regex.IsMatch(sEntityType, "^[A-Za-z_][A-Za-z0-9_]*$") Then
                         sbQuery.Append("select name from " & sEntityType & " where " & sEntityType & "id= ?")
                         colParameters.Add(New CPDBParameter("@EntityId", DbType.Guid, Utility.GetGUID(sEntityId)))
+                    Else
+                        Return String.Empty
                     End If
             End Select
 
