@@ -474,7 +474,7 @@ Public Class TeamFolderAssociateEntity
                args.Add(New CPDBParameter("@EntityId", DbType.Guid, Utility.GetGUID(sEntityId)))
             Case "resource"
                ' Name and AlternateName are joined with no separator.
-               sSql.Append("select Name + AlternateName From Resources WITH (NOLOCK) where Resourceid = ?")
+               sSql.Append("select Name + ISNULL(AlternateName, '') From Resources WITH (NOLOCK) where Resourceid = ?")
                args.Add(New CPDBParameter("@EntityId", DbType.Guid, Utility.GetGUID(sEntityId)))
             Case "task"
                sSql.Append("select name from Tasks where Taskid = ?")
