@@ -83,6 +83,7 @@ Namespace InvestmentPlanning
             Try
                 InsertFundingCategory()
             Catch oExp As Exception
+                Throw
             End Try
 
         End Sub
@@ -96,6 +97,7 @@ Namespace InvestmentPlanning
             Try
                 SaveFundingCategory()
             Catch oExp As Exception
+                Throw
             End Try
 
         End Sub
@@ -161,6 +163,7 @@ Namespace InvestmentPlanning
             Try
                 DeleteFundCategory()
             Catch oExp As Exception
+                Throw
             End Try
 
         End Sub
@@ -175,6 +178,7 @@ Namespace InvestmentPlanning
             Try
                 bIsFund = IsCategoryAssociated()
             Catch oExp As Exception
+                Throw
             End Try
 
             Return bIsFund
@@ -207,8 +211,8 @@ Namespace InvestmentPlanning
         End Function
 
         ''' <summary>
-        ''' Unlike the wrappers above, this method and the two profile lookups below let exceptions
-        ''' reach the caller.
+        ''' Like the create, update, delete and entity-association wrappers above, this method and
+        ''' the two profile lookups below let exceptions reach the caller.
         ''' </summary>
         Public Function GetCategoryDateRange() As String
             Return GetDateRangeForCategory()
@@ -321,6 +325,7 @@ Namespace InvestmentPlanning
                 End If
                 altransUpdate.Clear()
                 If Not oDbAccessDates Is Nothing Then oDbAccessDates.ReleaseObjects()
+                oDbAccessDates = Nothing
 
                 oDataAccess = New DBAccess
                 ' Setting Deleted=0 means that saving a soft-deleted category brings it back.
@@ -417,9 +422,12 @@ Namespace InvestmentPlanning
                     oDataAccess.CommitTran()
                 End With
             Catch ex As Exception
-                oDataAccess.RollbackTran()
+                If oDataAccess IsNot Nothing Then oDataAccess.RollbackTran()
                 Throw New Exception(ex.Message, ex.InnerException)
             Finally
+                If oDbAccessDates IsNot Nothing Then
+                    oDbAccessDates.ReleaseObjects()
+                End If
                 If oDataAccess IsNot Nothing Then
                     oDataAccess.ReleaseObjects()
                 End If
@@ -482,6 +490,7 @@ Namespace InvestmentPlanning
                                 End If
                                 alTrans.Clear()
                             Catch oExp As Exception
+                                Throw
                             End Try
 
                         Next
@@ -505,6 +514,7 @@ Namespace InvestmentPlanning
                                 End If
                                 alTrans.Clear()
                             Catch oExp As Exception
+                                Throw
                             End Try
 
                         Next
@@ -607,6 +617,7 @@ Namespace InvestmentPlanning
                                 End If
                                 alTrans.Clear()
                             Catch oExp As Exception
+                                Throw
                             End Try
 
                         Next
@@ -639,6 +650,7 @@ Namespace InvestmentPlanning
                                 End If
                                 alTrans.Clear()
                             Catch oExp As Exception
+                                Throw
                             End Try
 
                         Next
@@ -856,7 +868,7 @@ Namespace InvestmentPlanning
                 dr = oDataAccess.ExecuteReader(sQuery, alTrans, CommandType.Text, CommandBehavior.CloseConnection, 0)
                 alTrans.Clear()
 
-            Catch
+            Finally
 
                 If Not dr Is Nothing Then
 
@@ -891,7 +903,7 @@ Namespace InvestmentPlanning
                 dr = oDataAccess.ExecuteReader(sQuery, alTrans, CommandType.Text, CommandBehavior.CloseConnection, 0)
                 alTrans.Clear()
 
-            Catch
+            Finally
 
                 If Not dr Is Nothing Then
 
@@ -1992,6 +2004,8 @@ Namespace InvestmentPlanning
                 End If
 
             Catch oExp As Exception
+                Throw New Exception(oExp.Message, oExp.InnerException)
+            Finally
 
                 If Not dr Is Nothing Then
 
@@ -2081,6 +2095,8 @@ Namespace InvestmentPlanning
                 End If
 
             Catch oExp As Exception
+                Throw New Exception(oExp.Message, oExp.InnerException)
+            Finally
 
                 If Not dr Is Nothing Then
 
