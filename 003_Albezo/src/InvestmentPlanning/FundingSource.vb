@@ -461,7 +461,7 @@ Namespace InvestmentPlanning
             arParams.Add(New CPDBParameter("@criteria", System.Data.DbType.String, sCriteria & "%"))
 
           Case "TMF"
-            sSQLText = "SELECT tf.TeamFolderId,tf.Name FROM TeamFolder tf, TeamMembers tm WHERE(tf.TeamFolderId = tm.TeamFolderId) AND tf.TeamFolderId = (SELECT TeamFolderId FROM TeamFolder WHERE upper(Name) like ?) AND tf.Deleted=0 and tm.ResourceId = ? ORDER BY tf.Name"
+            sSQLText = "SELECT tf.TeamFolderId,tf.Name FROM TeamFolder tf, TeamMembers tm WHERE(tf.TeamFolderId = tm.TeamFolderId) AND tf.TeamFolderId IN (SELECT TeamFolderId FROM TeamFolder WHERE upper(Name) like ?) AND tf.Deleted=0 and tm.ResourceId = ? ORDER BY tf.Name"
             arParams.Add(New CPDBParameter("@criteria", System.Data.DbType.String, sCriteria & "%"))
             arParams.Add(New CPDBParameter("@resourceId", System.Data.DbType.Guid, New Guid(sResourceId)))
 
@@ -807,7 +807,9 @@ Namespace InvestmentPlanning
                 End If
                 If dsFundingSource.Tables(0).Rows(0)(S_ResourceId).ToString <> sEmptyGuid Then
                   Me.ResourceId = dsFundingSource.Tables(0).Rows(0)(S_ResourceId)
-                  Me.ResourceName = dsFundingSource.Tables(0).Rows(0)("ResourceName")
+                  If dsFundingSource.Tables(0).Rows(0)("ResourceName") IsNot DBNull.Value Then
+                    Me.ResourceName = dsFundingSource.Tables(0).Rows(0)("ResourceName")
+                  End If
 
                 End If
                 If dsFundingSource.Tables(0).Rows(0)(S_AvailableFrom) IsNot DBNull.Value Then
@@ -913,7 +915,9 @@ Namespace InvestmentPlanning
         bRetVal = True
 
       Catch ex As Exception
-        objDataAccess.RollbackTran()
+        If Not objDataAccess Is Nothing Then
+          objDataAccess.RollbackTran()
+        End If
         strError = "CreateFundingSource --> " & ex.Message.ToString
         Throw New Exception(strError, ex.InnerException)
       Finally
@@ -1229,7 +1233,9 @@ Namespace InvestmentPlanning
         bRetVal = True
 
       Catch ex As Exception
-        objDataAccess.RollbackTran()
+        If Not objDataAccess Is Nothing Then
+          objDataAccess.RollbackTran()
+        End If
         strError = "UpdateFundingAllocation --> " & ex.Message.ToString
         Throw New Exception(strError, ex.InnerException)
       Finally
