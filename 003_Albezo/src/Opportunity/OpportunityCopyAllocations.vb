@@ -26,11 +26,11 @@ Namespace Opportunity
             Try
                 Using oDbAccess As New DBAccess
                     oDBParams = New ArrayList
-                    ' The query mixes a named @ResourceId with a positional "?". The parameters
+                    ' The query uses two positional "?" placeholders, the resource id first. The parameters
                     ' below are added in the order they appear in the text, so keep that order if
                     ' the SQL is reordered.
                     sSql = "select c.CustomerId, c.Name from Customer c WITH (NOLOCK) " &
-                            "INNER JOIN [dbo].[AccessCheck_Customer] ac ON ac.CustomerId = c.CustomerId AND ac.ResourceId = @ResourceId AND ac.Accessible = 0x1 WHERE c.Name like ? " &
+                            "INNER JOIN [dbo].[AccessCheck_Customer] ac ON ac.CustomerId = c.CustomerId AND ac.ResourceId = ? AND ac.Accessible = 0x1 WHERE c.Name like ? " &
                             "ORDER BY c.Name"
                     oDBParams.Add(New CPDBParameter("@ResourceId", DbType.Guid, New Guid(sResourceId)))
                     ' Appending "%" makes this a prefix match. For example, "Ac" becomes "Ac%". An
@@ -65,9 +65,9 @@ Namespace Opportunity
                 Using oDbAccess As New DBAccess
                     oDBParams = New ArrayList
                     sSql = "select c.CustomerId, c.UserDefinedCustomerId from Customer c WITH (NOLOCK) " &
-                            "INNER JOIN [dbo].[AccessCheck_Customer] ac ON ac.CustomerId = c.CustomerId AND ac.ResourceId = @ResourceId AND ac.Accessible = 0x1 " &
+                            "INNER JOIN [dbo].[AccessCheck_Customer] ac ON ac.CustomerId = c.CustomerId AND ac.ResourceId = ? AND ac.Accessible = 0x1 " &
                             "where c.UserDefinedCustomerId like ? ORDER BY c.UserDefinedCustomerId"
-                    ' Keep this order: @ResourceId comes before the positional "?" in the SQL
+                    ' Keep this order: the resource id "?" comes before the criteria "?" in the SQL
                     ' text.
                     oDBParams.Add(New CPDBParameter("@ResourceId", DbType.Guid, New Guid(sResourceId)))
                     oDBParams.Add(New CPDBParameter("@criteria", DbType.String, sCriteria & "%"))
