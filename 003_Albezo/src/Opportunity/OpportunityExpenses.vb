@@ -590,6 +590,8 @@ Public Class OpportunityExpenses
                                 sColumnNames.Append(",?")
                             End If
                             oParams.Add(New CPDBParameter("@" & col.Value.CPColumnName, col.Value.CPDataType, col.Value.CPValue))
+                        Else
+                            i -= 1
                         End If
                     Else
                         If i = 0 Then
@@ -723,6 +725,7 @@ Public Class OpportunityExpenses
                                     0)
             End If
             oData.CommitTran()
+            CopyOpportunityExpenses = True
 
         Catch oEx As Exception
             oData.RollbackTran()
