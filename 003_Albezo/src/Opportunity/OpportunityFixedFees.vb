@@ -640,7 +640,7 @@ Public Class OpportunityFixedFees
             End If
 
             oDataAccess = GetDataAccess()
-            sSQL = "SELECT OpportunityFixedFeeId from OpportunityFixedFee  WITH (NOLOCK) where OpportunityFixedFeeId = ? "
+            sSQL = "SELECT OpportunityFixedFeeId from OpportunityFixedFees  WITH (NOLOCK) where OpportunityFixedFeeId = ? "
             vParamaters.Add(New CPDBParameter("@OpportunityFixedFeeId", DbType.Guid, New Guid(sId)))
             oDataReader = oDataAccess.ExecuteReader(sSQL, vParamaters, CommandType.Text, _
                 CommandBehavior.CloseConnection, 0)
