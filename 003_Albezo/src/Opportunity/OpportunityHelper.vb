@@ -480,7 +480,7 @@ Namespace Opportunity
                 If parCountOnly = 0 Then
                     strSQL = "SELECT opp.OpportunityID, opp.Name AS Name, opp.AlternateName AS AlternateName, os.Description, opp.SalesRepId, r1.Name SalesRepName, opp.UpdatedOn, opp.UpdatedBy, r2.Name UpDatedByName FROM "
                 Else
-                    sCountSQL = "SELECT COUNT(DISTINCT CAST(oppt.OpportunityId AS VARCHAR(36))) AS NumOpp FROM ( "
+                    sCountSQL = "SELECT COUNT(DISTINCT CAST(Opps.OpportunityId AS VARCHAR(36))) AS NumOpp FROM ( "
                     strSQL = "SELECT opp.OpportunityID FROM "
                 End If
 
