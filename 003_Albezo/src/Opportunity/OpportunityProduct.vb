@@ -409,7 +409,9 @@ Namespace Opportunity
 
                 oDBAccess.CommitTran()
             Catch ex As Exception
-                oDBAccess.RollbackTran()
+                If Not oDBAccess Is Nothing Then
+                    oDBAccess.RollbackTran()
+                End If
                 Throw New Exception("InsertTmpProductFromDetails() -- " & ex.Message, ex)
             Finally
                 oArrParams = Nothing
@@ -806,11 +808,9 @@ Namespace Opportunity
         Private Sub SetOpportunityProductProperty(ByVal ColumnName As String, ByVal DataType As DbType, ByVal Value As Object)
             Dim oStruct As New CPStructure
 
-            ' Only the first value stored for a column is kept; later sets of the same column
-            ' return without changing it. So an instance cannot be refilled for a second row;
-            ' create a new OpportunityProduct for each row.
+            ' A later set of the same column replaces the value stored before it.
             If oHashOpportunityProduct.ContainsKey(ColumnName) Then
-                Return
+                oHashOpportunityProduct.Remove(ColumnName)
             End If
 
             oStruct.CPColumnName = ColumnName
