@@ -51,7 +51,11 @@ Public Class QueryStringBuilder
 
             ' A key with several values yields one pair, its values joined by commas, so "a" with
             ' "1" and "2" becomes a=1%2C2.
-            result.Append(Uri.EscapeDataString(keys) + "=" + Uri.EscapeDataString(paramsCollection(keys)))
+            If keys Is Nothing Then
+                result.Append(Uri.EscapeDataString(If(paramsCollection(keys), String.Empty)))
+            Else
+                result.Append(Uri.EscapeDataString(keys) + "=" + Uri.EscapeDataString(If(paramsCollection(keys), String.Empty)))
+            End If
 
         Next
 
