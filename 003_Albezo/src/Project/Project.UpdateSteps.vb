@@ -362,9 +362,10 @@ Namespace Project
 						End If
 					End While
 
-					sColumn.Append(" )")
-					sSQL = sColumn.ToString() & sSQL & ")"
                 End If
+
+				sColumn.Append(" )")
+				sSQL = sColumn.ToString() & sSQL & ")"
 
 				oDbAccess.ExecuteWithTran(sSQL, oCommandPrameters, System.Data.CommandType.Text, miCommandTimeout)
 
@@ -411,9 +412,13 @@ Namespace Project
                         i = i + 1
 
                     End While
-                    sTempSql = ",UpdatedOn=?, UpdatedBy=?, ProjectStatus=?  WHERE ProjectId= ?"
-                    sSQL = sSQL + sTempSql
                 End If
+                If i = 0 Then
+                    sTempSql = " SET UpdatedOn=?, UpdatedBy=?, ProjectStatus=?  WHERE ProjectId= ?"
+                Else
+                    sTempSql = ",UpdatedOn=?, UpdatedBy=?, ProjectStatus=?  WHERE ProjectId= ?"
+                End If
+                sSQL = sSQL + sTempSql
 
 				' Parameters bind by position. These four must follow the loop's parameters in the
 				' same order as the tail of the SQL: UpdatedOn, UpdatedBy, ProjectStatus,
