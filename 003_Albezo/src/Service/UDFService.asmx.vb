@@ -135,7 +135,7 @@ Public Class UDFService
 			If (ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0) Then
 				Dim j As Integer = 0
 				For Each row As DataRow In ds.Tables(0).Rows
-					If (j > nMaxResults) Then
+					If (j >= nMaxResults) Then
 						Exit For
 					End If
 
@@ -223,7 +223,7 @@ Public Class UDFService
 						For i = 0 To xList.Count - 1
 							xNewNode = XmlDocNewCriteria.CreateElement("trigger")
 							xNewNode.InnerXml = "1"
-							xTheFind = XmlDocNewCriteria.SelectSingleNode("//udfs/itemname[.='" & xList.Item(i).InnerXml & "']")
+							xTheFind = XmlDocNewCriteria.SelectSingleNode("//udfs/itemname[.=" & XPathLiteral(xList.Item(i).InnerXml) & "]")
 
 							If Not xTheFind Is Nothing Then
 								xTheFind.ParentNode.AppendChild(xNewNode)
@@ -252,6 +252,12 @@ Public Class UDFService
 	''' <remarks></remarks>
 	Private Function HandleSessionExpired() As String
 		Return "<error><page>/Session/SessionExpired.aspx</page></error>"
+	End Function
+
+	Private Function XPathLiteral(ByVal s As String) As String
+		If Not s.Contains("'") Then Return "'" & s & "'"
+		If Not s.Contains("""") Then Return """" & s & """"
+		Return "concat('" & s.Replace("'", "',""'"",'") & "')"
 	End Function
 
 End Class
