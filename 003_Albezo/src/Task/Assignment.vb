@@ -1165,14 +1165,14 @@ Public Class Assignment
                     "                                                        AND ptr.Cancel = 0x00" & vbNewLine &
                     "                                                        AND ptr.ProjectTeamId = pt.ProjectTeamId" & vbNewLine &
                     "WHERE pt.Deleted = 0x00" & vbNewLine &
-                    "      AND pt.EstimatedHours <> ptr.EstimatedHours" & vbNewLine &
+                    "      AND (pt.EstimatedHours <> ptr.EstimatedHours" & vbNewLine &
                     "      OR pt.DemandHours <> CASE" & vbNewLine &
                     "                               WHEN ptr.DemandHours < 0" & vbNewLine &
                     "                               THEN 0" & vbNewLine &
                     "                               ELSE ptr.DemandHours" & vbNewLine &
                     "                           END" & vbNewLine &
                     "      OR pt.StartDate <> ptr.StartDate" & vbNewLine &
-                    "      OR pt.FinishDate <> ptr.FinishDate;" & vbNewLine & vbNewLine &
+                    "      OR pt.FinishDate <> ptr.FinishDate);" & vbNewLine & vbNewLine &
                     "EXEC UpdateProjectTeamDemand @RequestId, @Type;" & vbNewLine & vbNewLine &
                     "SET NOCOUNT OFF;"
                 Dim args As New ArrayList From {
