@@ -142,7 +142,7 @@ Namespace Task
                     & " FROM  TaskAssignment TA  WITH (NOLOCK)" _
                     & " WHERE TA.TaskId = ? " _
                     & " AND TA.LoadingMethod in (0,3) " _
-                    & " GROUP BY TA.PlannedStart, TA.PlannedFinish"
+                    & " GROUP BY TA.TaskId"
 
                     ' TaskId is not validated here. A value that is not a GUID makes New Guid
                     ' throw, and the error is rethrown with the method name.
