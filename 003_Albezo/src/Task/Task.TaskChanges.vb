@@ -110,11 +110,11 @@ Namespace Task
                     PreviousPlannedFinish = oReader.GetDateTime(1)
                 End If
 
-                If IsDate(PreviousPlannedStart) And IsDate(Me.PlannedStart) Then
+                If PreviousPlannedStart <> DateTime.MinValue And IsDate(Me.PlannedStart) Then
                     Me.PlannedStartDiff = DateDiff(DateInterval.Day, PreviousPlannedStart, Me.PlannedStart)
                 End If
 
-                If IsDate(PreviousPlannedFinish) And IsDate(Me.PlannedFinish) Then
+                If PreviousPlannedFinish <> DateTime.MinValue And IsDate(Me.PlannedFinish) Then
                     Me.PlannedFinishDiff = DateDiff(DateInterval.Day, PreviousPlannedFinish, Me.PlannedFinish)
                 End If
 
