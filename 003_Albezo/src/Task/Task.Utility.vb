@@ -193,7 +193,7 @@ Partial Public Class Task
 
             End With
 
-            Using oDBAccess As DBAccess = New DBAccess()
+            Using oDBAccess As DBAccess = If(msConnectionString.Length > 1, New DBAccess(msConnectionString, msProvider), New DBAccess())
 
 
                 ' A TaskId that is not a GUID throws here and is rethrown with the method prefix.
