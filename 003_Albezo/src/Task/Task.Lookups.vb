@@ -196,10 +196,10 @@ Namespace Task
                 alParameters.Add(New CPDBParameter("@TaskId", DbType.Guid, New Guid(sTaskId.ToUpper)))
                 dr = dba.ExecuteReader(strSQL, alParameters, CommandType.Text, CommandBehavior.CloseConnection, miCommandTimeout)
                 If dr.Read Then
-                    bInvoicedTask = True 'invoicing has occured
                     ' MAX returns NULL when no invoiced time row has one of the listed statuses.
                     ' In that case neither date output is changed.
                     If (Not dr.IsDBNull(0)) Then
+                        bInvoicedTask = True 'invoicing has occured
                         'see if dtApprovalInvoicedTimeDate is less than or equal to dtEffectiveDate.  if so exit function and do not return a value for b/c effectivedate will 'auto-update' correctly.
                         If (dtAppDate <> "") Then
                             ' DateDiff returns whole days from the invoiced time date to the
