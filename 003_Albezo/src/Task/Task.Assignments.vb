@@ -453,7 +453,7 @@ Partial Public Class Task
         ' CPM-8465 (SA-439 - Autobot)
         Dim sUnitType As String = String.Empty
         ' CPM-8465 - End
-        If Len(sTaskId) = 0 Then Return CLng("")
+        If Len(sTaskId) = 0 Then Return 1
 
         Try
             If msConnectionString.Length > 1 Then
