@@ -338,7 +338,9 @@ Namespace Task
                 Dim oEngagementProduct As New EngagementProduct()
                 oEngagementProduct.EngagementProductId = New Guid(oReader("EngagementProductId").ToString())
                 oEngagementProduct.ProductName = oReader("ProductName").ToString()
-                oEngagementProduct.ProductDate = Convert.ToDateTime(oReader("ProductDate"))
+                If Not oReader("ProductDate") Is DBNull.Value Then
+                    oEngagementProduct.ProductDate = Convert.ToDateTime(oReader("ProductDate"))
+                End If
                 oEngagementProduct.ProductAmount = Convert.ToDecimal(oReader("ProductAmount"))
 
                 oCPTask.EngagementProducts.Add(oEngagementProduct)
