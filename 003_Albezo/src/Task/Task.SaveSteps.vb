@@ -314,7 +314,7 @@ Namespace Task
                     If nCol > -1 Then .PPActivityLink = CStr(oReader.GetValue(nCol))
 
                     nCol = GetColumnPosition(oReader, Task.T_PPActivityCompletionDate)
-                    If nCol > -1 Then .PPActivityCompletionDate = CType(oReader.GetValue(nCol), DateTime?)
+                    If nCol > -1 Then .PPActivityCompletionDate = If(oReader.IsDBNull(nCol), CType(Nothing, DateTime?), CType(oReader.GetValue(nCol), DateTime?))
 
                     nCol = GetColumnPosition(oReader, Task.T_IsPPActivityComplete)
                     If nCol > -1 Then .IsPPActivityComplete = CBool(oReader.GetValue(nCol))
@@ -447,7 +447,7 @@ Namespace Task
             Dim sTaskHistoryId As String
             Dim arrParameters As New ArrayList
 
-            If Not (CPUtilities.ValidateGuidList(Me.CustomerId) Or CPUtilities.ValidateGuidList(Me.EngagementId) Or CPUtilities.ValidateGuidList(Me.ProjectId) Or CPUtilities.ValidateGuidList(sTaskId) Or CPUtilities.ValidateGuidList(Me.UpdatedBy)) Then
+            If Not (CPUtilities.ValidateGuidList(Me.CustomerId) And CPUtilities.ValidateGuidList(Me.EngagementId) And CPUtilities.ValidateGuidList(Me.ProjectId) And CPUtilities.ValidateGuidList(sTaskId) And CPUtilities.ValidateGuidList(Me.UpdatedBy)) Then
 
                 Return 1
             End If
