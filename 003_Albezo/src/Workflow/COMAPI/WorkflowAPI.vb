@@ -280,6 +280,7 @@ Namespace Workflow.COMAPI
 					bResetFlag = FindResetFlag(ods, OrigWorkflowFieldValues1)
 					OrigWorkflowFieldValues1.Dispose()
 					OrigWorkflowFieldValues1 = Nothing
+					oOrigWrkFlow = New DataSet
 				End If
 				sXml = String.Empty
 				sXml = oFilters.GetNewWorkflowFieldItems(obToken, ods, bResetFlag, sOrgState)
