@@ -383,6 +383,8 @@ Namespace Workflow.Entity
 
                 oDataTable = oDataSet.Tables(0)
                 For Each oRow In oDataTable.Rows
+                    PrevAssignid = String.Empty
+                    sTrace = String.Empty
                     oProvider = New Shapes.Provider(_oToken, CType(oRow("processstepinstanceid"), String), "", "SqlClient")
                     'Check if the StepInstanceActive and not locked
                     If oProvider.oShape.IsStepActive(_oToken, oRow("processstepinstanceid")) = True AndAlso oProvider.oShape.CheckLock(_oToken, oRow("processstepinstanceid")) = False Then
@@ -435,12 +437,12 @@ Namespace Workflow.Entity
                         If PrevAssignid <> "3" Then
 
                             Dim traceAssignmentChange As Boolean = False
-                            ' And evaluates both sides, so prevassignementid needs at least 37
+                            ' When there is no assignment, prevassignementid needs at least 37
                             ' characters here. Characters 1 to 36 are the bare GUID, which is
                             ' compared with the empty GUID.
-                            If PrevAssignid = "0" And String.Compare(oRow("prevassignementid").ToString().Substring(1, 36), Guid.Empty.ToString()) <> 0 Then
+                            If PrevAssignid = "0" AndAlso String.Compare(oRow("prevassignementid").ToString().Substring(1, 36), Guid.Empty.ToString()) <> 0 Then
                                 traceAssignmentChange = True
-                            ElseIf PrevAssignid <> "0" AndAlso String.Compare(oRow("prevassignementid").ToString().Substring(0, 38), atUserId) <> 0 Then
+                            ElseIf PrevAssignid <> "0" AndAlso (oRow("prevassignementid").ToString().Length < 38 OrElse String.Compare(oRow("prevassignementid").ToString().Substring(0, 38), atUserId) <> 0) Then
                                 traceAssignmentChange = True
                             End If
                             If traceAssignmentChange Then
