@@ -76,7 +76,7 @@ Public Class Survey
             dtEmailList = dsEmailList.Tables(0)
 
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex.InnerException)
+            Throw New Exception(ex.Message, ex)
 
         Finally
 
@@ -127,7 +127,7 @@ Public Class Survey
             End If
 
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex.InnerException)
+            Throw New Exception(ex.Message, ex)
 
         Finally
             If Not objReader Is Nothing Then
