@@ -558,7 +558,7 @@ Namespace Workflow.Filters
                         sFieldValue = CStr(drProcess("value"))
                         ' Braces are removed from the record's value before it is compared, so a
                         ' braced GUID string is matched in its bare form.
-                        sFilter = " FilterField='" & drProcess("filter").ToString & "' AND FilterFieldValue='" & sFieldValue.Replace("{", String.Empty).Replace("}", String.Empty) & "'"
+                        sFilter = " FilterField='" & drProcess("filter").ToString.Replace("'", "''") & "' AND FilterFieldValue='" & sFieldValue.Replace("{", String.Empty).Replace("}", String.Empty).Replace("'", "''") & "'"
 
                         'Currently we can't figure out which is previous one, must check all
                         drsMain = dsFilterDefinitions.Tables(0).Select(sFilter)
