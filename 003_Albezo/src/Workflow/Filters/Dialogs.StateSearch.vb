@@ -286,7 +286,7 @@ Namespace Workflow.Filters
                 ' Column layout matches AddToResultsTable. Code and from-code are both the current
                 ' status, InitialState is 0 and process is 0. Process 0 keeps RemoveDuplicate from
                 ' removing this row.
-                r.Item(0) = drFilterInfo.Rows(0)("Field")
+                If drFilterInfo.Rows.Count > 0 Then r.Item(0) = drFilterInfo.Rows(0)("Field")
                 r.Item(1) = strCurrentStatus
                 r.Item(2) = strName
                 r.Item(3) = sStateDefId
