@@ -421,7 +421,7 @@ Partial Public Class Dialogs
                         ' that state, the call returns the transition passed in, so the result is
                         ' the last transition reached in the chain. Otherwise it is the first
                         ' transition in the chain that has a process.
-                        Return GetAutomaticTransition(sWorkflowStateDefinitionId, GetEndStateId(objNextTransitionId.ToString), sEntityId, True, objNextTransitionId.ToString)
+                        Return GetAutomaticTransition(sWorkflowStateDefinitionId, GetEndStateId(objNextTransitionId.ToString), sEntityId, True, objNextTransitionId.ToString, sEntity)
                     End If
                     Return objNextTransitionId.ToString()
                 End If
