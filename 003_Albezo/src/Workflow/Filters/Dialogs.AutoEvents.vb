@@ -479,9 +479,10 @@ Namespace Workflow.Filters
                 objDBAccess.ExecuteNonQuery(strCommand, arrParameters, CommandType.Text, 0)
 
             Catch ex As Exception
-                ' Failures are written to the event log and not rethrown, so callers cannot tell
-                ' whether the lock row was inserted.
+                ' Failures are written to the event log and rethrown, so callers know the lock
+                ' row was not inserted.
                 RaiseErrorToEventLog(COL_TOTEXTVALUE, EventLogEntryType.Error, ex)
+                Throw New Exception(ex.Message, ex.InnerException)
             End Try
 
         End Sub
@@ -506,8 +507,8 @@ Namespace Workflow.Filters
                 objDBAccess.ExecuteNonQuery(strCommand, arrParameters, CommandType.Text, 0)
 
             Catch ex As Exception
-                ' Failures are logged and swallowed like in lockEntityProcessed; deleting a lock
-                ' that does not exist is also silent.
+                ' Failures are logged and swallowed; deleting a lock that does not exist is also
+                ' silent.
                 RaiseErrorToEventLog(COL_TOTEXTVALUE, EventLogEntryType.Error, ex)
             End Try
 
