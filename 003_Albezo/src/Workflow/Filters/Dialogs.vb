@@ -39,7 +39,7 @@ Partial Public Class Dialogs
             sConnString = System.Configuration.ConfigurationManager.AppSettings("SQLSettings")
         Else
             sConnString = ConnString
-            sProviderString = sProviderString
+            sProviderString = sProvider
 
         End If
     End Sub
