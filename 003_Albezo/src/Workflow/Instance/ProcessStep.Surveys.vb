@@ -373,8 +373,8 @@ Namespace Workflow.Instance
                         ' Exit While leaves the inner loop.
                         If iIndex2 > iIndex Then
                             sPromptText = sTemp.Substring(iIndex, iIndex2 - iIndex)
-                            sPromptDesc = sPromptText.Split(CChar("@"))(1).Trim
                             If sPromptText.Split(CChar("@")).Length = 3 AndAlso sPromptText.Split(CChar("@"))(2).Split(CChar(".")).Length = 2 Then
+                                sPromptDesc = sPromptText.Split(CChar("@"))(1).Trim
                                 sTypeDesc = sPromptText.Split(CChar("@"))(2).Split(CChar("."))(0)
                                 sFieldDesc = sPromptText.Split(CChar("@"))(2).Split(CChar("."))(1)
 
