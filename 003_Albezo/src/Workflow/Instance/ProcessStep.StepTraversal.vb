@@ -637,7 +637,9 @@ Namespace Workflow.Instance
                             End If
                         End If
                     End If
-                    enumAncestor = AncestorType.COND_NONE
+                    If enumAncestor <> AncestorType.COND_INFINITELOOP Then
+                        enumAncestor = AncestorType.COND_NONE
+                    End If
                     ' Reset to the caller's path before the next row.
                     oChildList.Clear()
                     If asSteps.Count > 0 Then
