@@ -45,7 +45,7 @@ Partial Public Class ProcessStep
             'C.20118.Start -For the STD of each of the SDR get the email address and the email address of its delegate
             For Each objDataRow In objSDR.Rows
                 objDataSet1 = GetSDRValue(oDataRow, objDataRow.Item(0).ToString)
-                If objDataSet1.Tables(0).Rows.Count > 0 Then
+                If objDataSet1.Tables(0).Rows.Count > 0 AndAlso Not objEmail.Rows.Contains(objDataSet1.Tables(0).Rows(0).Item(0)) Then
                     Dim objDataRow1 As DataRow = objDataSet.Tables(0).NewRow
                     ' Only the first column of the first row each lookup returns is added.
                     objDataRow1("EmailAddress") = objDataSet1.Tables(0).Rows(0).Item(0)
