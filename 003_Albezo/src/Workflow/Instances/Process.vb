@@ -132,7 +132,7 @@ Namespace Workflow.Instances
             Try
                 Me.oPToken = oToken
                 Dim ichanged As Integer
-                ichanged = bChanged
+                ichanged = CInt(IIf(bChanged, 1, 0))
 
                 Return FindWorkflowProcessDefByState(strStateDefID, strState, orgState, ichanged)
 
@@ -641,7 +641,7 @@ Namespace Workflow.Instances
 
         ''' <summary>
         ''' Returns the definition id from the last row read, or an empty string when nothing
-        ''' matches. Only the first result set of the batch is read.
+        ''' matches. Both result sets of the batch are read, and a row of the second wins.
         ''' </summary>
         Private Function FindWorkflowProcessDefByEntity(ByVal strEntityID As String) As String
             Dim oSQL As New System.Text.StringBuilder
@@ -667,11 +667,17 @@ Namespace Workflow.Instances
                     .Append(" where wfpd.Deleted = 0 and wfpi.EntityId = ? ")
                 End With
                 paramList.Add(New CPDBParameter("@EntityId", DbType.Guid, Utility.GetGUID(strEntityID)))
+                paramList.Add(New CPDBParameter("@EntityId2", DbType.Guid, Utility.GetGUID(strEntityID)))
                 oRead = oDBAccess.ExecuteReader(oSQL.ToString(), paramList, CommandType.Text, CommandBehavior.CloseConnection, 0)
                 paramList.Clear()
                 While oRead.Read
                     sWorkflowProcessDefID = oRead.GetGuid(0).ToString
                 End While
+                If oRead.NextResult() Then
+                    While oRead.Read
+                        sWorkflowProcessDefID = oRead.GetGuid(0).ToString
+                    End While
+                End If
 
             Catch ex As Exception
                 Throw New Exception(ex.Message, ex)
@@ -720,7 +726,7 @@ Namespace Workflow.Instances
                         .Append(" ON wfpd.WorkflowStateDefinitionId = wfsd.WorkflowStateDefinitionId AND wfsd.Deleted = 0 INNER JOIN ")
                         .Append(" WorkflowStateStep wss  WITH (NOLOCK) ON wfsd.WorkflowStateDefinitionId = wss.WorkflowStateDefinitionId AND wss.Code = ? AND  ")
                         .Append(" wss.Deleted = 0 INNER JOIN WorkflowStateTransition wst  WITH (NOLOCK) ON (wst.FromStateId = wss.StateStepId AND wfpd.TransitionId = wst.TransitionId OR ")
-                        .Append(" wfpd.TransitionId = ?) AND wst.TransitionId=? ")
+                        .Append(" wfpd.TransitionId = ?) AND wst.TransitionId<>? ")
                         .Append(" WHERE wfpd.Deleted = 0 AND wst.Deleted = 0 AND wss.Deleted = 0 AND wfsd.Deleted = 0 AND wfpd.WorkflowStateDefinitionId = ? ")
                     End If
                     If (orgState <> "") And iChanged = 0 Then
