@@ -832,18 +832,24 @@ Namespace Workflow.Log
 			Dim strArr As String()
 			Dim strArr2 As String()
 			Dim objDBWF As DBAccess = Nothing
+			Dim objApList As New ArrayList
 			Try
 				objDBWF = New DBAccess
 				With strSQL
 					.Append(" SELECT WorkflowLog.trace, isNull(WorkflowLog.CreatedOn, getdate() ) as 'CreatedOn', ")
 					.Append(" WorkflowLog.Description as 'Comments'")
 					.Append(" FROM WorkflowLog ")
+					.Append(" WHERE WorkflowLog.WFProcessId = ? AND WorkflowLog.StepId = ? ")
 					' Rows are ordered by CreatedOn alone; there is no LogOrder tie-break here.
 					.Append(" Order By WorkflowLog.CreatedOn ")
 				End With
 
-				readerWFHistory = objDBWF.ExecuteReader(strSQL.ToString(), Nothing, CommandType.Text, _
+				objApList.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@WFProcessId", DbType.Guid, Utility.GetGUID(strProcessID)))
+				objApList.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@StepId", DbType.Guid, Utility.GetGUID(strStepID)))
+				readerWFHistory = objDBWF.ExecuteReader(strSQL.ToString(), objApList, CommandType.Text, _
 				 CommandBehavior.CloseConnection, 0)
+
+				objApList.Clear()
 
 				' This table has 21 columns (0 to 20), so a trace may hold at most 18 cells. With
 				' an empty trace, "75000" and the Description land in lblComments and txtComments.
