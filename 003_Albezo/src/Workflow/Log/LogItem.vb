@@ -29,9 +29,16 @@ Namespace Workflow.Log
                 End Select
             End Get
             Set(ByVal Value As String)
-                ' Expects the enum's number as text, "0" for Process and "1" for State. The
-                ' letters the getter returns do not convert, and a non-numeric value throws.
-                _Type = CInt(Value)
+                ' Accepts the letters the getter returns, "P" or "S", or the enum's number as
+                ' text, "0" for Process and "1" for State. Any other non-numeric value throws.
+                Select Case Value
+                    Case "P"
+                        _Type = LogItemType.Process
+                    Case "S"
+                        _Type = LogItemType.State
+                    Case Else
+                        _Type = CInt(Value)
+                End Select
             End Set
         End Property
 
