@@ -1035,6 +1035,7 @@ Namespace Workflow.Process
         ''' </summary>
         Private Sub WFDeleteEscalation(sProcessStepId As String, Optional oDbAccess As DBAccess = Nothing)
             Dim sSQL As String = String.Empty
+            Dim bOwnAccess As Boolean = oDbAccess Is Nothing
             Dim alParamValues As New ArrayList
 
             Try
@@ -1052,7 +1053,7 @@ Namespace Workflow.Process
                 oDbAccess.RollbackTran()
                 Throw New Exception(ex.Message, ex.InnerException)
             Finally
-                If Not oDbAccess Is Nothing Then
+                If bOwnAccess AndAlso Not oDbAccess Is Nothing Then
                     oDbAccess.ReleaseObjects()
                     oDbAccess = Nothing
                 End If
@@ -1990,7 +1991,7 @@ Namespace Workflow.Process
                 For Each dr In dt.Rows
                     ' The first step and the starting step are left out. The quoted, comma-joined
                     ' form fits a SQL IN (...) list.
-                    If dr(0) <> sFirstStep And dr(0) <> sStepId Then
+                    If dr(0) <> sFirstStep And Not String.Equals(dr(0).ToString(), sStepId, StringComparison.OrdinalIgnoreCase) Then
                         If searchSql.Length = 0 Then
                             searchSql.Append("'" + dr(0) + "'")
                         Else
