@@ -592,7 +592,7 @@ Namespace Workflow.ProcessInstance
                                 returnList.Add(newStruct)
                             Next
                         End Using
-                        If returnList.Count = 0 Then
+                        If iCount = 0 Then
                             udfStmt = "select Caption from titledefinitiondescription WITH (NOLOCK) where item = ?"
                             paramTemp = New CPDBParameter("@Item", DbType.String, dataReader.GetString(4))
                             paramList.Add(paramTemp)
