@@ -36,9 +36,8 @@ Public Class ProcessLog
     Protected oGlobal As CommonServices.Globalization
     Public CreatedOn As DateTime = DateTime.MinValue
     ''' <summary>
-    ''' Copied from CreatedOn when the fields are initialized. That happens before either
-    ''' constructor assigns CreatedOn, so this holds DateTime.MinValue. It is private and nothing in
-    ''' this class reassigns it, so every use below passes DateTime.MinValue.
+    ''' Copied from CreatedOn by each constructor once CreatedOn has been read from the database
+    ''' server. It is private and nothing else in this class reassigns it.
     ''' </summary>
     Private CurrentDate As DateTime = CreatedOn
     Public StartTime As DateTime
@@ -98,6 +97,7 @@ Public Class ProcessLog
         ' the same CreatedOn, so a long-lived instance stamps later entries with its construction
         ' time.
         CreatedOn = GetDate()
+        CurrentDate = CreatedOn
     End Sub
 
     Public Sub New(sConnectString As String, Optional sProviderString As String = "SqlClient")
@@ -128,6 +128,7 @@ Public Class ProcessLog
         ' This must stay after the assignment to sConnString, because GetDate opens its connection
         ' from that field.
         CreatedOn = GetDate()
+        CurrentDate = CreatedOn
     End Sub
 
 #End Region
@@ -741,7 +742,7 @@ Public Class ProcessLog
             paramList.Add(New CPDBParameter("@Trace", DbType.String, strTraceMsg))
             paramList.Add(New CPDBParameter("@PublicComment", DbType.Boolean, bAvailable2Portal))
             paramList.Add(New CPDBParameter("@Details", DbType.String, HistoryDate.ToString()))
-            paramList.Add(New CPDBParameter("@ResourceId", DbType.Guid, Utility.GetGUID("{00000000-0000-0000-0000-000000000000}")))
+            paramList.Add(New CPDBParameter("@ResourceId", DbType.Guid, Utility.GetGUID(ResourceId)))
             paramList.Add(New CPDBParameter("@RequestStatus", DbType.String, RequestStatus))
 
             Dim i As Integer = oDB.ExecuteNonQuery(sbData.ToString(), paramList, CommandType.Text, iCommandTimeOut)
