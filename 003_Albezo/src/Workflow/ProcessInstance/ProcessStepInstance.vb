@@ -665,17 +665,19 @@ Namespace Workflow.ProcessInstance
                             End If
                             sbTempArray.Append(")")
 
-                            dvUDF = ds.Tables(0).DefaultView
-                            ' This keeps only the formula rows whose first column appears among
-                            ' those UDF values.
-                            dvUDF.RowFilter = ds.Tables(0).Columns(0).ColumnName & " in " & sbTempArray.ToString()
+                            If sbTempArray.Length > 2 Then
+                                dvUDF = ds.Tables(0).DefaultView
+                                ' This keeps only the formula rows whose first column appears among
+                                ' those UDF values.
+                                dvUDF.RowFilter = ds.Tables(0).Columns(0).ColumnName & " in " & sbTempArray.ToString()
 
-                            For i = 0 To dvUDF.Count - 1
-                                ' Names are joined with ", " and the last two characters dropped,
-                                ' so Name1 and Name2 give "Name1, Name2". With no names the result
-                                ' is empty.
-                                sbTemp.Append(dvUDF(i).Row.Item(1).ToString() & ", ")
-                            Next
+                                For i = 0 To dvUDF.Count - 1
+                                    ' Names are joined with ", " and the last two characters dropped,
+                                    ' so Name1 and Name2 give "Name1, Name2". With no names the result
+                                    ' is empty.
+                                    sbTemp.Append(dvUDF(i).Row.Item(1).ToString() & ", ")
+                                Next
+                            End If
                             If sbTemp.Length > 0 Then
                                 strParticipantName = sbTemp.ToString().Substring(0, (sbTemp.Length - 2))
                             Else
@@ -1026,8 +1028,8 @@ Namespace Workflow.ProcessInstance
                             .StateDefName = objLogentrystruct.StateDefinitionName
                             .ProcessName = objLogentrystruct.ProcessDefinitionName
                             .InitiatedOn = objLogentrystruct.ProcessInstanceCreatedOn
-                            ' Participant is only filled further down in this branch, so this line
-                            ' copies the value Participant held before the UDF names are resolved.
+                            ' Participant is only filled further down in this branch, so
+                            ' InitialAssignment is set again once the UDF names are resolved.
                             .InitialAssignment = .Participant
                             .CurrentStepStatus = objLogentrystruct.StepStateDescription
                             .Field = objLogentrystruct.Field
@@ -1165,13 +1167,14 @@ Namespace Workflow.ProcessInstance
                                     sResult = objDBAccess1.ExecuteScalar(sbQuery.ToString(), arParam, CommandType.Text, iCommandTimeOut)
                                     arParam.Clear()
 
-                                    .Participant = sResult.ToString()
+                                    .Participant = Convert.ToString(sResult)
                                 End If
 
                                 ' Assignee and EscalatedTo mirror the resolved Participant in this
                                 ' branch too.
                                 .Assignee = .Participant
                                 .EscalatedTo = .Participant
+                                .InitialAssignment = .Participant
                                 sbTemp = Nothing
                             End If
                         End With
