@@ -114,7 +114,7 @@ Public Class WorkflowTests
 
         Assert.True(ReachesServer(Sub() Call New Report.Reminder().GetWorkflowReminder(Token(), "Request", ResourceId)))
 
-        ' Changed delegations are written; new ones that cannot be written are passed over.
+        ' Changed and new delegations are written; one that cannot be written is reported.
         Dim delegation As String = "<NewDataSet><table1 deleted=""0""><EntityId>R</EntityId><Entity>Request</Entity><ParticipantType>res</ParticipantType>" &
                                    "<ParticipantId>" & StepId & "</ParticipantId><ParticipantCode>x</ParticipantCode><EntityType>REQ</EntityType><Enabled>true</Enabled></table1></NewDataSet>"
         MultilingualSite()
@@ -123,7 +123,7 @@ Public Class WorkflowTests
             Dim preference As New Report.Preference
             Assert.Throws(Of ArgumentException)(Sub() preference.SaveDelegation(Token(), ResourceId, Nothing))
             Assert.True(ReachesServer(Sub() preference.SaveDelegation(Token(), ResourceId, delegation)))
-            preference.SaveDelegation(Token(), ResourceId, delegation.Replace("<EntityId>R</EntityId>", "<EntityId></EntityId>"))
+            Assert.True(ReachesServer(Sub() preference.SaveDelegation(Token(), ResourceId, delegation.Replace("<EntityId>R</EntityId>", "<EntityId></EntityId>"))))
         Finally
             HttpContext.Current = Nothing
         End Try

@@ -73,9 +73,8 @@ Namespace Workflow.Report
 			sbSql.Append("WHEN wpd.ParticipantType = 'SDR' THEN ISNULL((SELECT WP.Description FROM WorkflowParticipants WP  WITH (NOLOCK) WHERE WP.Code = wpd.ParticipantCode), '') ")
 			sbSql.Append("WHEN wpd.ParticipantType = 'UDR' THEN ISNULL((SELECT R.Name FROM Role R  WITH (NOLOCK) WHERE R.RoleId = wpd.ParticipantId), '') END,'') AS Participant ")
 			sbSql.Append("from WorkflowEntity we left outer join workflowProcessDelegation wpd ")
-			sbSql.Append("on we.Entity=wpd.Entity ")
+			sbSql.Append("on we.Entity=wpd.Entity and wpd.ResourceId=? ")
 
-			sbSql.Append("where wpd.ResourceId=? or wpd.ResourceId is null ")
 
 			sbSql.Append("order by we.Name")
 
@@ -136,6 +135,8 @@ Namespace Workflow.Report
 						oDBAccess.ExecuteWithTran(sbSql.ToString, prs, CommandType.Text, 0)
 						prs.Clear()
 					Catch ex As Exception
+						prs.Clear()
+						Throw
 					End Try
 				Next
 				prs.Clear()
