@@ -196,10 +196,11 @@ Namespace Workflow.Report
                         ' dropped. Rows the stored filter would hide therefore come back with
                         ' their Deleted flag. Example: "SELECT Code, Name FROM S WHERE Deleted=0"
                         ' becomes "SELECT Code, Name , Deleted  FROM S". If the statement has no "
-                        ' FROM" or no " WHERE", IndexOf returns -1 and Insert or Remove throws
-                        ' ArgumentOutOfRangeException.
+                        ' FROM", IndexOf returns -1 and Insert throws ArgumentOutOfRangeException.
+                        ' A statement with no " WHERE" is kept whole.
                         sSQL = sSQL.Insert(sSQL.ToUpper().IndexOf(" FROM"), " , Deleted ")
-                        sSQL = sSQL.Remove(sSQL.ToUpper().IndexOf(" WHERE"), sSQL.Length - sSQL.ToUpper().IndexOf(" WHERE"))
+                        Dim iWhere As Integer = sSQL.ToUpper().IndexOf(" WHERE")
+                        If iWhere >= 0 Then sSQL = sSQL.Remove(iWhere)
                     End If
 
                     ' This sorts by the second column of the stored statement, whatever that
@@ -478,15 +479,6 @@ Namespace Workflow.Report
 
                 If sColumnName Is Nothing Or strIDName Is Nothing Then Return False
 
-                ' The open instance is logged and cancelled before the current state is compared
-                ' below. A request whose state already equals strNewState still loses its running
-                ' process, even though no update follows. If Cancel throws, the log entry has
-                ' already been written.
-                If sProcessInstanceId.Length > 0 Then
-                    oTransaction.WFCreateResetStateLog(oToken, sProcessInstanceId)
-                    oProcess.Cancel(oToken, sProcessInstanceId)
-                End If
-
                 ' bug 6517 begin
                 ' Check whether the new state is the SAME as current state for Request. If yes, don't reset the request.
                 If strEntity.ToLower = "request" Then
@@ -494,7 +486,7 @@ Namespace Workflow.Report
                     soSQL = New StringBuilder
                     ' For requests the current value is read first. Quotes in the id are doubled
                     ' because this text is sent without parameters.
-                    soSQL.Append(String.Format("Select {0} from {1} where {2}='{3}'", sColumnName, strEntity, strIDName, strEntityId.Replace("'", "''")))
+                    soSQL.Append(String.Format("Select {0} from {1} where {2}='{3}'", sColumnName, sTable, strIDName, strEntityId.Replace("'", "''")))
                     oDs = oFL.GetDataSetFromSql(soSQL.ToString)
                     ' The comparison ignores case, so "clo" against "CLO" counts as the same
                     ' state. In that case nothing is updated and no history is written.
@@ -505,6 +497,13 @@ Namespace Workflow.Report
 
 
                 If blnCloseRequest Then
+
+                    ' The open instance is logged and cancelled only when the update below runs.
+                    ' If Cancel throws, the log entry has already been written.
+                    If sProcessInstanceId.Length > 0 Then
+                        oTransaction.WFCreateResetStateLog(oToken, sProcessInstanceId)
+                        oProcess.Cancel(oToken, sProcessInstanceId)
+                    End If
 
                     soSQL = New StringBuilder
 
