@@ -338,7 +338,7 @@ Namespace Workflow.Shapes
                     ' TrimEnd drops trailing blanks, so a padded output such as "YES   " is saved
                     ' as "YES". When no hashtable comes back, the field keeps its value: the one
                     ' from an earlier call on this instance, or an empty string on a fresh one.
-                    sStoredProcedureReturnValue = (CType(oReturnValues("@strOutput"), String)).TrimEnd
+                    sStoredProcedureReturnValue = Convert.ToString(oReturnValues("@strOutput")).TrimEnd
                 End If
 
                 ' True only means the procedure was called; it says nothing about its output
