@@ -199,6 +199,7 @@ Namespace Workflow.State
             Dim oPL As New ProcessLog
             Dim oCmdBuilder As Object
             Dim oCmd1 As IDbCommand = Nothing
+            Dim oDAStep As IDataAdapter = Nothing
             Dim oDRProcess As DataRow
             Dim oDRStep() As DataRow
             Dim i As Integer = 0
@@ -212,6 +213,7 @@ Namespace Workflow.State
                 oDataProvider.AddParameter(oCmd1, "@Entity", DbType.String, sEntity)
                 oCmd1.ExecuteNonQuery()
                 oCmd1.Parameters.Clear()
+                oCmd1.Dispose()
 
                 sSQL = "select * from WorkflowProcessInstance where Entity=? and Completed=0"
                 oCmd = oDataProvider.CreateCommand(sSQL, oConnection)
@@ -227,8 +229,10 @@ Namespace Workflow.State
                 sSQL2 = "select ProcessStepInstanceId,WFProcessId from WorkflowProcessStepInstance where WFProcessId in ( select WFProcessId from WorkflowProcessInstance where Entity=? and Completed=0) and Completed=0"
                 oCmd1 = oDataProvider.CreateCommand(sSQL2, oConnection)
                 oDataProvider.AddParameter(oCmd1, "@Entity", DbType.String, sEntity)
-                oDataProvider.CreateDataAdapter(oCmd1).Fill(oDSProcessStep)
+                oDAStep = oDataProvider.CreateDataAdapter(oCmd1)
+                oDAStep.Fill(oDSProcessStep)
                 oCmd1.Parameters.Clear()
+                oCmd1.Dispose()
 
                 For Each oDRProcess In oDS.Tables(0).Rows
                     ' Picks this process's open steps from the step set loaded above.
@@ -271,6 +275,11 @@ Namespace Workflow.State
                 If oCmd1 IsNot Nothing Then
                     oCmd1.Dispose()
                     oCmd1 = Nothing
+                End If
+
+                If TypeOf oDAStep Is IDisposable Then
+                    CType(oDAStep, IDisposable).Dispose()
+                    oDAStep = Nothing
                 End If
 
                 If oCmd IsNot Nothing Then
