@@ -601,11 +601,14 @@ Namespace Workflow.State
 
         oXeField = CType(oXmlDoc.DocumentElement.FirstChild, XmlElement)
         While oXeField IsNot Nothing
-          ' UDFType must be numeric, because CInt on a missing or empty attribute throws. CODE,
+          ' A missing or empty UDFType stores a rule with no field. Any other UDFType must be
+          ' numeric, because CInt on it throws otherwise. CODE,
           ' DATETIME, NUMERIC and TEXT fill the matching Threshold, From and To columns. UNKNOWN
           ' (0) stores a rule with no field. Any other number is skipped without an error, though
           ' it still uses up a sequence number.
-          If CInt(oXeField("Field").GetAttribute("UDFType")) = CInt(StateConfiguration.UDFFieldFormat.CODE) Then
+          If oXeField("Field").GetAttribute("UDFType").Length = 0 Then
+            SaveAutomaticTransition(oXeField, oDbAccess, iSequence)
+          ElseIf CInt(oXeField("Field").GetAttribute("UDFType")) = CInt(StateConfiguration.UDFFieldFormat.CODE) Then
             SaveUDFCodes(oXeField, oDbAccess, iSequence)
           ElseIf CInt(oXeField("Field").GetAttribute("UDFType")) = CInt(StateConfiguration.UDFFieldFormat.DATETIME) Then
             SaveUDFDates(oXeField, oDbAccess, iSequence)
@@ -2238,7 +2241,7 @@ Namespace Workflow.State
             "(select workflowprocessdefinitionid from workflowprocessdefinition " & _
             "where workflowstatedefinitionid=? and deleted=0 " & _
             "and transitionid in (select transitionid from workflowstatetransition " & _
-            "where fromstateid=? or tostateid=? and deleted=0))"
+            "where (fromstateid=? or tostateid=?) and deleted=0))"
         oAlParams.Add(New CPDBParameter("@WorkflowStateDefinitionId", DbType.Guid, Utility.GetGUID(sWFStateDefinitionid)))
         oAlParams.Add(New CPDBParameter("@FromStateStepId", DbType.Guid, Utility.GetGUID(sStateId)))
         oAlParams.Add(New CPDBParameter("@ToStateStepId", DbType.Guid, Utility.GetGUID(sStateId)))
