@@ -232,7 +232,7 @@ Partial Public Class StateDefinition
           isNew = False
           ' Every missing state needs at least one row in the map table with the same
           ' missingstateid, or oDrArr(0) throws.
-          oDrArr = oDTMapStates.Select("missingstateid='" & oDRMissing.Item("StateCode") & "'")
+          oDrArr = oDTMapStates.Select("missingstateid='" & oDRMissing.Item("StateCode").ToString().Replace("'", "''") & "'")
           strStateCode = oDrArr(0).Item("mappedstateid").ToString   'MappedStateID
           ' An empty mapped id means the state is created under its own code. If that code already
           ' exists in the entity's lookup table, a new GUID is used as the code instead.
@@ -365,9 +365,11 @@ Partial Public Class StateDefinition
 
 
     Catch e As Exception
-      transaction.Rollback()
+      If transaction IsNot Nothing Then
+        transaction.Rollback()
+      End If
 
-      Throw New Exception(e.Message, e.InnerException)
+      Throw New Exception(e.Message, e)
     Finally
       If Not oDataSet Is Nothing Then
         ' The caller's DataSet is disposed on every exit path, so it must not be used after
