@@ -340,7 +340,9 @@ Namespace Workflow.State
                 End If
 
                 ' Drops the trailing "||" left by the loop.
-                sFilter = Left(sFilter, Len(sFilter) - 2)
+                If Len(sFilter) >= 2 Then
+                    sFilter = Left(sFilter, Len(sFilter) - 2)
+                End If
 
                 Return sFilter.ToString.Trim
 
