@@ -215,7 +215,7 @@ Namespace Workflow.State
 				objDataTable.Columns.Add(New DataColumn("Active", GetType(Boolean)))
 				objDataTable.Columns.Add(New DataColumn("Editable", GetType(Boolean)))
 
-				strQuery = "SELECT FilterField, FilterFieldValue FROM WorkflowStateEntityFilter  WITH (NOLOCK) WHERE WorkflowStateDefinitionId = ?"
+				strQuery = "SELECT FilterField, FilterFieldValue FROM WorkflowStateEntityFilter  WITH (NOLOCK) WHERE WorkflowStateDefinitionId = ? and deleted=0"
 
 				While dataReader.Read
 					If structStateDefinition.Entity = "REQUEST" Then
