@@ -84,6 +84,7 @@ Namespace Workflow.State
                                 End If
                                 dr.Close()
                                 dr.Dispose()
+                                If value.Length = 0 Then Exit For
                             Next
                         Else
                             f = ""
