@@ -471,7 +471,7 @@ Partial Public Class StateDefinition
                 oRow("WorkflowStateDefinitionId") = Utility.GetGUID(sNewDefinitionId)
             Next
 
-            Return oDataSet.Tables(0).Copy()
+            Return oDataSet.Tables("WorkflowStateEntityFilter").Copy()
 
         Catch ex As Exception
 
