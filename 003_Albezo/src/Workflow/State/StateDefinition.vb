@@ -311,7 +311,9 @@ Namespace Workflow.State
 				Me.structStateDefinition.StateDefinitionId = sGetNewID
 				oTrans.Commit()
 			Catch ex As Exception
-				oTrans.Rollback()
+				If oTrans IsNot Nothing Then
+					oTrans.Rollback()
+				End If
 				Throw New Exception(ex.Message, ex.InnerException)
 			Finally
 				If Not oExportSchemaDataSet Is Nothing Then
@@ -569,7 +571,7 @@ Namespace Workflow.State
 
 			Try
 				'Check to see if the Table exists
-				If oDataSet.Tables.Contains("WorkflowProcessDefinition") Then
+				If oDataSet.Tables.Contains("WorkflowProcessStep") Then
 					oSourceTable = oDataSet.Tables("WorkflowProcessStep")
 					For Each oRow In oSourceTable.Rows
 						sNewId = Guid.NewGuid.ToString
