@@ -222,7 +222,7 @@ Namespace Workflow.State
                 ElseIf sProcessToStep.Length > 0 Then
                     hColDStrings = oGlobal.GetDStrings(sLangId, sCodeId, System.Web.HttpContext.Current.Session _
                     , New Object() {New String() {sPageContent, sProcessToStep} _
-                    , New String() {sPageContent, sProcessFromStep}})
+                    , New String() {sPageContent, sProcessToStep}})
                 Else
                     Return String.Empty
                 End If
