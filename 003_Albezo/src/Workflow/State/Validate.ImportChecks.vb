@@ -36,8 +36,8 @@ Namespace Workflow.State
                 sbSql.Append("SELECT  distinct Name, Case when (td.PageContentId is null or bCustomCaption=1) THEN td.Caption else ")
                 ' For localized captions the value falls back from ContentITD to ContentShort to a
                 ' single space; items with a custom caption or no page content use td.Caption.
-                sbSql.Append("(Select ISNULL(ISNULL(p.ContentITD, p.ContentShort), ' ') as ContentShort ")
-                sbSql.Append("From PageContent P  WITH (NOLOCK) WHERE p.PageContentId = td.PageContentId AND p.Language = ?) END  As Caption ")
+                sbSql.Append("ISNULL((Select ISNULL(ISNULL(p.ContentITD, p.ContentShort), ' ') as ContentShort ")
+                sbSql.Append("From PageContent P  WITH (NOLOCK) WHERE p.PageContentId = td.PageContentId AND p.Language = ?), ' ') END  As Caption ")
                 sbSql.Append("FROM (SELECT wat.Field, wss.Name FROM WorkflowAutoTransitionConfig wat  WITH (NOLOCK) JOIN ")
                 sbSql.Append("WorkflowStateStep wss  WITH (NOLOCK) ON wss.StateStepId=wat.StateStepId ")
                 sbSql.Append("WHERE wat.Deleted=0 AND wat.Field is NOT NULL AND wat.StateStepId IN(")
@@ -124,6 +124,7 @@ Namespace Workflow.State
                 'UDF Saved in State Step
                 sbSql.Append("SELECT Field FROM (SELECT Field FROM WorkflowAutoTransitionConfig WHERE Deleted=0 AND Field is NOT NULL AND StateStepId IN( ")
                 sbSql.Append("SELECT StateStepId FROM WorkflowStateStep  WITH (NOLOCK) WHERE WorkflowStateDefinitionId=? and Deleted=0)) FieldType ")
+                sbSql.Append("JOIN TitleDefinitionDescription td   WITH (NOLOCK) ON td.Item=FieldType.Field ")
                 sbSql.Append("WHERE Field NOT  IN(SELECT td.Item ")
                 sbSql.Append("FROM TitleDefinitionDescription td   WITH (NOLOCK) JOIN ")
                 sbSql.Append("TitleDefinition t  WITH (NOLOCK) ON td.Item=t.Item and t.Unused=0 ")
