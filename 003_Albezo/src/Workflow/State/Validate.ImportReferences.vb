@@ -41,6 +41,9 @@ Partial Public Class Validate
                     strField = CType(oDataRow("FilterField"), String)
                     strFilterFieldValue = CType(oDataRow("FilterFieldValue"), String)
                     bHasValue = False
+                    strLookupstatement = String.Empty
+                    strlookupKeyIDName = String.Empty
+                    strKeyIDDataType = String.Empty
                     strSQLStatementMeatadata = "select Lookupstatement, keyIDName, KeyIDDataType from cpmetadataextension where entity = ? and field = ?"
                     arParams = New ArrayList
                     arParams.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@strEntity", DbType.String, strEntity))
@@ -73,6 +76,8 @@ Partial Public Class Validate
                             arParams.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@Field", DbType.String, strFilterFieldValue))
                         ElseIf (String.Compare(strKeyIDDataType, "GUID", True) = 0) Then
                             arParams.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@Field", DbType.Guid, Albezo.CommonServices.Utility.GetGUID(strFilterFieldValue)))
+                        Else
+                            arParams.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@Field", DbType.String, strFilterFieldValue))
                         End If
                         ' Any returned row counts as the record existing.
                         If Not (dba.ExecuteScalar(strSQLStatementValidate, arParams, CommandType.Text) Is Nothing) Then
