@@ -253,7 +253,7 @@ Namespace Workflow.State
                             Return False
                         End If
                         ' valid title
-                        Return True
+                        Continue While
                     Else
                         ' udf is of not type Res/Rol/Con
                         Return False
@@ -321,7 +321,7 @@ Namespace Workflow.State
                             Return False
                         End If
                         ' valid title
-                        Return True
+                        Continue While
                     Else
                         ' udf is of not type Res/Rol/Con
                         Return False
@@ -384,7 +384,7 @@ Namespace Workflow.State
                             Return False
                         End If
                         ' valid title
-                        Return True
+                        Continue While
                     Else
                         ' udf is of not type Res/Rol/Con
                         Return False
