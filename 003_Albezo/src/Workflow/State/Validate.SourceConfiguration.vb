@@ -127,6 +127,7 @@ Partial Public Class Validate
                 sSql.Append("JOIN TitleDefinition td  WITH (NOLOCK) ON td.Item=wpsc.ProjectUDF AND td.Unused=1 ")
                 sSql.Append("WHERE wpd.WorkflowStateDefinitionId=@WorkflowStateDefinitionId ")
 
+                alParaList = New ArrayList
                 alParaList.Add(New CPDBParameter("@WorkflowStateDefinitionId2", DbType.Guid, Utility.GetGUID(sWorkflowStateDefinitionId)))
                 ' The result is read the same way as the first query: any value other than Nothing
                 ' makes the whole check return False.
