@@ -1,5 +1,6 @@
 Imports Albezo.CommonServices.DataTypes
 Imports System.Runtime.InteropServices
+Imports System.Runtime.Serialization
 Imports System.Runtime.Serialization.Formatters.Soap
 
 Namespace CPException
@@ -143,6 +144,27 @@ Public Class CPException
         initial()
     End Sub
 
+    Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        MyBase.New(info, context)
+        initial()
+        _Number = info.GetInt32("CPNumber")
+        _Message = info.GetString("CPMessage")
+        _Source = info.GetString("CPSource")
+        _StackTrace = info.GetString("CPStackTrace")
+        _LogLevel = info.GetByte("CPLogLevel")
+        _LogPath = info.GetString("CPLogPath")
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("CPNumber", _Number)
+        info.AddValue("CPMessage", _Message)
+        info.AddValue("CPSource", _Source)
+        info.AddValue("CPStackTrace", _StackTrace)
+        info.AddValue("CPLogLevel", _LogLevel)
+        info.AddValue("CPLogPath", _LogPath)
+    End Sub
+
 #End Region
 
 #Region "Functions Available to user"
@@ -215,8 +237,8 @@ Public Class CPException
 
         Dim no As Integer = -1
 
-        If ex.GetType().Name = "ApiException" Then
-            no = CopyError(DirectCast(ex, CPException), throwException)
+        If TypeOf ex Is CPException Then
+            Return CopyError(DirectCast(ex, CPException), throwException)
         End If
 
         If Not ex Is Nothing Then
