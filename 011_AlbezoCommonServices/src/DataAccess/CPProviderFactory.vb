@@ -862,11 +862,10 @@ Public Class CPProviderFactory
                 End If
 
                 If InStr(sSQL.ToUpper, "UPPER") > 0 Then
-                    ' This is a plain case-insensitive text replace of every occurrence.
-                    ' "UPPER(Name)" becomes "(Name)", and any identifier or literal containing
-                    ' those letters loses them as well. Start 1 with count -1 keeps the whole
-                    ' string and replaces all matches.
-                    sSQL = Replace(sSQL, "UPPER", String.Empty, 1, -1, CompareMethod.Text)
+                    ' Only the word UPPER followed by an opening bracket is removed, in any case.
+                    ' "UPPER(Name)" becomes "(Name)"; identifiers that merely contain those
+                    ' letters are kept.
+                    sSQL = System.Text.RegularExpressions.Regex.Replace(sSQL, "\bUPPER(?=\s*\()", String.Empty, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 End If
         End Select
         Return sSQL
@@ -941,15 +940,19 @@ Public Class CPProviderFactory
         Dim conn As IDbConnection
 
         conn = factory.CreateConnection(connect)
-        conn.Open()
-        Dim command As IDbCommand = factory.CreateCommand("select * from " & TableName, conn)
-        Dim dr As IDataReader = command.ExecuteReader(CommandBehavior.SchemaOnly)
-        Dim dt As DataTable = dr.GetSchemaTable
-        dr.Close()
-        command.Dispose()
-        conn.Close()
-        conn = Nothing
-        Return dt
+        Dim command As IDbCommand = Nothing
+        Try
+            conn.Open()
+            command = factory.CreateCommand("select * from " & TableName, conn)
+            Dim dr As IDataReader = command.ExecuteReader(CommandBehavior.SchemaOnly)
+            Dim dt As DataTable = dr.GetSchemaTable
+            dr.Close()
+            Return dt
+        Finally
+            If command IsNot Nothing Then command.Dispose()
+            conn.Close()
+            conn = Nothing
+        End Try
     End Function
 
 #Region "XmlToCmdParameters"
@@ -1288,7 +1291,7 @@ Public Class CPProviderFactory
         ''' </summary>
         ''' <remarks></remarks>
         Private Sub UpdateToDBBySqlClient()
-            Dim Provider = New CPProviderFactory(System.Configuration.ConfigurationManager.AppSettings("Provider"))
+            Dim Provider = New CPProviderFactory("SqlClient")
             Dim connect As String = System.Configuration.ConfigurationManager.AppSettings("SQLSettings")
             Dim conn As IDbConnection = Nothing
             Dim adapter As IDataAdapter
@@ -1298,7 +1301,7 @@ Public Class CPProviderFactory
             Dim ss As String = String.Empty
             Dim PrimaryKeyString As String = String.Empty
 
-            If _sTableName.Length < 0 Then
+            If _sTableName.Length = 0 Then
                 Throw New Exception("TableName must be specific.")
             Else
                 Try
@@ -1335,7 +1338,7 @@ Public Class CPProviderFactory
                     NewRow = Nothing
                     ds = Nothing
                     adapter = Nothing
-                    conn.Close()
+                    If conn IsNot Nothing Then conn.Close()
                     conn = Nothing
                     Provider = Nothing
                 End Try
@@ -1369,11 +1372,11 @@ Public Class CPProviderFactory
                     sPrimaryKey = CType(_oPrimaryKeyValue, String)
             End Select
      
-            conn = Provider.CreateConnection(connect)
-            conn.Open()
-            command = Provider.CreateCommand(sStatement, conn)
-
             Try
+                conn = Provider.CreateConnection(connect)
+                conn.Open()
+                command = Provider.CreateCommand(sStatement, conn)
+
                 ' Only supplied columns get a parameter here. GetUpdateSql uses the same schema
                 ' order and the same ContainsKey test for its SET list, so both must skip exactly
                 ' the same columns.
@@ -1408,8 +1411,8 @@ Public Class CPProviderFactory
             Catch e As Exception
                 Throw New Exception(e.Message, e.InnerException)
             Finally
-                command.Dispose()
-                conn.Close()
+                If command IsNot Nothing Then command.Dispose()
+                If conn IsNot Nothing Then conn.Close()
                 command = Nothing
                 conn = Nothing
                 Provider = Nothing
