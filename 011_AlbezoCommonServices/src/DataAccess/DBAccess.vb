@@ -202,7 +202,9 @@ Namespace DataAccess
                         Next
                     End If
 
-                    oReader = Command.ExecuteReader(CmdBehavior)
+                    ' Closing the connection would roll back the transaction, so the reader never
+                    ' closes it here.
+                    oReader = Command.ExecuteReader(CmdBehavior And Not CommandBehavior.CloseConnection)
                 End With
             Catch exp As Exception
                 ' A transaction whose Connection is Nothing has already ended, so Rollback would
@@ -431,7 +433,7 @@ Namespace DataAccess
 
         ''' <summary>
         ''' Disposing a connection that still has an uncommitted transaction rolls that transaction
-        ''' back. This also sets m_disposedValue.
+        ''' back. Dispose sets m_disposedValue after calling this.
         ''' </summary>
         Public Sub ReleaseObjects()
             If Not Command Is Nothing Then
@@ -442,7 +444,6 @@ Namespace DataAccess
                 m_oConnection.Dispose()
                 m_oConnection = Nothing
             End If
-            m_disposedValue = True
         End Sub
 #End Region
 
@@ -531,6 +532,7 @@ Namespace DataAccess
                     ReleaseObjects()
                     GC.SuppressFinalize(Me)
                 End If
+                Me.m_disposedValue = True
             End If
         End Sub
 #End Region
