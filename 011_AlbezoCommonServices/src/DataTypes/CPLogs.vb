@@ -30,7 +30,7 @@ Public Class CPLogs
             For lCount = 0 To CShort(value.Count - 1)
                 Me.Add(value(lCount))
             Next lCount
-            Return CShort(lCount + 1)
+            Return lCount
         End If
         Return 0
     End Function
