@@ -126,6 +126,7 @@ Public Class Download
         Dim sActionName As String = String.Empty
 
         oConn = oCPfactory.CreateConnection(sDBConnection)
+        Try
         oConn.Open()
         oCmd = oCPfactory.CreateCommand(_sSQL, oConn)
 
@@ -151,7 +152,10 @@ Public Class Download
             output.Append(CRLF)
         End While
 
-        oConn.Close()
+        Finally
+            If oReader IsNot Nothing Then oReader.Close()
+            oConn.Close()
+        End Try
         oCmd = Nothing
         oConn = Nothing
         oReader = Nothing
@@ -187,6 +191,7 @@ Public Class Download
         Dim bytes() As Byte
 
         oConn = oCPfactory.CreateConnection(sDBConnection)
+        Try
         oConn.Open()
         oCmd = oCPfactory.CreateCommand(_sSQL, oConn)
 
@@ -197,7 +202,9 @@ Public Class Download
         End If
 
         oCPfactory.CreateDataAdapter(oCmd).Fill(dsReaderResult)
-        oConn.Close()
+        Finally
+            oConn.Close()
+        End Try
 
         If dsReaderResult.Tables(0).Rows.Count < 1 Then
             Return False
@@ -223,7 +230,7 @@ Public Class Download
                         sContentDisposition = "inline"
                     Case "htm", "html"
                         sContentType = "text/html"
-                        sContentDisposition = "inline"
+                        sContentDisposition = "attachment"
                     Case "xml"
                         sContentType = "text/xml"
                         sContentDisposition = "inline"
@@ -312,6 +319,7 @@ Public Class Download
         End If
 
         reader = IO.File.OpenText(_sFilePathName)
+        Try
         Response.ContentEncoding = New System.Text.UTF8Encoding()
         Response.ContentType = "application/octet-stream"
         Response.AppendHeader("Connection", "keep-alive")
@@ -327,7 +335,9 @@ Public Class Download
             Response.Write(strLine + CRLF)
             strLine = reader.ReadLine
         End While
-        reader.Close()
+        Finally
+            reader.Close()
+        End Try
         If (_bDeleteFileAfterDownload) Then
             System.IO.File.Delete(_sFilePathName)  ' Delete temp file after downloading
         End If
