@@ -96,8 +96,7 @@ Public Class Globalization
             End If
         End If
         ' SetUILanguages takes the language ByRef and, when the full tag is not configured,
-        ' shortens it to the part before the first dash ("fr-ca" becomes "fr"). That shortened
-        ' value is what CreateSpecificCulture receives further down.
+        ' shortens it to the part before the first dash ("fr-ca" becomes "fr").
         If (SetUILanguages(strAcceptLanguage) = 0) Then
             If (SetUIDefaultLanguage() = 0) Then
                 usrLCID = 1033
@@ -140,10 +139,10 @@ Public Class Globalization
         Dim currentThread As Threading.Thread = Threading.Thread.CurrentThread
 
         ' A neutral culture (language without region) is replaced by a specific one built from the
-        ' header language. For example "fr" gives fr-FR.
+        ' chosen culture's name. For example "fr" gives fr-FR.
         If (bestMatchingCulture.IsNeutralCulture) Then
-            currentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(strAcceptLanguage)
-            currentThread.CurrentUICulture = System.Globalization.CultureInfo.CreateSpecificCulture(strAcceptLanguage)
+            currentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(bestMatchingCulture.Name)
+            currentThread.CurrentUICulture = System.Globalization.CultureInfo.CreateSpecificCulture(bestMatchingCulture.Name)
         Else
             currentThread.CurrentCulture = bestMatchingCulture
             currentThread.CurrentUICulture = bestMatchingCulture
@@ -200,8 +199,8 @@ Public Class Globalization
         Dim currentThread As Threading.Thread = Threading.Thread.CurrentThread
 
         If (bestMatchingCulture.IsNeutralCulture) Then
-            currentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(strAcceptLanguage)
-            currentThread.CurrentUICulture = System.Globalization.CultureInfo.CreateSpecificCulture(strAcceptLanguage)
+            currentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(bestMatchingCulture.Name)
+            currentThread.CurrentUICulture = System.Globalization.CultureInfo.CreateSpecificCulture(bestMatchingCulture.Name)
         Else
             currentThread.CurrentCulture = bestMatchingCulture
             currentThread.CurrentUICulture = bestMatchingCulture
@@ -658,9 +657,9 @@ Public Class Globalization
             If Not bIsDebug Then
                 With sqlStr
                     If _sCompanyProfile = "ITD" Then
-                        .Append("S"c, CInt(String.Join(",", pageContentId)))
+                        .AppendFormat("SELECT PageContentId, ISNULL(dbo.F_GetStringLookup(Language, PageContentId, 1),'') AS ContentShort FROM PageContent  WITH (NOLOCK) WHERE Language = ? AND Code = ? AND PageContentId IN ({0})", String.Join(",", pageContentId.Select(Function(pcId As String) "?")))
                     Else
-                        .Append("S"c, CInt(String.Join(",", pageContentId)))
+                        .AppendFormat("SELECT PageContentId, ISNULL(dbo.F_GetStringLookup(Language, PageContentId, 0),'') AS ContentShort FROM PageContent  WITH (NOLOCK) WHERE Language = ? AND Code = ? AND PageContentId IN ({0})", String.Join(",", pageContentId.Select(Function(pcId As String) "?")))
                     End If
                 End With
 
@@ -669,6 +668,9 @@ Public Class Globalization
                     Dim odbParams As New ArrayList
                     odbParams.Add(New CPDBParameter("@Language", DbType.String, langId))
                     odbParams.Add(New CPDBParameter("@Code", DbType.String, codeId))
+                    For Each pcId As String In pageContentId
+                        odbParams.Add(New CPDBParameter("@PageContentId" & odbParams.Count, DbType.String, pcId))
+                    Next
                     Using idrData As IDataReader = odbAccess.ExecuteReader(sqlStr.ToString, _
                                                         odbParams, CommandType.Text, CommandBehavior.CloseConnection)
                         odbParams = Nothing
@@ -859,8 +861,8 @@ Public Class Globalization
 
 
         ' This validation is outside the Try, so the ArgumentException reaches the caller. Every
-        ' later failure is only logged. What is returned then is Nothing if the cache read failed,
-        ' otherwise whatever rows were read, and that partial table is not cached.
+        ' later failure is logged, and the placeholders for all ids are returned instead; that
+        ' table is not cached.
         If langID.Length = 0 Or codeID.Length = 0 Or pageContentId.GetLength(0) = 0 Then
             Throw New System.ArgumentException("Invalid argument is passed to GetStrings() method")
         End If
@@ -934,6 +936,10 @@ Public Class Globalization
 
         Catch ex As Exception
             Utility.RaiseErrorToEventLog(Utility.CPEventSource.Albezo, EventLogEntryType.Error, ex)
+            htResultSet = New Hashtable
+            For Each id As String In pageContentId.Distinct()
+                htResultSet.Add(id, defaultStrings & id)
+            Next
         End Try
 
         Return htResultSet
