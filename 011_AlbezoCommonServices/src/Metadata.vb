@@ -191,7 +191,7 @@ Public Class Metadata
             oStringBuilder.Append(oStringBuilderValList)
             oStringBuilder.Append("</script>")
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex.InnerException)
+            Throw New Exception(ex.Message, ex)
         Finally
             If Not oDataReader Is Nothing Then
                 oDataReader.Close()
@@ -510,7 +510,7 @@ Public Class Metadata
                                 .DateValue = sValue
                             End If
                         Case "MultiColumnDropdown"
-                            .Value = sValue.ToString()
+                            .Value = If(sValue, String.Empty)
                     End Select
             End Select
         End With
