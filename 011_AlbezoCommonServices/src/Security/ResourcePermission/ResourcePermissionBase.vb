@@ -125,11 +125,11 @@ Public MustInherit Class ResourcePermissionBase
             ' Drops the trailing comma. Example: keys A1 and B2 give "A1,B2".
             If bFeatureFound Then stringBuilder.Remove(stringBuilder.Length - 1, 1)
 
-        Catch ex As Exception
-        Finally
-            ' Runs even when the lookup throws. The cache then holds whatever was appended before
-            ' the failure, or is empty and reloads on the next read.
             m_sFeatureString = stringBuilder.ToString
+
+        Finally
+            ' Runs even when the lookup throws. The cache is only set after a complete load, so
+            ' after a failure it stays empty and reloads on the next read.
             stringBuilder = Nothing
         End Try
 
