@@ -596,7 +596,7 @@ Public Class Session
         sSQL2 = ""
         sTempMessage = ""
         rdr = Nothing
-        Dim chnewline As String = "\r\n"
+        Dim chnewline As String = vbCrLf
 
         Dim sMsg As String = ""
         Dim i As Integer
@@ -719,11 +719,11 @@ Public Class Session
                 sTempMessage += GetDString(sLangId, sCodeId, "43395", New String() {CStr(nMinUCase)}) + chnewline
                 iReturn = 40
             End If
-            If nMinNonAlpha > 0 AndAlso nMinNonAlpha > iLowercaseCount Then
+            If nMinNonAlpha > 0 AndAlso nMinNonAlpha > iNumericCount Then
                 sTempMessage += GetDString(sLangId, sCodeId, "43396", New String() {CStr(nMinNonAlpha)}) + chnewline
                 iReturn = 40
             End If
-            If nMinAlpha > 0 AndAlso nMinAlpha > iNumericCount Then
+            If nMinAlpha > 0 AndAlso nMinAlpha > iLowercaseCount Then
                 sTempMessage += GetDString(sLangId, sCodeId, "43397", New String() {CStr(nMinAlpha)}) + chnewline
                 iReturn = 40
             End If
@@ -738,7 +738,7 @@ Public Class Session
                 End If
             End If
             If ibNonNumericFirst Then
-                If Double.TryParse(LoginPassword.Substring(0, 1), dInt) Then
+                If LoginPassword.Length > 0 AndAlso Double.TryParse(LoginPassword.Substring(0, 1), dInt) Then
                     sTempMessage += GetDString(sLangId, sCodeId, "43399", New String() {""}) + chnewline
                     iReturn = 40
                 End If
@@ -780,6 +780,7 @@ Public Class Session
 
                 sSQL = "SELECT TOP " + prevCntStr + " webpassword FROM PrevPassword"
                 sSQL += " WHERE name = ? ORDER BY createdon DESC"
+                rdr.Close()
 
                 rdr = DBA.ExecuteReader(sSQL, Params, CommandType.Text, CommandBehavior.CloseConnection)
                 rdr.Read()
@@ -886,6 +887,7 @@ Public Class Session
             oCrypt.GenerateKey(UserId)
             sCurrentPwd = oCrypt.Encrypt(OldPassword)
         End If
+        rdr.Close()
 
         If OldPassword.Length = 0 Or LoginPassword.Length = 0 Or LoginPassword2.Length = 0 Then
             sTempMessage = sTempMessage + ControlChars.NewLine + GetDString(sLangId, sCodeId, "43394", New String() {""})
@@ -905,12 +907,13 @@ Public Class Session
 
         If iReturn <> 0 Then
             sMessage = sTempMessage
+            DBA.Dispose()
             Return False
         End If
 
         If iPasswordMinLen > 0 Then
             If LoginPassword.Length() < iPasswordMinLen Then
-                sTempMessage = sTempMessage + ControlChars.NewLine + GetDString(sLangId, sCodeId, "43394", New String() {CStr(iPasswordMinLen - 1)})
+                sTempMessage = sTempMessage + ControlChars.NewLine + GetDString(sLangId, sCodeId, "43392", New String() {CStr(iPasswordMinLen - 1)})
                 iReturn = 40
             End If
         End If
@@ -963,18 +966,18 @@ Public Class Session
             End If
         End If
         If nMinNonAlpha > 0 Then
-            If nMinNonAlpha > iLowercaseCount Then
+            If nMinNonAlpha > iNumericCount Then
                 sTempMessage = sTempMessage + ControlChars.NewLine + GetDString(sLangId, sCodeId, "43396", New String() {CStr(nMinNonAlpha)})
                 iReturn = 40
             End If
         End If
         If nMinAlpha > 0 Then
-            If nMinAlpha > iNumericCount Then
+            If nMinAlpha > iLowercaseCount Then
                 sTempMessage = sTempMessage + ControlChars.NewLine + GetDString(sLangId, sCodeId, "43397", New String() {CStr(nMinAlpha)})
                 iReturn = 40
             End If
         End If
-        If iPossPwdFirstLastName AndAlso (LoginPassword.ToUpper().Contains(sFirstName.ToUpper()) Or LoginPassword.ToUpper().Contains(sLastName.ToUpper())) Then
+        If iPossPwdFirstLastName AndAlso ((sFirstName.Trim.Length > 0 AndAlso LoginPassword.ToUpper().Contains(sFirstName.ToUpper())) Or (sLastName.Trim.Length > 0 AndAlso LoginPassword.ToUpper().Contains(sLastName.ToUpper()))) Then
             sTempMessage = sTempMessage + ControlChars.NewLine + GetDString(sLangId, sCodeId, "43242", New String() {""})
             iReturn = 40
         End If
@@ -1081,6 +1084,7 @@ Public Class Session
         End If
         Params = Nothing
         sMessage = sTempMessage
+        DBA.Dispose()
         Return True
     End Function
 
