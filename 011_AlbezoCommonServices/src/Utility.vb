@@ -96,7 +96,7 @@ Public Class Utility
 #Region " constructors "
     ''' <summary>
     ''' Runs once per AppDomain before Utility is first used. Any failure, such as a missing table
-    ''' or connection, is swallowed and leaves the whitelist and both exception lists as Nothing for
+    ''' or connection, is swallowed and leaves the whitelist empty and both exception lists as Nothing for
     ''' the life of the process.
     ''' </summary>
     Shared Sub New()
@@ -119,12 +119,15 @@ Public Class Utility
                 ' Keys are the HTML-encoded form of each comma-separated entry, and values the
                 ' entry itself. Entries are not trimmed, so a space after a comma stays part of
                 ' the entry. A repeated entry makes ToDictionary throw, the Catch swallows it, and
-                ' the list stays unset.
+                ' the list is left empty.
                 _htmlPublicWhiteList = htmlWhiteListString.Split(","c).ToDictionary(Function(x) AntiXssEncoder.HtmlEncode(x, False), Function(x) x)
             End If
         Catch
             ' Do nothing
         End Try
+        If _htmlPublicWhiteList Is Nothing Then
+            _htmlPublicWhiteList = New Dictionary(Of String, String)
+        End If
     End Sub
 #End Region
 
@@ -521,7 +524,7 @@ Public Class Utility
                 ' "dd.MM.yyyy" and 1 for "M/d/yyyy". The month line does the same with the M run.
                 .AppendLine(String.Format("   var sDate = CP_PadZero(orgDate.getDate(), {0});", Regex.Match(cultInfo.DateTimeFormat.ShortDatePattern, "d+", RegexOptions.IgnoreCase).Length.ToString))
                 .AppendLine(String.Format("   var sMonth = CP_PadZero(orgDate.getMonth() + 1, {0});", Regex.Match(cultInfo.DateTimeFormat.ShortDatePattern, "m+", RegexOptions.IgnoreCase).Length.ToString))
-                .AppendLine("   var sYear = orgDate.getFullYear();")
+                .AppendLine("   var sYear = String(orgDate.getFullYear());")
                 .AppendLine("   if (CP_formatDate.arguments.length < 2) bFullYear = true;")
                 .AppendLine("   if (!bFullYear) sYear = sYear.substr(2,2);")
                 .AppendLine(String.Format("   return ({0});", strFormat))
@@ -1165,9 +1168,11 @@ Public Class Utility
                                 CInt(sTimePart.GetValue(0)), CInt(sTimePart.GetValue(1)), CInt(sTimePart.GetValue(2)))
 
                     ' PM adds 12 only to hours below 12, so "12:30:00 PM" stays 12:30 and "2:05:09
-                    ' PM" becomes 14:05:09.
+                    ' PM" becomes 14:05:09. AM takes 12 from hour 12, so "12:30:00 AM" becomes 0:30.
                     If String.Compare(sDateTime.GetValue(2).ToString, "PM", True) = 0 AndAlso vDate.Hour < 12 Then
                         vDate = vDate.AddHours(12)
+                    ElseIf String.Compare(sDateTime.GetValue(2).ToString, "AM", True) = 0 AndAlso vDate.Hour = 12 Then
+                        vDate = vDate.AddHours(-12)
                     End If
                 End If
             End If
@@ -2489,15 +2494,16 @@ Public Class Utility
             ' Loaded once per AppDomain on first use, so later changes to ReferrerCodes are not
             ' seen until restart. The query keeps the lowest code for each URL.
             If _referrerCodeList Is Nothing Then
-                _referrerCodeList = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+                Dim codes As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
 
                 Using db As New DBAccess
                     Using reader As IDataReader = db.ExecuteReader("SELECT RequestUrl, Min(ReferrerCode) as ReferrerCode FROM dbo.ReferrerCodes WITH (NOLOCK) Group By RequestUrl Order By ReferrerCode", Nothing, CommandType.Text, CommandBehavior.CloseConnection, 0)
                         While reader.Read()
-                            _referrerCodeList.Add(reader.Item(0).ToString(), CInt(reader.Item(1)))
+                            codes.Add(reader.Item(0).ToString(), CInt(reader.Item(1)))
                         End While
                     End Using
                 End Using
+                _referrerCodeList = codes
             End If
             Dim code As Integer
 
