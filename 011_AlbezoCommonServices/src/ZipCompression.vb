@@ -76,7 +76,7 @@ Public Class ZipCompression
             memStream.Position = 0
             Dim compressedData As Byte() = New Byte(CInt(memStream.Length - 1)) {}
             memStream.Read(compressedData, 0, compressedData.Length)
-            Dim gzBuffer As Byte() = New Byte(compressedData.Length + 4) {}
+            Dim gzBuffer As Byte() = New Byte(compressedData.Length + 3) {}
             System.Buffer.BlockCopy(compressedData, 0, gzBuffer, 4, compressedData.Length)
             System.Buffer.BlockCopy(BitConverter.GetBytes(textBytes.Length), 0, gzBuffer, 0, 4)
             Return Convert.ToBase64String(gzBuffer)
@@ -95,7 +95,12 @@ Public Class ZipCompression
             memStream.Position = 0
 
             Using zStream As DeflateStream = New DeflateStream(memStream, CompressionMode.Decompress, True)
-                zStream.Read(textBytes, 0, textBytes.Length)
+                Dim offset As Integer = 0
+                Do While offset < textBytes.Length
+                    Dim bytesRead As Integer = zStream.Read(textBytes, offset, textBytes.Length - offset)
+                    If bytesRead = 0 Then Exit Do
+                    offset += bytesRead
+                Loop
             End Using
 
             Return System.Text.Encoding.Unicode.GetString(textBytes, 0, textBytes.Length)
