@@ -177,9 +177,9 @@ Partial Public Class Tbl
   Public Sub ExportData(ByRef oRes As HttpResponse)
     Dim wb As XLWorkbook = New XLWorkbook
     Dim XLWorkSheet As IXLWorksheet = wb.Worksheets.Add("export")
-    ' ClosedXML rows and columns are 1-based. rowIndex is Short, so header, caption and data rows
-    ' together cannot pass 32767 without OverflowException.
-    Dim rowIndex As Short = 1
+    ' ClosedXML rows and columns are 1-based. rowIndex is Integer, so header, caption and data rows
+    ' together may pass 32767.
+    Dim rowIndex As Integer = 1
     Dim colIndex As Short = 1
     Dim strTmp As String
     Dim oTblCell As TblCell
@@ -214,7 +214,7 @@ Partial Public Class Tbl
       XLWorkSheet.Cell(rowIndex, kCell + 1).SetValue(CType(_rowColumns.Cells(kCell), TblCell).CellValue)
     Next
     rowIndex += 1
-    For kRow As Int16 = 0 To Me.Rows.Count - 1
+    For kRow As Integer = 0 To Me.Rows.Count - 1
       For kCell As Int16 = 0 To Me.Rows(kRow).Cells.Count - 1
         oTblCell = CType(Me.Rows(kRow).Cells(kCell), TblCell)
         ' For type 1 the cell must be an eTblCell, and its text and value are set before
@@ -243,6 +243,7 @@ Partial Public Class Tbl
       ms.WriteTo(r.OutputStream)
       ms.Close()
     End Using
+    wb.Dispose()
   End Sub
   Public Sub ExportData2(ByRef oRes As HttpResponse)
     Dim strBuffer As StringBuilder = New StringBuilder(32767)
