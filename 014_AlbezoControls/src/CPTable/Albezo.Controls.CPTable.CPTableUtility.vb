@@ -647,7 +647,7 @@ Namespace CPTable
 					Case Table.ColumnDataType.ColumnTypeByte
 						sValue = oValue.ToString
 					Case Table.ColumnDataType.ColumnTypeChar
-						sValue = oValue.ToString
+						sValue = Albezo.CommonServices.Utility.ConvToHTML(oValue.ToString, True, False)
 					Case Table.ColumnDataType.ColumnTypeDateTime
 						' Milliseconds are appended after a space so they are kept. The number is
 						' not padded, so 7 ms is written as "7".
