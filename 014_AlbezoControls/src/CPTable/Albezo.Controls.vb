@@ -913,10 +913,10 @@ Partial Public Class Table
         End Sub
 
         Public Sub AddLinkReportParameterColumn(ByVal ColumnId As Guid)
-            ' The field must already hold a string, because Equals is called on it. On a new
-            ' Column it is Nothing until a setter or SetNonLink assigns it. Ids are kept as one
+            ' On a new Column the field is Nothing until a setter or SetNonLink assigns it, and
+            ' that is treated like an empty list. Ids are kept as one
             ' comma-separated list, and an id already present is appended again.
-            If m_sLinkReportParameterColumnIds.Equals(String.Empty) Then
+            If String.IsNullOrEmpty(m_sLinkReportParameterColumnIds) Then
                 m_sLinkReportParameterColumnIds = Utility.GuidToString(ColumnId)
             Else
                 Me.m_sLinkReportParameterColumnIds &= "," & Utility.GuidToString(ColumnId)
