@@ -1000,6 +1000,7 @@ Public Class CrossTabTableHeader
                                 If m_bUseZeroIfNull AndAlso dr.IsDBNull(m_iDataValueStartIndex + j) Then
                                     oDr.Item(sKey) = 0
                                 Else
+                                    If Not dr.IsDBNull(m_iDataValueStartIndex + j) Then m_oColumnHasData.Item(sKey) = True
                                     oDr.Item(sKey) = dr.GetValue(m_iDataValueStartIndex + j)
 
                                     If (m_bHasConditionColumn) Then
