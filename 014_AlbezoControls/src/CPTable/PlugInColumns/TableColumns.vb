@@ -112,18 +112,20 @@ Namespace CPTable.PlugInColumns
                     ' CStr of a Date leaves out fractional seconds, so the value formatted here
                     ' has whole-second precision.
                     CellTempValue = CStr(CDate(oRow.Item(GetSQLIndex(1))))
+                    strHTML = CreateCell(CellValue, CType(CellTempValue, Date), WidthUnit, DataType, sCultureName)
                 Else
                     CellTempValue = String.Empty
+                    strHTML = CreateCellFrontHTML(WidthUnit) & " class='rowUnderline'  cpdisvalue='&nbsp;'>&nbsp;" & CreateCellEndHTML()
                 End If
-                strHTML = CreateCell(CellValue, CType(CellTempValue, Date), WidthUnit, DataType, sCultureName)
             Else
                 Dim CellTempValue As String
                 If Not oRow.IsNull(GetSQLIndex(1)) Then
                     CellTempValue = CStr(CDec(oRow.Item(GetSQLIndex(1))))
+                    strHTML = CreateCell(CellValue, CType(CellTempValue, Decimal), WidthUnit, DataType, sCultureName)
                 Else
                     CellTempValue = String.Empty
+                    strHTML = CreateCellFrontHTML(WidthUnit) & " class='rowUnderline'  cpdisvalue='&nbsp;'>&nbsp;" & CreateCellEndHTML()
                 End If
-                strHTML = CreateCell(CellValue, CType(CellTempValue, Decimal), WidthUnit, DataType, sCultureName)
             End If
 
             Return strHTML
@@ -309,7 +311,7 @@ Namespace CPTable.PlugInColumns
             ElseIf String.Compare(sStatus, "Y") = 0 Then
                 sb.Append(" a style='BACKGROUND-COLOR: yellow'")
             End If
-            sb.Append("' cpdisvalue='")
+            sb.Append(" cpdisvalue='")
             sb.Append("&nbsp;")
             sb.Append("'")
             sb.Append(">")
@@ -640,13 +642,13 @@ Namespace CPTable.PlugInColumns
             ' Display hover if required by the defined dot type
             If (m_DisplayHover) Then
                 sb.Append(" title='")
-                sb.Append(CellValue.ToString)
+                sb.Append(Albezo.CommonServices.Utility.ConvToHTML(CellValue, True, False))
                 sb.Append("'")
 
             End If
 
             sb.Append(" cpvalue='")
-            sb.Append(CellValue.ToString)
+            sb.Append(Albezo.CommonServices.Utility.ConvToHTML(CellValue, True, False))
             sb.Append("'")
 
             sb.Append(">")
