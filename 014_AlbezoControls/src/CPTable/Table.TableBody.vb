@@ -251,7 +251,8 @@ Partial Public Class Table
         Dim oDBAccess As DBAccess = Nothing
         Dim aDBParameters As New ArrayList
         Dim drTableInfor As IDataReader = Nothing
-        Dim iMainIndex, iSubIndex As Int16
+        Dim iMainIndex As Integer
+        Dim iSubIndex As Int16
         Dim strTbody As New System.Text.StringBuilder
         Dim strAppendixCSSClass As String = String.Empty
         Dim oCPSqlParam As CPTSqlParameter
