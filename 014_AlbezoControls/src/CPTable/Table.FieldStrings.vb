@@ -95,9 +95,8 @@ Namespace CPTable
                     sb.Append("' ")
                 End If
 
-                sb.Append(">")
-                ' ForCell True makes this call honour SqlIndex and feed the column totals and
-                ' checked IDs.
+                ' ForCell True makes this call honour SqlIndex, feed the column totals and
+                ' checked IDs, and write the cell's attributes and the '>' that closes the td tag.
                 sb.Append(GetFieldString(True, basepoint, order, column, oData, pid, column.ColumnType, column.DisplayType, column.ColumnDateFormat, column.DisplayType, column.NumDigitsAfterDecimal, bFromDataset, oCrossTabConditionRow))
 				sb.Append("</td>")
 				Return sb.ToString
@@ -552,6 +551,11 @@ Namespace CPTable
 				End Select
 			End If
 
+            ' A cell gets its collected attributes and the closing '>' of its td tag. Hover text
+            ' is returned bare.
+            If ForCell Then
+                Return sOut & ">" & sb.ToString
+            End If
 			Return sb.ToString
             End Function
 	End Class
