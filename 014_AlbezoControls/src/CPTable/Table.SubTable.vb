@@ -157,7 +157,8 @@ Partial Public Class Table
             iColumnAmount = Me.Columns.Count
             ' Spreads 100 across all columns. CShort rounds half to even, so 6 columns give 16.67
             ' -> 17, 7 give 14, and 200 give 0.5 -> 0.
-            Dim iAverageWidth As Int16 = CShort(100 / iColumnAmount)
+            Dim iAverageWidth As Int16 = 1
+            If iColumnAmount > 0 Then iAverageWidth = CShort(100 / iColumnAmount)
             ' Rounding up can pass 100: 17 * 6 = 102, so 6 columns drop to 16 each (96 in total).
             If iAverageWidth * iColumnAmount > 100 Then iAverageWidth = iAverageWidth - 1
             ' At least 1 per column, so past 100 columns the sum exceeds 100. The over-100 check
@@ -203,7 +204,11 @@ Partial Public Class Table
             AddANode(oDoc, oRoot, "name", Me.ParamName)
             AddANode(oDoc, oRoot, "type", Me.ParamType.ToString())
             ' When ParamValue is Nothing, no value element is written.
-            If Not ParamValue Is Nothing Then
+            If TypeOf ParamValue Is DBNull Then
+                Dim oValue As System.Xml.XmlElement = oDoc.CreateElement("value")
+                oValue.SetAttribute("NULL", "1")
+                oRoot.AppendChild(oValue)
+            ElseIf Not ParamValue Is Nothing Then
                 Select Case Me.ParamType
                     Case DbType.Date, DbType.DateTime
                         ' Each format written here must be one that the matching CPUsEn parser in
@@ -211,9 +216,9 @@ Partial Public Class Table
                         AddANode(oDoc, oRoot, "value", CPFormatDatetime(CDate(ParamValue)))
                     Case DbType.Decimal, DbType.Double, DbType.Single, DbType.Currency
                         AddANode(oDoc, oRoot, "value", CPFormatNumber(CDbl(ParamValue)))
-                    Case DbType.Int16, DbType.UInt16
+                    Case DbType.Int16
                         AddANode(oDoc, oRoot, "value", CPFormatNumber(CType(ParamValue, Int16)))
-                    Case DbType.Int32, DbType.UInt32
+                    Case DbType.Int32, DbType.UInt32, DbType.UInt16
                         AddANode(oDoc, oRoot, "value", CPFormatNumber(CType(ParamValue, Int32)))
                     Case DbType.Int64, DbType.UInt64
                         AddANode(oDoc, oRoot, "value", CPFormatNumber(CType(ParamValue, Int64)))
@@ -246,7 +251,9 @@ Partial Public Class Table
                 .ParamName = oNode.SelectSingleNode("name").InnerText
                 .ParamType = GetXmlNodeEnumValue(.ParamType, CType(oNode.SelectSingleNode("type"), XmlElement))
 
-                If Not oNode.SelectSingleNode("value").Attributes("NULL") Is Nothing AndAlso oNode.SelectSingleNode("value").Attributes("NULL").Value.Equals("1") Then
+                If oNode.SelectSingleNode("value") Is Nothing Then
+                    .ParamValue = Nothing
+                ElseIf Not oNode.SelectSingleNode("value").Attributes("NULL") Is Nothing AndAlso oNode.SelectSingleNode("value").Attributes("NULL").Value.Equals("1") Then
                     .ParamValue = DBNull.Value
                 Else
                     ' Types with no case here leave ParamValue as Nothing.
