@@ -303,6 +303,9 @@ Partial Public Class Table
                 PresentCheckedIdOnClient = .PresentCheckedIdOnClient
                 ReportColumnId = .ReportColumnId
                 ReportLinkIdName = .ReportLinkIdName
+                RowLevelTotalCalculation = .RowLevelTotalCalculation
+                RowTotalSummaryType = .RowTotalSummaryType
+                RowTotal2SummaryType = .RowTotal2SummaryType
                 SqlIndex = .SqlIndex
                 SummaryLineType = .SummaryLineType
                 SummaryString = .SummaryString
