@@ -84,7 +84,7 @@ Namespace CPTable
             Dim sb As New StringBuilder
             Me.Display()
 
-            sb.Append("<div id=""" & Me._sControlId & "_CPRCM_Menu"" cid=""_sControlId"" onblur='try {CPRCMPageOnClick(""" & Me._sControlId & """);} catch(err){}' style =""BACKGROUND-COLOR:#d6dff7;" & Me._sMenuStyle & """>")
+            sb.Append("<div id=""" & Me._sControlId & "_CPRCM_Menu"" cid=""" & Me._sControlId & """ onblur='try {CPRCMPageOnClick(""" & Me._sControlId & """);} catch(err){}' style =""BACKGROUND-COLOR:#d6dff7;" & Me._sMenuStyle & """>")
             sb.Append(ControlChars.Lf)
             sb.Append(Me._sMenuHTML)
             sb.Append(ControlChars.Lf)
