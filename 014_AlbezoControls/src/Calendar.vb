@@ -431,7 +431,7 @@ Public Class Calendar
                                    m_sCodeId, _
                                    System.Web.HttpContext.Current.Session, _
                                    "93464", _
-                                   New String() {_strTmpMask.Replace("y", _strYear).Replace("m", _strMonth).Replace("d", _strDay).ToLower})
+                                   New String() {_strTmpMask.ToLower.Replace("y", _strYear).Replace("m", _strMonth).Replace("d", _strDay).ToLower})
       _strOutOfRangeMsg = CStr(m_hColStrings("91489"))
     End With
 
