@@ -119,6 +119,7 @@ End Class
         ' HttpContext.Current is set only while a request is being handled, so the control can
         ' only be initialised inside a request.
         _oReq = HttpContext.Current.Request
+        MyBase.OnInit(e)
     End Sub
 
     ''' <summary>
