@@ -414,13 +414,23 @@ Public Class MultiColumnDropdown
     ''' missing field makes Value "" and Text Nothing.
     ''' </summary>
     Protected Overrides Sub TrackViewState()
+        MyBase.TrackViewState()
         If (Me.Parent.Page.IsPostBack) Then
             Value = HttpContext.Current.Request.Form(Me.ID + "_HidValue") 'assigned values for hidden field of posted page to avoid losing the value
             Text = HttpContext.Current.Request.Form(Me.ID + "_HidText")
         End If
     End Sub
 
+    ' Value and Text come back in the posted hidden fields, so they stay out of the saved view
+    ' state; otherwise loading it after TrackViewState would put back the old ones.
+    Protected Overrides Function SaveViewState() As Object
+        ViewState.SetItemDirty("Value", False)
+        ViewState.SetItemDirty("Text", False)
+        Return MyBase.SaveViewState()
+    End Function
+
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
         Dim gbLocale As New Globalization()
 
         ' Every element ID and the client variable are built from the ID, so nothing can
@@ -441,6 +451,7 @@ Public Class MultiColumnDropdown
     End Sub
 
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
+        MyBase.OnPreRender(e)
         Try
             LoadJavaScript()
         Catch ex As Exception
@@ -497,7 +508,7 @@ Public Class MultiColumnDropdown
         ' The default of 500 applies only when the app setting is absent, not when it is
         ' empty.
         sbHTML.Append("iMax=" + IIf(IsNothing(ConfigurationManager.AppSettings("Fields.MaxSearchResult")), "500", ConfigurationManager.AppSettings("Fields.MaxSearchResult")) + " ")
-        sbHTML.Append("sMax='-- " + _hColStrings("60662") + " --' ")
+        sbHTML.Append("sMax='-- " & CommonServices.Utility.ConvToJs(_hColStrings("60662"), True, False) & " --' ")
         sbHTML.Append("sMaxTT='" & CommonServices.Utility.ConvToJs(_hColStrings("60663"), True, False) & "' ")
         sbHTML.Append("sSearchTT='" & CommonServices.Utility.ConvToJs(_hColStrings("60664"), True, False) & "' ")
         ' Only single-column mode shows the current text in the box on first render.
