@@ -196,6 +196,7 @@ Public Class PopupMenu
         divControl.ID = Me.ID + "_Div"
         divControl.Attributes.Add("class", "dropDown table-wrapper")
         divControl.Style.Add("display", "none")
+        divControl.Style.Add("width", Me.Width.ToString())
 
         With sb
             .AppendFormat("<script type=""text/javascript"" src=""{0}""></script>", m_sPath_PopupMenuJs)
