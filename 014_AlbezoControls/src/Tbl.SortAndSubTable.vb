@@ -115,7 +115,10 @@ Partial Public Class Tbl
             Case ColumnDataType.colDate
               dr(j) = CDate(strColVal)
             Case ColumnDataType.colInteger
-              dr(j) = CDec(strColVal)
+              If String.Compare(strColVal, String.Empty) = 0 Then
+              Else
+                dr(j) = CDec(strColVal)
+              End If
             Case ColumnDataType.colNumber
               ' An empty number cell is left as DBNull instead of being converted.
               If String.Compare(strColVal, String.Empty) = 0 Then
@@ -203,7 +206,11 @@ Partial Public Class Tbl
       If _htRowColumns.ContainsKey(strColKey) Then
         intHeaderColIdx = _htRowColumns(strColKey).intIdx
 
-        tcRow.Cells.Add(oTblRow.Cells(intHeaderColIdx))
+        ' The cell is taken out before it is added at the end: Mono's Add leaves a cell that
+        ' is already in the row where it is.
+        tcRowTmp = tcRow.Cells(intHeaderColIdx)
+        tcRow.Cells.Remove(tcRowTmp)
+        tcRow.Cells.Add(tcRowTmp)
         tcRowTmp = New TableCell
         tcRowTmp.Attributes.Add("tmpcell", "tmpcell")
         tcRow.Cells.AddAt(intHeaderColIdx, tcRowTmp)
