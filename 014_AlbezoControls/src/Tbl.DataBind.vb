@@ -559,7 +559,7 @@ Public Class TblBuffer
     Public Sub New()
 
         Try
-            m_oDataSet.ReadXml(Web.HttpContext.Current.Request.InputStream, XmlReadMode.Auto)
+            m_oDataSet.ReadXml(Web.HttpContext.Current.Request.InputStream, XmlReadMode.InferSchema)
             If m_oDataSet.Tables.Count = 0 Then Exit Sub
 
             Using oDt As DataTable = m_oDataSet.Tables(0)
