@@ -611,7 +611,7 @@ Partial Public Class Tbl
             .Append("</table>")
             ' This closes the divViewContent opened in RenderTbl when the view section is
             ' loaded.
-            If _strViewId.Length > 0 Then
+            If _strViewId.Length > 0 AndAlso loadViewSection Then
                 .Append("</div>")
             End If
         End With
