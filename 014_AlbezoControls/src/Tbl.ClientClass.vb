@@ -368,7 +368,7 @@ Partial Public Class Tbl
 
             'Functions which are also used in unbuffered version
             .Append("HighlightRow:function(iRowIdx){Tbl_HighlightRow(this, iRowIdx);},")
-            .Append("ClearHighlightedRow:function(){Tbl_ClearHighlightRow(this, iRowIdx);},")
+            .Append("ClearHighlightedRow:function(iRowIdx){Tbl_ClearHighlightRow(this, iRowIdx);},")
             .Append("InsertRow:function(){return Tbl_InsertRow(this);},")
             .Append("CopyRow:function(iSourceRowIdx, iTargetRowIdx){return Tbl_CopyRow(this, iSourceRowIdx, iTargetRowIdx);},")
 
