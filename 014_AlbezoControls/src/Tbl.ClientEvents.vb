@@ -401,12 +401,12 @@ Partial Public Class Tbl
                 End If
             End If
 
-            If m_intType = 1 Then
+            If m_intType <> 1 Then
                 .AppendFormat("Menu_HideMenuItem('{0}_mMCA');", m_strId)
                 .AppendFormat("Menu_HideMenuItem('{0}_mMUCA');", m_strId)
             End If
 
-            If AllowFilter Then
+            If Not AllowFilter Then
                 .AppendFormat("Menu_HideMenuItem('{0}_mMHF');", m_strId)
                 .AppendFormat("Menu_HideMenuItem('{0}_mMFE');", m_strId)
                 .AppendFormat("Menu_HideMenuItem('{0}_mMFNE');", m_strId)
@@ -417,7 +417,7 @@ Partial Public Class Tbl
                 .AppendFormat("Menu_HideMenuItem('{0}_mMFDF');", m_strId)
             End If
 
-            If AllowSuppress Then
+            If Not AllowSuppress Then
                 .AppendFormat("Menu_HideMenuItem('{0}_mMHR');", m_strId)
                 .AppendFormat("Menu_HideMenuItem('{0}_mMSC');", m_strId)
                 .AppendFormat("Menu_HideMenuItem('{0}_mMSUAC');", m_strId)
