@@ -329,10 +329,10 @@ Partial Public Class Tbl
                 End If
 
                 'Check the Height
-                If .Rows(intR).Cells(0).Height.IsEmpty = True Then
-                    _intHeaderHeight = CInt(_intHeaderHeight + .Rows(intR).Height.Value)
+                If .Rows(.Rows.Count - 1).Cells(0).Height.IsEmpty = True Then
+                    _intHeaderHeight = CInt(_intHeaderHeight + .Rows(.Rows.Count - 1).Height.Value)
                 Else
-                    _intHeaderHeight = CInt(_intHeaderHeight + .Rows(intR).Cells(0).Height.Value)
+                    _intHeaderHeight = CInt(_intHeaderHeight + .Rows(.Rows.Count - 1).Cells(0).Height.Value)
                 End If
             End If
 
