@@ -48,7 +48,7 @@ Partial Public Class Tbl
 								If dRow(objHdCell.link.Param(i).ParamField).GetType.Name = "Guid" Then
 									strParams = strParams + Utility.FormatGuid(dRow(objHdCell.link.Param(i).ParamField))
 								Else
-									strParams = strParams + dRow(objHdCell.link.Param(i).ParamField).ToString
+									strParams = strParams + HttpUtility.UrlEncode(dRow(objHdCell.link.Param(i).ParamField).ToString)
 								End If
 							Next
 							' The anchor never carries the target. The query string sits in
@@ -130,7 +130,7 @@ Partial Public Class Tbl
            If bFromDataset = True Then
                Return oData.Item(name)
            Else
-               Return oData.GetValue(name)
+               Return oData.GetValue(oData.GetOrdinal(name))
            End If
        End Function
 
@@ -309,7 +309,7 @@ Partial Public Class Tbl
 			dWidth = CInt(aColumnWidth(1).replace("px", "").replace("%", ""))
 			' A "%" anywhere in the width selects Percentage; otherwise the unit is Pixel.
 			unitType = CType(IIf(InStr(aColumnWidth(1), "%") = 0, System.Web.UI.WebControls.UnitType.Pixel, System.Web.UI.WebControls.UnitType.Percentage), System.Web.UI.WebControls.UnitType)
-			If aColumnWidth(0).length > 0 AndAlso IsNumeric(aColumnWidth(1)) AndAlso _htRowColumns.ContainsKey(aColumnWidth(0)) Then
+			If aColumnWidth(0).length > 0 AndAlso IsNumeric(aColumnWidth(1).replace("px", "").replace("%", "")) AndAlso _htRowColumns.ContainsKey(aColumnWidth(0)) Then
 				_htRowColumns(aColumnWidth(0)).objCell.width = New Unit(dWidth, unitType)
 			End If
 
