@@ -115,6 +115,7 @@ Public Class ColumnGroup
             Me.Title = .Title
             Me.TitleAlign = .TitleAlign
             Me.NoTitle = .NoTitle
+            Me.ToolTip = .ToolTip
         End With
     End Sub
 
@@ -451,10 +452,21 @@ Public Class CPTSqlParameter
         ' "Int32".
         ParamType = CType(GetXmlNodeEnumValue(ParamType, oNode.SelectSingleNode("type")), DbType)
 
+        Dim sColumnIndex As String = oNode.SelectSingleNode("ColumnIndex").InnerText
+        If sColumnIndex = String.Empty Then
+            ParamSourceDataFrom = SQLParameterSourceType.FromRowParameter
+            ParamSourceDataRowParameterName = oNode.SelectSingleNode("RowParamName").InnerText
+        Else
+            ParamSourceDataFrom = SQLParameterSourceType.FromColumnValue
+            ParamSourceDataColumnIndex = CType(sColumnIndex, Integer)
+        End If
+
         ' An empty value element becomes DBNull.Value for every type except String, which
         ' keeps the empty string. Writing DBNull.Value gives empty text through ToString, so
         ' it reads back as DBNull here.
-        If oNode.SelectSingleNode("value").InnerText = String.Empty AndAlso Not ParamType = DbType.String Then
+        If oNode.SelectSingleNode("value") Is Nothing Then
+            ParamValue = Nothing
+        ElseIf oNode.SelectSingleNode("value").InnerText = String.Empty AndAlso Not ParamType = DbType.String Then
             ParamValue = DBNull.Value
         Else
 
@@ -468,11 +480,16 @@ Public Class CPTSqlParameter
                     'The XMLschema stores a date with timezone data affixed
                     'Which we need to remove first.
                     Dim TempDateTime As String = oNode.SelectSingleNode("value").InnerText
-                    ' Only the text before the first space is parsed, so any time of day or
-                    ' zone suffix is dropped and the value becomes midnight of that day. The
-                    ' remaining text is converted using the current culture.
-                    TempDateTime = TempDateTime.Split(CType(" ", Char))(0)
-                    ParamValue = CType(TempDateTime, Date)
+                    ' The full text is parsed first so the time of day is kept. If it does not
+                    ' parse, only the text before the first space is used. The text is
+                    ' converted using the current culture.
+                    Dim dtParsed As Date
+                    If Date.TryParse(TempDateTime, dtParsed) Then
+                        ParamValue = dtParsed
+                    Else
+                        TempDateTime = TempDateTime.Split(CType(" ", Char))(0)
+                        ParamValue = CType(TempDateTime, Date)
+                    End If
 
                 Case DbType.Guid
 
