@@ -1010,8 +1010,8 @@ Dim oNode As XmlElement = oDoc.DocumentElement
 
 Utility.AddANode(oDoc, oNode, "Width", Me.Width.Value.ToString)
 ' Width.ToString keeps the unit, for example "120px" or "50%". The Width node above
-' holds only the number, 120 or 50. DeSerialize rebuilds Width from the Width node
-' alone.
+' holds only the number, 120 or 50. DeSerialize rebuilds Width from the Unit node
+' when it is present.
 Utility.AddANode(oDoc, oNode, "Unit", Me.Width.ToString)
 
 Utility.AddANode(oDoc, oNode, "AllowColSort", Me.AllowColSort)
@@ -1085,9 +1085,13 @@ Public Sub DeSerialize(ByRef oNode As XmlElement)
 MyBase.DeSerialize(oNode)
 
 ' The Width node holds only the number that Serialize took from Width.Value, with no
-' unit. A bare number such as "120" parses as a pixel Unit. The Unit node is not read
-' here.
+' unit. A bare number such as "120" parses as a pixel Unit. The Unit node, which keeps
+' the unit, is used when it is present.
+If oNode.SelectSingleNode("Unit") IsNot Nothing Then
+Me.Width = New Unit(oNode.SelectSingleNode("Unit").InnerText)
+Else
 Me.Width = New Unit(oNode.SelectSingleNode("Width").InnerText)
+End If
 
         Me.AllowColSort = Utility.GetXmlNodeBooleanValue(DirectCast(oNode.SelectSingleNode("AllowColSort"), System.Xml.XmlElement))
 Me.FilterType = CType(Utility.GetXmlNodeEnumValue(Me.FilterType, DirectCast(oNode.SelectSingleNode("FilterType"), System.Xml.XmlElement)), FilterTypeStyle)
@@ -1543,7 +1547,7 @@ Public Sub New(ByVal oColumn As TblColumn)
 ' Values are copied through the properties, so each setter runs again on the copied
 ' values. The SQL indexes clamp at -1. BodyHorizontalAlign writes "BHA" on the new
 ' column. The link ids pass through GuidToString and ValidateIdString again. Members
-' not assigned here keep their defaults in the copy. These include ColumnWrap,
+' not assigned here keep their defaults in the copy. These include
 ' ColumnLinkType, CrossTabColumnId, CrossTabIndex, CrossTabSqlIndex, SqlIndexes,
 ' PlugInColumn, HorizontalAlign, the metadata members and the hyperlink.
 With oColumn
@@ -1586,6 +1590,7 @@ NumbericFormatName = .NumbericFormatName
 ' 86963: Phase4- Implement Cross Culture format for arabic Date
 DisplayFormatCulturalAware = .DisplayFormatCulturalAware
 DisplayFormat = .DisplayFormat
+ColumnWrap = .ColumnWrap
 TitleWrap = .TitleWrap
 ReportColumnId = .ReportColumnId
 ReportLinkIdName = .ReportLinkIdName
