@@ -183,6 +183,8 @@ Public Class TblSubTable
             Else                    'Something wrong
                 ReturnError(oRes, strErrNum)
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             Utility.RaiseErrorToEventLog(Utility.CPEventSource.Text, EventLogEntryType.Error, ex)
             strErrNum = "TblSubTable:GenerateXML>" & ex.Message
@@ -200,7 +202,7 @@ Public Class TblSubTable
         oRes.Clear()
         With sbRes
             .Append("<root>")
-            .AppendFormat("<error><errNum>-1</errNum><errDesc>{0}</errDesc></error>", strErrMsg)
+            .AppendFormat("<error><errNum>-1</errNum><errDesc>{0}</errDesc></error>", System.Security.SecurityElement.Escape(strErrMsg))
             .Append("</root>")
         End With
         oRes.Write(sbRes.ToString)
