@@ -76,14 +76,14 @@ Partial Public Class Tbl
             Case IndentStyle.Line
                 For iRowIdx = 0 To oTable.Rows.Count - 1
                     bFirstTimeLineCellExist = False
-                    If arrIndentLevel(iRowIdx) = 0 Then
+                    If arrIndentLevel(iRowIdx) <> 0 Then
                         ' This is recomputed only once the recorded sibling has been reached, so
                         ' the lookahead runs once per run of siblings.
                         If arrHorizontalIndentHdr(arrIndentLevel(iRowIdx)) <= iRowIdx Then
                             iSecondCount = iRowIdx + 1
                             ' Rows nested deeper than the current one are skipped; the first row
                             ' that is not deeper ends the scan.
-                            While arrIndentLevel(iSecondCount) > arrIndentLevel(iRowIdx) AndAlso iSecondCount < arrIndentLevel.Length
+                            While iSecondCount < arrIndentLevel.Length AndAlso arrIndentLevel(iSecondCount) > arrIndentLevel(iRowIdx)
                                 iSecondCount = iSecondCount + 1
                             End While
                             If iSecondCount < arrIndentLevel.Length AndAlso arrIndentLevel(iSecondCount) = arrIndentLevel(iRowIdx) Then
