@@ -256,10 +256,10 @@ Public Class TypeaheadDropdown
 
 #Region " BuildInitializationCode() "
     Private Function BuildInitializationCode() As String
-        ' The block is shared by every request with the same language, code and UI culture;
-        ' its colour id, LCID and max-result setting come from whichever request built it
+        ' The block is shared by every request with the same language, code, colour id, LCID
+        ' and UI culture; its max-result setting comes from whichever request built it
         ' first.
-        Dim Key As String = "TypeaheadDropdown-Control-" + _sLangId + "-" + _sCodeId + "-" + System.Threading.Thread.CurrentThread.CurrentUICulture.Name
+        Dim Key As String = "TypeaheadDropdown-Control-" + _sLangId + "-" + _sCodeId + "-" + _sColorId + "-" + _sLCID + "-" + System.Threading.Thread.CurrentThread.CurrentUICulture.Name
         ' A miss comes back as Nothing, which triggers a fresh build.
         Dim js As StringBuilder = CPCache.MemCache(Of StringBuilder).CacheGet(Key, CacheRegion.WebControls)
         If js Is Nothing Then
@@ -279,7 +279,7 @@ Public Class TypeaheadDropdown
                 .AppendLine("var iMax=" & IIf(IsNothing(System.Configuration.ConfigurationManager.AppSettings("Fields.MaxSearchResult")), "500", System.Configuration.ConfigurationManager.AppSettings("Fields.MaxSearchResult")) & ";")
                 ' Every resource id read here must be listed in ResIds, or the lookup yields
                 ' Nothing.
-                .AppendLine("var sMax='-- " & _hColStrings.Item("60662") & " --';")    ' 60662 - no. of records
+                .AppendLine("var sMax='-- " & Utility.ConvToJs(CStr(_hColStrings.Item("60662")), True) & " --';")    ' 60662 - no. of records
                 .AppendLine("var sMaxTT='" + Utility.ConvToJs(CStr(_hColStrings.Item("60663")), True) + "';")
                 .AppendLine("var sSearchTT='" + Utility.ConvToJs(CStr(_hColStrings.Item("60664")), True) + "';")
                 .AppendLine("var sMsgNoItemFound='" + Utility.ConvToJs(CStr(_hColStrings.Item("92191")), True) + "';")
@@ -387,22 +387,36 @@ Public Class TypeaheadDropdown
     '''    We will save value and text to view state so that value and text will be kept in post request. 
     ''' </summary>
     Protected Overrides Sub TrackViewState()
-        ' On postback, the hidden fields written by Render supply Value and Text; both must be
-        ' posted, and their names must match Render.
+        MyBase.TrackViewState()
+        ' On postback, the hidden fields written by Render supply Value and Text; Value is only
+        ' taken when posted, and their names must match Render.
         If Me.Parent.Page.IsPostBack Then
-            Value = HttpContext.Current.Request.Form(ID + "_HidValue")
+            Dim sPostedValue As String = HttpContext.Current.Request.Form(ID + "_HidValue")
+            If sPostedValue IsNot Nothing Then
+                Value = sPostedValue
+            End If
             Text = HttpContext.Current.Request.Form(ID + "_HidText")
         End If
     End Sub
+
+    ' Value and Text come back in the posted hidden fields, so they stay out of the saved view
+    ' state; otherwise loading it after TrackViewState would put back the old ones.
+    Protected Overrides Function SaveViewState() As Object
+        ViewState.SetItemDirty("Value", False)
+        ViewState.SetItemDirty("Text", False)
+        Return MyBase.SaveViewState()
+    End Function
 
 
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         '' Initialize all internal variables.
         InitializeInternalFields()
+        MyBase.OnLoad(e)
     End Sub
 
 
     Protected Overrides Sub OnPreRender(ByVal e As System.EventArgs)
+        MyBase.OnPreRender(e)
         Try
             'load all necessary CSS, JS...
             LoadJavaScript()
