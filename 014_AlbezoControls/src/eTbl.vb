@@ -114,13 +114,13 @@ Public Class eTbl
             If objRow.Cells(intCtr).GetType.Name.Equals("eTblColumn", StringComparison.InvariantCulture) Then
                 objCell = CType(objRow.Cells(intCtr), eTblColumn)
                 Select Case objCell.EditControlType
-                    Case ColumnControlType.Textbox And (EditMode = EditStyle.ByRow)
+                    Case ColumnControlType.Textbox
                         ' There is one editor per column, not per row. The id is the table ID,
                         ' a prefix and the column index, e.g. Grid1_Txt3 for column 3.
                         m_sbEditControlList.AppendFormat("<input type=""text"" id=""{0}_Txt{1}"" class=""TblBox"" onkeydown=""return Tbl_BoxKeyDown({2},event);"" onblur=""Tbl_BoxKeyBlur({3});"" />", Me.ID, intCtr.ToString(), strTableId, strTableId)
-                    Case ColumnControlType.CheckBox And (EditMode = EditStyle.ByRow)
+                    Case ColumnControlType.CheckBox
                         m_sbEditControlList.AppendFormat("<input type=""checkbox"" id=""{0}_Chk{1}"" class=""TblBox"" onkeydown=""return Tbl_BoxKeyDown({2},event);"" onblur=""Tbl_BoxKeyBlur({3});"" />", Me.ID, intCtr.ToString(), strTableId, strTableId)
-                    Case ColumnControlType.Calendar And (EditMode = EditStyle.ByRow)
+                    Case ColumnControlType.Calendar
                         strCalId = Me.ID & "_Cal" & intCtr.ToString()
                         m_sbEditControlList.AppendFormat("<input type=""text"" id=""{0}"" class=""TblBox"" ", strCalId)
                         m_sbEditControlList.Append(AddCalMask(strCalId))
@@ -156,11 +156,11 @@ Public Class eTbl
             ' case.
             If objRow.Cells(intCtr).GetType.Name.Equals("eTblCell", StringComparison.InvariantCulture) Then
                 Select Case (CType(objRow.Cells(intCtr), eTblCell)).EditControlType
-                    Case ColumnControlType.Textbox And (EditMode = EditStyle.ByRow)
+                    Case ColumnControlType.Textbox
                         m_sbEditControlList.AppendFormat("<input type=""text"" id=""{0}_Txt{1}"" class=""TblBox"" onkeydown=""return Tbl_BoxKeyDown({2},event);"" onblur=""Tbl_BoxKeyBlur({3});"" />", Me.ID, intCtr.ToString(), strTableId, strTableId)
-                    Case ColumnControlType.CheckBox And (EditMode = EditStyle.ByRow)
+                    Case ColumnControlType.CheckBox
                         m_sbEditControlList.AppendFormat("<input type=""checkbox"" id=""{0}_Chk{1}"" class=""TblBox"" onkeydown=""return Tbl_BoxKeyDown({2},event);"" onblur=""Tbl_BoxKeyBlur({3});"" />", Me.ID, intCtr.ToString(), strTableId, strTableId)
-                    Case ColumnControlType.Calendar And (EditMode = EditStyle.ByRow)
+                    Case ColumnControlType.Calendar
                         strCalId = Me.ID & "_Cal" & intCtr.ToString()
                         m_sbEditControlList.AppendFormat("<input type=""text"" id=""{0}"" class=""TblBox"" ", strCalId)
                         m_sbEditControlList.Append(AddCalMask(strCalId))
@@ -291,7 +291,7 @@ Public Class eTbl
                                 objColText = String.Empty
                             Else
                                 objColValue = GetDataValue(dRow, bFromDataset, intCtr)
-                                objColText = CType(objColValue, String)
+                                objColText = objColValue.ToString()
                             End If
                         Case TblCell.ValuePosition.PreviousField
                             If Not Tbl_IsDbNull(dRow, bFromDataset, intCtr) Then objColValue = GetDataValue(dRow, bFromDataset, intCtr)
