@@ -87,8 +87,8 @@ Public Class eTblBuffer
     Public Sub New()
         Try
             ' Reads the body of the current request, so this must be created while a request
-            ' is being served. Auto mode infers the tables from the XML itself.
-            m_oDataSet.ReadXml(HttpContext.Current.Request.InputStream, XmlReadMode.Auto)
+            ' is being served. Any inline schema is ignored and the tables are inferred from the XML itself.
+            m_oDataSet.ReadXml(HttpContext.Current.Request.InputStream, XmlReadMode.InferSchema)
             ' With no tables posted, every setting keeps its default (0, Grid, False) and no
             ' input parameters are stored.
             If m_oDataSet.Tables.Count <> 0 Then
@@ -231,7 +231,7 @@ Public Class eTblBuffer
         oRes.Clear()
         With sbMsg
             .Append("<root>")
-            .AppendFormat("<error><errNum>-1</errNum><errDesc>{0}</errDesc></error>", strErrMsg)
+            .AppendFormat("<error><errNum>-1</errNum><errDesc>{0}</errDesc></error>", HttpUtility.HtmlEncode(strErrMsg))
             .Append("</root>")
         End With
         oRes.Write(sbMsg.ToString)
