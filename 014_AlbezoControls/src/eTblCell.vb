@@ -116,7 +116,7 @@ Public Class eTblCell
             For Each objMp As mpOption In m_colOptions
                 ' Each option's display text comes from its column at textColIdx. Options are
                 ' joined in the order added, e.g. "Red;Blue" as text and "id1|id2" as value.
-                sbText.Append(IIf(bFirst, "", ";") + objMp.cols.Item(objMp.textColIdx).text.ToString())
+                sbText.Append(IIf(bFirst, "", ";") + objMp.cols.Item(objMp.textColIdx + 1).text.ToString())
                 sbValue.Append(IIf(bFirst, "", "|") + objMp.id.ToString())
 
                 bFirst = False
