@@ -95,7 +95,7 @@ Partial Public Class Tbl
 
             'assign width to col based on shColWidth
             For iCounter = 0 To iColumnAmount - 1
-                CType(RowColumns.Cells(iCounter), TblColumn).Width = New Unit(shColWidth, UnitType.Pixel)
+                CType(RowColumns.Cells(iCounter), TblColumn).Width = New Unit(shColWidth, UnitType.Percentage)
             Next
 
         End If
@@ -319,7 +319,7 @@ Partial Public Class Tbl
         End If
 
         ' The typeof guards keep messages already defined on the page by an earlier table.
-        strScript = String.Format("<script type=""text/javascript"">if (typeof sMsgInvMsg == 'undefined') sMsgInvMsg='" + _strInvDateMsg + "';if (typeof sMsgOutOfRange == 'undefined') sMsgOutOfRange='" + _hColStrings("91489") + "';</script>")
+        strScript = String.Format("<script type=""text/javascript"">if (typeof sMsgInvMsg == 'undefined') sMsgInvMsg='{0}';if (typeof sMsgOutOfRange == 'undefined') sMsgOutOfRange='{1}';</script>", HttpUtility.JavaScriptStringEncode(_strInvDateMsg), HttpUtility.JavaScriptStringEncode(Convert.ToString(_hColStrings("91489"))))
 
         ' With no page there is no ClientScript, so every link and script is collected in sScript
         ' and written out by Render.
