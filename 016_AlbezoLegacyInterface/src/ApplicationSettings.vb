@@ -34,11 +34,14 @@ Friend Class ApplicationSettings
     Friend Shared Function GetSessionProperty(ByVal key As String) As String
         Dim sValue As String = String.Empty
         Try
-            ' The cache key is the machine name, then the process ID, then the key, joined with no
-            ' separator. For example, "WEB01", process 4120 and key "UserID" give
-            ' "WEB014120UserID". Each host process therefore keeps its own copy of a session
-            ' value, held in the system-level region.
-            sValue = CPCache.MemCacheExtension.CacheGet(Of String)(sValue, Environment.MachineName & System.Diagnostics.Process.GetCurrentProcess().Id.ToString() & key, CPCache.CacheRegion.SystemLevel, False, CPCache.CacheSerializer.NetDataContractSerializer)
+            ' The cache key is the machine name, then the process ID, then ":", the session ID,
+            ' ":" and the key. For example, "WEB01", process 4120, session "123" and key "UserID"
+            ' give "WEB014120:123:UserID". Each session in a host process therefore keeps its own
+            ' copy of a session value, held in the system-level region.
+            ' Outside a COM+ context the host program's settings are the one session, with no ID.
+            Dim oSession As Object = GetNamedProperty("Session")
+            Dim sCacheKey As String = Environment.MachineName & System.Diagnostics.Process.GetCurrentProcess().Id.ToString() & ":" & If(TypeOf oSession Is System.Collections.Specialized.NameValueCollection, "", CStr(oSession.SessionID)) & ":" & key
+            sValue = CPCache.MemCacheExtension.CacheGet(Of String)(sValue, sCacheKey, CPCache.CacheRegion.SystemLevel, False, CPCache.CacheSerializer.NetDataContractSerializer)
             ' An empty cached string counts as a miss. A session value that really is empty is
             ' read from the context again on every call and stored again.
             If sValue IsNot Nothing AndAlso sValue <> String.Empty Then
@@ -50,7 +53,7 @@ Friend Class ApplicationSettings
                 If sValue Is Nothing Then
                     sValue = String.Empty
                 End If
-                CPCache.MemCacheExtension.CachePut(Of String)(sValue, Environment.MachineName & System.Diagnostics.Process.GetCurrentProcess().Id.ToString() & key, CPCache.CacheRegion.SystemLevel, Nothing, False, False, CPCache.CacheSerializer.NetDataContractSerializer)
+                CPCache.MemCacheExtension.CachePut(Of String)(sValue, sCacheKey, CPCache.CacheRegion.SystemLevel, Nothing, False, False, CPCache.CacheSerializer.NetDataContractSerializer)
             End If
         Catch ex As Exception
             ' Any failure in the cache or the context gives an empty string. A failure after the

@@ -28,6 +28,16 @@ Public Class DatabaseTests
     End Sub
 
     ''' <summary>
+    ''' A call handed no connection falls back on the session's DSN, which outside a COM+ context
+    ''' comes from the program's settings, and gets as far as opening it.
+    ''' </summary>
+    <Fact>
+    Public Sub ACallWithoutAConnectionOpensTheSessionDsn()
+        Dim opened = Assert.ThrowsAny(Of Exception)(Function() CreateObject("CPUtility.Main").Execute("", "SELECT 1"))
+        Assert.Contains("SqlClient Data Provider", opened.Message)
+    End Sub
+
+    ''' <summary>
     ''' The checks the COM methods make before they reach the database.
     ''' </summary>
     <Fact>
