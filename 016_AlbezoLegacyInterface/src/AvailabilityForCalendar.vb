@@ -143,6 +143,10 @@ ErrHandler:
             lvAllPars = AppendArrays(lvPars, lvRPars)
             loTransHelper.StartTransactionIfNotStarted()
             MainExecute(oDBConnection, msConnectionString, True, lSqlString, New Object() {lvAllPars})
+        Else
+            AddResourceAvailFilter = 0
+            loTransHelper.AbortTransactionIfActive()
+            Exit Function
         End If
 
         ' Commits here, while ErrHandler aborts instead.
