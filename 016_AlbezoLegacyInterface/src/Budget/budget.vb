@@ -38,8 +38,6 @@ Public Class Budget
             lrsRecords = MainExecute(oDBConnection, msConnectionString, True, lstrSQL, New Object() {lavPars})
         Else
             If Len(sName) <> 0 Then
-                ' sName is ByRef, so the caller gets back the quote-doubled text.
-                sName = Replace(sName, "'", "''")
                 ' Null alternate names sort as a single space.
                 lstrSQL = "SELECT C.CustomerId, C.Name, C.AlternateName FROM customer c  WITH (NOLOCK) where C.Deleted=0 AND UPPER(C.Name) LIKE ? ESCAPE '|' ORDER BY Upper(C.Name), isnull(Upper(C.AlternateName),' ')"
                 ' Case-insensitive prefix match: the pattern is upper-cased and ends in %. The
