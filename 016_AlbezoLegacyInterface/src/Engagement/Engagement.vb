@@ -68,13 +68,13 @@ Public Class Engagement
                          " AND upper(C.Name) LIKE upper('" & FormatSQLLikeString(sName) & "%') ESCAPE '|'" & _
                          " ORDER BY C.Name"
         ElseIf lRecordCount Then
-            sSQLStmt = "SELECT * FROM (SELECT C.CustomerId, C.Name, C.AlternateName, A.Description" & _
+            sSQLStmt = "SELECT TOP " & lRecordCount & " C.CustomerId, C.Name, C.AlternateName, A.Description" & _
                          " FROM Customer C  WITH (NOLOCK) LEFT OUTER JOIN AccountType A  WITH (NOLOCK) ON C.AccountType = A.Code" & _
                          " WHERE C.Deleted = 0 AND C.Qualified = '1' AND C.AllowEngagement = 1" & _
                          " AND (C.AvailableToAll = 1 OR C.CreatedBy = ? OR" & _
                          " (EXISTS(SELECT CA.CustomerId FROM CustomerAvailableTo CA WHERE" & _
                          " CA.CustomerId = C.CustomerId AND CA.ResourceId = ?)))" & _
-                         " ORDER BY C.Name) WHERE ROWNUM <= " & lRecordCount & " "
+                         " ORDER BY C.Name"
         Else
             sSQLStmt = "SELECT C.CustomerId, C.Name, C.AlternateName, A.Description" & _
                          " FROM Customer C  WITH (NOLOCK) LEFT OUTER JOIN AccountType A  WITH (NOLOCK) ON C.AccountType = A.Code" & _
@@ -357,7 +357,9 @@ ErrHandler:
                     ' The stored status is read through the transaction helper before the UPDATE
                     ' at 341 runs. Reading it later would return the new value, and the status
                     ' procedure would never run.
-                    sCurStatus = GetEngagement(oDBConnection, sEngagementId, "EngagementStatus").Fields("EngagementStatus").Value
+                    Dim oStatusRS As ADODB.Recordset = GetEngagement(oDBConnection, sEngagementId, "EngagementStatus")
+                    sCurStatus = oStatusRS.Fields("EngagementStatus").Value
+                    oStatusRS.Close()
                     sSetStatus = avParameters(iSeq)(3)
                 End If
 
@@ -373,7 +375,10 @@ ErrHandler:
             sSQLStmt = "UPDATE Engagement SET " & sSQLStmt & "UpdatedBy = ?, UpdatedOn = GetDate() WHERE EngagementId = ?"
         End If
 
-        If Len(sSQLStmt) = 0 Then Exit Function
+        If Len(sSQLStmt) = 0 Then
+            oLocalTrans.CompleteTransactionIfActive()
+            Exit Function
+        End If
 
         aADOParams = ASPParmTOADOParm(avParameters)
         iSeq = UBound(aADOParams)
