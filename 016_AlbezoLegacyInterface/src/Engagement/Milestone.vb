@@ -117,6 +117,8 @@ VBFixesErrorHandler:
 			sProcedure = sProcedure & " M.EngagementProductId = ?"
         ElseIf Len(sMilestoneId) Then
             sProcedure = sProcedure & " M.MilestoneId = ?"
+		Else
+			Exit Function
 		End If
 
 		If Len(sFixedFeeId) Then
