@@ -139,7 +139,7 @@ ERROR_HANDLER:
 
         End Function
 
-        Public Function GetExpensesOnReport(ByRef oDBConnection As Object, ByVal sExpenseReportId As String, ByVal ErrorValue As Integer) As ADODB.Recordset
+        Public Function GetExpensesOnReport(ByRef oDBConnection As Object, ByVal sExpenseReportId As String, ByRef ErrorValue As Integer) As ADODB.Recordset
 
             Dim oParams(0) As Object
             Dim sSQL As String
@@ -176,7 +176,7 @@ ERROR_HANDLER:
 
         End Function
 
-        Public Function GetCategoryGLAs(ByRef oDBConnection As Object, ByVal sExpenseReportId As String, ByVal ErrorValue As Integer) As ADODB.Recordset
+        Public Function GetCategoryGLAs(ByRef oDBConnection As Object, ByVal sExpenseReportId As String, ByRef ErrorValue As Integer) As ADODB.Recordset
             Dim oParams(0) As Object
             Dim sSQL As String
 
