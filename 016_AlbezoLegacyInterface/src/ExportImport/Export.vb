@@ -505,6 +505,7 @@ ErrSub:
                     vDistinctBreakOn = oRS.Fields(0).Value.ToString
                     'Build lines
                     If Not (Getline(GroupNode, sw, vDistinctBreakOn)) Then
+                        oRS.Close()
                         Exit Function
                     End If
                     oRS.MoveNext()
@@ -711,8 +712,8 @@ ErrorHandle:
                     bParams = True
                     If msSelFormula <> Nothing Then
                         If UCase(Left(Trim(msSelFormula), 5)) = "WHERE" Then             'in the main select
-                            msSelFormula = Mid(Trim(msSelFormula), 6)
-                            sSQL = sSQL & " and " & msSelFormula
+                            sTemp = Mid(Trim(msSelFormula), 6)
+                            sSQL = sSQL & " and " & sTemp
                         Else
                             sSQL = sSQL & " " & msSelFormula
                         End If
@@ -771,9 +772,13 @@ ErrorHandle:
                         If msAction = "b" Then
                             If (NotBatched((oRS.Fields(0).Value.ToString), (Left(oRS.Fields(1).Value.ToString, 3)))) Then
                                 'Assigning the value to the columns
+                                i2 = 2
                                 For iCount = 0 To CType(iColumns - 1, Int16)
-                                    sTemp = IIf(arColumns(iCount).sFormat = Nothing, oRS.Fields(iCount + 2).Value.ToString, VB6.Format(oRS.Fields(iCount + 2).Value.ToString, hFormatDefinition.Item(arColumns(iCount).sFormat)))
-                                    sRetLine = sRetLine & msStrDelim & sTemp & msStrDelim & msColDelim
+                                    If arColumns(iCount).iDeleted = 0 Then
+                                        sTemp = If(arColumns(iCount).sFormat = Nothing, oRS.Fields(i2).Value.ToString, VB6.Format(oRS.Fields(i2).Value.ToString, hFormatDefinition.Item(arColumns(iCount).sFormat)))
+                                        sRetLine = sRetLine & msStrDelim & sTemp & msStrDelim & msColDelim
+                                        i2 = i2 + 1
+                                    End If
                                 Next
                             End If                   'else do nothing, do not include in batch file
                         Else
@@ -781,20 +786,19 @@ ErrorHandle:
                             ' The data is assign to Columns
                             For iCount = 0 To CType(iColumns - 1, Int16)
                                 If arColumns(iCount).iDeleted = 0 Then
-                                    sTemp = IIf(arColumns(iCount).sFormat = Nothing, oRS.Fields(i2).Value.ToString, VB6.Format(oRS.Fields(i2).Value.ToString, hFormatDefinition.Item(arColumns(iCount).sFormat)))
+                                    sTemp = If(arColumns(iCount).sFormat = Nothing, oRS.Fields(i2).Value.ToString, VB6.Format(oRS.Fields(i2).Value.ToString, hFormatDefinition.Item(arColumns(iCount).sFormat)))
                                     sRetLine = sRetLine & msStrDelim & sTemp & msStrDelim & msColDelim
                                     i2 = i2 + 1
                                 End If
                             Next
                         End If
                         If sRetLine.Length > 0 Then
-                            sRetLine = sRetLine.Remove(sRetLine.Length - msColDelim.Length, msColDelim.Length) & vbCrLf
+                            sRetLine = sRetLine.Remove(sRetLine.Length - msColDelim.Length, msColDelim.Length)
                         End If
                         'Write line
                         If Len(sRetLine) > 0 Then
-                            sRetLine = Left(sRetLine, Len(sRetLine) - Len(msColDelim))
                             sRetLine = Replace(sRetLine, vbCrLf, " ")
-                            sw.Write(sRetLine)
+                            sw.Write(sRetLine & vbCrLf)
                         End If
                         oRS.MoveNext()
                     End While
@@ -945,8 +949,8 @@ ErrSub:
                 'Concatenate sum SelFromila and Breakon
                 If msSelFormula <> Nothing Then
                     If UCase(Left(Trim(msSelFormula), 5)) = "WHERE" Then             'in the main select
-                        msSelFormula = Mid(Trim(msSelFormula), 6)
-                        sSQL = sSQL & " and " & msSelFormula
+                        sTemp = Mid(Trim(msSelFormula), 6)
+                        sSQL = sSQL & " and " & sTemp
                     Else
                         sSQL = sSQL & " " & msSelFormula
                     End If
@@ -969,16 +973,15 @@ ErrSub:
                         'Assignin value to columns
                         For iCount2 = 0 To CType(iCount1 - 1, Int16)
                             'Verify if column is in page
-                            sTemp = IIf(arColumns(iCount2).sFormat = Nothing, oRS.Fields(iCount2 + 2).Value.ToString, VB6.Format(oRS.Fields(iCount2 + 2).Value.ToString, hFormatDefinition.Item(arColumns(iCount2).sFormat)))
+                            sTemp = If(arColumns(iCount2).sFormat = Nothing, oRS.Fields(iCount2 + 2).Value.ToString, VB6.Format(oRS.Fields(iCount2 + 2).Value.ToString, hFormatDefinition.Item(arColumns(iCount2).sFormat)))
                             sRetLine = sRetLine & msStrDelim & sTemp & msStrDelim & msColDelim
                         Next
                         If sRetLine.Length > 0 Then
-                            sRetLine = sRetLine.Remove(sRetLine.Length - msColDelim.Length, msColDelim.Length) & vbCrLf
+                            sRetLine = sRetLine.Remove(sRetLine.Length - msColDelim.Length, msColDelim.Length)
                         End If
                         If Len(sRetLine) > 0 Then
-                            sRetLine = Left(sRetLine, Len(sRetLine) - Len(msColDelim))
                             sRetLine = Replace(sRetLine, vbCrLf, " ")
-                            sw.Write(sRetLine)
+                            sw.Write(sRetLine & vbCrLf)
                         End If
                         oRS.MoveNext()
                     End While
@@ -1068,7 +1071,7 @@ ErrSub:
                     ElseIf sColtype = "167" OrElse sColtype = "175" OrElse sColtype = "99" OrElse sColtype = "231" OrElse sColtype = "VARCHAR2" OrElse sColtype = "CLOB" OrElse sColtype = "CHAR" Then
                         vWhere = vWhere & "Cast(" & sColName & " as nvarchar(255))=" & sXtype & "'" & sValue1 & "'"
                     Else
-                        vWhere = vWhere & sColName & " = " & sValue1
+                        vWhere = vWhere & sColName & " = '" & sValue1 & "'"
                     End If
 
                 Case "nq" ' not equal to
