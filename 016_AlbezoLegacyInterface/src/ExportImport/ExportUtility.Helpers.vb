@@ -293,11 +293,13 @@ ExitError:
 
         Dim I As Short
 
+        fGetArrPosByName = -1
+
         For I = 0 To UBound(arrData, 2)
 
             If LCase$(Trim$(arrData(1, I))) = LCase$(Trim$(sColumnName)) Then
                 ' The result is a 0-based index into row 1 of the 2-D array. A name that is not
-                ' found also yields 0.
+                ' found yields -1.
                 fGetArrPosByName = I
                 Exit Function
             End If
