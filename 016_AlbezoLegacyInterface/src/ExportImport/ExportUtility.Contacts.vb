@@ -199,6 +199,7 @@ Err_Descr:
             Dim arrTmp() As STRUCT_ROW
             If UBound(arrInp) = 0 Then
                 ReDim arrInp(0)
+                Exit Function
             End If
 
             ' Rows after the removed line are shifted down one place field by field, so the last
