@@ -298,10 +298,13 @@ Namespace ExportImport
                         ' A contact needs more than one field column to be inserted.
                         If UBound(vcArray, 2) > 0 Then
                             ReDim vCmd(0)
+                            sFirstName = String.Empty
+                            sLastName = String.Empty
+                            sMiddleName = String.Empty
 
                             'We need to take the Contact_AvailableToAll and make sure it is not null
                             If GetPosByName(vcArray, "Contact_AvailableToAll", lPos) = 0 Then
-                                garCustomer(0, lPos) = 1
+                                vcArray(0, lPos) = 1
                             Else
                                 ReDim Preserve vcArray(1, UBound(vcArray, 2) + 1)
                                 vcArray(0, UBound(vcArray, 2)) = 1
@@ -386,7 +389,7 @@ Namespace ExportImport
                             vCmd(iLastCmd + 2) = New Object() {"CustomerId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sContactID)}
                             vCmd(iLastCmd + 3) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sResourceId)}
                             vCmd(iLastCmd + 4) = New Object() {"ResourceId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, COMUtils.VB2SQLString(sResourceId)}
-                            vCmd(iLastCmd + 5) = New Object() {"Name", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 255, COMUtils.VB2SQLString(Replace(sName, "'", "''"))}
+                            vCmd(iLastCmd + 5) = New Object() {"Name", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 255, COMUtils.VB2SQLString(sName)}
 
                             COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sSql, vCmd)
                         End If
