@@ -218,6 +218,9 @@ Partial Module ExportUtility
             If Not IsNothing(garvCont) Then
                 For iCont = 0 To UBound(garvCont) Step 1
                     avarTemp = garvCont(iCont)
+                    sFirstName = String.Empty
+                    sLastName = String.Empty
+                    sMidName = String.Empty
                     If UBound(avarTemp, 2) > 0 Then
                         For i = 0 To UBound(avarTemp, 2) Step 1
                             If LCase(avarTemp(1, i)) = "firstname" Then
@@ -243,11 +246,11 @@ Partial Module ExportUtility
                     varArr(0) = { _
                         "CustId", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, 0, VB2SQLString(sCustomerId)}
                     varArr(1) = { _
-                        "FirstName", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Len(sFirstName), UCase(Replace(sFirstName, "'", "''"))}
+                        "FirstName", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Len(sFirstName), UCase(sFirstName)}
                     varArr(2) = { _
-                        "LastName", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Len(sLastName), UCase(Replace(sLastName, "'", "''"))}
+                        "LastName", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Len(sLastName), UCase(sLastName)}
                     varArr(3) = { _
-                        "MidName", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Len(sMidName), UCase(Replace(sMidName, "'", "''"))}
+                        "MidName", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, Len(sMidName), UCase(sMidName)}
                     rsTemp = MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, sSQL, varArr)
                     ' Resetting to a single empty slot is what lets the check on varArr(0) after
                     ' the loop tell whether any contact column was blank. It also drops the lookup
@@ -263,6 +266,7 @@ Partial Module ExportUtility
                         '----- we will set this value here if avt is not in the import file
                         If pos = 0 Then '----- no Contact_AvailableToAll in the file
                             avarTemp(0, postCont) = 1
+                            bHaveAvt = False
                         Else
                             bHaveAvt = True
                         End If
