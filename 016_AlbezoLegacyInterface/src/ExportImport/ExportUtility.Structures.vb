@@ -180,7 +180,7 @@ Public Sub GetAttachment(ByVal sAttachmentId As String, ByRef sFilePath As Objec
   oRS.Close()
   oRS = Nothing
 
-  ' CreateFile reports no failure, so the row is deleted whether or not the file was written.
+  ' CreateFile raises on failure, so the row is deleted only after the file was written.
   strSQL = "Delete KMAttachment WHere AttachmentId=?"
   COMUtils.MainExecute(msUtility_ConnectionString, msUtility_ConnectionString, True, strSQL, avPrms)
   Exit Sub
@@ -228,8 +228,14 @@ Private Sub CreateFile(ByRef fldAttach As Field, ByVal sFilePath As Object)
   Next i
 
   FileClose(iFileNum)
+  Exit Sub
 
 ErrHandler:
+  Dim lErrNum As Integer = Err.Number
+  Dim sErrSource As String = Err.Source
+  Dim sErrDesc As String = Err.Description
+  If iFileNum > 0 Then FileClose(iFileNum)
+  Err.Raise(lErrNum, sErrSource, sErrDesc)
 
 End Sub
 
