@@ -76,9 +76,9 @@ Namespace ExportImport
             Case "contactfields"
               avMultiCont = Split(oTempElement.InnerText, "?")
 
-              ' A list with a single item is not parsed. avMultiContacts then keeps its earlier
+              ' An empty list is not parsed. avMultiContacts then keeps its earlier
               ' value, which is Nothing for the first contact.
-              If UBound(avMultiCont) > 0 Then
+              If Len(oTempElement.InnerText) > 0 Then
                 ReDim avMultiContacts(1, UBound(avMultiCont))
                 For j = 0 To UBound(avMultiCont)
                   avTemp = Split(avMultiCont(j).ToString(), "!")
@@ -239,8 +239,6 @@ ErrHandler:
             ' Rows with a blank name go to neither list.
             If Len(Trim(sCustomerName)) <> 0 Then
               'Chek name lenght, it should not exceed 255, which is MAX number
-
-              sCustomerName = Replace(sCustomerName, "'", "''")
 
               ' Names longer than the 255-character parameter skip the lookup and go only to the
               ' new-customer list.
