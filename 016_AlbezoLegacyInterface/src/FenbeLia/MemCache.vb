@@ -143,6 +143,9 @@ Namespace FenbeLia
             End If
 
             Try
+                ' Try to get the database.
+                Dim db As IDatabase = GetDatabase()
+
                 Dim isInProcess As Boolean = LocalCacheRegions.Contains(region)
 
                 If publish AndAlso isInProcess Then
@@ -156,9 +159,6 @@ Namespace FenbeLia
                         regionDictionary.Clear()
                     End If
                 End If
-
-                ' Try to get the database.
-                Dim db As IDatabase = GetDatabase()
 
                 ' If we do not have cache running then we are done.  Exit.
                 If db Is Nothing Then
@@ -482,7 +482,7 @@ Namespace FenbeLia
                         If values(i).HasValue Then
                             Dim item = deserializer(values(i), decompress)
 
-                            If cachedItems.ContainsKey(lcKeys(i)) AndAlso IsExpired(cachedItems(lcKeys(i))) Then
+                            If IsExpired(item) Then
                                 RemoveCacheItem(lcKeys(i), region, True)
                             Else
                                 cachedItems(lcKeys(i)) = item
