@@ -56,7 +56,7 @@ Public Class GetString
         GetDString = String.Empty
 
         ' Any exception returns whatever text was built so far, possibly the empty string, and
-        ' nothing is logged.
+        ' the error is written to the event log.
         Try
 
             Dim CHAR_ESCAPER As String = "["
@@ -104,6 +104,7 @@ Public Class GetString
             GetDString = tRepBracket(GetDString)
 
         Catch ex As Exception
+            Call COMUtils.RaiseErrorToEventLog(False)
         End Try
 
     End Function

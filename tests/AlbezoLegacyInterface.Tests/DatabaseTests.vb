@@ -38,6 +38,14 @@ Public Class DatabaseTests
     End Sub
 
     ''' <summary>
+    ''' A text whose string cannot be read comes back empty from GetDString instead of raising.
+    ''' </summary>
+    <Fact>
+    Public Sub DStringIsEmptyWhenItsStringCannotBeRead()
+        Assert.Equal("", CreateObject("Globalization.GetString").GetDString("E", "Test", "12345", "x"))
+    End Sub
+
+    ''' <summary>
     ''' The checks the COM methods make before they reach the database.
     ''' </summary>
     <Fact>
