@@ -46,7 +46,9 @@ Namespace HomePage
             rsADO = COMUtils.MainExecute(msConnectionString, msConnectionString, True, sSQL, vParams)
 
             If Not rsADO.EOF Then
-                GetUnSubmittedExpenseReports = rsADO.Fields.Item("Total").Value
+                If Not IsDBNull(rsADO.Fields.Item("Total").Value) Then
+                    GetUnSubmittedExpenseReports = rsADO.Fields.Item("Total").Value
+                End If
             End If
 
             rsADO.Close()
