@@ -355,11 +355,11 @@ err_:
                 While Not oRscrd.EOF
                     If oRscrd.Fields("Mth").Value = 0 Then          'if that's CurrentMonth
                         If oRscrd.Fields("AffectUtilization").Value = 1 Then
-                            dCurrWriteOffTotalUtilHours = dCurrWriteOffTotalUtilHours - oRscrd.Fields("AmountWrittenOff").Value
+                            dCurrWriteOffTotalUtilHours = dCurrWriteOffTotalUtilHours + oRscrd.Fields("AmountWrittenOff").Value
                         End If
                     Else
                         If oRscrd.Fields("AffectUtilization").Value = 1 Then
-                            dPrevWriteOffTotalUtilHours = dPrevWriteOffTotalUtilHours - oRscrd.Fields("AmountWrittenOff").Value
+                            dPrevWriteOffTotalUtilHours = dPrevWriteOffTotalUtilHours + oRscrd.Fields("AmountWrittenOff").Value
                         End If
                     End If
                     oRscrd.MoveNext()
@@ -581,11 +581,15 @@ err_:
                 ' RemindSponsor may come back as a number or as a Boolean, so both forms are
                 ' accepted.
                 If oRscrd.Fields("RemindSponsor").Value = 1 Or oRscrd.Fields("RemindSponsor").Value = True Then
+                    oRscrd.Close()
+                    oRscrd.ActiveConnection = Nothing
                     sSQL = "SELECT ga.ExpiryDate, isnull(c.Name,'') Name from GuestAccess ga  WITH (NOLOCK), Contact c  WITH (NOLOCK) where ga.ContactId = c.ContactId and ga.SponsorId = ?"
                     arg(0) = New Object() {"ResourceID", ADODB.DataTypeEnum.adChar, ADODB.ParameterDirectionEnum.adParamInput, Nothing, ResourceId}
                     oRscrd = MainExecute(msConnectionString, msConnectionString, True, sSQL, New Object() {arg})
                     Return oRscrd
                 Else
+                    oRscrd.Close()
+                    oRscrd.ActiveConnection = Nothing
                     Return Nothing
                 End If
             Else
