@@ -310,6 +310,7 @@ error_handler:
 					FileExtonsion = GetExtension(vParameters(i)(3))
 				End If
 			Next
+			If FileExtonsion Is Nothing Then lsSQL = Replace(lsSQL, "FileExtension=?", "FileExtension=ISNULL(?,FileExtension)")
 			lvarTemp = COMUtils.ASPParmTOADOParm(New Object() {vParameters})
 			j = UBound(lvarTemp)
 			ReDim lvarParams(j)
@@ -405,6 +406,7 @@ error_handler:
 					FileExtonsion = GetExtension(vParameters(i)(3))
 				End If
 			Next
+			If FileExtonsion Is Nothing Then lsSQL = Replace(lsSQL, "FileExtension=?", "FileExtension=ISNULL(?,FileExtension)")
 			lvarTemp = COMUtils.ASPParmTOADOParm(New Object() {vParameters})
 			j = UBound(lvarTemp)
 			ReDim lvarParams(j)
