@@ -42,12 +42,16 @@ ErrorLabel:
         Dim sTemp As String
         On Error GoTo ErrorLabel
         lBegin = InStr(1, sSource, sFindString, CompareMethod.Text)
+        If lBegin = 0 Then
+            ReplaceString = sSource
+            Exit Function
+        End If
         lEnd = InStr(lBegin, sSource, sEndString, CompareMethod.Text)
         If lEnd > 0 Then
             sTemp = Mid$(sSource, lBegin, lEnd - lBegin)
         Else
             lEnd = 0
-            sTemp = Mid$(sSource, lBegin, lBegin)
+            sTemp = Mid$(sSource, lBegin)
         End If
         ReplaceString = Replace(sSource, sTemp, sReplaceString, , , CompareMethod.Text)
 
