@@ -68,9 +68,12 @@ Public Class CPUDF
 
         'Set to Code MetaData
         If Not mCodeMetaData Is Nothing Then
-            ' Arrays are references, so vaCodes, the cache and CodeList all end up as one array.
-            ' Values written into row 3 below also land in the cached metadata.
-            vaCodes = mCodeMetaData
+            ' A copy of the cache is used with row 3 cleared, so values loaded for an earlier
+            ' entity are not carried into this list.
+            vaCodes = CType(mCodeMetaData, Object(,)).Clone()
+            For j As Integer = 0 To UBound(vaCodes, 2)
+                vaCodes(3, j) = Nothing
+            Next
         Else
 
             ' Starts with one column so the first used field fills column 0. If every field is
@@ -155,6 +158,7 @@ ErrHandler:
             rsTemp = Nothing
         End If
 
+        GetCodes = 1
         Exit Function
 
     End Function
@@ -213,7 +217,11 @@ ErrHandler:
 
 
         If Not mTextMetaData Is Nothing Then
-            vaText = mTextMetaData
+            vaText = CType(mTextMetaData, Object(,)).Clone()
+            For j As Integer = 0 To UBound(vaText, 2)
+                vaText(3, j) = Nothing
+                vaText(4, j) = Nothing
+            Next
         Else
 
             ReDim vaText(5, 0)
@@ -319,6 +327,7 @@ ErrHandler:
             If rsTemp.State = ADODB.ObjectStateEnum.adStateOpen Then rsTemp.Close()
         End If
 
+        GetTexts = 1
         Exit Function
     End Function
 
@@ -410,7 +419,7 @@ ErrHandler:
                         'collection which is being called
                         If Not IsNothing(mvarCodeList(1, i)) Then
                             'Make sure the collection has an item with this key
-                            oMetaDataUDF = cFields.Item(mvarCodeList(1, i))
+                            If cFields.Contains(mvarCodeList(1, i)) Then oMetaDataUDF = cFields.Item(mvarCodeList(1, i)) Else oMetaDataUDF = Nothing
 
                             If Not (oMetaDataUDF Is Nothing) Then
                                 iRetVal2 = oMetaDataUDF.ValidateFields(mvarCodeList(3, i), False)
