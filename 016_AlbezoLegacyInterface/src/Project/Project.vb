@@ -390,7 +390,11 @@ Failure:
             oTransactionHelper.StartTransactionIfNotStarted()
             ' The history row is written only when the server setting is on. The setting is read
             ' inside the same transaction as the insert.
-            If CBool(COMUtils.MainExecute(oDBConnection, msConnectionString, True, sSQL).Fields("CustomerHistoryTracking").Value) = True Then
+            rs = COMUtils.MainExecute(oDBConnection, msConnectionString, True, sSQL)
+            Dim bHistoryTracking As Boolean = CBool(rs.Fields("CustomerHistoryTracking").Value)
+            rs.Close()
+            rs = Nothing
+            If bHistoryTracking = True Then
 
                 sSQL = "Select Name, AlternateName FROM Resources  WITH (NOLOCK) where ResourceId = ? AND Deleted = 0"
 
