@@ -274,8 +274,12 @@ PROC_ERR:
 
         ' Each step returns -1 or 0, and they are combined with a bitwise And. A single 0 leaves
         ' vReturn at 0, and Add returns String.Empty.
-        If vReturn Then Add = sResourceId
-        oTransaction.CompleteTransactionIfActive()
+        If vReturn Then
+            Add = sResourceId
+            oTransaction.CompleteTransactionIfActive()
+        Else
+            oTransaction.AbortTransactionIfActive()
+        End If
 
 PROC_EXIT:
 
@@ -695,6 +699,7 @@ PROC_ERR:
             ' test.
             If CDate(sEffectiveDate) < CDate(sNEW_BASE_RATE) Or CDate(sEffectiveDate) > CDate("2049-12-31") Then
                 AddRate = 3
+                oTransaction.AbortTransactionIfActive()
                 Exit Function
             End If
             If iActive = 0 Then
@@ -703,6 +708,7 @@ PROC_ERR:
                 ' active rate at all and this one would not be active either.
                 If Not CheckIfHaveActiveDate(oDBConnection, sResourceId, "", iActive) = True Then
                     AddRate = 1
+                    oTransaction.AbortTransactionIfActive()
                     Exit Function
                 End If
             Else
@@ -712,6 +718,7 @@ PROC_ERR:
                 If CheckExistActiveDate(oDBConnection, sResourceId, "", sEffectiveDate, iActive) Then
 
                     AddRate = 4
+                    oTransaction.AbortTransactionIfActive()
                     Exit Function
                 End If
             End If
@@ -723,6 +730,7 @@ PROC_ERR:
         If CheckIfFederalAudit(oDBConnection, sResourceId) Then
             If Len(Trim(sRateComments)) = 0 Then
                 AddRate = 5
+                oTransaction.AbortTransactionIfActive()
                 Exit Function
             End If
         End If
@@ -2806,8 +2814,8 @@ PROC_ERR:
             MaxCharRow = rs.Fields(6).Value
             MaxCharComparedPrev = rs.Fields(7).Value
             MinUCase = rs.Fields(8).Value
-            MinAlpha = rs.Fields(10).Value
-            MinNonAlpha = rs.Fields(9).Value
+            MinAlpha = rs.Fields(9).Value
+            MinNonAlpha = rs.Fields(10).Value
             NonNumreicFirst = rs.Fields(11).Value
             NonNumreicLast = rs.Fields(12).Value
             PossPwdFirstLastName = rs.Fields(13).Value
@@ -2826,6 +2834,8 @@ PROC_ERR:
             oSecurity = New Security
             oSecurity.GenerateKey(UserId)
         End If
+        If rs.State = adStateOpen Then rs.Close()
+        rs = Nothing
         'Changes for Dato-884  added length check
         If PwdLength > 0 Then
             ' Codes in check order: -28 longer than PwdLength, -29 longer than 50 characters, -30
@@ -2874,9 +2884,8 @@ PROC_ERR:
             If MinNonAlpha > iNumberOfDigits Then iReturn = -33
         End If
         If PossPwdFirstLastName = True Then
-            ' Contains is case-sensitive. An empty first or last name matches every password,
-            ' because Contains of an empty string is True.
-            If LoginPassword.Contains(sFname) Or LoginPassword.Contains(sLName) Then iReturn = -34
+            ' Contains is case-sensitive. An empty first or last name is not tested.
+            If (Len(sFname) > 0 AndAlso LoginPassword.Contains(sFname)) Or (Len(sLName) > 0 AndAlso LoginPassword.Contains(sLName)) Then iReturn = -34
         End If
         If NonNumreicFirst = True Then
             Dim Number As Double
