@@ -29,7 +29,7 @@ Module SQLUtility
         ' command's parameters.
         For intParamIndex = LBound(Param) To UBound(Param)
             ' Nothing or an empty string is sent as a database NULL of the given type.
-            If IsNothing(Param(intParamIndex)(2)) Or Param(intParamIndex)(2) = "" Then
+            If IsNothing(Param(intParamIndex)(2)) OrElse (TypeOf Param(intParamIndex)(2) Is String AndAlso CStr(Param(intParamIndex)(2)) = "") Then
                 cmd.Parameters.Append(cmd.CreateParameter("", Param(intParamIndex)(1), ADODB.ParameterDirectionEnum.adParamInput, , DBNull.Value))
             Else
                 varValue = Param(intParamIndex)(2)
@@ -330,7 +330,7 @@ PROC_ERR:
             ' Numbers are written without quotes; anything not numeric becomes NULL.
             Case VariantType.Decimal, VariantType.Decimal, VariantType.Double, VariantType.Short, VariantType.Integer, VariantType.Single
                 If IsNumeric(vData) Then
-                    sqlstring_Renamed = CStr(vData)
+                    sqlstring_Renamed = Convert.ToString(If(TypeOf vData Is String, CDbl(vData), vData), Globalization.CultureInfo.InvariantCulture)
                 Else
                     sqlstring_Renamed = "NULL"
                 End If
@@ -343,8 +343,8 @@ PROC_ERR:
                 Else : sqlstring_Renamed = "0"
                 End If
             Case VariantType.Date
-                ' Dates are quoted as CStr writes them; a value that is not a date becomes NULL.
-                If IsDate(vData) Then : sqlstring_Renamed = "'" & CStr(vData) & "'"
+                ' Dates are quoted in a culture-independent format; a value that is not a date becomes NULL.
+                If IsDate(vData) Then : sqlstring_Renamed = "'" & CDate(vData).ToString("yyyyMMdd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
                 Else : sqlstring_Renamed = "NULL"
                 End If
             Case VariantType.String
