@@ -32,6 +32,8 @@ Public Class Resource
 
         dTotalDay = 0
         dHourPerDay = GetHourPerDay(sResourceId)
+        ' Without hours per day nothing can be converted, so 0 is returned as on any failure.
+        If dHourPerDay = 0 Then Exit Function
 
         If bFlexibleTime Then 'If flexibletime, only fully hard booked time is not available.
             ' When bFlexibleTime is false sWhereClause stays Nothing, which concatenates as an
