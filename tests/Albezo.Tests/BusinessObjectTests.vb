@@ -46,6 +46,8 @@ Public Class BusinessObjectTests
         ' Resources that are not GUIDs are not assigned.
         Assert.Equal(0L, assignment.SaveAssignment(TaskId, "nobody", False, False, "", New Guid(SessionId)))
         Assert.True(ReachesServer(Sub() assignment.SaveAssignment(TaskId, ResourceId, False, False, "", New Guid(SessionId))))
+        ' No task id returns before the database.
+        Assert.Equal(1L, New Task.Task("SqlClient", Connection(), 30).GetAssignmentsCount("", 0, 0, 0, ResourceId))
 
         Dim locations As New Task.Worklocations("SqlClient", Connection(), 30)
         Assert.True(ReachesServer(Sub() locations.PopulateLocWorkDefault(TaskId, "T")))
@@ -75,6 +77,16 @@ Public Class BusinessObjectTests
 
         Dim services As New Opportunity.OpportunityServices("SqlClient", Connection(), 30)
         Assert.True(ReachesServer(Sub() services.GetServicesInfoForGrid(RecordId.ToString(), "", ResourceId, 0, 50, True, False)))
+
+        ' A value set again replaces the first one.
+        Dim product As New Opportunity.OpportunityProduct()
+        product.Comments = "first"
+        product.Comments = "second"
+        Assert.Equal("second", product.Comments)
+
+        ' A bare parameter is kept without a name. HttpUtility starts System.Web's runtime on Mono.
+        StartWebRuntime()
+        Assert.Equal("a=1&flag", New Opportunity.QueryStringBuilder(System.Web.HttpUtility.ParseQueryString("a=1&flag")).ToQueryString())
     End Sub
 
     <Fact>

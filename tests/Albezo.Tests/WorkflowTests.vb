@@ -110,6 +110,10 @@ Public Class WorkflowTests
     <Fact>
     Public Sub LogRemindersDelegationAndResetReadAndWriteTheDatabase()
         Assert.Throws(Of ArgumentException)(Function() New Log.Entry().Add(Token(), Nothing))
+        ' The kind read from an item can be set back.
+        Dim item As New Log.LogItem With {.Type = "1"}
+        item.Type = item.Type
+        Assert.Equal("S", item.Type)
         Assert.True(ReachesServer(Sub() Call New Log.Entry().Add(Token(), New Log.LogItem With {.EntityID = StepId, .Entity = "Request", .WFProcessId = ProcessId, .StepId = StepId, .Description = "Approved"})))
 
         Assert.True(ReachesServer(Sub() Call New Report.Reminder().GetWorkflowReminder(Token(), "Request", ResourceId)))
