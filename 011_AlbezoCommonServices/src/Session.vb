@@ -745,7 +745,7 @@ Public Class Session
             End If
 
             If ibNonNumericLast Then
-                If Double.TryParse(LoginPassword.Substring(LoginPassword.Length - 1, 1), dInt) Then
+                If LoginPassword.Length > 0 AndAlso Double.TryParse(LoginPassword.Substring(LoginPassword.Length - 1, 1), dInt) Then
                     sTempMessage += GetDString(sLangId, sCodeId, "43400", New String() {""}) + chnewline
                     iReturn = 40
                 End If
