@@ -46,6 +46,7 @@ Public Class UtilityTests
         Assert.Equal("12/22/1999 14:5:9", Utility.CPFormatDatetime(d))
         Assert.Equal(d, Utility.CPUsEnDateStringToDatetime(Utility.CPFormatDatetime(d)))
         Assert.Equal(New DateTime(1999, 12, 22, 14, 5, 9), Utility.CPUsEnDateStringToDatetime("12/22/1999 2:05:09 PM"))
+        Assert.Equal(New DateTime(1999, 12, 22, 0, 30, 0), Utility.CPUsEnDateStringToDatetime("12/22/1999 12:30:00 AM"))
         Assert.Equal("1234.5", Utility.CPFormatNumber(1234.5D))
         Assert.Equal(1234.5D, Utility.CPUsEnDecimalStringToDecimal("1,234.5"))
         ' Zero is shown as "0" whatever the format.
