@@ -24,6 +24,22 @@ Public Class CPExceptionTests
         Assert.Equal("Invalid Id", caller.Message)
         Assert.Equal("Feature:B073", caller.Logs(0).Message)
 
+        ' The same error held as a plain Exception is copied the same way; Nothing copies nothing.
+        Dim general As New CPException.CPException
+        Assert.Equal(-13, general.CopyError(CType(ex, Exception)))
+        Assert.Equal("Invalid Id", general.Message)
+        Assert.Equal(-1, general.CopyError(CType(Nothing, Exception)))
+
+        ' It crosses a serialization boundary with its number and message.
+        Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Using stream As New IO.MemoryStream
+            formatter.Serialize(stream, ex)
+            stream.Position = 0
+            Dim copy As CPException.CPException = CType(formatter.Deserialize(stream), CPException.CPException)
+            Assert.Equal(-13, copy.Number)
+            Assert.Equal("Invalid Id", copy.Message)
+        End Using
+
         ' A plain exception becomes error -1 with its message.
         Dim other As New CPException.CPException
         Assert.Equal(-1, other.CopyError(New InvalidOperationException("Timeout expired")))
