@@ -29,6 +29,8 @@ Public Class DataAccessTests
         Dim p As SqlParameter = CType(cmd.Parameters(1), SqlParameter)
         Assert.Equal("@Deleted", p.ParameterName)
         Assert.Equal(SqlDbType.Bit, p.SqlDbType)
+        ' Only the function name goes; names that merely contain those letters stay.
+        Assert.Equal("SELECT UpperLimit FROM Rates WHERE (Code) = ?", factory.CreateCommand("SELECT UpperLimit FROM Rates WHERE UPPER(Code) = ?", Nothing).CommandText)
 
         ' A list of ids becomes one "?" each, then one typed @FIELD_n each.
         Dim ids As String = "{10000001-0000-0000-0000-000000000001},{10000001-0000-0000-0000-000000000002}"
