@@ -349,7 +349,8 @@ Partial Public Class Table
 
 #Region " private CreateTableBodyByDataset - Pass data to Table Obect by DataSet "
     Private Function CreateTableBodyByDataset() As String
-        Dim iMainIndex, iSubIndex As Int16
+        Dim iMainIndex As Integer
+        Dim iSubIndex As Int16
         Dim iRow As Integer
         Dim strTbody As New System.Text.StringBuilder
         Dim strAppendixCSSClass As String = String.Empty
