@@ -1189,6 +1189,7 @@ Public Class CrossTabTableHeader
                             If (m_bUseZeroIfNull AndAlso oReader.IsDBNull(Me.m_iDataValueStartIndex + index)) Then
                                 drNew(sColName) = 0
                             Else
+                                If Not oReader.IsDBNull(Me.m_iDataValueStartIndex + index) Then m_oColumnHasData(sColName) = True
                                 drNew(sColName) = oReader.GetValue(Me.m_iDataValueStartIndex + index)
                                 If m_bHasConditionColumn Then
                                     If oCondtionIndex(index) > 0 Then
