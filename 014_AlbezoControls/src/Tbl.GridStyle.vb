@@ -289,8 +289,8 @@ Partial Public Class Tbl
             ' To render the main container
             If _strViewId.Length > 0 Then
                 ' The view and filter header is written only when _strViewId is set. The
-                ' closing tag at the end of this block depends on the same test, so the two
-                ' must stay paired.
+                ' closing tag at the end of this block is written only when that header also
+                ' opened its content div, that is when the view section is loaded.
                 .Append(_strViewANdFitlerHeader.ToString)
             End If
 
@@ -435,7 +435,7 @@ Partial Public Class Tbl
                     m_strId, IIf(AddDivClass.Length > 0, " " & AddDivClass, String.Empty),
                     (_intFixedColWidth + m_intEmptyTblWidth).ToString, _intHeaderWidth.ToString, (FixedRowHeight + 1).ToString, IIf(AllowScrolling, "overflow:hidden;", String.Empty), strTmp)
             End If
-            If _strViewId.Length > 0 Then
+            If _strViewId.Length > 0 AndAlso loadViewSection Then
                 .Append("</div>")
             End If
         End With
