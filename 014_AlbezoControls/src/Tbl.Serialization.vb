@@ -410,7 +410,7 @@ Partial Public Class Tbl
                         ' A null parameter is never added to the table. Its placeholder is
                         ' rewritten to IS NULL below, so the remaining parameters still line up
                         ' with the remaining "?" marks.
-                        If oSetParam.ParamValue.Equals(System.DBNull.Value) Then
+                        If System.DBNull.Value.Equals(oSetParam.ParamValue) Then
                             noParamReplacements = True
                             ' The list starts and ends with commas so that looking up ",1," cannot
                             ' match an index 11. Two null parameters at 0 and 2 give ",0,2,".
