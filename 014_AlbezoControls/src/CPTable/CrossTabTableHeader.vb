@@ -1567,9 +1567,9 @@ Public Class CrossTabTableHeader
                             tmpNode = AddANode(xmlDocument, RootNode, "value", Albezo.CommonServices.Utility.CPFormatDatetime(CDate(Value)))
                         Case DbType.Currency, DbType.Decimal, DbType.Double, DbType.Single
                             tmpNode = AddANode(xmlDocument, RootNode, "value", Albezo.CommonServices.Utility.CPFormatNumber(CDbl(Value)))
-                        Case DbType.Int16, DbType.UInt16
+                        Case DbType.Int16
                             tmpNode = AddANode(xmlDocument, RootNode, "value", Albezo.CommonServices.Utility.CPFormatNumber(CShort(Value)))
-                        Case DbType.Int32, DbType.UInt32
+                        Case DbType.Int32, DbType.UInt32, DbType.UInt16
                             tmpNode = AddANode(xmlDocument, RootNode, "value", Albezo.CommonServices.Utility.CPFormatNumber(CInt(Value)))
                         Case DbType.Int64, DbType.UInt64
                             tmpNode = AddANode(xmlDocument, RootNode, "value", Albezo.CommonServices.Utility.CPFormatNumber(CLng(Value)))
