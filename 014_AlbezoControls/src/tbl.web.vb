@@ -82,9 +82,9 @@ Partial Public Class Tbl
             ' ColumnAmount, because indices missing from the Hashtable add nothing.
             iColumnAmount = RowColumns.Cells.Count
             ' CShort rounds the quotient. For example, 3 columns give 33 (99 total) and 6 columns
-            ' give 17, which totals 102, so the next step drops it to 16. With zero cells, 100 / 0
-            ' is Infinity and CShort throws OverflowException.
-            shColWidth = CShort(100 / iColumnAmount)
+            ' give 17, which totals 102, so the next step drops it to 16. With zero cells there is
+            ' nothing to share.
+            If iColumnAmount > 0 Then shColWidth = CShort(100 / iColumnAmount)
             If shColWidth * iColumnAmount > 100 Then
                 shColWidth = shColWidth - 1
             End If
