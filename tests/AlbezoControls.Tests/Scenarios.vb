@@ -92,6 +92,46 @@ Public Class Scenarios
         page.Body.Controls.Add(New Echo(Function() oTbl.MainHTML))
     End Sub
 
+    Public Shared Sub TblReorderedByCookie(ByVal page As ScenarioPage)
+        Dim oTbl As Tbl = HoursTbl(3)
+        oTbl.LoadData = True
+        oTbl.EnableCookies = True
+        ' The saved appearance: nothing resized, hidden or sorted; the hours column moved to the end.
+        oTbl.SortCK = String.Empty
+        oTbl.ResizeCK = String.Empty
+        oTbl.HideCK = String.Empty
+        oTbl.ReorderCK = "c1"
+        oTbl.DataBind()
+        page.Body.Controls.Add(oTbl)
+        page.Body.Controls.Add(New Echo(Function() oTbl.MainHTML))
+    End Sub
+
+    Public Shared Sub TblGridSummaryLine(ByVal page As ScenarioPage)
+        Dim oTbl As Tbl = HoursTbl(3)
+        oTbl.TableUIMode = Tbl.TableUIStyle.Grid
+        oTbl.AllowSummaryLine = True
+        CType(oTbl.RowColumns.Cells(1), TblColumn).SummaryType = TblColumn.SummaryTypeStyle.Sum
+        oTbl.DataBind()
+        page.Body.Controls.Add(oTbl)
+    End Sub
+
+    Public Shared Sub TblTreeLines(ByVal page As ScenarioPage)
+        Dim oTbl As New Tbl With {.ID = "tblTree"}
+        oTbl.TableUIMode = Tbl.TableUIStyle.Grid
+        oTbl.IndentMode = Tbl.IndentStyle.Line
+        oTbl.FixedColCount = 1
+        oTbl.AddColumn(New TblColumn("Task", "c0", Tbl.ColumnDataType.colString, New Unit(200)))
+        oTbl.AddColumn(New TblColumn("Hours", "c1", Tbl.ColumnDataType.colNumber, New Unit(80)))
+        For Each node As Object() In New Object()() {New Object() {"Project", 0, "40"}, New Object() {"Design", 1, "16"}, New Object() {"Review", 2, "4"}}
+            Dim oRow As TblRow = oTbl.CreateBodyRow()
+            Dim oName As New TblCell With {.Text = CStr(node(0))}
+            oName.Attributes("Indent") = CStr(node(1))
+            oRow.Cells.Add(oName)
+            oRow.Cells.Add(New TblCell With {.Text = CStr(node(2))})
+        Next
+        page.Body.Controls.Add(oTbl)
+    End Sub
+
     Public Shared Sub TblTreeIndent(ByVal page As ScenarioPage)
         Dim oTbl As New Tbl With {.ID = "tblTree"}
         oTbl.TableUIMode = Tbl.TableUIStyle.Grid

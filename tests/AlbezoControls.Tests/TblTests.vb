@@ -86,6 +86,28 @@ Public Class TblTests
     End Sub
 
     <Fact>
+    Public Sub TblMovesColumnsIntoTheSavedOrder()
+        Dim html As String = Render("TblReorderedByCookie")
+
+        Assert.DoesNotContain("Exception", html)
+        Dim main As String = Regex.Match(html, "<echo>(.*)</echo>", RegexOptions.Singleline).Groups(1).Value
+        Dim firstRow As String = Regex.Match(main, "<tr.*?</tr>", RegexOptions.Singleline).Value
+        Dim keys As String() = Regex.Matches(firstRow, "N=""(c\d)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+        Assert.Equal(New String() {"c0", "c2", "c3", "c1"}, keys)
+    End Sub
+
+    <Fact>
+    Public Sub TblGridSummaryLineShowsTheDisplayedColumns()
+        Dim html As String = Render("TblGridSummaryLine")
+
+        Assert.DoesNotContain("Exception", html)
+        ' The sum of the hours, in a cell that stays visible with its column.
+        Dim sumCell As Match = Regex.Match(html, "<td[^>]*><nobr>22\.75</nobr></td>")
+        Assert.True(sumCell.Success, "no summary cell with the sum of the hours")
+        Assert.DoesNotContain("display:none", sumCell.Value)
+    End Sub
+
+    <Fact>
     Public Sub TblIndentsTreeRowsByTheirLevel()
         Dim html As String = Render("TblTreeIndent")
 
@@ -95,6 +117,20 @@ Public Class TblTests
         Assert.Matches("padding-left:9px[^>]*>&nbsp;</span>Design", fixedCol)
         Assert.Matches("padding-left:27px[^>]*>&nbsp;</span>Review", fixedCol)
         Assert.Contains("<nobr>Project</nobr>", fixedCol)
+    End Sub
+
+    <Fact>
+    Public Sub TblDrawsIndentLinesForNestedRowsOnly()
+        Dim html As String = Render("TblTreeLines")
+
+        Assert.DoesNotContain("Exception", html)
+        ' Line mode: levels 1 and 2 get the inner table of line cells, level 0 is not indented.
+        Dim fixedCol As String = Regex.Match(html, "<table id=""tblTree_tblFixedCol"".*?</colgroup>.*</table>", RegexOptions.Singleline).Value
+        Dim cells As String() = Regex.Matches(fixedCol, "<td align=""left"" Indent=""\d"".*?(?:Project|Design|Review)", RegexOptions.Singleline).Cast(Of Match)().Select(Function(m) m.Value).ToArray()
+        Assert.Equal(3, cells.Length)
+        Assert.DoesNotContain("class='indent'", cells(0))
+        Assert.Contains("class='indent'", cells(1))
+        Assert.Contains("class='indent'", cells(2))
     End Sub
 
     <Fact>
@@ -135,6 +171,17 @@ Public Class TblTests
         Dim rows As String() = Regex.Matches(html, "<tr cptype='' id=""cptHours_tr_\d+""[^>]*>(.*?)</tr>", RegexOptions.Singleline).Cast(Of Match)().
             Select(Function(row) String.Join("|", Regex.Matches(row.Groups(1).Value, "<td[^>]*>(.*?)</td>").Cast(Of Match)().Select(Function(cell) cell.Groups(1).Value))).ToArray()
         Assert.Equal(New String() {"Smith|7.50", "Jones|3.00", "Brown &amp; Sons|12.25"}, rows)
+    End Sub
+
+    <Fact>
+    Public Sub CPTableCellsCarryTheirValues()
+        Dim html As String = Render("CPTableFromDataSet")
+
+        Assert.DoesNotContain("Exception", html)
+        ' The values the client script reads stay in the td tag, before the cell text.
+        Assert.Contains("align='Right' cpdisvalue=""Smith"">Smith</td>", html)
+        Assert.Contains("align='Right' cpdisvalue=""7.50"" cpvalue='7.5'>7.50</td>", html)
+        Assert.Contains("align='Right' cpdisvalue=""Brown &amp; Sons"">Brown &amp; Sons</td>", html)
     End Sub
 
 End Class
