@@ -1087,7 +1087,7 @@ ErrSub:
                     ElseIf sColtype = "167" OrElse sColtype = "175" OrElse sColtype = "99" OrElse sColtype = "231" OrElse sColtype = "VARCHAR2" OrElse sColtype = "CLOB" OrElse sColtype = "CHAR" Then
                         vWhere = vWhere & "Cast(" & sColName & " as nvarchar(255)) != " & sXtype & "'" & sValue1 & "'"
                     Else
-                        vWhere = vWhere & sColName & " != " & sValue1
+                        vWhere = vWhere & sColName & " != '" & sValue1 & "'"
                     End If
 
                 Case "g" ' greater
@@ -1102,7 +1102,7 @@ ErrSub:
                     ElseIf sColtype = "167" OrElse sColtype = "175" OrElse sColtype = "99" OrElse sColtype = "231" OrElse sColtype = "VARCHAR2" OrElse sColtype = "CLOB" OrElse sColtype = "CHAR" Then
                         vWhere = vWhere & "Cast(" & sColName & " as nvarchar(255)) > " & sXtype & "'" & sValue1 & "'"
                     Else
-                        vWhere = vWhere & sColName & " > " & sValue1
+                        vWhere = vWhere & sColName & " > '" & sValue1 & "'"
                     End If
                 Case "gq" ' greater or equal
                     If sColtype = "61" OrElse sColtype = "DATE" Then
@@ -1116,7 +1116,7 @@ ErrSub:
                     ElseIf sColtype = "167" OrElse sColtype = "175" OrElse sColtype = "99" OrElse sColtype = "231" OrElse sColtype = "VARCHAR2" OrElse sColtype = "CLOB" OrElse sColtype = "CHAR" Then
                         vWhere = vWhere & "Cast(" & sColName & " as nvarchar(255)) >= " & sXtype & "'" & sValue1 & "'"
                     Else
-                        vWhere = vWhere & sColName & " >= " & sValue1
+                        vWhere = vWhere & sColName & " >= '" & sValue1 & "'"
                     End If
                 Case "ls" ' less
                     If sColtype = "61" OrElse sColtype = "DATE" Then
@@ -1130,7 +1130,7 @@ ErrSub:
                     ElseIf sColtype = "167" OrElse sColtype = "175" OrElse sColtype = "99" OrElse sColtype = "231" OrElse sColtype = "VARCHAR2" OrElse sColtype = "CLOB" OrElse sColtype = "CHAR" Then
                         vWhere = vWhere & "Cast(" & sColName & " as nvarchar(255)) < " & sXtype & "'" & sValue1 & "'"
                     Else
-                        vWhere = vWhere & sColName & " < " & sValue1
+                        vWhere = vWhere & sColName & " < '" & sValue1 & "'"
                     End If
                 Case "lq" ' less or equal
                     If sColtype = "61" OrElse sColtype = "DATE" Then
@@ -1144,7 +1144,7 @@ ErrSub:
                     ElseIf sColtype = "167" OrElse sColtype = "175" OrElse sColtype = "99" OrElse sColtype = "231" OrElse sColtype = "VARCHAR2" OrElse sColtype = "CLOB" OrElse sColtype = "CHAR" Then
                         vWhere = vWhere & "Cast(" & sColName & " as nvarchar(255)) <= " & sXtype & "'" & sValue1 & "'"
                     Else
-                        vWhere = vWhere & sColName & " <= " & sValue1
+                        vWhere = vWhere & sColName & " <= '" & sValue1 & "'"
                     End If
                 Case "l" ' like
                     vWhere = vWhere & "Cast(" & sColName & " as nvarchar(255)) like  " & sXtype & "'%" & FormatSQLLikeString(sValue1) & "%' ESCAPE '|' "
@@ -1164,7 +1164,7 @@ ErrSub:
                         vParams(UBound(vParams) - 1) = New Object() {"P1", ADODB.DataTypeEnum.adDBTimeStamp, ADODB.ParameterDirectionEnum.adParamInput, 0, DateTime.FromOADate(CDbl(sValue1))}
                         vParams(UBound(vParams)) = New Object() {"P2", ADODB.DataTypeEnum.adDBTimeStamp, ADODB.ParameterDirectionEnum.adParamInput, 0, DateTime.FromOADate(CDbl(sValue2))}
                     Else
-                        vWhere = vWhere & sColName & " between  " & sValue1 & "  AND " & sValue2
+                        vWhere = vWhere & sColName & " between  '" & sValue1 & "'  AND '" & sValue2 & "'"
                     End If
             End Select
             bCheckWhere = True
