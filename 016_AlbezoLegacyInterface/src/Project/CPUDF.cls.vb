@@ -491,7 +491,7 @@ ErrHandler:
                         If Not IsNothing(mvarTextList(1, i)) Then
                             'Make sure the collection has an item with this key
 
-                            oMetaDataUDF = cFields.Item(mvarTextList(1, i))
+                            If cFields.Contains(mvarTextList(1, i)) Then oMetaDataUDF = cFields.Item(mvarTextList(1, i)) Else oMetaDataUDF = Nothing
 
                             If Not (oMetaDataUDF Is Nothing) Then
                                 'Validate the text fields (no values)
