@@ -26,6 +26,26 @@ Public Class CacheAndEncodingTests
         Assert.Equal(before, MemCache.GetObjectCount("Captions"))
     End Sub
 
+    ''' <summary>
+    ''' An entry read back after its timeout, several keys at a time, is gone from Redis too.
+    ''' </summary>
+    <Fact>
+    Public Sub ExpiredEntriesAreRemovedByABulkRead()
+        Dim region As String = "Expiry" & Guid.NewGuid().ToString("N")
+        Dim key As String = "Caption" & Guid.NewGuid().ToString("N")
+        MemCache(Of String).CacheBulkPut({New KeyValuePair(Of String, String)(key, "Customer name")}, region, TimeSpan.FromSeconds(1))
+        Dim deadline As Date = Now.AddSeconds(5)
+        While MemCache.GetObjectCount(region) = 0 AndAlso Now < deadline
+            Threading.Thread.Sleep(50)
+        End While
+        Assert.Equal(1L, MemCache.GetObjectCount(region))
+
+        Threading.Thread.Sleep(2500)
+        Assert.Null(MemCache(Of String).CacheBulkGet({key}, region).Single().Value)
+        Assert.Equal(0L, MemCache.GetObjectCount(region))
+        MemCache.CacheClearRegion(region)
+    End Sub
+
     <Fact>
     Public Sub TextIsEncodedForJavaScript()
         Dim oMain As Object = CreateObject("CPUtility.Main")
