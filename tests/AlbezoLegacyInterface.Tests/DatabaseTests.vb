@@ -62,6 +62,20 @@ Public Class DatabaseTests
     End Sub
 
     ''' <summary>
+    ''' The expense report readers hand their error code back through ErrorValue.
+    ''' </summary>
+    <Fact>
+    Public Sub ExpenseReadersReportAMissingReportId()
+        Dim oReport As Object = CreateObject("CPExpense.ExpenseReport")
+        Dim errorValue As Integer = 0
+        Assert.Null(oReport.GetExpensesOnReport(Nothing, "", errorValue))
+        Assert.Equal(1, errorValue)
+        errorValue = 0
+        Assert.Null(oReport.GetCategoryGLAs(Nothing, "", errorValue))
+        Assert.Equal(1, errorValue)
+    End Sub
+
+    ''' <summary>
     ''' BuildTree reads its rows from the session's database; when that fails it logs and hands
     ''' back no document instead of raising.
     ''' </summary>
