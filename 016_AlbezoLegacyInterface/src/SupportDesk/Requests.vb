@@ -222,7 +222,7 @@ Namespace SupportDesk
                     oTxnHelper.StartTransactionIfNotStarted()
                     ' The UPDATE runs before the entity, trace and history steps, inside the same
                     ' oTxnHelper. Raised errors reach L1, which aborts. A failure returned as a
-                    ' value (a numeric trace or a history result above 0) goes through L0 instead.
+                    ' value (a numeric trace or a history result above 0) aborts and goes through L0.
                     MainExecute(oTxnHelper, msConnectionString, True, sSQL, vValues)
 
                     'Work-around for lack of assignAll code
@@ -263,6 +263,7 @@ Namespace SupportDesk
 
                                 oTxnHelper.StartTransactionIfNotStarted()
 
+                                oRs1.Close()
                                 oRs1 = MainExecute(oTxnHelper, msConnectionString, True, strProjectSelectSQL, _
                                                  New Object() {New Object() {New Object() {"Projectid", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, 0, ProjectId}}})
 
@@ -283,6 +284,7 @@ Namespace SupportDesk
 
                             oTxnHelper.StartTransactionIfNotStarted()
 
+                            oRs1.Close()
                             oRs1 = MainExecute(oTxnHelper, msConnectionString, True, strProjectSelectSQL, _
                                              New Object() {New Object() {New Object() {"Projectid", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, 0, ProjectId}}})
 
@@ -294,6 +296,8 @@ Namespace SupportDesk
                         End If
                     End If
 
+
+                    oRs1.Close()
 
                     ' Every existing project link (type "P", action "R") is removed first. The
                     ' link is re-added only when ProjectId is non-empty, so an empty ProjectId
@@ -354,6 +358,7 @@ Namespace SupportDesk
                      ProjName:=strProjectName)
 
                     If IsNumeric(vValues) Then
+                        oTxnHelper.AbortTransactionIfActive()
                         UpdateRequest = False
                     Else
                         ' Insert a Request History
@@ -367,6 +372,7 @@ Namespace SupportDesk
                          bAvailable2Portal, HistoryText, _
                          UpdatedById, RequestStatus, sHistoryId, sTimeStamp)
                         If vValues > 0 Then
+                            oTxnHelper.AbortTransactionIfActive()
                             UpdateRequest = False
                         Else
                             UpdateRequest = True
@@ -464,8 +470,9 @@ L1:
 				If Not oPrevRst.EOF Then
 					' A non-zero result means either no participant could be resolved (-1) or an
 					' error number. Either way SaveKM returns Nothing.
-					If CreateRoutingSlip(oPrevRst, KMRequestId, sCustomerId, sEngagementId, sSupportDeskId, sProductId, KMItemCreator, WorkflowType, DBNull.Value) > 0 Then
+					If CreateRoutingSlip(oPrevRst, KMRequestId, sCustomerId, sEngagementId, sSupportDeskId, sProductId, KMItemCreator, WorkflowType, DBNull.Value) <> 0 Then
 						SaveKM = Nothing
+						oTxnHelper.AbortTransactionIfActive()
 						GoTo L0
 					End If
 				End If
@@ -709,6 +716,7 @@ L23:
                             tmpRst.Close()
                         Else
                             vSubmitter = DBNull.Value
+                            tmpRst.Close()
                         End If
                 End Select
                 bAvailable = False
@@ -716,7 +724,7 @@ L23:
                 ' from FindParticipantId, when it equals the zero GUID literal, or when the
                 ' dictionary already holds it. Each participant therefore gets at most one slip
                 ' row.
-                If Not (IsDBNull(vSubmitter) Or IsNumeric(vSubmitter) Or vSubmitter = "{00000000-0000-0000-0000-000000000000}") AndAlso Not vSubmitterDictionary.Exists(vSubmitter.ToString) Then
+                If Not (IsNothing(vSubmitter) OrElse IsDBNull(vSubmitter) OrElse IsNumeric(vSubmitter) OrElse vSubmitter = "{00000000-0000-0000-0000-000000000000}") AndAlso Not vSubmitterDictionary.Exists(vSubmitter.ToString) Then
                     vSubmitterDictionary.Add(vSubmitter.ToString, vSubmitter.ToString)
                     ' Only participants that share the Dependent of the first inserted row become
                     ' AvailableForApproval. With rows whose Dependent is "1", "1", "2", the two
@@ -801,7 +809,7 @@ L1:
 			Else
 				s2 = sHistoryId
 			End If
-			If IsDBNull(sTimeStamp) Then
+			If sTimeStamp = Date.MinValue Then
 				sTimeStamp = Now
 			End If
 			sSQL = "INSERT INTO RequestHistory " & _
@@ -872,6 +880,7 @@ L0:
 
 				UpdateRequestAssignment = 0
 			Else
+				rsRequestAssignment.Close()
 				UpdateRequestAssignment = 1
 			End If
 			rsRequestAssignment.ActiveConnection = Nothing
@@ -1117,7 +1126,7 @@ L2:
                     rs.Close()
 
                     txHelper.StartTransactionIfNotStarted()
-                    vRC = UpdateRequestAssignment(txHelper, RequestId, CustomerId, EngagementId, CurInitId)
+                    vRC = UpdateRequestAssignment(txHelper, RequestId, CustomerId, EngagementId, CurAssignmentId)
 
                     ' UpdateRequestAssignment returns 0 for inserted and 1 for already present, so
                     ' only values above 1 are treated as failure.
@@ -1324,7 +1333,7 @@ L0:
 				' A differing pAssignment reassigns the request. "1" is a resource and "2" is a
 				' queue; each branch clears the other column so only one is set. Any other value
 				' clears both columns.
-				If vCurAssignment <> pAssignment Then
+				If If(IsDBNull(vCurAssignment), "", vCurAssignment) <> pAssignment Then
 					If pAssignmentType = "1" Then
 						sMode = "R"
 						sSQL = "SELECT Name FROM Resources  WITH (NOLOCK) WHERE ResourceId=?"
