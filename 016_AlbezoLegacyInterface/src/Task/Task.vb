@@ -88,6 +88,7 @@ Namespace Task
             End If
 
             If Len(sSQLCommand) = 0 Then
+                Add = -1
                 Exit Function
             End If
 
@@ -155,6 +156,7 @@ ProcError:
             Dim i As Short
 
             If Len(sTaskId) = 0 Or Len(sUpdatedBy) = 0 Then
+                Update = -1
                 Exit Function
             End If
 
@@ -166,6 +168,7 @@ ProcError:
             End If
 
             If Len(sSQL) = 0 Then
+                Update = -1
                 Exit Function
             End If
 
@@ -360,13 +363,14 @@ ProcError:
             Len(sTaskId) = 0 Or _
             Len(sWBS) = 0 Or _
             Len(sUpdatedBy) = 0 Then
+                Delete = -1
                 Exit Function
             End If
 
             oParms(0) = New Object() {"ProjectId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, Nothing, VB2SQLString(sProjectId)}
             oParms(1) = New Object() {"WBS", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 256, VB2SQLString(sWBS)}
-            oParms(2) = New Object() {"UpdatedBy", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, Nothing, VB2SQLString(sTaskId)}
-            oParms(3) = New Object() {"TaskId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, Nothing, VB2SQLString(sUpdatedBy)}
+            oParms(2) = New Object() {"UpdatedBy", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, Nothing, VB2SQLString(sUpdatedBy)}
+            oParms(3) = New Object() {"TaskId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, Nothing, VB2SQLString(sTaskId)}
             oParms(4) = New Object() {"deleted", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamOutput}
             MainExecuteSPParams(oDBConnection, msConnectionString, True, "DeleteTask", oReturn, oParms)
 
