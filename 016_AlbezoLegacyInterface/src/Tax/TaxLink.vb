@@ -177,6 +177,7 @@ ProcError:
             Dim c As Short
 
             If Len(sTaxLinkId) = 0 Or Len(sUpdatedBy) = 0 Or Len(sTableName) = 0 Then
+                UpdateTaxLink = -1
                 Exit Function
             End If
 
@@ -189,6 +190,7 @@ ProcError:
             End If
 
             If Len(sSQL) = 0 Then
+                UpdateTaxLink = -1
                 Exit Function
             End If
 
