@@ -299,7 +299,7 @@ ErrorHandler:
             Dim sResourcePls As String, aParam As Object
 
             ReDim aParam(0)
-            If oDBConnection.Equals(String.Empty) Then
+            If Not oGetString Is Nothing Then
                 ' UpdateTimeHistory reads 94212, 94214, 94215 and 97192 from this shared
                 ' dictionary, so they must stay in the list.
                 TimeShared.mdicStrings = oGetString.GetStrings(LanguageId, LanguageCode, _
@@ -415,7 +415,7 @@ ErrorHandler:
                     If Len(sTemp) Then
                         'Store changes into history.
                         'Update History
-                        UpdateTimeHistory(oDBConnection, sTimeId, sUpdatedBy, sComment, sTemp, CStr(COMUtils.VB2SQLString(rs.Fields(11).Value)), CDate(rs.Fields(12).Value), sResourceName, Now())
+                        UpdateTimeHistory(oDBConnection, sTimeId, sUpdatedBy, sComment, sTemp, CStr(rs.Fields(11).Value), CDate(rs.Fields(12).Value), sResourceName, Now())
 
                     End If
                 End If
