@@ -146,7 +146,7 @@ Delete_Error:
                         ' Names are concatenated into the SQL text, so only plain identifiers
                         ' pass. Anything else raises error 5 before any SQL runs.
                         If Not Regex.IsMatch(CStr(lvColumns(iLcv)(0)), "^[A-Za-z_][A-Za-z0-9_]*$") Then Err.Raise(5)
-                        lvFieldParms(iCount) = lvColumns(iLcv)(4)
+                        lvFieldParms(iCount) = avParameters(iLcv)
                         sUpdateColumns = sUpdateColumns & lvColumns(iLcv)(0) & " = ?, "
                         iCount += 1
                 End Select
@@ -169,6 +169,7 @@ Delete_Error:
 
         'OK now update the dyanamic values the customer wants
         sUpdateColumns = "UPDATE StandardTaskTime SET " & sUpdateColumns & "UpdatedBy = ?, UpdatedOn = GetDate() WHERE TimeId = ?"
+        ReDim Preserve lvFieldParms(iCount - 1)
         vNormalParms = COMUtils.ASPParmTOADOParm(New Object() {lvFieldParms})
         'Set the needed parameters in the command object
         iLcv = UBound(vNormalParms)
