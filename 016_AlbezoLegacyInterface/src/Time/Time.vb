@@ -265,8 +265,8 @@ RaiseError:
             Dim sName As String = String.Empty
 
             ' UpdateTimeHistory reads keys 94212, 94214, 94215 and 97192 from
-            ' TimeShared.mdicStrings, so they must already be loaded when this branch is skipped.
-            If (oDBConnection.Equals(String.Empty)) Then
+            ' TimeShared.mdicStrings, so they must stay in the list.
+            If Not oGetStrings Is Nothing Then
                 TimeShared.mdicStrings = oGetStrings.GetStrings(LanguageId, LanguageCode, _
                     New String() {"94212", "94214", "94215", "93427", "93428", "93429", "93430", "64368", "64369", "65135", "97192", "97193", "98897"})
             End If
@@ -344,8 +344,8 @@ RaiseError:
                             alChanges(4, 3) = rsTimeLookup.Fields(1).Value
                             alChanges(5, 3) = rsTimeLookup.Fields(2).Value
                             alChanges(6, 3) = rsTimeLookup.Fields(3).Value
-                            rsTimeLookup.Close()
                         End If
+                        rsTimeLookup.Close()
 
                     End If
                     ' An empty result means GetChanges found nothing to record, and no history row
@@ -629,6 +629,11 @@ RaiseError:
             rsRes = Nothing
             Exit Function
         End If
+        If rsRes.State = ADODB.ObjectStateEnum.adStateOpen Then
+            rsRes.Close()
+        End If
+        rsRes = Nothing
+        Exit Function
 
 RaiseError:
         COMUtils.RaiseErrorToEventLog(True)
