@@ -13,6 +13,8 @@ namespace ADODB
 
         public StreamTypeEnum Type { get; set; } = StreamTypeEnum.adTypeText;
 
+        public int State => open ? (int)ObjectStateEnum.adStateOpen : (int)ObjectStateEnum.adStateClosed;
+
         public void Open()
         {
             if (open)

@@ -146,7 +146,7 @@ Namespace Utility
                     .AppendLine("   var orgDate = new Date(oDate);")
                     .AppendLine(String.Format("   var sDate = CP_PadZero(orgDate.getDate(), {0});", System.Text.RegularExpressions.Regex.Match(oCultureInfo.DateTimeFormat.ShortDatePattern, "d+", RegexOptions.IgnoreCase).Length.ToString()))
                     .AppendLine(String.Format("   var sMonth = CP_PadZero(orgDate.getMonth() + 1, {0});", System.Text.RegularExpressions.Regex.Match(oCultureInfo.DateTimeFormat.ShortDatePattern, "m+", RegexOptions.IgnoreCase).Length.ToString()))
-                    .AppendLine("   var sYear = orgDate.getFullYear();")
+                    .AppendLine("   var sYear = orgDate.getFullYear().toString();")
                     .AppendLine("   if (CP_formatDate.arguments.length < 2) bFullYear = true;")
                     .AppendLine("   if (!bFullYear) sYear = sYear.substr(2,2);")
                     .AppendLine(String.Format("   return ({0});", sDateFormat))
@@ -290,7 +290,7 @@ OnError:
                         avOneParam = avParam
                     End If
                     For iCnt = CType(LBound(avOneParam), Short) To CType(UBound(avOneParam), Short) Step 1
-                        If UBound(avOneParam(iCnt)) >= 3 Then
+                        If UBound(avOneParam(iCnt)) >= 4 Then
                                 vCmdParam = avOneParam(iCnt)(4)
 
                                 If Not IsNothing(avOneParam(iCnt)(3)) Then
@@ -353,6 +353,10 @@ OnError:
 
 ExitOn:
             ExecuteSPXML = sXML
+
+            If Not oTmpStream Is Nothing AndAlso oTmpStream.State = ADODB.ObjectStateEnum.adStateOpen Then
+                oTmpStream.Close()
+            End If
 
             If Not cmd Is Nothing Then
                 cmd.ActiveConnection = Nothing
@@ -516,7 +520,7 @@ OnError:
                 xmlNewDoc = New XmlDocument
                 While Not rs.EOF
 
-                    xmlNewDoc.LoadXml("<history><date/><resource/><details/>" & rs.Fields("Trace").Value & "</history>")
+                    LoadHistoryXml(xmlNewDoc, rs.Fields("Trace").Value)
                     xmlNode = CType(xmlNewDoc.DocumentElement.SelectSingleNode("//date"), XmlElement)
                     If Not xmlNode Is Nothing Then
                         xmlNode.InnerText = CStr(rs.Fields("CreatedOn").Value)
@@ -770,7 +774,7 @@ OnError:
                             If rdr.MoveToContent = XmlNodeType.Element And rdr.Name = "reason" Then
                                 sReason = rdr.ReadString()
                                 If sReason.Length > 2048 Then
-                                    sReason = sReason.Substring(0, 2047)
+                                    sReason = sReason.Substring(0, 2048)
                                 End If
                             End If
 
@@ -805,6 +809,14 @@ OnError:
                 COMUtils.RaiseErrorToEventLog(True)
             End Try
         End Function
+
+        Private Shared Sub LoadHistoryXml(ByVal xmlDoc As XmlDocument, ByVal vTrace As Object)
+            Try
+                xmlDoc.LoadXml("<history><date/><resource/><details/>" & vTrace & "</history>")
+            Catch ex As XmlException
+                xmlDoc.LoadXml("<history><date/><resource/><details/>" & System.Security.SecurityElement.Escape(CStr(vTrace)) & "</history>")
+            End Try
+        End Sub
 
         Private Function getNodeValue(ByVal xmlDoc As XmlDocument, ByVal sPattern As String) As String
 
