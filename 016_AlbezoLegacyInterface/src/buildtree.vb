@@ -218,8 +218,8 @@ Imports System.Xml
 ErrHandler: 
 		' Resume Next keeps a failure during cleanup from raising again out of the handler.
 		' The function result is not assigned on this path.
-		On Error Resume Next
 		COMUtils.RaiseErrorToEventLog(True)
+		On Error Resume Next
            xmlDoc = Nothing
            rootNode = Nothing
            EngagementNode = Nothing
@@ -258,6 +258,7 @@ ErrHandler:
            Dim CustomerNodes As XmlElement = Nothing
 		
 		
+		On Error GoTo ErrHandler
 		iRow = 0
            '~~> We are calling the procedure to get Requests ot Tasks for a resource 
            '~~> (as a leaf node for an Engagement)
@@ -370,8 +371,7 @@ ErrHandler:
            Exit Sub
 
 ErrHandler:   
-		On Error Resume Next
-		COMUtils.RaiseErrorToEventLog(True)
+		' The recordset is closed first; the error is then logged and raised to the caller.
 		If Not oRecordset Is Nothing Then
 			If oRecordset.State = 1 Then oRecordset.Close()
 			oRecordset = Nothing
@@ -380,6 +380,7 @@ ErrHandler:
 		RequestNodes = Nothing
 		mRequestNode = Nothing
 		CustomerNodes = Nothing
+		COMUtils.RaiseErrorToEventLog(True)
 		
 	End Sub
 	
