@@ -279,11 +279,13 @@ Public Class ApiSkill
                 oSkill.Name = oRs.Fields("Name").Value
                 oSkill.Description = oRs.Fields("Description").Value
             End If
-            oRs.Close()
 
         Catch ex As Exception
             oEx.CopyError(ex, True)
         Finally
+            If oRs IsNot Nothing Then
+                oRs.Close()
+            End If
             mCPEx.CopyError(oEx)
             oEx.WriteLogs()
             oEx = Nothing
