@@ -255,11 +255,13 @@ Public Class ApiSkillCategory
                 oSkillCategory.Description = oRs.Fields("Description").Value
             End If
 
-            oRs.Close()
 
         Catch ex As Exception
             oEx.CopyError(ex, True)
         Finally
+            If oRs IsNot Nothing AndAlso oRs.State <> ADODB.ObjectStateEnum.adStateClosed Then
+                oRs.Close()
+            End If
             mCPEx.CopyError(oEx)
             oEx.WriteLogs()
             oEx = Nothing
