@@ -238,10 +238,10 @@ Public Class ApiFunctionSkill
             lRecIndex = 0
 
             If Not oRS.EOF Then
-                ' The upper bound becomes RecordCount, one past the last row index. When 3 rows
-                ' are reported, slots 0 to 3 exist and slot 3 stays Nothing. Preserve keeps the
+                ' The upper bound becomes RecordCount - 1, the last row index. When 3 rows
+                ' are reported, slots 0 to 2 exist. Preserve keeps the
                 ' initial empty entry in slot 0 until the first row overwrites it.
-                ReDim Preserve oFunctionSkill(oRS.RecordCount)
+                ReDim Preserve oFunctionSkill(oRS.RecordCount - 1)
             End If
 
             'Load the function skills
@@ -432,7 +432,7 @@ Public Class ApiFunctionSkill
                 ' Returns -103 without deleting when the connection check fails. Returns 0 after
                 ' both deletes and -1 on an exception.
                 deleteAllFunctionSkills = CPERR_CONNECTION_NOT_VALID
-                oAPIEx.SetError(-deleteAllFunctionSkills, "", False)
+                oAPIEx.SetError(deleteAllFunctionSkills, "", False)
                 Exit Try
             End If
             ' Competencies go first, so if the second delete fails, no competency row is left for
