@@ -302,8 +302,8 @@ Partial Public Class ApiOpportunity
                         If Not oOpportunityDetailNode Is Nothing Then
                             sExpandPath = oOpportunityDetailNode.Name
                             sPK2 = String.Empty
-                            If Not oOpportunityNode.SelectSingleNode("//additionalinfo/pkfields/resource") Is Nothing Then
-                                sPK2 = Trim(oOpportunityNode.SelectSingleNode("//additionalinfo/pkfields/resource").InnerText)
+                            If Not mNodeXmlDoc.SelectSingleNode("//additionalinfo/pkfields/resource") Is Nothing Then
+                                sPK2 = Trim(mNodeXmlDoc.SelectSingleNode("//additionalinfo/pkfields/resource").InnerText)
                             End If
                             If sPK2 <> "" Then
                                 sExpandPath &= "." & sPK2
@@ -371,8 +371,8 @@ Partial Public Class ApiOpportunity
                                         If Not oXmlNode2 Is Nothing Then
                                             sExpandPath = "oppproduct"
                                             sPK2 = String.Empty
-                                            If Not oOpportunityNode.SelectSingleNode("//additionalinfo/pkfields/product") Is Nothing Then
-                                                sPK2 = Trim(oOpportunityNode.SelectSingleNode("//additionalinfo/pkfields/product").InnerText)
+                                            If Not mNodeXmlDoc.SelectSingleNode("//additionalinfo/pkfields/product") Is Nothing Then
+                                                sPK2 = Trim(mNodeXmlDoc.SelectSingleNode("//additionalinfo/pkfields/product").InnerText)
                                             End If
                                             If sPK2 <> "" Then
                                                 sExpandPath &= "." & sPK2
@@ -496,8 +496,8 @@ Partial Public Class ApiOpportunity
                                         If Not oXmlNode2 Is Nothing Then
                                             sExpandPath = "oppsvcresource"
                                             sPK2 = String.Empty
-                                            If Not oOpportunityNode.SelectSingleNode("//additionalinfo/pkfields/resource") Is Nothing Then
-                                                sPK2 = Trim(oOpportunityNode.SelectSingleNode("//additionalinfo/pkfields/resource").InnerText)
+                                            If Not mNodeXmlDoc.SelectSingleNode("//additionalinfo/pkfields/resource") Is Nothing Then
+                                                sPK2 = Trim(mNodeXmlDoc.SelectSingleNode("//additionalinfo/pkfields/resource").InnerText)
                                             End If
                                             If sPK2 <> "" Then
                                                 sExpandPath &= "." & sPK2
