@@ -48,7 +48,7 @@ Partial Public Class ApiResource
             Dim newRoleIds As Object = roles.Except(existingRoleIds, StringComparer.OrdinalIgnoreCase)
             For Each existingRoleId As Object In existingRoleIds
                 If (Not roles.Contains(existingRoleId, StringComparer.OrdinalIgnoreCase)) Then
-                    Dim RolesToBeRemove As BusinessServices.Resource.RoleEntity = _oResource.Roles.FirstOrDefault(Function(x) x.RoleId = existingRoleId)
+                    Dim RolesToBeRemove As BusinessServices.Resource.RoleEntity = _oResource.Roles.FirstOrDefault(Function(x) x.RoleId.ToString() = existingRoleId.ToString())
                     _oResource.Roles.Remove(RolesToBeRemove)
                 End If
             Next
@@ -249,8 +249,8 @@ Partial Public Class ApiResource
             s = String.Empty
             cpex.CopyError(ex)
         Finally
-            mCPEx = cpex
-            cpex.WriteLogs()
+            mCPEx.CopyError(cpex)
+            mCPEx.WriteLogs()
             cpex.Dispose()
         End Try
         Return s
@@ -385,7 +385,7 @@ Partial Public Class ApiResource
                         Case "110"
                             whereClause = " WHERE ((FirstName = ? And MiddleName = ?) OR Name = ?) And Deleted = 0"
                             sFirstName = RTrim(Mid(sResourceName, 1, InStr(sResourceName, " ", CompareMethod.Text)))
-                            sMiddleName = RTrim(Mid(sResourceName, sFirstName.Length + 1, InStr(sResourceName, " ", CompareMethod.Text)))
+                            sMiddleName = Mid(sResourceName, sFirstName.Length + 2)
                             parameterList.Add(New CPDBParameter("@FirstName", DbType.String, sFirstName, ParameterDirection.Input))
                             parameterList.Add(New CPDBParameter("@MiddleName", DbType.String, sMiddleName, ParameterDirection.Input))
                             parameterList.Add(New CPDBParameter("@Name", DbType.String, sResourceName, ParameterDirection.Input))
@@ -397,8 +397,8 @@ Partial Public Class ApiResource
                             ' empty DataSet is returned.
                             If (InStr(Mid(sResourceName, nSubStringLen + 1), " ", CompareMethod.Text) > 0) Then
                                 sFirstName = RTrim(Mid(sResourceName, 1, InStr(sResourceName, " ", CompareMethod.Text)))
-                                sMiddleName = RTrim(Mid(sResourceName, sFirstName.Length + 1, InStr(sResourceName, " ", CompareMethod.Text)))
-                                sLastName = Mid(sResourceName, sFirstName.Length + sMiddleName.Length + 2)
+                                sMiddleName = Mid(sResourceName, nSubStringLen + 1, InStr(nSubStringLen + 1, sResourceName, " ", CompareMethod.Text) - nSubStringLen - 1)
+                                sLastName = Mid(sResourceName, sFirstName.Length + sMiddleName.Length + 3)
                                 whereClause = " WHERE ((FirstName = ? And MiddleName = ? And LastName = ?) OR Name = ?) And Deleted = 0"
                                 parameterList.Add(New CPDBParameter("@FirstName", DbType.String, sFirstName, ParameterDirection.Input))
                                 parameterList.Add(New CPDBParameter("@MiddleName", DbType.String, sMiddleName, ParameterDirection.Input))
@@ -407,7 +407,7 @@ Partial Public Class ApiResource
                             End If
                         Case "011"
                             sMiddleName = RTrim(Mid(sResourceName, sFirstName.Length + 1, InStr(sResourceName, " ", CompareMethod.Text)))
-                            sLastName = Mid(sResourceName, sMiddleName.Length + 1)
+                            sLastName = Mid(sResourceName, sMiddleName.Length + 2)
                             whereClause = " WHERE ((MiddleName = ? And LastName = ?) OR Name = ?) And Deleted = 0"
                             parameterList.Add(New CPDBParameter("@MiddleName", DbType.String, sMiddleName, ParameterDirection.Input))
                             parameterList.Add(New CPDBParameter("@LastName", DbType.String, sLastName, ParameterDirection.Input))
