@@ -95,7 +95,11 @@ Partial Public Class ApiTime
                 sTime = oXml.SelectSingleNode("//timeid").InnerXml
             Else
                 sTime = sTimeId
-                COMUtility.IsValidId(sTimeId, False)
+                If COMUtility.IsValidId(sTimeId, False) = False Then
+                    lError = -7
+                    oEx.SetWarnings(lError, "Invalid or missing parameter: sTimeId")
+                    Exit Try
+                End If
             End If
             If sTime.Length = 0 Then
                 sTime = Me.TimeId
