@@ -353,7 +353,6 @@ Partial Public Class ApiEngagement
             If (String.IsNullOrEmpty(RemitToAddress.Id) = False) Then
                 .RemitToAddress = New IdentityField(Of Guid)(New Guid(RemitToAddress.Id))
             End If
-            .ExpenseMinimum = ExpenseMinimum
             If (ExpenseMinimum <> -1) Then
                 .ExpenseMinimum = ExpenseMinimum
             End If
