@@ -225,7 +225,7 @@ Public Class ApiConnection
             _cpException.SetLogs(CPLogLevelType.MethodLabel, dbServerName, "dbServerName:")
             _cpException.SetLogs(CPLogLevelType.MethodLabel, dbName, "dbName:")
             _cpException.SetLogs(CPLogLevelType.MethodLabel, dbUserName, "dbUserName:")
-            _cpException.SetLogs(CPLogLevelType.MethodLabel, Me.LoginId, "LoginId:")
+            _cpException.SetLogs(CPLogLevelType.MethodLabel, cpLoginId, "LoginId:")
             If (dbServerName.Length = 0) Or (dbName.Length = 0) Or (dbUserName.Length = 0) Or (cpLoginId.Length = 0) Or (cpLoginPassword.Length = 0) Then
                 errNum = -23
                 _cpException.SetError(errNum, "", False, "")
@@ -360,16 +360,19 @@ Public Class ApiConnection
             oException.SetLogs(CPLogLevelType.DebugInformation, Me.ServerSettings.ConnectionString, "Connection String:")
             If (Me.ServerSettings.ConnectionString.Length > 0) Then
                 Dim dbReader As IDataReader = (New DBAccess(Me.ServerSettings.ConnectionString, "SqlClient")).ExecuteReader("SELECT CurrentVersion, dbLanguage, ITDFlag FROM Version WITH (NOLOCK)", Nothing, CommandType.Text, CommandBehavior.CloseConnection, 0)
-                If (dbReader.Read) Then
-                    Me.ServerSettings.DBVersion = dbReader.GetString(0)
-                    Me._LoginUser.Language = dbReader.GetString(1)
-                    Me.ServerSettings.CompanyProfile = IIf(dbReader.GetBoolean(2), CPProfileType.ITD, CPProfileType.PSO)
-                    ret = 0
-                    oException.SetLogs(CPLogLevelType.Information, "Connection is valid.", "")
-                    'generate ADO connection string
-                    ret = Me.getADOConString()
+                Try
+                    If (dbReader.Read) Then
+                        Me.ServerSettings.DBVersion = dbReader.GetString(0)
+                        Me._LoginUser.Language = dbReader.GetString(1)
+                        Me.ServerSettings.CompanyProfile = IIf(dbReader.GetBoolean(2), CPProfileType.ITD, CPProfileType.PSO)
+                        ret = 0
+                        oException.SetLogs(CPLogLevelType.Information, "Connection is valid.", "")
+                        'generate ADO connection string
+                        ret = Me.getADOConString()
+                    End If
+                Finally
                     dbReader.Dispose()
-                End If
+                End Try
                 dbReader = Nothing
             Else
                 oException.SetError(-8, "", False, "")
@@ -464,7 +467,7 @@ Public Class ApiConnection
                         Else
                             oException.SetLogs(CPLogLevelType.DebugInformation, ret._LoginAttempts, "Login attempts exceed the maximum limit:")
                             params = New ArrayList
-                            params.Add(New CPDBParameter("@EmailAddress", DbType.String, Me._LoginUser.LoginId))
+                            params.Add(New CPDBParameter("@EmailAddress", DbType.String, loginId))
                             params.Add(New CPDBParameter("@CheckAttempts", DbType.Byte, 1))
                             appDataSet = dba.ExecuteDataSet("API_ValidateUser", params, CommandType.StoredProcedure, MissingSchemaAction.Add, 0)
                             appDataSet.Dispose()
