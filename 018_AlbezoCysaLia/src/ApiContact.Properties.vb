@@ -184,6 +184,7 @@ Partial Public Class ApiContact
 
         Try
             InitializeGlobalContext()
+            Me.ContactExists = False
 
             ' An invalid id stops the method before any entity lookup, with error -7 naming
             ' the parameter.
