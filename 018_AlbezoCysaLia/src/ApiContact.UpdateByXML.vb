@@ -73,6 +73,7 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
                 If Not (COMUtility.IsValidId(sId, True)) Then
                     lErr = CPErrors.eCPInvalidInput
                     c_mCPEx.SetError(lErr, "The contact id is missing or not correct")
+                    Exit Try
                 End If
             Else
 
@@ -165,6 +166,7 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
 
         Catch e As Exception
             c_mCPEx.CopyError(e)
+            If lErr = 0 Then lErr = -9
         Finally
             ' Logs are written on every path, including failures.
             Me.mCPEx.CopyError(c_mCPEx)
@@ -252,6 +254,7 @@ Partial Public Class ApiContact : Inherits APIBase : Implements Albezo.Base.Busi
 
             If (Len(sUDFField) = 0) Or (Len(sUDFValue) = 0) Then
                 c_mCPEx.SetError(CPErrors.eCPInvalidInput)
+                Exit Try
             End If
 
             oLookup.CPConnection = mCPCon
