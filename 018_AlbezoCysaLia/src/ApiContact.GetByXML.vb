@@ -160,6 +160,8 @@ Partial Public Class ApiContact
                         ' children from oNodes, not from oNode.
                         If oNode.HasChildNodes Then
                             oNodes = oNode.ChildNodes
+                        Else
+                            oNodes = Nothing
                         End If
                         ' Outer element names are matched exactly and case-sensitively against
                         ' the lowercase names below. An element named ContactId, or one with a
@@ -236,7 +238,7 @@ Partial Public Class ApiContact
                                 ' A grouped member is filled only through its id, name or
                                 ' alternatename children; other children are ignored. The
                                 ' block is skipped while oNodes is Nothing or empty, which is
-                                ' the case until an element with children has been visited.
+                                ' the case when the current element has no children.
                                 If Not (oNodes Is Nothing) AndAlso oNodes.Count > 0 Then
                                     For Each oTmpNode As Xml.XmlNode In oNodes
                                         Select Case oTmpNode.Name.ToLower
