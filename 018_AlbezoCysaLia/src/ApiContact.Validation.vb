@@ -171,7 +171,7 @@ Partial Public Class ApiContact
                                              mCPVars, BypassMetadataCheck, _Action, ContactId, oContact.mCPVars)
             Else
                oApiEx.SetLogs(CPLogLevelType.cpError, "Retrieve existing object failed.")
-               oApiEx.CopyError(oContact.CPException)
+               oApiEx.CopyError(oTmpContact.CPException)
             End If
          End If
          If lErr = 0 Then
@@ -258,6 +258,13 @@ Partial Public Class ApiContact
             End If
          End If
       Catch ex As Exception
+         oApiEx.CopyError(ex, False)
+         lErr = oApiEx.Number
+      Finally
+         If oApiEx.HasError = True Then
+            mCPEx.CopyError(oApiEx, False)
+         End If
+         oApiEx.WriteLogs()
       End Try
       ' Returns 0 when the required fields are present and metadata either passes or is bypassed.
       ValidateContactData = lErr
