@@ -89,6 +89,8 @@ Partial Public Class ApiCustomer
 					For Each voNode In voXML.SelectSingleNode("//customer").ChildNodes
 						If voNode.HasChildNodes Then
 							voChildrenList = voNode.ChildNodes
+						Else
+							voChildrenList = Nothing
 						End If
 
 						' Nodes whose names match no case, including text and comment nodes, are
@@ -376,7 +378,7 @@ Partial Public Class ApiCustomer
 												Case "city"
                                                     If voCustomer.BusinessAddress1.City <> String.Empty Then voChild.InnerText = voCustomer.BusinessAddress1.City
 												Case "stateprovince"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     ' Continue For here resumes the loop over this
                                                     ' address's children, not the loop over customer
@@ -392,7 +394,7 @@ Partial Public Class ApiCustomer
                                                         End Select
                                                     Next
                                                 Case "country"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     If (voChildList Is Nothing OrElse voChildList.Count <= 0) Then Continue For
                                                     For Each voChildNode As XmlNode In voChildList
@@ -406,7 +408,7 @@ Partial Public Class ApiCustomer
                                                 Case "postalcode"
                                                     If voCustomer.BusinessAddress1.PostalCode <> String.Empty Then voChild.InnerText = voCustomer.BusinessAddress1.PostalCode
 												Case "worklocationgroup"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     If (voChildList Is Nothing OrElse voChildList.Count <= 0) Then Continue For
                                                     For Each voChildNode As XmlNode In voChildList
@@ -419,7 +421,7 @@ Partial Public Class ApiCustomer
                                                     Next
 												Case "worklocation"
 
-													If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+													If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
 													If Not voChildList Is Nothing AndAlso voChildList.Count > 0 Then
 														For Each voChildNode As XmlNode In voChildList
@@ -452,7 +454,7 @@ Partial Public Class ApiCustomer
 												Case "city"
                                                     If voCustomer.BusinessAddress2.City <> String.Empty Then voChild.InnerText = voCustomer.BusinessAddress2.City
 												Case "stateprovince"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     If (voChildList Is Nothing OrElse voChildList.Count <= 0) Then Continue For
                                                     For Each voChildNode As XmlNode In voChildList
@@ -464,7 +466,7 @@ Partial Public Class ApiCustomer
                                                         End Select
                                                     Next
                                                 Case "country"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     If (voChildList Is Nothing OrElse voChildList.Count <= 0) Then Continue For
                                                     For Each voChildNode As XmlNode In voChildList
@@ -478,7 +480,7 @@ Partial Public Class ApiCustomer
                                                 Case "postalcode"
                                                     If voCustomer.BusinessAddress2.PostalCode <> String.Empty Then voChild.InnerText = voCustomer.BusinessAddress2.PostalCode
 												Case "worklocationgroup"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     If (voChildList Is Nothing OrElse voChildList.Count <= 0) Then Continue For
                                                     For Each voChildNode As XmlNode In voChildList
@@ -491,7 +493,7 @@ Partial Public Class ApiCustomer
                                                     Next
 												Case "worklocation"
 
-													If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+													If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
 													If Not voChildList Is Nothing AndAlso voChildList.Count > 0 Then
 														For Each voChildNode As XmlNode In voChildList
@@ -524,7 +526,7 @@ Partial Public Class ApiCustomer
 												Case "city"
                                                     If voCustomer.BusinessAddress3.City <> String.Empty Then voChild.InnerText = voCustomer.BusinessAddress3.City
 												Case "stateprovince"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     If (voChildList Is Nothing OrElse voChildList.Count <= 0) Then Continue For
                                                     For Each voChildNode As XmlNode In voChildList
@@ -536,7 +538,7 @@ Partial Public Class ApiCustomer
                                                         End Select
                                                     Next
                                                 Case "country"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     If (voChildList Is Nothing OrElse voChildList.Count <= 0) Then Continue For
                                                     For Each voChildNode As XmlNode In voChildList
@@ -550,7 +552,7 @@ Partial Public Class ApiCustomer
                                                 Case "postalcode"
                                                     If voCustomer.BusinessAddress3.PostalCode <> String.Empty Then voChild.InnerText = voCustomer.BusinessAddress3.PostalCode
 												Case "worklocationgroup"
-                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+                                                    If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
                                                     If (voChildList Is Nothing OrElse voChildList.Count <= 0) Then Continue For
                                                     For Each voChildNode As XmlNode In voChildList
@@ -562,7 +564,7 @@ Partial Public Class ApiCustomer
                                                         End Select
                                                     Next
 												Case "worklocation"
-													If voChild.HasChildNodes Then voChildList = voChild.ChildNodes
+													If voChild.HasChildNodes Then voChildList = voChild.ChildNodes Else voChildList = Nothing
 
 													If Not voChildList Is Nothing AndAlso voChildList.Count > 0 Then
 														For Each voChildNode As XmlNode In voChildList
