@@ -684,9 +684,8 @@ Public Class ApiEngFixedFee
                 If sFixedFeeId.Length > 0 Then
                     If COMUtility.IsValidId(sFixedFeeId) Then
                         If Me._Action = CPObjectAction.Update OrElse Me._Action = CPObjectAction.Delete Then 'Update/Delete
-                            ' Exists counts only non-deleted rows whose ParentFixedFeeId equals
-                            ' the literal in its query. An id that does not meet both conditions
-                            ' is rejected here with -10.
+                            ' Exists counts only non-deleted rows. An id that does not meet this
+                            ' condition is rejected here with -10.
                             If Not Me.Exists(sFixedFeeId) Then
                                 oEx.SetError(-10, "Invalid FixedFeeId.", False) 'Invalid FixedFeeId
                                 SetPropertiesByXML = -10
@@ -1015,6 +1014,7 @@ Public Class ApiEngFixedFee
             If Trim(sLock).Length > 0 AndAlso sLock <> mCPCon.LoginUser.Name Then
                 iRet = -832 'Other User is processing object, please try later
                 oEx.SetError(iRet, "[" & sLock & "]")
+                Exit Try
             End If
 
             ' The customer always comes from the engagement, so a Customer supplied by the caller
@@ -1141,6 +1141,7 @@ Public Class ApiEngFixedFee
             If Trim(sLock).Length > 0 AndAlso sLock <> mCPCon.LoginUser.Name Then
                 iRet = -832 'Other User is processing object, please try later
                 oEx.SetError(iRet, "[" & sLock & "]")
+                Exit Try
             End If
 
             If oAPI.Billed Then
@@ -1221,8 +1222,7 @@ Public Class ApiEngFixedFee
     ''' <returns>Boolean value (True=Yes,False=No)</returns>
     ''' <remarks></remarks>
     Public Overrides Function Exists(Optional ByVal sId As String = "") As Boolean Implements IEngFixedFeeBase.Exists
-        ' Returns True only for a non-deleted row whose ParentFixedFeeId equals the literal in the
-        ' query. Any exception returns False.
+        ' Returns True only for a non-deleted row. Any exception returns False.
         Dim oEx As ApiException = mCPEx.Clone()
         oEx.SetSource(New StackFrame())
         Dim sAPIReturn As String
@@ -1241,7 +1241,7 @@ Public Class ApiEngFixedFee
             Me.validateConnection()
 
             'Check duplicate
-            sAPIReturn = "SELECT 1 FROM FixedFeeSchedule WITH (NOLOCK) WHERE FixedFeeId = ? AND Deleted = 0 AND ParentFixedFeeId = '{00000000-0000-0000-0000-000000000000}'"
+            sAPIReturn = "SELECT 1 FROM FixedFeeSchedule WITH (NOLOCK) WHERE FixedFeeId = ? AND Deleted = 0"
 
             oParams = New ArrayList
             oParams.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@FixedFeeId", DbType.Guid, COMUtility.String2Guid(sId)))
@@ -1429,6 +1429,7 @@ Public Class ApiEngFixedFee
             If Trim(sLock).Length > 0 AndAlso sLock <> mCPCon.LoginUser.Name Then
                 iRet = -832 'Other User is processing object, please try later
                 oEx.SetError(iRet, "[" & sLock & "]")
+                Exit Try
             End If
 
             oFixedFeeList = Albezo.BusinessServices.Engagement.FixedFeeEntityList.GetFixedFees(New Guid(Me.Engagement.Id))
