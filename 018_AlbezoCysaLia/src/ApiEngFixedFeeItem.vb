@@ -412,9 +412,9 @@ Public Class ApiEngFixedFeeItem
                                End If
                            End If
 
-                           y = validateFFItem(arrApiEngFixedFeeItems(x))
-                           If y <> 0 Then
-                               oApiException.setError(y, "[FixedFeeId]: " & arrApiEngFixedFeeItems(x).FixedFeeId, True, "")
+                           k = validateFFItem(arrApiEngFixedFeeItems(x))
+                           If k <> 0 Then
+                               oApiException.setError(k, "[FixedFeeId]: " & arrApiEngFixedFeeItems(x).FixedFeeId, True, "")
                            End If
 
                            If BypassMetadataCheck <> Albezo.Base.UIBase.CPMetadataCheck.Yes Then
@@ -1113,7 +1113,7 @@ Public Class ApiEngFixedFeeItem
 
                        'add deleted
                        element = New System.Xml.Linq.XElement("deleted")
-                       element.Value = CStr(False)
+                       element.Value = CStr(entityItem.Element("action").Value.Trim = "3" OrElse entityItem.Element("action").Value.Trim.ToLower = "delete")
                        item.Add(element)
                        element = Nothing
 
