@@ -388,6 +388,7 @@ Public Class ApiEngFixedFeeItemSplitBillOverride
         Finally
             mCPEx.CopyError(objEx, False)
             mCPEx.WriteLogs(False)
+            objEx.Dispose()
             objEx = Nothing
         End Try
         Return sSplitEngagementId
