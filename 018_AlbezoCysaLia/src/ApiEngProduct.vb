@@ -1038,7 +1038,9 @@ Public Class ApiEngProduct
                ' current login user gives -832. An empty name or our own name means we may
                ' proceed.
                If Trim(sKeyLock).Length > 0 AndAlso sKeyLock <> mCPCon.LoginUser.Name Then
+                   iResult = -832
                    Q.SetError(-832, "[" & sKeyLock & "]")
+                   Exit Try
                End If
                EngagementDs = apiEngagementProduct.GetCustomerById(Engagement.Id)
                ' Only the first row is read. The customer id it gives is needed by
@@ -1183,7 +1185,7 @@ Public Class ApiEngProduct
                            ' Otherwise it is forced to an empty string, which clears any stored
                            ' status.
                            If .AllowTaskLink Then
-                               If Not String.IsNullOrEmpty(BillableStatus.Id) Then
+                               If BillableStatus IsNot Nothing AndAlso Not String.IsNullOrEmpty(BillableStatus.Id) Then
                                    .BillableStatus = New CommonServices.BO.DataTypes.IdentityField(Of String)(BillableStatus.Id)
                                End If
                            Else
@@ -1282,7 +1284,9 @@ Public Class ApiEngProduct
                ' property, so Delete works when only an id is supplied.
                sKeyLock = apiEng.LockEngagement(apiEngProd.Engagement.Id, True)
                If Trim(sKeyLock).Length > 0 AndAlso sKeyLock <> mCPCon.LoginUser.Name Then
+                   iResult = -832
                    Q.SetError(-832, "[" & sKeyLock & "]")
+                   Exit Try
                End If
                engProdList = BusinessServices.Engagement.ProductEntityList.GetProducts(New Guid(apiEngProd.Engagement.Id), True)
                If engProdList IsNot Nothing Then
@@ -1571,7 +1575,9 @@ Public Class ApiEngProduct
                sLockKey = Api.LockEngagement(Engagement.Id, True)
                If Trim(sLockKey).Length > 0 AndAlso sLockKey <> mCPCon.LoginUser.Name Then
                    iCheck = -832
+                   iError = iCheck
                    Q.SetError(iCheck, "[" & sLockKey & "]")
+                   Exit Try
                End If
                engProducts = BusinessServices.Engagement.ProductEntityList.GetProducts(New Guid(Engagement.Id), True)
                If engProducts IsNot Nothing Then
