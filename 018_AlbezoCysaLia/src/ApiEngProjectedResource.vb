@@ -824,6 +824,7 @@ Public Class ApiEngProjectedResource
             End With
         Catch ex As Exception
             mCPEx.CopyError(ex)
+            Throw
         Finally
             Me.mCPEx.CopyError(mCPEx)
             mCPEx.WriteLogs()
@@ -932,6 +933,7 @@ Public Class ApiEngProjectedResource
                     iRet = ApiErrorCode.EngagementLockedByOtherUser
                     ' Lock name
                     mCPEx.SetError(iRet, "[" & sLock & "]")
+                    Exit Try
                 End If
             End If
 
@@ -1056,6 +1058,7 @@ Public Class ApiEngProjectedResource
                     iRet = ApiErrorCode.EngagementLockedByOtherUser
                     ' Lock name
                     mCPEx.SetError(iRet, "[" & sLock & "]")
+                    Exit Try
                 End If
             End If
 
@@ -1084,6 +1087,7 @@ Public Class ApiEngProjectedResource
                     iRet = CPLogCode.Success
                     Me.mCPEx.SetLogs(CPLogLevelType.InfoLog, "Successfully delete engagement projected resource.")
                 Catch ex As Exception
+                    iRet = ApiErrorCode.UnableToUpdateEngagement
                     Delete = iRet
                     mCPEx.CopyError(ex)
                 End Try
@@ -1336,6 +1340,7 @@ Public Class ApiEngProjectedResource
                 If sLock <> mCPCon.LoginUser.Name Then
                     iRet = ApiErrorCode.EngagementLockedByOtherUser
                     mCPEx.SetError(iRet, "[" & sLock & "]")
+                    Exit Try
                 End If
             End If
 
@@ -1358,6 +1363,7 @@ Public Class ApiEngProjectedResource
                     iRet = CPLogCode.Success
                     Me.mCPEx.SetLogs(CPLogLevelType.InfoLog, "Successfully update engagement projected resource.")
                 Catch ex As Exception
+                    iRet = ApiErrorCode.UnableToUpdateEngagement
                     mCPEx.CopyError(ex)
                 End Try
             Else
@@ -1372,6 +1378,7 @@ Public Class ApiEngProjectedResource
             End If
 
         Catch ex As Exception
+            If iRet = CPLogCode.Success Then iRet = CPLogCode.UnknownError
             mCPEx.CopyError(ex)
         Finally
             ' Release lock
