@@ -327,6 +327,7 @@ Partial Public Class ApiEngRevRec
                     Return Albezo.Base.BusinessBase.CPRevRecMethod.No_Method_M_Off
                 Case Else
                     mCPCloneEx.SetError(-987, "", False, "")
+                    mCPEx.CopyError(mCPCloneEx, False)
                     Return Nothing
             End Select
         Else
@@ -341,6 +342,7 @@ Partial Public Class ApiEngRevRec
                     Return Albezo.Base.BusinessBase.CPRevRecMethod.No_Method_M_Off
                 Case Else
                     mCPCloneEx.SetError(-987, "", False, "")
+                    mCPEx.CopyError(mCPCloneEx, False)
                     Return Nothing
             End Select
         End If
@@ -560,8 +562,8 @@ Partial Public Class ApiEngRevRec
                     If RRTimeChg Then RevRecMethod = Albezo.Base.BusinessBase.CPRevRecMethod.Vendor_Deliverable
                     If Not (RRChg Or RRExpChg Or RRTimeChg) Then RevRecMethod = Albezo.Base.BusinessBase.CPRevRecMethod.No_Method_M_Off
                 End With
+                errnum = 0
             End If
-            errnum = 0
 
         Catch ex As Exception
             mCPCloneEx.CopyError(ex, True)
