@@ -447,9 +447,9 @@ Imports Albezo.BusinessServices
                     End With
                 Next
             End If
-            ' This returns True even when a rule above failed. Rule failures reach the caller only
-            ' through mException, and the return value is False only on an exception.
-            checkDefaultWorkCode = True
+            ' This returns False when a rule above failed. The rule failures themselves are
+            ' recorded in mException.
+            checkDefaultWorkCode = Not mException.HasError
         Catch ex As Exception
             checkDefaultWorkCode = False
             mException.CopyError(ex)
@@ -499,8 +499,7 @@ Imports Albezo.BusinessServices
     ''' <summary>
     ''' Validates the parsed list against the stored one: no duplicates, metadata rules, every entry
     ''' must exist, and the default code must be selected. It also sets the changed and exist flags
-    ''' used afterwards. Failures are recorded as errors, and the return is False only when an
-    ''' exception is caught.
+    ''' used afterwards. Failures are recorded as errors and make the return False.
     ''' </summary>
     Private Function validateMe() As Boolean
         Dim mException As ApiException = mCPEx.Clone
@@ -564,14 +563,16 @@ Imports Albezo.BusinessServices
                 Next
             End If
 
-            Call checkDefaultWorkCode()
+            If Not checkDefaultWorkCode() Then mException.SetError(CPERR.E_VALIDATION_FAILED, "Default work code check failed.", True)
 
             validateMe = True
         Catch ex As Exception
             validateMe = False
             mException.CopyError(ex)
         Finally
+            If mException.HasError Then validateMe = False
             If mException.HasError Then mException.WriteLogs()
+            Call mCPEx.CopyError(mException)
             mException = Nothing
         End Try
     End Function
@@ -627,6 +628,8 @@ Imports Albezo.BusinessServices
                     Return CPObjectAction.DoNothing
                 Case Else
                     mException.SetError(CPERR.E_INPUTXML_INVALID, "[Engagement Products].")
+                    Call mCPEx.CopyError(mException)
+                    Call mException.WriteLogs()
                     Return Nothing
             End Select
         Else
@@ -641,6 +644,8 @@ Imports Albezo.BusinessServices
                     Return CPObjectAction.DoNothing
                 Case Else
                     mException.SetError(CPERR.E_INPUTXML_INVALID, "[Engagement Products].")
+                    Call mCPEx.CopyError(mException)
+                    Call mException.WriteLogs()
                     Return Nothing
             End Select
         End If
@@ -997,14 +1002,16 @@ Imports Albezo.BusinessServices
             ' another user holds the engagement. That case is recorded as E_RECORD_USEDIT.
             userId = mApiEngagement.LockEngagement(Engagement.Id)
             If Trim(userId).Length > 0 AndAlso userId <> mCPCon.LoginUser.Name Then
+                ret = CPERR.E_RECORD_USEDIT
                 mException.SetError(CPERR.E_RECORD_USEDIT, "[" & userId & "]")
+                Exit Try
             End If
 
             If Not tmpEng Is Nothing Then
                 'Start Business Logic Region
                 If tmpEng.EngagementTaxation Is Nothing Then tmpEng.EngagementTaxation = tmpEng.NewEngagementTaxationItem
                 'Group of the Properties
-                Me.PopulateWorkCode(tmpEng.EngagementTaxation)
+                If Me.PopulateWorkCode(tmpEng.EngagementTaxation) <> CPERR.SUCCESS Then Exit Try
                 'End Business Logic Region
                 If tmpEng.IsSavable Then
                     Try
@@ -1079,6 +1086,7 @@ Imports Albezo.BusinessServices
 
             If Not validateMe() Then
                 mException.SetError(CPERR.E_VALIDATION_FAILED, "Validation failed.")
+                Exit Try
             End If
 
             xmlDoc.LoadXml("<taxs></taxs>")
