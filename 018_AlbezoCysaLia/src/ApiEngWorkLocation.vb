@@ -434,6 +434,8 @@ Public Class ApiEngWorkLocation
             ioEx.CopyError(ex)
         Finally
             If (ioEx.HasError) Then
+                checkDefaultWorkLocation = False
+                mCPEx.CopyError(ioEx)
                 ioEx.WriteLogs()
             End If
             ioEx = Nothing
@@ -471,6 +473,7 @@ Public Class ApiEngWorkLocation
             ioEx.CopyError(ex)
         Finally
             If (ioEx.HasError) Then
+                mCPEx.CopyError(ioEx)
                 ioEx.WriteLogs()
             End If
             ioEx = Nothing
@@ -486,9 +489,10 @@ Public Class ApiEngWorkLocation
         Dim rowNo2 As Integer
         Dim value As String
         Dim selected As Boolean
+        Dim bValid As Boolean
 
         Try
-            checkDuplicate(_arrEngWorkLocation)
+            bValid = Not checkDuplicate(_arrEngWorkLocation)
 
             If BypassMetadataCheck <> Albezo.Base.UIBase.CPMetadataCheck.cpBypass Then
                 oLogs = validateMetadata()
@@ -539,14 +543,16 @@ Public Class ApiEngWorkLocation
 
             ' This must run after the loop above, because it relies on the exist flags set
             ' there.
-            checkDefaultWorkLocation()
+            If Not checkDefaultWorkLocation() Then bValid = False
 
-            validateMe = True
+            validateMe = bValid
         Catch ex As Exception
             validateMe = False
             ioEx.CopyError(ex)
         Finally
             If (ioEx.HasError) Then
+                validateMe = False
+                mCPEx.CopyError(ioEx)
                 ioEx.WriteLogs()
             End If
             ioEx = Nothing
@@ -621,6 +627,7 @@ Public Class ApiEngWorkLocation
                     oExTemp.SetError(-845, sMessagePrefix)
             End Select
         End If
+        mCPEx.CopyError(oExTemp)
 
     End Function
 
@@ -668,6 +675,7 @@ Public Class ApiEngWorkLocation
                 sAction = oXEle.Element("action").Value
                 If Not IsNumeric(sAction) Then bIsInputNumeric = False
                 _Action = ConvertAction(sAction, bIsInputNumeric)
+                If _Action = 0 Then Exit Try
             End If
 
             If Not oXEle.Element("engagement") Is Nothing AndAlso
@@ -906,6 +914,8 @@ Public Class ApiEngWorkLocation
 
             If Not validateMe() Then
                 mCPEx.SetError(-14)
+                ReturnResult = -14
+                Exit Try
             End If
 
             'Handle data insert
@@ -979,6 +989,7 @@ Public Class ApiEngWorkLocation
             End With
             ReturnResult = 0
         Catch ex As Exception
+            ReturnResult = -1
             ioEx.CopyError(ex)
         Finally
             mCPEx.CopyError(ioEx)
@@ -1103,6 +1114,7 @@ Public Class ApiEngWorkLocation
                 AndAlso (Not sLockUserStatus = mCPCon.LoginUser.Name) Then
                 ReturnResult = -832
                 ioEx.SetError(ReturnResult, sLockUserStatus)
+                Exit Try
             End If
 
             ' Only a missing record is mapped to -10. mEngagment then stays Nothing, and the
@@ -1120,16 +1132,17 @@ Public Class ApiEngWorkLocation
                 'v12.2 change
                 'find if default taxation exist - create new item if not exist
                 If (mEngagment.EngagementTaxation Is Nothing) Then mEngagment.EngagementTaxation = mEngagment.NewEngagementTaxationItem
-                PopulateWorkLocation(mEngagment.EngagementTaxation)
+                ReturnResult = PopulateWorkLocation(mEngagment.EngagementTaxation)
             End If
 
-            If Not mEngagment Is Nothing Then
+            If Not mEngagment Is Nothing AndAlso ReturnResult = 0 Then
                 If (mEngagment.IsSavable()) Then
                     Try
                         mEngagment.Save()
                         ReturnResult = 0
                         mCPEx.SetLogs(CPLogLevelType.cpLOGNORMAL, "Engagement Work locations are successfully updated.")
                     Catch e As Exception
+                        ReturnResult = -1
                         ioEx.CopyError(e)
                     End Try
                 Else
