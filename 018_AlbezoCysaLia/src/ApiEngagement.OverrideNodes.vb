@@ -596,7 +596,7 @@ Partial Public Class ApiEngagement
 
                     'Child node, all locations check at engagement level
                     NodeName = New XElement("alllocations")
-                    NodeName.Value = AllLocations
+                    NodeName.Value = .AllLocations
                     NodeList.Add(NodeName)
                     NodeName = Nothing
 
