@@ -148,7 +148,7 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
 
                         ' This check needs the class's EngagementId to be non-empty. The lookup
                         ' itself uses sEngagementId read from the node, not EngagementId.
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementId) = COMUtility.IsValidId(EngagementId) Then
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementId, EngagementId) Then
                             If oXmlNode.Element("userdefinedfixedfeeid") IsNot Nothing Then userdefinedfee = oXmlNode.Element("userdefinedfixedfeeid").Value
                             If oXmlNode.Element("deliverable") IsNot Nothing Then deliverable = oXmlNode.Element("deliverable").Value
                             ' billingamount stays 0 when the element is missing or fails
@@ -219,7 +219,7 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
                         If oXmlNode.Element("engagement") IsNot Nothing AndAlso oXmlNode.Element("engagement").Element("id") IsNot Nothing Then _
                             sEngagementId = oXmlNode.Element("engagement").Element("id").Value
 
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementId) = COMUtility.IsValidId(EngagementId) Then
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementId, EngagementId) Then
                             If oXmlNode.Element("product") IsNot Nothing AndAlso oXmlNode.Element("product").Element("id") IsNot Nothing Then _
                                 productId = oXmlNode.Element("product").Element("id").Value
                             ' A missing or unparseable productdate is sent to getProductId as the
@@ -259,7 +259,7 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
                         If oXmlNode.Element("engagement") IsNot Nothing AndAlso oXmlNode.Element("engagement").Element("id") IsNot Nothing Then _
                             sEngagementId = oXmlNode.Element("engagement").Element("id").Value
 
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementId) = COMUtility.IsValidId(EngagementId) Then
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementId, EngagementId) Then
                             If oXmlNode.Element("billingrole") IsNot Nothing AndAlso oXmlNode.Element("billingrole").Element("id") IsNot Nothing Then _
                                 BillingRole = oXmlNode.Element("billingrole").Element("id").Value
                             ' Start and finish dates that are absent or not dates keep the Date
@@ -306,7 +306,7 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
                         If oXmlNode.Element("engagement") IsNot Nothing AndAlso oXmlNode.Element("engagement").Element("id") IsNot Nothing Then _
                             sEngagementId = oXmlNode.Element("engagement").Element("id").Value
 
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementId) = COMUtility.IsValidId(EngagementId) Then
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementId, EngagementId) Then
                             If oXmlNode.Element("product") IsNot Nothing AndAlso oXmlNode.Element("product").Element("id") IsNot Nothing Then _
                                 productid = oXmlNode.Element("product").Element("id").Value
                             If oXmlNode.Element("priority") IsNot Nothing AndAlso oXmlNode.Element("priority").Element("id") IsNot Nothing Then _
@@ -342,10 +342,9 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
 
                         ' The split-bill and request-rule types take the engagement from
                         ' sEngagementIdForSubObject, not from an engagement element in the node.
-                        ' That parameter defaults to an empty string. RPR then skips its lookup,
-                        ' while SBR still passes the empty value to getSplitEngagementId when a
-                        ' customer is present.
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementIdForSubObject) = COMUtility.IsValidId(EngagementId) Then
+                        ' That parameter defaults to an empty string, which matches no engagement,
+                        ' so no lookup is made.
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementIdForSubObject, EngagementId) Then
                             If oXmlNode.Element("customer") IsNot Nothing AndAlso oXmlNode.Element("customer").Element("id") IsNot Nothing Then _
                                 customer = oXmlNode.Element("customer").Element("id").Value
 
@@ -377,7 +376,7 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
 
                         Dim objProcRule As New ApiEngRequestProcessingRule
 
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementIdForSubObject) = COMUtility.IsValidId(EngagementId) Then
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementIdForSubObject, EngagementId) Then
                             If oXmlNode.Element("requesttype") IsNot Nothing Then requesttype = oXmlNode.Element("requesttype").Value
 
                             objProcRule.CPConnection = mCPCon
@@ -409,7 +408,7 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
 
                         Dim objSplitBillFF As New ApiEngFixedFeeSplitBillOverride
 
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementIdForSubObject) = COMUtility.IsValidId(EngagementId) Then
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementIdForSubObject, EngagementId) Then
                             If oXmlNode.Element("customer") IsNot Nothing AndAlso oXmlNode.Element("customer").Element("id") IsNot Nothing Then _
                                 customer = oXmlNode.Element("customer").Element("id").Value
                             If oXmlNode.Element("engagementfixedfee") IsNot Nothing AndAlso oXmlNode.Element("engagementfixedfee").Element("id") IsNot Nothing Then _
@@ -443,7 +442,7 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
 
                         Dim objSplitBillPro As New ApiEngProductSplitBillOverride
 
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementIdForSubObject) = COMUtility.IsValidId(EngagementId) Then
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementIdForSubObject, EngagementId) Then
                             If oXmlNode.Element("customer") IsNot Nothing AndAlso oXmlNode.Element("customer").Element("id") IsNot Nothing Then _
                                 customer = oXmlNode.Element("customer").Element("id").Value
                             If oXmlNode.Element("engagementproduct") IsNot Nothing AndAlso oXmlNode.Element("engagementproduct").Element("id") IsNot Nothing Then _
@@ -477,7 +476,7 @@ Partial Public Class ApiEngagement : Inherits APIEntityBase : Implements Albezo.
 
                         Dim objSplitBillFFI As New ApiEngFixedFeeItemSplitBillOverride
 
-                        If EngagementId <> "" And COMUtility.IsValidId(sEngagementIdForSubObject) = COMUtility.IsValidId(EngagementId) Then
+                        If EngagementId <> "" And COMUtility.CompareGuid(sEngagementIdForSubObject, EngagementId) Then
                             If oXmlNode.Element("customer") IsNot Nothing AndAlso oXmlNode.Element("customer").Element("id") IsNot Nothing Then _
                                 customer = oXmlNode.Element("customer").Element("id").Value
                             If oXmlNode.Element("engagementfixedfee") IsNot Nothing AndAlso oXmlNode.Element("engagementfixedfee").Element("id") IsNot Nothing Then _
