@@ -261,6 +261,7 @@ Partial Public Class ApiEngagement
                     iRet = 0
                     mCPEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Trace, "Successfully saved new engagement.", "")
                 Catch ex As Exception
+                    iRet = -9 'failed
                     iSaveUDF = iRet
                     mCPEx2.CopyError(ex, True)
                 End Try
