@@ -379,7 +379,7 @@ Partial Public Class ApiEngagement
                             mSLACreate = mEngagement.SLA.FindItem(New Guid((COMUtility.ValidatedId(slaElement.Element("engagementslaid").Value, False, False))))
                             'Delete SLA
                             'For delete command 
-                            If (ValidateSLAForDelete(mSLACreate)) Then
+                            If (mSLACreate IsNot Nothing AndAlso ValidateSLAForDelete(mSLACreate)) Then
                                 mEngagement.SLA.Remove(mSLACreate)
                             End If
                         End If
