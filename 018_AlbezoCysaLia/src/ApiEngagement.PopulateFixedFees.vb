@@ -155,7 +155,7 @@ Partial Public Class ApiEngagement
                     GetSubItemId(item, "FF", "")
                     If Not item.Element("fixedfeeid") Is Nothing Then
                         FixedFee = mFixedFeeList.FindFixedFeeItem(New Guid(COMUtility.ValidatedId(item.Element("fixedfeeid").Value, False, False)))
-                        If ValidateFixedFeeForDelete(FixedFee) Then
+                        If Not FixedFee Is Nothing AndAlso ValidateFixedFeeForDelete(FixedFee) Then
                             mFixedFeeList.Remove(FixedFee)
                         End If
                     End If
@@ -235,6 +235,7 @@ Partial Public Class ApiEngagement
             ' -848.
             If (Me.mAction = CPObjectAction.UpdateBO And Me.EngagementId <> "" And Not COMUtility.CompareGuid(Me.EngRevRec.EngagementId, Me.EngagementId)) Then
                 mCloneEx.SetWarnings(-848, "")
+                mCloneEx.WriteLogs(False)
                 Exit Sub
             End If
             If (Me.mAction = CPObjectAction.NewBO) Then
