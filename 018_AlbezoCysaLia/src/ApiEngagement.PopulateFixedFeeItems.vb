@@ -192,7 +192,7 @@ Partial Public Class ApiEngagement
                                                     ' fixedfeeid must hold a GUID string, or the Guid
                                                     ' constructor throws a FormatException.
                                                     mFixedFeeScheduleAdapter = mFixedFee.FixedFeeScheldules.FindFixedFeeScheduleItem(New Guid(item.Element("fixedfeeid").Value))
-                                                    If ValidateFixedFeeItemForDelete(mFixedFeeScheduleAdapter) Then
+                                                    If Not mFixedFeeScheduleAdapter Is Nothing AndAlso ValidateFixedFeeItemForDelete(mFixedFeeScheduleAdapter) Then
                                                         mFixedFee.FixedFeeScheldules.Remove(mFixedFeeScheduleAdapter)
                                                     End If
                                                 End If
@@ -227,7 +227,7 @@ Partial Public Class ApiEngagement
                     fullDeletedFFItemsByFFID = From newItem As XElement In delFixedFeeItemsElementList.Where(Function(newItem) newItem.Element("parentfixedfee").Element("id").Value = mFixedFeeItem)
                                                Select newItem
 
-                    If Not fullDeletedFFItemsByFFID Is Nothing AndAlso fullDeletedFFItemsByFFID.Count > 0 Then
+                    If Not mFixedFee Is Nothing AndAlso Not fullDeletedFFItemsByFFID Is Nothing AndAlso fullDeletedFFItemsByFFID.Count > 0 Then
                         For Each item As XElement In fullDeletedFFItemsByFFID
                             mFixedFeeScheduleAdapter = Nothing
                             'Make sure the element having child elements only.
@@ -235,7 +235,7 @@ Partial Public Class ApiEngagement
                                 GetSubItemId(item, "FFI", "")
                                 If Not item.Element("fixedfeeid") Is Nothing Then
                                     mFixedFeeScheduleAdapter = mFixedFee.FixedFeeScheldules.FindFixedFeeScheduleItem(New Guid(item.Element("fixedfeeid").Value))
-                                    If ValidateFixedFeeItemForDelete(mFixedFeeScheduleAdapter) Then
+                                    If Not mFixedFeeScheduleAdapter Is Nothing AndAlso ValidateFixedFeeItemForDelete(mFixedFeeScheduleAdapter) Then
                                         mFixedFee.FixedFeeScheldules.Remove(mFixedFeeScheduleAdapter)
                                     End If
                                 End If
