@@ -188,7 +188,7 @@ Partial Public Class ApiEngagement
 
                     If Not pElement.Element("engagementproductid") Is Nothing Then
                         mProductEntity = mProductList.FindProductItem(New Guid(COMUtility.ValidatedId(pElement.Element("engagementproductid").Value, False, False)))
-                        If ValidateProductForDelete(mProductEntity) Then
+                        If mProductEntity IsNot Nothing AndAlso ValidateProductForDelete(mProductEntity) Then
                             mProductList.Remove(mProductEntity)
                         End If
                     End If
@@ -364,6 +364,7 @@ Partial Public Class ApiEngagement
 
                 intRet = -10
                 mCommonEx.SetError(intRet, "The Engagement does not exist.", False, "")
+                GoTo ExitError
             End Try
 
             ' Only engagements with status "F" can be deleted. Any other status returns -329
