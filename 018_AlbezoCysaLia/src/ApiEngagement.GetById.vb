@@ -64,6 +64,7 @@ Partial Public Class ApiEngagement
             Catch ex As Csla.DataPortalException When TypeOf ex.BusinessException Is CommonServices.BO.RecordNotFoundException
                 iRet = CInt(CPObjectError.PARENT_NOT_FOUND)
                 oEx.SetError(iRet, "The Engagement does not exist.", False)
+                Return iRet
             End Try
 
             ' The id is taken from the loaded entity rather than the caller's input, so every
