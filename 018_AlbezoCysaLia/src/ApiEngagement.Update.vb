@@ -205,7 +205,8 @@ Partial Public Class ApiEngagement
                         tResult = ApiError.NoError
                         mCPEx.SetLogs(8, "Successfully saved existing engagement.", "")
                     Catch tEx As Exception
-                        Update = tResult
+                        tResult = ApiError.Unknown
+                        Update = ApiError.Unknown
                         ex.CopyError(tEx, True)
                     End Try
                 Else
