@@ -130,10 +130,9 @@ Partial Public Class ApiEngagement
                         GetByUserDefinedId = -11
                         mCPEx.SetError(-11, "[sUserDefinedEngagementId]")
                     Case Else
-                        ' Exactly one match loads the engagement into this instance. The function
-                        ' name is never assigned on this path, so the Integer result stays 0, the
-                        ' documented success value.
-                        Me.GetById(ds.Tables(0).Rows(0).Item("EngagementId").ToString())
+                        ' Exactly one match loads the engagement into this instance, and the
+                        ' load's own result is returned: 0 on success.
+                        GetByUserDefinedId = Me.GetById(ds.Tables(0).Rows(0).Item("EngagementId").ToString())
                 End Select
             Else
                 mCPEx.SetLogs(CPLogLevelType.Errors, "getEngIdsByUserDefinedID call failed.")
@@ -143,7 +142,7 @@ Partial Public Class ApiEngagement
             End If
 
         Catch ex As Exception
-            GetByUserDefinedId = 0
+            GetByUserDefinedId = -1
             mCPEx.CopyError(ex, True)
         Finally
             Me.mCPEx.CopyError(mCPEx)
