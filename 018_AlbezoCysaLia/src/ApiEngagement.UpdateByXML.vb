@@ -152,7 +152,7 @@ Partial Public Class ApiEngagement
                                     sLookupField.Substring(1)
                                 oElement = System.Xml.XPath.Extensions.XPathSelectElement( _
                                     oDoc, "//udf/fields/fielditem/cptext[@name='" & sLookupField & "']")
-                                If Not oElement Is Nothing Then sLookupValue = CStr(oElement.Attribute("value"))
+                                If Not oElement Is Nothing Then sLookupValue = If(CStr(oElement.Attribute("value")), String.Empty)
                             End If
 
                             If Not (oDoc.Element("userdefinedengagementid") Is Nothing) Then sNewUserDefinedEngagementId = Trim(oDoc.Element("userdefinedengagementid").Value)
@@ -209,7 +209,7 @@ Partial Public Class ApiEngagement
                 mCPException.SetError(iReturn, "Invalid xml string.", False)
                 Exit Try
             End If
-            If Not oApiEng.CPException.HasError Then
+            If Not oApiEng.CPException.HasError AndAlso Not mCPException.HasError Then
                 If (Not oDoc Is Nothing And oDoc.HasElements) Then
                     iReturn = oApiEng.GetSetLookupIdsInXml(oDoc)
                     If (Not oApiEng.CPException.HasError) Then
@@ -420,7 +420,7 @@ Partial Public Class ApiEngagement
                 ' CPObjectAction.Update.
                 oApiEng._Action = CPObjectAction.Add
                 ' Lookup ids in the document are resolved before any property is set from it.
-                iReturn = GetSetLookupIdsInXml(oDoc)
+                iReturn = oApiEng.GetSetLookupIdsInXml(oDoc)
                 If Not oApiEng.CPException.HasError Then
                     iReturn = oApiEng.SetPropertiesByXML(oDoc)
                 End If
