@@ -199,7 +199,7 @@ Partial Public Class ApiEngagement
                 ' With FederalAudit on, changing the main contact, contract number, dates, type or
                 ' billing address requires AuditDetail; otherwise -805 is raised.
                 If (MainContact.Id <> _mOldMainContactId _
-                               Or COMUtility.NumberEqual(ContractAmount, _mOldContractAmount) _
+                               Or Not COMUtility.NumberEqual(ContractAmount, _mOldContractAmount) _
                                Or ContractNumber <> _mOldContractNumber _
                                Or ContractStartDate <> _mOldContractStartDate _
                                Or ContractEndDate <> _mOldContractEndDate _
@@ -458,6 +458,7 @@ Partial Public Class ApiEngagement
             validateUDF = -1
             oEx.CopyError(cpEx, True)
         Finally
+            If oEx.HasError Then oEx.WriteLogs()
             oEx = Nothing
         End Try
     End Function
