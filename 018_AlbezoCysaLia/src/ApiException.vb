@@ -26,6 +26,7 @@ Public Class ApiException
 
 #Region " Members "
     Private Shared _dicMessages As HybridDictionary
+    Private Shared ReadOnly _dicMessagesLock As New Object
     Private Const _mVersion As String = "2.0.0"
     Private Const _MESSAGEFILE As String = "cpExceptions.txt"
     Private Const _MESSAGEDELIMITER As String = ":"
@@ -92,11 +93,11 @@ Public Class ApiException
         End Get
         Set(ByVal Value As String)
             If Value.Length > 0 Then
-                ' A separator is appended only when the path contains one after the first
-                ' character and does not already end with it. For example "D:\logs" becomes
+                ' A separator is appended only when the path contains one (a "/" only after
+                ' the first character) and does not already end with it. For example "D:\logs" becomes
                 ' "D:\logs\". An empty value is ignored and the previous path is kept. The
                 ' value must not be Nothing.
-                If Value.IndexOf("\") > 0 And Value.LastIndexOf("\") < (Len(Value) - 1) Then
+                If Value.IndexOf("\") >= 0 And Value.LastIndexOf("\") < (Len(Value) - 1) Then
                     Value = Value & "\"
                 ElseIf Value.IndexOf("/") > 0 And Value.LastIndexOf("/") < (Len(Value) - 1) Then
                     Value = Value & "/"
@@ -199,10 +200,12 @@ Public Class ApiException
         initLogCaption()
         ' The catalog is Shared, so it is loaded once by the first instance. A failed load
         ' leaves it Nothing, and the next instance tries again.
-        If IsNothing(_dicMessages) Then
-            _dicMessages = New HybridDictionary
-            readMessages()
-        End If
+        SyncLock _dicMessagesLock
+            If IsNothing(_dicMessages) Then
+                _dicMessages = New HybridDictionary
+                readMessages()
+            End If
+        End SyncLock
     End Sub
 
 
@@ -366,7 +369,7 @@ Public Class ApiException
         Dim nRet As Integer = -1
         ' The type name must match exactly, so a class derived from ApiException takes the
         ' generic path below.
-        If ex.GetType.Name = "ApiException" Then
+        If Not ex Is Nothing AndAlso ex.GetType.Name = "ApiException" Then
             Return CopyError(CType(ex, ApiException), throwException)
         End If
         If Not ex Is Nothing Then
@@ -430,7 +433,9 @@ Public Class ApiException
     Public Function GetMessage(ByVal errNum As Integer) As String
         Dim errMsg As String = String.Empty
 
-        If Not _dicMessages Is Nothing AndAlso _dicMessages.Contains(errNum) Then errMsg = CStr(_dicMessages.Item(errNum))
+        SyncLock _dicMessagesLock
+            If Not _dicMessages Is Nothing AndAlso _dicMessages.Contains(errNum) Then errMsg = CStr(_dicMessages.Item(errNum))
+        End SyncLock
 
         Return errMsg
     End Function
