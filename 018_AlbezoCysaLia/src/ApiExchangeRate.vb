@@ -810,13 +810,13 @@ Public Class ApiExchangeRate
 
         Catch objException As Exception
             objCPEx.CopyError(objException, True)
+            lError = -1
         Finally
             mCPEx.CopyError(objCPEx, False)
             mCPEx.WriteLogs(False)
         End Try
 
-        ' The value comes from lError. An exception caught above leaves whatever lError held
-        ' at that moment.
+        ' The value comes from lError. An exception caught above sets lError to -1.
         ValidateExchangeRate = lError
     End Function
 
