@@ -259,7 +259,7 @@ Partial Public Class ApiExpense
 	Private Sub ValidateAndSetExpenseTax(ByVal objOriginal As ApiExpense)
 		Dim dbAdapter As New DBAccess(mCPCon.ConnectionString, "SqlClient")
 		Dim paramList As New ArrayList
-		Dim oDataReader As IDataReader
+		Dim oDataReader As IDataReader = Nothing
 		Dim oException As ApiException = mCPEx.Clone()
 		Dim decExpTaxRate As Decimal = 0
 		Dim decExpAmount As Decimal = 0
@@ -356,6 +356,7 @@ Partial Public Class ApiExpense
 		Catch ex As Exception
 			oException.CopyError(ex, True)
 		Finally
+			If Not oDataReader Is Nothing AndAlso Not oDataReader.IsClosed Then oDataReader.Close()
 			mCPEx.CopyError(oException, False)
 			oException.WriteLogs(False)
 			oException = Nothing
