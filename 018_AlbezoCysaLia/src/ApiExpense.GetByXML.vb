@@ -84,6 +84,8 @@ Partial Public Class ApiExpense
 						For Each objXMLNode As Xml.XmlNode In objXMLDoc.SelectSingleNode("//expense").ChildNodes
 							If objXMLNode.HasChildNodes Then
 								objXMLNodeList = objXMLNode.ChildNodes
+							Else
+								objXMLNodeList = Nothing
 							End If
 							' Top-level names are matched case-sensitively, so they must be lower
 							' case. Child "id" names below are matched in any case.
