@@ -166,10 +166,12 @@ Partial Public Class ApiExpense
                 Catch ex As Exception
                     ' lRetVal is still -9 here, so a failed Save makes Add return -9.
                     lActionResult = lRetVal
+                    ExpenseId = ""
                     cx.CopyError(ex, True)
                 End Try
             Else
                 sId = ""
+                ExpenseId = ""
                 lRetVal = -1500
                 Dim errMessage As New StringBuilder
                 For Each ruleBroke As Csla.Rules.BrokenRule In oExpense.GetAllBrokenRules()
@@ -205,7 +207,7 @@ Partial Public Class ApiExpense
             cx.CopyError(ex, True)
         Finally
             ' Runs on every path, so sId always ends up equal to ExpenseId: empty after an
-            ' exception, otherwise the given or generated id.
+            ' exception or a failed save, otherwise the given or generated id.
             sId = ExpenseId
             ' Errors gathered in the local clone are copied back to the instance so callers
             ' can read them after the call.
@@ -324,6 +326,7 @@ Partial Public Class ApiExpense
                     lRetVal = CPERR_SUCCESS
                     mCPEx.SetLogs(CPLogLevelType.Information_Flow, "Successfully saved existing expense.", "")
                 Catch ex As Exception
+                    lRetVal = -1
                     Update = lRetVal
                     cx.CopyError(ex, True)
                 End Try
@@ -338,8 +341,8 @@ Partial Public Class ApiExpense
             End If
 
             If lRetVal = CPERR_SUCCESS Then
-                Update = interSaveUDF("", False)
-                If Update = CPERR_SUCCESS Then
+                lRetVal = interSaveUDF("", False)
+                If lRetVal = CPERR_SUCCESS Then
                     cx.SetLogs(CPLogLevelType.Information_Flow, "Successfully saved UDF data for expense", "SaveUDF")
                 Else
                     cx.SetError(-1, "Save UDF failed.", False, "")
@@ -349,7 +352,7 @@ Partial Public Class ApiExpense
 
             ' Clean up
             oExpense = Nothing
-            Update = CPERR_SUCCESS
+            Update = lRetVal
 
         Catch ex As Exception
             cx.CopyError(ex, True)
