@@ -620,7 +620,7 @@ Partial Public Class ApiExpense
             sXML = String.Empty
             cpex.CopyError(ex, True)
         Finally
-            Me.mCPEx = cpex
+            Me.mCPEx.CopyError(cpex, False)
 
             cpex.WriteLogs(False)
             cpex.Dispose()
@@ -707,6 +707,7 @@ Partial Public Class ApiExpense
 
         Catch ex As Exception
             Dim sHoldErr = CStr(-1)
+            iRet = -1
             cpex.CopyError(ex, True)
         Finally
             mCPEx.CopyError(cpex, False)
