@@ -761,6 +761,8 @@ ExpenseAmount_Err:
 			' clock and BatchedBy from the connection's user id.
 			RS = oUtility.Execute(mCPCon.ADOConnectionString, "INSERT APIBatches(Id, BatchType, BatchDate, BatchedBy) VALUES(?,?,GetDate(),?)", New Object() {"Id", ADODB.DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, Nothing, ExpenseReportId}, New String() {"Batchtype", CStr(ADODB.DataTypeEnum.adVarChar), CStr(ParameterDirectionEnum.adParamInput), CStr(Len("ExpenseReport")), "ExpenseReport"}, New String() {"UserId", CStr(ADODB.DataTypeEnum.adGUID), CStr(ParameterDirectionEnum.adParamInput), Nothing, mCPCon.AlbezoUserId})
 
+			If RS Is Nothing Then Exit Try 'cperror set inside oUtility.Execute, which will come up in the finally blcok
+
 			MarkExpenseReportAsBatched = 0
 
 		Catch ex As System.Exception
