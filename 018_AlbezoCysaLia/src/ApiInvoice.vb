@@ -1730,7 +1730,7 @@ L0:
                 If sInvoiceCurrency <> .PaymentCurrencyCode Then
                     Dim oExchangeRate = New ApiExchangeRate : oExchangeRate.CPConnection = mCPCon
                     sExchangeRateId = oExchangeRate.GetExchangeRateId(.PaymentCurrencyCode, sInvoiceCurrency, .PaymentDate)
-                    If sExchangeRateId = "" AndAlso COMUtility.IsValidId(sExchangeRateId, True) = False Then
+                    If sExchangeRateId = "" OrElse COMUtility.IsValidId(sExchangeRateId, True) = False Then
                         lRetVal = -212
                         thisException.SetError(lRetVal, "", True, "")
                         Exit Function
