@@ -745,6 +745,7 @@ Public Class ApiKMVersion
 				If mKM Is Nothing Then
 					ret = CPERR_NULLPARAMETER
 					.SetError(ret)
+					Exit Try
 				End If
 
 				'Validate
@@ -841,6 +842,7 @@ Public Class ApiKMVersion
 
 		Catch excError As Exception
 			ex.CopyError(excError, True)
+			ret = CPERR_UNKNOWN
 
 		Finally
 			mCPEx.CopyError(ex)
@@ -1082,11 +1084,13 @@ Public Class ApiKMVersion
 				If sAttachmentId.Length = 0 Or Not IsValidId(sAttachmentId) Then
 					ret = CPERR_NULLPARAMETER
 					.SetError(ret, "Invalid or missing parameters")
+					Exit Try
 				End If
 
 				If sCategory.Length = 0 Or Not IsValidId(sCategory) Then
 					ret = CPERR_NULLPARAMETER
 					.SetError(ret, "Invalid or missing parameters")
+					Exit Try
 				End If
 
 				If mCPCon.CPException.LogLevel > cpLog_Off Then
@@ -1282,22 +1286,22 @@ Public Class ApiKMVersion
 						'NOT Mandatory
 						Select Case sTmp
 							Case "KMCode1"
-								If .KMCode1.Length >= 0 And Not IsValidId(.KMCode1) Then
+								If .KMCode1.Length > 0 And Not IsValidId(.KMCode1) Then
 									ret = CPERR_NULLPARAMETER
 									ex.SetError(ret, "KMCode1 is not a valid uniqueidentifier", False)
 									Exit Try
 								End If
 
 							Case "KMCode2"
-								If .KMCode2.Length >= 0 And Not IsValidId(.KMCode2) Then
+								If .KMCode2.Length > 0 And Not IsValidId(.KMCode2) Then
 									ret = CPERR_NULLPARAMETER
 									ex.SetError(ret, "KMCode2 is not a valid uniqueidentifier", False)
 									Exit Try
 								End If
 
 							Case "KMCode3"
-								If .KMCode3.Length >= 0 And Not IsValidId(.KMCode3) Then
-									ret = CPERR_REQUIRED_KMCODE3
+								If .KMCode3.Length > 0 And Not IsValidId(.KMCode3) Then
+									ret = CPERR_NULLPARAMETER
 									ex.SetError(ret, "KMCode3 is not a valid uniqueidentifier", False)
 									Exit Try
 								End If
