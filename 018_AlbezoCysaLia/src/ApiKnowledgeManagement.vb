@@ -783,7 +783,7 @@ ErrorHandler:
 					.AttachmentId = COMUtility.DBNull2Empty(objRS.Fields("AttachmentId").Value, DbType.String).ToString()
 					.ReferenceTable = COMUtility.DBNull2Empty(objRS.Fields("ReferenceTable").Value, DbType.String).ToString()
 					.ReferenceId = COMUtility.DBNull2Empty(objRS.Fields("ReferenceId").Value, DbType.String).ToString()
-					.IsAvailable = CShort(IIf(CInt(COMUtility.DBNull2Empty(objRS.Fields("IsAvailable").Value, DbType.Int32)) <> 0, 0, CInt(COMUtility.DBNull2Empty(objRS.Fields("IsAvailable").Value, DbType.Int32))))
+					.IsAvailable = CShort(IIf(CInt(COMUtility.DBNull2Empty(objRS.Fields("IsAvailable").Value, DbType.Int32)) = 0, 0, CInt(COMUtility.DBNull2Empty(objRS.Fields("IsAvailable").Value, DbType.Int32))))
 					.Title = COMUtility.DBNull2Empty(objRS.Fields("Title").Value, DbType.String).ToString()
 					.FileDescription = COMUtility.DBNull2Empty(objRS.Fields("FileDescription").Value, DbType.String).ToString()
 					.Description = COMUtility.DBNull2Empty(objRS.Fields("Description").Value, DbType.String).ToString()
@@ -823,7 +823,7 @@ ErrorHandler:
 						' 200, the last returning 50 bytes.
 						Dim lngActualSize As Long = objRS.Fields("attachment").ActualSize
 						Dim Blob As Byte()
-						ReDim Blob(CInt(lngActualSize))
+						ReDim Blob(CInt(lngActualSize) - 1)
 						While LngOffset < lngActualSize
 							CType(objRS.Fields("attachment").GetChunk(ChunkSize), Byte()).CopyTo(Blob, LngOffset)
 							LngOffset += ChunkSize
@@ -1827,7 +1827,7 @@ myExit:
 						   " from portfolio p WITH (NOLOCK) join portfolioitemmetrics i WITH (NOLOCK) on p.portfolioid=i.portfolioid join project pr WITH (NOLOCK) on pr.projectid=i.portfolioitemid join" & _
 						   " ipimetric m WITH (NOLOCK) on m.metricid=i.metricid where p.deleted=0 and UPPER(p.Name) like ? ESCAPE '|' and i.portfolioid in (select portfolioid from portfolioaccess" & _
 						   " WITH (NOLOCK) where useraccessid =? and upper(PortfolioAccessType)='RES' and upper(Accesslevel)='V' union select portfolioid from portfolioaccess WITH (NOLOCK) where" & _
-						   " useraccessid = (Select workgroupid from WorkgroupMember WITH (NOLOCK) where resourceid=? and historical=0) and Upper(PortfolioAccessType)='WG' and upper(Accesslevel)='V')" & _
+						   " useraccessid in (Select workgroupid from WorkgroupMember WITH (NOLOCK) where resourceid=? and historical=0) and Upper(PortfolioAccessType)='WG' and upper(Accesslevel)='V')" & _
 						   " union select distinct cast(i.metricid as char(36))+ ';' + cast(i.portfolioitemid as char(36)) , p.name || ' -- ' || pr.name || ' -- ' || m.name as name,i.Portfolioid" & _
 						   " from portfolio p WITH (NOLOCK) join portfolioitemmetrics i WITH (NOLOCK) on p.portfolioid=i.portfolioid join project pr WITH (NOLOCK) on pr.projectid=i.portfolioitemid join" & _
 						   " ipimetric m WITH (NOLOCK) on m.metricid=i.metricid where p.deleted=0 and UPPER(p.Name) like ? ESCAPE '|' and NOT EXISTS(select * from portfolioaccess WITH (NOLOCK) where" & _
@@ -2519,7 +2519,7 @@ myExit:
 			mvarRefTableList.SetValue("Engagement", 7)
 			mvarRefTableList.SetValue("Resource", 8)
 			mvarRefTableList.SetValue("Product", 9)
-			mvarRefTableList.SetValue("PortfolioItmMetrics", 10)
+			mvarRefTableList.SetValue("PortfolioItemMetrics", 10)
 			mvarRefTableList.SetValue("RequestScenario", 11)
 			mvarRefTableList.SetValue("ProjPortfolioScenario", 12)
 			mvarRefTableList.SetValue("ResDemandScenario", 13)
@@ -2876,6 +2876,14 @@ myExit:
 
 		Finally
 
+			Try
+				If objRS IsNot Nothing AndAlso (objRS.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then objRS.Close()
+			Catch
+			End Try
+			Try
+				If (objConn.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then objConn.Close()
+			Catch
+			End Try
 			mCPEx.CopyError(myCPE, False)
 			mCPEx.WriteLogs(False)
 
