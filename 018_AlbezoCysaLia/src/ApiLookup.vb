@@ -297,7 +297,7 @@ Public Class ApiLookup
             End If
             al = New ArrayList
             al.Add(New CPDBParameter("@Description", DbType.String, myDescription))
-            sSQL = "SELECT Code FROM " + myTableName + " WITH (NOLOCK) WHERE Description =? AND deleted = 0"
+            sSQL = "SELECT Code FROM [" + myTableName.Replace("]", "]]").Replace(".", "].[") + "] WITH (NOLOCK) WHERE Description =? AND deleted = 0"
             ds = executeDataSet(sSQL, al)
             If ds.Tables(0).Rows.Count <> 0 Then
                 sCode = ds.Tables(0).Rows(0)("Code").ToString
@@ -2217,7 +2217,7 @@ Public Class ApiLookup
 
                 ds = executeDataSet("API_GetIdByUDFText", al, CommandType.StoredProcedure)
 
-                If Not ds Is Nothing And ds.Tables.Count > 0 Then
+                If Not ds Is Nothing AndAlso ds.Tables.Count > 0 Then
 
                     Select Case ds.Tables(0).Rows.Count
                         Case 0
@@ -2359,7 +2359,7 @@ Public Class ApiLookup
         Try
             If validateConnection() Then
                 Dim dbA As New DBAccess(mCPCon.ConnectionString, mCPCon.ServerSettings.ProviderString)
-                o = dbA.ExecuteScalar(sSQL, arrCPDBParams, CommandType.Text, 0)
+                o = dbA.ExecuteScalar(sSQL, arrCPDBParams, cmdType, 0)
                 dbA.ReleaseObjects()
             End If
         Catch ex As Exception
