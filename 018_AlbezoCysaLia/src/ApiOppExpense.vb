@@ -422,9 +422,9 @@ Public Class ApiOppExpense
         Try
 
             If (COMUtility.IsValidId(sExpenseTypeId)) Then
-                ' Both assignments go through the setters, which clear the two default flags.
-                Me.Quantity = OpportunityCommand.GetExpenseTypeDefaultValues(New Guid(sExpenseTypeId)).Quantity
-                Me.UnitCost = OpportunityCommand.GetExpenseTypeDefaultValues(New Guid(sExpenseTypeId)).UnitCost
+                ' Each assignment goes through its setter, which clears its default flag.
+                If _bGetDefaultQuantity Then Me.Quantity = OpportunityCommand.GetExpenseTypeDefaultValues(New Guid(sExpenseTypeId)).Quantity
+                If _bGetDefaultUnitCost Then Me.UnitCost = OpportunityCommand.GetExpenseTypeDefaultValues(New Guid(sExpenseTypeId)).UnitCost
             End If
 
         Catch ex As Exception
@@ -498,6 +498,7 @@ Public Class ApiOppExpense
                     oTmpEx.SetError(-987)
             End Select
         End If
+        If oTmpEx.HasError Then mCPEx.CopyError(oTmpEx)
 
     End Function
 
@@ -542,7 +543,7 @@ Public Class ApiOppExpense
                       Select item.Value.OpportunityExpensesId, item.Value.OpportunityId, item.Value.OpportunityName,
                           item.Value.CustomerId, item.Value.CustomerName, item.Value.CategoryId,
                           ExpenseCategoryName = item.Value.CategoryName, item.Value.ExpenseTypeId, item.Value.ExpenseTypeName,
-                          item.Value.Comments, item.Value.ExpenseDate, item.Value, Me.Billable, item.Value.Capital,
+                          item.Value.Comments, item.Value.ExpenseDate, item.Value.Billable, item.Value.Capital,
                           item.Value.Quantity, item.Value.UnitCost, item.Value.ExpenseMultiplier).ToList
             adp.Fill(ds, source)
             GetList = ds
