@@ -590,7 +590,9 @@ Public Class ApiOppFixedFee
             Call xmlNodeToEntity(xmldocInput.SelectSingleNode("//opportunityfixedfee"), False)
 
             'assign Id
-            OpportunityFixedFeeId = sId
+            If sId.Length > 0 OrElse Not (Action = CPObjectAction.Update OrElse Action = CPObjectAction.Delete) Then
+                OpportunityFixedFeeId = sId
+            End If
             Return 0
         Catch ex As Exception
             setEx.CopyError(ex, True)
