@@ -536,7 +536,7 @@ Public Class ApiOppProduct
                 If mCPVars.HasValue("Discount") Then
                     .Discount = Discount
                 End If
-                If mCPVars.HasValue("Discount") Then
+                If mCPVars.HasValue("Product") Then
                     .Product = COMUtility.Empty2IdentityField(Me.Product.Id)
                 End If
                 .ManualRecord = False
