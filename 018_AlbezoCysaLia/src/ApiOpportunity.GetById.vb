@@ -370,8 +370,8 @@ Partial Public Class ApiOpportunity
 
 											.Comments = COMUtility.DBNull2Nothing(oWrkService.Comments)
 
-											If COMUtility.DBNull2Nothing(oWrkService.StandardCostRate) IsNot Nothing Then _
-											.Cost = oWrkService.StandardCostRate
+											If COMUtility.DBNull2Nothing(oWrkService.CostAmount) IsNot Nothing Then _
+											.Cost = oWrkService.CostAmount
 
 											If COMUtility.DBNull2Nothing(oWrkService.ResourceId) IsNot Nothing Then _
 											.Resource = New Identity(oWrkService.ResourceId.Id.ToString, oWrkService.ResourceId.Name, oWrkService.ResourceId.AlternateName)
