@@ -85,6 +85,8 @@ Partial Public Class ApiOpportunity
                             ' The compound cases below, such as customer and salesrep, read
                             ' their id, name and alternatename children from this list.
                             xmlnl = xNode.ChildNodes
+                        Else
+                            xmlnl = Nothing
                         End If
 
                         ' Top-level element names are compared exactly as written. Child names
