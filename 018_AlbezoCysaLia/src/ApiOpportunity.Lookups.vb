@@ -85,6 +85,8 @@ Partial Public Class ApiOpportunity
 		Dim apiEx As ApiException = mCPEx.Clone
 		apiEx.SetSource(New StackFrame)
 		Dim sUDF As String
+		Dim oUDF As ApiUDF = Nothing
+		Dim lCustomer As ApiLookup = Nothing
 		sUDF = String.Empty
 		Try
 
@@ -110,7 +112,6 @@ Partial Public Class ApiOpportunity
 			End If
 
 
-			Dim oUDF As ApiUDF
 			oUDF = New ApiUDF
 			oUDF.Entity = CPEntity.Opportunity
 			oUDF.EntityId = OpportunityId
@@ -163,7 +164,6 @@ Partial Public Class ApiOpportunity
 					Dim dictEntry As DictionaryEntry
 					Dim oState As CPStructure
 					Dim lookupGUID As String
-					Dim lCustomer As ApiLookup
 					Dim filterFieldValue As String
 					Dim sColumnName As String
 
@@ -218,6 +218,7 @@ Partial Public Class ApiOpportunity
 					Next
 
 					lCustomer.Dispose()
+					lCustomer = Nothing
 
 				End If
 
@@ -231,10 +232,13 @@ Partial Public Class ApiOpportunity
 			End If
 
 			oUDF.Dispose()
+			oUDF = Nothing
 
 		Catch ex As Exception
 			sUDF = String.Empty
 			apiEx.CopyError(ex)
+			If lCustomer IsNot Nothing Then lCustomer.Dispose()
+			If oUDF IsNot Nothing Then oUDF.Dispose()
 		Finally
 			mCPEx = apiEx
 			apiEx.WriteLogs()
