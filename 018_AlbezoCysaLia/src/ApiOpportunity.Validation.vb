@@ -354,13 +354,14 @@ Partial Public Class ApiOpportunity
         Dim mCPExD As ApiException = mCPEx.Clone()
         mCPExD.SetSource(New StackFrame())
         Dim iError As Integer
+        Dim oApiUDF As ApiUDF = Nothing
         Try
             ' An empty argument falls back to the UDF XML held by this object.
             If sUDF = String.Empty Then
                 sUDF = _sxmlUDF
             End If
 
-            Dim oApiUDF As New ApiUDF
+            oApiUDF = New ApiUDF
             With oApiUDF
                 .Entity = Albezo.Base.BusinessBase.CPObjectType.Opportunity
                 .EntityId = Me.OpportunityId
@@ -369,7 +370,6 @@ Partial Public Class ApiOpportunity
                 .MetadataCheck = Me.BypassMetadataCheck
                 iError = .Save(bValidate)
             End With
-            oApiUDF.Dispose()
         Catch ex As Exception
             mCPExD.CopyError(ex, False)
             ' Save's return code is passed through. -1 means an exception occurred before or
@@ -378,6 +378,7 @@ Partial Public Class ApiOpportunity
         Finally
             mCPEx.CopyError(mCPExD)
             mCPExD.Dispose()
+            If Not oApiUDF Is Nothing Then oApiUDF.Dispose()
         End Try
         Return iError
     End Function
