@@ -71,7 +71,7 @@ Partial Public Class ApiOpportunity
             Next
 
             'Check for duplicate OppExpenseId entries
-            Dim groupedExpList = apiExpenseList.GroupBy(Function(b) b.OpportunityExpenseId).Where(Function(c) c.Count > 1)
+            Dim groupedExpList = apiExpenseList.GroupBy(Function(b) NormalizedExpenseKey(b.OpportunityExpenseId)).Where(Function(c) c.Count > 1)
             ' One entry per repeated ID, however often it repeats. For example, IDs A (Edit),
             ' A (Delete) and B (Add, already stored) give the groups A:2 and B:2, so two -2813
             ' errors are raised.
@@ -84,6 +84,7 @@ Partial Public Class ApiOpportunity
             Next
 
             For Each item In OppExpenses
+                mOppExpense = Nothing
                 If item.Action = CPObjectAction.Add Then
                     ' An Add without a usable ID gets a fresh GUID.
                     If String.IsNullOrEmpty(item.OpportunityExpenseId) OrElse item.OpportunityExpenseId = Guid.Empty.ToString OrElse item.OpportunityExpenseId = ("{" & Guid.Empty.ToString & "}") Then
@@ -93,6 +94,7 @@ Partial Public Class ApiOpportunity
                             itemGuid = oppExpenseID
                         Else
                             opportunityAPIException.SetError(-7, String.Format("Invalid OpportunityExpenseId: {0} ", item.OpportunityExpenseId), True, "")
+                            Continue For
                         End If
                     End If
                     mOppExpense = BusinessServices.Opportunity.WrkExpenseEntity.NewWrkExpense(COMUtility.GetGUID(OpportunityId), itemGuid)
@@ -190,6 +192,12 @@ Partial Public Class ApiOpportunity
         opportunityAPIException.WriteLogs(False)
 
     End Sub
+
+    Private Shared Function NormalizedExpenseKey(id As String) As String
+        Dim parsed As Guid
+        If Guid.TryParse(id, parsed) Then Return parsed.ToString()
+        Return id
+    End Function
 #End Region
 
 End Class
