@@ -345,11 +345,11 @@ Partial Public Class ApiProject
                 If Me.mCPVars.HasValue("PPWorkspaceLink") Then .PPWorkspaceLink = Me.PPWorkspaceLink
                 If Me.mCPVars.HasValue("ProjectManager") Then .ManagerId = New IdentityField(Of Guid)(COMUtility.String2Guid(Me.ProjectManager.Id, False))
                 If Me.mCPVars.HasValue("ProjectContact") Then .ProjectContactId = New IdentityField(Of Guid?)(COMUtility.String2Guid(Me.ProjectContact.Id, False))
-                ' When the caller omits ProjectPriority, 500 is written, and this also applies to
-                ' updates, replacing any stored priority.
+                ' When the caller omits ProjectPriority on a new project, 500 is written; updates
+                ' keep any stored priority.
                 If Me.mCPVars.HasValue("ProjectPriority") Then
                     .ProjectPriority = COMUtility.Empty2Nothing(Me.ProjectPriority, DbType.Single, COMUtility.CPRetType.ReturnNothing, "")
-                Else
+                ElseIf mProject.IsNew Then
                     .ProjectPriority = 500
                 End If
                 If Me.mCPVars.HasValue("ProjectStatus") Then .ProjectStatus = New IdentityField(Of String)(Me.ProjectStatus)
