@@ -137,7 +137,7 @@ Partial Public Class ApiProject
                     GetAutoNumber = String.Empty
                 End If
 
-                ds.Dispose()
+                If Not ds Is Nothing Then ds.Dispose()
 
             End If
         Catch ex As Exception
