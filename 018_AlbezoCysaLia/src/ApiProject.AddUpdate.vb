@@ -70,7 +70,7 @@ Partial Public Class ApiProject
             objEx.SetLogs(CPLogLevelType.ParameterInfo, udfField, "udfField: ")
             objEx.SetLogs(CPLogLevelType.ParameterInfo, udfValue, "udfValue: ")
 
-            If Len(Name) = 0 AndAlso Len(udfField) = 0 Then
+            If Len(projName) = 0 AndAlso Len(udfField) = 0 Then
                 objEx.SetError(-7, String.Empty, True, "")
             End If
 
@@ -93,7 +93,7 @@ Partial Public Class ApiProject
                     objEx.SetError(-7, "The UDF text is required.", True, "")
                 End If
             Else
-                If Len(Name) > 0 Then
+                If Len(projName) > 0 Then
                     ' Soft-deleted projects (Deleted = 0x0 excludes them) are never matched.
                     ' The "?" placeholder is bound by position from arParams.
                     sSql = "SELECT ProjectId FROM Project WITH (NOLOCK) WHERE Name = ? AND Deleted = 0x0"
