@@ -338,14 +338,14 @@ Partial Public Class ApiProject : Inherits APIEntityBase
       ' nothing to do while tasks still do.
       If returnValue <> 0 And returnValue <> APIErrors.NoOperationPerformed Then
         oEx.SetError(returnValue, "Read Project value failed.")
-        Exit Function
+        Return returnValue
       End If
       returnValue = 0
 
       If Len(ProjectId) > 0 Then
         If Not COMUtility.IsValidId(ProjectId) Then
           oEx.SetError(APIErrors.IdInvalidParamSet, "[ProjectId]")
-          Exit Function
+          Return APIErrors.IdInvalidParamSet
         End If
       End If
 
@@ -353,7 +353,7 @@ Partial Public Class ApiProject : Inherits APIEntityBase
       If mAction = CPObjectAction.Delete Then
         returnValue = APIErrors.IdInvalidParamSet
         oEx.SetError(APIErrors.IdInvalidParamSet, "The Delete action on Project is not supported.")
-        Exit Function
+        Return returnValue
       End If
 
       Select Case mAction
@@ -364,7 +364,7 @@ Partial Public Class ApiProject : Inherits APIEntityBase
           If Len(ProjectId) > 0 Then
             If Len(sId) > 0 AndAlso sId <> ProjectId Then
               oEx.SetError(APIErrors.IdInvalidParamSet, "[ProjectId] is conflicted with [sId].")
-              Exit Function
+              Return APIErrors.IdInvalidParamSet
             ElseIf Len(sId) = 0 Then
               sId = ProjectId
               oEx.SetLogs(CPLogLevelType.Warning, "[sId] has been reassigned as [" & sId & "] from XML ProjectId.")
@@ -406,6 +406,7 @@ Partial Public Class ApiProject : Inherits APIEntityBase
         oTask.CPConnection = mCPCon
         oTask.BypassMetadataCheck = BypassMetadataCheck
         oTask.IgnoreWarning = bIgnoreWarning
+        Dim iProjectRet As Integer = returnValue
         ' ProjectId is the project just added or updated, or otherwise whatever the XML set, so
         ' tasks are saved against that project.
         returnValue = oTask.operateBatchXML(oProjectNode.OuterXml, ProjectId)
@@ -423,6 +424,7 @@ Partial Public Class ApiProject : Inherits APIEntityBase
             returnValue = APIErrors.NoOperationPerformed
           End If
         End If
+        If iProjectRet <> 0 Then returnValue = iProjectRet
         oTask = Nothing
       Else
         oEx.SetLogs(CPLogLevelType.Warning, "No action on Task/TaskAssignment level.")
@@ -778,6 +780,7 @@ Partial Public Class ApiProject : Inherits APIEntityBase
         oEx.CopyError(oDB.CPException)
         SaveBaseline = oDB.CPException.Number
       End If
+      oDB.Dispose()
 
     Catch ex As Exception
       SaveBaseline = APIErrors.GeneralErr
@@ -845,6 +848,7 @@ Partial Public Class ApiProject : Inherits APIEntityBase
       mCPEx.WriteLogs()
       oEx.Dispose()
       'CP-8085-2-550-4
+      oApi.Dispose()
       oApi = Nothing
     End Try
     Return oContent
