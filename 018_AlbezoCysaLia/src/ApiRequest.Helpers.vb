@@ -191,7 +191,7 @@ Partial Public Class ApiRequest
         Dim sIndentedResourceID As String
         Try
             oError.SetSource(oErrorStack)
-            oError.SetLogs(CPLogLevelType.Debug, "sResourceId", "sResourceId:")
+            oError.SetLogs(CPLogLevelType.Debug, sResourceId, "sResourceId:")
             oErrorStack = Nothing
             sIndentedResourceID = sResourceId
             _oLookup.CPConnection = mCPCon
@@ -417,7 +417,7 @@ Partial Public Class ApiRequest
                 sSQLstring = " SELECT RequestId FROM Request WITH (NOLOCK) WHERE RequestNum=? "
                 oDBParams.Add(New CPDBParameter("@RequestNum", DbType.String, sRequestNumber))
                 oDS = oDB.ExecuteDataSet(sSQLstring, oDBParams, CommandType.Text)
-                If Not oDS Is Nothing And oDS.Tables.Count > 0 Then
+                If Not oDS Is Nothing AndAlso oDS.Tables.Count > 0 Then
                     If oDS.Tables(0).Rows.Count = 0 Then
                         requestId = ""
                         oError.SetError(-10, "The request cannot be found.", True)
