@@ -168,7 +168,7 @@ Partial Public Class ApiRequest
             End If
 
             ' When we create a child req... Fail
-            If RequestId = ParentRequest.Id And Len(RequestId) > 0 And lReturn = True Then
+            If ParentRequest IsNot Nothing AndAlso RequestId = ParentRequest.Id And Len(RequestId) > 0 And lReturn = True Then
                 If Not (RequestId = _NULLGUID And ParentRequest.Id = _NULLGUID) Then
                     oMyEx.SetError(-396, "", False, "")
                     lErr = -396
@@ -192,7 +192,7 @@ Partial Public Class ApiRequest
                     ' that the id is well-formed.
                     lErr = ValidateProject(Me.Engagement.Id, Me.Project.Id)
                     If lErr <> ERR_SUCCESS Then
-                        If lErr = 14 Then
+                        If lErr = -14 Then
                             oMyEx.SetError(lErr, "Invalid Project.Id", False, "")
                         Else
                             oMyEx.SetError(lErr, "", False, "")
@@ -213,7 +213,7 @@ Partial Public Class ApiRequest
 
 
             ' Assignment
-            If Not Assignment Is Nothing And (Assignment.Id.Length > 0 AndAlso Not IsValidId(Assignment.Id, True)) Then
+            If Not Assignment Is Nothing AndAlso (Assignment.Id.Length > 0 AndAlso Not IsValidId(Assignment.Id, True)) Then
                 lErr = -14
                 oMyEx.SetError(lErr, "Invalid AssignmentId.", False, "")
                 lReturn = False
@@ -287,7 +287,7 @@ Partial Public Class ApiRequest
 
             ' Check ProductId
             If Product Is Nothing OrElse Not IsValidId(Product.Id, True) Then
-                lErr = 1228
+                lErr = -1228
                 oMyEx.SetError(lErr, "Invalid or missing ProductId.", False, "")
                 lReturn = False
                 Exit Try
@@ -309,7 +309,7 @@ Partial Public Class ApiRequest
             End If
 
             ' ResponsibleId
-            If Not Responsible Is Nothing And (Responsible.Id.Length > 0 AndAlso Not IsValidId(Responsible.Id, True)) Then
+            If Not Responsible Is Nothing AndAlso (Responsible.Id.Length > 0 AndAlso Not IsValidId(Responsible.Id, True)) Then
                 lErr = -14
                 oMyEx.SetError(lErr, "Invalid ResponsibleId.", False, "")
                 lReturn = False
