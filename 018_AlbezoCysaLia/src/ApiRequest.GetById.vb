@@ -116,11 +116,13 @@ Partial Public Class ApiRequest
 				Else
 					Call mCPEx.SetError(ApiErrors.UDFProErr, "Cannot delete Request: " & RequestNumber & " due to references in one or more Budgets.", True)
 				End If
-				' This runs on both branches above, and its result replaces iRtn as the return
-				' value.
-				iRtn = ValidateWorkFlow(3)
-				If iRtn <> 0 Then
-					Call mCPEx.SetError(iRtn, "Error cancelling workflow for Request:" & RequestNumber, True)
+				' This runs only after a successful delete, and its result replaces iRtn as the
+				' return value.
+				If iRtn = 0 Then
+					iRtn = ValidateWorkFlow(3)
+					If iRtn <> 0 Then
+						Call mCPEx.SetError(iRtn, "Error cancelling workflow for Request:" & RequestNumber, True)
+					End If
 				End If
 			Else
 				Call mCPEx.SetWarnings("RequestId not found, already deleted.")
@@ -285,7 +287,7 @@ out:
 
 			ReferenceNumber = oRequest.ReferenceNumber
 
-			RequestId = sId
+			If Trim(sId).Length > 0 Then RequestId = sId
 			RequestNumber = oRequest.RequestNum
 
 			If COMUtility.DBNull2Nothing(oRequest.RequestType) IsNot Nothing Then
@@ -480,9 +482,9 @@ out:
 						' Both sides go through XElement.Parse(...).ToString(), so formatting
 						' differences do not matter. A demand matching this blank template is
 						' saved as "", meaning no demand rows. RequestDemand must be
-						' well-formed XML, otherwise Parse throws into the outer Catch.
+						' well-formed XML unless empty, otherwise Parse throws into the outer Catch.
 						Dim emptyRequestDemandXML As String = System.Xml.Linq.XElement.Parse("<root><r status=''><RequestDemandId/><rid/><resourcename/><resourcealternatename/><wid/><workgroupname/><workgroupalternatename/><fid/><functionname/><durationchange/><sdate/><edate/><hrs/><softbooked/><updateavailability/><showontimesheet/></r><checkall><softbooked/><updateavailability/><showontimesheet/></checkall></root>").ToString()
-						If emptyRequestDemandXML.Equals(System.Xml.Linq.XElement.Parse(RequestDemand).ToString()) Then
+						If RequestDemand = "" OrElse emptyRequestDemandXML.Equals(System.Xml.Linq.XElement.Parse(RequestDemand).ToString()) Then
 							.DemandsXML = ""
 						Else
 							.DemandsXML = RequestDemand
@@ -496,6 +498,7 @@ out:
 							oBudReq.Save()
 							iRtn = 0
 						Catch keyEx As Exception
+							iRtn = ApiErrors.OBGenericErr
 							Call mCPEx.CopyError(keyEx)
 						End Try
 					Else
@@ -542,6 +545,7 @@ out:
 			End If
 out:
 		Catch Ex As Exception
+			If iRtn = 0 Then iRtn = ApiErrors.GeneralError
 			Call mCPEx.CopyError(Ex)
 		Finally
 			Call mCPEx.WriteLogs()
