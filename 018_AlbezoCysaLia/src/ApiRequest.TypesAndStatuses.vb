@@ -495,6 +495,10 @@ Partial Public Class ApiRequest
                mCPEx.WriteLogs(False)
                ' Release Exception Object
                oEx.Dispose()
+               ' Release DB access object
+               If dba IsNot Nothing Then
+                   dba.ReleaseObjects()
+               End If
            End Try
 
            Return results
@@ -537,7 +541,7 @@ Partial Public Class ApiRequest
 
                    ' One id is matched against both contacts and resources, and the contact
                    ' branch always supplies an empty AlternateName.
-                   sSQLstring = "SELECT co.Name Name, '' AlternateName FROM Contact co WITH (NOLOCK) WHERE co.ContactId = ? and Co.deleted = 1 and co.AvailableToAll = 1 UNION " & _
+                   sSQLstring = "SELECT co.Name Name, '' AlternateName FROM Contact co WITH (NOLOCK) WHERE co.ContactId = ? and Co.deleted = 0 and co.AvailableToAll = 1 UNION " & _
                                    "SELECT r.Name Name, r.AlternateName AlternateName FROM Resources r WITH (NOLOCK) WHERE r.ResourceId = ? And r.Deleted = 0 ORDER BY Name, AlternateName"
 
                    ' The same GUID is bound twice because the two halves of the UNION each take
