@@ -51,7 +51,7 @@ Partial Public Class ApiRequest
                 End If
             Else
                 RequestId = sRequestId
-                Call COMUtility.IsValidId(RequestId, False)
+                If Not COMUtility.IsValidId(RequestId, False) Then RequestId = String.Empty
             End If
             ' if the argument was passed in error and an RequestId is set on the Request object, use it instead
             If RequestId.Length = 0 AndAlso Not Me.RequestId Is Nothing AndAlso Me.RequestId.Length <> 0 Then
