@@ -642,7 +642,7 @@ Partial Public Class ApiRequest
                        oEx.SetError(iResult, "Error saving UDF data", True, "")
                    End If
                Else
-                   If sxmlUDF IsNot Nothing OrElse sxmlUDF.Length > 0 Then
+                   If sxmlUDF IsNot Nothing AndAlso sxmlUDF.Length > 0 Then
                        ' Loaded ids are used only when the id validates and the type is one to
                        ' three characters. Otherwise both ids are read from the cached UDF XML.
                        If COMUtility.IsValidId(RequestId, True) And (RequestType.Id.Length > 0 And RequestType.Id.Length < 4) Then
@@ -656,6 +656,7 @@ Partial Public Class ApiRequest
                    Else
                        oEx.SetWarnings("No UDF xml in input parameter or in the object, no UDF data to save.")
                        iResult = -15
+                       Exit Try
                    End If
 
                    iResult = _oLookup.SaveUDF(CPEntity.Request, sRequestId, sxmlUDF, sTypeId, True, byPassVal)
