@@ -627,6 +627,7 @@ Partial Public Class ApiRequest
             If Len(sUDFField) = 0 Or Len(sUDFValue) = 0 Then
 
                 ApiEx.SetError(CPAPIError.MissingRequiredData)
+                Exit Try
 
             End If
 
