@@ -164,7 +164,7 @@ Partial Public Class ApiRequest
 				mCPVars.SetProperty("UpdatedByName", DbType.String, value.ActionPerson.Name)
 				mCPVars.SetProperty("UpdatedByAlternateName", DbType.String, value.ActionPerson.AlternateName)
 				' A value that is not a date is replaced with today's date, without the time.
-				mCPVars.SetProperty("UpdatedOn", DbType.Date, IIf(IsDate(value.ActionDate), value.ActionDate, Now.Date), "updatedon")
+				mCPVars.SetProperty("UpdatedOn", DbType.Date, IIf(IsDate(value.ActionDate), value.ActionDate, Now.Date), , "updatedon")
 			End If
 
 		End Set
