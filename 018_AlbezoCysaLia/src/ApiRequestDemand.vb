@@ -1026,7 +1026,7 @@ Public Class ApiRequestDemand
             ' returns an empty string with CP_E_InvalidArg on mCPEx.
             If sRequestId.Length > 0 Then
                 If Not COMUtility.IsValidId(sRequestId) Then
-                    mCPEx.SetError(CPErrors.CP_E_InvalidArg, "RequestId")
+                    oException.SetError(CPErrors.CP_E_InvalidArg, "RequestId")
                     Exit Function
                 End If
             Else
