@@ -427,7 +427,7 @@ Public Class ApiRequestTime
             oParams.Add(New CPDBParameter("@RequestStatus", DbType.String, sRequestStatus))
             oParams.Add(New CPDBParameter("@ResourceId", DbType.Guid, COMUtility.String2Guid(sResourceId, False)))
             Using oDBO As New DBAccess(Me.mCPCon.ConnectionString, "SqlClient")
-                CheckTimeEntryStatus = Convert.ToBoolean(oDBO.ExecuteNonQuery(sSQL, oParams, CommandType.Text, 0))
+                CheckTimeEntryStatus = Convert.ToBoolean(oDBO.ExecuteScalar(sSQL, oParams, CommandType.Text, 0))
             End Using
 
             oParams = Nothing
@@ -1818,7 +1818,7 @@ Public Class ApiRequestTime
             ' failures surface here as -563 too.
             If CheckTimeEntryStatus(sRequestType, sRequestStatus, Me._CreatedBy.ActionPerson.Id) = False Then
                 lReturnCode = -563
-                oEx.SetError(lReturnCode, "[Request Type:" & sRequestType & "]", False, "")
+                oEx.SetError(lReturnCode, "[Request Type:" & sRequestType & "]", True, "")
             End If
 
 
@@ -1845,7 +1845,7 @@ Public Class ApiRequestTime
                     Dim oValidateCutoffDateResultDS As DataSet = Me.validateCutoffDate(sBillingOfficeId, Me.Resource.Id, "T", Me.StartTime)
                     If oValidateCutoffDateResultDS IsNot Nothing AndAlso oValidateCutoffDateResultDS.Tables.Count > 0 AndAlso oValidateCutoffDateResultDS.Tables(0).Rows.Count > 0 AndAlso oValidateCutoffDateResultDS.Tables(0).Rows(0)("CreateRecord").ToString.Equals("0") Then
                         lReturnCode = -559
-                        oEx.SetError(lReturnCode, "validateCutoffDate", False, "")
+                        oEx.SetError(lReturnCode, "validateCutoffDate", True, "")
                     End If
 
                 End Using
@@ -1897,9 +1897,9 @@ Public Class ApiRequestTime
             sId = ""
             oEx.CopyError(ex, True)
         Finally
-            ' This runs on every path. sId ends empty only when the outer Catch has cleared
-            ' RequestTimeId; after a failed Save the generated id is still returned in sId.
-            sId = Me.RequestTimeId
+            ' This runs on every path. sId carries RequestTimeId only when the entry was
+            ' saved; on any failure it ends empty.
+            If retVal = 0 Then sId = Me.RequestTimeId Else sId = ""
             Me.mCPEx.CopyError(oEx, False)
             oEx.WriteLogs(False)
             oEx = Nothing
@@ -2647,6 +2647,10 @@ Public Class ApiRequestTime
                 iRetVal = -556
                 oEx.SetError(iRetVal, "daStartDate", False, "")
             End If
+            If iRetVal <> -1 Then
+                Submit = iRetVal
+                Exit Try
+            End If
 
             fillDefaultTime(daEndDate)
             validateConnection()
@@ -2760,18 +2764,18 @@ Public Class ApiRequestTime
                 sSql = "SELECT tr.TimeId FROM TimeApproverRecords tr WITH (NOLOCK)  INNER JOIN RequestTime t WITH (NOLOCK)  ON tr.TimeType= 'R' AND t.RequestTimeId = tr.TimeId WHERE t.ResourceId = ? AND (t.StartTime BETWEEN ? AND ?)"
                 oParams.Add(New CPDBParameter("@ResId", DbType.Guid, COMUtility.String2Guid(sResourceId, False)))
                 oParams.Add(New CPDBParameter("@dtStart", DbType.Date, daStartDate))
-                oParams.Add(New CPDBParameter("@dtEnd", DbType.Date, daEndDate))
+                oParams.Add(New CPDBParameter("@dtEnd", DbType.DateTime, daEndDate))
             ElseIf sResourceId.Length = 0 Then
                 sSql = "SELECT tr.TimeId FROM TimeApproverRecords tr WITH (NOLOCK)  INNER JOIN RequestTime t WITH (NOLOCK)  ON tr.TimeType= 'R' AND t.RequestTimeId = tr.TimeId WHERE t.RequestId = ? AND (t.StartTime BETWEEN ? AND ?)"
                 oParams.Add(New CPDBParameter("@RequestId", DbType.Guid, COMUtility.String2Guid(sRequestId, False)))
                 oParams.Add(New CPDBParameter("@dtStart", DbType.Date, daStartDate))
-                oParams.Add(New CPDBParameter("@dtEnd", DbType.Date, daEndDate))
+                oParams.Add(New CPDBParameter("@dtEnd", DbType.DateTime, daEndDate))
             Else
                 sSql = "SELECT tr.TimeId FROM TimeApproverRecords tr WITH (NOLOCK)  INNER JOIN RequestTime t WITH (NOLOCK)  ON tr.TimeType= 'R' AND t.RequestTimeId = tr.TimeId WHERE t.ResourceId = ? AND t.RequestId = ? AND (t.StartTime BETWEEN ? AND ?)"
                 oParams.Add(New CPDBParameter("@ResId", DbType.Guid, COMUtility.String2Guid(sResourceId, False)))
                 oParams.Add(New CPDBParameter("@RequestId", DbType.Guid, COMUtility.String2Guid(sRequestId, False)))
                 oParams.Add(New CPDBParameter("@dtStart", DbType.Date, daStartDate))
-                oParams.Add(New CPDBParameter("@dtEnd", DbType.Date, daEndDate))
+                oParams.Add(New CPDBParameter("@dtEnd", DbType.DateTime, daEndDate))
             End If
 
             oLookup = New ApiLookup
@@ -3143,7 +3147,7 @@ Public Class ApiRequestTime
             oDOM.LoadXml(COMUtility.CleanXMLString(sXML))
 
             If sRequestTimeId = String.Empty Then
-                sReturnString = oDOM.SelectSingleNode("//requesttimeid").InnerXml
+                If oDOM.SelectSingleNode("//requesttimeid") IsNot Nothing Then sReturnString = oDOM.SelectSingleNode("//requesttimeid").InnerXml
             Else
                 sReturnString = sRequestTimeId
                 COMUtility.IsValidId(sRequestTimeId, False)
@@ -3161,10 +3165,7 @@ Public Class ApiRequestTime
             If lErrCode = 0 Then
                 If oDOM.SelectSingleNode("//requesttime").HasChildNodes Then
                     For Each xNode As XmlNode In oDOM.SelectSingleNode("//requesttime").ChildNodes
-                        'check for child nodes
-                        If xNode.HasChildNodes Then
-                            oNodeList = xNode.ChildNodes
-                        End If
+                        oNodeList = xNode.ChildNodes
                         'select case tag
                         Select Case xNode.Name
                             Case "createdby"
