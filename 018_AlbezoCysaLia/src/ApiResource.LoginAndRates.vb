@@ -224,7 +224,7 @@ Partial Public Class ApiResource
             iReturn = -9
         Finally
             oExc.WriteLogs(False)
-            oExc.CopyError(oExc, False)
+            Me.mCPEx.CopyError(oExc, False)
         End Try
         Return iReturn
     End Function
@@ -267,7 +267,7 @@ Partial Public Class ApiResource
             oExc.CopyError(ex, True)
         Finally
             oExc.WriteLogs(False)
-            oExc.CopyError(oExc, False)
+            Me.mCPEx.CopyError(oExc, False)
             oParams = Nothing
             If Not oCPDB Is Nothing Then
                 oCPDB.ReleaseObjects()
@@ -392,7 +392,7 @@ Partial Public Class ApiResource
         Catch ex As Exception
             oExc.CopyError(ex, True)
         Finally
-            oExc.CopyError(oExc, False)
+            Me.mCPEx.CopyError(oExc, False)
             oExc.WriteLogs(False)
             oExc.Dispose()
 
