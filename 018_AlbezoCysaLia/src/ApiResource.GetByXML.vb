@@ -77,8 +77,8 @@ Partial Public Class ApiResource
                     If xmlThisDoc.SelectSingleNode("//resource").HasChildNodes Then
                         'loop through each xml-element that is supposed to populate the resource
                         For Each thisEl As XmlNode In xmlThisDoc.SelectSingleNode("//resource").ChildNodes
-                            'if the element has child-nodes use it for updating (arrays or collections)
-                            If thisEl.HasChildNodes Then thisNodes = thisEl.ChildNodes
+                            'use the element's child-nodes for updating (arrays or collections)
+                            thisNodes = thisEl.ChildNodes
                             'use the node's name to determine which data to set
                             Select Case thisEl.Name
                                 Case "createdbyid"
@@ -270,16 +270,15 @@ Partial Public Class ApiResource
                                                         adrsubel.InnerText = oResourceAPI.Address.City
                                                     End If
                                                 Case "stateprovince"
-                                                    ' Same rule as for thisNodes: subNodes is refreshed
-                                                    ' only when the element has children, and the
-                                                    ' address identity fields depend on that.
-                                                    If adrsubel.HasChildNodes Then subNodes = adrsubel.ChildNodes
+                                                    ' subNodes is taken from each element's own
+                                                    ' children, which may be an empty list.
+                                                    subNodes = adrsubel.ChildNodes
                                                     COMUtility.AssignIdentityFieldValues(subNodes, oResourceAPI.Address.StateProvince, False)
                                                 Case "country"
-                                                    If adrsubel.HasChildNodes Then subNodes = adrsubel.ChildNodes
+                                                    subNodes = adrsubel.ChildNodes
                                                     COMUtility.AssignIdentityFieldValues(subNodes, oResourceAPI.Address.Country, False)
                                                 Case "location"
-                                                    If adrsubel.HasChildNodes Then subNodes = adrsubel.ChildNodes
+                                                    subNodes = adrsubel.ChildNodes
                                                     COMUtility.AssignIdentityFieldValues(subNodes, oResourceAPI.Address.Location, False)
                                                 Case "postalcode"
                                                     If oResourceAPI.Address.PostalCode <> String.Empty Then
@@ -334,10 +333,9 @@ Partial Public Class ApiResource
                                                 Case "annualvacationhours"
                                                     pSubEl.InnerText = oResourceAPI.Payroll.AnnualVacationHours.ToString
                                                 Case "certificationcycle"
-                                                    ' Same rule again: resourceNodes is refreshed only
-                                                    ' when the element has children, and
-                                                    ' certificationcycle and payrollcycle depend on it.
-                                                    If pSubEl.HasChildNodes Then resourceNodes = pSubEl.ChildNodes
+                                                    ' resourceNodes is taken from each element's own
+                                                    ' children, which may be an empty list.
+                                                    resourceNodes = pSubEl.ChildNodes
                                                     COMUtility.AssignIdentityFieldValues(resourceNodes, oResourceAPI.Payroll.CertificationCycle, False)
                                                 Case "certificationhours"
                                                     pSubEl.InnerText = oResourceAPI.Payroll.CertificationHours.ToString
@@ -350,7 +348,7 @@ Partial Public Class ApiResource
                                                 Case "lieucarryover"
                                                     pSubEl.InnerText = oResourceAPI.Payroll.LieuCarryOver.ToString
                                                 Case "payrollcycle"
-                                                    If pSubEl.HasChildNodes Then resourceNodes = pSubEl.ChildNodes
+                                                    resourceNodes = pSubEl.ChildNodes
                                                     COMUtility.AssignIdentityFieldValues(resourceNodes, oResourceAPI.Payroll.PayrollCycle, False)
                                                 Case "payrolllagdays"
                                                     pSubEl.InnerText = oResourceAPI.Payroll.PayrollLagDays.ToString
