@@ -16,6 +16,7 @@ Partial Public Class ApiResource : Inherits APIEntityBase : Implements Albezo.Ba
         ' logged even when an exception is thrown.
         Dim oEx As ApiException = mCPEx.Clone
         Dim sSql As String = String.Empty
+        Dim oDB As DBAccess = Nothing
         Dim alDBParameters As New ArrayList
         Try
             oEx.SetSource(New System.Diagnostics.StackFrame)
@@ -37,7 +38,7 @@ Partial Public Class ApiResource : Inherits APIEntityBase : Implements Albezo.Ba
             End Select
 
             If mCPCon.Connected Then
-                Dim oDB As New DBAccess(mCPCon.ConnectionString, "SqlClient")
+                oDB = New DBAccess(mCPCon.ConnectionString, "SqlClient")
                 ' An sResourceId that is not a valid GUID throws here, and the caller receives an
                 ' empty DataSet.
                 alDBParameters.Add(New CPDBParameter("@ResourceId", DbType.Guid, New Guid(sResourceId)))
@@ -51,6 +52,7 @@ Partial Public Class ApiResource : Inherits APIEntityBase : Implements Albezo.Ba
             mCPEx.CopyError(oEx, False)
             mCPEx.WriteLogs(False)
             oEx.Dispose()
+            If oDB IsNot Nothing Then oDB.ReleaseObjects()
         End Try
         Return oDS
     End Function
@@ -196,16 +198,16 @@ Partial Public Class ApiResource : Inherits APIEntityBase : Implements Albezo.Ba
                     If COMUtility.IsValidId(Me.ResourceId, True) Then
                         sResourceId = Me.ResourceId
                     Else
-                        oDoc.LoadXml(sXMl)
+                        oDoc.LoadXml(COMUtility.CleanXMLString(Me.sxmlUDF))
                         sResourceId = oDoc.SelectSingleNode("//entityid").InnerText
+                    End If
+                    iReturn = oLk.SaveUDF(CPEntity.Resource, sResourceId, Me.sxmlUDF, Me.mCPCon.LoginUser.WorkgroupId, True, mbypassMetadata)
+                    If iReturn <> 0 Then
+                        oEx.SetError(iReturn, "Error saving UDF data", True, "")
                     End If
                 Else
                     oEx.SetWarnings("No UDF xml in input parameter or in the object, no UDF data to save.")
                     iReturn = -15
-                End If
-                iReturn = oLk.SaveUDF(CPEntity.Resource, sResourceId, Me.sxmlUDF, Me.mCPCon.LoginUser.WorkgroupId, True, mbypassMetadata)
-                If iReturn <> 0 Then
-                    oEx.SetError(iReturn, "Error saving UDF data", True, "")
                 End If
             End If
         Catch ex As Exception
