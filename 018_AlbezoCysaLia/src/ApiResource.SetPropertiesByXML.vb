@@ -937,6 +937,8 @@ Partial Public Class ApiResource
             Return iRtn
         Catch ex As Exception
             oex.CopyError(ex)
+            mCPEx.CopyError(oex, False)
+            mCPEx.WriteLogs(False)
             oRes = Nothing
             Return CPError.DD_E_NO_DATA
         End Try
