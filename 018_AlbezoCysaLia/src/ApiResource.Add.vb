@@ -296,6 +296,7 @@ Partial Public Class ApiResource
             Return resultOfAdd
         Catch ex As Exception
             sId = String.Empty
+            If resultOfAdd = 0 Then resultOfAdd = -9
             mCPEx.CopyError(ex)
         Finally
             mCPEx.WriteLogs()
