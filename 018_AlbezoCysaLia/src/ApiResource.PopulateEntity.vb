@@ -320,7 +320,7 @@ Partial Public Class ApiResource
                 UpdateEntityReportsToGuid = COMUtility.ValidatedId(_oResource.ReportsTo.DBValue.ToString, True, True)
                 DBReportToGUId = COMUtility.ValidatedId(ReportsTo.Id, True, True)
                 If DBReportToGUId <> UpdateEntityReportsToGuid Then
-                    If DBReportToGUId = String.Empty Or DBReportToGUId.Equals(Guid.Empty) AndAlso UpdateEntityReportsToGuid.Equals(Guid.Empty) Then
+                    If DBReportToGUId = String.Empty AndAlso UpdateEntityReportsToGuid = _NULLGUID Then
                         .ReportsToChanged = False
                     Else
                         .ReportsToChanged = True
