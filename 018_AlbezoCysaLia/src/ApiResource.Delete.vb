@@ -136,7 +136,7 @@ Public Overrides Function Delete(Optional ByVal sId As String = "") As Integer I
             Return iRetVal
 
         Catch ex As Exception
-            Delete = -1
+            iRetVal = -1
             mCPEx.CopyError(ex, True)
         Finally
 
@@ -189,6 +189,7 @@ Public Overrides Function Delete(Optional ByVal sId As String = "") As Integer I
                             "WHERE ResourceId = ? and deleted = 0"
 
                     lstParams.Add(New CPDBParameter("@ResourceId", DbType.Guid, New System.Guid(sId)))
+                    oDB.ReleaseObjects()
                     oDB = New DBAccess(mCPCon.ConnectionString, "SqlClient")
                     If CInt(oDB.ExecuteScalar(sSQL, lstParams, CommandType.Text, 0)) > 0 Then boolRes = True Else boolRes = False
                 End If
