@@ -253,10 +253,10 @@ Partial Public Class ApiResource
                         'If not, or if the resource ID matches the current 
                         '  resource ID, then update the resource rate.
                         If _
-                        Not (xlNode.SelectSingleNode("//resourceid") Is Nothing) AndAlso
-                        (xlNode.SelectSingleNode("//resourceid").InnerText = String.Empty _
+                        Not (xlNode.SelectSingleNode(".//resourceid") Is Nothing) AndAlso
+                        (xlNode.SelectSingleNode(".//resourceid").InnerText = String.Empty _
                         Or _
-                        xlNode.SelectSingleNode("//resourceid").InnerText = Me.ResourceId) Then
+                        xlNode.SelectSingleNode(".//resourceid").InnerText = Me.ResourceId) Then
 
                             lRetVal = objApiResourceRate.SetPropertiesByXML(xlNode.OuterXml, True)
 
@@ -925,9 +925,9 @@ Partial Public Class ApiResource
                 End If
 
             Catch ex As Exception
-                ' This catch sets -1 but does not copy the exception, so no error detail is
-                ' recorded for failures inside this block.
+                ' This catch sets -1 and records the error detail for failures inside this block.
                 lReturnVal = -1
+                oeException.CopyError(ex, False)
             End Try
 
         Catch ex As Exception
