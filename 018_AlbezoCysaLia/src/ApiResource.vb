@@ -136,7 +136,7 @@ Imports Albezo.CommonServices.Crypto
                 mCPVars.SetProperty("UpdatedByAlternateName", DbType.String, value.ActionPerson.AlternateName, "", "", False)
                 ' An ActionDate that IsDate rejects is replaced by today's date, so UpdatedOn
                 ' always holds a date.
-                mCPVars.SetProperty("UpdatedOn", DbType.Date, IIf(IsDate(value.ActionDate), value.ActionDate, Now.Date), "updatedon", "", False)
+                mCPVars.SetProperty("UpdatedOn", DbType.Date, IIf(IsDate(value.ActionDate), value.ActionDate, Now.Date), "", "updatedon", False)
             End If
         End Set
     End Property
