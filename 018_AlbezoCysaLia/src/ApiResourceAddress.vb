@@ -113,7 +113,7 @@ Public Class ApiResourceAddress
 				mCPVars.SetProperty("UpdatedByAlternateName", DbType.String, Value.ActionPerson.AlternateName)
 				' A non-date ActionDate is stored as Date.MinValue. A Nothing signature is
 				' ignored by the setter.
-				mCPVars.SetProperty("UpdatedOn", DbType.Date, IIf(IsDate(Value.ActionDate), Value.ActionDate, Date.MinValue), "updatedon", "", False)
+				mCPVars.SetProperty("UpdatedOn", DbType.Date, IIf(IsDate(Value.ActionDate), Value.ActionDate, Date.MinValue), "", "updatedon", False)
 			End If
 		End Set
 	End Property
@@ -808,7 +808,7 @@ Public Class ApiResourceAddress
 				strSQL = "SELECT ProvinceId FROM Province WITH (NOLOCK) WHERE Name = ? and CountryCode = ?"
 
 				myArrayList.Add(New CommonServices.DataAccess.CPDBParameter("@ProvinceName", DbType.String, sStateProvince, ParameterDirection.Input))
-				myArrayList.Add(New CommonServices.DataAccess.CPDBParameter("@CountryCode", DbType.String, IIf(Country.Id.Length = 0, _NULLGUID, Country.Id), ParameterDirection.Input))
+				myArrayList.Add(New CommonServices.DataAccess.CPDBParameter("@CountryCode", DbType.String, IIf(CountryId.Length = 0, _NULLGUID, CountryId), ParameterDirection.Input))
 
 				strStateId = CStr(dbAccess.ExecuteScalar(strSQL, myArrayList, CommandType.Text, 0))
 				' No match, or a result that is not a valid id, both yield String.Empty.
@@ -962,10 +962,11 @@ Public Class ApiResourceAddress
 				sPassword = "ZzZzZzZzZzZzZzZz"
 			End If
 		Catch ex As Exception
+			sPassword = "ZzZzZzZzZzZzZzZz"
 			oExTemp.CopyError(ex, True)
 		Finally
 			oExTemp.WriteLogs()
-			oExTemp.CopyError(oExTemp)
+			mCPEx.CopyError(oExTemp)
 		End Try
 		Return sPassword
 	End Function
@@ -1205,6 +1206,7 @@ Public Class ApiResourceAddress
 
 			If sResId.Length = 0 Then
 				oApiResAddr.ResourceId = ResourceId
+				sResId = ResourceId
 			End If
 			SetValues = oApiResAddr.GetById(sResId)
 
@@ -1565,7 +1567,7 @@ Public Class ApiResourceAddress
 				End If
 			End If
 
-			If Not COMUtility.IsValidId(mCPCon.AlbezoUserId) Then
+			If COMUtility.IsValidId(mCPCon.AlbezoUserId) Then
 				UpdatedBy = New Signature(mCPCon.AlbezoUserId, Date.Today)
 			End If
 
