@@ -202,7 +202,7 @@ Partial Public Class ApiResourcePayroll
             If bFound = 0 Then Exit While
             sLeftSide = sLeftSide & Left(sNewString, bFound - 1)
             sNewString = Right(sNewString, sNewString.Length - (bFound - 1))
-            sMore = sNewString.Substring(0, 6)
+            sMore = Left(sNewString, 6)
             ' Leave Alone &quot;
             If sMore = "&quot;" Then
                 sNewString = sNewString.Substring(6)
@@ -211,7 +211,7 @@ Partial Public Class ApiResourcePayroll
             End If
 
             If bFound <> -1 Then
-                sMore = sNewString.Substring(0, 4)
+                sMore = Left(sNewString, 4)
 
                 ' Leave Alone &gt; &lt;
                 If sMore = "&lt;" Or sMore = "&gt;" Then
@@ -222,7 +222,7 @@ Partial Public Class ApiResourcePayroll
             End If
 
             If bFound <> -1 Then
-                sMore = sNewString.Substring(0, 5)
+                sMore = Left(sNewString, 5)
 
                 'Leave Alone &amp; &#39;
                 If sMore <> "&amp;" And sMore <> "&#39;" Then
@@ -339,7 +339,7 @@ Partial Public Class ApiResourcePayroll
                 sId = String.Empty
                 arParams.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@Code", DbType.String, CertificationCycle.Id, ParameterDirection.Input))
 
-                sId = dbAccess.ExecuteScalar(sQuery, arParams, CommandType.Text, 0).ToString
+                sId = dbAccess.ExecuteScalar(sQuery, arParams, CommandType.Text, 0)
                 If sId = String.Empty Then
                     Cpex.SetError(-101, "Invalid Certification Cycle", False, "")
                     bValid = False
@@ -513,7 +513,7 @@ Partial Public Class ApiResourcePayroll
             Cpex.CopyError(oEx, True)
         Finally
             Cpex.WriteLogs(False)
-            Cpex.CopyError(Cpex, False)
+            mCPEx.CopyError(Cpex, False)
         End Try
         Return sPWD
 
@@ -702,6 +702,9 @@ Partial Public Class ApiResourcePayroll
         Catch oEx As Exception
             Cpex.CopyError(oEx, True)
         Finally
+            mCPEx.CopyError(Cpex, False)
+            mCPEx.WriteLogs(False)
+            Cpex.Dispose()
             If Not oDBAccess Is Nothing Then Call oDBAccess.ReleaseObjects()
             oDBAccess = Nothing
             arParams = Nothing
@@ -1108,7 +1111,10 @@ Partial Public Class ApiResourcePayroll
             Dim sResId As String = sId
             Cpex.SetLogs(Albezo.Base.UIBase.CPLogLevelType.Debug, sId, "Parameters sResId:")
             If sResId.Length = 0 Then
-                If ResourceId <> 0 Then GoTo ContinueProc
+                If ResourceId <> String.Empty Then
+                    sResId = ResourceId
+                    GoTo ContinueProc
+                End If
                 Cpex.SetError(-7, "Missing ResourceId in call to: GetById(Optional ByVal sId As String = String.Empty)", True, "")
                 iRetValue = -7
                 Exit Try
