@@ -110,7 +110,7 @@ Public Class ApiResourceRate
 				mCPVars.SetProperty("UpdatedByName", DbType.String, Value.ActionPerson.Name, String.Empty, String.Empty, False)
 				mCPVars.SetProperty("UpdatedByAlternateName", DbType.String, Value.ActionPerson.AlternateName, String.Empty, String.Empty, False)
 				' A missing or unparsable action date is stamped with the current time.
-				mCPVars.SetProperty("UpdatedOn", DbType.DateTime, IIf(Value.ActionDate = "#12:00:00 AM#" Or Not IsDate(Value.ActionDate), Now, Value.ActionDate), "updatedon", String.Empty, False)
+				mCPVars.SetProperty("UpdatedOn", DbType.DateTime, IIf(Value.ActionDate = "#12:00:00 AM#" Or Not IsDate(Value.ActionDate), Now, Value.ActionDate), String.Empty, "updatedon", False)
 			End If
 		End Set
 	End Property
@@ -471,7 +471,7 @@ Public Class ApiResourceRate
 	''' <summary>
 	''' For an existing rate, the stored record is loaded into a separate instance so the
 	''' validator receives both the new and the stored values. If that load fails, the error is
-	''' recorded and an empty log list is returned.
+	''' recorded and Nothing is returned.
 	''' </summary>
 	Private Function ValidateMetaData() As CPLogs
 		Dim objException As ApiException = mCPEx.Clone
@@ -496,6 +496,7 @@ Public Class ApiResourceRate
 				If iRet = CPError.NO_ERROR Then
 					vsLogs = _oAPIMetaData.Validate(Entity, mCPVars, BypassMetadataCheck, _Action, ResourceRateId, existingrate.mCPVars, String.Empty)
 				Else
+					vsLogs = Nothing
 					objException.SetError(iRet, String.Empty, True, String.Empty)
 				End If
 			Else
@@ -822,7 +823,7 @@ Public Class ApiResourceRate
 				End If
 			End If
 
-			If Len(OverTimeCost) > 0 Then
+			If CDbl(OverTimeCost) > 0 Then
 				If Not ValidateNumeric(OverTimeCost, 99999999.99D) Then
 					objException.SetError(-(lForceError = -397), "OverTimeCostRate", False, String.Empty)
 				End If
@@ -848,7 +849,10 @@ Public Class ApiResourceRate
 
 			If Not objException.HasError And BypassMetadataCheck <> CPMetadataCheck.BypassAllChecking Then
 				Dim vsLogs As CPLogs = ValidateMetaData()
-				If vsLogs.Count > 0 Then
+				If vsLogs Is Nothing Then
+					objException.SetError(-89, "Error retrieving current data", False, String.Empty)
+					bRet = False
+				ElseIf vsLogs.Count > 0 Then
 					For iCount As Integer = 0 To vsLogs.Count - 1
 						objException.AddLog(vsLogs.Item(iCount))
 					Next
