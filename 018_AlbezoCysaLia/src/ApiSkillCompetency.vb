@@ -337,6 +337,9 @@ Public Class ApiSkillCompetency
         Catch ex As Exception
             oEx.CopyError(ex, True)
         Finally
+            If oSkillCategory IsNot Nothing AndAlso oSkillCategory.State <> ADODB.ObjectStateEnum.adStateClosed Then
+                oSkillCategory.Close()
+            End If
             mCPEx.CopyError(oEx)
             oEx.WriteLogs()
             oEx = Nothing
