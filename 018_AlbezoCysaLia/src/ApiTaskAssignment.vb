@@ -394,8 +394,8 @@ Public Class ApiTaskAssignment
         Dim sTask As String = "ASG"
 
         Try
-            ' Dependency and leveling validation runs once per object. After it passes, mValidated
-            ' stays True, so later saves skip it and reuse the _ProcessId it created.
+            ' In batch mode, dependency and leveling validation runs once per object. After it
+            ' passes, mValidated stays True, so later saves skip it and reuse the _ProcessId it created.
             If Not mValidated Then
                 ' A fresh process id keys the temporary data written by validateDependency. The
                 ' same id must reach SaveAssignment and cleanTempData.
@@ -441,9 +441,10 @@ Public Class ApiTaskAssignment
             _ApiException.CopyError(ex, True)
         Finally
             ' In batch mode the temporary data for _ProcessId is kept after the save. Outside
-            ' batch mode it is removed here whatever the outcome.
+            ' batch mode it is removed here whatever the outcome, and the next save validates again.
             If Not _bIsBatch Then
                 oApiTask.cleanTempData(_ProcessId, sTask)
+                mValidated = False
             End If
             oApiTask = Nothing
 
@@ -1234,10 +1235,10 @@ Public Class ApiTaskAssignment
         Dim _ApiException As ApiException = mCPEx.Clone
         _ApiException.SetSource(New StackFrame)
         Dim bRet As Boolean
+        Dim oDBAccess As DBAccess = Nothing
 
         Try
             Dim paramArrayList As New ArrayList()
-            Dim oDBAccess As DBAccess = Nothing
             oDBAccess = New DBAccess(Me.mCPCon.ConnectionString, "SqlClient")
             paramArrayList.Add(New CPDBParameter("@TaskAssignmentId", DbType.Guid, COMUtility.String2Guid(Me.TaskAssignmentId, True)))
             ' An @Deleted output of 0 means the assignment may be deleted.
@@ -1256,9 +1257,6 @@ Public Class ApiTaskAssignment
             End If
             _ApiException.SetLogs(CPLogLevelType.Pass, checkResourceAvailable)
 
-            If Not oDBAccess Is Nothing Then
-                oDBAccess.ReleaseObjects()
-            End If
             paramArrayList = Nothing
 
         Catch ex As Exception
@@ -1270,6 +1268,9 @@ Public Class ApiTaskAssignment
                 _ApiException.WriteLogs()
             End If
             _ApiException.Dispose()
+            If Not oDBAccess Is Nothing Then
+                oDBAccess.ReleaseObjects()
+            End If
         End Try
 
         Return bRet
@@ -1279,6 +1280,7 @@ Public Class ApiTaskAssignment
         Dim _ApiException As ApiException = mCPEx.Clone
         _ApiException.SetSource(New StackFrame)
         Dim bRet As Boolean
+        Dim oDBAccess As DBAccess = Nothing
         _ApiException.SetLogs(CPLogLevelType.Debuginfo, sTaskId, "[TaskId]")
         Try
             If Not COMUtility.IsValidId(sTaskId) Then
@@ -1286,7 +1288,6 @@ Public Class ApiTaskAssignment
             End If
 
             Dim paramArrayList As New ArrayList()
-            Dim oDBAccess As DBAccess = Nothing
             oDBAccess = New DBAccess(Me.mCPCon.ConnectionString, "SqlClient")
             ' With @AssignmentORTask True, the procedure is given a task id instead of an
             ' assignment id. The result follows the same rule: 0 means deletable.
@@ -1306,9 +1307,6 @@ Public Class ApiTaskAssignment
             End If
             _ApiException.SetLogs(CPLogLevelType.Pass, checkResourceAvailable)
 
-            If Not oDBAccess Is Nothing Then
-                oDBAccess.ReleaseObjects()
-            End If
             paramArrayList = Nothing
 
         Catch ex As Exception
@@ -1320,6 +1318,9 @@ Public Class ApiTaskAssignment
                 _ApiException.WriteLogs()
             End If
             _ApiException.Dispose()
+            If Not oDBAccess Is Nothing Then
+                oDBAccess.ReleaseObjects()
+            End If
         End Try
 
         Return bRet
@@ -1794,7 +1795,6 @@ Public Class ApiTaskAssignment
                 GetById = 0
                 _ApiException.SetLogs(CPLogLevelType.Info, "Get TaskAssignment successfully.")
             End If
-            GetById = 0
 
             oApiLookup.Dispose()
 
@@ -2269,7 +2269,7 @@ Public Class ApiTaskAssignment
 
                 ' Auto-calculate % complete
                 If dPercentComplete < 0 OrElse (dRemainingHours >= 0 AndAlso dPercentComplete >= 0) Then
-                    If Not IsDBNull(dsTimeEntries.Tables(0).Rows(0).Item("ActualHours")) Then
+                    If Not IsDBNull(dsTimeEntries.Tables(0).Rows(0).Item("ActualHours")) AndAlso dActualHours + dRemainingHours > 0 Then
                         dPercentComplete = (dActualHours / (dActualHours + dRemainingHours)) * 100
                     Else
                         dPercentComplete = 0
@@ -2281,6 +2281,9 @@ Public Class ApiTaskAssignment
                     Dim dNewActHrs As Double = 0
                     Dim dNewRemHrs As Double = 0
                     Dim dPlannedHours As Double = 0
+                    If Not IsDBNull(dsTimeEntries.Tables(0).Rows(0).Item("PlannedHours")) Then
+                        dPlannedHours = COMUtility.DBNull2Empty(dsTimeEntries.Tables(0).Rows(0).Item("PlannedHours"), DbType.Double)
+                    End If
 
                     ' A percent at or above 100 is capped at 100 with no hours left.
                     If dPercentComplete >= 100 Then
@@ -2288,9 +2291,6 @@ Public Class ApiTaskAssignment
                         dRemainingHours = 0
                     ElseIf dPercentComplete > 0 Then
                         ' Calculate remaining hours based on % completion
-                        If Not IsDBNull(dsTimeEntries.Tables(0).Rows(0).Item("PlannedHours")) Then
-                            dPlannedHours = COMUtility.DBNull2Empty(dsTimeEntries.Tables(0).Rows(0).Item("PlannedHours"), DbType.Double)
-                        End If
 
                         If Not IsDBNull(dsTimeEntries.Tables(0).Rows(0).Item("ActualHours")) Then
                             dNewActHrs = COMUtility.DBNull2Empty(dsTimeEntries.Tables(0).Rows(0).Item("ActualHours"), DbType.Double)
@@ -2571,6 +2571,7 @@ Public Class ApiTaskAssignment
                     End If
 
                     _ApiException.SetLogs(CPLogLevelType.Debuginfo, bUpdate, "JRT - bUpdate")
+                    StatusTask = True
 
                 Else
                     _ApiException.SetError(_StoredProcError, String.Empty, True)
