@@ -215,9 +215,11 @@ Partial Public Class ApiTime
 			sId = ""
 			mEx.CopyError(ex, True)
 		Finally
-			' The ByRef sId always receives TimeId here. After a successful add it holds the new
-			' or supplied id, and after the outer catch cleared TimeId it holds an empty string.
-			sId = TimeId
+			' The ByRef sId receives TimeId only after a successful add, when it holds the new
+			' or supplied id. After a failure it keeps the empty string set above.
+			If iRet1 = 0 Then
+				sId = TimeId
+			End If
 			mCPEx.CopyError(mEx, False)
 			mEx.WriteLogs(False)
 			mEx = Nothing
@@ -316,12 +318,12 @@ Partial Public Class ApiTime
 							Try
 								tTimeSheet.Save()
 								' These follow-up calls run only after tTimeSheet.Save returns
-								' without error. An exception skips them and leaves iRet at its
-								' prior value.
+								' without error. An exception skips them and sets iRet to -9.
 								BusinessServices.Timesheet.TimesheetCommand.UpdateTime(.TimeId, .BookedByID.Value)
 								BusinessServices.Timesheet.TimesheetCommand.DeleteTaskAssignmentForOpenTaskTime(.TaskId.Id.Value, New Guid(mCPCon.AlbezoUserId), .ResourceID.Value)
 								iRet = 0
 							Catch ex As Exception
+								iRet = -9
 								Update = iRet
 								mEx.CopyError(ex, True)
 							End Try
@@ -346,6 +348,7 @@ Partial Public Class ApiTime
 							tTimeSheet.Save()
 							iRet = 0
 						Catch ex As Exception
+							iRet = -9
 							Update = iRet
 							mEx.CopyError(ex, True)
 						End Try
@@ -411,6 +414,7 @@ Partial Public Class ApiTime
 			' Validate the input parameter
 			If Not IsValidId(TimeId, False) Then
 				Delete = -7
+				iRet = -7
 				mEx.SetError(-7, "[TimeId]:" & TimeId, True, "")
 			End If
 
