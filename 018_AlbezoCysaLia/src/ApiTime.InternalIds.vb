@@ -300,7 +300,7 @@ Partial Public Class ApiTime
 
                If sTagName = "" Then sTagName = xmlNodeItem.Name.ToString
                If sId.Length > 0 Then
-                   If sTagName.ToLower = "resource" Then
+                   If sTagName.ToLower.Split("."c)(0) = "resource" Then
                        If COMUtility.IsValidId(sId, False) = True Then
                            Resource.Id = sId
                        Else
