@@ -493,8 +493,8 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' </summary>
   Protected Overrides Sub initial()
     MyBase.initial()
-    mCPEx.SetSource(New StackFrame())
     mCPEx = New ApiException
+    mCPEx.SetSource(New StackFrame())
     ' Runs before any default below is stored, so the metadata for these fields is in place when
     ' the first values are written.
     setMetadataFields()
@@ -503,7 +503,7 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
     _UpdatedBy = New Signature
     Task = New Identity
     Resource = New Identity
-    BookedByResource = New Identity
+    mCPVars.SetProperty("BookedByResource", New Identity)
     TimeCode1 = New Identity
     TimeCode2 = New Identity
     TimeCode3 = New Identity
@@ -528,8 +528,8 @@ Partial Public Class ApiTime : Inherits APIEntityBase : Implements ITimeBase
   ''' Creates an entity with the defaults set by initial().
   ''' </summary>
   Public Sub New()
-    ' mCPEx is assigned before initial() because initial() calls SetSource on the existing
-    ' instance before replacing it.
+    ' mCPEx is assigned before initial(); initial() replaces it with a new instance and then
+    ' calls SetSource on that instance.
     mCPEx = New ApiException
     initial()
   End Sub
