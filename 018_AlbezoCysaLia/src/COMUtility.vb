@@ -1061,7 +1061,7 @@ Public Class COMUtility
         If Not Len(nodeName) > 0 Then Exit Sub
         If Not Len(parentName) > 0 Then Exit Sub
 
-        subNode = xmlNode.SelectSingleNode("/" & nodeName)
+        subNode = xmlNode.SelectSingleNode(nodeName)
         If Not subNode Is Nothing Then
             subNode.InnerText = nodeValue
         Else
@@ -1226,10 +1226,10 @@ Public Class COMUtility
                                         ' filled from the incoming item. A non-empty value or
                                         ' text already there is kept.
                                         If existingId.Attribute("value") Is Nothing OrElse existingId.Attribute("value").Value.Trim = String.Empty Then
-                                            existingId.Attribute("value").Value = idItem.Attribute("value").Value.Trim
+                                            existingId.SetAttributeValue("value", idItem.Attribute("value").Value.Trim)
                                         End If
                                         If existingId.Attribute("text") Is Nothing OrElse existingId.Attribute("text").Value.Trim = String.Empty Then
-                                            existingId.Attribute("text").Value = idItem.Attribute("text").Value.Trim
+                                            existingId.SetAttributeValue("text", idItem.Attribute("text").Value.Trim)
                                         End If
                                         ' upd_count counts how many times this call has
                                         ' matched the same existing item. It starts at 1 and
@@ -1511,9 +1511,9 @@ Public Class COMUtility
         If Not isValidBR Then
 
             ' This fallback runs for a name that does not parse as a URI, and it only scans
-            ' for the error code, never the field. A match at index 0 is not used.
+            ' for the error code, never the field.
             iStart = sBrokenRuleName.IndexOf("ApiErrorCode=")
-            If iStart > 0 Then
+            If iStart >= 0 Then
                 ' 13 is the length of "ApiErrorCode=", so iStart moves to the first character
                 ' of the code. The code then runs to the next "&", or to the end of the string
                 ' if there is none.
@@ -1536,10 +1536,10 @@ Public Class COMUtility
                 iStart2 = sErrorDescription.IndexOf("{")
                 iEnds = sErrorDescription.IndexOf("}")
 
-                If iStart2 > 0 And iEnds > 0 Then
+                If iStart2 >= 0 And iEnds > 0 Then
                     ' The slice starts at the first "{" and ends just before the first "}", so
                     ' the opening brace stays in and the closing one is dropped. Both braces
-                    ' must be found after index 0.
+                    ' must be found.
                     sProfileErrorString = sErrorDescription.Substring(iStart2, iEnds - iStart2)
                     saProfileDataErrors = sProfileErrorString.Split(New [String]() {";"}, System.StringSplitOptions.RemoveEmptyEntries)
                     sProfileErrorData = saProfileDataErrors(0).ToString
@@ -1561,7 +1561,7 @@ Public Class COMUtility
             sApiErrorField = sProfileErrorString
         End If
 
-        If Not saProfileDataErrors Is Nothing AndAlso sProfileErrorString.Length <> 0 Then
+        If saProfileDataErrors Is Nothing AndAlso Not String.IsNullOrEmpty(sProfileErrorString) Then
             saProfileDataErrors = sProfileErrorString.Split(New [String]() {";"}, System.StringSplitOptions.RemoveEmptyEntries)
         End If
 
@@ -1571,7 +1571,7 @@ Public Class COMUtility
             saProfileDataField = sProfileErrorData.Split(New [String]() {";"}, System.StringSplitOptions.RemoveEmptyEntries)
             For iIndex = 0 To saProfileDataField.Length - 1
                 sBRNameData = saProfileDataField(iIndex)
-                If Not saProfileDataErrors Is Nothing Then
+                If Not saProfileDataErrors Is Nothing AndAlso iIndex < saProfileDataErrors.Length Then
                     sBRNameField = saProfileDataErrors(iIndex)
                 End If
                 If sBRNameData <> String.Empty Or sBRNameField <> String.Empty Then
