@@ -135,10 +135,10 @@ Friend Class CPMetadata1
                     DuplicateCheck = adoRs.Fields("DuplicateCheck").Value
                     FieldFormat = adoRs.Fields("FieldFormat").Value
                     Hidden = adoRs.Fields("Hidden").Value
-                    ' This query selects *, so the column is read as LockAfterEntry.
+                    ' This query selects *, so the column is read as LockedAfterEntry.
                     ' GetMetadataForEntity reads LockedAfterEntry from its explicit column
                     ' list.
-                    LockedAfterEntry = adoRs.Fields("LockAfterEntry").Value
+                    LockedAfterEntry = adoRs.Fields("LockedAfterEntry").Value
                     ' A field counts as mandatory when either the system flag or the
                     ' configured flag is set.
                     If CBool(adoRs.Fields("SystemMandatory").Value) Or CBool(adoRs.Fields("Mandatory").Value) Then
@@ -159,6 +159,7 @@ Friend Class CPMetadata1
                 adoRs.Close()
             End If
             adoRs = Nothing
+            vRetVal = 0
             mCPEx.SetLogs(CPLogLevelType.Info, vRetVal, "")
 
         Catch ex As Exception
