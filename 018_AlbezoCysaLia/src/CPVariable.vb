@@ -347,7 +347,7 @@ Public Class CPVariable
 			If Item(propertyName).cpDataType = DbType.Boolean Then
 				new_elem.InnerText = CStr(IIf(COMUtility.Empty2DataTypeMini(Item(propertyName).cpValue, Item(propertyName).cpDataType, COMUtility.CPEmptyGuidType.ReturnEmptyString), 1, 0))
 			ElseIf Item(propertyName).cpDataType = DbType.Object Then
-				new_elem.InnerText = CType(Item(propertyName).cpValue, Identity).Id
+				If Not Item(propertyName).cpValue Is Nothing Then new_elem.InnerText = CType(Item(propertyName).cpValue, Identity).Id
 			ElseIf Item(propertyName).cpDataType = DbType.DateTime Then
 				' The date round-trip formats the value with the current culture.
 				new_elem.InnerText = CStr(CDate(COMUtility.Empty2DataTypeMini(Item(propertyName).cpValue, Item(propertyName).cpDataType, COMUtility.CPEmptyGuidType.ReturnEmptyString).ToString))
