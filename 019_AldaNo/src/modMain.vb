@@ -237,6 +237,7 @@ ErrorHandler:
                         If iRetVal <> -1 Then
                             ' Remove the termination date
                             iRetVal = InsertTerminationDate(sResourceId, DBNull.Value)
+                            If iRetVal = -1 Then GoTo RollbackRecord
                             ' Activation is current, set the member as current ( audit is done in function )
                             iRetVal = UpdateWorkgroupMember(sGlobalId, sWorkgroupId, sResourceId, 0, dEffDate, sCreator, sHistoryId, False)
 
@@ -289,6 +290,7 @@ ErrorHandler:
                             If sWMType = "uns" Then
                                 ' If so, set to inactive and remove his email and password if unassigning
                                 iRetVal = UpdateWorkgroupMember(sGlobalId, sWorkgroupId, sResourceId, 0, dEffDate, sCreator, sHistoryId, False)
+                                If iRetVal <> 0 Then GoTo RollbackRecord
                                 iRetVal = RemovePasswordAndEmail(sResourceId)
                             Else
                                 iRetVal = UpdateWorkgroupMember(sGlobalId, sWorkgroupId, sResourceId, 0, dEffDate, sCreator, sHistoryId, True) 'Update Audit is true
@@ -319,10 +321,13 @@ ErrorHandler:
                                         ' Insert/update the termination date
                                         If sWMType = "uns" Then
                                             iRetVal = InsertTerminationDate(sResourceId, dEffDate)
+                                            If iRetVal = -1 Then GoTo RollbackRecord
                                             iRetVal = RemoveApprovers(sResourceId) 'Remove approvers for unassign
+                                            If iRetVal = -1 Then GoTo RollbackRecord
 
                                             ' Change the active one of (audit is done in function)
                                             iRetVal = UpdateWorkgroupMember(sGlobalId, sWorkgroupId, sResourceId, 1, dEffDate, sCreator, sHistoryId, False)
+                                            If iRetVal = -1 Then GoTo RollbackRecord
                                             ' Remove the password and email on unassign event
                                             iRetVal = RemovePasswordAndEmail(sResourceId)
                                         Else
