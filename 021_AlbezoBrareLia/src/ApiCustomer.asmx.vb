@@ -451,6 +451,8 @@ Public Class Customer
 
             aReturn.value = oCustomer.Update()
 
+            mWSEx.CopyError(oCustomer.CPException, False)
+
         Catch ex As Exception
 
             mWSEx.CopyError(ex, False)
@@ -634,7 +636,7 @@ Public Class Customer
             mWSEx.CopyError(ex, False)
         Finally
             apiObj = Nothing
-            aReturn.WSException.CopyError(mWSEx, False)
+            retValue.WSException.CopyError(mWSEx, False)
             mWSEx.WriteLogs(False)
         End Try
 
