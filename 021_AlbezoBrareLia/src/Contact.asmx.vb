@@ -465,6 +465,7 @@ Public Class Contact
             ' returned.
             apiObj = Nothing
             oResult.WSException.CopyError(mWSEx, False)
+            oContact.WSException.CopyError(mWSEx, False)
             mWSEx.WriteLogs(False)
         End Try
 
