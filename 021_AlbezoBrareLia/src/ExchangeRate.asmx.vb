@@ -172,7 +172,7 @@ Public Class ExchangeRate
             apiObj = New ApiExchangeRate
             apiObj.CPConnection = getConnection()
             returnObj.value = apiObj.GetExRate(sBaseCurr, sToCurr, ActionDate)
-            If apiObj Is Nothing Then
+            If returnObj.value Is Nothing Then
                 mWSEx.SetError(-10)
             End If
             mWSEx.CopyError(apiObj.CPException)
