@@ -121,7 +121,7 @@ Public Class Expense
 
             ' Copying CPException after the exception means an API error, when there is one, is
             ' the last error copied into mWSEx.
-            If apiObj.CPException.HasError Then
+            If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then
                 mWSEx.CopyError(apiObj.CPException)
             End If
             ' On failure the value field carries the error number instead of a result, so callers
@@ -161,7 +161,7 @@ Public Class Expense
             mWSEx.CopyError(apiObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
-            If apiObj.CPException.HasError Then
+            If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then
                 mWSEx.CopyError(apiObj.CPException)
             End If
             retVal.value = mWSEx.Number
@@ -201,7 +201,7 @@ Public Class Expense
             mWSEx.CopyError(apiObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
-            If apiObj.CPException.HasError Then
+            If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then
                 mWSEx.CopyError(apiObj.CPException)
             End If
             retVal.value = mWSEx.Number
@@ -532,6 +532,7 @@ Public Class Expense
             ' field.
             oExpense.CPConnection = Me.getConnection()
             retVal.value = oExpense.Update()
+            mWSEx.CopyError(oExpense.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
             ' Zero marks failure here, unlike -1 in Delete and SaveUDF and the error number in
@@ -960,7 +961,7 @@ Public Class Expense
             mWSEx.CopyError(apiObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
-            If apiObj.CPException.HasError Then
+            If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then
                 mWSEx.CopyError(apiObj.CPException)
             End If
             ' As in Add, the value field carries the error number on failure.
