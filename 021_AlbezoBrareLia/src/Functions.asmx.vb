@@ -73,12 +73,12 @@ Public Class Functions
             mWSEx.SetLogs(CPLogLevelType.Detailed, "myFunctionDescription = " & vbCrLf & ApiException.SerializeToXML(myFunctionDescription), "myFunctionDescription")
         End If
 
-        'input validation
-        If IsNothing(myFunctionDescription) Then
-            mWSEx.SetError(-10, "Invalid or missing parameter.", True, "")
-        End If
-
         Try
+            'input validation
+            If IsNothing(myFunctionDescription) Then
+                mWSEx.SetError(-10, "Invalid or missing parameter.", True, "")
+            End If
+
             'instantiate object
             apiObj = New Albezo.CysaLia.ApiFunctionDescription
             apiObj.CPConnection = getConnection()
@@ -122,13 +122,13 @@ Public Class Functions
             mWSEx.SetLogs(CPLogLevelType.Detailed, "myFunctionDescription = " & vbCrLf & ApiException.SerializeToXML(myFunctionDescription), "myFunctionDescription")
         End If
 
-        'input validation
-        If IsNothing(myFunctionDescription) Then
-            resp.value = -10
-            mWSEx.SetError(-10, "Invalid or missing parameter.", True, "")
-        End If
-
         Try
+            'input validation
+            If IsNothing(myFunctionDescription) Then
+                resp.value = -10
+                mWSEx.SetError(-10, "Invalid or missing parameter.", True, "")
+            End If
+
             'instantiate object
             apiObj = New Albezo.CysaLia.ApiFunctionDescription
             apiObj.CPConnection = getConnection()
