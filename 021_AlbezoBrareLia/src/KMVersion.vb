@@ -149,9 +149,9 @@ Public Class KMVersion
         Dim mySF As New StackFrame()
         mWSEx.SetSource(mySF)
         Try
-            mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, mKM.ToString, "mKM")
+            mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, Convert.ToString(mKM), "mKM")
             mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, AttachUpdate.ToString, "AttachUpdate")
-            If mKM Is Nothing Then mWSEx.SetError(-1)
+            If mKM Is Nothing Then mWSEx.SetError(-1, , True)
             apiObj = New ApiKMVersion
             CType(apiObj, APIBase).CPConnection = getConnection()
 
@@ -176,7 +176,7 @@ Public Class KMVersion
         Dim mySF As New StackFrame()
         mWSEx.SetSource(mySF)
         Try
-            mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, sVerId.ToString, "sVerId")
+            mWSEx.SetLogs(Base.UIBase.CPLogLevelType.Entry, sVerId, "sVerId")
             If Not COMUtility.IsValidId(sVerId, True) Then mWSEx.SetError(-10)
 
             apiObj = New ApiKMVersion
@@ -184,7 +184,7 @@ Public Class KMVersion
             oReturn.value = apiObj.LoadKMArticleHist(sVerId)
 
             If Not IsNothing(ResponseSoapContext.Current) Then
-                WriteToDimeAttachment(ResponseSoapContext.Current, apiObj)
+                WriteToDimeAttachment(ResponseSoapContext.Current, oReturn.value)
             Else
                 mWSEx.SetError(-9, " This Knowledge Attachment can only run on a soap site", False)
             End If
