@@ -116,7 +116,7 @@ Public Class KnowledgeManagement
             ' errors reported by the API object reach the caller.
             If Not IsNothing(oDataset) Then 'Make sure that resource name is vaild
                 If Not IsNothing(ResponseSoapContext.Current) Then
-                    WriteToDimeAttachment(ResponseSoapContext.Current, apiObj)
+                    WriteToDimeAttachment(ResponseSoapContext.Current, oDataset)
                     wsReturn.value = oDataset
                 Else
                     mWSEx.SetError(-9, " This Knowledge Attachment could only run on a soap site", False, "")
