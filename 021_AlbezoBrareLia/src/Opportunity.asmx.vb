@@ -150,7 +150,7 @@ Imports Albezo.Base.UIBase
             mWSEx.CopyError(apiObj.CPException, False)
         Catch ex As Exception
             mWSEx.CopyError(ex, False)
-            If Me.apiObj.CPException.HasError() Then
+            If Me.apiObj IsNot Nothing AndAlso Me.apiObj.CPException.HasError() Then
                 mWSEx.CopyError(Me.apiObj.CPException, False)
             End If
             ws.value = mWSEx.Number
