@@ -154,7 +154,7 @@ Public Class Product
             ' in the final branch.
             If IsNothing(ds) Then
                 ret.WSException.SetError(-1)
-            ElseIf ds.Tables.Count <= 0 AndAlso ds.Tables(0).Rows.Count <= 0 Then
+            ElseIf ds.Tables.Count <= 0 OrElse ds.Tables(0).Rows.Count <= 0 Then
                 ret.WSException.SetError(-10)
             Else
                 ret.value = ds
@@ -219,7 +219,7 @@ Public Class Product
             ds = oCPProd.GetProductPrice(sProductId, sProdCatId, sLang)
             If IsNothing(ds) Then
                 ret.WSException.SetError(-1)
-            ElseIf ds.Tables.Count <= 0 AndAlso ds.Tables(0).Rows.Count <= 0 Then
+            ElseIf ds.Tables.Count <= 0 OrElse ds.Tables(0).Rows.Count <= 0 Then
                 ret.WSException.SetError(-10)
             Else
                 ret.value = ds
@@ -253,7 +253,7 @@ Public Class Product
             ds = oCPProd.GetPrefRes()
             If IsNothing(ds) Then
                 ret.WSException.SetError(-1)
-            ElseIf ds.Tables.Count <= 0 AndAlso ds.Tables(0).Rows.Count <= 0 Then
+            ElseIf ds.Tables.Count <= 0 OrElse ds.Tables(0).Rows.Count <= 0 Then
                 ret.WSException.SetError(-10)
             Else
                 ret.value = ds
@@ -291,10 +291,15 @@ Public Class Product
         End If
 
         Try
-            ' ret is replaced wholesale by the GetProductById result. The exception object and the
-            ' P1 log entry set up above are dropped, and logging from here on uses the one
-            ' GetProductById built.
-            ret = Me.GetProductById(Me.GetProductIdByName(sProductName).value)
+            ' When the name lookup succeeds, ret is replaced wholesale by the GetProductById result;
+            ' when it fails, ret takes the lookup's exception object. Either way the exception object
+            ' and the P1 log entry set up above are dropped.
+            Dim idRet As WSString = Me.GetProductIdByName(sProductName)
+            If idRet.WSException.HaveErrors Then
+                ret.WSException = idRet.WSException
+            Else
+                ret = Me.GetProductById(idRet.value)
+            End If
             If ret.WSException.LogLevel > 3 Then
                 ret.WSException.SetLogs(CPLogLevelType.UserDefined, WSException.SerializeToXML(ret.value))
             End If
@@ -356,7 +361,7 @@ Public Class Product
             oCPProd = New CysaLia.ApiProduct
             oCPProd.CPConnection = Me.getConnection
             ret.value = oCPProd.GetProductById(sProductId)
-            If Not IsNothing(ret) Then
+            If Not IsNothing(ret.value) Then
                 If ret.WSException.LogLevel > 3 Then
                     ret.WSException.SetLogs(CPLogLevelType.UserDefined, WSException.SerializeToXML(ret))
                 End If
@@ -396,7 +401,7 @@ Public Class Product
             ds = oCPProd.GetProducts(sCatId, sStatus)
             If IsNothing(ds) Then
                 ret.WSException.SetError(-1)
-            ElseIf ds.Tables.Count <= 0 AndAlso ds.Tables(0).Rows.Count <= 0 Then
+            ElseIf ds.Tables.Count <= 0 OrElse ds.Tables(0).Rows.Count <= 0 Then
                 ret.WSException.SetError(-10)
             Else
                 ret.value = ds
@@ -428,7 +433,7 @@ Public Class Product
             ds = oCPProd.GetProductCategories()
             If IsNothing(ds) Then
                 ret.WSException.SetError(-1)
-            ElseIf ds.Tables.Count <= 0 AndAlso ds.Tables(0).Rows.Count <= 0 Then
+            ElseIf ds.Tables.Count <= 0 OrElse ds.Tables(0).Rows.Count <= 0 Then
                 ret.WSException.SetError(-10)
             Else
                 ret.value = ds
@@ -463,7 +468,7 @@ Public Class Product
             ds = oCPProd.GetProductStatus()
             If IsNothing(ds) Then
                 ret.WSException.SetError(-1)
-            ElseIf ds.Tables.Count <= 0 AndAlso ds.Tables(0).Rows.Count <= 0 Then
+            ElseIf ds.Tables.Count <= 0 OrElse ds.Tables(0).Rows.Count <= 0 Then
                 ret.WSException.SetError(-10)
             Else
                 ret.value = ds
@@ -505,10 +510,10 @@ Public Class Product
         Try
             oCPProd = New CysaLia.ApiProduct
             oCPProd.CPConnection = Me.getConnection
-            ds = oCPProd.GetProductCurrency("")
+            ds = oCPProd.GetProductCurrency(sLang)
             If IsNothing(ds) Then
                 ret.WSException.SetError(-1)
-            ElseIf ds.Tables.Count <= 0 AndAlso ds.Tables(0).Rows.Count <= 0 Then
+            ElseIf ds.Tables.Count <= 0 OrElse ds.Tables(0).Rows.Count <= 0 Then
                 ret.WSException.SetError(-10)
             Else
                 ret.value = ds
@@ -545,7 +550,7 @@ Public Class Product
             ds = oCPProd.GetResource()
             If IsNothing(ds) Then
                 ret.WSException.SetError(-1)
-            ElseIf ds.Tables.Count <= 0 AndAlso ds.Tables(0).Rows.Count <= 0 Then
+            ElseIf ds.Tables.Count <= 0 OrElse ds.Tables(0).Rows.Count <= 0 Then
                 ret.WSException.SetError(-10)
             Else
                 ret.value = ds
@@ -728,6 +733,11 @@ Public Class Product
         sResourceId = COMUtility.ValidatedId(sResourceId)
         If Len(sResourceId) = 0 Then
             ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter, "ResourceId")
+            Return ret
+        End If
+
+        If IsNothing(oCPProd) Then
+            ret.WSException.SetError(-1)
             Return ret
         End If
 
@@ -1049,6 +1059,7 @@ Public Class Product
         s = Nothing
         If mWSEx.LogLevel > 0 Then ret.WSException.LogLevel = mWSEx.LogLevel
         Try
+            trc.CPConnection = Me.getConnection
             ret.value = trc.GetProductCurrency(sLang)
             If ret.WSException.LogLevel > 3 Then
                 ret.WSException.SetLogs(CPLogLevelType.UserDefined, WSException.SerializeToXML(ret))
