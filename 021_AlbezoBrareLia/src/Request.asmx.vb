@@ -88,7 +88,7 @@ Public Class Request
             mWSEx.CopyError(apiObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
-            If apiObj.CPException.HasError Then
+            If Not apiObj Is Nothing AndAlso apiObj.CPException.HasError Then
                 mWSEx.CopyError(apiObj.CPException)
             End If
             oReturn.value = mWSEx.Number
@@ -459,7 +459,7 @@ Public Class Request
             mWSEx.CopyError(apiObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
-            If apiObj.CPException.HasError Then
+            If Not apiObj Is Nothing AndAlso apiObj.CPException.HasError Then
                 mWSEx.CopyError(apiObj.CPException)
             End If
             oReturn.value = mWSEx.Number
@@ -756,6 +756,7 @@ Public Class Request
             apiObj = New ApiRequest()
             apiObj.CPConnection = getConnection()
             oReturn.value = apiObj.GetRequests(sCustomerName, sCustomerId, sProductName, sProductId, sEngagementName, sEngagementId, sProjectName, sProjectId, sRequestType, sPriorityId, sCategoryId, sSubCategoryId)
+            mWSEx.CopyError(apiObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
         Finally
@@ -977,8 +978,10 @@ Public Class Request
                 Microsoft.Web.Services2.RequestSoapContext.Current.Attachments.Clear()
 
                 oReturn.value = apiObj.UploadAttachment(sRequestId, sName, sDesc, sFileName, iShared, bytes)
+                mWSEx.CopyError(apiObj.CPException)
             Else
                 oReturn.WSException.SetLogs(CPLogLevelType.CPLogError, "No Attachments found to upload.", "Upload Failed")
+                mWSEx.SetError(CPErrorEnum.CP_E_MISSING_OR_INVALID_PARAMETERS, "No Attachments found to upload.")
             End If
         Catch ex As Exception
             mWSEx.CopyError(ex)
