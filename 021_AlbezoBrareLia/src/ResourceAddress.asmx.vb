@@ -186,7 +186,7 @@ Public Class ResourceAddress
 
         Finally
             apiObj = Nothing
-            resp.WSException.CopyError(mWSEx, False)
+            resp2.WSException.CopyError(mWSEx, False)
             mWSEx.WriteLogs(False)
         End Try
         Return resp2
