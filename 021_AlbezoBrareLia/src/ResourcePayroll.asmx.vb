@@ -183,7 +183,7 @@ Public Class ResourcePayroll
 
         Finally
             apiObj = Nothing
-            resp.WSException.CopyError(mWSEx, False)
+            resp2.WSException.CopyError(mWSEx, False)
             mWSEx.WriteLogs(False)
         End Try
         Return resp2
