@@ -221,7 +221,7 @@ Public Class ResourceRate
 
         Finally
             apiObj = Nothing
-            resp.WSException.CopyError(mWSEx, False)
+            resp2.WSException.CopyError(mWSEx, False)
             mWSEx.WriteLogs(False)
         End Try
         Return resp2
