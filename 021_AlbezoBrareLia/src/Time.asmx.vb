@@ -492,7 +492,7 @@ Public Class Time
     End Function
 
     ''' <summary>
-    ''' The caller's ApiTime is updated directly. Only an exception, and no error recorded on
+    ''' The caller's ApiTime is updated directly. An exception, or an error recorded on
     ''' oTime.CPException, reaches the response.
     ''' </summary>
     <WebMethod()> Public Function Update(ByVal oTime As ApiTime) As WSInt32
@@ -510,6 +510,7 @@ Public Class Time
             ' before Update.
             oTime.CPConnection = getConnection()
             oWSReturn.value = oTime.Update()
+            mWSEx.CopyError(oTime.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
             oWSReturn.value = Nothing
