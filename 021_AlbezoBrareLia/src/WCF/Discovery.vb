@@ -11,7 +11,7 @@ Namespace WCF
             If String.Equals(autType, "AppAuth", StringComparison.InvariantCultureIgnoreCase) Then
                 rtnVal.AuthorizationType = AuthorizationTypeEnum.AppAuth
             Else
-                Select Case stsName.ToUpperInvariant()
+                Select Case If(stsName, String.Empty).ToUpperInvariant()
                     Case "RP-STS_ISAPI"
                         rtnVal.AuthorizationType = AuthorizationTypeEnum.SSO_ISAPI
                     Case "RP-STS_ADFS"
