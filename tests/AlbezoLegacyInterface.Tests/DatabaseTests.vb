@@ -76,13 +76,14 @@ Public Class DatabaseTests
     End Sub
 
     ''' <summary>
-    ''' BuildTree reads its rows from the session's database; when that fails it logs and hands
-    ''' back no document instead of raising.
+    ''' BuildTree reads its rows from the session's database; when that fails it logs the error
+    ''' and raises it to the caller.
     ''' </summary>
     <Fact>
-    Public Sub BuildTreeGivesNoDocumentWithoutItsRows()
+    Public Sub BuildTreeRaisesWithoutItsRows()
         Dim oTree As Object = CreateObject("DesubmitTime.BuildTree")
-        Assert.Null(oTree.LoadTreeViewByTypes("{00000000-0000-0000-0000-000000000001}", "{00000000-0000-0000-0000-000000000002}", "Client", 0, #1/1/2024#, #1/31/2024#))
+        Dim noRows = Assert.ThrowsAny(Of Exception)(Function() oTree.LoadTreeViewByTypes("{00000000-0000-0000-0000-000000000001}", "{00000000-0000-0000-0000-000000000002}", "Client", 0, #1/1/2024#, #1/31/2024#))
+        Assert.Contains("SqlClient Data Provider", noRows.Message)
     End Sub
 
     ''' <summary>
