@@ -1,0 +1,18 @@
+Imports Xunit
+
+''' <summary>
+''' ApiContact: the checks of its input run before any lookup, and a failed check ends the call with
+''' its own code in the return value and in CPException.
+''' </summary>
+Public Class ApiContactTests
+
+    <Fact>
+    Public Sub GetIdByUDFText_StopsAtAnEmptyFieldOrValue()
+        Dim contact As New ApiContact()
+
+        Assert.Equal("", contact.GetIdByUDFText("", "PL-7"))
+
+        Assert.Equal(-7, contact.CPException.Number)
+    End Sub
+
+End Class
