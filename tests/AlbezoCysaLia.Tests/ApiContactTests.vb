@@ -15,4 +15,14 @@ Public Class ApiContactTests
         Assert.Equal(-7, contact.CPException.Number)
     End Sub
 
+    <Fact>
+    Public Sub UpdateContact_ReturnsTheInvalidIdCode()
+        Dim contact As New ApiContact()
+        contact.ContactId = "C-1"
+        contact.CPConnection = ConnectedAsWebService()
+
+        Assert.Equal(-160, contact.UpdateContact(contact))
+        Assert.Equal(-160, contact.CPException.Number)
+    End Sub
+
 End Class
