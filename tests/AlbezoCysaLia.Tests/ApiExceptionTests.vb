@@ -83,4 +83,21 @@ Public Class ApiExceptionTests
         Assert.DoesNotContain("not written", File.ReadAllText(TodaysLogFile()))
     End Sub
 
+    <Fact>
+    Public Sub LogPath_EndsARootedBackslashPathWithItsSeparator()
+        Dim ex As New ApiException()
+        ex.LogPath = "\\logserver\api\logs"
+        Assert.Equal("\\logserver\api\logs\", ex.LogPath)
+        ex.LogPath = "D:\logs"
+        Assert.Equal("D:\logs\", ex.LogPath)
+    End Sub
+
+    <Fact>
+    Public Sub CopyError_OfNoExceptionChangesNothing()
+        Dim ex As New ApiException()
+        Dim none As Exception = Nothing
+        Assert.Equal(-1, ex.CopyError(none, True))
+        Assert.False(ex.HasError())
+    End Sub
+
 End Class
