@@ -32,4 +32,26 @@ Public Class COMUtilityTests
         Assert.Null(COMUtility.Recordset2DataSet("not a recordset"))
     End Sub
 
+    ''' <summary>
+    ''' A broken rule's API error code and field: the metadata rules name them in the rule's URI
+    ''' (codes and fields in the same order), older rules in the rule name or the description.
+    ''' </summary>
+    <Fact>
+    Public Sub GetApiErrorCode_PairsEachCodeWithItsField()
+        StartWebRuntime()
+        Dim sField As String = String.Empty
+
+        Assert.Equal(-17S, COMUtility.GetApiErrorCode("rule://TimeEntity/Description?ApiErrorCode=-80;-81&ApiErrorField=Description;Comments", "Required.", sField))
+        Assert.Equal("Required. -80: Description; -81: Comments", sField)
+
+        ' A rule name that is no URI and starts with the code.
+        Assert.Equal(-17S, COMUtility.GetApiErrorCode("ApiErrorCode=-80", "Required.", sField))
+        Assert.Equal("Required. -80: ", sField)
+
+        ' A description that starts with its code and field block.
+        sField = Nothing
+        Assert.Equal(-17S, COMUtility.GetApiErrorCode("Required", "{ApiErrorCode=-80;ApiErrorField=Phone}", sField))
+        Assert.StartsWith("{ApiErrorCode=-80;ApiErrorField=Phone} -80:", sField)
+    End Sub
+
 End Class
