@@ -159,7 +159,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = mWSEx.Number
     Finally
       apiObj = Nothing
@@ -193,7 +193,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = False
     Finally
       apiObj = Nothing
@@ -232,7 +232,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = Nothing
     Finally
       apiObj = Nothing
@@ -334,7 +334,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = mWSEx.Number
     Finally
       apiObj = Nothing
@@ -491,7 +491,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = String.Empty
     Finally
       apiObj = Nothing
@@ -529,7 +529,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
 
     Finally
       apiObj = Nothing
@@ -560,7 +560,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
     Finally
       apiObj = Nothing
       oReturn.WSException.CopyError(mWSEx, False)
@@ -617,7 +617,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = String.Empty
     Finally
       apiObj = Nothing
@@ -654,7 +654,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = String.Empty
     Finally
       apiObj = Nothing
@@ -685,7 +685,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
     Finally
       apiObj = Nothing
       oReturn.WSException.CopyError(mWSEx, False)
@@ -741,7 +741,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = mWSEx.Number
     Finally
       apiObj = Nothing
@@ -777,7 +777,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = mWSEx.Number
     Finally
       apiObj = Nothing
@@ -838,7 +838,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = mWSEx.Number
     Finally
       apiObj = Nothing
@@ -873,7 +873,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = mWSEx.Number
     Finally
       apiObj = Nothing
@@ -907,7 +907,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = mWSEx.Number
     Finally
       apiObj = Nothing
@@ -949,11 +949,11 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       iResult.value = mWSEx.Number
     Finally
       apiObj = Nothing
-      iResult.WSException.CopyError(mWSEx, False)
+      oReturn.WSException.CopyError(mWSEx, False)
       mWSEx.WriteLogs(False)
     End Try
     Return oReturn
@@ -980,7 +980,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = mWSEx.Number
     Finally
       apiObj = Nothing
@@ -1017,7 +1017,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       oReturn.value = Nothing
     Finally
       ' Errors are copied into the result only when one occurred. On success its WSException
@@ -1101,7 +1101,7 @@ Public Class Resource
       mWSEx.CopyError(apiObj.CPException, False)
     Catch ex As Exception
       mWSEx.CopyError(ex, False)
-      If apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
+      If apiObj IsNot Nothing AndAlso apiObj.CPException.HasError Then mWSEx.CopyError(apiObj.CPException, False)
       ' After an exception the value is replaced by the error number, which overrides both the
       ' preset -1 and the -7 above.
       oReturn.value = mWSEx.Number
