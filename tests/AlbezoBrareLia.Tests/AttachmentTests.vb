@@ -43,9 +43,10 @@ Public Class AttachmentTests
     Public Sub UploadTakesTheAttachmentOfTheDimeMessageToTheRequest()
         SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now)
 
-        ' Without an attachment there is nothing to hand on: no error, nothing uploaded.
+        ' Without an attachment there is nothing to hand on: nothing uploaded, and the reply says so (-7).
         Dim nothing_ = Upload(Nothing)
-        Assert.Equal("false", Value(nothing_, "HaveErrors"))
+        Assert.Equal("true", Value(nothing_, "HaveErrors"))
+        Assert.Equal("-7", Value(nothing_, "Number"))
 
         ' With one, ApiRequest.UploadAttachment stores it, in the database that does not answer here.
         Dim stored = Upload(Encoding.UTF8.GetBytes("minutes of the kick-off meeting"))
