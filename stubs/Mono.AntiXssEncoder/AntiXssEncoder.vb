@@ -1,9 +1,10 @@
 ' Stand-in for System.Web.Security.AntiXss.AntiXssEncoder on Mono.
 ' Mono's System.Web has no AntiXssEncoder, so every method that names it fails there with
 ' TypeLoadException (011 Utility.ConvToHTML, CP_encodeURL and, through them, Download). This file is
-' compiled into 011 (AlbezoCommonServices) and 016 (AlbezoLegacyInterface: Utility.Main's HTML
-' encoding) as source, where it takes the place of System.Web's class
-' (Friend, so that parts referencing 011 and System.Web see no second AntiXssEncoder).
+' compiled into 011 (AlbezoCommonServices), 016 (AlbezoLegacyInterface: Utility.Main's HTML
+' encoding) and 018 (AlbezoCysaLia: COMUtility.CleanXMLString) as source, where it takes the place
+' of System.Web's class (Friend, so that parts referencing 011 and System.Web see no second
+' AntiXssEncoder).
 ' Only the members the suite calls are here; each does the encoding itself.
 Imports System.Text
 
@@ -68,6 +69,23 @@ Namespace Global.System.Web.Security.AntiXss
             Return sb.ToString()
         End Function
 
+
+        ''' <summary>
+        ''' XML-encodes element text: as HtmlEncode, with the apostrophe as &amp;apos;.
+        ''' </summary>
+        Public Shared Function XmlEncode(ByVal input As String) As String
+            If String.IsNullOrEmpty(input) Then
+                Return input
+            End If
+            Return HtmlEncode(input, False).Replace("&#39;", "&apos;")
+        End Function
+
+        ''' <summary>
+        ''' XML-encodes an attribute value, as XmlEncode does element text.
+        ''' </summary>
+        Public Shared Function XmlAttributeEncode(ByVal input As String) As String
+            Return XmlEncode(input)
+        End Function
     End Class
 
 End Namespace

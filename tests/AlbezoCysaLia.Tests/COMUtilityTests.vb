@@ -54,4 +54,18 @@ Public Class COMUtilityTests
         Assert.StartsWith("{ApiErrorCode=-80;ApiErrorField=Phone} -80:", sField)
     End Sub
 
+    ''' <summary>
+    ''' Every *ByXML call cleans its XML first: text and attribute values are written back encoded,
+    ''' so the cleaned XML reads the same values; comments are dropped.
+    ''' </summary>
+    <Fact>
+    Public Sub CleanXMLString_WritesTheValuesBackEncoded()
+        Dim doc As New System.Xml.XmlDocument()
+        doc.LoadXml(COMUtility.CleanXMLString("<contact id=""a&amp;b""><name>O'Brien &amp; Søn &lt;1&gt;</name><!-- note --></contact>"))
+
+        Assert.Equal("a&b", doc.DocumentElement.GetAttribute("id"))
+        Assert.Equal("O'Brien & Søn <1>", doc.DocumentElement("name").InnerText)
+        Assert.Equal(1, doc.DocumentElement.ChildNodes.Count)
+    End Sub
+
 End Class
