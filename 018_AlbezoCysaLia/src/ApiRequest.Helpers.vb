@@ -12,6 +12,14 @@ Partial Public Class ApiRequest
 
 #Region "Private Methods"
 
+    ''' <summary>
+    ''' Every new instance starts from initial, as the other API objects do.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New()
+        Call initial()
+    End Sub
+
     Private Shadows Sub initial()
         If mCPVars Is Nothing Then
             mCPVars = New CPVariable
