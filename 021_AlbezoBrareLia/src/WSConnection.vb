@@ -166,6 +166,21 @@ Public Class WSConnection
                     End If
                 End If
 
+                ''check password against the issued token
+                If apiUser1 IsNot Nothing Then
+                    Dim tokenOk As Boolean = Len(sPwd) > 0
+                    If tokenOk AndAlso _UseCache Then
+                        tokenOk = String.Equals(apiUser1.AccessToken, sPwd)
+                    ElseIf tokenOk Then
+                        Dim sSource As String = EnDecryptConnection(sPwd, False, apiUser1.UserId)
+                        tokenOk = Len(sSource) > 0 AndAlso Left(sSource, Len(_PublicKey)) = _PublicKey
+                    End If
+                    If Not tokenOk Then
+                        apiUser1 = Nothing
+                        mEx.SetError(-2002, "", True, "")
+                    End If
+                End If
+
                 ''check timestamp if password is valid
                 If apiUser1 IsNot Nothing Then
                     If _TokenExpiry > 0 AndAlso Not checkTimeStamp(apiUser1.UserId, apiUser1.AccessToken) Then

@@ -28,8 +28,8 @@ Public Class AttachmentTests
         End Using
     End Function
 
-    Private Shared Function Upload(ByVal attachment As Byte()) As Xml.XmlDocument
-        Dim envelope As String = Soap.Envelope(RequestNs, "UploadAttachment", UsernameToken(User, "access token"),
+    Private Shared Function Upload(ByVal token As String, ByVal attachment As Byte()) As Xml.XmlDocument
+        Dim envelope As String = Soap.Envelope(RequestNs, "UploadAttachment", UsernameToken(User, token),
             {"sRequestId", Guid.NewGuid().ToString(), "sName", "notes", "sDesc", "meeting notes", "sFileName", "notes.txt", "iShared", "1"})
         Dim records As New List(Of Tuple(Of Integer, String, Byte()))
         records.Add(Tuple.Create(2, "http://schemas.xmlsoap.org/soap/envelope/", Encoding.UTF8.GetBytes(envelope)))
@@ -41,15 +41,15 @@ Public Class AttachmentTests
 
     <Fact>
     Public Sub UploadTakesTheAttachmentOfTheDimeMessageToTheRequest()
-        SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now)
+        Dim token As String = SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now)
 
         ' Without an attachment there is nothing to hand on: nothing uploaded, and the reply says so (-7).
-        Dim nothing_ = Upload(Nothing)
+        Dim nothing_ = Upload(token, Nothing)
         Assert.Equal("true", Value(nothing_, "HaveErrors"))
         Assert.Equal("-7", Value(nothing_, "Number"))
 
         ' With one, ApiRequest.UploadAttachment stores it, in the database that does not answer here.
-        Dim stored = Upload(Encoding.UTF8.GetBytes("minutes of the kick-off meeting"))
+        Dim stored = Upload(token, Encoding.UTF8.GetBytes("minutes of the kick-off meeting"))
         Assert.Equal("true", Value(stored, "HaveErrors"))
         Assert.NotEqual("-25", Value(stored, "Number"))
     End Sub

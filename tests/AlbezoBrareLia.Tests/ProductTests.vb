@@ -15,8 +15,8 @@ Public Class ProductTests
 
     <Fact>
     Public Sub GetProdCurGoesOnWithTheLoggedInUsersConnection()
-        SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now)
-        Dim reply = Call_("Product.asmx", ProductNs, "GetProdCur", UsernameToken(User, "access token"), "sLang", "ENU")
+        Dim token As String = SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now)
+        Dim reply = Call_("Product.asmx", ProductNs, "GetProdCur", UsernameToken(User, token), "sLang", "ENU")
         Assert.Null(Value(reply, "faultstring"))
         ' With the user's connection the list is asked of the data portal (no SQL Server here).
         Assert.StartsWith("DataPortal.Fetch failed", Value(reply, "Message"))

@@ -12,12 +12,12 @@ Public Class SecurityTests
     <Fact>
     Public Sub TokenOlderThanTokenExpiryGetsNoConnection()
         ' TokenExpiry is 3600 seconds in web.config.
-        SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now.AddSeconds(-3700))
-        Dim expired = Call_("ApiCustomer.asmx", CustomerNs, "Exists", UsernameToken(User, "access token"), "sId", SomeId)
+        Dim token As String = SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now.AddSeconds(-3700))
+        Dim expired = Call_("ApiCustomer.asmx", CustomerNs, "Exists", UsernameToken(User, token), "sId", SomeId)
         Assert.Equal("-25", Value(expired, "Number"))
 
-        SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now.AddSeconds(-3500))
-        Dim valid = Call_("ApiCustomer.asmx", CustomerNs, "Exists", UsernameToken(User, "access token"), "sId", SomeId)
+        token = SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now.AddSeconds(-3500))
+        Dim valid = Call_("ApiCustomer.asmx", CustomerNs, "Exists", UsernameToken(User, token), "sId", SomeId)
         Assert.NotEqual("-25", Value(valid, "Number"))
     End Sub
 

@@ -34,8 +34,8 @@ Public Class ServiceAreaTests
         Dim anonymous = Call_(asmx, ns, method, "", args)
         Assert.Equal("-25", Value(anonymous, "Number"))
 
-        SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now)
-        Dim loggedIn = Call_(asmx, ns, method, UsernameToken(User, "access token"), args)
+        Dim token As String = SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now)
+        Dim loggedIn = Call_(asmx, ns, method, UsernameToken(User, token), args)
         Assert.Null(Value(loggedIn, "faultstring"))
         Assert.NotEqual("-25", Value(loggedIn, "Number"))
         Assert.EndsWith("." & method, Value(loggedIn, "Source"))

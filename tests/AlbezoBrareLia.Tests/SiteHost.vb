@@ -79,15 +79,17 @@ Public NotInheritable Class SiteHost
     ''' <summary>
     ''' Puts a logged-in user in the site's cache, as WSLogin.Login leaves it there (key: the user id in lower
     ''' case): its access token is the PublicKey setting and the login time, encrypted under the user id.
+    ''' Returns that token, which the user's calls carry as their password.
     ''' </summary>
-    Public Sub LogIn(ByVal userId As String, ByVal password As String, ByVal loginTime As Date)
+    Public Function LogIn(ByVal userId As String, ByVal password As String, ByVal loginTime As Date) As String
         Dim crypto As New Albezo.CommonServices.Crypto
         crypto.GenerateKey(userId)
         Dim user As New Albezo.CysaLia.ApiUser With {.UserId = userId, .LoginId = "tester@example.com",
             .AccessToken = crypto.Encrypt(System.Configuration.ConfigurationManager.AppSettings("PublicKey") & loginTime.ToString())}
         user.LoginPassword = password
         HttpRuntime.Cache.Insert(userId.ToLower(), user)
-    End Sub
+        Return user.AccessToken
+    End Function
 
     ''' <summary>Handles an exception with one of the site's Enterprise Library exception policies.</summary>
     Public Function HandleWithPolicy(ByVal message As String, ByVal policy As String) As Boolean
