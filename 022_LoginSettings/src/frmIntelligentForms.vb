@@ -169,12 +169,12 @@ Public Class frmIntelligentForms
             ' A False result means UpdateInfinitiDB stopped at its first failing statement. The
             ' statements after that one were never run.
             If (ret = True) Then
+                dbAccessLoginSettings.CommitTran()
                 MessageBox.Show("Successful update. ", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
                 dbAccessLoginSettings.RollbackTran()
                 MessageBox.Show(retMessage, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
             End If
-            dbAccessLoginSettings.CommitTran()
         Finally
             ' The DBAccess is disposed even when an update throws.
             If dbAccessLoginSettings IsNot Nothing Then
