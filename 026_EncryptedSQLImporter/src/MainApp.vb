@@ -41,9 +41,9 @@ Module MainApp
 				msAppName = Path.GetFileNameWithoutExtension(args(0))
 
 				For i = 1 To args.Count - 1
-					' A value is cut at its second "=", so "password=a=b" yields "a". Any argument
+					' A value runs from the first "=" to the end, so "password=a=b" yields "a=b". Any argument
 					' without "=" becomes the DLL file, and the last one wins.
-					Parts = args(i).Split("="c)
+					Parts = args(i).Split(New Char() {"="c}, 2)
 					If Parts.Length > 1 Then
 						Select Case Parts(0).ToUpper
 							Case "SERVER" : msServer = Parts(1)
