@@ -131,7 +131,7 @@ Public Class frmImport
 
         Else
             ' Verify the logins and Database and schema connections
-            iReturn = SQLLoginCheck(txtServerName.Text, txtDatabase.Text, txtSQLId.Text, txtPassword.Text, MainApp.msLogFile, False)
+            iReturn = SQLLoginCheck(txtServerName.Text, txtDatabase.Text, txtSQLId.Text, txtPassword.Text, MainApp.msLogFile, MainApp.bSilent)
 
             ' SQLLoginCheck returns only 1 or -1, so the package starts only after every check
             ' has passed.
@@ -197,10 +197,10 @@ Public Class frmImport
         ElseIf String.IsNullOrEmpty(strDatabase.Trim) Then
             WriteToLogFile(MainApp.msLogFile, "Database name is required.", Not bSilent)
             Return -1
-        ElseIf String.IsNullOrEmpty(userID.Trim) Then
+        ElseIf Not RadioButtonNTLM.Checked AndAlso String.IsNullOrEmpty(userID.Trim) Then
             WriteToLogFile(strLogFile, "User Id is required.", Not bSilent)
             Return -1
-        ElseIf String.IsNullOrEmpty(password.Trim) Then
+        ElseIf Not RadioButtonNTLM.Checked AndAlso String.IsNullOrEmpty(password.Trim) Then
             WriteToLogFile(strLogFile, "Password is required.", Not bSilent)
             Return -1
         End If
@@ -270,7 +270,11 @@ Public Class frmImport
                 ' has been resolved.
                 If strDB.Length > 0 Then
 
-                    connStr = "server=" & serverName & ";" + "uid=" & userID & ";pwd= " & password & ";database=" & strDB
+                    If userID = "" And password = "" Then
+                        connStr = "server=" & serverName & ";" + "Trusted_Connection=Yes;database=" & strDB
+                    Else
+                        connStr = "server=" & serverName & ";" + "uid=" & userID & ";pwd= " & password & ";database=" & strDB
+                    End If
 
                     Using con2 As SqlConnection = New SqlConnection(connStr)
                         con2.Open()
@@ -280,6 +284,7 @@ Public Class frmImport
                         If Not bReleaseMode And Not bHasSysAdmin Then
 
                             For Each sRole As String In DBRole
+                                If sRole.Trim.Length = 0 Then Continue For
 
                                 Using cmd As SqlCommand = New SqlCommand("SELECT ISNULL(IS_ROLEMEMBER(@DatabaseRole, SESSION_USER) ,0)", con2)
 
@@ -464,6 +469,7 @@ Public Class frmImport
         If dlgSaveAs.ShowDialog() = DialogResult.OK Then
             'show the file name on the source file text box
             txtLogFile.Text = dlgSaveAs.FileName.Trim
+            MainApp.msLogFile = txtLogFile.Text
         End If
     End Sub
 
