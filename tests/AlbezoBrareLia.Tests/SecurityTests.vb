@@ -22,6 +22,15 @@ Public Class SecurityTests
     End Sub
 
     <Fact>
+    Public Sub PasswordOtherThanTheIssuedTokenGetsNoConnection()
+        SiteHost.Site.LogIn("{" & User & "}", "web password", Date.Now)
+        Dim guessed = Call_("ApiCustomer.asmx", CustomerNs, "Exists", UsernameToken(User, "guessed"), "sId", SomeId)
+        Assert.Equal("-25", Value(guessed, "Number"))
+        Dim empty = Call_("ApiCustomer.asmx", CustomerNs, "Exists", UsernameToken(User, ""), "sId", SomeId)
+        Assert.Equal("-25", Value(empty, "Number"))
+    End Sub
+
+    <Fact>
     Public Sub SessionLoginIsSignedWithTheSharedSecret()
         Dim wsSession As Guid = Guid.NewGuid()
         Dim apiSession As Guid = Guid.NewGuid()
