@@ -68,6 +68,25 @@ Public Class FrmImportTests
     End Sub
 
     <Fact>
+    Public Sub StartUpdateWithWindowsLoginAsksForNoUserIdAndConnects()
+        Dim dll As String = CopyAs(MigrationDll, MigrationDll)
+        Using drv As New ModalDriver
+            Using frm As New frmImport
+                frm.Show()
+                drv.QueueFile(dll)
+                Ctl(Of Button)(frm, "cmdSrcBrowse").PerformClick()
+                Ctl(Of TextBox)(frm, "txtServerName").Text = "127.0.0.1,1"
+                Ctl(Of TextBox)(frm, "txtDatabase").Text = "Albezo"
+                Ctl(Of RadioButton)(frm, "RadioButtonNTLM").Checked = True
+                Ctl(Of Button)(frm, "cmdImport").PerformClick()
+
+                ' No SQL Server answers here: the message is the connection's error.
+                Assert.NotEqual("User Id is required.", Assert.Single(drv.Messages))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InitPackageChecksThePackageThenConnects()
         Dim log As String = Path.Combine(NewFolder(), "init.log")
         Dim init As Func(Of String, Object) = Function(file) Run("SQLImpMain", "InitPackage", "127.0.0.1,1", "Albezo", "sa", "pw", file, log, True, "SQLImport", True)
