@@ -14,7 +14,7 @@ Public Class ApiResourcePayrollTests
 
         ' The resource entity is read through the data portal, which fails here without its server.
         Assert.Throws(Of ApiException)(Function() payroll.GetById())
-        Assert.Contains("ResourceEntity.GetResource", payroll.CPException.StackTrace)
+        Assert.Contains("Csla.DataPortal.Run", payroll.CPException.StackTrace)
     End Sub
 
 End Class
