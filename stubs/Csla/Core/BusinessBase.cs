@@ -350,16 +350,16 @@ namespace Csla.Core
         {
             if (ReferenceEquals(oldValue, newValue))
                 return;
-            if (FieldDataManagerChild(oldValue))
+            if (IsChildObject(oldValue))
                 UnhookChildEvents(oldValue);
-            if (FieldDataManagerChild(newValue))
+            if (IsChildObject(newValue))
             {
                 SetChildParent(newValue);
                 HookChildEvents(newValue);
             }
         }
 
-        private static bool FieldDataManagerChild(object value)
+        private static bool IsChildObject(object value)
         {
             return global::Csla.Core.FieldManager.FieldDataManager.IsChildObject(value);
         }
