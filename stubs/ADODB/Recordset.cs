@@ -97,8 +97,8 @@ namespace ADODB
             else if (Source is string sql && !string.IsNullOrEmpty(sql))
             {
                 var connection = ActiveConnection is System.Reflection.Missing ? this.ActiveConnection : ActiveConnection;
-                var text = new Command { ActiveConnection = connection, CommandText = sql, CommandType = CommandTypeEnum.adCmdText };
-                Fill(text, Options == -1 ? 0 : Options & 0x0F);
+                var textCommand = new Command { ActiveConnection = connection, CommandText = sql, CommandType = CommandTypeEnum.adCmdText };
+                Fill(textCommand, Options == -1 ? 0 : Options & 0x0F);
             }
             else
             {
