@@ -79,7 +79,7 @@ namespace ADODB
                 for (var i = 0; i < values.Length && i < this.Parameters.Count; i++)
                     this.Parameters[i].Value = values[i];
 
-            var options = Options == -1 ? 0 : Options;
+            var options = Options == (int)CommandTypeEnum.adCmdUnspecified ? 0 : Options;
             if ((options & (int)ExecuteOptionEnum.adExecuteStream) != 0)
             {
                 if (!(Properties["Output Stream"].Value is Stream output))
@@ -98,7 +98,7 @@ namespace ADODB
         {
             if (connection == null)
                 throw AdoError.Make(3709, "The connection cannot be used to perform this operation. It is either closed or invalid in this context.");
-            var type = commandType == 0 || commandType == -1 ? (int)CommandType : commandType;
+            var type = commandType == 0 || commandType == (int)CommandTypeEnum.adCmdUnspecified ? (int)CommandType : commandType;
             var command = connection.CreateSqlCommand();
             command.CommandTimeout = CommandTimeout;
             command.CommandType = System.Data.CommandType.Text;

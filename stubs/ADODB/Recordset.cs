@@ -92,13 +92,13 @@ namespace ADODB
             if (LockType != LockTypeEnum.adLockUnspecified) this.LockType = LockType;
             if (Source is Command command)
             {
-                Fill(command, Options == -1 ? 0 : Options & 0x0F);
+                Fill(command, Options == (int)CommandTypeEnum.adCmdUnspecified ? 0 : Options & 0x0F);
             }
             else if (Source is string sql && !string.IsNullOrEmpty(sql))
             {
                 var connection = ActiveConnection is System.Reflection.Missing ? this.ActiveConnection : ActiveConnection;
                 var textCommand = new Command { ActiveConnection = connection, CommandText = sql, CommandType = CommandTypeEnum.adCmdText };
-                Fill(textCommand, Options == -1 ? 0 : Options & 0x0F);
+                Fill(textCommand, Options == (int)CommandTypeEnum.adCmdUnspecified ? 0 : Options & 0x0F);
             }
             else
             {
