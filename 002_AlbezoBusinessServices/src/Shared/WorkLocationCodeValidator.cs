@@ -59,9 +59,9 @@ namespace Albezo.BusinessServices.Shared
         public T AssignWorkDefaults(T entity)
         {
             if (entity == null) return entity;
-            // The cast is an identity cast, so returnEntity is the same reference when T is a
-            // reference type and the caller's entity is modified in place.
-            var returnEntity = (T)entity;
+            // returnEntity is the same reference when T is a reference type, so the caller's
+            // entity is modified in place.
+            var returnEntity = entity;
 
             // With no defaults found nothing is assigned and the entity comes back exactly as
             // given.

@@ -774,7 +774,7 @@ namespace Albezo.BusinessServices.Task
 				{
 					// For the nullable case, a null model date clears the property instead of
 					// assigning an empty SmartDate.
-					var smartDateValue = entityPropertyValues.ModelValue == null ? (SmartDate?)default(SmartDate?) : (SmartDate?)((DateTime)entityPropertyValues.ModelValue);
+					var smartDateValue = entityPropertyValues.ModelValue == null ? default(SmartDate?) : (SmartDate?)((DateTime)entityPropertyValues.ModelValue);
 
 					if (IsValueModified(entityPropertyValues.PropertyInfo, entity, smartDateValue))
 					{

@@ -59,7 +59,7 @@ namespace Albezo.BusinessServices.Timesheet
 		#region Business Properties
 
 		/*Changes for PND - Jira - 8179*/
-		public static readonly PropertyInfo<string> PNDUnitTypeProperty = RegisterProperty<string>(p => ((TimeEntity)p).PNDUnitType);
+		public static readonly PropertyInfo<string> PNDUnitTypeProperty = RegisterProperty<string>(p => p.PNDUnitType);
 
 		/// <summary>
 		/// Gets and sets the PND unit type
@@ -73,7 +73,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Invoice Status
 		/// </summary>
-		public static readonly PropertyInfo<int> InvoiceStatusProperty = RegisterProperty<int>(p => ((TimeEntity)p).InvoiceStatus);
+		public static readonly PropertyInfo<int> InvoiceStatusProperty = RegisterProperty<int>(p => p.InvoiceStatus);
 
 		/// <summary>
 		/// Invoice Status
@@ -88,7 +88,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Time Id
 		/// </summary>
-		public static readonly PropertyInfo<Guid> TimeIdProperty = RegisterProperty<Guid>(p => ((TimeEntity)p).TimeId);
+		public static readonly PropertyInfo<Guid> TimeIdProperty = RegisterProperty<Guid>(p => p.TimeId);
 
 		/// <summary>
 		/// Time Id
@@ -102,7 +102,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Project Deleted
 		/// </summary>
-		public static readonly PropertyInfo<bool?> ProjectDeletedProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).ProjectDeleted);
+		public static readonly PropertyInfo<bool?> ProjectDeletedProperty = RegisterProperty<bool?>(p => p.ProjectDeleted);
 
 		/// <summary>
 		/// Project Deleted
@@ -116,7 +116,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Project Status
 		/// </summary>
-		public static readonly PropertyInfo<string> ProjectStatusProperty = RegisterProperty<string>(p => ((TimeEntity)p).ProjectStatus);
+		public static readonly PropertyInfo<string> ProjectStatusProperty = RegisterProperty<string>(p => p.ProjectStatus);
 
 		/// <summary>
 		/// Project Status
@@ -130,7 +130,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Task Deleted
 		/// </summary>
-		public static readonly PropertyInfo<bool?> TaskDeletedProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).TaskDeleted);
+		public static readonly PropertyInfo<bool?> TaskDeletedProperty = RegisterProperty<bool?>(p => p.TaskDeleted);
 
 		/// <summary>
 		/// Task Deleted
@@ -144,7 +144,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Open Task
 		/// </summary>
-		public static readonly PropertyInfo<bool?> OpenTaskProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).OpenTask);
+		public static readonly PropertyInfo<bool?> OpenTaskProperty = RegisterProperty<bool?>(p => p.OpenTask);
 
 		/// <summary>
 		/// Open Task
@@ -158,7 +158,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Task Status
 		/// </summary>
-		public static readonly PropertyInfo<string> TaskStatusProperty = RegisterProperty<string>(p => ((TimeEntity)p).TaskStatus);
+		public static readonly PropertyInfo<string> TaskStatusProperty = RegisterProperty<string>(p => p.TaskStatus);
 
 		/// <summary>
 		/// Task Status
@@ -172,7 +172,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Time Date
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> TimeDateProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).TimeDate);
+		public static readonly PropertyInfo<SmartDate> TimeDateProperty = RegisterProperty<SmartDate>(p => p.TimeDate);
 
 		/// <summary>
 		/// Time Date
@@ -186,7 +186,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Task Lock
 		/// </summary>
-		public static readonly PropertyInfo<bool?> TaskLockProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).TaskLock);
+		public static readonly PropertyInfo<bool?> TaskLockProperty = RegisterProperty<bool?>(p => p.TaskLock);
 
 		/// <summary>
 		/// Task Lock
@@ -200,7 +200,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Task Assignment Deleted
 		/// </summary>
-		public static readonly PropertyInfo<bool?> TaskAssignmentDeletedProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).TaskAssignmentDeleted);
+		public static readonly PropertyInfo<bool?> TaskAssignmentDeletedProperty = RegisterProperty<bool?>(p => p.TaskAssignmentDeleted);
 
 		/// <summary>
 		/// Task Assignment Deleted
@@ -214,7 +214,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Task Assignment Lock
 		/// </summary>
-		public static readonly PropertyInfo<bool?> TaskAssignmentLockProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).TaskAssignmentLock);
+		public static readonly PropertyInfo<bool?> TaskAssignmentLockProperty = RegisterProperty<bool?>(p => p.TaskAssignmentLock);
 
 		/// <summary>
 		/// Task Assignment Lock
@@ -228,7 +228,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Status Date
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> StatusDateProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).StatusDate);
+		public static readonly PropertyInfo<SmartDate> StatusDateProperty = RegisterProperty<SmartDate>(p => p.StatusDate);
 
 		/// <summary>
 		/// Status Date
@@ -242,7 +242,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Stat Used
 		/// </summary>
-		public static readonly PropertyInfo<bool?> StatUsedProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).StatUsed);
+		public static readonly PropertyInfo<bool?> StatUsedProperty = RegisterProperty<bool?>(p => p.StatUsed);
 
 		/// <summary>
 		/// Stat Used
@@ -256,7 +256,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Status Frequency
 		/// </summary>
-		public static readonly PropertyInfo<short?> StatusFrequencyProperty = RegisterProperty<short?>(p => ((TimeEntity)p).StatusFrequency);
+		public static readonly PropertyInfo<short?> StatusFrequencyProperty = RegisterProperty<short?>(p => p.StatusFrequency);
 
 		/// <summary>
 		/// Status Frequency
@@ -270,7 +270,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// First Status
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> FirstStatusProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).FirstStatus);
+		public static readonly PropertyInfo<SmartDate> FirstStatusProperty = RegisterProperty<SmartDate>(p => p.FirstStatus);
 
 		/// <summary>
 		/// First Status
@@ -284,7 +284,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Billable
 		/// </summary>
-		public static readonly PropertyInfo<bool?> BillableProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).Billable);
+		public static readonly PropertyInfo<bool?> BillableProperty = RegisterProperty<bool?>(p => p.Billable);
 
 		/// <summary>
 		/// Billable
@@ -298,7 +298,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Task StatusNot Required
 		/// </summary>
-		public static readonly PropertyInfo<bool?> TaskStatusNotRequiredProperty = RegisterProperty<bool?>(p => ((TimeEntity)p).TaskStatusNotRequired);
+		public static readonly PropertyInfo<bool?> TaskStatusNotRequiredProperty = RegisterProperty<bool?>(p => p.TaskStatusNotRequired);
 
 		/// <summary>
 		/// Task StatusNot Required
@@ -312,7 +312,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Remaining Hours
 		/// </summary>
-		public static readonly PropertyInfo<decimal?> RemainingHoursProperty = RegisterProperty<decimal?>(p => ((TimeEntity)p).RemainingHours);
+		public static readonly PropertyInfo<decimal?> RemainingHoursProperty = RegisterProperty<decimal?>(p => p.RemainingHours);
 
 		/// <summary>
 		/// Remaining Hours
@@ -326,7 +326,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Remaining Days
 		/// </summary>
-		public static readonly PropertyInfo<decimal?> RemainingDaysProperty = RegisterProperty<decimal?>(p => ((TimeEntity)p).RemainingDays);
+		public static readonly PropertyInfo<decimal?> RemainingDaysProperty = RegisterProperty<decimal?>(p => p.RemainingDays);
 
 		/// <summary>
 		/// Remaining Days
@@ -340,7 +340,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Percent Complete
 		/// </summary>
-		public static readonly PropertyInfo<decimal?> PercentCompleteProperty = RegisterProperty<decimal?>(p => ((TimeEntity)p).PercentComplete);
+		public static readonly PropertyInfo<decimal?> PercentCompleteProperty = RegisterProperty<decimal?>(p => p.PercentComplete);
 
 		/// <summary>
 		/// Percent Complete
@@ -354,7 +354,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Forecast Start
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> ForecastStartProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).ForecastStart);
+		public static readonly PropertyInfo<SmartDate> ForecastStartProperty = RegisterProperty<SmartDate>(p => p.ForecastStart);
 
 		/// <summary>
 		/// Forecast Start
@@ -368,7 +368,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Forecast Finish
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> ForecastFinishProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).ForecastFinish);
+		public static readonly PropertyInfo<SmartDate> ForecastFinishProperty = RegisterProperty<SmartDate>(p => p.ForecastFinish);
 
 		/// <summary>
 		/// Forecast Finish
@@ -382,7 +382,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Project Type
 		/// </summary>
-		public static readonly PropertyInfo<string> ProjectTypeProperty = RegisterProperty<string>(p => ((TimeEntity)p).ProjectType);
+		public static readonly PropertyInfo<string> ProjectTypeProperty = RegisterProperty<string>(p => p.ProjectType);
 
 		/// <summary>
 		/// Project Type
@@ -396,7 +396,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Planned Finish
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> PlannedFinishProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).PlannedFinish);
+		public static readonly PropertyInfo<SmartDate> PlannedFinishProperty = RegisterProperty<SmartDate>(p => p.PlannedFinish);
 
 		/// <summary>
 		/// Planned Finish
@@ -410,7 +410,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// View Project
 		/// </summary>
-		public static readonly PropertyInfo<int?> ViewProjectProperty = RegisterProperty<int?>(p => ((TimeEntity)p).ViewProject);
+		public static readonly PropertyInfo<int?> ViewProjectProperty = RegisterProperty<int?>(p => p.ViewProject);
 
 		/// <summary>
 		/// View Project
@@ -424,7 +424,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Planned Start
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> PlannedStartProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).PlannedStart);
+		public static readonly PropertyInfo<SmartDate> PlannedStartProperty = RegisterProperty<SmartDate>(p => p.PlannedStart);
 
 		/// <summary>
 		/// Planned Start
@@ -438,7 +438,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Planned Hours
 		/// </summary>
-		public static readonly PropertyInfo<decimal?> PlannedHoursProperty = RegisterProperty<decimal?>(p => ((TimeEntity)p).PlannedHours);
+		public static readonly PropertyInfo<decimal?> PlannedHoursProperty = RegisterProperty<decimal?>(p => p.PlannedHours);
 
 		/// <summary>
 		/// Planned Hours
@@ -452,7 +452,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Planned Days
 		/// </summary>
-		public static readonly PropertyInfo<decimal?> PlannedDaysProperty = RegisterProperty<decimal?>(p => ((TimeEntity)p).PlannedDays);
+		public static readonly PropertyInfo<decimal?> PlannedDaysProperty = RegisterProperty<decimal?>(p => p.PlannedDays);
 
 		/// <summary>
 		/// Planned Days
@@ -466,7 +466,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Actual Start
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> ActualStartProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).ActualStart);
+		public static readonly PropertyInfo<SmartDate> ActualStartProperty = RegisterProperty<SmartDate>(p => p.ActualStart);
 
 		/// <summary>
 		/// Actual Start
@@ -480,7 +480,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Actual Finish
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> ActualFinishProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).ActualFinish);
+		public static readonly PropertyInfo<SmartDate> ActualFinishProperty = RegisterProperty<SmartDate>(p => p.ActualFinish);
 
 		/// <summary>
 		/// Actual Finish
@@ -494,7 +494,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Actual Hours
 		/// </summary>
-		public static readonly PropertyInfo<decimal?> ActualHoursProperty = RegisterProperty<decimal?>(p => ((TimeEntity)p).ActualHours);
+		public static readonly PropertyInfo<decimal?> ActualHoursProperty = RegisterProperty<decimal?>(p => p.ActualHours);
 
 		/// <summary>
 		/// Actual Hours
@@ -508,7 +508,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Actual Days
 		/// </summary>
-		public static readonly PropertyInfo<decimal?> ActualDaysProperty = RegisterProperty<decimal?>(p => ((TimeEntity)p).ActualDays);
+		public static readonly PropertyInfo<decimal?> ActualDaysProperty = RegisterProperty<decimal?>(p => p.ActualDays);
 
 		/// <summary>
 		/// Actual Days
@@ -522,7 +522,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Delete
 		/// </summary>
-		public static readonly PropertyInfo<int> DeleteProperty = RegisterProperty<int>(p => ((TimeEntity)p).Deleted);
+		public static readonly PropertyInfo<int> DeleteProperty = RegisterProperty<int>(p => p.Deleted);
 
 		/// <summary>
 		/// Delete
@@ -536,7 +536,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Gets and sets the date booked on
 		/// </summary>
-		public static readonly PropertyInfo<SmartDate> DateBookedOnProperty = RegisterProperty<SmartDate>(p => ((TimeEntity)p).DateBookedOn);
+		public static readonly PropertyInfo<SmartDate> DateBookedOnProperty = RegisterProperty<SmartDate>(p => p.DateBookedOn);
 
 		/// <summary>
 		/// Gets and sets the date booked on
@@ -550,7 +550,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Gets and sets the bypass lag day check indicator
 		/// </summary>
-		public static readonly PropertyInfo<bool> ByPassLagDayCheckProperty = RegisterProperty<bool>(p => ((TimeEntity)p).ByPassLagDayCheck);
+		public static readonly PropertyInfo<bool> ByPassLagDayCheckProperty = RegisterProperty<bool>(p => p.ByPassLagDayCheck);
 
 		/// <summary>
 		/// Gets and sets the bypass lag day check indicator
@@ -564,7 +564,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Resource Name
 		/// </summary>
-		public static readonly PropertyInfo<string> ResourceNameProperty = RegisterProperty<string>(p => ((TimeEntity)p).ResourceName);
+		public static readonly PropertyInfo<string> ResourceNameProperty = RegisterProperty<string>(p => p.ResourceName);
 
 		/// <summary>
 		/// Resource Name
@@ -578,7 +578,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Resource Alt Name
 		/// </summary>
-		public static readonly PropertyInfo<string> ResourceAltNameProperty = RegisterProperty<string>(p => ((TimeEntity)p).ResourceAltName);
+		public static readonly PropertyInfo<string> ResourceAltNameProperty = RegisterProperty<string>(p => p.ResourceAltName);
 
 		/// <summary>
 		/// Resource Alt Name
@@ -592,7 +592,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Created By Name
 		/// </summary>
-		public static readonly PropertyInfo<string> CreatedByNameProperty = RegisterProperty<string>(p => ((TimeEntity)p).CreatedByName);
+		public static readonly PropertyInfo<string> CreatedByNameProperty = RegisterProperty<string>(p => p.CreatedByName);
 
 		/// <summary>
 		/// Created By Name
@@ -606,7 +606,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Created By Alt Name
 		/// </summary>
-		public static readonly PropertyInfo<string> CreatedByAltNameProperty = RegisterProperty<string>(p => ((TimeEntity)p).CreatedByAltName);
+		public static readonly PropertyInfo<string> CreatedByAltNameProperty = RegisterProperty<string>(p => p.CreatedByAltName);
 
 		/// <summary>
 		/// Created By Alt Name
@@ -620,7 +620,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Updated By Name
 		/// </summary>
-		public static readonly PropertyInfo<string> UpdatedByNameProperty = RegisterProperty<string>(p => ((TimeEntity)p).UpdatedByName);
+		public static readonly PropertyInfo<string> UpdatedByNameProperty = RegisterProperty<string>(p => p.UpdatedByName);
 
 		/// <summary>
 		/// Updated By Name
@@ -634,7 +634,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Updated By Alt Name
 		/// </summary>
-		public static readonly PropertyInfo<string> UpdatedByAltNameProperty = RegisterProperty<string>(p => ((TimeEntity)p).UpdatedByAltName);
+		public static readonly PropertyInfo<string> UpdatedByAltNameProperty = RegisterProperty<string>(p => p.UpdatedByAltName);
 
 		/// <summary>
 		/// Updated By Alt Name
@@ -648,7 +648,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Booked By Name
 		/// </summary>
-		public static readonly PropertyInfo<string> BookedByNameProperty = RegisterProperty<string>(p => ((TimeEntity)p).BookedByName);
+		public static readonly PropertyInfo<string> BookedByNameProperty = RegisterProperty<string>(p => p.BookedByName);
 
 		/// <summary>
 		/// Booked By Name
@@ -662,7 +662,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Booked By Alt Name
 		/// </summary>
-		public static readonly PropertyInfo<string> BookedByAltNameProperty = RegisterProperty<string>(p => ((TimeEntity)p).BookedByAltName);
+		public static readonly PropertyInfo<string> BookedByAltNameProperty = RegisterProperty<string>(p => p.BookedByAltName);
 
 		/// <summary>
 		/// Booked By Alt Name
@@ -676,7 +676,7 @@ namespace Albezo.BusinessServices.Timesheet
 		/// <summary>
 		/// Resource Comment
 		/// </summary>
-		public static readonly PropertyInfo<string> ResourceCommentProperty = RegisterProperty<string>(p => ((TimeEntity)p).ResourceComment);
+		public static readonly PropertyInfo<string> ResourceCommentProperty = RegisterProperty<string>(p => p.ResourceComment);
 
 		/// <summary>
 		/// Resource Comment

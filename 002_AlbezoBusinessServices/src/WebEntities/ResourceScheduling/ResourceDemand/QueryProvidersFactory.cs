@@ -237,7 +237,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand
             // Only items with an EntityId choose which refresh queries are added, and each demand
             // type is added once. Every item must have an "ItemType" attribute that parses as a
             // DemandType, or a KeyNotFoundException or ArgumentException is thrown.
-            foreach (var demandType in items.Where(x => x.EntityId.HasValue).Select(x => (DemandType)Enum.Parse(typeof(DemandType), ((IDictionary<string, object>)x.Attributes)["ItemType"].ToString())).Distinct())
+            foreach (var demandType in items.Where(x => x.EntityId.HasValue).Select(x => (DemandType)Enum.Parse(typeof(DemandType), x.Attributes["ItemType"].ToString())).Distinct())
             {
                 switch (demandType)
                 {
@@ -281,7 +281,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand
                 PreRefreshQuery =
                     string.Format(PreRefreshQuery, executionContext.IsItd ? "0x01" : "0x00",
                                   EscapeSqlLiteral(executionContext.Language), string.Join(Environment.NewLine,
-                                  pivot.Select(p => string.Format(pivotFormat, string.Join(",", p.Select(y => string.Format("('{0}','{1}')", y.EntityId, EscapeSqlLiteral(((IDictionary<string, object>)y.Attributes)["ItemType"]))))))
+                                  pivot.Select(p => string.Format(pivotFormat, string.Join(",", p.Select(y => string.Format("('{0}','{1}')", y.EntityId, EscapeSqlLiteral(y.Attributes["ItemType"]))))))
                                   )),
                 PostRefreshQuery = string.Format(PostRefreshQuery, executionContext.ResourceId.ToString())
             };

@@ -72,13 +72,13 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand
             }
 
             //do not modify the order! results from 'Refresh' procedure are used in 'RemoveDependency'
-            _resourceDemandRepository.RefreshTempDbData(executionContext, entities.Where(x => (bool)((IDictionary<string, object>)x.Attributes)["Visible"]));
+            _resourceDemandRepository.RefreshTempDbData(executionContext, entities.Where(x => (bool)x.Attributes["Visible"]));
             // Rows that are not visible but have an id go to the dependency refresh instead. A
             // null EntityId is skipped, so GetValueOrDefault never yields an empty Guid here.
             _dependencyTasksRepository.RefreshTempDbData(
                 executionContext.ResourceId,
                 entities
-                    .Where(x => x.EntityId.HasValue && !(bool)((IDictionary<string, object>)x.Attributes)["Visible"])
+                    .Where(x => x.EntityId.HasValue && !(bool)x.Attributes["Visible"])
                     .Select(x => x.EntityId.GetValueOrDefault()));
 
             // Locks are released only for visible rows whose "IsLocked" attribute exists and is
@@ -86,7 +86,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand
             _entityLockProvider.ReleaseLock(
                 executionContext.ResourceId,
                 entities
-                .Where(x => x.EntityId.HasValue && (bool)((IDictionary<string, object>)x.Attributes)["Visible"] && ((IDictionary<string, object>)x.Attributes).TryGetValue("IsLocked", out object a) && (bool)a)
+                .Where(x => x.EntityId.HasValue && (bool)x.Attributes["Visible"] && x.Attributes.TryGetValue("IsLocked", out object a) && (bool)a)
                 .Select(x => x.EntityId.GetValueOrDefault()));
 
             // Runs after the temp data is refreshed and the locks released, so the view reads the

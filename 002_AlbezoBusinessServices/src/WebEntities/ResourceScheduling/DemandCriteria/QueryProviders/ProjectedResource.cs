@@ -297,7 +297,7 @@ WHERE di.EntityType = 'ENG';"; }
         /// <value>
         /// The resource request status filter query.
         /// </value>
-        public string ResourceRequestStatusFilterQuery => GetResourceRequestStatusFilterQuery((BusinessServices.ResourceScheduling.DemandType)DemandType.PRJ, _criteria.ResourceRequestStatusCriteria);
+        public string ResourceRequestStatusFilterQuery => GetResourceRequestStatusFilterQuery(DemandType.PRJ, _criteria.ResourceRequestStatusCriteria);
 
         /// <summary>
         /// Gets the view acl query.
