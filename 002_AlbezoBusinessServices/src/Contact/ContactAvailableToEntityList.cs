@@ -56,8 +56,7 @@ namespace Albezo.BusinessServices.Contact
                     Makes it possible to call the default constructor(need it for the fetch)
                 */
 
-                ContactAvailableToEntityList newList = new ContactAvailableToEntityList();
-                return newList;
+                return new ContactAvailableToEntityList();
             }
             #endregion
 

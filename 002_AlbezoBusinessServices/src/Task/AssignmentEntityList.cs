@@ -230,8 +230,7 @@ namespace Albezo.BusinessServices.Task
         /// <returns></returns>
         internal static AssignmentEntityList NewAssignmentEntityList()
         {
-            var dependencies = new AssignmentEntityList();
-            return dependencies;
+            return new AssignmentEntityList();
         }
 
         /// <summary>

@@ -607,8 +607,7 @@ namespace Albezo.BusinessServices.Task
 			// empty list, so callers remove every existing item.
 			if (!attributes.TryGetValue(key, out var value) || string.IsNullOrEmpty((string)value))
 			{
-				IEnumerable<IdentityField<T>> emptyIdentityFields = new List<IdentityField<T>>();
-				return emptyIdentityFields;
+				return new List<IdentityField<T>>();
 			}
 
 			return value.ToString().Split(',').Select(x => new IdentityField<T>((T)TypeDescriptor.GetConverter(typeof(T)).ConvertFromString(x)));

@@ -415,8 +415,7 @@ WHERE tt.TaskId = @TaskId;";
                         var userAction = ((string)task["UserAction"]) ?? string.Empty;
                         // Doubled single quotes in the stored JSON are turned back into single
                         // quotes before deserializing.
-                        var udf = new XElement("udf", new XElement("property", new XAttribute("id", "isNew"), new XAttribute("value", userAction.Equals("I", StringComparison.OrdinalIgnoreCase) ? "1" : "0")), UDFDataAccess.ConvertFieldChangesToXml(string.IsNullOrEmpty((string)task["ConfigurableFields"]) ? new List<Albezo.WebApi.Models.ConfigurableFields.FieldChangeModel>() : JsonConvert.DeserializeObject<ICollection<Albezo.WebApi.Models.ConfigurableFields.FieldChangeModel>>(((string)task["ConfigurableFields"]).Replace("''", "'"))));
-                        return udf;
+                        return new XElement("udf", new XElement("property", new XAttribute("id", "isNew"), new XAttribute("value", userAction.Equals("I", StringComparison.OrdinalIgnoreCase) ? "1" : "0")), UDFDataAccess.ConvertFieldChangesToXml(string.IsNullOrEmpty((string)task["ConfigurableFields"]) ? new List<Albezo.WebApi.Models.ConfigurableFields.FieldChangeModel>() : JsonConvert.DeserializeObject<ICollection<Albezo.WebApi.Models.ConfigurableFields.FieldChangeModel>>(((string)task["ConfigurableFields"]).Replace("''", "'"))));
                     });
             }
         }

@@ -155,8 +155,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.DemandView
             // The stored delegate is invoked from an expression tree, so LINQ to Objects only
             // compiles and calls it; no provider ever translates its body. A new key selector is
             // built per column.
-            var lambda = System.Linq.Expressions.Expression.Lambda<Func<ResourceDemandModel, object>>(System.Linq.Expressions.Expression.Invoke(System.Linq.Expressions.Expression.Constant(func), parameter), new System.Linq.Expressions.ParameterExpression[] { parameter });
-            return lambda;
+            return System.Linq.Expressions.Expression.Lambda<Func<ResourceDemandModel, object>>(System.Linq.Expressions.Expression.Invoke(System.Linq.Expressions.Expression.Constant(func), parameter), new System.Linq.Expressions.ParameterExpression[] { parameter });
         }
 
         /// <summary>

@@ -91,8 +91,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceScheduling.ResourceDemand
 
             // Runs after the temp data is refreshed and the locks released, so the view reads the
             // updated rows.
-            var result = await _demandViewEntity.ExecuteViewAsync(executionContext, viewId, true);
-            return result;
+            return await _demandViewEntity.ExecuteViewAsync(executionContext, viewId, true);
         }
     }
 }
