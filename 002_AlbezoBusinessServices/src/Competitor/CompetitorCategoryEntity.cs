@@ -243,7 +243,7 @@ namespace Albezo.BusinessServices.Competitor
             InitializeLists();
 
             // Database connection object       
-            var dbCommand = CPUtilities.CreateDatabase();
+            var databaseConnection = CPUtilities.CreateDatabase();
 
             // SQL command
             var selectStmt = new StringBuilder();
@@ -273,13 +273,13 @@ namespace Albezo.BusinessServices.Competitor
             // Soft-deleted rows are excluded here, so fetching a deleted category throws
             // RecordNotFoundException just as a missing Id does.
             selectStmt.Append("WHERE  cc.CategoryId = @CategoryId AND cc.Deleted = 0x0 ");
-            using (var dbStm = CPUtilities.GetSqlStringCommand(dbCommand, selectStmt.ToString()))
+            using (var dbStm = CPUtilities.GetSqlStringCommand(databaseConnection, selectStmt.ToString()))
 
             {
-                dbCommand.AddInParameter(dbStm, "@CategoryId", DbType.Guid, criteria.Value);
+                databaseConnection.AddInParameter(dbStm, "@CategoryId", DbType.Guid, criteria.Value);
 
                 using (
-                    CPSafeDataReader reader = new CPSafeDataReader(dbCommand.ExecuteReader(dbStm)))
+                    CPSafeDataReader reader = new CPSafeDataReader(databaseConnection.ExecuteReader(dbStm)))
                 {
                     // The query filters by primary key, so at most one row is expected. Only the
                     // first row is read.

@@ -195,20 +195,20 @@ namespace Albezo.BusinessServices.Material
 		{
 			// Asks the database which actions are still open for this office, user, record type
 			// and date.
-			var query = CPUtilities.CreateDatabase();
-			using (var dc = CPUtilities.GetStoredProcCommand(query, "Fin_GetClosedPeriodDate"))
+			var db = CPUtilities.CreateDatabase();
+			using (var dc = CPUtilities.GetStoredProcCommand(db, "Fin_GetClosedPeriodDate"))
 			{
 				// Both id strings must parse as Guids, or the constructor throws before the query
 				// runs.
-				query.AddInParameter(dc, "@BillingOfficeId", DbType.Guid, new Guid(sBoId));
-				query.AddInParameter(dc, "@ResourceID", DbType.Guid, new Guid(sRid));
-				query.AddInParameter(dc, "@RecordType", DbType.String, sType);
+				db.AddInParameter(dc, "@BillingOfficeId", DbType.Guid, new Guid(sBoId));
+				db.AddInParameter(dc, "@ResourceID", DbType.Guid, new Guid(sRid));
+				db.AddInParameter(dc, "@RecordType", DbType.String, sType);
 				// DateTime.Parse uses the current culture, matching how the caller built the
 				// string.
-				query.AddInParameter(dc, "@Date", DbType.DateTime, DateTime.Parse(sDate));
-				query.AddInParameter(dc, "@Type", DbType.Int32, 2);
+				db.AddInParameter(dc, "@Date", DbType.DateTime, DateTime.Parse(sDate));
+				db.AddInParameter(dc, "@Type", DbType.Int32, 2);
 				Albezo.CommonServices.BO.Data.CPSafeDataReader reader;
-				using (reader = new CommonServices.BO.Data.CPSafeDataReader(query.ExecuteReader(dc)))
+				using (reader = new CommonServices.BO.Data.CPSafeDataReader(db.ExecuteReader(dc)))
 				{
 					if (reader.Read())
 					{

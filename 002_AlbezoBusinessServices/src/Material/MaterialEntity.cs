@@ -1033,19 +1033,19 @@ namespace Albezo.BusinessServices.Material
 			// The deleting user is recorded in UpdatedBy; this also changes the in-memory object.
 			LoadProperty(UpdatedByProperty, new IdentityField<Guid?>(new Guid(ApplicationContext.GlobalContext["LoggedInUser"].ToString())));
 			var query = new StringBuilder();
-			var command = CPUtilities.CreateDatabase();
+			var db = CPUtilities.CreateDatabase();
 			var success = false;
-			using (var conn = (SqlConnection)command.CreateConnection())
+			using (var conn = (SqlConnection)db.CreateConnection())
 			{
 				conn.Open();
 				// Soft delete: the row stays and only the Deleted flag and audit columns change,
 				// so reads must filter on Deleted.
 				query.Append("UPDATE Materials SET Deleted = 1, UpdatedOn=GetDate(), UpdatedBy=@UpdatedBy WHERE MaterialID = @MaterialId");
-				using (DbCommand dc = CPUtilities.GetSqlStringCommand(command, query.ToString()))
+				using (DbCommand dc = CPUtilities.GetSqlStringCommand(db, query.ToString()))
 				{
 					dc.Connection = conn;
-					command.AddInParameter(dc, "@MaterialId", DbType.Guid, criteria.Value);
-					command.AddInParameter(dc, "@UpdatedBy", DbType.Guid, ReadProperty(UpdatedByProperty).DBValue);
+					db.AddInParameter(dc, "@MaterialId", DbType.Guid, criteria.Value);
+					db.AddInParameter(dc, "@UpdatedBy", DbType.Guid, ReadProperty(UpdatedByProperty).DBValue);
 					dc.ExecuteNonQuery();
 					// Success only means the statement ran; zero matched rows still count as
 					// success, so the warning below is raised only if no exception escaped but the

@@ -50,9 +50,9 @@ namespace Albezo.BusinessServices.Opportunity
                     // StringSplitOptions.None keeps empty pieces, so neighbouring delimiters or
                     // one at either end print blank lines.
                     var tracearray = trace.Split(new string[]{Delimiter1}, StringSplitOptions.None);
-                    foreach (var temp in tracearray)
+                    foreach (var traceLine in tracearray)
                     {
-                        tempBuilder.Append(temp);
+                        tempBuilder.Append(traceLine);
                         tempBuilder.Append("\r\n");
                     }
 

@@ -1286,11 +1286,11 @@ namespace Albezo.BusinessServices.Resource
                     OutputField = errDesc.Replace(@"\r", "");
                     break;
                 case "FIELD_MANDATORY":
-                    var tmpObjs = MetaDataEntityList.GetMetaDataItem("ResourceEntity", code1);
+                    var metaDataItems = MetaDataEntityList.GetMetaDataItem("ResourceEntity", code1);
 
                     // Looks up the field among ResourceEntity metadata. An unknown field gives an
                     // empty list and Found false.
-                    if (tmpObjs.Count > 0 && tmpObjs[0].IsFieldMandatory())
+                    if (metaDataItems.Count > 0 && metaDataItems[0].IsFieldMandatory())
                     {
                         Found = true;
                     }
@@ -1441,14 +1441,14 @@ namespace Albezo.BusinessServices.Resource
                             cmd = CPUtilities.GetSqlStringCommand(m_database, sb.ToString());
                             m_database.AddInParameter(cmd, "@ResourceId", DbType.Guid, resourceId);
                             m_database.AddInParameter(cmd, "@EffectiveDate", DbType.DateTime, effectiveDate);
-                            var x = new CPSafeDataReader(m_database.ExecuteReader(cmd));
-                            if (x.Read())
+                            var laterTransferReader = new CPSafeDataReader(m_database.ExecuteReader(cmd));
+                            if (laterTransferReader.Read())
                             {
                                 OutputField = "4";
-                                OutputDate = x.GetDateTime("effectiveDate");
+                                OutputDate = laterTransferReader.GetDateTime("effectiveDate");
                             }
-                            x.Dispose();
-                            x = null;
+                            laterTransferReader.Dispose();
+                            laterTransferReader = null;
                             break;
                         }
 
@@ -1461,13 +1461,13 @@ namespace Albezo.BusinessServices.Resource
                         cmd = CPUtilities.GetSqlStringCommand(m_database, sb.ToString());
                         m_database.AddInParameter(cmd, "@ResourceId", DbType.Guid, resourceId);
                         m_database.AddInParameter(cmd, "@EffectiveDate", DbType.DateTime, effectiveDate);
-                        var x1 = new CPSafeDataReader(m_database.ExecuteReader(cmd));
-                        if (x1.Read())
+                        var anyHistoryReader = new CPSafeDataReader(m_database.ExecuteReader(cmd));
+                        if (anyHistoryReader.Read())
                         {
                             OutputField = "10";
                         }
-                        x1.Dispose();
-                        x1 = null;
+                        anyHistoryReader.Dispose();
+                        anyHistoryReader = null;
                         break;
                     }
 
@@ -1487,13 +1487,13 @@ namespace Albezo.BusinessServices.Resource
                         cmd = CPUtilities.GetSqlStringCommand(m_database, sb.ToString());
                         m_database.AddInParameter(cmd, "@ResourceId", DbType.Guid, resourceId);
                         m_database.AddInParameter(cmd, "@EffectiveDate", DbType.DateTime, effectiveDate);
-                        var x2 = new CPSafeDataReader(m_database.ExecuteReader(cmd));
-                        if (x2.Read())
+                        var laterUpdateReader = new CPSafeDataReader(m_database.ExecuteReader(cmd));
+                        if (laterUpdateReader.Read())
                         {
                             OutputField = "7";
                         }
-                        x2.Dispose();
-                        x2 = null;
+                        laterUpdateReader.Dispose();
+                        laterUpdateReader = null;
                         break;
                     }
                     break;

@@ -1641,13 +1641,13 @@ namespace Albezo.BusinessServices.Timesheet
                 {
                     if (reader.Read())
                     {
-                        string temp;
+                        string rejectReason;
 
-                        temp = reader.GetString("rejectreason");
+                        rejectReason = reader.GetString("rejectreason");
 
                         //If data is byte code get text from page-content and place it in the the textbox for display.
-                        if (string.Compare(temp, "PC_99999|", StringComparison.OrdinalIgnoreCase) == 0)
-                            temp = PageContentNameValueList.GetStrings("78294").GetPageContentValue("78294");
+                        if (string.Compare(rejectReason, "PC_99999|", StringComparison.OrdinalIgnoreCase) == 0)
+                            rejectReason = PageContentNameValueList.GetStrings("78294").GetPageContentValue("78294");
 
 
                         LoadProperty(CustomerIdProperty, reader.GetNullableIdentityField("CustomerID", "Cname", "CAlternateName"));
@@ -1659,7 +1659,7 @@ namespace Albezo.BusinessServices.Timesheet
                         LoadProperty(PNDHOvertimeProperty, reader.GetNullableDecimal("OvertimeHours"));
                         LoadProperty(ApprovalStatusProperty, reader.GetString("ApprovalStatus"));
                         LoadProperty(StartTimeProperty, reader.GetSmartDate("StartTime"));
-                        LoadProperty(RejectReasonProperty, temp);
+                        LoadProperty(RejectReasonProperty, rejectReason);
                         LoadProperty(AdjustmentTimeParentProperty, reader.GetNullableGuid("AdjustmentTimeParent"));
                         LoadProperty(AdjustmentStatusProperty, reader.GetNullableBoolean("AdjustmentStatus"));
                         LoadProperty(AdjustmentTimeStatusProperty, reader.GetString("AdjustmentTimeStatus"));

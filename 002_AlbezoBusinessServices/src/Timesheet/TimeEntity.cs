@@ -1725,8 +1725,8 @@ namespace Albezo.BusinessServices.Timesheet
 			{
 				if (ReadProperty(PNDHRegularTimeProperty) > 0 || ReadProperty(PNDHOvertimeProperty) > 0)
 				{
-					var result1 = TimesheetCommand.TimeAuditExists(ReadProperty(TimeIdProperty)).OutputBoolean;	
-					if (result1 == false)
+					var auditExists = TimesheetCommand.TimeAuditExists(ReadProperty(TimeIdProperty)).OutputBoolean;	
+					if (auditExists == false)
 					{
 						CreateTraceHistoryRecordForInsert();
 						FieldManager.UpdateChildren(connection);
