@@ -355,24 +355,24 @@ namespace Albezo.CommonServices.CPCache
                 keyList = keyList.Except(itemsToRemove, StringComparer.OrdinalIgnoreCase).ToList();
                 if (keyList.Any())
                 {
-                    RedisValue[] results2 = cacheDatabase.HashGet(region, keyList.Select(x => (RedisValue)x).ToArray(), ReadFlags);
+                    RedisValue[] cacheResults = cacheDatabase.HashGet(region, keyList.Select(x => (RedisValue)x).ToArray(), ReadFlags);
 
                     Func<string, bool, Tuple<T, long>> deserializer = GetDeserializer<T>(cacheSerializer);
                     for (int i = 0; i < keyList.Count; i++)
                     {
-                        if (results2[i].HasValue)
+                        if (cacheResults[i].HasValue)
                         {
-                            Tuple<T, long> temp = deserializer(results2[i], decompress);
-                            if (IsExpired(temp))
+                            Tuple<T, long> cacheValue = deserializer(cacheResults[i], decompress);
+                            if (IsExpired(cacheValue))
                             {
                                 RemoveCacheItem(keyList[i], region, true);
                                 continue;
                             }
-                            results[keyList[i]] = temp;
+                            results[keyList[i]] = cacheValue;
 
                             if (isInprocessCacheRegion)
                             {
-                                AddUpdateInprocessCachedItem(region, keyList[i], temp);
+                                AddUpdateInprocessCachedItem(region, keyList[i], cacheValue);
                             }
                         }
                     }
@@ -429,17 +429,17 @@ namespace Albezo.CommonServices.CPCache
                     {
                         if (cacheResults[i].HasValue)
                         {
-                            Tuple<T, long> temp = deserializer(cacheResults[i], decompress);
-                            if (IsExpired(temp))
+                            Tuple<T, long> cacheValue = deserializer(cacheResults[i], decompress);
+                            if (IsExpired(cacheValue))
                             {
                                 RemoveCacheItem(redisResults[i], region, true);
                                 continue;
                             }
-                            results[redisResults[i]] = temp;
+                            results[redisResults[i]] = cacheValue;
 
                             if (isInprocessCacheRegion)
                             {
-                                AddUpdateInprocessCachedItem(region, redisResults[i], temp);
+                                AddUpdateInprocessCachedItem(region, redisResults[i], cacheValue);
                             }
                         }
                     }
