@@ -1526,7 +1526,7 @@ namespace Albezo.Controls.Search
                             useCSLA = true;
                             columnNames = new string[1];
                             columnNames[0] = "Name";
-                            foreach (NameValueListBase<Guid, EngagementNameValueList.EngagementResult>.NameValuePair item in EngagementNameValueList.GetByResource(CPFeatures.CheckFeature(rid.ToString(), "VPJ"), new Guid(rid.ToString()), new Guid(searchParams["CustomerId"]), searchFilter, (short)pageSize))
+                            foreach (NameValueListBase<Guid, EngagementNameValueList.EngagementResult>.NameValuePair item in EngagementNameValueList.GetByResource(CPFeatures.CheckFeature(rid.ToString(), "VPJ"), rid, new Guid(searchParams["CustomerId"]), searchFilter, (short)pageSize))
                             {
                                 if (engagementtType != item.Value.EngagementType)
                                 {
@@ -3434,7 +3434,7 @@ namespace Albezo.Controls.Search
                             useCSLA = true;
                             columnNames = new string[1];
                             columnNames[0] = "Name";
-                            searchResult = CustomerNameValueList.GetResourceRequestCustomers(new Guid(rid.ToString()), searchFilter + "%", (short)pageSize);
+                            searchResult = CustomerNameValueList.GetResourceRequestCustomers(rid, searchFilter + "%", (short)pageSize);
                         }
                         break;
 
@@ -3444,7 +3444,7 @@ namespace Albezo.Controls.Search
                             useCSLA = true;
                             columnNames = new string[1];
                             columnNames[0] = "Name";
-                            foreach (NameValueListBase<Guid, EngagementNameValueList.EngagementResult>.NameValuePair item in EngagementNameValueList.GetResourceRequestEngagements(new Guid(rid.ToString()), new Guid(searchParams["CustomerId"]), searchFilter + "%", (short)pageSize))
+                            foreach (NameValueListBase<Guid, EngagementNameValueList.EngagementResult>.NameValuePair item in EngagementNameValueList.GetResourceRequestEngagements(rid, new Guid(searchParams["CustomerId"]), searchFilter + "%", (short)pageSize))
                             {
                                 data.Add(new EngagementNameValueList.EngagementResult(item.Key, item.Value.Name, item.Value.CustId, item.Value.CustName, item.Value.BillingOfficeId, item.Value.BillingOfficeDescription, item.Value.StaffingWg, item.Value.StaffingWorkgroupName, item.Value.ResourceRequestLevel));
 
@@ -3459,7 +3459,7 @@ namespace Albezo.Controls.Search
                             useCSLA = true;
                             columnNames = new string[1];
                             columnNames[0] = "Name";
-                            foreach (NameValueListBase<Guid, ProjectsNameValueList.ProjectResult>.NameValuePair item in ProjectsNameValueList.GetResourceRequestProjects(new Guid(rid.ToString()), new Guid(searchParams["CustomerId"]), new Guid(searchParams["EngagementId"]), searchFilter + "%", (short)pageSize))
+                            foreach (NameValueListBase<Guid, ProjectsNameValueList.ProjectResult>.NameValuePair item in ProjectsNameValueList.GetResourceRequestProjects(rid, new Guid(searchParams["CustomerId"]), new Guid(searchParams["EngagementId"]), searchFilter + "%", (short)pageSize))
                             {
                                 data.Add(new ProjectsNameValueList.ProjectResult(item.Key, item.Value.Name, item.Value.CustomerId, item.Value.CustomerName, item.Value.EngagementId, item.Value.EngagementName, item.Value.BillingOfficeId, item.Value.BillingOfficeDescription, item.Value.StaffingWorkgroupId, item.Value.StaffingWorkgroupName, item.Value.ResourceRequestLevel));
 
@@ -3473,7 +3473,7 @@ namespace Albezo.Controls.Search
                             useCSLA = true;
                             columnNames = new string[1];
                             columnNames[0] = "Name";
-                            searchResult = TaskNameValueList.GetProjectRelatedTasksForResourceRequest(new Guid(rid.ToString()), new Guid(searchParams["ProjectId"]), searchFilter + "%", (short)pageSize);
+                            searchResult = TaskNameValueList.GetProjectRelatedTasksForResourceRequest(rid, new Guid(searchParams["ProjectId"]), searchFilter + "%", (short)pageSize);
                             break;
                         }
                     case SearchType.ServiceSchedulerCustomer:
