@@ -1610,16 +1610,16 @@ namespace Albezo.Controls.Search
                         break;
                     case SearchType.RequestPriority:
                         {
-                            NameValueListBase<Guid, PriorityNameValueList.PriorityResult> resultss = null;
+                            NameValueListBase<Guid, PriorityNameValueList.PriorityResult> result = null;
                             List<PriorityNameValueList.PriorityResult> data = new List<PriorityNameValueList.PriorityResult>();
                             int sla = -1;
                             useCSLA = true;
                             columnNames = new string[1];
                             columnNames[0] = "Name";
-                            resultss = PriorityNameValueList.GetPriority(new Guid(searchParams["CustomerId"]), new Guid(searchParams["EngagementId"]), new Guid(searchParams["ProductId"]), rid, searchParams["RequestType"], Convert.ToByte(Convert.ToBoolean(searchParams["TrackSLA"])), Convert.ToByte(Convert.ToBoolean(searchParams["SLArequired"])));
+                            result = PriorityNameValueList.GetPriority(new Guid(searchParams["CustomerId"]), new Guid(searchParams["EngagementId"]), new Guid(searchParams["ProductId"]), rid, searchParams["RequestType"], Convert.ToByte(Convert.ToBoolean(searchParams["TrackSLA"])), Convert.ToByte(Convert.ToBoolean(searchParams["SLArequired"])));
                             if (pageSize - 1 == 0 && searchFilter.Length == 0)
                             {
-                                foreach (NameValueListBase<Guid, PriorityNameValueList.PriorityResult>.NameValuePair item in resultss)
+                                foreach (NameValueListBase<Guid, PriorityNameValueList.PriorityResult>.NameValuePair item in result)
                                 {
                                     if (sla != item.Value.NoSla)
                                     {
@@ -1638,7 +1638,7 @@ namespace Albezo.Controls.Search
                             }
                             else
                             {
-                                foreach (NameValueListBase<Guid, PriorityNameValueList.PriorityResult>.NameValuePair item in resultss.Where(record => record.Value.Description.ToLower().Contains(searchFilter.ToLower())).Take(pageSize))
+                                foreach (NameValueListBase<Guid, PriorityNameValueList.PriorityResult>.NameValuePair item in result.Where(record => record.Value.Description.ToLower().Contains(searchFilter.ToLower())).Take(pageSize))
                                 {
                                     if (sla != item.Value.NoSla)
                                     {
