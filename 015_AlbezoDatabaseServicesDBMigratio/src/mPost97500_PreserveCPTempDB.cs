@@ -40,7 +40,7 @@ namespace Albezo.DatabaseServices.DBMigrations
             string CPTempDB = string.Empty;
             var tables = new List<Tuple<string, string>>();
             string dbOnlyUseDB = string.Empty;
-            string cryptedConnection2 = string.Empty;
+            string encryptedConnection = string.Empty;
 
             var executingAssemblyVersionAttribute = (AssemblyFileVersionAttribute)Assembly.GetExecutingAssembly().GetCustomAttribute(typeof(AssemblyFileVersionAttribute));
 
@@ -50,9 +50,9 @@ namespace Albezo.DatabaseServices.DBMigrations
                 // The key comes from the fixed DbSeed. The connection string is encrypted with it
                 // so that DBAccess and the SQLSettings app setting hold the same encrypted value.
                 crypto.GenerateKey(DbSeed);
-                cryptedConnection2 = crypto.Encrypt(ConnectionString); 
+                encryptedConnection = crypto.Encrypt(ConnectionString); 
             }
-            using (var dba = new DBAccess(cryptedConnection2, "SqlClient") )
+            using (var dba = new DBAccess(encryptedConnection, "SqlClient") )
             {
                 // If ServerSettings.CPTempDB is empty or NULL, the name defaults to the current
                 // database plus "_CPTempDB", bracket-quoted. With several rows, the last one read
@@ -87,9 +87,9 @@ namespace Albezo.DatabaseServices.DBMigrations
             // This is needed because the parameterless DBAccess below reads SQLSettings/Provider
             // from there.
             if (config.AppSettings.Settings.AllKeys.Contains("SQLSettings"))
-                settings["SQLSettings"].Value = cryptedConnection2;
+                settings["SQLSettings"].Value = encryptedConnection;
             else
-                settings.Add("SQLSettings", cryptedConnection2);
+                settings.Add("SQLSettings", encryptedConnection);
             if (config.AppSettings.Settings.AllKeys.Contains("Provider"))
                 settings["Provider"].Value = "SqlClient";
             else
