@@ -153,7 +153,7 @@ namespace Albezo.Core
                     // LOGON_USER is upper-cased before lookup; empty when the request is
                     // anonymous, so no sign-on is attempted.
                     tmpRemoteUser = Strings.UCase(Context.Request.ServerVariables["LOGON_USER"]);
-                    if (Strings.Len(tmpRemoteUser) > 0 && oAuth.GetAccountStatus(true, tmpRemoteUser) == 0)
+                    if (Strings.Len(tmpRemoteUser) > 0 && oAuth.GetAccountStatus(true, tmpRemoteUser) == (int)Enumerations.CPErrorType.NoError)
                     {
                         actionResourceId = oAuth.ValidateUser(tmpRemoteUser);
                         if (Strings.Len(actionResourceId) > 0)
