@@ -22,7 +22,7 @@ namespace Albezo.CommonServices
 
                 // Both versions must split into exactly four parts. Otherwise the result stays
                 // false and nothing is logged.
-                if (numeralSet.Length == ARBITARY_NUMBER)
+                if (numeralSet.Length == VERSION_PART_COUNT)
                 {
                     var dbVersion = string.Empty;
                     using (Albezo.CommonServices.DataAccess.DBAccess connection = new Albezo.CommonServices.DataAccess.DBAccess())
@@ -39,7 +39,7 @@ namespace Albezo.CommonServices
                     else
                     {
                         var compareNumerals = dbVersion.Split(DELIMITER);
-                        if (compareNumerals.Length == ARBITARY_NUMBER)
+                        if (compareNumerals.Length == VERSION_PART_COUNT)
                         {
                             if (int.Parse(numeralSet[0]) == int.Parse(compareNumerals[0]) &&
                                 int.Parse(numeralSet[1]) == int.Parse(compareNumerals[1]) &&
@@ -64,7 +64,7 @@ namespace Albezo.CommonServices
 
         private const char DELIMITER = '.';
         private const string BYPASS = "debug";
-        private const int ARBITARY_NUMBER = 4;
+        private const int VERSION_PART_COUNT = 4;
         private const int WAIT_TIMEOUT = 0;
 
         private const string ERRORMESSAGE = "Unable to start {0} Service due to version incompatibility.";

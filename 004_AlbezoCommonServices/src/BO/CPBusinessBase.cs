@@ -681,15 +681,15 @@ namespace Albezo.CommonServices.BO
                 if (((IdentityField<Guid?>)readField) != null && ((IdentityField<Guid?>)OriginalValueMaps[property.Name].Value) != null)
                 {
                     var thisId = ((IdentityField<Guid?>)readField).Id;
-                    var isDirtyId = ((IdentityField<Guid?>)OriginalValueMaps[property.Name].Value).Id;
+                    var originalId = ((IdentityField<Guid?>)OriginalValueMaps[property.Name].Value).Id;
 
                     // For nullable Guid Ids, a missing value on both sides counts as equal, and a
                     // missing value on one side only does not. For example, null compared with
                     // Guid.Empty gives false.
-                    if (thisId.HasValue != isDirtyId.HasValue) return false;      // one has a value, the other doesn't
+                    if (thisId.HasValue != originalId.HasValue) return false;      // one has a value, the other doesn't
                     if (!thisId.HasValue) return true;    // neither has a value
 
-                    return (thisId.GetValueOrDefault() == isDirtyId.GetValueOrDefault());
+                    return (thisId.GetValueOrDefault() == originalId.GetValueOrDefault());
                 }
                 else
                 {
@@ -726,11 +726,11 @@ namespace Albezo.CommonServices.BO
                 if (((IdentityField<int?>)readField) != null && ((IdentityField<int?>)OriginalValueMaps[property.Name].Value) != null)
                 {
                     var thisId = ((IdentityField<int?>)readField).Id;
-                    var isDirtyId = ((IdentityField<int?>)OriginalValueMaps[property.Name].Value).Id;
+                    var originalId = ((IdentityField<int?>)OriginalValueMaps[property.Name].Value).Id;
 
                     // HasValue is compared as well as the value, so null and 0 count as different
                     // even though GetValueOrDefault gives 0 for both.
-                    return (thisId.GetValueOrDefault() == isDirtyId.GetValueOrDefault() && thisId.HasValue == isDirtyId.HasValue);
+                    return (thisId.GetValueOrDefault() == originalId.GetValueOrDefault() && thisId.HasValue == originalId.HasValue);
                 }
                 else
                 {

@@ -2023,7 +2023,7 @@ namespace Albezo.CommonServices.Cognos
                         }
                         catch (SoapException exp2)
                         {
-                            string builder3 = exp2.Detail.InnerXml;
+                            string faultDetail = exp2.Detail.InnerXml;
                         }
 
                         
@@ -2038,7 +2038,7 @@ namespace Albezo.CommonServices.Cognos
                     }
                     catch (Exception)
                     {
-                        string builder3 = "ERROR - Exception getting parameters - " + report.searchPath.value + "\nErrors.....";
+                        string errorMessage = "ERROR - Exception getting parameters - " + report.searchPath.value + "\nErrors.....";
                         continue;
                     }
                     if (!response.status.Equals(asynchReplyStatusEnum.failed))
@@ -2147,7 +2147,7 @@ namespace Albezo.CommonServices.Cognos
                         }
                         catch (SoapException exp2)
                         {
-                            string builder3 = exp2.Detail.InnerXml;
+                            string faultDetail = exp2.Detail.InnerXml;
                         }
 
                         var searchPathSingleObject = new searchPathSingleObject() { Value = report.searchPath.value };
@@ -2162,7 +2162,7 @@ namespace Albezo.CommonServices.Cognos
                     }
                     catch (Exception)
                     {
-                        string builder3 = "ERROR - Exception getting parameters - " + report.searchPath.value + "\nErrors.....";
+                        string errorMessage = "ERROR - Exception getting parameters - " + report.searchPath.value + "\nErrors.....";
                         continue;
                     }
                     if (!response.status.Equals(asynchReplyStatusEnum.failed))

@@ -671,15 +671,15 @@ namespace Albezo.CommonServices.Locking
             SqlDatabase db = CPUtilities.CreateDatabase();
             try
             {
-                using (DbCommand cmd1 = CPUtilities.GetSqlStringCommand(db, "SELECT dbo.F_IsSummaryTaskAvailable(@ProjectId, @ResourceId)"))
+                using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, "SELECT dbo.F_IsSummaryTaskAvailable(@ProjectId, @ResourceId)"))
                 {
-                    db.AddInParameter(cmd1, "@ProjectId", DbType.Guid, projectId);
-                    db.AddInParameter(cmd1, "@ResourceId", DbType.Guid, resourceId);
-                    if (cmd1 != null)
+                    db.AddInParameter(cmd, "@ProjectId", DbType.Guid, projectId);
+                    db.AddInParameter(cmd, "@ResourceId", DbType.Guid, resourceId);
+                    if (cmd != null)
                     {
                         // The function answers availability, so the result is negated. True means
                         // the summary tasks are not available to this resource.
-                        returnValue = !Convert.ToBoolean(db.ExecuteScalar(cmd1));
+                        returnValue = !Convert.ToBoolean(db.ExecuteScalar(cmd));
                     }
                 }
             }
@@ -702,13 +702,13 @@ namespace Albezo.CommonServices.Locking
             SqlDatabase db = CPUtilities.CreateDatabase();
             try
             {
-                using (DbCommand cmd1 = CPUtilities.GetSqlStringCommand(db, "SELECT dbo.F_IsPPWLockAcquired(@ProjectId, @ResourceId)"))
+                using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, "SELECT dbo.F_IsPPWLockAcquired(@ProjectId, @ResourceId)"))
                 {
-                    db.AddInParameter(cmd1, "@ProjectId", DbType.Guid, projectId);
-                    db.AddInParameter(cmd1, "@ResourceId", DbType.Guid, resourceId);
-                    if (cmd1 != null)
+                    db.AddInParameter(cmd, "@ProjectId", DbType.Guid, projectId);
+                    db.AddInParameter(cmd, "@ResourceId", DbType.Guid, resourceId);
+                    if (cmd != null)
                     {
-                        returnValue = Convert.ToBoolean(db.ExecuteScalar(cmd1));
+                        returnValue = Convert.ToBoolean(db.ExecuteScalar(cmd));
                     }
                 }
             }

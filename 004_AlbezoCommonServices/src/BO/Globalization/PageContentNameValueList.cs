@@ -236,21 +236,21 @@ namespace Albezo.CommonServices.BO.Globalization
                     if (match.Groups.Count == 3 && match.Groups[1].Success && match.Groups[2].Success)
                     {
                         //get the caption is match of the code id and test part.
-                        var val2 = match.Groups[2].Value.Trim();
+                        var textPart = match.Groups[2].Value.Trim();
 
                         //if the test part value is empty, don't check for the caption description, but return an empty string regardless.
-                        if (string.IsNullOrEmpty(val2))
+                        if (string.IsNullOrEmpty(textPart))
                         {
                             // A blank text part removes the whole marker instead of looking up a
                             // caption.
-                            return val2 ?? string.Empty;
+                            return textPart ?? string.Empty;
                         }
 
                         //get the corrisponding value for the captiondescriptions
-                        var s = GetDescriptionCommand.GetCaptionDescription(match.Groups[1].Value.Trim(),val2).Description;
+                        var s = GetDescriptionCommand.GetCaptionDescription(match.Groups[1].Value.Trim(),textPart).Description;
 
                         //if the original value was all lowercase, make all the caption values lower due to replacement formatting
-                        if (!char.IsLower(val2[0])) return s;
+                        if (!char.IsLower(textPart[0])) return s;
 
                         // Lower-casing depends only on the first character of the text part.
                         // "name" gives a lower-case caption, while "Name" or "NAME" gives it as

@@ -32,17 +32,17 @@ namespace Albezo.CommonServices.Shared.NameValueLists
             SqlDatabase db = CPUtilities.CreateDatabase();
 
 
-            StringBuilder sql2 = new StringBuilder(200);
+            StringBuilder sql = new StringBuilder(200);
             // The resource id is echoed back as a column but never read; only NonWorkingDate is
             // used.
-            sql2.Append(" SELECT\t@ResourceID 'ResourceID', NonWorkingDate ");
-            sql2.Append(" FROM\tResourceNonWorkingDays WITH (NOLOCK) ");
-            sql2.Append(" WHERE\tResourceId = @ResourceID ");
+            sql.Append(" SELECT\t@ResourceID 'ResourceID', NonWorkingDate ");
+            sql.Append(" FROM\tResourceNonWorkingDays WITH (NOLOCK) ");
+            sql.Append(" WHERE\tResourceId = @ResourceID ");
             // BETWEEN includes both ends. If EndDate has a time of day, any date stored with a
             // later time that day is left out.
-            sql2.Append(" \t\tAND NonWorkingDate BETWEEN @StartDate AND @EndDate ");
+            sql.Append(" \t\tAND NonWorkingDate BETWEEN @StartDate AND @EndDate ");
 
-            using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, sql2.ToString()))
+            using (DbCommand cmd = CPUtilities.GetSqlStringCommand(db, sql.ToString()))
             {
                 db.AddInParameter(cmd, "@ResourceID", DbType.Guid, criteria.ResourceId);
                 db.AddInParameter(cmd, "@StartDate", DbType.DateTime, criteria.StartDate);
