@@ -278,11 +278,9 @@ namespace Albezo.CommonServices.MetaDataV2
         /// rows must be locked after entry.</remarks>
         public bool IsDisabled(int iLength)
         {
-            bool result;
             // NotEditable disables the field outright. LockedAfterEntry disables it only once
             // iLength is above zero, so 0 leaves a locked field editable and 3 disables it.
-            result = NotEditable == "1" || (LockedAfterEntry == "1" && iLength > 0);
-            return result;
+            return NotEditable == "1" || (LockedAfterEntry == "1" && iLength > 0);
         }
 
         /// <summary>
