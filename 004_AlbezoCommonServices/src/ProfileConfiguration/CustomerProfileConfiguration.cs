@@ -70,7 +70,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
 
             // The label takes its text from the customer's singular title through the
             // substitution, so it follows however that title is defined.
-            var container = new ProfileConfigurationModel
+            return new ProfileConfigurationModel
             {
                 LabelConfig = new FormatModel
                 {
@@ -84,8 +84,6 @@ namespace Albezo.CommonServices.ProfileConfiguration
                 },
                 Summary = _summaryCard
             };
-
-            return container;
         }
 
         /// <summary>

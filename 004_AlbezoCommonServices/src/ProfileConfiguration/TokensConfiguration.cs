@@ -25,7 +25,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             // 15 + 10. If you widen one column, narrow another by the same amount. The headers are
             // listed left to right in display order. Each Value names a field of the "Tokens" data
             // source, and EntityField names the field that identifies a row.
-            var result = new ListViewCardConfigModel()
+            return new ListViewCardConfigModel()
             {
                 Name = "Tokens",
                 Container = ParentContainer,
@@ -190,8 +190,6 @@ namespace Albezo.CommonServices.ProfileConfiguration
 
 
             };
-
-            return result;
         }
 
         /// <summary>

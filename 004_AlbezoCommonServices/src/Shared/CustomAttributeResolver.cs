@@ -52,7 +52,7 @@ namespace Albezo.CommonServices.Shared
             name.ArgumentIsNotNullOrEmpty("name");
             sql.ArgumentIsNotNullOrEmpty("sql");
 
-            var executer = new CustomAttributeResolver
+            return new CustomAttributeResolver
             {
                 Buffered = buffered,
                 CommandTimeout = commandTimeout,
@@ -63,8 +63,6 @@ namespace Albezo.CommonServices.Shared
                 Transaction = transaction,
                 Type = typeof(T)
             };
-
-            return executer;
         }
 
         #endregion

@@ -46,7 +46,7 @@ namespace Albezo.CommonServices.Shared
             name.ArgumentIsNotNullOrEmpty("name");
             sql.ArgumentIsNotNullOrEmpty("sql");
 
-            var executer = new QueryExecuter
+            return new QueryExecuter
             {
                 CommandTimeout = commandTimeout,
                 CommandType = commandType,
@@ -55,8 +55,6 @@ namespace Albezo.CommonServices.Shared
                 Sql = sql,
                 Transaction = transaction
             };
-
-            return executer;
         }
 
         #endregion

@@ -57,7 +57,7 @@ WHERE ls.LockCP = 0x01;";
 
                 // Columns map by the aliases in the query, so renaming UpdatedById, UpdatedBy or
                 // CurrentDate there breaks these bindings at run time.
-                var model = new ApplicationLockSettingsModel
+                return new ApplicationLockSettingsModel
                 {
                     LockImmediately = result.LockImmediately,
                     LockDate = result.LockDate,
@@ -75,8 +75,6 @@ WHERE ls.LockCP = 0x01;";
                     },
                     CurrentDate = result.CurrentDate
                 };
-
-                return model;
             }
         }
     }

@@ -237,11 +237,9 @@ VALUES
 
                             // Returns null when no token matches or when its creator is missing
                             // from Resources.
-                            var result = await connection.QueryFirstOrDefaultAsync<AuthToken>(
+                            return await connection.QueryFirstOrDefaultAsync<AuthToken>(
                                 GetByTokenIdQuery,
                                 param).ConfigureAwait(false);
-
-                            return result;
                         }
                     });
         }

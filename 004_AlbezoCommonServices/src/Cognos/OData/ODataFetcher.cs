@@ -207,7 +207,7 @@ namespace Albezo.CommonServices.Cognos.OData
                 return null;
             }
 
-            var dateSet = new DataSet
+            return new DataSet
             {
                 Ancestors = value.ancestors.value.Select(a => new Ancestor(a.storeID.Value, a.searchPath, a.title,
                     a.objectClass)),
@@ -216,7 +216,6 @@ namespace Albezo.CommonServices.Cognos.OData
                 Path = value.searchPath.value,
                 Specification = value.specification.value
             };
-            return dateSet;
         }
 
         private static async Task CreateDataModule(Guid sessionId, DataModuleSpec dataModule, string folderId)
@@ -285,15 +284,13 @@ namespace Albezo.CommonServices.Cognos.OData
             // stays valid after it.
             dataSetSpec.InnerXml = dataSetSpec.InnerXml.Replace("<modelPath>", "<modelPath type=\"module\">");
 
-            var reportSpec = new reportServiceReportSpecification
+            return new reportServiceReportSpecification
             {
                 value = new specification()
                 {
                     Value = dataSetSpec.OuterXml
                 }
             };
-
-            return reportSpec;
         }
 
         private string ExecuteReport(contentManagerService1 contentManagerService, reportServiceReportSpecification reportSpec)
@@ -313,9 +310,8 @@ namespace Albezo.CommonServices.Cognos.OData
 
             // Only the first page of the first report output detail is returned, or null when
             // there is none.
-            var report = reply.details.OfType<asynchDetailReportOutput>()
+            return reply.details.OfType<asynchDetailReportOutput>()
                 .Select(o => o.outputPages).FirstOrDefault()?.FirstOrDefault();
-            return report;
         }
 
         private static async Task<DataModuleSpec> GetDataModule(Guid sessionId, string dataModuleId)
@@ -350,9 +346,8 @@ namespace Albezo.CommonServices.Cognos.OData
                 }
             };
 
-            var module = (module) contentManagerService.query(
+            return (module) contentManagerService.query(
                 path, properties, sorts, new queryOptions()).FirstOrDefault();
-            return module;
         }
 
         /// <summary>
@@ -397,7 +392,7 @@ namespace Albezo.CommonServices.Cognos.OData
                 value = 30
             };
 
-            var options = new option[]
+            return new option[]
             {
                 runOptionBoolean1,
                 runOptionBoolean2,
@@ -406,7 +401,6 @@ namespace Albezo.CommonServices.Cognos.OData
                 asynchOptionInt1,
                 asynchOptionInt2
             };
-            return options;
         }
 
         private static string GetUserStorageFolderId(contentManagerService1 contentManagerService, Guid resourceId)
