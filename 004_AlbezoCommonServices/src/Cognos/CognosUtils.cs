@@ -1756,13 +1756,13 @@ namespace Albezo.CommonServices.Cognos
                     for (int i = 0; i < prm.Length; i++)
                     {
                         string str = "";
-                        parameterDataTypeEnum t1 = prm[i].type;
+                        parameterDataTypeEnum dataType = prm[i].type;
 
-                        if (t1.Equals(parameterDataTypeEnum.date))
+                        if (dataType.Equals(parameterDataTypeEnum.date))
                         {
                             str = "2001-05-31";
                         }
-                        else if (t1.Equals(parameterDataTypeEnum.dateTime))
+                        else if (dataType.Equals(parameterDataTypeEnum.dateTime))
                         {
                             str = "2001-05-31T14:39:25";
                         }

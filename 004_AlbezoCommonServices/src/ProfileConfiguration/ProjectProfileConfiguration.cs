@@ -813,7 +813,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             // object references on every call to Get on this instance. Anything that changes a
             // returned card would therefore also change what later calls return. The cards built
             // by methods are created fresh on each call.
-            var cardConfigModels = new System.Collections.Generic.List<CardConfigModel>
+            var firstGroupCards = new System.Collections.Generic.List<CardConfigModel>
             {
                 GeneralCard(),
                 ProjectProfileStatus(),
@@ -827,7 +827,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
             };
             // This is the second card group. Cards moved between these two lists change group, not
             // just position, because each list becomes its own array in Cards.
-            var cardConfigModels2 = new System.Collections.Generic.List<CardConfigModel>
+            var secondGroupCards = new System.Collections.Generic.List<CardConfigModel>
                            {
                                GetProfileRelatedBudgetRevisions(ParentContainer),
                                GetProfileRelatedWorkflow(ParentContainer),
@@ -848,8 +848,8 @@ namespace Albezo.CommonServices.ProfileConfiguration
             {
                 LabelConfig = new ContentModel { Pcid = 72172 },
                 Cards = new[] {
-                    SystemLinq.ToArray(SystemLinq.Where(cardConfigModels, x => x != null)),
-                    SystemLinq.ToArray(SystemLinq.Where(cardConfigModels2, x => x != null))
+                    SystemLinq.ToArray(SystemLinq.Where(firstGroupCards, x => x != null)),
+                    SystemLinq.ToArray(SystemLinq.Where(secondGroupCards, x => x != null))
                 },
                 Summary = SummaryCard()
             };

@@ -396,7 +396,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
         {
             // This is the first column, shown top to bottom in this order. The configurable fields
             // card reads the "REQPCON" section.
-            var card1 = new List<CardConfigModel>
+            var firstColumnCards = new List<CardConfigModel>
             {
                 GeneralCard(),
                 _additionalDescriptionCard,
@@ -406,7 +406,7 @@ namespace Albezo.CommonServices.ProfileConfiguration
 
             // This is the second column. Attachments and resource demand come first, then the
             // related-item lists.
-            var card2 = new List<CardConfigModel>
+            var secondColumnCards = new List<CardConfigModel>
             {
                 _attachmentsCard,
                 ResourceDemandCard(),
@@ -429,8 +429,8 @@ namespace Albezo.CommonServices.ProfileConfiguration
                 LabelConfig = new ContentModel { Pcid = 66545 }, // Request Profile
                 Cards = new[]
                     {
-                        card1.Where(x => x != null).ToArray(),
-                        card2.Where(x => x != null).ToArray()
+                        firstColumnCards.Where(x => x != null).ToArray(),
+                        secondColumnCards.Where(x => x != null).ToArray()
                     },
                     Summary = _summaryCard
             };
