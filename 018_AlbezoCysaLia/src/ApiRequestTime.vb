@@ -2326,7 +2326,6 @@ Public Class ApiRequestTime
                 oEx.SetError(-7, "daStartDate", False, "")
                 Exit Function
             End If
-            daStartDate = CType(daStartDate, DateTime)
 
             '=============================================
             'Validate endtime parameter
@@ -2335,7 +2334,6 @@ Public Class ApiRequestTime
                 oEx.SetError(-7, "daEndDate", False, "")
                 Exit Function
             End If
-            daEndDate = CType(daEndDate, DateTime)
 
             '=============================================
             'Validate starttime and enddate
@@ -2519,7 +2517,6 @@ Public Class ApiRequestTime
                 oEx.SetError(-7, "daStartDate", False, "")
                 Exit Function
             End If
-            daStartDate = CType(daStartDate, DateTime)
 
             '=============================================
             'Validate endtime parameter
@@ -2528,7 +2525,6 @@ Public Class ApiRequestTime
                 oEx.SetError(-7, "daEndDate", False, "")
                 Exit Function
             End If
-            daEndDate = CType(daEndDate, DateTime)
 
             '=============================================
             'Validate starttime and enddate
@@ -2629,7 +2625,6 @@ Public Class ApiRequestTime
                 iRetVal = -7
                 oEx.SetError(-7, "daStartDate", False, "")
             End If
-            daStartDate = CType(daStartDate, DateTime)
 
             '=============================================
             'Validate endtime parameter
@@ -2638,7 +2633,6 @@ Public Class ApiRequestTime
                 iRetVal = -7
                 oEx.SetError(-7, "daEndDate", False, "")
             End If
-            daEndDate = CType(daEndDate, DateTime)
 
             '=============================================
             'Validate starttime and enddate
