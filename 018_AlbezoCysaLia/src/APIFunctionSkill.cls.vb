@@ -278,8 +278,7 @@ Public Class ApiFunctionSkill
 
         ' The node belongs to its own new XmlDocument, so another document must ImportNode it
         ' before appending.
-        ToXml = oXmlDoc.SelectSingleNode("//FunctionSkill")
-        Return ToXml
+        Return oXmlDoc.SelectSingleNode("//FunctionSkill")
     End Function
 
     Private Function Xml2Array(ByVal sXML As String) As ApiFunctionSkill()

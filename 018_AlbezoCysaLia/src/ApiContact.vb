@@ -112,9 +112,7 @@ Partial Public Class ApiContact
     ''' </summary>
     Public Property History() As String
         Get
-            Dim sHistory As String
-            sHistory = msHistory
-            Return sHistory
+            Return msHistory
         End Get
         Set(ByVal Value As String)
         End Set

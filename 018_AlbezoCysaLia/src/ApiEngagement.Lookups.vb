@@ -747,8 +747,6 @@ Partial Public Class ApiEngagement
         Dim mCPEx As ApiException = Me.mCPEx.Clone()
         mCPEx.SetSource(New StackFrame())
 
-        Dim found As Boolean
-
         Try
             ' Assigned first, so the result is False on every path that does not reach the Return
             ' below.
@@ -766,9 +764,7 @@ Partial Public Class ApiEngagement
             validateConnection()
 
             ' A string that fails Guid parsing ends in the catch, and the result stays False.
-            found = CheckCommand.HasP2AInvoice(New System.Guid(sId)).Found
-
-            Return found
+            Return CheckCommand.HasP2AInvoice(New System.Guid(sId)).Found
 
         Catch ex As Exception
             mCPEx.CopyError(ex, True)

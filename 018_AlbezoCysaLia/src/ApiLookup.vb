@@ -2136,10 +2136,7 @@ Public Class ApiLookup
     End Function
 
     Public Function SetAdditionalId(ByVal sxmlUDF As String, ByVal additionalId As String) As String
-        Dim ret As String
-
-        ret = ApiUDF.SetAdditionalId(sxmlUDF, additionalId)
-        Return ret
+        Return ApiUDF.SetAdditionalId(sxmlUDF, additionalId)
     End Function
 
     '''<summary>Validate a cpudfstruct string only.</summary> 

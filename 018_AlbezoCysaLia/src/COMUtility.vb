@@ -270,11 +270,7 @@ Public Class COMUtility
     ''' <returns>Instance of Identity type</returns>
     ''' <remarks></remarks>
     Public Shared Function Empty2CodeField(ByVal value As String) As Object
-        Dim result As Object
-
-        result = New Albezo.CommonServices.BO.DataTypes.IdentityField(Of String)(value)
-
-        Return result
+        Return New Albezo.CommonServices.BO.DataTypes.IdentityField(Of String)(value)
     End Function
 
     ''' <summary>
@@ -285,11 +281,7 @@ Public Class COMUtility
     ''' <returns>Instance of Identity type</returns>
     ''' <remarks></remarks>
     Public Shared Function Empty2KeyField(ByVal value As Integer) As Object
-        Dim result As Object
-
-        result = New Albezo.CommonServices.BO.DataTypes.IdentityField(Of Integer)(value)
-
-        Return result
+        Return New Albezo.CommonServices.BO.DataTypes.IdentityField(Of Integer)(value)
     End Function
     ''' <summary>
     ''' Convert Empty value into an instance of Identity type 
