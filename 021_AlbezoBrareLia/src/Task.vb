@@ -339,8 +339,8 @@ Public Class Task
 		Try
 
 			mWSEx.SetLogs(CPLogLevelType.clInfo, CStr(retOption), "retOption:")
-			mWSEx.SetLogs(CPLogLevelType.clInfo, CStr(entityId), "entityId:")
-			mWSEx.SetLogs(CPLogLevelType.clInfo, CStr(actionResourceId), "actionResourceId:")
+			mWSEx.SetLogs(CPLogLevelType.clInfo, entityId, "entityId:")
+			mWSEx.SetLogs(CPLogLevelType.clInfo, actionResourceId, "actionResourceId:")
 
 			' ALWAYS Connect to calling service!::Create connection from HTTP header variables to call CP API Web Services
 			apiObj.CPConnection = getConnection()
