@@ -72,7 +72,7 @@ Public Class EngBillingRate
             If oEngBillingRate Is Nothing Then
                 ' A missing object reports -7 in both the value and the error. The id checks
                 ' elsewhere set only the error and leave the value at -1.
-                wsRet.value = -7
+                wsRet.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngBillingRate]", True, "")
                 ' Exit Try still runs Finally, so the error reaches wsRet and the logs are
                 ' written.

@@ -67,7 +67,7 @@ Public Class EngBillingRateHistory
             If oEngBillingRateHistory Is Nothing Then
                 ' A missing object reports -7 in both the value and the error. Exit Try still
                 ' runs Finally, so both reach the caller and the logs.
-                wsRet.value = -7
+                wsRet.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngBillingRateHistory]", True, "")
                 Exit Try
             End If

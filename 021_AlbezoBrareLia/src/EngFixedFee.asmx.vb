@@ -66,7 +66,7 @@ Public Class EngFixedFee
             ' Inputs are logged before this check, so a rejected call is still recorded. The
             ' null case reports -7 as both the value and the error.
             If oEngFixedFee Is Nothing Then
-                wsRet.value = -7
+                wsRet.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngFixedFee]", True, "")
                 Exit Try
             End If

@@ -76,7 +76,7 @@ Public Class EngProjectedResource
             '* Declare api object and assign database connection to the object
             '***********************************************************************/
             If oEngProjectedResource Is Nothing Then
-                RetVal.value = -7
+                RetVal.value = ErrorNumber.Missing_Invalid_Parameter
                 '/***********************************************************************
                 '* Set error and logs for given error condition
                 '* Send fatal error email

@@ -77,7 +77,7 @@ Public Class EngRequestProcessingRule
             '* Check the parameter and assign database connection to the object
             '***********************************************************************/
             If oEngRPRule Is Nothing Then
-                RetVal.value = -7
+                RetVal.value = ErrorNumber.Missing_Invalid_Parameter
                 '/***********************************************************************
                 '* Set error and logs for given error condition
                 '* Send fatal error email
@@ -146,7 +146,7 @@ Public Class EngRequestProcessingRule
             '* Validate param format
             '***********************************************************************/
             If COMUtility.IsValidId(sId) = False Then
-                RetVal.value = -7
+                RetVal.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sId]", True)
                 Return RetVal
             End If
@@ -420,7 +420,7 @@ Public Class EngRequestProcessingRule
             '* Check if the parameter is not set or is set to nothing
             '***********************************************************************/
             If oEngRPRule Is Nothing Then
-                RetVal.value = -7
+                RetVal.value = ErrorNumber.Missing_Invalid_Parameter
                 '/***********************************************************************
                 '* Set error and logs for given error condition
                 '* Send fatal error email
@@ -680,12 +680,12 @@ Public Class EngRequestProcessingRule
             mWSEx.SetLogs(CPLogLevelType.None, sXmlRPRules, "sXmlRPRules:")
 
             If COMUtility.IsValidId(sEngagementId) = False Then
-                RetVal.value = -7
+                RetVal.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sEngagementId]", True)
                 Return RetVal
             End If
             If sXmlRPRules.Trim.Length = 0 Then
-                RetVal.value = -7
+                RetVal.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[sXmlRPRules]", True)
                 Return RetVal
             End If

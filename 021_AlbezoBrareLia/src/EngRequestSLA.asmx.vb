@@ -91,7 +91,7 @@ Public Class EngRequestSLA
             ' A missing object returns -7, the same code used for invalid ids. Exit Try skips the
             ' Add call, but Finally still copies the error and writes the log.
             If oEngRequestSLA Is Nothing Then
-                ret.value = -7
+                ret.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngRequestSLA]", True, "")
                 Exit Try
             End If
@@ -326,7 +326,7 @@ Public Class EngRequestSLA
             ' Same rule as Add: a missing object returns -7, and Exit Try skips the Update call
             ' but still runs Finally.
             If oEngRequestSLA Is Nothing Then
-                ret.value = -7
+                ret.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "[oEngRequestSLA]", True, "")
                 Exit Try
             End If

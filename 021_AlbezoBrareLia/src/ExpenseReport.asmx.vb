@@ -125,7 +125,7 @@ Public Class ExpenseReport
         Try
             'Check for appropriate parameters
             If Not COMUtility.IsValidId(ExpenseReportId, True) Then
-                wsOut.value = -7
+                wsOut.value = Base.UIBase.ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
             End If
             apiObj = New ApiExpenseReport

@@ -859,7 +859,7 @@ Public Class Invoice
             If Not COMUtility.IsValidId(sInvoiceId, True) Then
                 ' This -7 stays in the response only if the call below is not reached. Once
                 ' MarkInvoiceAsBatched returns, its result replaces it.
-                oRet.value = -7
+                oRet.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
@@ -952,7 +952,7 @@ Public Class Invoice
             ' failing one is kept until AddPaymentInfo assigns its own result. A Nothing payment
             ' throws at the first member access inside With and ends in the Catch.
             If IsNothing(oPayment) Then
-                oRet.value = -7
+                oRet.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "", True, "")
             End If
 
@@ -1035,7 +1035,7 @@ Public Class Invoice
             ' code must be 1 to 3 characters.
             If Len(sInvoiceId) = 0 Or Len(sCustomerId) = 0 Or Len(sBillingOfficeId) = 0 _
                 Or Len(sEngagementId) = 0 Or sPaymentCurrencyCode.Length = 0 Or sPaymentCurrencyCode.Length > 3 Then
-                oRet.value = -7
+                oRet.value = ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(oRet.value, "", True, "")  'Invalid parameter value
             End If
 

@@ -684,7 +684,7 @@ Public Class Product
         If Len(sProductId) = 0 Or Len(sProdCatId) = 0 Then
             ' A missing or invalid id gives -7 in both the value and the error code, so a caller
             ' checking either one sees the failure.
-            ret.value = -7
+            ret.value = ErrorNumber.Missing_Invalid_Parameter
             ret.WSException.SetError(ErrorNumber.Missing_Invalid_Parameter)
             Return ret
         End If

@@ -1088,7 +1088,7 @@ Public Class Resource
       '''''''''''''''''' Parameters ''''''''''''''''''
       If sXML.Length = 0 Then
         ' The parameter error code is stored in the result as well as in the error.
-        oReturn.value = -7
+        oReturn.value = ErrorNumber.Missing_Invalid_Parameter
         mWSEx.SetError(ErrorNumber.Missing_Invalid_Parameter, "Missing or invalid parameter", True, "")
       End If
 

@@ -93,7 +93,7 @@ Public Class Skill
             If IsNothing(mySkill) Then
                 ' -7 stays the result only if SetError leaves the Try. Otherwise apiObj.Update
                 ' overwrites it.
-                nReturnValue.value = -7
+                nReturnValue.value = Base.UIBase.ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid Skill object.", True, "")
             End If
 

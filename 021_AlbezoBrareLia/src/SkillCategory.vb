@@ -89,7 +89,7 @@ Public Class SkillCategory
             If IsNothing(mySkillCategory) Then
                 ' -7 survives only if SetError leaves the Try. Otherwise the Update result
                 ' replaces it.
-                nReturnValue.value = -7
+                nReturnValue.value = Base.UIBase.ErrorNumber.Missing_Invalid_Parameter
                 mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid SkillCategory object.", False, "")
             End If
 

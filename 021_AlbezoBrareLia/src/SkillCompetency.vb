@@ -90,7 +90,7 @@ Public Class SkillCompetency
             If mWSEx.LogLevel > Albezo.Base.UIBase.CPLogLevelType.crtFlow Then mWSEx.SetLogs(Albezo.Base.UIBase.CPLogLevelType.crtFramework, "P1=" & vbNewLine & ApiException.SerializeToXML(mySkillCompetency), "")
 
             If IsNothing(mySkillCompetency) Then
-                nReturnValue.value = -7
+                nReturnValue.value = Base.UIBase.ErrorNumber.Missing_Invalid_Parameter
                 ' -7 stays the result only if SetError leaves the Try. Otherwise the Update result
                 ' replaces it.
                 mWSEx.SetError(Base.UIBase.ErrorNumber.Missing_Invalid_Parameter, "Invalid SkillCompetency object.", False, "")
