@@ -312,15 +312,15 @@ Partial Public Class ApiResource
                 .Workgroup = COMUtility.Empty2IdentityField(IIf(Workgroup.Id = "", _NULLGUID, Workgroup.Id))
 
 
-                Dim DBReportToGUId As String = String.Empty
-                Dim UpdateEntityReportsToGuid As String = String.Empty
-                ' Despite the names, UpdateEntityReportsToGuid holds the stored value and
-                ' DBReportToGUId holds the incoming one. They are compared before .ReportsTo is
-                ' overwritten below, so this step must stay ahead of that assignment.
-                UpdateEntityReportsToGuid = COMUtility.ValidatedId(_oResource.ReportsTo.DBValue.ToString, True, True)
-                DBReportToGUId = COMUtility.ValidatedId(ReportsTo.Id, True, True)
-                If DBReportToGUId <> UpdateEntityReportsToGuid Then
-                    If DBReportToGUId = String.Empty AndAlso UpdateEntityReportsToGuid = _NULLGUID Then
+                Dim sIncomingReportsToId As String = String.Empty
+                Dim sStoredReportsToId As String = String.Empty
+                ' sStoredReportsToId holds the stored value and sIncomingReportsToId holds the
+                ' incoming one. They are compared before .ReportsTo is overwritten below, so this
+                ' step must stay ahead of that assignment.
+                sStoredReportsToId = COMUtility.ValidatedId(_oResource.ReportsTo.DBValue.ToString, True, True)
+                sIncomingReportsToId = COMUtility.ValidatedId(ReportsTo.Id, True, True)
+                If sIncomingReportsToId <> sStoredReportsToId Then
+                    If sIncomingReportsToId = String.Empty AndAlso sStoredReportsToId = _NULLGUID Then
                         .ReportsToChanged = False
                     Else
                         .ReportsToChanged = True
