@@ -205,7 +205,7 @@ Public MustInherit Class APIBase
 
     '******** EntityName2Byte function ********
     Public Shared Function EntityName2Byte(ByVal sEntityName As String) As CPEntity
-        ' The search uses entity names only, so "SupportDesk" maps to Incidents but the table
+        ' The search uses entity names only, so "SupportDesk" maps to CPEntity.SupportDesk but the table
         ' name "HelpDesk" matches nothing. The match ignores case, and only values 1 through
         ' 21 are tried.
         Dim i As Byte

@@ -160,7 +160,7 @@ Partial Public Class ApiContact
     End Property
 
     ''' <summary>
-    ''' Always cpentCustContact, fixed by a constant; there is no setter.
+    ''' Always CPEntity.Contact, fixed by a constant; there is no setter.
     ''' </summary>
     Public ReadOnly Property Entity() As CPEntity Implements IContactBase.Entity
         Get
