@@ -991,7 +991,7 @@ Public Class Expense
 
             apiLogObj.CPConnection = Me.getConnection()
             apiLogObj.CPClientCulture = Culture
-            ' The entity is always CP_ENTITY_EXPENSE in this service. Only the return option,
+            ' The entity is always CPEntity.Expense in this service. Only the return option,
             ' entity id and action resource id come from the caller.
             retVal.value = apiLogObj.GetUDF(CPEntity.Expense, retOption, entityId, String.Empty, actionResourceId)
             mWSEx.CopyError(apiLogObj.CPException)

@@ -683,7 +683,7 @@ Imports Albezo.Base.UIBase
 
 #Region " UDF "
     ''' <summary>
-    ''' Reads custom field values. The entity type is fixed to EntOpportunity, and the call goes
+    ''' Reads custom field values. The entity type is fixed to CPEntity.Opportunity, and the call goes
     ''' through ApiLookup rather than ApiOpportunity.
     ''' </summary>
     <WebMethod()> Public Function GetUDF(ByVal retOption As CPUDFReturnType, ByVal entityId As String, ByVal actionResourceId As String) As WSString
