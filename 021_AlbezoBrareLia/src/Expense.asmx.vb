@@ -983,18 +983,18 @@ Public Class Expense
         ' A local ApiLookup is used instead of the shared apiObj, so this call leaves that field
         ' untouched. It is created before the Try, so an exception from its constructor is not
         ' caught or logged here.
-        Dim apiLogObj As New ApiLookup
+        Dim apiLookupObj As New ApiLookup
         Try
             mWSEx.SetLogs(CP_LOG_LEVEL.CP_LOG_PROCEDURECALLS, retOption, "retOption:")
             mWSEx.SetLogs(CP_LOG_LEVEL.CP_LOG_PROCEDURECALLS, entityId, "entityId:")
             mWSEx.SetLogs(CP_LOG_LEVEL.CP_LOG_PROCEDURECALLS, actionResourceId, "actionResourceId:")
 
-            apiLogObj.CPConnection = Me.getConnection()
-            apiLogObj.CPClientCulture = Culture
+            apiLookupObj.CPConnection = Me.getConnection()
+            apiLookupObj.CPClientCulture = Culture
             ' The entity is always CPEntity.Expense in this service. Only the return option,
             ' entity id and action resource id come from the caller.
-            retVal.value = apiLogObj.GetUDF(CPEntity.Expense, retOption, entityId, String.Empty, actionResourceId)
-            mWSEx.CopyError(apiLogObj.CPException)
+            retVal.value = apiLookupObj.GetUDF(CPEntity.Expense, retOption, entityId, String.Empty, actionResourceId)
+            mWSEx.CopyError(apiLookupObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
             retVal.value = String.Empty
@@ -1002,7 +1002,7 @@ Public Class Expense
             If mWSEx.HasError Then retVal.WSException.CopyError(mWSEx)
             mWSEx.WriteLogs()
             GetUDF = retVal
-            apiLogObj = Nothing
+            apiLookupObj = Nothing
         End Try
     End Function
     <WebMethod()> _
@@ -1037,24 +1037,24 @@ Public Class Expense
         retVal.WSException.SetSource(mSF)
         ' Like GetUDF, this uses a local ApiLookup and leaves apiObj alone. Unlike GetUDF, no
         ' client culture is set on it.
-        Dim apiLogObj As New ApiLookup
+        Dim apiLookupObj As New ApiLookup
         Try
             mWSEx.SetLogs(CP_LOG_LEVEL.CP_LOG_PROCEDURECALLS, sxmlUDF, "sxmlUDF:")
             mWSEx.SetLogs(CP_LOG_LEVEL.CP_LOG_PROCEDURECALLS, needValidate, "needValidate:")
             mWSEx.SetLogs(CP_LOG_LEVEL.CP_LOG_PROCEDURECALLS, bypassMetadata, "bypassMetadata:")
 
-            apiLogObj.CPConnection = Me.getConnection()
-            retVal.value = apiLogObj.SaveUDF(sxmlUDF, needValidate, bypassMetadata)
-            mWSEx.CopyError(apiLogObj.CPException)
+            apiLookupObj.CPConnection = Me.getConnection()
+            retVal.value = apiLookupObj.SaveUDF(sxmlUDF, needValidate, bypassMetadata)
+            mWSEx.CopyError(apiLookupObj.CPException)
         Catch ex As Exception
             mWSEx.CopyError(ex)
-            ' -1 marks failure. On success the value comes from apiLogObj.SaveUDF.
+            ' -1 marks failure. On success the value comes from apiLookupObj.SaveUDF.
             retVal.value = -1
         Finally
             If mWSEx.HasError Then retVal.WSException.CopyError(mWSEx)
             mWSEx.WriteLogs()
             SaveUDF = retVal
-            apiLogObj = Nothing
+            apiLookupObj = Nothing
         End Try
     End Function
 End Class
