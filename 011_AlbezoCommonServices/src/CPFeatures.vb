@@ -333,10 +333,10 @@ Public Class CPFeatures
 
             'Clear Permission Cache
             If intNumRows > 0 Then
-                ' This removes only the saving resource's entry in region 6, keyed by its
+                ' This removes only the saving resource's entry in the ResourceFeature region, keyed by its
                 ' upper-case GUID. It runs only when at least one RoleFeature row was inserted, so
                 ' a role saved with no features clears nothing.
-                MemCache.CacheRemove(New Guid(sResourceId).ToString.ToUpper, CType(6, CacheRegion), True)
+                MemCache.CacheRemove(New Guid(sResourceId).ToString.ToUpper, CacheRegion.ResourceFeature, True)
             End If
 
             Return True
@@ -600,10 +600,10 @@ Public Class CPFeatures
 
             'Clear Permission Cache
             If intNumRows > 0 Then
-                ' A changed role affects every resource that holds it, so the whole region 6 is
+                ' A changed role affects every resource that holds it, so the whole ResourceFeature region is
                 ' cleared, not one resource's entry. This happens only when links were added or
                 ' removed.
-                MemCache.CacheClearRegion(CType(6, CacheRegion), True)
+                MemCache.CacheClearRegion(CacheRegion.ResourceFeature, True)
             End If
 
         Catch ex As Exception
@@ -719,7 +719,7 @@ Public Class CPFeatures
 
             'Clear Permission Cache
             If intRowCount > 0 Then
-                MemCache.CacheRemove(New Guid(sResourceId).ToString().ToUpper, CType(6, CacheRegion), True)
+                MemCache.CacheRemove(New Guid(sResourceId).ToString().ToUpper, CacheRegion.ResourceFeature, True)
                 MemCache.CacheClearRegion(CType(3, CacheRegion), True) 'View cache
                 MemCache.CacheClearRegion(CType(5, CacheRegion), True) 'menu cache
             End If
