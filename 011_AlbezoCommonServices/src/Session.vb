@@ -690,11 +690,11 @@ Public Class Session
             Dim i3 As Integer = 0
             Dim iLowercaseCount As Integer = 0
             Dim iSpecialCharCount As Integer = 0
-            Dim temp As String = "`~!@#$%^&*()_-+=\}]{[;:'?/>.<,/*-+"
+            Dim sSpecialChars As String = "`~!@#$%^&*()_-+=\}]{[;:'?/>.<,/*-+"
             Dim dChar As Char = Nothing
             Dim dInt As Double
             For i3 = 0 To LoginPassword.Length - 1
-                If InStr(1, temp, LoginPassword.Substring(i3, 1), CompareMethod.Binary) > 0 Then
+                If InStr(1, sSpecialChars, LoginPassword.Substring(i3, 1), CompareMethod.Binary) > 0 Then
                     iSpecialCharCount += 1
                 End If
                 dChar = LoginPassword.Substring(i3, 1)
@@ -930,12 +930,12 @@ Public Class Session
         Dim iLowercaseCount As Integer
         Dim iSpecialCharCount As Integer
 
-        Dim temp As String
-        temp = "`~!@#$%^&*()_-+=\}]{[;:'?/>.<,/*-+"
+        Dim sSpecialChars As String
+        sSpecialChars = "`~!@#$%^&*()_-+=\}]{[;:'?/>.<,/*-+"
         Dim dChar As Char = Nothing
         Dim dInt As Double
         For i3 = 0 To LoginPassword.Length - 1
-            If InStr(1, temp, LoginPassword.Substring(i3, 1), CompareMethod.Binary) > 0 Then
+            If InStr(1, sSpecialChars, LoginPassword.Substring(i3, 1), CompareMethod.Binary) > 0 Then
                 iSpecialCharCount += 1
             End If
             dChar = LoginPassword.Substring(i3, 1)

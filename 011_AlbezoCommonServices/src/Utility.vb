@@ -1768,10 +1768,10 @@ Public Class Utility
         If ConfigurationManager.AppSettings(Supported_Tablet_Device) Is Nothing Then
             Return String.Empty
         Else
-            Dim tmp = ConfigurationManager.AppSettings(Supported_Tablet_Device).ToString()
+            Dim supportedDevices = ConfigurationManager.AppSettings(Supported_Tablet_Device).ToString()
             ' Config entries separated by ";" are returned separated by "|".
-            If tmp.Length > 0 Then tmp = tmp.Replace(";", "|")
-            Return tmp
+            If supportedDevices.Length > 0 Then supportedDevices = supportedDevices.Replace(";", "|")
+            Return supportedDevices
         End If
     End Function
 
