@@ -2193,7 +2193,6 @@ Namespace Opportunity
                                 ByVal sFPBillingOfficeId As String, ByVal sResourceId As String) As Hashtable
             Dim objDBAccess As New DBAccess
             Dim alParamList As New ArrayList
-            Dim ht As Hashtable = Nothing
 
             Try
                 alParamList.Add(New CPDBParameter("@OpportunityId", DbType.Guid, New Guid(sOpportunityId)))
@@ -2213,8 +2212,7 @@ Namespace Opportunity
                 alParamList.Add(New CPDBParameter("@ServicesLocked", DbType.Boolean, 0, ParameterDirection.Output))
 
                 'Run the Stored Procedure "Opp_CheckIfFPCanBeChanged"
-                ht = objDBAccess.ExecuteSPWithOutputValue("Opp_CheckIfFPCanBeChanged", alParamList, CommandType.StoredProcedure, 0)
-                Return ht
+                Return objDBAccess.ExecuteSPWithOutputValue("Opp_CheckIfFPCanBeChanged", alParamList, CommandType.StoredProcedure, 0)
             Catch oEx As Exception
                 Throw New Exception("CheckIfFiscalPeriodsCanBeChanged() -- " & oEx.Message, oEx)
             Finally

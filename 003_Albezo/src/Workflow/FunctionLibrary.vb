@@ -31,7 +31,6 @@ Namespace Workflow
 
             ' Only the three strings are validated; oToken is neither checked nor passed on, so
             ' access is decided only by the resource, entity and type.
-            Dim bAccessLevel As Boolean
 
 
             ' Or evaluates every operand, which is harmless here because each operand is only a
@@ -45,8 +44,7 @@ Namespace Workflow
             Try
                 ' Each call opens and releases its own DBAccess, so checks never share a reader or
                 ' connection.
-                bAccessLevel = WFViewAccessCheck(strResourceId, strEntityId, strEntityType)
-                Return bAccessLevel
+                Return WFViewAccessCheck(strResourceId, strEntityId, strEntityType)
 
             Catch e As System.Exception
                 Throw e
@@ -104,7 +102,6 @@ Namespace Workflow
         Public Function GetEntityName(ByVal oToken As Core.SecurityToken, ByVal strEntityId As String, _
                                         ByVal strEntity As String) As String
 
-            Dim strName As String
 
             ' Ensure the input variables are valid
             If oToken Is Nothing Or _
@@ -114,8 +111,7 @@ Namespace Workflow
             End If
 
             Try
-                strName = WFGetEntityName(strEntity, strEntityId)
-                Return strName
+                Return WFGetEntityName(strEntity, strEntityId)
 
             Catch e As Exception
                 Throw e
@@ -131,11 +127,9 @@ Namespace Workflow
         Public Function ShowClientPortalParticipant(ByVal oToken As Core.SecurityToken, ByVal strCode As String) As Boolean
             ' No argument is validated here. When no matching shape exists, the result is False,
             ' not an error.
-            Dim bisVisible As Boolean
 
             Try
-                bisVisible = WFClientPortalShowSDRParticipant(strCode)
-                Return bisVisible
+                Return WFClientPortalShowSDRParticipant(strCode)
 
             Catch e As Exception
                 Throw e

@@ -603,7 +603,6 @@ Public Class UDFDialogLayout
 #Region "Method : Private GetSectionHeader"
     Private Function GetSectionHeader(ByVal SectionId As String, ByVal sForcedSect As String) As DataSet
 
-        Dim dsSectionHeader As DataSet
         Dim dbAccess As New Albezo.CommonServices.DataAccess.DBAccess
         Dim sqlAdoParameters As ArrayList = Nothing
         Dim SqlSecHeader As String = String.Empty
@@ -624,8 +623,7 @@ Public Class UDFDialogLayout
                 SqlSecHeader = "SELECT SectionId, HeaderTxt, bShowHeader, HdrDispLines From UDFSection WHERE SectionId = ?"
                 sqlAdoParameters.Add(New Albezo.CommonServices.DataAccess.CPDBParameter("@SectionId", DbType.Guid, Utility.GetGUID(IdSect)))
             End If
-            dsSectionHeader = dbAccess.ExecuteDataSet(SqlSecHeader, sqlAdoParameters, CommandType.Text, MissingSchemaAction.Add, 0)
-            Return dsSectionHeader
+            Return dbAccess.ExecuteDataSet(SqlSecHeader, sqlAdoParameters, CommandType.Text, MissingSchemaAction.Add, 0)
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
         Finally

@@ -192,7 +192,6 @@ Partial Public Class Dialogs
     ''' CreateDataSetForSave.
     ''' </summary>
     Public Function GetWFInstanceData(ByVal oToken As SecurityToken, ByVal sEntity As String, ByVal sEntityId As String, ByVal iAction As Integer) As DataSet
-        Dim oDataSetGood As New DataSet
         Dim dsWFFilterDataSet As New DataSet
         Dim dsWFDataSet As New DataSet
         Dim oAction As New Instances.Process()
@@ -207,8 +206,7 @@ Partial Public Class Dialogs
             sTriggerDefinition = WorkflowFieldItems(dsWFFilterDataSet, False, String.Empty)
             dsWFDataSet = CreateDataSetForSave(iAction, sEntity, sEntityId, sTriggerDefinition, "", False)
             ' A copy is returned because dsWFDataSet is disposed in Finally.
-            oDataSetGood = dsWFDataSet.Copy()
-            Return oDataSetGood
+            Return dsWFDataSet.Copy()
         Catch e As Exception
             Throw New Exception(e.Message, e)
         Finally

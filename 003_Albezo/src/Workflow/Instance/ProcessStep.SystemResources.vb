@@ -536,7 +536,6 @@ Partial Public Class ProcessStep
         Dim dsLookupResult As New DataSet
         Dim dsData As New DataSet
         Dim bResourceLookUp As Boolean = False
-        Dim sReturnVal As String
         Dim oDataRow As DataRow
         Dim oDBAccess As DBAccess = Nothing
         Dim colParams As ArrayList = New ArrayList
@@ -595,8 +594,7 @@ Partial Public Class ProcessStep
                 ' Issue# 22576 - Entity ID is resolved to SDR, not the table ID
                 'When the participant does not resolve to a single record, treat it as multiple resources.
                 If oDataRow("SingleResolve") = False Then
-                    sReturnVal = MULTIPLE_RESOURCE
-                    Return sReturnVal
+                    Return MULTIPLE_RESOURCE
                 End If
 
                 sParamData = oDataRow("LookUpStatement")

@@ -2370,7 +2370,6 @@ Namespace Workflow.Process
         Private Function WFGetSurveyStep() As DataTable
             Dim sSQL As String
             Dim ds As New DataSet
-            Dim dt As New DataTable
             Dim objAcc As DBAccess = Nothing
             Dim alParamValues As New ArrayList
 
@@ -2384,8 +2383,7 @@ Namespace Workflow.Process
                     " WHERE ProcessStepId=?"
                 alParamValues.Add(New CPDBParameter("@ProcessStepId", DbType.Guid, GetGUID(structStepDefinition.ProcessStepId)))
                 ds = objAcc.ExecuteDataSet(sSQL, alParamValues, CommandType.Text, MissingSchemaAction.Add, 0)
-                dt = ds.Tables(0)
-                Return dt
+                Return ds.Tables(0)
             Catch ex As Exception
                 Throw New Exception(ex.Message, ex.InnerException)
 
