@@ -265,13 +265,13 @@ err_:
                                 dCurrBillHoursHTB = dCurrBillHoursHTB + oRscrd.Fields("NewReg").Value + oRscrd.Fields("NewOvert").Value
                                 dCurrBillUtilHoursHTB = dCurrBillUtilHoursHTB + oRscrd.Fields("NewReg").Value + oRscrd.Fields("NewOvert").Value
                                 dCurrTotalUtilHoursHTB = dCurrTotalUtilHoursHTB + oRscrd.Fields("NewReg").Value + oRscrd.Fields("NewOvert").Value
-                                Dim tmp As Double = oRscrd.Fields("Reg").Value + oRscrd.Fields("Overt").Value - (oRscrd.Fields("NewReg").Value + oRscrd.Fields("NewOvert").Value)
+                                Dim dDroppedHours As Double = oRscrd.Fields("Reg").Value + oRscrd.Fields("Overt").Value - (oRscrd.Fields("NewReg").Value + oRscrd.Fields("NewOvert").Value)
                                 ' An upward adjustment gives a negative difference. Clamping it to
                                 ' 0 keeps unbillable hours from being reduced.
-                                If tmp < 0 Then
-                                    tmp = 0
+                                If dDroppedHours < 0 Then
+                                    dDroppedHours = 0
                                 End If
-                                dCurrUnBillHoursHTB = dCurrUnBillHoursHTB + tmp
+                                dCurrUnBillHoursHTB = dCurrUnBillHoursHTB + dDroppedHours
                             End If
                         Else
                             ' Non-billable rows are all unbillable. They count toward total
@@ -316,11 +316,11 @@ err_:
                                 dPrevTotalUtilHoursHTB = dPrevTotalUtilHoursHTB + oRscrd.Fields("NewReg").Value + oRscrd.Fields("NewOvert").Value
 
                                 'if the adjustment is less then the original training time entered, then adjust the training time down
-                                Dim tmp As Double = oRscrd.Fields("Reg").Value + oRscrd.Fields("Overt").Value - (oRscrd.Fields("NewReg").Value + oRscrd.Fields("NewOvert").Value)
-                                If tmp < 0 Then
-                                    tmp = 0
+                                Dim dDroppedHours As Double = oRscrd.Fields("Reg").Value + oRscrd.Fields("Overt").Value - (oRscrd.Fields("NewReg").Value + oRscrd.Fields("NewOvert").Value)
+                                If dDroppedHours < 0 Then
+                                    dDroppedHours = 0
                                 End If
-                                dPrevUnBillHoursHTB = dPrevUnBillHoursHTB + tmp
+                                dPrevUnBillHoursHTB = dPrevUnBillHoursHTB + dDroppedHours
                             End If
                         Else
                             dPrevUnBillHoursHTB = dPrevUnBillHoursHTB + oRscrd.Fields("Reg").Value + oRscrd.Fields("Overt").Value

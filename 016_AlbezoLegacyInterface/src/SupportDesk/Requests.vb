@@ -797,7 +797,7 @@ L1:
 			bAvailable2Portal = CBool(bAvailable2Portal)
 			Dim sSQL As String = String.Empty
 			Dim aParams(9) As Object
-			Dim s2 As String
+			Dim sRequestHistoryId As String
 
 			On Error GoTo L0
 			' History does not accept empty string
@@ -805,9 +805,9 @@ L1:
 				Return Nothing
 			End If
 			If IsDBNull(sHistoryId) Or Len(sHistoryId) = 0 Then
-				s2 = GetUniqueId()
+				sRequestHistoryId = GetUniqueId()
 			Else
-				s2 = sHistoryId
+				sRequestHistoryId = sHistoryId
 			End If
 			If sTimeStamp = Date.MinValue Then
 				sTimeStamp = Now
@@ -827,7 +827,7 @@ L1:
             aParams(0) = New Object() {"RequestId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, DBNull.Value, RequestId}
             aParams(1) = New Object() {"CustomerId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, DBNull.Value, CustomerId}
             aParams(2) = New Object() {"EngagementId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, DBNull.Value, EngagementId}
-            aParams(3) = New Object() {"RequestHistoryId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, DBNull.Value, s2}
+            aParams(3) = New Object() {"RequestHistoryId", ADODB.DataTypeEnum.adGUID, ADODB.ParameterDirectionEnum.adParamInput, DBNull.Value, sRequestHistoryId}
             aParams(4) = New Object() {"Trace", VariantType.String, ADODB.ParameterDirectionEnum.adParamInput, Len(TraceMsg), TraceMsg}
             ' PublicComment is bound as 1 or 0 from the portal flag.
             aParams(5) = New Object() {"PublicComment", ADODB.DataTypeEnum.adBoolean, ADODB.ParameterDirectionEnum.adParamInput, DBNull.Value, IIf(bAvailable2Portal, 1, 0)}
