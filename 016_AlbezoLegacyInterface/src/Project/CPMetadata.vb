@@ -972,7 +972,6 @@ ValidateMetaDataFromOppErr:
         '---------------------------------------------------------------------------------------------------
         Public Function GetProjectinfo(ByVal oDBConnection As Object, ByVal sProjectId As String, _
                         ByVal ParamArray avColumnNames() As Object) As Recordset
-            Dim rst As Recordset
             Dim avParamInfo(0) As Object
             Dim sSQL As String = String.Empty
             Dim iLBound As Short
@@ -1026,8 +1025,7 @@ ValidateMetaDataFromOppErr:
 
             avParamInfo(0) = New Object() {"P1", DataTypeEnum.adGUID, ParameterDirectionEnum.adParamInput, Nothing, COMUtils.VB2SQLString(sProjectId)}
 
-            rst = COMUtils.MainExecute(oDBConnection, msConnectionString, True, sSQL, avParamInfo)
-            Return rst
+            Return COMUtils.MainExecute(oDBConnection, msConnectionString, True, sSQL, avParamInfo)
 
 GetProjectinfo_Exit:
             Exit Function
