@@ -1047,13 +1047,13 @@ Namespace Workflow.ProcessInstance
                                     objDBAccess1 = New DBAccess(Me.sConnString, Me.sProviderString)
                                 End If
 
-                                Dim strParticipantType1 As String = objReader("ParticipantCode").ToString()
+                                Dim strParticipantCode As String = objReader("ParticipantCode").ToString()
                                 Dim strEntityID As String = objReader("EntityID").ToString()
                                 Dim strEntity As String = objReader("Entity").ToString()
 
                                 ' In the UDF branch AssignedTo holds the participant code instead
                                 ' of an id.
-                                .AssignedTo = strParticipantType1
+                                .AssignedTo = strParticipantCode
 
                                 '---Same query executed above but it brings the UDR, UDR and UDFDIR results in one result set---
 
@@ -1124,21 +1124,21 @@ Namespace Workflow.ProcessInstance
                                 ' Every UNION branch has one ItemName marker and one EntityId
                                 ' marker. The eight pairs are therefore added in branch order, and
                                 ' adding or removing a branch needs the matching pair here.
-                                arParam.Add(New CPDBParameter("@UDFCode", DbType.String, strParticipantType1))
+                                arParam.Add(New CPDBParameter("@UDFCode", DbType.String, strParticipantCode))
                                 arParam.Add(New CPDBParameter("@EntityID", DbType.Guid, Utility.GetGUID(strEntityID)))
-                                arParam.Add(New CPDBParameter("@UDFCode2", DbType.String, strParticipantType1))
+                                arParam.Add(New CPDBParameter("@UDFCode2", DbType.String, strParticipantCode))
                                 arParam.Add(New CPDBParameter("@EntityID2", DbType.Guid, Utility.GetGUID(strEntityID)))
-                                arParam.Add(New CPDBParameter("@UDFCode3", DbType.String, strParticipantType1))
+                                arParam.Add(New CPDBParameter("@UDFCode3", DbType.String, strParticipantCode))
                                 arParam.Add(New CPDBParameter("@EntityID3", DbType.Guid, Utility.GetGUID(strEntityID)))
-                                arParam.Add(New CPDBParameter("@UDFCode4", DbType.String, strParticipantType1))
+                                arParam.Add(New CPDBParameter("@UDFCode4", DbType.String, strParticipantCode))
                                 arParam.Add(New CPDBParameter("@EntityID4", DbType.Guid, Utility.GetGUID(strEntityID)))
-                                arParam.Add(New CPDBParameter("@UDFCode5", DbType.String, strParticipantType1))
+                                arParam.Add(New CPDBParameter("@UDFCode5", DbType.String, strParticipantCode))
                                 arParam.Add(New CPDBParameter("@EntityID5", DbType.Guid, Utility.GetGUID(strEntityID)))
-                                arParam.Add(New CPDBParameter("@UDFCode6", DbType.String, strParticipantType1))
+                                arParam.Add(New CPDBParameter("@UDFCode6", DbType.String, strParticipantCode))
                                 arParam.Add(New CPDBParameter("@EntityID6", DbType.Guid, Utility.GetGUID(strEntityID)))
-                                arParam.Add(New CPDBParameter("@UDFCode7", DbType.String, strParticipantType1))
+                                arParam.Add(New CPDBParameter("@UDFCode7", DbType.String, strParticipantCode))
                                 arParam.Add(New CPDBParameter("@EntityID7", DbType.Guid, Utility.GetGUID(strEntityID)))
-                                arParam.Add(New CPDBParameter("@UDFCode8", DbType.String, strParticipantType1))
+                                arParam.Add(New CPDBParameter("@UDFCode8", DbType.String, strParticipantCode))
                                 arParam.Add(New CPDBParameter("@EntityID8", DbType.Guid, Utility.GetGUID(strEntityID)))
 
                                 ds = objDBAccess1.ExecuteDataSet(sbQuery.ToString(), arParam, CommandType.Text, MissingSchemaAction.Add, iCommandTimeOut)
@@ -1162,7 +1162,7 @@ Namespace Workflow.ProcessInstance
 
                                     sbQuery.Append(" select Caption from titledefinitiondescription where item = ? ")
 
-                                    arParam.Add(New CPDBParameter("@Item", DbType.String, strParticipantType1))
+                                    arParam.Add(New CPDBParameter("@Item", DbType.String, strParticipantCode))
 
                                     sResult = objDBAccess1.ExecuteScalar(sbQuery.ToString(), arParam, CommandType.Text, iCommandTimeOut)
                                     arParam.Clear()
