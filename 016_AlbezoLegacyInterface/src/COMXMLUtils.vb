@@ -522,7 +522,7 @@ L0:
     Private Sub CloseConnection(ByVal oConnection As ADODB.Connection)
         If Not oConnection Is Nothing Then
             ' 1 is adStateOpen. A connection that is not open is neither closed nor released here.
-            If oConnection.State = 1 Then
+            If oConnection.State = ADODB.ObjectStateEnum.adStateOpen Then
                 oConnection.Close()
                 Do
                 Loop While System.Runtime.InteropServices.Marshal.IsComObject(oConnection) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oConnection) > 0

@@ -287,7 +287,7 @@ ErrorHandler:
         If (Not oRecordSet Is Nothing) Then
             ' A State of 1 is adStateOpen. The recordset is closed only when the failure happened
             ' after it was opened, since Close on a closed recordset raises again.
-            If (oRecordSet.State = 1) Then
+            If (oRecordSet.State = ADODB.ObjectStateEnum.adStateOpen) Then
                 oRecordSet.Close()
             End If
 
@@ -367,7 +367,7 @@ ErrorHandler:
         End If
 
         If (Not oRecordSet Is Nothing) Then
-            If (oRecordSet.State = 1) Then
+            If (oRecordSet.State = ADODB.ObjectStateEnum.adStateOpen) Then
                 oRecordSet.Close()
             End If
 
@@ -442,7 +442,7 @@ ErrorHandler:
         End If
 
         If (Not oRecordSet Is Nothing) Then
-            If (oRecordSet.State = 1) Then
+            If (oRecordSet.State = ADODB.ObjectStateEnum.adStateOpen) Then
                 oRecordSet.Close()
             End If
 

@@ -226,7 +226,7 @@ ErrHandler:
            headerNode = Nothing
            If Not oRecordset Is Nothing Then
 			' 1 is adStateOpen; only an open recordset is closed.
-			If oRecordset.State = 1 Then oRecordset.Close()
+			If oRecordset.State = ADODB.ObjectStateEnum.adStateOpen Then oRecordset.Close()
 			oRecordset = Nothing
 		End If
 
@@ -373,7 +373,7 @@ ErrHandler:
 ErrHandler:   
 		' The recordset is closed first; the error is then logged and raised to the caller.
 		If Not oRecordset Is Nothing Then
-			If oRecordset.State = 1 Then oRecordset.Close()
+			If oRecordset.State = ADODB.ObjectStateEnum.adStateOpen Then oRecordset.Close()
 			oRecordset = Nothing
 		End If
 		xmlDoc = Nothing

@@ -216,12 +216,12 @@ Public Class Customer
             ' State 1 is adStateOpen. Close is called only on open recordsets, because closing a
             ' closed one raises an error inside the handler.
             If Not rsCustomerTrackingHistory Is Nothing Then
-                If rsCustomerTrackingHistory.State = 1 Then rsCustomerTrackingHistory.Close()
+                If rsCustomerTrackingHistory.State = ADODB.ObjectStateEnum.adStateOpen Then rsCustomerTrackingHistory.Close()
                 rsCustomerTrackingHistory = Nothing
             End If
 
             If Not rsResults Is Nothing Then
-                If rsResults.State = 1 Then rsResults.Close()
+                If rsResults.State = ADODB.ObjectStateEnum.adStateOpen Then rsResults.Close()
                 rsResults = Nothing
             End If
             COMUtils.RaiseErrorToEventLog(True)

@@ -459,7 +459,7 @@ ExitError:
         fGetCloseNames = 0
 
         If Not rsClose Is Nothing Then
-            If rsClose.State = 1 Then rsClose.Close()
+            If rsClose.State = ADODB.ObjectStateEnum.adStateOpen Then rsClose.Close()
             rsClose = Nothing
         End If
 

@@ -420,13 +420,13 @@ Partial Module ExportUtility
         ' The contact list is cleared only on success, so the next call does not reuse it.
         garvCont = Nothing
         ' State 1 is adStateOpen.
-        If rsTemp.State = 1 Then rsTemp.Close()
+        If rsTemp.State = ADODB.ObjectStateEnum.adStateOpen Then rsTemp.Close()
         rsTemp = Nothing
         UpdateSingCustomer = True
         Exit Function
 RETURN_ERROR:
         If Not rsTemp Is Nothing Then
-            If rsTemp.State = 1 Then rsTemp.Close()
+            If rsTemp.State = ADODB.ObjectStateEnum.adStateOpen Then rsTemp.Close()
             rsTemp = Nothing
         End If
         ' Err.Raise follows, so the caller gets an error carrying this function's name instead of

@@ -63,7 +63,7 @@ err_:
             Exit Function
 err_:
             If Not oRscrd Is Nothing Then
-                If oRscrd.State = 1 Then
+                If oRscrd.State = ADODB.ObjectStateEnum.adStateOpen Then
                     oRscrd.Close()
                 End If
                 oRscrd = Nothing
@@ -117,7 +117,7 @@ err_:
 err_:
 
             If Not oRscrd Is Nothing Then
-                If oRscrd.State = 1 Then
+                If oRscrd.State = ADODB.ObjectStateEnum.adStateOpen Then
                     oRscrd.Close()
                 End If
                 oRscrd = Nothing
@@ -147,7 +147,7 @@ err_:
             Exit Function
 err_:
             If Not oRscrd Is Nothing Then
-                If oRscrd.State = 1 Then
+                If oRscrd.State = ADODB.ObjectStateEnum.adStateOpen Then
                     oRscrd.Close()
                 End If
                 oRscrd = Nothing
@@ -451,7 +451,7 @@ err_:
             Exit Function
 err_:
             If (oRscrd Is Nothing) = False Then
-                If (oRscrd.State = 1) Then oRscrd.Close()
+                If (oRscrd.State = ADODB.ObjectStateEnum.adStateOpen) Then oRscrd.Close()
                 oRscrd = Nothing
             End If
             GetMyUtilization = Nothing
@@ -600,7 +600,7 @@ err_:
             ' Unlike the other methods, this handler does not call RaiseErrorToEventLog. Failures
             ' return Nothing with no event-log entry.
             If Not oRscrd Is Nothing Then
-                If oRscrd.State = 1 Then
+                If oRscrd.State = ADODB.ObjectStateEnum.adStateOpen Then
                     oRscrd.Close()
                 End If
                 oRscrd = Nothing

@@ -94,7 +94,7 @@ ERROR_FOUND:
             ' The recordset is Nothing if the failure came before it was assigned. State 1 is
             ' adStateOpen, so only an open recordset is closed.
             If Not rsTaskStatuses Is Nothing Then
-                If (rsTaskStatuses.State = 1) Then rsTaskStatuses.Close()
+                If (rsTaskStatuses.State = ADODB.ObjectStateEnum.adStateOpen) Then rsTaskStatuses.Close()
                 rsTaskStatuses = Nothing
             End If
             TaskStatus = 0

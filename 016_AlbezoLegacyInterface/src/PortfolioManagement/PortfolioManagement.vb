@@ -103,7 +103,7 @@ BADERROR:
             If Not oRecordset Is Nothing Then
                 ' 1 is the open state. ADO raises an error when closing a recordset that is
                 ' already closed, so only an open one is closed here.
-                If oRecordset.State = 1 Then
+                If oRecordset.State = ADODB.ObjectStateEnum.adStateOpen Then
                     oRecordset.Close()
                 End If
                 oRecordset = Nothing
@@ -192,7 +192,7 @@ BADERROR:
             'or anything else.
 
             If Not oRecordset Is Nothing Then
-                If oRecordset.State = 1 Then
+                If oRecordset.State = ADODB.ObjectStateEnum.adStateOpen Then
                     oRecordset.Close()
                 End If
                 oRecordset = Nothing

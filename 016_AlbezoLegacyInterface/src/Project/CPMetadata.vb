@@ -178,13 +178,13 @@ Namespace Project
                 GetUDFFieldAttributes = mColCollection
             End If
 
-            If rstResults.State = 1 Then rstResults.Close()
+            If rstResults.State = ADODB.ObjectStateEnum.adStateOpen Then rstResults.Close()
 
             rstResults = Nothing
             Exit Function
 GetUDFFieldAttributes_Err:
             If Not rstResults Is Nothing Then
-                If rstResults.State = 1 Then rstResults.Close()
+                If rstResults.State = ADODB.ObjectStateEnum.adStateOpen Then rstResults.Close()
                 rstResults = Nothing
             End If
             Exit Function
@@ -303,7 +303,7 @@ GetUDFFieldAttributes_Err:
             Return mColCollection
 GetMetadataForEntity_Err:
             If Not rstResults Is Nothing Then
-                If rstResults.State = 1 Then rstResults.Close()
+                If rstResults.State = ADODB.ObjectStateEnum.adStateOpen Then rstResults.Close()
                 rstResults = Nothing
             End If
             Exit Function
@@ -479,7 +479,7 @@ GetProjectErr:
             End If
 
             If Not rst Is Nothing Then
-                If rst.State = 1 Then rst.Close()
+                If rst.State = ADODB.ObjectStateEnum.adStateOpen Then rst.Close()
                 rst = Nothing
             End If
             oProject = Nothing
@@ -797,7 +797,7 @@ ReturnErr:
 
 ValidateMetaDataFromOppErr:
             If Not rst Is Nothing Then
-                If rst.State = 1 Then rst.Close()
+                If rst.State = ADODB.ObjectStateEnum.adStateOpen Then rst.Close()
                 rst = Nothing
             End If
             COMUtils.RaiseErrorToEventLog(True)
@@ -1267,7 +1267,7 @@ ReturnErr:
 TaskValidateMetaData_Err:
             oCPUDFFields = Nothing
             If Not rst Is Nothing Then
-                If rst.State = 1 Then rst.Close()
+                If rst.State = ADODB.ObjectStateEnum.adStateOpen Then rst.Close()
                 rst = Nothing
             End If
             COMUtils.RaiseErrorToEventLog(True)
@@ -1453,7 +1453,7 @@ ReturnErr:
 TaskAssValidateMetaData_Err:
             oCPUDFFields = Nothing
             If Not rstTaskAss Is Nothing Then
-                If rstTaskAss.State = 1 Then rstTaskAss.Close()
+                If rstTaskAss.State = ADODB.ObjectStateEnum.adStateOpen Then rstTaskAss.Close()
                 rstTaskAss = Nothing
             End If
             COMUtils.RaiseErrorToEventLog(True)
@@ -2279,7 +2279,7 @@ TaskAssValidateMetaData_Err:
             End If
 IsAvailInEngagementBillingRate_Err:
             If Not rst Is Nothing Then
-                If rst.State = 1 Then rst.Close()
+                If rst.State = ADODB.ObjectStateEnum.adStateOpen Then rst.Close()
                 rst = Nothing
             End If
             COMUtils.RaiseErrorToEventLog(True)

@@ -62,7 +62,7 @@ CleanExit:
 ' read.
 CatchAllErrors:
             If Not rsValues Is Nothing Then
-                If rsValues.State = 1 Then rsValues.Close()
+                If rsValues.State = ADODB.ObjectStateEnum.adStateOpen Then rsValues.Close()
             rsValues = Nothing
             End If
 

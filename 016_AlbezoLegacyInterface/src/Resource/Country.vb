@@ -137,11 +137,11 @@ Namespace Resource
 ' The unknown-country path also jumps here, so ValidatePostalCode keeps the True set above.
 Cleanup:    ' Cleanup and exit
             If Not rsCountry Is Nothing Then
-                If rsCountry.State = 1 Then rsCountry.Close()
+                If rsCountry.State = ADODB.ObjectStateEnum.adStateOpen Then rsCountry.Close()
             End If
 
             If Not rsPostalCode Is Nothing Then
-                If rsPostalCode.State = 1 Then rsPostalCode.Close()
+                If rsPostalCode.State = ADODB.ObjectStateEnum.adStateOpen Then rsPostalCode.Close()
             End If
 
 
@@ -158,12 +158,12 @@ CatchAllErrors:
             RaiseErrorToEventLog(True)
 
             If Not rsCountry Is Nothing Then
-                If rsCountry.State = 1 Then rsCountry.Close()
+                If rsCountry.State = ADODB.ObjectStateEnum.adStateOpen Then rsCountry.Close()
             End If
 
 
             If Not rsPostalCode Is Nothing Then
-                If rsPostalCode.State = 1 Then rsPostalCode.Close()
+                If rsPostalCode.State = ADODB.ObjectStateEnum.adStateOpen Then rsPostalCode.Close()
             End If
 
 

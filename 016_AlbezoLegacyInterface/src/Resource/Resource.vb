@@ -562,7 +562,7 @@ PROC_ERR:
                 oStrings.Item("95841") & sAppendComments
 
             End If
-            If rs.State = 1 Then rs.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             rs.ActiveConnection = Nothing
             rs = Nothing
             objGetString = Nothing

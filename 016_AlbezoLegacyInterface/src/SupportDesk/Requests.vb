@@ -388,7 +388,7 @@ L0:
 ' error is logged, and False is returned through L0.
 L1:
             If oPrevRst IsNot Nothing Then
-                If oPrevRst.State = 1 Then
+                If oPrevRst.State = ADODB.ObjectStateEnum.adStateOpen Then
                     oPrevRst.Close()
                 End If
                 oPrevRst = Nothing

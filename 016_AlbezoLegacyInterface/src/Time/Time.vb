@@ -638,7 +638,7 @@ RaiseError:
 RaiseError:
         COMUtils.RaiseErrorToEventLog(True)
         If Not rsRes Is Nothing Then
-            If rsRes.State = 1 Then 'adStateOpen 
+            If rsRes.State = ADODB.ObjectStateEnum.adStateOpen Then
                 rsRes.Close()
             End If
             rsRes = Nothing

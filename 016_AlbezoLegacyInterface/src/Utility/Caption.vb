@@ -70,7 +70,7 @@ ErrHandler:
 		If Not ors Is Nothing Then 
 			' State 1 is adStateOpen. Closing only when open avoids raising a second error inside
 			' the handler.
-			If ors.State = 1 Then ors.Close()
+			If ors.State = ADODB.ObjectStateEnum.adStateOpen Then ors.Close()
             ors = Nothing
 		End If
 	End Function
@@ -144,7 +144,7 @@ ErrHandler:
         GetCaptions = -1
         RaiseErrorToEventLog(True)
         If Not ors Is Nothing Then
-            If ors.State = 1 Then ors.Close()
+            If ors.State = ADODB.ObjectStateEnum.adStateOpen Then ors.Close()
             ors = Nothing
         End If
     End Function
@@ -226,7 +226,7 @@ ErrHandler:
         IsMandatory = -1
         RaiseErrorToEventLog(True)
         If Not ors Is Nothing Then
-            If ors.State = 1 Then ors.Close()
+            If ors.State = ADODB.ObjectStateEnum.adStateOpen Then ors.Close()
             ors = Nothing
         End If
     End Function
@@ -305,7 +305,7 @@ ErrHandler:
         IsUnUsed = -1
         RaiseErrorToEventLog(True)
         If Not ors Is Nothing Then
-            If ors.State = 1 Then ors.Close()
+            If ors.State = ADODB.ObjectStateEnum.adStateOpen Then ors.Close()
             ors = Nothing
         End If
     End Function

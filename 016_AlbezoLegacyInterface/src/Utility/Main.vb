@@ -552,7 +552,7 @@ OnError:
             Exit Function
 OnError:
             If Not rs Is Nothing Then
-                If rs.State = 1 Then
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen Then
                     rs.Close()
                 End If
                 rs = Nothing
