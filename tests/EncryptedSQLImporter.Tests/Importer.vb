@@ -65,9 +65,9 @@ Friend Module Importer
     End Function
 
     Private Sub ExecuteMigratorHere()
-        Dim a As String() = CType(AppDomain.CurrentDomain.GetData("arguments"), String())
+        Dim arguments As String() = CType(AppDomain.CurrentDomain.GetData("arguments"), String())
         Using drv As New ModalDriver
-            AppDomain.CurrentDomain.SetData("result", Run("SQLImpMain", "ExecuteMigrator", a(0), a(1), True))
+            AppDomain.CurrentDomain.SetData("result", Run("SQLImpMain", "ExecuteMigrator", arguments(0), arguments(1), True))
             AppDomain.CurrentDomain.SetData("messages", drv.Messages.ToArray())
         End Using
     End Sub
