@@ -76,6 +76,17 @@ namespace Albezo.BusinessServices.Tests
         }
 
         [Fact]
+        public void CampaignNeedsABudgetCurrencyOnlyForRevenueAboveZero()
+        {
+            // A fresh campaign has neither revenue nor a budget currency (page content 91931 asks for one).
+            var campaign = CampaignEntity.NewCampaign();
+            Assert.DoesNotContain("X-91931", BrokenRules.Of(campaign));
+
+            campaign.ProjectedRevenue = 12000m;
+            Assert.Contains("X-91931", BrokenRules.Of(campaign));
+        }
+
+        [Fact]
         public void CompetitorNeedsANameAndACategory()
         {
             var competitor = CompetitorEntity.NewCompetitor();

@@ -734,7 +734,7 @@ namespace Albezo.BusinessServices.Campaign
 
         /// <summary>
         /// This rule checks that revenue is not negative and does not exceed the money range, and
-        /// that a currency is chosen. Only the first problem found is reported.
+        /// that a currency is chosen for revenue above zero. Only the first problem found is reported.
         /// </summary>
         private class ValidateProjectedRevenueRule : CPBusinessRule
         {
@@ -770,10 +770,9 @@ namespace Albezo.BusinessServices.Campaign
                     return;
                 }
 
-                // This rule is also listed against BudgetCurrency. Any revenue, even zero, then
-                // needs a currency. A null revenue also reaches this check, because the two checks
-                // above only return when a value is present.
-                if (campaign.BudgetCurrency == null || campaign.BudgetCurrency.Id.Length == 0)
+                // This rule is also listed against BudgetCurrency. Revenue above zero then needs a
+                // currency, as in the currency rule; a null or zero revenue needs none.
+                if ((campaign.ProjectedRevenue ?? 0) > 0 && (campaign.BudgetCurrency == null || campaign.BudgetCurrency.Id.Length == 0))
                 {
                     var pn = PageContentNameValueList.GetStrings(new string[] { "91931" });
                     string message = pn.GetPageContentValue("91931");
