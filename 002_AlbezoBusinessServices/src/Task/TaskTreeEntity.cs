@@ -975,13 +975,13 @@ namespace Albezo.BusinessServices.Task
             String pndUnit;
 
             // This maps the PNDUnit enum to the one-letter code that the save procedure expects.
-            // Any value not listed here, including the enum's default, is sent as an empty string.
+            // Any value not listed here, PlatformDefault among them, is sent as an empty string.
             switch (PNDUnit)
             {
-                case PNDUnit.PlatformDefault:
+                case PNDUnit.Hours:
                     pndUnit = "H";
                     break;
-                case PNDUnit.Hours:
+                case PNDUnit.Days:
                     pndUnit = "D";
                     break;
                 case PNDUnit.FullTimeEquivalents:
