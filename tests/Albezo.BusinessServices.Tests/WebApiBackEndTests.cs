@@ -6,6 +6,7 @@ using Albezo.BusinessServices.Repositories.Contract;
 using Albezo.BusinessServices.Repositories.Customer;
 using Albezo.BusinessServices.Repositories.NameValueLists;
 using Albezo.BusinessServices.Repositories.Opportunity;
+using Albezo.BusinessServices.Task;
 using Albezo.BusinessServices.WebEntities;
 using Albezo.BusinessServices.WebEntities.PreferredResources;
 using Albezo.CommonServices.BO.Globalization;
@@ -94,6 +95,20 @@ namespace Albezo.BusinessServices.Tests
             Assert.Empty(connection.Commands.SelectMany(c => RecordingConnectionProvider.UnboundVariables(c).Select(v => v + " in " + c.Text.Trim().Substring(0, 40))));
 
             Assert.Contains(connection.Commands, c => c.Text.Contains("WHERE x.Entity IN ('ENG');") && Equals(c.Values["LoggedInUserId"], User));
+        }
+
+        [Fact]
+        public void PlanningUnitColumnMappingsAreAskedForByTheLetterOfTheirUnit()
+        {
+            var connection = new RecordingConnectionProvider();
+            var repository = new NameValueListsRepository(connection);
+
+            foreach (var unit in new[] { PNDUnit.Hours, PNDUnit.Days, PNDUnit.FTEs, PNDUnit.Percentage })
+            {
+                repository.GetPNDColumnMappings(unit);
+            }
+
+            Assert.Equal(new object[] { "H", "D", "F", "F" }, connection.Commands.Select(c => c.Values["PNDUnit"]));
         }
 
         [Fact]

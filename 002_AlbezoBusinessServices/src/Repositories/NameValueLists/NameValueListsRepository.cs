@@ -773,17 +773,18 @@ ORDER BY os.DESCRIPTION
 
         public IEnumerable<TblPNDColumnMappingDTO> GetPNDColumnMappings(PNDUnit pndUnit)
         {
-            // The unit becomes the letter stored in TblColumnDefinitionPND. These letters do not
-            // follow the enum names, and any unlisted unit falls back to "H" like Percentage.
+            // The unit becomes the letter stored in TblColumnDefinitionPND: "D" days, "F" FTEs
+            // and Percentage, "H" hours; any unlisted unit falls back to "H" like Hours.
             var pndUnitString = string.Empty;
             switch (pndUnit)
             {
                 case PNDUnit.Days:
                     pndUnitString = "D"; break;
                 case PNDUnit.Hours:
-                    pndUnitString = "F"; break;
+                    pndUnitString = "H"; break;
+                case PNDUnit.FTEs:
                 case PNDUnit.Percentage:
-                    pndUnitString = "H";
+                    pndUnitString = "F";
                     break;
                 default:
                     pndUnitString = "H";
