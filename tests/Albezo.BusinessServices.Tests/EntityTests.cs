@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.Linq;
 using Albezo.BusinessServices.Budget;
 using Albezo.BusinessServices.Calendar;
@@ -13,6 +14,7 @@ using Albezo.BusinessServices.Request;
 using Albezo.BusinessServices.Resource;
 using Albezo.BusinessServices.ResourceRequest;
 using Albezo.BusinessServices.Task;
+using Albezo.CommonServices.BO.Data;
 using Csla;
 using Xunit;
 
@@ -51,6 +53,31 @@ namespace Albezo.BusinessServices.Tests
             // entry is not written.
             var ex = Record.Exception(() => availability.Save());
             Assert.IsType<System.Collections.Generic.KeyNotFoundException>(ex?.InnerException?.InnerException);
+        }
+
+        [Fact]
+        public void AddingACompetitorTheProjectListHoldsUnlinkedMakesANewLinkedObjective()
+        {
+            CachedLookups.NoConfiguredMetadata("ProjectEntity");
+            var project = new ProjectEntity { ProjectId = Guid.NewGuid() };
+            var competitor = Guid.NewGuid();
+
+            // The project's objectives as fetched: every live competitor, this one not linked (empty ProjectId).
+            var rows = new DataTable();
+            rows.Columns.Add("ObjectiveId", typeof(Guid));
+            rows.Columns.Add("Name", typeof(string));
+            rows.Columns.Add("ProjectId", typeof(Guid));
+            rows.Columns.Add("PrimaryObj", typeof(bool));
+            rows.Rows.Add(competitor, "Rival Ltd", Guid.Empty, false);
+            var objectives = DataPortal.FetchChild<ProjectObjectiveEntityList>(new CPSafeDataReader(rows.CreateDataReader()));
+            ((Csla.Core.IEditableCollection)objectives).SetParent(project);
+
+            objectives.SetXml($"<root><e A=\"A\" id=\"{competitor}\" Primary=\"1\" /></root>");
+
+            // The link is a new item of this project, so the save inserts it.
+            var linked = objectives.FindItemByObjectiveId(competitor);
+            Assert.True(linked.IsNew);
+            Assert.Equal((project.ProjectId, true), (linked.ProjectId, linked.PrimaryObj));
         }
 
         [Fact]

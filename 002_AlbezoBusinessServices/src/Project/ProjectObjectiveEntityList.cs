@@ -29,9 +29,15 @@ namespace Albezo.BusinessServices.Project
             foreach (XElement i in items.Where(p => ((string)p.Attribute("A")).Equals("A", StringComparison.InvariantCultureIgnoreCase)))
             {
                 // Adding an objective already in the list is ignored, so duplicate "A" entries add
-                // one item.
-                if (FindItemByObjectiveId((Guid)i.Attribute("id")) == null)
+                // one item. A competitor the fetch listed without a link (empty ProjectId) is
+                // replaced by a new item, so the link is inserted on save.
+                ProjectObjectiveEntity existing = FindItemByObjectiveId((Guid)i.Attribute("id"));
+                if (existing == null || existing.ProjectId == Guid.Empty)
                 {
+                    if (existing != null)
+                    {
+                        this.Remove(existing);
+                    }
                     NewProjectObjectiveItem(((ProjectEntity)Parent).ProjectId, (Guid)i.Attribute("id"), false);
                 }
             }
