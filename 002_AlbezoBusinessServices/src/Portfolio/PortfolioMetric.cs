@@ -443,9 +443,8 @@ namespace Albezo.BusinessServices.Portfolio
 				db.AddInParameter(command, "@ThresholdOnTargetStart", System.Data.DbType.Decimal, ReadProperty(ThresholdOnTargetStartProperty));
 				db.AddInParameter(command, "@ThresholdOnProblemStart", System.Data.DbType.Decimal, ReadProperty(ThresholdOnProblemStartProperty));
 				db.AddInParameter(command, "@TargetValue", System.Data.DbType.Decimal, ReadProperty(TargetValueProperty));
-				// An empty target date is stored as the current time on insert. Update, by
-				// contrast, sends the empty value's DBValue unchanged.
-				db.AddInParameter(command, "@TargetDate", System.Data.DbType.DateTime, ReadProperty(TargetDateProperty).IsEmpty ? DateTime.Now : ReadProperty(TargetDateProperty).DBValue);
+				// An empty target date is stored as its DBValue (NULL), as update does.
+				db.AddInParameter(command, "@TargetDate", System.Data.DbType.DateTime, ReadProperty(TargetDateProperty).DBValue);
 				db.AddInParameter(command, "@CreatedBy", System.Data.DbType.Guid, ReadProperty(CreatedByProperty).DBValue);
 				db.AddInParameter(command, "@UpdatedBy", System.Data.DbType.Guid, ReadProperty(UpdatedByProperty).DBValue);
 				db.AddInParameter(command, "@IsThresholdAbsolute", System.Data.DbType.Boolean, ReadProperty(IsThresholdAbsoluteProperty));
