@@ -9,6 +9,7 @@ using Albezo.BusinessServices.Engagement;
 using Albezo.BusinessServices.Expense;
 using Albezo.BusinessServices.Invoice;
 using Albezo.BusinessServices.Opportunity;
+using Albezo.BusinessServices.Portfolio;
 using Albezo.BusinessServices.Project;
 using Albezo.BusinessServices.Request;
 using Albezo.BusinessServices.Resource;
@@ -78,6 +79,30 @@ namespace Albezo.BusinessServices.Tests
             var linked = objectives.FindItemByObjectiveId(competitor);
             Assert.True(linked.IsNew);
             Assert.Equal((project.ProjectId, true), (linked.ProjectId, linked.PrimaryObj));
+        }
+
+        [Fact]
+        public void PortfolioInfoTellsWhenAndByWhomItWasLastUpdated()
+        {
+            var updater = Guid.NewGuid();
+            var rows = new DataTable();
+            rows.Columns.Add("PortfolioId", typeof(Guid));
+            rows.Columns.Add("Name", typeof(string));
+            rows.Columns.Add("Description", typeof(string));
+            rows.Columns.Add("CreatedOn", typeof(DateTime));
+            rows.Columns.Add("CreatedBy", typeof(Guid));
+            rows.Columns.Add("CreatedByName", typeof(string));
+            rows.Columns.Add("CreatedByAlternateName", typeof(string));
+            rows.Columns.Add("UpdatedOn", typeof(DateTime));
+            rows.Columns.Add("UpdatedBy", typeof(Guid));
+            rows.Columns.Add("UpdatedByName", typeof(string));
+            rows.Columns.Add("UpdatedByAlternateName", typeof(string));
+            rows.Rows.Add(Guid.NewGuid(), "Growth", "New markets", new DateTime(2025, 1, 6), TestContext.User, "Lee, Ann", "Ann Lee", new DateTime(2025, 3, 14), updater, "Roe, Sam", "Sam Roe");
+
+            var portfolio = DataPortal.FetchChild<PortfolioInfoList>(new CPSafeDataReader(rows.CreateDataReader())).Single();
+
+            Assert.Equal(new DateTime(2025, 3, 14), portfolio.UpdatedOn.Date);
+            Assert.Equal((updater, "Roe, Sam"), (portfolio.UpdatedBy.Id.Value, portfolio.UpdatedBy.Name));
         }
 
         [Fact]

@@ -64,6 +64,8 @@ namespace Albezo.BusinessServices.Portfolio
             LoadProperty(DescriptionProperty, reader.GetString("Description"));
             LoadProperty(CreatedOnProperty, reader.GetSmartDate("CreatedOn"));
             LoadProperty(CreatedByProperty, reader.GetIdentityField("CreatedBy", "CreatedByName", "CreatedByAlternateName"));
+            LoadProperty(UpdatedOnProperty, reader.GetSmartDate("UpdatedOn"));
+            LoadProperty(UpdatedByProperty, reader.GetNullableIdentityField("UpdatedBy", "UpdatedByName", "UpdatedByAlternateName"));
         }
     }
 
