@@ -106,10 +106,10 @@ ERROR_HANDLER:
 
             If iLast > -1 Then
                 For iIndx = iFirst To iLast - 1
-                    sColumnString = sColumnString + "E." + CStr(avColumnNames(iIndx)) + ", "
+                    sColumnString = sColumnString + "E.[" + Replace(CStr(avColumnNames(iIndx)), "]", "]]") + "], "
                 Next
 
-                sColumnString = sColumnString + "E." + CStr(avColumnNames(UBound(avColumnNames)))
+                sColumnString = sColumnString + "E.[" + Replace(CStr(avColumnNames(UBound(avColumnNames))), "]", "]]") + "]"
             End If
 
             'set up sql
