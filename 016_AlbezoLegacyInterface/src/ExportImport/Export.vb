@@ -458,6 +458,11 @@ ErrSub:
             End Try
         End Function
 
+        Private Function QuoteIdentifier(ByVal sName As String) As String
+            ' The view or column name is bracketed with any "]" doubled, so it stays one name.
+            Return "[" & Replace(Trim(sName), "]", "]]") & "]"
+        End Function
+
         ''' -----------------------------------------------------------------------------
         ''' Name:<GetLinebyBreakOn>
         ''' <summary>
@@ -495,7 +500,7 @@ ErrSub:
             oRSType.Close()
             oRSType = Nothing
 
-            sSQL = "Select distinct CAST(" & msBreakOn & " as varchar(2048)) as Breakon from " & msView & _
+            sSQL = "Select distinct CAST(" & QuoteIdentifier(msBreakOn) & " as varchar(2048)) as Breakon from " & QuoteIdentifier(msView) & _
                     " order by Breakon "
 
             'Get the data
@@ -661,7 +666,7 @@ ErrorHandle:
                                                     sTemp = msResourceName.Replace("'", "''")
                                                     arColumns(iColumns).sColumnName = "N'" & sTemp & "'"
                                                 Case Else
-                                                    arColumns(iColumns).sColumnName = "'" & (Trim(ResultNode.InnerText) & "'")
+                                                    arColumns(iColumns).sColumnName = "'" & (Replace(Trim(ResultNode.InnerText), "'", "''") & "'")
                                             End Select
                                         End If
                                     Case "FORMATID"
@@ -702,7 +707,7 @@ ErrorHandle:
                 End If
                 'Remove the last comma
                 sSQL = Left(sSQL, Len(sSQL) - 1)
-                sSQL = sSQL & " from " & msView
+                sSQL = sSQL & " from " & QuoteIdentifier(msView)
                 'export only not batched records
                 If msAction = "b" Then                 ' if action is batch
                     sSQL = sSQL & " where ID not in (select ier.IERowid" & _
@@ -719,7 +724,7 @@ ErrorHandle:
                         End If
                     End If
                     If Not IsNothing(vValue) Then
-                        sSQL = sSQL & " and " & msBreakOn & " = " & msXtype & "'" & sBreakValue & "'"
+                        sSQL = sSQL & " and " & QuoteIdentifier(msBreakOn) & " = " & msXtype & "'" & sBreakValue & "'"
                     End If
                 Else
                     'Action Required=R
@@ -727,11 +732,11 @@ ErrorHandle:
                     If msSelFormula <> Nothing Then
                         sSQL = sSQL & " " & msSelFormula
                         If Not IsNothing(vValue) Then
-                            sSQL = sSQL & " and " & msBreakOn & " = " & msXtype & "'" & sBreakValue & "'"
+                            sSQL = sSQL & " and " & QuoteIdentifier(msBreakOn) & " = " & msXtype & "'" & sBreakValue & "'"
                         End If
                     Else                                  ' If there is not SelFormula
                         If Not IsNothing(vValue) Then
-                            sSQL = sSQL & " where " & msBreakOn & " =" & msXtype & "'" & sBreakValue & "'"
+                            sSQL = sSQL & " where " & QuoteIdentifier(msBreakOn) & " =" & msXtype & "'" & sBreakValue & "'"
                         End If
                     End If
                     If msSelFormula <> Nothing OrElse Not IsNothing(vValue) Then
@@ -916,7 +921,7 @@ ErrSub:
                                                     Dim s As String = msResourceName.Replace("'", "''")
                                                     arColumns(iCount1).sColumnName = "N'" & s & "'"
                                                 Case Else
-                                                    arColumns(iCount1).sColumnName = "'" & Trim(ResultNode.InnerText) & "'"
+                                                    arColumns(iCount1).sColumnName = "'" & Replace(Trim(ResultNode.InnerText), "'", "''") & "'"
                                             End Select
                                         End If
                                     Case "FORMATID"
@@ -944,7 +949,7 @@ ErrSub:
                 End If
                 'Remove the last comma
                 sSQL = Left(sSQL, Len(sSQL) - 1)
-                sSQL = sSQL & " from " & msView
+                sSQL = sSQL & " from " & QuoteIdentifier(msView)
                 sSQL = sSQL & " where Id in (select IERowid from IEBatchRows where IEBatchId=?)"
                 'Concatenate sum SelFromila and Breakon
                 If msSelFormula <> Nothing Then
@@ -955,11 +960,11 @@ ErrSub:
                         sSQL = sSQL & " " & msSelFormula
                     End If
                     If Not IsNothing(vValue) Then
-                        sSQL = sSQL & " and " & msBreakOn & " = " & msXtype & "'" & sBreakValue & "'"
+                        sSQL = sSQL & " and " & QuoteIdentifier(msBreakOn) & " = " & msXtype & "'" & sBreakValue & "'"
                     End If
                 Else                                  ' If there is not SelFormula
                     If Not IsNothing(vValue) Then
-                        sSQL = sSQL & " and " & msBreakOn & " = " & msXtype & "'" & sBreakValue & "'"
+                        sSQL = sSQL & " and " & QuoteIdentifier(msBreakOn) & " = " & msXtype & "'" & sBreakValue & "'"
                     End If
                 End If
                 'Get the data
