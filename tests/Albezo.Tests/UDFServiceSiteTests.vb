@@ -96,6 +96,14 @@ Public Class UDFServiceSiteTests
     End Sub
 
     <Fact>
+    Public Sub AGuestCallerWithoutSessionIsRefused()
+        ' Guests ("G") are checked like other callers (login type "C"); with no session the save
+        ' is refused before the field data is looked at.
+        MultilingualSite()
+        Assert.Contains("Invalid Session", Soap("SaveUDF", Caller("", "", "G").Concat({"sxmlUDF", "", "clientPortal", "1", "requestTemplate", "0"}).ToArray()))
+    End Sub
+
+    <Fact>
     Public Sub AResourceSessionIsLookedUpInTheDatabase()
         ' The session table is read from the site's SQL Server; unreachable here, the call is refused
         ' as an invalid session. A missing session id is refused the same way, before any lookup.

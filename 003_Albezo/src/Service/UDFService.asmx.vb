@@ -25,13 +25,13 @@ Public Class UDFService
 	Inherits Core.ServiceBase
 
 #Region "UDF APIs"
-	<WebMethod()> _
+	<WebMethod(EnableSession:=True)> _
 	Public Function GetUDFConfig(ByVal session As String, ByVal actionResourceId As String, _
 			   ByVal ui As String, ByVal entity As Integer, ByVal entityId As String, ByVal additionalId As String) As String
 		SetSource(New StackFrame())
 		Dim udfConfig As String = String.Empty
 		Try
-			If ui <> "G" AndAlso Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
+			If Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
 				Return HandleSessionExpired()
 			End If
 			Dim ConfigurableFields As New BusinessServices.ConfigurableFields.ConfigurableFields With {.Entity = CType(entity, Byte), .EntityId = entityId, .AdditionalId = additionalId, .ResourceId = actionResourceId}
@@ -44,14 +44,14 @@ Public Class UDFService
 		Return udfConfig
 	End Function
 
-	<WebMethod()> _
+	<WebMethod(EnableSession:=True)> _
 	Public Function GetUDFValue(ByVal session As String, ByVal actionResourceId As String, _
 						ByVal ui As String, ByVal entity As Integer, ByVal entityId As String, ByVal additionalId As String, _
 						ByVal clientPortal As String, ByVal requestTemplate As String) As String
 		SetSource(New StackFrame())
 		Dim udfValue As String = String.Empty
 		Try
-			If ui <> "G" AndAlso Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
+			If Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
 
 				Return HandleSessionExpired()
 			End If
@@ -74,13 +74,13 @@ Public Class UDFService
 		Return udfValue
 	End Function
 
-	<WebMethod()> _
+	<WebMethod(EnableSession:=True)> _
 	Public Function SaveUDF(ByVal session As String, ByVal actionResourceId As String, ByVal ui As String, ByVal sxmlUDF As String, _
 				   ByVal clientPortal As String, ByVal requestTemplate As String) As String
 		SetSource(New StackFrame())
 		Dim nReturnValue As Integer = - 1
 		Try
-			If ui <> "G" AndAlso Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
+			If Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
 				Return HandleSessionExpired()
 			End If
 			myEx.SetLog(CPLogLevelType.Checkpoint, sxmlUDF, "[sxmlUDF]")
@@ -108,7 +108,7 @@ Public Class UDFService
 		Return nReturnValue.ToString()
 	End Function
 
-	<WebMethod()> _
+	<WebMethod(EnableSession:=True)> _
 	Public Function GetSearchInfo(ByVal session As String, ByVal actionResourceId As String, _
 						  ByVal ui As String, ByVal sEntity As String, _
 						  ByVal sEntityId As String, ByVal sSrchStr As String, _
@@ -118,7 +118,7 @@ Public Class UDFService
 		Dim _strJSON As String = String.Empty
 		SetSource(New StackFrame())
 		Try
-			If ui <> "G" AndAlso Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
+			If Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
 				Return HandleSessionExpired()
 			End If
 
@@ -157,13 +157,13 @@ Public Class UDFService
 		Return _strJSON
 	End Function
 
-	<WebMethod()> _
+	<WebMethod(EnableSession:=True)> _
 	Public Function GenerateCriteriaXML(ByVal session As String, ByVal actionResourceId As String, _
 			   ByVal ui As String, ByVal sEntity As String, ByVal sBillingOfficeId As String) As String
 		Dim _Criteria As String = String.Empty
 		SetSource(New StackFrame())
 		Try
-			If ui <> "G" AndAlso Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
+			If Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
 				Return HandleSessionExpired()
 			End If
 
@@ -176,7 +176,7 @@ Public Class UDFService
 		Return _Criteria
 	End Function
 
-	<WebMethod()> _
+	<WebMethod(EnableSession:=True)> _
 	Public Function GetUDFPurgeSelectedOptions(ByVal session As String, ByVal actionResourceId As String, ByVal ui As String, _
 								ByVal sEntity As String, ByVal sBillingOfficeId As String, _
 					   ByVal sUdfCriteria As String) As String
@@ -191,7 +191,7 @@ Public Class UDFService
 		Dim xNodelist As XmlNodeList = Nothing
 
 		Try
-			If ui <> "G" AndAlso Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
+			If Not ValidateSession(HttpContext.Current.Request.Browser, session, actionResourceId, ui, HttpContext.Current.Request.UserAgent) Then
 				Return HandleSessionExpired()
 			End If
 
