@@ -2086,7 +2086,7 @@ namespace Albezo.CommonServices.Shared.CommandObjects
                         {
                             if (rdr.Read())
                             {
-                                _found = true;
+                                _found = rdr.GetBoolean("EditAccess");
                             }
                         }
                     }
