@@ -167,6 +167,22 @@ namespace Albezo.BusinessServices.Tests
         }
 
         [Fact]
+        public void ProjectPlanningWorksheetLocksAreTakenAndReleasedAsWorksheetLocks()
+        {
+            var connection = new RecordingConnectionProvider();
+            var provider = new EntityLockProvider(connection, new EntityLockFactory(connection));
+            var project = Guid.NewGuid();
+
+            provider.AcquireLock(Manager, new[] { new LockModel { EntityId = project, EntityType = RecordLockType.ProjectPlanningWorksheet } });
+            provider.ReleaseLock(Manager, RecordLockType.ProjectPlanningWorksheet);
+
+            // The lock is stored as a worksheet lock taken from the worksheet, so releasing the worksheet's locks finds it.
+            Assert.Contains("DECLARE @RecordType NVARCHAR(50) = N'ProjectPlanningWorksheet';", connection.Commands[0].Text);
+            Assert.Contains($"VALUES ('{project:D}', '{project:D}', @RecordType, N'ProjectPlanningWorksheet', 0);", connection.Commands[0].Text);
+            Assert.Equal("ProjectPlanningWorksheet", connection.Commands[1].Values["LockedFrom"]);
+        }
+
+        [Fact]
         public void ProjectPlanningSavingIsBroadcastAndTaskActivationIsKeptInTheDatabase()
         {
             var connection = new RecordingConnectionProvider();

@@ -10,9 +10,9 @@ namespace Albezo.BusinessServices.WebEntities.Locks
     public class ProjectPlanningWorksheetLocker : EntityLock
     {
         /// <summary>
-        /// Always requests an exclusive lock; callers cannot choose another lock type.
+        /// Always locks under the project planning worksheet record type; callers cannot choose another lock type.
         /// </summary>
-        public ProjectPlanningWorksheetLocker(IConnectionProvider connectionProvider) : base(connectionProvider, RecordLockType.Exclusive)
+        public ProjectPlanningWorksheetLocker(IConnectionProvider connectionProvider) : base(connectionProvider, RecordLockType.ProjectPlanningWorksheet)
         {
         }
     }
