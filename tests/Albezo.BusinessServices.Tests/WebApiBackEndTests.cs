@@ -58,6 +58,20 @@ namespace Albezo.BusinessServices.Tests
         }
 
         [Fact]
+        public void SavingPreferredResourcesChecksTheNameOfEachGroup()
+        {
+            var member = Guid.NewGuid();
+            var entity = new PreferredResourcesEntity(new PreferredResourcesValidator(new PageContent())) { Id = Guid.NewGuid() };
+            var group = new PersonalGroup { GroupId = Guid.NewGuid(), Name = string.Empty };
+            group.Resources.Add(new PreferredResource { Id = member });
+            entity.Groups.Add(group);
+            entity.Resources.Add(new PreferredResource { Id = member });
+
+            Assert.False(entity.IsSavable(EnumValidationRuleSets.Save));
+            Assert.Contains("Groups[0].Name", entity.BrokenRules.Select(x => x.Property));
+        }
+
+        [Fact]
         public void ContractListQueryIsBuiltFromTheFilter()
         {
             var filter = new ContractFilter { IntersectRecent = true, MaxItems = 50 };

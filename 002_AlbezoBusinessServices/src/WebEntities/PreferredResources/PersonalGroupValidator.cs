@@ -10,9 +10,9 @@ namespace Albezo.BusinessServices.WebEntities.PreferredResources
         /// </summary>
         public PersonalGroupValidator()
         {
-            // These rules run only when validation asks for the Create rule set, and they do
-            // nothing under Update or Delete.
-            this.RuleSet(CommonServices.Framework.EnumValidationRuleSets.Create.ToString(), () =>
+            // These rules run when validation asks for the Save rule set, which the preferred
+            // resources validator passes on to each group, and they do nothing under Delete.
+            this.RuleSet(CommonServices.Framework.EnumValidationRuleSets.Save.ToString(), () =>
             {
                 // NotEmpty rejects null, empty and whitespace-only names, and Length caps the name
                 // at 255 characters.
