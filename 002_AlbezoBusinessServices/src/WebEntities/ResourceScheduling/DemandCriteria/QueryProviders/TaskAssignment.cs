@@ -186,7 +186,8 @@ UPDATE [~ResourceDemandItems]
                        THEN 0x01
                        WHEN t.IsManager = 0x01
                        THEN 0x01
-                       WHEN t.IsCoManager = 0x01                            
+                       WHEN t.IsCoManager = 0x01
+                            AND (t.IsSummary = 0x00 OR t.CoMgrAssignSumTask = 0x01)
                        THEN 0x01
                        ELSE 0x00
                    END,      
@@ -196,7 +197,8 @@ UPDATE [~ResourceDemandItems]
                          THEN 0x01
                          WHEN t.IsManager = 0x01
                          THEN 0x01
-                         WHEN t.IsCoManager = 0x01                              
+                         WHEN t.IsCoManager = 0x01
+                              AND (t.IsSummary = 0x00 OR t.CoMgrAssignSumTask = 0x01)
                          THEN 0x01
                          ELSE 0x00
                      END
