@@ -91,6 +91,25 @@ namespace Albezo.WebApi.Models.Tests
         }
 
         [Fact]
+        public void DataListAsksForTheFieldOfEveryColumnThatShowsOne()
+        {
+            // An action column without a value leads, as in the list configurations.
+            var list = new DataListModel
+            {
+                EntityField = "project",
+                AdditionalFields = new[] { "contractAmount" },
+                Headers = new[]
+                {
+                    new DataListHeaderModel(),
+                    new DataListHeaderModel { Value = "ProjectName" },
+                    new DataListHeaderModel { Value = "Status" }
+                }
+            };
+
+            Assert.Equal("projectName,status,project,contractAmount", list.Shape);
+        }
+
+        [Fact]
         public void NumbersAndCodesFromTheDatabaseMeanWhatTheCallersTest()
         {
             // EntityLock's status query: 0 none, 1 mine, 2 another user's, 3 mine elsewhere.

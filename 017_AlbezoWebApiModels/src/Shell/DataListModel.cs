@@ -25,10 +25,10 @@ namespace Albezo.WebApi.Models.Shell
         {
             get
             {
-                // Drops the first non-empty header value, then adds EntityField and any
+                // Takes every non-empty header value, then adds EntityField and any
                 // AdditionalFields. Example: headers "Name","Code","Status", EntityField "id"
-                // gives "code,status,id". Headers must not be null.
-                return string.Join(",", Headers.Where(x => !string.IsNullOrEmpty(x.Value)).Select(x => x.Value).Skip(1).Append(EntityField).Concat(AdditionalFields != null ? AdditionalFields.Select(x => x) : Enumerable.Empty<string>()));
+                // gives "name,code,status,id". Headers must not be null.
+                return string.Join(",", Headers.Where(x => !string.IsNullOrEmpty(x.Value)).Select(x => x.Value).Append(EntityField).Concat(AdditionalFields != null ? AdditionalFields.Select(x => x) : Enumerable.Empty<string>()));
             }
         }
     }
