@@ -982,6 +982,7 @@ Namespace BusinessServices.ConfigurableFields
 						dbParams = New ArrayList
 						dbParams.Add(New CPDBParameter("@Entity", DbType.String, msEntity))
 						dbParams.Add(New CPDBParameter("@SectionOrder", DbType.Int32, miSectionOrder))
+						dbAccess.ExecuteNonQuery(strCommandText, dbParams, CommandType.Text, CommandTimeout)
 
 						strCommandText = "DELETE FROM RequestTemplateUDFSections WHERE SectionId = ?"
 						dbParams.Clear()
