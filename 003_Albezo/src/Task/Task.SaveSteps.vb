@@ -447,7 +447,7 @@ Namespace Task
             Dim sTaskHistoryId As String
             Dim arrParameters As New ArrayList
 
-            If Not (CPUtilities.ValidateGuidList(Me.CustomerId) And CPUtilities.ValidateGuidList(Me.EngagementId) And CPUtilities.ValidateGuidList(Me.ProjectId) And CPUtilities.ValidateGuidList(sTaskId) And CPUtilities.ValidateGuidList(Me.UpdatedBy)) Then
+            If Not (CPUtilities.ValidateGuid(Me.CustomerId) And CPUtilities.ValidateGuid(Me.EngagementId) And CPUtilities.ValidateGuid(Me.ProjectId) And CPUtilities.ValidateGuid(sTaskId) And CPUtilities.ValidateGuid(Me.UpdatedBy)) Then
 
                 Return 1
             End If
