@@ -2,6 +2,7 @@ using System;
 using System.Configuration;
 using System.Data;
 using Albezo.CommonServices.BO.Data;
+using Albezo.CommonServices.CPCache;
 using Albezo.CommonServices.Shared.NameValueLists;
 using Microsoft.Practices.EnterpriseLibrary.Data.Sql;
 using Xunit;
@@ -30,6 +31,19 @@ namespace Albezo.CommonServices.Tests
         {
             // Not cached: the list is fetched through CreateDatabase and SQL Server is opened.
             var ex = Record.Exception(() => TimeZoneNameValueList.GetTimeZonesWithOffsets(true));
+            Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString());
+        }
+
+        [Fact]
+        public void InvoiceLookupListIsCachedPerLanguageAndCompanyProfile()
+        {
+            // The billable statuses an English PSO session has cached are its own; a French session
+            // does not get them but fetches its own descriptions from SQL Server.
+            MemCache<InvoiceLookupNameValueList>.CachePut(CacheKeys.InvoiceLookupNameValueList + "EPSO", new InvoiceLookupNameValueList(), CacheRegion.Default, null, false, true);
+            Assert.NotNull(InvoiceLookupNameValueList.GetItemBillableStatus());
+
+            Csla.ApplicationContext.GlobalContext["Language"] = "F";
+            var ex = Record.Exception(() => InvoiceLookupNameValueList.GetItemBillableStatus());
             Assert.True(TestContext.ReachedSqlServer(ex), ex?.ToString());
         }
 

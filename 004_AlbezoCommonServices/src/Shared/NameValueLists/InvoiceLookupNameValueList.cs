@@ -15,15 +15,17 @@ namespace Albezo.CommonServices.Shared.NameValueLists
     {
         /// <summary>
         /// Returns the shared cached list. On a cache miss, it loads from the database once and
-        /// stores the result under InvoiceLookupNameValueList.
+        /// stores the result under InvoiceLookupNameValueList plus the session's language and
+        /// company profile, as the descriptions are localized for both.
         /// </summary>
         public static InvoiceLookupNameValueList GetItemBillableStatus()
         {
-            var workTypesList = MemCache<InvoiceLookupNameValueList>.CacheGet(CacheKeys.InvoiceLookupNameValueList);
+            string cacheKey = CacheKeys.InvoiceLookupNameValueList + ApplicationContext.GlobalContext["Language"] + ApplicationContext.GlobalContext["CompanyProfile"];
+            var workTypesList = MemCache<InvoiceLookupNameValueList>.CacheGet(cacheKey);
             if (workTypesList == null)
             {
                 workTypesList = DataPortal.Fetch<InvoiceLookupNameValueList>();
-                workTypesList.CachePut(CacheKeys.InvoiceLookupNameValueList);
+                workTypesList.CachePut(cacheKey);
             }
             return workTypesList;
         }
