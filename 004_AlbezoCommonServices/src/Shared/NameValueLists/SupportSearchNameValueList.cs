@@ -84,6 +84,8 @@ namespace Albezo.CommonServices.Shared.NameValueLists {
                 // procedure from these two flags. This class applies no filtering of its own.
                 database.AddInParameter(cmd, "@Public", System.Data.DbType.Boolean, criteria.IsPublic);
                 database.AddInParameter(cmd, "@Guest", System.Data.DbType.Boolean, criteria.IsGuest);
+                database.AddInParameter(cmd, "@PageSize", System.Data.DbType.Int32, criteria.PageSize);
+                database.AddInParameter(cmd, "@PageNo", System.Data.DbType.Int32, criteria.PageNo);
 
                 // Rows are read through CPSafeDataReader rather than the raw reader. The using
                 // block closes the reader before the command is disposed.
