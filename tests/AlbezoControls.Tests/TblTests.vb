@@ -184,4 +184,13 @@ Public Class TblTests
         Assert.Contains("align='Right' cpdisvalue=""Brown &amp; Sons"">Brown &amp; Sons</td>", html)
     End Sub
 
+    <Fact>
+    Public Sub CPTableProgressBarKeepsItsStarAfterARowWithoutTarget()
+        Dim bar As New CPTable.Table.ProgressBar With {.ProgressBarStyle = CPTable.Table.ColumnProgressBarStyle.StarForActual}
+
+        ' A row without a target draws no star, and the next row with one draws it at its set size.
+        Assert.Contains("WIDTH:0px;HEIGHT:0px", bar.ToVML("40", ""))
+        Assert.Contains("LEFT:80%;WIDTH:12px;HEIGHT:12px", bar.ToVML("40", "80"))
+    End Sub
+
 End Class

@@ -233,6 +233,8 @@ Namespace CPTable
                 Dim sTitlePatten As String = Me._sTitlePatten
                 Dim dActual, dTarget As Double
                 Dim sAPercent As String
+                Dim iStarWidth As Integer = _iStarWidth
+                Dim iStarHeight As Integer = _iStarHeight
 
                 ' Only the two known styles pick a template. Any other value leaves the markup
                 ' empty, and an empty string is returned unless both inputs are empty.
@@ -264,10 +266,10 @@ Namespace CPTable
 
                 If (Target = "") Then
                     Target = "0"
-                    ' These are instance fields, not locals. The zero star size stays on this
-                    ' ProgressBar for every later call, including calls that do pass a target.
-                    _iStarWidth = 0
-                    _iStarHeight = 0
+                    ' Only this call's star is hidden. StarWidth and StarHeight stay as set for
+                    ' the later calls that do pass a target.
+                    iStarWidth = 0
+                    iStarHeight = 0
                     dTarget = 0
                 Else
                     dTarget = CDbl(Target)
@@ -300,8 +302,8 @@ Namespace CPTable
                 ' too.
                 sVmlString = sVmlString.Replace("V_TITLE", sTitlePatten)
                 sVmlString = sVmlString.Replace("V_BARHEIGHT", _iBarHeight.ToString)
-                sVmlString = sVmlString.Replace("V_STARWIDTH", _iStarWidth.ToString)
-                sVmlString = sVmlString.Replace("V_STARHEIGHT", _iStarHeight.ToString)
+                sVmlString = sVmlString.Replace("V_STARWIDTH", iStarWidth.ToString)
+                sVmlString = sVmlString.Replace("V_STARHEIGHT", iStarHeight.ToString)
                 sVmlString = sVmlString.Replace("V_BACKGROUNDCOLOR", _sBackgroudColor)
                 sVmlString = sVmlString.Replace("V_FRONTCOLOR", _sFrontColor)
                 sVmlString = sVmlString.Replace("V_STARCOLOR", _sStarColor)
