@@ -57,9 +57,9 @@ DELETE FROM ExpPubQueue WHERE ExpPubDetailsId = @ExpPubDetailsId
 DELETE FROM ExpPubError WHERE ExpPubDetailsId = @ExpPubDetailsId
 -- Tables impacted by this script
 DELETE FROM EmailNotificationCondition WHERE NotificationCriteriaId = @NotificationCriteriaId_Resource
-DELETE FROM EmailNotification WHERE EmailNotificationId = @EmailNotificationId
 DELETE FROM ExpPubSchedule WHERE ExpPubScheduleID = @ExpPubScheduleId
 DELETE FROM ExpPubDetails WHERE ExpPubDetailsId = @ExpPubDetailsId
+DELETE FROM EmailNotification WHERE EmailNotificationId = @EmailNotificationId
 DELETE FROM IEColumnDefinition WHERE IENameId = @IENameId
 DELETE FROM IELineDefinition WHERE IENameId = @IENameId
 DELETE FROM IEFileGroups WHERE IENameId = @IENameId

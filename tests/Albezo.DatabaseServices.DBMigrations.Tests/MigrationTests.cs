@@ -107,6 +107,21 @@ namespace Albezo.DatabaseServices.DBMigrations.Tests
             }
         }
 
+        [Fact]
+        public void TaskAssignmentSetupDeletesThePublishingDetailBeforeTheNotificationItPointsAt()
+        {
+            using (var services = Program.CreateServices(Options("CPScript"), Migrations))
+            using (var scope = services.CreateScope())
+            {
+                var context = new MigrationContext(null, scope.ServiceProvider, Conn);
+                new m20220211175552483CPScript_ExpPub_PPTaskAssignmentExportSetup().GetUpExpressions(context);
+
+                var sql = Assert.IsType<ExecuteSqlStatementExpression>(Assert.Single(context.Expressions)).SqlStatement;
+                // ExpPubDetails.EmailNotificationId refers to the notification, so a rerun deletes the detail row first.
+                Assert.True(sql.IndexOf("DELETE FROM ExpPubDetails WHERE") < sql.IndexOf("DELETE FROM EmailNotification WHERE"));
+            }
+        }
+
         /// <summary>Runs Tools/migrate.exe as 026's ExecuteMigrator does: one argument string, both streams read.</summary>
         static (int exitCode, string stdout, string stderr) RunMigrate(string arguments)
         {
