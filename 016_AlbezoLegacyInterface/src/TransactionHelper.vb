@@ -14,6 +14,7 @@ Class TransactionHelper
     Protected bTransactionCommitted As Boolean = False
     Protected bConnectionCreatedHere As Boolean = True
     Protected msDBType As String = String.Empty
+    Protected mOwner As TransactionHelper = Nothing
 
     Public ReadOnly Property Connection() As ADODB.Connection
         Get
@@ -50,6 +51,7 @@ Class TransactionHelper
             ' The connection object itself is shared, so work through it joins the owner's
             ' transaction.
             Me.mDBConnection = oTH.Connection
+            Me.mOwner = oTH
         Else
             '(should be TransactionHelper) Assign DatabaseType Here so AEAppServerASP.dll
             'knows what type of connection we are messing with
@@ -71,16 +73,18 @@ Class TransactionHelper
         '   transaction if one isn't already going
         '******************************************************************************************
         If bTransactionStarted = False Then
-            ' A borrowed connection is assumed to be open already; only a helper that owns its
-            ' connection opens one.
+            ' Only a helper that owns its connection opens one. A wrapper made before its owner
+            ' started starts the owner's transaction and joins it on the owner's connection.
             If bConnectionCreatedHere Then
                 'UE application doesn't have a T-SQL connection yet, so we create one
 
                 Me.mDBConnection = New ADODB.Connection()
                 Me.mDBConnection.Open(mDecryptedConnectionString)
+                ' Later calls skip this, so repeated calls open one transaction only.
+                Me.mDBConnection.BeginTrans()
+            Else
+                Me.mDBConnection = mOwner.StartTransactionIfNotStarted().Connection
             End If
-            ' Later calls skip this, so repeated calls open one transaction only.
-            Me.mDBConnection.BeginTrans()
             bTransactionStarted = True
         End If
         Return Me

@@ -28,6 +28,19 @@ Public Class DatabaseTests
     End Sub
 
     ''' <summary>
+    ''' A TransactionHelper wrapped before its owner starts joins the owner when the wrapper
+    ''' starts: the owner then opens its connection, here failing at the server.
+    ''' </summary>
+    <Fact>
+    Public Sub AWrapperStartedBeforeItsOwnerOpensTheOwnersConnection()
+        Dim tHelper As Type = GetType(Albezo.LegacyInterface.Executor).Assembly.GetType("Albezo.LegacyInterface.TransactionHelper", True)
+        Dim oOwner As Object = Activator.CreateInstance(tHelper, "", Encrypt(ConnectionKey, UnreachableServer))
+        Dim oWrapper As Object = Activator.CreateInstance(tHelper, oOwner, "")
+
+        Assert.ThrowsAny(Of System.Data.SqlClient.SqlException)(Function() oWrapper.StartTransactionIfNotStarted())
+    End Sub
+
+    ''' <summary>
     ''' A call handed no connection falls back on the session's DSN, which outside a COM+ context
     ''' comes from the program's settings, and gets as far as opening it.
     ''' </summary>
