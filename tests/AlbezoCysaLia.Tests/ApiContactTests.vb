@@ -20,9 +20,7 @@ Public Class ApiContactTests
         Dim contact As New ApiContact()
         contact.ContactId = "C-1"
         contact.CPConnection = ConnectedAsWebService()
-        ' The server settings the running service holds in its cache, so none is fetched from SQL Server.
-        Albezo.CommonServices.CPCache.MemCacheExtension.CachePut(New Albezo.CommonServices.Shared.ServerSettingsInfoDTO With {.AlternateNameSeparator = ", ", .LoginServicesPath = "login", .SwaggerUIPath = "swagger/ui", .SwaggerPath = "swagger"},
-                                   Albezo.CommonServices.CPCache.CacheKeys.ServerSettingsInfo, Albezo.CommonServices.CPCache.CacheRegion.EternalWithEvictionHigh, Nothing, False, True, Albezo.CommonServices.CPCache.CacheSerializer.Xml)
+        CacheServerSettings()
 
         Assert.Equal(-160, contact.UpdateContact(contact))
         Assert.Equal(-160, contact.CPException.Number)

@@ -1,7 +1,6 @@
 Imports Albezo.BusinessServices.Product
 Imports Albezo.CommonServices.CPCache
 Imports Albezo.CommonServices.MetaDataV2
-Imports Albezo.CommonServices.Shared
 Imports Xunit
 
 ''' <summary>
@@ -23,8 +22,7 @@ Public Class ApiProductTests
             .SystemMandatory = "0", .DuplicateCheck = "0", .NotEditable = "0", .LockedAfterEntry = "0",
             .Hidden = "0", .Format = String.Empty}
         MemCache(Of List(Of MetaDataEntityDTO)).CachePut("EITDE~ProductEntity~", New List(Of MetaDataEntityDTO) From {detail}, CacheRegion.Metadata, Nothing, False, True, CacheSerializer.Json)
-        MemCacheExtension.CachePut(New ServerSettingsInfoDTO With {.AlternateNameSeparator = ", ", .LoginServicesPath = "login", .SwaggerUIPath = "swagger/ui", .SwaggerPath = "swagger"},
-                                   CacheKeys.ServerSettingsInfo, CacheRegion.EternalWithEvictionHigh, Nothing, False, True, CacheSerializer.Xml)
+        CacheServerSettings()
     End Sub
 
     <Fact>

@@ -69,6 +69,14 @@ Friend Module TestSupport
         _hostStarted = True
     End Sub
 
+    ''' <summary>
+    ''' The server settings the running service holds in its cache, so the API objects fetch none from SQL Server.
+    ''' </summary>
+    Friend Sub CacheServerSettings()
+        Albezo.CommonServices.CPCache.MemCacheExtension.CachePut(New Albezo.CommonServices.Shared.ServerSettingsInfoDTO With {.AlternateNameSeparator = ", ", .LoginServicesPath = "login", .SwaggerUIPath = "swagger/ui", .SwaggerPath = "swagger"},
+                                   Albezo.CommonServices.CPCache.CacheKeys.ServerSettingsInfo, Albezo.CommonServices.CPCache.CacheRegion.EternalWithEvictionHigh, Nothing, False, True, Albezo.CommonServices.CPCache.CacheSerializer.Xml)
+    End Sub
+
     ''' <summary>Today's API log file (the web service writes "ws" + yyMMdd + ".log").</summary>
     Friend Function TodaysLogFile() As String
         Return Path.Combine(LogFolder, "ws" & Format(Today, "yyMMdd") & ".log")
