@@ -901,11 +901,11 @@ namespace Albezo.BusinessServices.Resource
                     if (reader.Read())
                     {
                         Found = true;
-                        // The reader is disposed here because the variable is about to be reused
-                        // for the second query. The final dispose only reaches the last reader
-                        // assigned.
-                        reader.Dispose();
                     }
+                    // The reader is disposed here, row or not, because the variable is reused for
+                    // the second query when no row was found. The final dispose only reaches the
+                    // last reader assigned.
+                    reader.Dispose();
 
                     // Skips the task-assignment query once the projected-resources query has
                     // already matched.
