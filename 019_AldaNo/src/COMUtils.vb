@@ -1321,9 +1321,9 @@ ErrCode:
                 If UBound(vTempParm(iLoop)) = 2 Then   '(ie, Value, Type, Length)
                     If IsNothing(vTempParm(iLoop)(2)) _
                             Or IsDBNull(vTempParm(iLoop)(2)) _
-                            Or vTempParm(iLoop)(2) = "" _
+                            Or Object.Equals(vTempParm(iLoop)(2), "") _
                            Then
-                        If vTempParm(iLoop)(2) >= 200 Then
+                        If vTempParm(iLoop)(1) >= 200 Then
                             oADOParm(iLoop) = New Object() {vTempParm(iLoop)(0), _
                                     vTempParm(iLoop)(1), _
                                     ADODB.ParameterDirectionEnum.adParamInput, _
@@ -1339,7 +1339,7 @@ ErrCode:
                                              vTempParm(iLoop)(2)}
                         End If
                     Else
-                        If vTempParm(iLoop)(2) >= 200 Then
+                        If vTempParm(iLoop)(1) >= 200 Then
                             oADOParm(iLoop) = New Object() {vTempParm(iLoop)(0), _
                                     vTempParm(iLoop)(1), _
                                     ADODB.ParameterDirectionEnum.adParamInput, _
@@ -1360,11 +1360,11 @@ ErrCode:
                     If Not IsNothing(vTempParm(iLoop)(2)) Then
                         If IsNothing(vTempParm(iLoop)(2)) _
                                 Or IsDBNull(vTempParm(iLoop)(2)) _
-                                Or vTempParm(iLoop)(2) = "" _
+                                Or Object.Equals(vTempParm(iLoop)(2), "") _
                                 Or Not IsNumeric(vTempParm(iLoop)(2)) _
                                Then
                             '03/08/07 changes to allow passing of text values > 64000 chars.
-                            If vTempParm(iLoop)(3) >= 200 Then
+                            If vTempParm(iLoop)(1) >= 200 Then
                                 ' The size becomes the value's character length, or 1 when the
                                 ' value is empty, replacing any size given. Example: "abc" gives 3
                                 ' and "" gives 1.
@@ -1381,7 +1381,7 @@ ErrCode:
                                                  vTempParm(iLoop)(3)}
                             End If
                         Else
-                            If vTempParm(iLoop)(3) >= 200 Then
+                            If vTempParm(iLoop)(1) >= 200 Then
                                 oADOParm(iLoop) = New Object() {vTempParm(iLoop)(0), _
                                         vTempParm(iLoop)(1), _
                                         ADODB.ParameterDirectionEnum.adParamInput, _
@@ -1397,7 +1397,7 @@ ErrCode:
                         End If
                     Else
                         '03/08/07 changes to allow passing of text values > 64000 chars.
-                        If vTempParm(iLoop)(3) >= 200 Then
+                        If vTempParm(iLoop)(1) >= 200 Then
                             oADOParm(iLoop) = New Object() {vTempParm(iLoop)(0), _
                                     vTempParm(iLoop)(1), _
                                     ADODB.ParameterDirectionEnum.adParamInput, _
@@ -1417,11 +1417,11 @@ ErrCode:
                     If Not IsNothing(vTempParm(iLoop)(2)) Then
                         If IsNothing(vTempParm(iLoop)(2)) _
                                 Or IsDBNull(vTempParm(iLoop)(2)) _
-                                Or vTempParm(iLoop)(2) = "" _
+                                Or Object.Equals(vTempParm(iLoop)(2), "") _
                                 Or Not IsNumeric(vTempParm(iLoop)(2)) _
                                Then
                             '03/08/07 changes to allow passing of text values > 64000 chars.
-                            If vTempParm(iLoop)(3) >= 200 Then
+                            If vTempParm(iLoop)(1) >= 200 Then
                                 oADOParm(iLoop) = New Object() {vTempParm(iLoop)(0), _
                                         vTempParm(iLoop)(1), _
                                         ADODB.ParameterDirectionEnum.adParamInput, _
@@ -1437,7 +1437,7 @@ ErrCode:
                                                  vTempParm(iLoop)(4), vTempParm(iLoop)(5)}
                             End If
                         Else
-                            If vTempParm(iLoop)(3) >= 200 Then
+                            If vTempParm(iLoop)(1) >= 200 Then
                                 oADOParm(iLoop) = New Object() {vTempParm(iLoop)(0), _
                                         vTempParm(iLoop)(1), _
                                         ADODB.ParameterDirectionEnum.adParamInput, _
@@ -1455,7 +1455,7 @@ ErrCode:
                         End If
                     Else
                         '03/08/07 changes to allow passing of text values > 64000 chars.
-                        If vTempParm(iLoop)(3) >= 200 Then
+                        If vTempParm(iLoop)(1) >= 200 Then
                             oADOParm(iLoop) = New Object() {vTempParm(iLoop)(0), _
                                     vTempParm(iLoop)(1), _
                                     ADODB.ParameterDirectionEnum.adParamInput, _

@@ -78,4 +78,19 @@ Public Class AldaNoTests
         modUtility.GregKey = Nothing
     End Sub
 
+    ''' <summary>
+    ''' Text rows of four and three elements, the first with a size, become ADO rows sized by the
+    ''' text's length, as their type is a variable-length one.
+    ''' </summary>
+    <Fact>
+    Public Sub TextParameterRowsAreSizedByTheirValue()
+        Dim rows As Object() = {New Object() {"@Name", ADODB.DataTypeEnum.adVarChar, 50, "abcd"},
+                                New Object() {"@Code", ADODB.DataTypeEnum.adVarChar, "abc"}}
+
+        Dim result As Object() = COMUtils.ASPParmTOADOParm(New Object() {rows})
+
+        Assert.Equal(New Object() {"@Name", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 4, "abcd"}, result(0))
+        Assert.Equal(New Object() {"@Code", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 3, "abc"}, result(1))
+    End Sub
+
 End Class
