@@ -1203,8 +1203,12 @@ Public Class ApiProduct
             'validate data
             ret = ValidateProductData(oTmpProd, sAddMsg, True)
             ' ValidateProductData was called with bNew True. Prices are compared only within
-            ' DicPrice, and UDFs are validated without a product id.
-            If ret <> 0 Then mErrEx.SetError(ret, sAddMsg, False, "")
+            ' DicPrice, and UDFs are validated without a product id. A validation failure
+            ' returns before the product is built, so nothing is saved.
+            If ret <> 0 Then
+                mErrEx.SetError(ret, sAddMsg, False, "")
+                Return ret
+            End If
 
             ' Any ProductId set by the caller is replaced with a fresh GUID. oTmpProd is a
             ' reference, so the caller's object sees the new id too.

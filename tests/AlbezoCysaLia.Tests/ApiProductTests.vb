@@ -43,6 +43,24 @@ Public Class ApiProductTests
     End Sub
 
     <Fact>
+    Public Sub CreateProduct_StopsAtDataThatFailsValidation()
+        Dim product As New ApiProduct()
+        product.ProductCategoryId = "{6F9619FF-8B86-D011-B42D-00C04FC964FF}"
+        product.ProductStatus = "{11111111-2222-3333-4444-555555555555}"
+        product.ProductName = "Widget"
+        product.ProductOpenDate = New Date(2024, 3, 1)
+        product.ProductCloseDate = New Date(2024, 2, 1)
+        Dim api As New ApiProduct()
+        api.CPConnection = ConnectedAsWebService()
+        Dim sProductId As String = ""
+
+        ' Nothing is built or saved: no save reaches the server SQLSettings names.
+        Assert.Equal(-7, api.CreateProduct(product, sProductId))
+        Assert.Equal("", sProductId)
+        Assert.Contains("The open date must be earlier than the close date.", api.CPException.Message)
+    End Sub
+
+    <Fact>
     Public Sub AFullMetadataCheckStillBreaksTheMandatoryRule()
         Csla.ApplicationContext.GlobalContext("Language") = "E"
         Csla.ApplicationContext.GlobalContext("CodeId") = "USA"
