@@ -282,6 +282,7 @@ Partial Public Class ApiEngagement
                         mEngagement.RROn = EngRevRec.RROn
                         mEngagement.RRDel = EngRevRec.RRDel
                         mEngagement.RRExpChg = EngRevRec.RRExpChg
+                        mEngagement.RRTimeChg = EngRevRec.RRTimeChg
 
                         If EngRevRec.TotRev <> Decimal.MinValue Then
                             mEngagement.TotRev = EngRevRec.TotRev
