@@ -965,12 +965,10 @@ namespace Albezo.BusinessServices.Engagement
                         db.AddInParameter(dbCommandWrapper, "@EngagementId", DbType.Guid, this.EngagementId);
                         db.AddInParameter(dbCommandWrapper, "@ResourceId", DbType.Guid, this.ResourceId);
                         db.AddOutParameter(dbCommandWrapper, "@IsEngagementAvailable", DbType.Int32, 255);
-                        using (new CPSafeDataReader(db.ExecuteReader(dbCommandWrapper)))
-                        {
-                            // The procedure's answer comes through the output parameter. The
-                            // reader is opened only to run the command.
-                            this.ReturnInt32 = Convert.ToInt32(db.GetParameterValue(dbCommandWrapper, "@IsEngagementAvailable"));
-                        }
+                        db.ExecuteNonQuery(dbCommandWrapper);
+                        // The procedure's answer comes through the output parameter, which is
+                        // set once the command has run to its end.
+                        this.ReturnInt32 = Convert.ToInt32(db.GetParameterValue(dbCommandWrapper, "@IsEngagementAvailable"));
                     }
                     break;
                 case "IsBillingOfficeDeleted":
@@ -3108,10 +3106,8 @@ namespace Albezo.BusinessServices.Engagement
                             db.AddInParameter(dbCommandWrapper, "@Discount", DbType.Decimal, this.Discount);
                             db.AddOutParameter(dbCommandWrapper, "@IsOverFlow", DbType.Int32, 1);
 
-                            using (new CPSafeDataReader(db.ExecuteReader(dbCommandWrapper)))
-                            {
-                                this.Found = Convert.ToBoolean(db.GetParameterValue(dbCommandWrapper, "@IsOverFlow"));
-                            }
+                            db.ExecuteNonQuery(dbCommandWrapper);
+                            this.Found = Convert.ToBoolean(db.GetParameterValue(dbCommandWrapper, "@IsOverFlow"));
                         }
                         cn.Close();
                     }

@@ -1936,13 +1936,11 @@ namespace Albezo.BusinessServices.Opportunity
                         database.AddOutParameter(command, "@IsOutsideFiscalPeriods", DbType.Boolean, 1);
                         database.AddOutParameter(command, "@ServicesLocked", DbType.Boolean, 1);
 
-                        using (CPSafeDataReader dr = new CPSafeDataReader(database.ExecuteReader(command)))
-                        {
-                            // Output parameter names are read here without the "@" prefix that was
-                            // used when they were added.
-                            this.IsOutsideFiscalPeriods = Convert.ToBoolean(database.GetParameterValue(command, "IsOutsideFiscalPeriods"));
-                            this.ServicesLocked = Convert.ToBoolean(database.GetParameterValue(command, "ServicesLocked"));
-                        }
+                        database.ExecuteNonQuery(command);
+                        // Output parameter names are read here without the "@" prefix that was
+                        // used when they were added.
+                        this.IsOutsideFiscalPeriods = Convert.ToBoolean(database.GetParameterValue(command, "IsOutsideFiscalPeriods"));
+                        this.ServicesLocked = Convert.ToBoolean(database.GetParameterValue(command, "ServicesLocked"));
                     }
                     break;
 
@@ -1997,10 +1995,8 @@ namespace Albezo.BusinessServices.Opportunity
                         database.AddInParameter(command, "@bIncludeWeekends", DbType.Boolean, bIncludeWeekends);
                         database.AddOutParameter(command, "@NumOfWorkDay", DbType.Int32, 10);
 
-                        using (CPSafeDataReader dr = new CPSafeDataReader(database.ExecuteReader(command)))
-                        {
-                            this.NumberOfWorkDays = Convert.ToInt32(database.GetParameterValue(command, "NumOfWorkDay"));
-                        }
+                        database.ExecuteNonQuery(command);
+                        this.NumberOfWorkDays = Convert.ToInt32(database.GetParameterValue(command, "NumOfWorkDay"));
                     }
                     break;
 
@@ -2371,12 +2367,10 @@ namespace Albezo.BusinessServices.Opportunity
                         database.AddInParameter(command, "DeleteFixedFee", DbType.Boolean, this.DeleteFixedFees);
                         database.AddOutParameter(command, "@ServicesLocked", DbType.Boolean, 10);
 
-                        using (CPSafeDataReader dr = new CPSafeDataReader(database.ExecuteReader(command)))
-                        {
-                            // Reports whether services were locked, as the procedure's output
-                            // parameter states.
-                            this.bServiceLocked = Convert.ToBoolean(database.GetParameterValue(command, "ServicesLocked"));
-                        }
+                        database.ExecuteNonQuery(command);
+                        // Reports whether services were locked, as the procedure's output
+                        // parameter states.
+                        this.bServiceLocked = Convert.ToBoolean(database.GetParameterValue(command, "ServicesLocked"));
                     }
                     break;
 
@@ -2619,15 +2613,13 @@ namespace Albezo.BusinessServices.Opportunity
                         database.AddOutParameter(command, "@ExpensesCount", DbType.Int32, 10);
                         database.AddOutParameter(command, "@PastFPValueExist", DbType.Boolean, 1);
 
-                        using (CPSafeDataReader dr = new CPSafeDataReader(database.ExecuteReader(command)))
-                        {
-                            this.ServiceCount = Convert.ToInt32(database.GetParameterValue(command, "ServicesCount"));
-                            this.FixedFeesCount = Convert.ToInt32(database.GetParameterValue(command, "FixedFeesCount"));
-                            this.ProductsCount = Convert.ToInt32(database.GetParameterValue(command, "ProductsCount"));
-                            this.ExpensesCount = Convert.ToInt32(database.GetParameterValue(command, "ExpensesCount"));
-                            // The boolean output becomes 1 or 0 in the int property iPastFPExists.
-                            this.iPastFPExists = Convert.ToInt32(database.GetParameterValue(command, "PastFPValueExist"));
-                        }
+                        database.ExecuteNonQuery(command);
+                        this.ServiceCount = Convert.ToInt32(database.GetParameterValue(command, "ServicesCount"));
+                        this.FixedFeesCount = Convert.ToInt32(database.GetParameterValue(command, "FixedFeesCount"));
+                        this.ProductsCount = Convert.ToInt32(database.GetParameterValue(command, "ProductsCount"));
+                        this.ExpensesCount = Convert.ToInt32(database.GetParameterValue(command, "ExpensesCount"));
+                        // The boolean output becomes 1 or 0 in the int property iPastFPExists.
+                        this.iPastFPExists = Convert.ToInt32(database.GetParameterValue(command, "PastFPValueExist"));
                     }
                     break;
 

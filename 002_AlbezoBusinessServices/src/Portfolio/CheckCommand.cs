@@ -1385,12 +1385,8 @@ namespace Albezo.BusinessServices.Portfolio
                             db.AddInParameter(cmd, "@status", DbType.String, this.pstatus);
                             db.AddOutParameter(cmd, "@EngagementEffort", DbType.Double, 21);
 
-                            using (CPSafeDataReader dr = new CPSafeDataReader(db.ExecuteReader(cmd)))
-                            {
-                                this.ReturnDecimal = Convert.ToDecimal(db.GetParameterValue(cmd, "@EngagementEffort"));
-
-
-                            }
+                            db.ExecuteNonQuery(cmd);
+                            this.ReturnDecimal = Convert.ToDecimal(db.GetParameterValue(cmd, "@EngagementEffort"));
                         }
 
                         conn.Close();
@@ -1421,11 +1417,8 @@ namespace Albezo.BusinessServices.Portfolio
                             db.AddInParameter(cmd, "@status", DbType.String, this.pstatus);
                             db.AddOutParameter(cmd, "@Erequestcost", DbType.Double, 30);
 
-                            using (CPSafeDataReader dr = new CPSafeDataReader(db.ExecuteReader(cmd)))
-                            {
-                                this.ReturnDecimal = Convert.ToDecimal(db.GetParameterValue(cmd, "@Erequestcost"));
-
-                            }
+                            db.ExecuteNonQuery(cmd);
+                            this.ReturnDecimal = Convert.ToDecimal(db.GetParameterValue(cmd, "@Erequestcost"));
                         }
                         conn.Close();
                     }
@@ -1455,11 +1448,8 @@ namespace Albezo.BusinessServices.Portfolio
                             db.AddInParameter(cmd, "@status", DbType.String, this.pstatus);
                             db.AddOutParameter(cmd, "@ErequestBillingAmt", DbType.Double, 30);
 
-                            using (CPSafeDataReader dr = new CPSafeDataReader(db.ExecuteReader(cmd)))
-                            {
-                                this.ReturnDecimal = Convert.ToDecimal(db.GetParameterValue(cmd, "@ErequestBillingAmt"));
-
-                            }
+                            db.ExecuteNonQuery(cmd);
+                            this.ReturnDecimal = Convert.ToDecimal(db.GetParameterValue(cmd, "@ErequestBillingAmt"));
                         }
                         conn.Close();
                     }
@@ -1647,10 +1637,8 @@ namespace Albezo.BusinessServices.Portfolio
                             db.AddInParameter(cmd, "@status", DbType.String, this.pstatus);
                             db.AddOutParameter(cmd, "@Overallcolor", DbType.String, 30);
 
-                            using (new CPSafeDataReader(db.ExecuteReader(cmd)))
-                            {
-                                ReturnString = Convert.ToString(db.GetParameterValue(cmd, "@Overallcolor"));
-                            }
+                            db.ExecuteNonQuery(cmd);
+                            ReturnString = Convert.ToString(db.GetParameterValue(cmd, "@Overallcolor"));
 
                         }
 
