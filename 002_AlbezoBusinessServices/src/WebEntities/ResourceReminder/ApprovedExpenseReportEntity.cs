@@ -41,7 +41,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
                 await approvedExpenseReportRepository.PopulateNotificationsAsync().ConfigureAwait(false);
 
             // The list is built with ToList before AddOrUpdate is called. The notification type
-            // used here is ExpenseRejection.
+            // used here is ExpenseReportApproved, the one the approved expense report reminder reads.
             ResourceReminderNotificationRepository.AddOrUpdate(
                 dataSource.Select(
                     r => new ResourceReminderNotificationDTO
@@ -51,7 +51,7 @@ namespace Albezo.BusinessServices.WebEntities.ResourceReminder
                         TotalRecords = r.TotalRecords,
                         DiscoveredOn = r.DiscoveredOn
                     }).ToList(),
-                ResourceReminderNotificationTypes.ExpenseRejection);
+                ResourceReminderNotificationTypes.ExpenseReportApproved);
         }
     }
 }
