@@ -653,12 +653,14 @@ CASE
        ISNULL(f.Name, ''),
        ISNULL(CASE
                   WHEN rs.ShowAssignedResource = 0x00
+                       AND ISNULL(sc.RequestId, @NullId) <> @NullId
                        AND ISNULL(dr.ResourceType, 'N') = 'N'
                   THEN rl2.ResourceLocationId
                   ELSE rl.ResourceLocationId
               END, @NullId),
        ISNULL(CASE
                   WHEN rs.ShowAssignedResource = 0x00
+                       AND ISNULL(sc.RequestId, @NullId) <> @NullId
                        AND ISNULL(dr.ResourceType, 'N') = 'N'
                   THEN rl2.Description
                   ELSE rl.Description
