@@ -30,8 +30,11 @@ Public Class ConfigurableFieldsTests
 
     <Fact>
     Public Sub ContainerListIsReadForTheEntity()
-        ' The record's own entity reuses the sections already held; another entity's are read.
+        ' The record's own entity reuses the sections once loaded; before that, and for another
+        ' entity, they are read.
         Dim udf As ConfigurableFields = TaskFields()
+        Assert.True(ReachesServer(Sub() udf.GetUDFContainerList("Task")))
+        udf.Sections = {New String() {" TSK E", "1", "2"}}
         Assert.Same(udf.Sections, udf.GetUDFContainerList("Task"))
         Assert.True(ReachesServer(Sub() udf.GetUDFContainerList("Project")))
     End Sub

@@ -2146,9 +2146,10 @@ Namespace BusinessServices.ConfigurableFields
 
       Try
         If EntityName.Length > 0 Then
-          ' The cached sections are reused only when the name matches the current alias. Otherwise
-          ' they are reloaded from the database and replace the cache.
-          If EntityName = _EntityAlias AndAlso _Sections.Length > 0 Then
+          ' The cached sections are reused only when the name matches the current alias and they
+          ' are loaded (not the single empty slot Initial leaves). Otherwise they are reloaded from
+          ' the database and replace the cache.
+          If EntityName = _EntityAlias AndAlso _Sections.Length > 0 AndAlso _Sections(0) IsNot Nothing Then
             Return _Sections
           Else
             ReDim _Sections(0)
